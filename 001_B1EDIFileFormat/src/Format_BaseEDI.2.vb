@@ -1,0 +1,328 @@
+Imports System.Data.SqlClient
+Imports System.Data
+Imports Microsoft.VisualBasic.FileIO
+Imports IXVINOR_ClassLib.FichierTools
+Imports IXVINOR_SBOClass.SBOTools
+Imports IXVINOR_ClassLib.modTOOLS
+Imports IXVINOR_Waiter
+Imports IXVINOR_ClassLib.ADOTools
+Imports B1_EDI_FileFormat.My.Resources
+Imports IXVINOR_ClassLib.DataTools
+Imports SAPbobsCOM
+Imports SAPbouiCOM
+
+Partial Public Class Format_BaseEDI
+    Inherits clsFileFormatType
+
+    ''' <summary>Création des procédures stockées pour TN</summary>
+    Private Sub SQLCreateProceduresTNFormat(ByRef pADOCn As ADODB.Connection, ByVal pDBEDI As String)
+        Dim paramName As String = "OPT1_B1EDI_spTransactionNotification_"
+        Dim listNameFormat As Collection
+        Dim sstr As String
+        'Initialisation de la liste de format
+        listNameFormat = New Collection
+        listNameFormat.Add("BaseATGPOO")
+        listNameFormat.Add("BaseTX2")
+
+        'Création des procédure Stock
+        For Each sstr In listNameFormat
+            ' Procedures that already exist are never replaced, so customised versions survive a
+            ' reinstall.
+            If Not ProcedureExists(pADOCn, pDBEDI, paramName + sstr, SBOcomp.DbServerType) Then
+                Dim ProcSql As String = ""
+                If IsB1HVersion Then
+                    ProcSql = resBaseEDI_HANA.CreateProcedure_TNFormat
+                Else
+                    ProcSql = resBaseEDI_MSSQL.CreateProcedure_TNFormat
+                End If
+
+                pADOCn.Execute(ProcSql.Replace("$[FormatName]", sstr))
+            End If
+        Next
+
+        'création de la procédure utilisée par le trigger
+        If Not ProcedureExists(pADOCn, pDBEDI, paramName + "Docs", SBOcomp.DbServerType) Then
+            Dim ProcSql As String = ""
+            Dim ProcFormatName As String = ""
+            For Each sstr In listNameFormat
+                ' Each format adds one call line. On HANA this gives CALL
+                ' "OPT1_B1EDI_spTransactionNotification_BaseTX2" (:EDIEntry); and on SQL Server
+                ' EXEC "OPT1_B1EDI_spTransactionNotification_BaseTX2" @EDIEntry. Each line ends
+                ' with a newline and a tab.
+                ProcFormatName += IIf(IsB1HVersion, "CALL", "EXEC") + " """ + paramName + sstr + """ " + IIf(IsB1HVersion, "(:", "@") + "EDIEntry" + IIf(IsB1HVersion, ");", "") + vbNewLine + vbTab
+            Next
+
+            If IsB1HVersion Then
+                ProcSql = resBaseEDI_HANA.CreateProcedure_TNDocs
+            Else
+                ProcSql = resBaseEDI_MSSQL.CreateProcedure_TNDocs
+            End If
+
+            pADOCn.Execute(ProcSql.Replace("$[ProcFormatName]", ProcFormatName))
+        End If
+
+    End Sub
+
+    ''' <summary>Création des structures et données nécessaires à EDI</summary>
+    ''' <param name="cn">Connexion à la base de données SBO</param>
+    Public Overrides Sub CheckSQLInstall(ByRef cn As ADODB.Connection)
+
+        MyBase.CheckSQLInstall(cn)
+
+        Dim dbNameSBO As String = SBOcomp.CompanyDB
+        Dim dbNameEDI As String = dbNameSBO + suffixDB
+        Dim cnADO As ADODB.Connection = Nothing
+        Dim paramName As String
+        Dim query As String
+
+        'Tentative de connexion à base de données
+        Try
+            ' Any connection failure is treated as "the EDI database does not exist". The tables
+            ' are only created in the Catch, so an existing database gets no table creation here.
+            cnADO = CreateADOCnx(SBOcomp.Server, SBOcomp.DbServerType, SBOcomp.DbUsername, GetPasswordSQL(), SBOcomp.UseTrusted, dbNameEDI)
+        Catch ex As Exception
+            'Si la connexion ne marche pas alors on crée la base de données, puis nous reconnectons à cette base
+            CreateDataBase(cn, dbNameEDI, SBOcomp.DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB, IIf(SBOcomp.DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB, "", "SQL_Latin1_General_CP850_CI_AS"))
+            ' This second attempt is not caught. If it fails, the exception leaves
+            ' CheckSQLInstall.
+            cnADO = CreateADOCnx(SBOcomp.Server, SBOcomp.DbServerType, SBOcomp.DbUsername, GetPasswordSQL(), SBOcomp.UseTrusted, dbNameEDI)
+
+            'Si la connexion marche, nous créons maintenant les tables
+            If IsB1HVersion Then
+                query = resBaseEDI_HANA.CreateTable_Entete
+                query = query.Replace("[$DataBaseEDI]", """" + dbNameEDI + """")
+                cnADO.Execute(query)
+
+                query = resBaseEDI_HANA.CreateTable_Lignes
+                query = query.Replace("[$DataBaseEDI]", """" + dbNameEDI + """")
+                cnADO.Execute(query)
+
+                'Creation de la table d'initialisation des données dans SAP
+                query = resBaseEDI_HANA.CreateTable_Entete
+                ' The identity is removed so that the _INITIAL header can hold the same EntryB1EDI
+                ' values as Import_Entete.
+                query = query.Replace(" GENERATED BY DEFAULT AS IDENTITY", "")
+                ' The Substring below removes the last character of the script, which must be its
+                ' closing parenthesis, so the foreign key can be added inside the table
+                ' definition.
+                query = query.Replace(resBaseEDI.TableEntete, resBaseEDI.TableEntete + "_INITIAL")
+                'suppression de la derniere parenthese
+                query = query.Substring(0, query.Length - 1) + ", FOREIGN KEY (""EntryB1EDI"") REFERENCES  [$DataBaseEDI].""Import_Entete""(""EntryB1EDI"") ON DELETE CASCADE)"
+                ' This must run after the foreign key is appended, because that clause also
+                ' contains the [$DataBaseEDI] placeholder.
+                query = query.Replace("[$DataBaseEDI]", """" + dbNameEDI + """")
+                cnADO.Execute(query)
+
+                query = resBaseEDI_HANA.CreateTable_Lignes
+                ' The _INITIAL line table gets no foreign key, unlike the header copy.
+                query = query.Replace("[$DataBaseEDI]", """" + dbNameEDI + """").Replace(resBaseEDI.TableLigne, resBaseEDI.TableLigne + "_INITIAL")
+                cnADO.Execute(query)
+
+            Else
+                query = resBaseEDI_MSSQL.CreateTables
+                query = query.Replace("[$DataBaseEDI]", "[" + dbNameEDI + "]")
+                cnADO.Execute(query)
+            End If
+
+        End Try
+
+        'On crée la connexion à la base de données SBO
+        Dim cnSBO_ADO As ADODB.Connection = GetADOcnx()
+        Dim updDBEntete As Boolean
+        Dim updDBLigne As Boolean
+        Dim triggerName As String
+
+        'Initialisation de la table de réception
+        If Not TableExists(cnADO, "Import_Entete_INITIAL") Then
+            ' Only the header copy is tested. If Import_Entete_INITIAL exists but
+            ' Import_Ligne_INITIAL does not, neither is copied.
+            If Not CopyTable(cnADO, cnADO, "Import_Entete", "Import_Entete_INITIAL", "MSSQL", Nothing, "", False, Nothing, False, False, True, """", """", """", """", IsB1HVersion) Then Throw New Exception("Erreur lors de la duplication de la structure de la table d'entête")
+            If Not CopyTable(cnADO, cnADO, "Import_Ligne", "Import_Ligne_INITIAL", "MSSQL", Nothing, "", False, Nothing, False, False, True, """", """", """", """", IsB1HVersion) Then Throw New Exception("Erreur lors de la duplication de la structure de la table d'entête")
+        End If
+
+        ' A True flag means the table structure changed. The matching trigger is then dropped and
+        ' recreated further down.
+        updDBEntete = MAJDB_ForEntete(cnADO, dbNameEDI)
+        updDBLigne = MAJDB_ForLigne(cnADO, dbNameEDI)
+        'Nous modifions ici les champs des tables
+        query = ""
+        If Not IsB1HVersion Then
+            Dim rs As New ADODB.Recordset
+            ' Every VARCHAR column of the EDI database is turned into NVARCHAR. The length is
+            ' capped at 4000, the largest size NVARCHAR(n) accepts.
+            rs = cnADO.Execute("SELECT " + _
+                           "ta.name AS 'TableName', " + _
+                           "c.name AS 'ColumnName', " + _
+                           "CASE WHEN c.max_length > 4000 THEN 4000 ELSE c.max_length END AS 'max_length', " + _
+                           "ISNULL(kc.name, '') AS 'KeyName', " + _
+                           "CASE WHEN c.is_nullable = 0 THEN 'NOT NULL' ELSE 'NULL' END AS 'Nullable' " + _
+                           "FROM [" + dbNameEDI + "].sys.columns c " + _
+                           "INNER JOIN [" + dbNameEDI + "].sys.tables ta ON ta.object_id = c.object_id " + _
+                           "INNER JOIN [" + dbNameEDI + "].sys.types ty ON ty.system_type_id = c.system_type_id AND ty.name = 'VARCHAR' " + _
+                           "LEFT JOIN [" + dbNameEDI + "].sys.key_constraints kc ON kc.parent_object_id = ta.object_id AND unique_index_id = c.column_id")
+            While Not rs.EOF
+                ' A column in a key cannot be altered while the constraint exists. The constraint
+                ' is dropped first and recreated after the ALTER COLUMN.
+                If rs.Fields("KeyName").Value.ToString <> "" Then
+                    cnADO.Execute("ALTER TABLE " + rs.Fields("TableName").Value.ToString + " DROP CONSTRAINT " + rs.Fields("KeyName").Value.ToString + ";")
+                End If
+                cnADO.Execute("ALTER TABLE " + rs.Fields("TableName").Value.ToString + " ALTER COLUMN " + rs.Fields("ColumnName").Value.ToString + " NVARCHAR(" + rs.Fields("max_length").Value.ToString + ") " + rs.Fields("Nullable").Value.ToString)
+                If rs.Fields("KeyName").Value.ToString <> "" Then
+                    ' Names starting with "UQ" are rebuilt as UNIQUE. Every other key name is
+                    ' rebuilt as a PRIMARY KEY on this single column.
+                    If rs.Fields("KeyName").Value.ToString.StartsWith("UQ") Then
+                        query = "ALTER TABLE " + rs.Fields("TableName").Value.ToString + " ADD CONSTRAINT " + rs.Fields("KeyName").Value.ToString + " UNIQUE(" + rs.Fields("ColumnName").Value.ToString + ");"
+                    Else
+                        query = "ALTER TABLE " + rs.Fields("TableName").Value.ToString + " ADD CONSTRAINT " + rs.Fields("KeyName").Value.ToString + " PRIMARY KEY (" + rs.Fields("ColumnName").Value.ToString + ");"
+                    End If
+                    cnADO.Execute(query)
+                End If
+                rs.MoveNext()
+            End While
+        End If
+
+        '<--  Ajout controle que les colonnes StockMovement et ZeroCost de ZU existe dans SBO (dont ajout des colonne le cas échant) dans la table du document (ex: ORDR/ RDR1, ...)
+        updDBEntete = updDBEntete Or MAJDB_SynchroZU(cnADO, dbNameSBO, dbNameEDI, "ORDR", resBaseEDI.TableEntete)
+        ' The _INITIAL tables get the same columns, but their result does not trigger a rebuild of
+        ' the triggers.
+        MAJDB_SynchroZU(cnADO, dbNameSBO, dbNameEDI, "ORDR", resBaseEDI.TableEntete & "_INITIAL")
+        updDBLigne = updDBLigne Or MAJDB_SynchroZU(cnADO, dbNameSBO, dbNameEDI, "RDR1", resBaseEDI.TableLigne)
+        MAJDB_SynchroZU(cnADO, dbNameSBO, dbNameEDI, "RDR1", resBaseEDI.TableLigne & "_INITIAL")
+
+        '<-- Ajout des procedures qui communiquent avec les formats
+        SQLCreateProcedureTNBaseEDI(cnADO, dbNameEDI, dbNameSBO)
+        SQLCreateProceduresTNFormat(cnADO, dbNameEDI)
+
+        paramName = "OPT1_B1EDI_spCheckData_BaseEDI"
+        If Not ProcedureExists(cnADO, dbNameEDI, paramName, SBOcomp.DbServerType) Then
+            Dim ProcSql As String = ""
+            If IsB1HVersion Then
+                ProcSql = resBaseEDI_HANA.CreateProcedure_CheckData
+            Else
+                ProcSql = resBaseEDI_MSSQL.CreateProcedure_CheckData
+            End If
+            cnADO.Execute(ProcSql)
+        End If
+
+        paramName = "OPT1_B1EDI_spPreCheckPrice_BaseEDI"
+        If Not ProcedureExists(cnADO, dbNameEDI, paramName, SBOcomp.DbServerType) Then
+            Dim ProcSql As String = ""
+            If IsB1HVersion Then
+                ' This procedure is only created on HANA. On SQL Server it is never created here.
+                ProcSql = resBaseEDI_HANA.CreateProcedure_PreCheckPrice
+                cnADO.Execute(ProcSql)
+            End If
+        End If
+
+        'ici nous vérifions si les procedure existante sont à jour, on vérifiera que le champ LineNum est bien dans le retour de 
+        'la procedure,  si ce n'est pas le cas, on lève une erreur invitant le client à mettre à jour la procedure
+        Dim errorMessageUpdate As String = "La procédure stockée """ + paramName + """ n'est pas compatible avec la version actuelle de B1-EDI. " _
+                            + "Voici ce qu'il faut effectuer pour la rendre compatible : " + vbNewLine + vbNewLine
+        Dim messageError As String = ""
+        ' A procedure still taking EDILineNum as a parameter follows the older contract and must
+        ' be rewritten by hand.
+        If GetParametersOfProcedure(cnADO, dbNameEDI, paramName, SBOcomp.DbServerType).Contains("EDILineNum".ToUpper) Then
+            messageError = errorMessageUpdate
+            messageError += vbTab + "- Enlever le paramètre ""EDILineNum"" de la procédure" + vbNewLine
+            messageError += vbTab + "- Ajouter la colonne ""LineNum"" dans le retour de la procédure"
+        Else
+            ' The procedure is called with 1 only to read the columns of its result set.
+            query = IIf(IsB1HVersion, "CALL", "EXEC") + """OPT1_B1EDI_spCheckData_BaseEDI"""
+            If IsB1HVersion Then query += "("
+            query += "1"
+            If IsB1HVersion Then query += ")"
+            Dim dTable As DataTable = QueryToDataTable(cnADO, query, "")
+            If Not dTable.Columns.Contains("LineNum") Then
+                If messageError = "" Then messageError = errorMessageUpdate
+                messageError += vbTab + "- Ajouter la colonne ""LineNum"" dans le retour de la procédure"
+            End If
+        End If
+
+        ' Throwing here stops the install before the functions and triggers below are created.
+        If messageError <> "" Then
+            Throw New ExceptionSysteme(messageError)
+        End If
+
+        ''Création de la fonction qui récupère les en-tête en attente
+        If Not FunctionExists(cnADO, dbNameEDI, "OPT1_fn_GetDocsEDI", SBOcomp.DbServerType) Then
+            Dim functionSql As String = ""
+
+            If IsB1HVersion Then
+                functionSql = resBaseEDI_HANA.CreateFunction_GetDocsEDI
+            Else
+                functionSql = resBaseEDI_MSSQL.CreateFunction_GetDocsEDI
+            End If
+
+            ' The placeholder becomes the quoted company database name, so the function in the EDI
+            ' database reads SBO tables.
+            cnADO.Execute(functionSql.Replace("@[DBNAMESBO]", """" + dbNameSBO + """"))
+        End If
+
+        ''Création de la fonction qui permet de recupérer le code article à partir du code barre '
+        If Not FunctionExists(cnSBO_ADO, dbNameSBO, "OPT1_fnGetItemCodeByBarCode", SBOcomp.DbServerType) Then
+            Dim functionSql As String = ""
+
+            If IsB1HVersion Then
+                functionSql = resBaseEDI_HANA.CreateFunction_GetItemCodeByBarsCode
+            Else
+                functionSql = resBaseEDI_MSSQL.CreateFunction_GetItemCodeByBarsCode
+            End If
+
+            cnSBO_ADO.Execute(functionSql)
+        End If
+
+        ''Création de la fonction qui permet de recupérer le code article
+        If Not FunctionExists(cnSBO_ADO, dbNameSBO, "OPT1_fnGetItemCode", SBOcomp.DbServerType) Then
+            Dim functionSql As String = ""
+
+            If IsB1HVersion Then
+                functionSql = resBaseEDI_HANA.CreateFunction_GetItemCode
+            Else
+                functionSql = resBaseEDI_MSSQL.CreateFunction_GetItemCode
+            End If
+
+            cnSBO_ADO.Execute(functionSql)
+        End If
+
+        'Création du trigger "InsertDocEDI" pour les en-têtes
+        triggerName = "InsertDocEDI"
+        ' The trigger is only dropped when the header structure changed, so it is recreated from
+        ' the current script. Otherwise the existing trigger is kept.
+        If updDBEntete Then
+            If TriggerExists(cnADO, dbNameEDI, triggerName, SBOcomp.DbServerType) Then
+                If updDBEntete Then
+                    DropTrigger(cnADO, dbNameEDI, triggerName, SBOcomp.DbServerType)
+                End If
+            End If
+        End If
+        If Not TriggerExists(cnADO, dbNameEDI, triggerName, SBOcomp.DbServerType) Then
+            If IsB1HVersion Then
+                cnADO.Execute(resBaseEDI_HANA.CreateTrigger_InsertDocEDI)
+            Else
+                cnADO.Execute(resBaseEDI_MSSQL.CreateTrigger_InsertDocEDI)
+            End If
+
+        End If
+
+        'Création du trigger "InsertDocLineEDI" pour les lignes
+        triggerName = "InsertDocLineEDI"
+        ' Same rule for the line trigger, driven by changes to the line table.
+        If updDBLigne Then
+            If TriggerExists(cnADO, dbNameEDI, triggerName, SBOcomp.DbServerType) Then
+                If updDBLigne Then
+                    DropTrigger(cnADO, dbNameEDI, triggerName, SBOcomp.DbServerType)
+                End If
+            End If
+        End If
+        If Not TriggerExists(cnADO, dbNameEDI, triggerName, SBOcomp.DbServerType) Then
+            If IsB1HVersion Then
+                cnADO.Execute(resBaseEDI_HANA.CreateTrigger_InsertDocLineEDI)
+            Else
+                cnADO.Execute(resBaseEDI_MSSQL.CreateTrigger_InsertDocLineEDI)
+            End If
+
+        End If
+    End Sub
+
+
+End Class

@@ -1,0 +1,4 @@
+Partial Class frmImports
+    Inherits System.Windows.Forms.Form
+
+End Class

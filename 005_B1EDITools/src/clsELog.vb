@@ -1,0 +1,5 @@
+Imports MG2S_ClassLib.Objets
+
+Public Class clsELog
+    Public Shared ELog As New System.Diagnostics.EventLog
+End Class
