@@ -130,7 +130,7 @@ Public Class FormatB1POrdreReception
         Else
             GetBaseNum = SBOTools.GetSelect("SELECT Top 1 DocNum from OPOR where CANCELED = 'N' Order by DocEntry")
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(rp)
+        modFileFormatTools.ReleaseComObject(rp)
     End Function
 
     Public Overrides Function UpdateDoc(ocomp As Company, ByRef oDocSource As Object, Optional ByRef ADOcn As ADODB.Connection = Nothing) As en_ResultType

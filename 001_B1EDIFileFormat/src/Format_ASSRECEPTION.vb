@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Runtime.InteropServices
-Imports MG2S_ClassLib
-Imports MG2S_SBOClass
+Imports IXVINOR_ClassLib
+Imports IXVINOR_SBOClass
 
 Public Class Format_ASSRECEPTION
     Inherits clsFileFormatType
@@ -117,7 +117,7 @@ Public Class Format_ASSRECEPTION
                     AddLog(AppName & "->" & FormatName & " : GenereDoc n°" & DocEntry & " : Création de la requête avec le contenu du fichier", 5)
                     ' Rows are ordered by purchase order and line. The supplier, the date and the
                     ' branch are all read from the first row.
-                    sSql = "SELECT * FROM dbo.OPT1_EDI_fn_EDICRM_GenereReceptionsAchats('" & MG2S_ClassLib.StrClean(DocEntry) & "') ORDER BY U_BaseEntry, U_BaseLine"
+                    sSql = "SELECT * FROM dbo.OPT1_EDI_fn_EDICRM_GenereReceptionsAchats('" & IXVINOR_ClassLib.StrClean(DocEntry) & "') ORDER BY U_BaseEntry, U_BaseLine"
                     pFileName = DocType.TypeCourt & "_" & Now.ToString("yyyyMMddHHmmss") & "_" & DocEntry & ".txt"
 
                     newDoc = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oPurchaseDeliveryNotes)
@@ -230,14 +230,14 @@ Public Class Format_ASSRECEPTION
             ' The file is registered for sending only after it has been written and closed.
             Me(0) = pFileName
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            modFileFormatTools.ReleaseComObject(rs)
 
         Catch ex As Exception
 
             ' The rollback runs only if the failure happened after the transaction was opened.
-            If MG2S_SBOClass.SBOTools.InTransaction Then MG2S_SBOClass.SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+            If IXVINOR_SBOClass.SBOTools.InTransaction Then IXVINOR_SBOClass.SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            modFileFormatTools.ReleaseComObject(rs)
 
             LastErrorString = ex.Message
 
@@ -280,10 +280,10 @@ Public Class Format_ASSRECEPTION
             End Select
 
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            modFileFormatTools.ReleaseComObject(rs)
 
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            modFileFormatTools.ReleaseComObject(rs)
             Throw ex
         End Try
 

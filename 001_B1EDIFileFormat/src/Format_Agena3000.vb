@@ -86,7 +86,7 @@ Public Class Format_Agena3000
             ' A DI API error aborts the install with the company's last error message.
             If iErr <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             ' The DI API expects a metadata object to be released before the next one is created.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         ' Also installs the BASEEDICarton structures this format uses to save imported documents.

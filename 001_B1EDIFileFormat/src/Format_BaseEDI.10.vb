@@ -253,9 +253,9 @@ Partial Public Class Format_BaseEDI
             End If
 
             ' The recordset is released on both the success path and the error path.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+            modFileFormatTools.ReleaseComObject(oRS)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+            modFileFormatTools.ReleaseComObject(oRS)
             SBOTools.SetStatusBarMessage("B1-EDI Base : MAJCommande : " & ex.Message & "(" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Long, True)
             Return False
         End Try

@@ -1,6 +1,6 @@
 Imports SAPbobsCOM
-Imports MG2S_ClassLib
-Imports MG2S_SBOClass
+Imports IXVINOR_ClassLib
+Imports IXVINOR_SBOClass
 
 Partial Public Class Format_BaseEDI
     Inherits clsFileFormatType
@@ -28,10 +28,10 @@ Partial Public Class Format_BaseEDI
             oRs.DoQuery(Query)
 
             ' The recordset is released on both the success path and the error path.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
 
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
             sboApp.SetStatusBarMessage(AppName & " Base : ChangeStatus : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
     End Sub
@@ -55,9 +55,9 @@ Partial Public Class Format_BaseEDI
                 ' missing record gives False.
                 result = (oRs.Fields.Item(0).Value <> 5 AndAlso oRs.Fields.Item(0).Value <> 3)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
             sboApp.SetStatusBarMessage(AppName & " Base : CheckIfDocCanBeUpdated : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
         ' The reload message is also shown when the query itself failed, because result is still
@@ -79,14 +79,14 @@ Partial Public Class Format_BaseEDI
             oRs.DoQuery(sql)
             If Not oRs.EoF Then
                 sql = oRs.Fields.Item("U_ReqPrix").Value.ToString
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+                modFileFormatTools.ReleaseComObject(oRs)
                 Return sql
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+                modFileFormatTools.ReleaseComObject(oRs)
                 Return ""
             End If
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
             Return ""
         End Try
     End Function
@@ -181,7 +181,7 @@ Partial Public Class Format_BaseEDI
                         AddLog(AppName & "->" & FormatName & " : CreateDraft via EDI n°" & pDocEntryEDI & " Changement du statut de la commande => Intégrée", 5)
                         ' Status 3 stores the new DocEntry, and CheckIfDocCanBeUpdated then
                         ' refuses further changes to this record.
-                        Query = "UPDATE """ & B1EDIDBName & """..""Import_Entete"" SET ""StatusB1EDI"" = 3, ""LogsB1EDI"" = '', ""DocEntrySAP"" = " & MG2S_ClassLib.Objets.StrClean(oDocument.DocEntry.ToString, False) & " WHERE ""EntryB1EDI"" = " & pDocEntryEDI
+                        Query = "UPDATE """ & B1EDIDBName & """..""Import_Entete"" SET ""StatusB1EDI"" = 3, ""LogsB1EDI"" = '', ""DocEntrySAP"" = " & IXVINOR_ClassLib.Objets.StrClean(oDocument.DocEntry.ToString, False) & " WHERE ""EntryB1EDI"" = " & pDocEntryEDI
                         If IsB1HVersion Then Query = Query.Replace("..", ".")
                         AddLog(AppName & "->" & FormatName & " : CreateDraft via EDI n°" & pDocEntryEDI & " Requête = " & Query, 6)
                         oRs.DoQuery(Query)
@@ -212,7 +212,7 @@ Partial Public Class Format_BaseEDI
                     AddLog(AppName & "->" & FormatName & " : CreateDraft via EDI n°" & pDocEntryEDI & " : La commande SAP n°" & oDocument.DocNum.ToString & " a été créée", 4)
 
                     AddLog(AppName & "->" & FormatName & " : CreateDraft via EDI n°" & pDocEntryEDI & " : Changement du statut de la commande => Intégrée", 5)
-                    Query = "UPDATE """ & B1EDIDBName & """..""Import_Entete"" SET ""StatusB1EDI"" = 3, ""LogsB1EDI"" = '', ""DocEntrySAP"" = " & MG2S_ClassLib.Objets.StrClean(oDocument.DocEntry.ToString, False) & " WHERE ""EntryB1EDI"" = " & pDocEntryEDI
+                    Query = "UPDATE """ & B1EDIDBName & """..""Import_Entete"" SET ""StatusB1EDI"" = 3, ""LogsB1EDI"" = '', ""DocEntrySAP"" = " & IXVINOR_ClassLib.Objets.StrClean(oDocument.DocEntry.ToString, False) & " WHERE ""EntryB1EDI"" = " & pDocEntryEDI
                     If IsB1HVersion Then Query = Query.Replace("..", ".")
                     AddLog(AppName & "->" & FormatName & " : CreateDraft via EDI n°" & pDocEntryEDI & " : Requête = " & Query, 6)
                     oRs.DoQuery(Query)
@@ -226,9 +226,9 @@ Partial Public Class Format_BaseEDI
                 End If
 
                 SBOTools.EndTransaction(BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oDocument)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs2)
+                modFileFormatTools.ReleaseComObject(oDocument)
+                modFileFormatTools.ReleaseComObject(oRs)
+                modFileFormatTools.ReleaseComObject(oRs2)
                 Return result
             End If
         Catch ex As Exception
@@ -250,8 +250,8 @@ Partial Public Class Format_BaseEDI
                 AddLog(AppName & "->" & FormatName & " : CreateDraft via EDI n°" & pDocEntryEDI & " : Requête = " & Query, 6)
                 oRs.DoQuery(Query)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs2)
+            modFileFormatTools.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs2)
             sboapp.SetStatusBarMessage(AppName & " Base : CreateDraft : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
     End Function

@@ -102,13 +102,13 @@ Partial Public Class Format_BaseEDI
                             oRsLigne.DoQuery(StrReq)
                             oRecordSet.MoveNext()
                         End While
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRsLigne)
+                        modFileFormatTools.ReleaseComObject(oRsLigne)
                     End If
 
                 End With
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+                modFileFormatTools.ReleaseComObject(oRecordSet)
             Catch ex As Exception
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+                modFileFormatTools.ReleaseComObject(oRecordSet)
                 ' Errors are only shown in the status bar and are not rethrown.
                 sboapp.SetStatusBarMessage(AppName & " Base : MAJTarifs : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Long, True)
             End Try

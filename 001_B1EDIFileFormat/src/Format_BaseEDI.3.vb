@@ -226,11 +226,11 @@ Partial Public Class Format_BaseEDI
             End While
 
             ' The recordset is a COM object and is released on both the normal and the error path.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(RST)
+            modFileFormatTools.ReleaseComObject(RST)
 
         Catch ex As Exception
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(RST)
+            modFileFormatTools.ReleaseComObject(RST)
 
         End Try
 

@@ -1,5 +1,5 @@
 Imports B1_EDI_FileFormat.modFileFormatTools
-Imports MG2S_ClassLib.Objets
+Imports IXVINOR_ClassLib.Objets
 
 Partial Public Class Format_BaseEDI
     Inherits clsFileFormatType
@@ -127,9 +127,9 @@ Partial Public Class Format_BaseEDI
             ' the prefix before the first "_".
             Me(0) = nomFichier
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
             LastErrorString = ex.Message
             AddLog(AppName & "->" & Me.FormatName & " : GenereDoc n°" & DocEntry & " : ERREUR => " & LastErrorString, 1)
             ' On any failure the file list is emptied, so no file name is handed on.
@@ -251,7 +251,7 @@ Partial Public Class Format_BaseEDI
         End Select
 
         ' The recordset is released even when ObjType matches no case.
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+        modFileFormatTools.ReleaseComObject(oRs)
     End Sub
 
     ''' <summary>

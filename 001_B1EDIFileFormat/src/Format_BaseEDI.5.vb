@@ -1,5 +1,5 @@
-Imports MG2S_SBOClass
-Imports MG2S_SBOClass.XMLHelper
+Imports IXVINOR_SBOClass
+Imports IXVINOR_SBOClass.XMLHelper
 
 Partial Public Class Format_BaseEDI
     Inherits clsFileFormatType
@@ -72,7 +72,7 @@ Partial Public Class Format_BaseEDI
             rs.DoQuery(strSQL)
 
             ' jusqu'ici tout va bien on intègre dans SBO
-            Dim xmlDoc As MG2S_SBOClass.XMLHelper.clsDocument = Nothing
+            Dim xmlDoc As IXVINOR_SBOClass.XMLHelper.clsDocument = Nothing
             Try
                 xmlDoc = docEDI.ToDocumentDIByXMLDoc(ocomp, oDoc)
                 AddLog("Format_BaseEDI : CreateDocument : XML : " & xmlDoc.ToString(), 6)
@@ -137,7 +137,7 @@ Partial Public Class Format_BaseEDI
 
             SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
 
-            Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            modFileFormatTools.ReleaseComObject(rs)
 
 
             Return en_ResultType.Done
@@ -155,16 +155,16 @@ Partial Public Class Format_BaseEDI
                 If clsFileFormatType.IsB1HVersion Then
                     ' The message is cut to 200 characters by the database. AccuseB1EDI is set on
                     ' failure as well as on success.
-                    strSQL = "UPDATE """ & DBNAME & """.""Import_Entete"" SET ""StatusB1EDI"" = 4, ""AccuseB1EDI"" = TRUE, ""LogsB1EDI"" = LEFT('Intégration SAP : " & MG2S_ClassLib.Objets.StrClean(ex.Message, False) & "', 200) WHERE ""EntryB1EDI"" = " & intDocEDINum.ToString
+                    strSQL = "UPDATE """ & DBNAME & """.""Import_Entete"" SET ""StatusB1EDI"" = 4, ""AccuseB1EDI"" = TRUE, ""LogsB1EDI"" = LEFT('Intégration SAP : " & IXVINOR_ClassLib.Objets.StrClean(ex.Message, False) & "', 200) WHERE ""EntryB1EDI"" = " & intDocEDINum.ToString
                 Else
-                    strSQL = "UPDATE """ & DBNAME & """..""Import_Entete"" SET ""StatusB1EDI"" = 4, ""AccuseB1EDI"" = 1, ""LogsB1EDI"" = LEFT('Intégration SAP : " & MG2S_ClassLib.Objets.StrClean(ex.Message, False) & "', 200) WHERE ""EntryB1EDI"" = " & intDocEDINum.ToString
+                    strSQL = "UPDATE """ & DBNAME & """..""Import_Entete"" SET ""StatusB1EDI"" = 4, ""AccuseB1EDI"" = 1, ""LogsB1EDI"" = LEFT('Intégration SAP : " & IXVINOR_ClassLib.Objets.StrClean(ex.Message, False) & "', 200) WHERE ""EntryB1EDI"" = " & intDocEDINum.ToString
                 End If
                 If clsFileFormatType.IsB1HVersion Then strSQL = strSQL.Replace("..", ".")
                 AddLog(modFileFormatTools.AppName & "->" & FormatName & " : CreateDocument n°" & strDocEDINum & " : Requête = " & strSQL, 6)
                 rs.DoQuery(strSQL)
             End If
 
-            Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            modFileFormatTools.ReleaseComObject(rs)
             LastErrorString = ex.Message
             Throw ex
         End Try

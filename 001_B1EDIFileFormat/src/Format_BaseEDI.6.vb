@@ -1,11 +1,11 @@
 #Region "Imports"
 
-Imports MG2S_SBOClass.SBOTools
-Imports MG2S_ExcelLibrary.XlsTools
-Imports MG2S_ZIP.ZipTools
-Imports MG2S_ClassLib
-Imports MG2S_Waiter
-Imports MG2S_Mail
+Imports IXVINOR_SBOClass.SBOTools
+Imports IXVINOR_ExcelLibrary.XlsTools
+Imports IXVINOR_ZIP.ZipTools
+Imports IXVINOR_ClassLib
+Imports IXVINOR_Waiter
+Imports IXVINOR_Mail
 #End Region
 
 Partial Public Class Format_BaseEDI

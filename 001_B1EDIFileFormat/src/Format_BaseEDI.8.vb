@@ -1,12 +1,12 @@
 Option Strict Off
 Option Explicit On
 
-Imports MG2S_SBOClass.SBOTools
+Imports IXVINOR_SBOClass.SBOTools
 Imports System.Windows.Forms
 Imports System.Drawing
-Imports MG2S_SBOClass.SBOTools.UI
-Imports MG2S_SBOClass.SBOTools.UI.DataTable
-Imports MG2S_ClassLib.Objets
+Imports IXVINOR_SBOClass.SBOTools.UI
+Imports IXVINOR_SBOClass.SBOTools.UI.DataTable
+Imports IXVINOR_ClassLib.Objets
 Imports SAPbobsCOM
 Imports SAPbouiCOM
 Imports System.Data

@@ -161,9 +161,9 @@ Partial Public Class Format_BaseEDI
             oRs.DoQuery(strQuery)
 
             ' The recordset is released on both the success path and the error path.
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
         Catch ex As Exception
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
             sboapp.SetStatusBarMessage(AppName & " Base : MAJCommande : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Long)
         End Try
 

@@ -142,10 +142,10 @@ Partial Public Class Format_BaseEDI
                 End If
                 ' The recordset is released on both the success and failure paths, before
                 ' SQLrequest is reused.
-                Marshal.ReleaseComObject(oRecordset)
+                modFileFormatTools.ReleaseComObject(oRecordset)
             Catch ex As Exception
                 SQLrequest = ""
-                Marshal.ReleaseComObject(oRecordset)
+                modFileFormatTools.ReleaseComObject(oRecordset)
             End Try
 
             If SQLrequest <> "" Then
@@ -194,10 +194,10 @@ Partial Public Class Format_BaseEDI
                             "SELECT SUM(""v"".""LineTotal"") FROM (" & oRecordset.Fields.Item("U_ReqPort").Value.ToString & ") ""v"""
                     End If
                 End If
-                Marshal.ReleaseComObject(oRecordset)
+                modFileFormatTools.ReleaseComObject(oRecordset)
             Catch exp As Exception
                 SQLrequest = ""
-                Marshal.ReleaseComObject(oRecordset)
+                modFileFormatTools.ReleaseComObject(oRecordset)
             End Try
 
             If SQLrequest <> "" Then

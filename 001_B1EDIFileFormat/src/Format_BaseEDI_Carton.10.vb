@@ -232,10 +232,10 @@ Partial Public Class Format_BaseEDI_Carton
                 End If
             End With
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+            modFileFormatTools.ReleaseComObject(oRecordSet)
 
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+            modFileFormatTools.ReleaseComObject(oRecordSet)
             SBOTools.SetStatusBarMessage("B1-EDI Base : MAJCommande : " & ex.Message & "(" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Short, True)
             Return False
         End Try

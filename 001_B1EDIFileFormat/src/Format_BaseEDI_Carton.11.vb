@@ -25,9 +25,9 @@ Partial Public Class Format_BaseEDI_Carton
             If IsB1HVersion Then sSql = sSql.Replace("..", ".")
             AddLog("ChangeStatusImport : " & sSql, 5)
             oRs.DoQuery(sSql)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
             sboApp.SetStatusBarMessage(AppName & " Base : ChangeStatus : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
     End Sub
@@ -53,9 +53,9 @@ Partial Public Class Format_BaseEDI_Carton
             If Not oRs.EoF Then
                 If (oRs.Fields.Item(0).Value <> 5 AndAlso oRs.Fields.Item(0).Value <> 3) Then functionReturnValue = True
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
             sboApp.SetStatusBarMessage(AppName & " Base : CheckIfDocCanBeUpdated : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
         End Try
         ' Every False result shows this warning, including a missing row or a failed query.
@@ -81,14 +81,14 @@ Partial Public Class Format_BaseEDI_Carton
             oRs.DoQuery(sSql)
             If Not oRs.EoF Then
                 sSql = oRs.Fields.Item("U_ReqPrix").Value.ToString()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+                modFileFormatTools.ReleaseComObject(oRs)
                 Return sSql
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+                modFileFormatTools.ReleaseComObject(oRs)
                 Return ""
             End If
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
             Return ""
         End Try
     End Function

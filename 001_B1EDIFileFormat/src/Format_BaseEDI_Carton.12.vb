@@ -567,11 +567,11 @@ NextLigneCommandeMarchedNum:
 
             ' DI API objects hold resources until released, so each one is released on every exit
             ' path.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(order)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(grpOrder)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rstEntete)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rstLigne)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rstLigneCommandeMarched)
+            modFileFormatTools.ReleaseComObject(order)
+            modFileFormatTools.ReleaseComObject(grpOrder)
+            modFileFormatTools.ReleaseComObject(rstEntete)
+            modFileFormatTools.ReleaseComObject(rstLigne)
+            modFileFormatTools.ReleaseComObject(rstLigneCommandeMarched)
 
             Return DocEntry
 
@@ -629,11 +629,11 @@ NextEnteteEDI:
                 rstEntete.DoQuery(sqlString)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(order)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(grpOrder)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rstEntete)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rstLigne)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rstLigneCommandeMarched)
+            modFileFormatTools.ReleaseComObject(order)
+            modFileFormatTools.ReleaseComObject(grpOrder)
+            modFileFormatTools.ReleaseComObject(rstEntete)
+            modFileFormatTools.ReleaseComObject(rstLigne)
+            modFileFormatTools.ReleaseComObject(rstLigneCommandeMarched)
 
             sboapp.SetStatusBarMessage(AppName & " Base : CreateOrder : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
 

@@ -191,9 +191,9 @@ Partial Public Class Format_BaseEDI_Carton
             ' have all succeeded.
             EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(doc)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRSet)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(o)
+            modFileFormatTools.ReleaseComObject(doc)
+            modFileFormatTools.ReleaseComObject(oRSet)
+            modFileFormatTools.ReleaseComObject(o)
 
             _Result = imported
         Catch ex As Exception
@@ -214,8 +214,8 @@ Partial Public Class Format_BaseEDI_Carton
                 AddLog(AppName & "->" & FormatName & " : CreateDraft via EDI n°" & pDocEntryEDI & " : Requête = " & sUpdate, 6)
                 o.DoQuery(sUpdate)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRSet)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(o)
+            modFileFormatTools.ReleaseComObject(oRSet)
+            modFileFormatTools.ReleaseComObject(o)
             sboapp.SetStatusBarMessage(AppName & " Base : CreateDraft : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
         End Try
 

@@ -1,16 +1,16 @@
 Imports SAPbobsCOM
 Imports SAPbouiCOM
-Imports MG2S_ClassLib.Objets
-Imports MG2S_ClassLib.GlobalEnum
-Imports MG2S_SBOClass
-Imports MG2S_SBOClass.SBOTools.DI
-Imports MG2S_SBOClass.SBOTools.UI
-Imports MG2S_SBOClass.SBOTools.UI.Forms
-Imports MG2S_SBOClass.SBOTools.UI.Forms.Grid
-Imports MG2S_SBOClass.SBOTools.UI.MenuManager
-Imports MG2S_Mail
-Imports MG2S_ZIP
-Imports MG2S_Waiter
+Imports IXVINOR_ClassLib.Objets
+Imports IXVINOR_ClassLib.GlobalEnum
+Imports IXVINOR_SBOClass
+Imports IXVINOR_SBOClass.SBOTools.DI
+Imports IXVINOR_SBOClass.SBOTools.UI
+Imports IXVINOR_SBOClass.SBOTools.UI.Forms
+Imports IXVINOR_SBOClass.SBOTools.UI.Forms.Grid
+Imports IXVINOR_SBOClass.SBOTools.UI.MenuManager
+Imports IXVINOR_Mail
+Imports IXVINOR_ZIP
+Imports IXVINOR_Waiter
 
 Partial Public Class Format_BaseEDI_Carton
     Inherits clsFileFormatType
@@ -168,18 +168,18 @@ Partial Public Class Format_BaseEDI_Carton
 
                         ' Both recordsets are released explicitly because they are COM objects
                         ' held by the DI API.
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oUpdRs)
+                        modFileFormatTools.ReleaseComObject(oUpdRs)
 
                     End If
 
                 End With
 
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+                modFileFormatTools.ReleaseComObject(oRecordSet)
 
             Catch ex As Exception
                 ' The recordset is also released on failure, and the error only goes to the status
                 ' bar. Lines processed before the exception keep their new values.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+                modFileFormatTools.ReleaseComObject(oRecordSet)
                 sboapp.SetStatusBarMessage(AppName & " Base : MAJTarifs : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
             End Try
         End If

@@ -1,5 +1,5 @@
-Imports MG2S_ClassLib
-Imports MG2S_SBOClass
+Imports IXVINOR_ClassLib
+Imports IXVINOR_SBOClass
 
 Partial Public Class Format_BaseEDI_Carton
     Inherits clsFileFormatType

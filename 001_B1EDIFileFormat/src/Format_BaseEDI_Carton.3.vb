@@ -149,9 +149,9 @@ Partial Public Class Format_BaseEDI_Carton
 
             ' The recordset is released on success and on failure, so the COM object is freed
             ' either way.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(BOZUList)
+            modFileFormatTools.ReleaseComObject(BOZUList)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(BOZUList)
+            modFileFormatTools.ReleaseComObject(BOZUList)
         End Try
 
     End Function

@@ -150,9 +150,9 @@ Partial Public Class Format_BaseEDI_Carton
 
             ' The recordset is released on both paths so the COM object is not held until garbage
             ' collection.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+            modFileFormatTools.ReleaseComObject(oRS)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+            modFileFormatTools.ReleaseComObject(oRS)
             LastErrorString = ex.Message()
             AddLog(AppName & "->" & FormatName & " : GenereDoc n°" & DocEntry & " : " & "ERREUR => " & LastErrorString, ec_Tracelevel.tlError)
             ' Emptying the list on failure leaves nothing to send for this document. The message
@@ -288,7 +288,7 @@ Partial Public Class Format_BaseEDI_Carton
 
         End Select
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+        modFileFormatTools.ReleaseComObject(oRS)
     End Sub
 
 

@@ -156,7 +156,7 @@ Partial Public Class Format_BaseEDI_Carton
 
             IXVINOR_SBOClass.SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+            modFileFormatTools.ReleaseComObject(oRset)
 
             CreateDocument = en_ResultType.Done
         Catch ex As Exception
@@ -183,7 +183,7 @@ Partial Public Class Format_BaseEDI_Carton
                 oRset.DoQuery(szSql)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+            modFileFormatTools.ReleaseComObject(oRset)
 
             ' Kept so the caller can report the failure after the exception is rethrown.
             LastErrorString = ex.Message

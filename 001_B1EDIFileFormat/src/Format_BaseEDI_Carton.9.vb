@@ -2,10 +2,10 @@
 Imports System.Xml
 Imports System.Runtime.InteropServices
 
-Imports MG2S_SBOClass
-Imports MG2S_ClassLib.CoreReflection
-Imports MG2S_ClassLib.CoreReflection.Collections
-Imports MG2S_ClassLib.WinUtils.ControlEx
+Imports IXVINOR_SBOClass
+Imports IXVINOR_ClassLib.CoreReflection
+Imports IXVINOR_ClassLib.CoreReflection.Collections
+Imports IXVINOR_ClassLib.WinUtils.ControlEx
 #End Region 'Imports
 
 Partial Public Class Format_BaseEDI_Carton
@@ -27,7 +27,7 @@ Partial Public Class Format_BaseEDI_Carton
         ' Runs only on the after-action pass of the event.
         If pEvent.BeforeAction = False Then
 
-            Dim waiter As MG2S_Waiter.clsWaiter = New MG2S_Waiter.clsWaiter
+            Dim waiter As IXVINOR_Waiter.clsWaiter = New IXVINOR_Waiter.clsWaiter
             waiter.Show("Ouverture du document en cours..." & vbNewLine & _
                         "Merci de bien vouloir patienter...", "CC")
             Dim Document As XmlDocument = New XmlDocument
@@ -129,8 +129,8 @@ Partial Public Class Format_BaseEDI_Carton
     Private Sub OpenBC(ByRef sboapp As SAPbouiCOM.Application, ByVal pEvent As SAPbouiCOM.ItemEvent, ByRef sbocomp As SAPbobsCOM.Company, ByVal entryB1EDI As Integer)
 
         If pEvent.BeforeAction = False Then
-            Dim ch As New MG2S_ClassLib.clsChrono(True, True)
-            Dim waiter As MG2S_Waiter.clsWaiter = New MG2S_Waiter.clsWaiter
+            Dim ch As New IXVINOR_ClassLib.clsChrono(True, True)
+            Dim waiter As IXVINOR_Waiter.clsWaiter = New IXVINOR_Waiter.clsWaiter
             waiter.Show("Ouverture du document en cours..." & vbNewLine & _
             "Merci de bien vouloir patienter...", "CC")
 
@@ -297,10 +297,10 @@ Partial Public Class Format_BaseEDI_Carton
             oRs.DoQuery(Query)
 
             ' The recordset is released on both the success path and the error path.
-            Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
 
         Catch ex As Exception
-            Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
             sboapp.SetStatusBarMessage(AppName & " Base : MAJCommande : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Long, True)
         End Try
     End Sub

@@ -2,9 +2,9 @@ Imports System.Windows.Forms
 Imports ADODB
 Imports System.Runtime.InteropServices
 Imports SAPbobsCOM
-Imports MG2S_SBOClass.SBOTools
-Imports MG2S_ClassLib.Objets
-Imports MG2S_ClassLib
+Imports IXVINOR_SBOClass.SBOTools
+Imports IXVINOR_ClassLib.Objets
+Imports IXVINOR_ClassLib
 
 Partial Public Class Format_BaseEDI_Carton
     Inherits clsFileFormatType
@@ -63,14 +63,14 @@ Partial Public Class Format_BaseEDI_Carton
 
     Public Overrides Sub CheckInstall(ByRef oCompany As SAPbobsCOM.Company)
         MyBase.CheckInstall(oCompany)
-        Dim EcotaxeManagement As MG2S_SBOClass.clsEcotaxe.en_EcotaxeManagement = MG2S_SBOClass.clsEcotaxe.GetEcotaxeManagementInCompany(oCompany)
-        If EcotaxeManagement <> MG2S_SBOClass.clsEcotaxe.en_EcotaxeManagement.UseMG2S Then
+        Dim EcotaxeManagement As IXVINOR_SBOClass.clsEcotaxe.en_EcotaxeManagement = IXVINOR_SBOClass.clsEcotaxe.GetEcotaxeManagementInCompany(oCompany)
+        If EcotaxeManagement <> IXVINOR_SBOClass.clsEcotaxe.en_EcotaxeManagement.UseMG2S Then
             Try
                 ' -1 means no choice has been saved yet for this company database, so the user
                 ' is prompted. Any exception keeps the value read from the company.
                 Dim iTmp As Integer = GlobalGetSetting(B1_EDI_FileFormat.modFileFormatTools.AppName, "BaseEdi_EcotaxeManagement", oCompany.CompanyDB, -1)
                 If iTmp = -1 Then
-                    EcotaxeManagement = MG2S_SBOClass.clsEcotaxe.PromptEcotaxeManagement(oCompany.CompanyDB)
+                    EcotaxeManagement = IXVINOR_SBOClass.clsEcotaxe.PromptEcotaxeManagement(oCompany.CompanyDB)
                 Else
                     EcotaxeManagement = iTmp
                 End If
@@ -83,19 +83,19 @@ Partial Public Class Format_BaseEDI_Carton
         ' Only UseMG2S and KStools install anything. Any other mode leaves the eco-tax
         ' structures untouched.
         Select Case EcotaxeManagement
-            Case MG2S_SBOClass.clsEcotaxe.en_EcotaxeManagement.UseMG2S
+            Case IXVINOR_SBOClass.clsEcotaxe.en_EcotaxeManagement.UseMG2S
                 ' The MAJDB_ helpers in this class read DbServerType from SBOcomp. In this
                 ' class it is assigned only on this branch.
-                MG2S_SBOClass.SBOTools.SBOcomp = oCompany
-                MG2S_SBOClass.clsEcotaxe.CheckInstall(True)
-            Case MG2S_SBOClass.clsEcotaxe.en_EcotaxeManagement.KStools
-                MG2S_SBOClass.SBOTools.ParamsStdO1.CheckInstallDEEE()
-                MG2S_SBOClass.SBOTools.ParamsStdO1.CheckInstallSORECOP()
+                IXVINOR_SBOClass.SBOTools.SBOcomp = oCompany
+                IXVINOR_SBOClass.clsEcotaxe.CheckInstall(True)
+            Case IXVINOR_SBOClass.clsEcotaxe.en_EcotaxeManagement.KStools
+                IXVINOR_SBOClass.SBOTools.ParamsStdO1.CheckInstallDEEE()
+                IXVINOR_SBOClass.SBOTools.ParamsStdO1.CheckInstallSORECOP()
         End Select
 
         ' Runs before the migrations below, which write to U_StdCheckPrice and U_MetAdrS, so
         ' those fields have to exist by this point.
-        MG2S_SBOClass.SBOTools.CheckInstall(My.Application.Info.DirectoryPath & "\Format_BaseEDI_Carton.o1umd", True, False, False, False, Nothing, Nothing)
+        IXVINOR_SBOClass.SBOTools.CheckInstall(My.Application.Info.DirectoryPath & "\Format_BaseEDI_Carton.o1umd", True, False, False, False, Nothing, Nothing)
 
         'Suppression du champ lié à une option du module SBOControle
         'si utilisation des données de sbo controle, alors on force le contrôle des articles à non.
@@ -139,11 +139,11 @@ Partial Public Class Format_BaseEDI_Carton
             Else
                 ReqPrix = ""
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            modFileFormatTools.ReleaseComObject(rs)
         Catch ex As Exception
             ReqPrix = ""
             ' The recordset is released on both paths before the variable is reused below.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            modFileFormatTools.ReleaseComObject(rs)
         End Try
         If ReqPrix <> "" Then
             If CheckFormatedSearch("MG2S_EDI", "Integration/Prix", ReqPrix, "MG2S_EDI_BC_Carton", "gLignes", "Prix unitaire", , True) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'Integration/Prix' : " & vbCrLf & oCompany.GetLastErrorDescription)
@@ -170,10 +170,10 @@ Partial Public Class Format_BaseEDI_Carton
                             & "SELECT SUM(""v"".""LineTotal"") FROM (" & rs.Fields.Item("U_ReqPort").Value.ToString & ") ""v"""
                 End If
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            modFileFormatTools.ReleaseComObject(rs)
         Catch ex As Exception
             ReqPort = ""
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            modFileFormatTools.ReleaseComObject(rs)
         End Try
         If ReqPort <> "" Then
             If CheckFormatedSearch("MG2S_EDI", "Integration/Port", ReqPort, "MG2S_EDI_BC", "tPort", "-1", , True) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'Integration/Port' : " & vbCrLf & oCompany.GetLastErrorDescription)
@@ -187,25 +187,25 @@ Partial Public Class Format_BaseEDI_Carton
         '=======================================================================================
 
         Req = "SELECT COUNT(""Code"") + 1 FROM ""@MG2S_EDI_ZUDOC"""
-        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsBase/Code", Req, MG2S_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_ZUDOC"), "3", "Code", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsBase/Code' : " & vbCrLf & oCompany.GetLastErrorDescription)
+        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsBase/Code", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_ZUDOC"), "3", "Code", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsBase/Code' : " & vbCrLf & oCompany.GetLastErrorDescription)
 
         ' CUFD lists user-defined fields. ORDR limits the list to the sales order header here,
         ' and RDR1 to its lines below.
         Req = "SELECT ""AliasID"", ""Descr"" FROM ""CUFD"" WHERE ""TableID"" = 'ORDR'"
-        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsBase/Name", Req, MG2S_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_ZUDOC"), "3", "Name", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsBase/Name' : " & vbCrLf & oCompany.GetLastErrorDescription)
+        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsBase/Name", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_ZUDOC"), "3", "Name", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsBase/Name' : " & vbCrLf & oCompany.GetLastErrorDescription)
 
         Req = "SELECT COUNT(""Code"") + 1 FROM ""@MG2S_EDI_ZULDOC"""
-        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsLBase/Code", Req, MG2S_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_ZULDOC"), "3", "Code", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsLBase/Code' : " & vbCrLf & oCompany.GetLastErrorDescription)
+        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsLBase/Code", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_ZULDOC"), "3", "Code", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsLBase/Code' : " & vbCrLf & oCompany.GetLastErrorDescription)
 
         Req = "SELECT ""AliasID"", ""Descr"" FROM ""CUFD"" WHERE ""TableID"" = 'RDR1'"
-        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsLBase/Name", Req, MG2S_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_ZULDOC"), "3", "Name", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsLBase/Name' : " & vbCrLf & oCompany.GetLastErrorDescription)
+        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsLBase/Name", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_ZULDOC"), "3", "Name", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsLBase/Name' : " & vbCrLf & oCompany.GetLastErrorDescription)
 
         ' Only active employees are offered.
         Req = "SELECT ""empID"", ""lastName"", ""firstName"" FROM ""OHEM"" WHERE ""Active"" = 'Y'"
-        If CheckFormatedSearch("MG2S_EDI", "ParamsBase/ProrioCmd", Req, MG2S_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_PARAMBASE"), "3", "U_ProprioCmd", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsBase/ProrioCmd' : " & vbCrLf & oCompany.GetLastErrorDescription)
+        If CheckFormatedSearch("MG2S_EDI", "ParamsBase/ProrioCmd", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_PARAMBASE"), "3", "U_ProprioCmd", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsBase/ProrioCmd' : " & vbCrLf & oCompany.GetLastErrorDescription)
 
         Req = "SELECT ""ExpnsCode"", ""ExpnsName"" FROM ""OEXD"""
-        If CheckFormatedSearch("MG2S_EDI", "ParamBase/FretSAPPort", Req, MG2S_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_PARAMBASE"), "3", "U_FretPortSAP", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamBase/FretSAPPort' : " & vbCrLf & oCompany.GetLastErrorDescription)
+        If CheckFormatedSearch("MG2S_EDI", "ParamBase/FretSAPPort", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_PARAMBASE"), "3", "U_FretPortSAP", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamBase/FretSAPPort' : " & vbCrLf & oCompany.GetLastErrorDescription)
     End Sub
 
 #Region "Mise à jour des bases"
@@ -222,13 +222,13 @@ Partial Public Class Format_BaseEDI_Carton
                                      ByVal pType As String, _
                                      Optional ByVal pWithInitial As Boolean = False) As Boolean
         Dim _return As Boolean = False
-        If Not ADOTools.ColumnExists(pADOcn, pDBName, pTableName, pColumnName, CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) Then
-            ADOTools.AddColumn(pADOcn, pDBName, pTableName, pColumnName, pType, CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+        If Not ADOTools.ColumnExists(pADOcn, pDBName, pTableName, pColumnName, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) Then
+            ADOTools.AddColumn(pADOcn, pDBName, pTableName, pColumnName, pType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
             _return = True
         End If
         If pWithInitial Then
-            If Not ADOTools.ColumnExists(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) Then
-                ADOTools.AddColumn(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, pType, CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+            If Not ADOTools.ColumnExists(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) Then
+                ADOTools.AddColumn(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, pType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
                 _return = True
             End If
         End If
@@ -253,13 +253,13 @@ Partial Public Class Format_BaseEDI_Carton
                                             ByVal pNewSize As Integer, _
                                             Optional ByVal pWithInitial As Boolean = False)
         Dim _return As Boolean = False
-        If ADOTools.ColumnSize(pADOcn, pDBName, pTableName, pColumnName, CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) <> pNewSize Then
-            ADOTools.ModifyColumn(pADOcn, pDBName, pTableName, pColumnName, "NVARCHAR(" & pNewSize.ToString & ")", CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+        If ADOTools.ColumnSize(pADOcn, pDBName, pTableName, pColumnName, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) <> pNewSize Then
+            ADOTools.ModifyColumn(pADOcn, pDBName, pTableName, pColumnName, "NVARCHAR(" & pNewSize.ToString & ")", CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
             _return = True
         End If
         If pWithInitial Then
-            If ADOTools.ColumnSize(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) <> pNewSize Then
-                ADOTools.ModifyColumn(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, "NVARCHAR(" & pNewSize.ToString & ")", CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+            If ADOTools.ColumnSize(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) <> pNewSize Then
+                ADOTools.ModifyColumn(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, "NVARCHAR(" & pNewSize.ToString & ")", CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
                 _return = True
             End If
         End If
@@ -284,7 +284,7 @@ Partial Public Class Format_BaseEDI_Carton
         Dim _TableName As String = My.Resources.resBaseEDI.TableEntete
 
         'Vérifie si table "Historique" a été créée ou alimentée par l'application utilisateur.
-        _WithInitial = ADOTools.TableExists(pADOcn, pDBName, _TableName & "_INITIAL", CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+        _WithInitial = ADOTools.TableExists(pADOcn, pDBName, _TableName & "_INITIAL", CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
 
         _columnName = "PickRmrk"
         _columnType = "NVARCHAR(254)"
@@ -297,25 +297,25 @@ Partial Public Class Format_BaseEDI_Carton
         _columnType = "NVARCHAR(20)"
         ' Unlike MAJDB_ResizeTextColumn, this only widens the column: a column already 20 or
         ' larger is left alone.
-        If ADOTools.ColumnSize(pADOcn, pDBName, _TableName, _columnName, CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) < 20 Then
-            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName, _columnName, _columnType, CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
-            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName & "_INITIAL", _columnName, _columnType, CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+        If ADOTools.ColumnSize(pADOcn, pDBName, _TableName, _columnName, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) < 20 Then
+            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName, _columnName, _columnType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName & "_INITIAL", _columnName, _columnType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
             _Updated = True
         End If
 
         _columnName = "DocCardClientName"
         _columnType = "NVARCHAR(100)"
-        If ADOTools.ColumnSize(pADOcn, pDBName, _TableName, _columnName, CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) < 100 Then
-            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName, _columnName, _columnType, CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
-            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName & "_INITIAL", _columnName, _columnType, CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+        If ADOTools.ColumnSize(pADOcn, pDBName, _TableName, _columnName, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) < 100 Then
+            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName, _columnName, _columnType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName & "_INITIAL", _columnName, _columnType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
             _Updated = True
         End If
 
         _columnName = "DocClientNum"
         _columnType = "NVARCHAR(100)"
-        If ADOTools.ColumnSize(pADOcn, pDBName, _TableName, _columnName, CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) < 100 Then
-            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName, _columnName, _columnType, CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
-            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName & "_INITIAL", _columnName, _columnType, CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+        If ADOTools.ColumnSize(pADOcn, pDBName, _TableName, _columnName, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) < 100 Then
+            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName, _columnName, _columnType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName & "_INITIAL", _columnName, _columnType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
             _Updated = True
         End If
 
@@ -390,7 +390,7 @@ Partial Public Class Format_BaseEDI_Carton
         Dim _TableName As String = My.Resources.resBaseEDI.TableLigne
 
         'Vérifie si table "Historique" a été créée ou alimentée par l'application utilisateur.
-        _WithInitial = ADOTools.TableExists(pADOcn, pDBName, _TableName & "_INITIAL", CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+        _WithInitial = ADOTools.TableExists(pADOcn, pDBName, _TableName & "_INITIAL", CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
 
         _columnName = "DiscPrcnt"
         _columnType = "FLOAT"
@@ -495,7 +495,7 @@ Partial Public Class Format_BaseEDI_Carton
     ''' have it.
     ''' </summary>
     Private Sub SQLCreateProcedureTNBaseEDI(ByRef pADOCn As ADODB.Connection, ByVal pDBEDI As String, ByVal pDBSBO As String)
-        If Not ADOTools.ProcedureExists(pADOCn, pDBEDI, "OPT1_B1EDI_spTransactionNotification_BaseEDI", CType(MG2S_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) Then
+        If Not ADOTools.ProcedureExists(pADOCn, pDBEDI, "OPT1_B1EDI_spTransactionNotification_BaseEDI", CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) Then
             Dim sQuery As String = ""
             If IsB1HVersion Then
                 sQuery = My.Resources.resBaseEDI_HANA.CreateProcedure_TNBaseEDI

@@ -377,7 +377,7 @@ Public Class Format_CALVAREX
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             ' Each metadata object is released before the next one is requested.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTP)
+            modFileFormatTools.ReleaseComObject(oUDTP)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_PL_PARAMS", "StockFluxMP") Then
             oUDF = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -389,7 +389,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_PL_PARAMS", "StockFluxST") Then
             oUDF = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -401,7 +401,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_PL_PARAMS", "StockFluxV") Then
             oUDF = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -413,7 +413,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_PL_PARAMS", "Fournisseur") Then
             oUDF = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -425,7 +425,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_PL_PARAMS", "Client") Then
             oUDF = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -437,7 +437,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
 
@@ -449,7 +449,7 @@ Public Class Format_CALVAREX
             If oUDTP.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTP)
+            modFileFormatTools.ReleaseComObject(oUDTP)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_FLUX", "EDI_Type") Then
@@ -475,7 +475,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         Else
             ' If the field exists but lacks value "0", it is taken to hold only value "1". Values
             ' 2, 3 and 0 are appended, and the field is updated in place.
@@ -495,7 +495,7 @@ Public Class Format_CALVAREX
                         Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
                     End If
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+                modFileFormatTools.ReleaseComObject(oUDF)
             End If
         End If
 
@@ -509,7 +509,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_FLUX", "EDI_bsDocEntry") Then
@@ -524,7 +524,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_FLUX", "EDI_bsDocLine") Then
             oUDF = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -536,7 +536,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_FLUX", "SAP_DocType") Then
@@ -549,7 +549,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_FLUX", "SAP_DocEntry") Then
@@ -562,7 +562,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_FLUX", "SAP_DocLine") Then
             oUDF = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -574,7 +574,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
 
@@ -590,7 +590,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
         If Not SBOTools.UDFExists("OINV", "IXVINOR_OBVITOR_BaseDesc") Then
             oUDF = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -602,7 +602,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("INV1", "IXVINOR_BsLineNum") Then
@@ -615,7 +615,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDTExists("IXVINOR_TRFReception") Then
@@ -626,7 +626,7 @@ Public Class Format_CALVAREX
             If oUDTP.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTP)
+            modFileFormatTools.ReleaseComObject(oUDTP)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_TRFReception", "BsTrfKey") Then
@@ -639,7 +639,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
         If Not SBOTools.UDFExists("IXVINOR_TRFReception", "BsTrfLine") Then
             oUDF = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -651,7 +651,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_TRFReception", "EDI_ReceptNum") Then
@@ -664,7 +664,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_TRFReception", "Qte") Then
@@ -677,7 +677,7 @@ Public Class Format_CALVAREX
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
     End Sub

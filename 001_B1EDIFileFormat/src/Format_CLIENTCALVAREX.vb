@@ -1,6 +1,6 @@
-Imports MG2S_ClassLib
-Imports MG2S_ClassLib.Objets
-Imports MG2S_SBOClass
+Imports IXVINOR_ClassLib
+Imports IXVINOR_ClassLib.Objets
+Imports IXVINOR_SBOClass
 
 ''' <summary>
 ''' Export format with two outputs: delivery-note tracking (oDeliveryNotes) and stock per business
@@ -67,7 +67,7 @@ Public Class Format_CLIENTCALVAREX
             If oUserField.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         If Not SBOTools.UDFExists("OITM", "MG2S_EDI_CPLSeuil") Then
@@ -81,7 +81,7 @@ Public Class Format_CLIENTCALVAREX
             If oUserField.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         If Not SBOTools.UDFExists("ORDR", "MG2S_EDI_CPLNoCli") Then
@@ -93,7 +93,7 @@ Public Class Format_CLIENTCALVAREX
             If oUserField.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         'Champs UDF Suivi des BL
@@ -114,7 +114,7 @@ Public Class Format_CLIENTCALVAREX
             If oUserField.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", LA_ZU_EXPORTER_CPL) Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -136,7 +136,7 @@ Public Class Format_CLIENTCALVAREX
             If oUserField.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", LA_ZU_ETATEXPORT_CPL) Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -148,7 +148,7 @@ Public Class Format_CLIENTCALVAREX
             If oUserField.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         Dim FTR As New Format_Chronopost
@@ -258,9 +258,9 @@ Public Class Format_CLIENTCALVAREX
             End If
 
             ' The recordset is released on both the normal and the error path.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+            modFileFormatTools.ReleaseComObject(oRS)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+            modFileFormatTools.ReleaseComObject(oRS)
             LastErrorString = ex.Message
             AddLog(AppName + "->" + FormatName + " : GenereDoc n°" + DocEntry + " : ERREUR => " + LastErrorString, 1)
             File.Clear()
@@ -321,9 +321,9 @@ Public Class Format_CLIENTCALVAREX
                     AddLog(AppName + "->" + FormatName + " : CommitExport : Vidage de la liste des fichiers à traiter", 5)
                     File.Clear()
             End Select
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+            modFileFormatTools.ReleaseComObject(oRS)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+            modFileFormatTools.ReleaseComObject(oRS)
             AddLog(AppName + "->" + FormatName + " : CommitExport : ERREUR => " + ex.Message, 1)
             Throw New ExceptionSysteme("CommitExport : " + ex.Message)
         End Try

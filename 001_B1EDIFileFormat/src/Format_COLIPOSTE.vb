@@ -56,7 +56,7 @@ Public Class Format_COLIPOSTE
             oUserTable.TableDescription = "Point de retrait La Poste"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUserTable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTable)
+            modFileFormatTools.ReleaseComObject(oUserTable)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "Name") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -66,7 +66,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 50
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "Building") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -76,7 +76,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 50
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "Street") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -86,7 +86,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 50
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "Adresse3") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -96,7 +96,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 50
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "ZipCode") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -106,7 +106,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "City") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -116,7 +116,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 50
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "LotAch") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -126,7 +126,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "DistrSort") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -136,7 +136,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "TriVersion") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -146,7 +146,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPSCBord") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -156,7 +156,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oUserField.EditSize = 5
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPTyPart") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -174,7 +174,7 @@ Public Class Format_COLIPOSTE
             oUserField.DefaultValue = "PRO"
 
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPCtcDesC") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -184,7 +184,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 3
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPCtcDesN") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -194,7 +194,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 35
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPCtcDesP") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -204,7 +204,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 35
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPTelDes") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -214,7 +214,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 20
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPMelDes") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -224,7 +224,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 35
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPPorte") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -234,7 +234,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 8
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPPorte2") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -244,7 +244,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 8
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPInter") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -254,7 +254,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 30
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPPoint") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -265,7 +265,7 @@ Public Class Format_COLIPOSTE
             oUserField.Size = 30
             oUserField.LinkedTable = "IXVINOR_EDI_SCPOINT"
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         If Not SBOTools.UDFExists("OSHP", "IXVINOR_SCPCode") Then
@@ -308,7 +308,7 @@ Public Class Format_COLIPOSTE
             oUserField.ValidValues.Value = "6W"
             oUserField.ValidValues.Description = "Mon commerçant"
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("OSHP", "IXVINOR_SCPrefixe") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -318,7 +318,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("OSHP", "IXVINOR_SCNextNo") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -328,7 +328,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oUserField.EditSize = 10
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("OSHP", "IXVINOR_SCLimit") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -338,7 +338,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oUserField.EditSize = 10
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         If Not SBOTools.UDFExists("RDR7", "IXVINOR_EDI_CPNumCol") Then
@@ -349,7 +349,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 13
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         If Not SBOTools.UDTExists("IXVINOR_EDI_SCSUIVI") Then
@@ -358,7 +358,7 @@ Public Class Format_COLIPOSTE
             oUserTable.TableDescription = "Suivi évenement La Poste"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUserTable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTable)
+            modFileFormatTools.ReleaseComObject(oUserTable)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCSUIVI", "Produit") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -368,7 +368,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 2
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCSUIVI", "Colis") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -378,7 +378,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCSUIVI", "CodeEvt") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -388,7 +388,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 6
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCSUIVI", "DateEvt") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -397,7 +397,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Date Evenement"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Date
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCSUIVI", "HeureEvt") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -407,7 +407,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Date
             oUserField.SubType = SAPbobsCOM.BoFldSubTypes.st_Time
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCSUIVI", "Infos") Then
             oUserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -417,7 +417,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 70
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCSUIVI", "EDIExpDate") Then
@@ -427,7 +427,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Suivi BL : Date Envoi"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Date
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
     End Sub
     Public Overrides Sub ConcatFiles()

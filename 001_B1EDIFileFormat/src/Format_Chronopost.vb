@@ -59,7 +59,7 @@ Public Class Format_Chronopost
             End If
             ' Each metadata object is released right after use, because the DI API refuses a
             ' new metadata object while a previous one is still referenced.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("OCRD", "IXVINOR_EDI_CPTypExp") Then
@@ -86,7 +86,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("OCRD", "IXVINOR_EDI_CPLiv") Then
@@ -108,7 +108,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPTypPrp") Then
@@ -130,7 +130,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPTypExp") Then
@@ -155,7 +155,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPCtcDes") Then
@@ -169,7 +169,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPTelDes") Then
@@ -183,7 +183,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPMelDes") Then
@@ -197,7 +197,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         ' Defined on RDR7, the order package table. The imports below read and set the same
@@ -213,7 +213,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         ' No-object tables: rows are added through UserTables with Code and Name set by hand,
@@ -227,7 +227,7 @@ Public Class Format_Chronopost
             If oUDT.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
+            modFileFormatTools.ReleaseComObject(oUDT)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "SiteCP") Then
@@ -241,7 +241,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "ObjCP") Then
@@ -255,7 +255,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "RefDest") Then
@@ -269,7 +269,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "Poids") Then
@@ -283,7 +283,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "CodePostal") Then
@@ -297,7 +297,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "Pays") Then
@@ -311,7 +311,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "RefExp1") Then
@@ -325,7 +325,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "RefExp2") Then
@@ -339,7 +339,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "ValeurAssure") Then
@@ -353,7 +353,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "MontantREP") Then
@@ -367,7 +367,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "PrixEnvoi") Then
@@ -381,7 +381,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "CodeDevise") Then
@@ -395,7 +395,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "DateEnvoi") Then
@@ -408,7 +408,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "HeureEnvoi") Then
@@ -422,7 +422,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "NomDest") Then
@@ -436,7 +436,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "CmpNomDest") Then
@@ -450,7 +450,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "Adresse1") Then
@@ -464,7 +464,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "Adresse2") Then
@@ -478,7 +478,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "VilleDest") Then
@@ -492,7 +492,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "TelDest") Then
@@ -506,7 +506,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "EmailDest") Then
@@ -520,7 +520,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "NumCompteExp") Then
@@ -534,7 +534,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "NumColisRetour") Then
@@ -548,7 +548,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         ' Stored as one digit: 0, 1 or 6.
@@ -571,7 +571,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         Dim oRs As SAPbobsCOM.Recordset
@@ -590,7 +590,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         Else
             oRs = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
@@ -599,7 +599,7 @@ Public Class Format_Chronopost
             strRequest = "SELECT FieldID FROM CUFD WHERE TableID = '@IXVINOR_EDI_CPINFOEXP' AND AliasID = 'ItemCodeCP'"
             oRs.DoQuery(strRequest)
             fieldId = CInt(oRs.Fields.Item("FieldID").Value)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
 
             oUDF = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             ' An existing field is kept. Only when its description differs is it relabelled
@@ -621,7 +621,7 @@ Public Class Format_Chronopost
             Else
                 Throw New Exception("Impossible de modifier le champ 'Code facturation' pour la table 'IXVINOR_EDI_CPINFOEXP' : " & oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPINFOEXP", "ItemCodeGeo") Then
@@ -635,14 +635,14 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         Else
             oRs = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             strRequest = "SELECT FieldID FROM CUFD WHERE TableID = '@IXVINOR_EDI_CPINFOEXP' AND AliasID = 'ItemCodeGeo'"
             oRs.DoQuery(strRequest)
             fieldId = CInt(oRs.Fields.Item("FieldID").Value)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
 
             oUDF = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
             ' Unlike ItemCodeCP, a field that cannot be loaded here is left unchanged without
@@ -656,7 +656,7 @@ Public Class Format_Chronopost
                     End If
                 End If
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDTExists("IXVINOR_EDI_CPEVT") Then
@@ -668,7 +668,7 @@ Public Class Format_Chronopost
             If oUDT.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
+            modFileFormatTools.ReleaseComObject(oUDT)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPEVT", "DescFR") Then
@@ -682,7 +682,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPEVT", "DescEN") Then
@@ -696,7 +696,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         oRecordSet = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
@@ -737,9 +737,9 @@ Public Class Format_Chronopost
                 line = reader.ReadLine
                 aLine = line.Split(";"c)
             End While
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDTEvents)
+            modFileFormatTools.ReleaseComObject(oUDTEvents)
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+        modFileFormatTools.ReleaseComObject(oRecordSet)
 
         If Not SBOTools.UDTExists("IXVINOR_EDI_CPSUIVI") Then
             'Création de la table
@@ -750,7 +750,7 @@ Public Class Format_Chronopost
             If oUDT.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
+            modFileFormatTools.ReleaseComObject(oUDT)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "NumCpt") Then
@@ -764,7 +764,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "SouCpt") Then
@@ -778,7 +778,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "DatDep_Sem") Then
@@ -792,7 +792,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "DatDep_Date") Then
@@ -805,7 +805,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "RefExp") Then
@@ -819,7 +819,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "RefDes") Then
@@ -833,7 +833,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "NumLtChr") Then
@@ -847,7 +847,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "IdColCli") Then
@@ -861,7 +861,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "Statut") Then
@@ -877,7 +877,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "Raison") Then
@@ -891,7 +891,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "DatEvt_Sem") Then
@@ -905,7 +905,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "DatEvt_Date") Then
@@ -918,7 +918,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "HeuEvt") Then
@@ -932,7 +932,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "CodePosEvt") Then
@@ -946,7 +946,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "NomRec") Then
@@ -960,7 +960,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_CPSUIVI", "EDIExpDate") Then
@@ -973,7 +973,7 @@ Public Class Format_Chronopost
             If oUDF.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
     End Sub
 
@@ -1043,9 +1043,9 @@ Public Class Format_Chronopost
                 ' No rows from the function means the delivery note has no packages to ship.
                 Throw New ExceptionSysteme("Il n'y a pas d'emballage dans le bon de livraison avec le DocEntry = '" & DocEntry & "'")
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
             Me.LastErrorString = ex.Message
             Me.File.Clear()
         End Try
@@ -1266,7 +1266,7 @@ Public Class Format_Chronopost
                                         oUDT.UserFields.Fields.Item("U_ItemCodeGeo").Value = aFileLine(25)
                                         If oUDT.Add <> 0 Then Throw New ExceptionSysteme("Erreur lors de l'ajout dans la table 'IXVINOR_EDI_CPINFOEXP' : " & ocomp.GetLastErrorDescription)
 
-                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
+                                        modFileFormatTools.ReleaseComObject(oUDT)
                                     End If
                                     fileLine = FileStr.ReadLine
                                     If Not fileLine Is Nothing Then aFileLine = fileLine.Split(";"c)
@@ -1334,7 +1334,7 @@ Public Class Format_Chronopost
                             oUDT.UserFields.Fields.Item("U_NomRec").Value = aLine(12)
 
                             If oUDT.Add <> 0 Then Throw New ExceptionSysteme("Erreur lors de l'ajout dans la table 'IXVINOR_EDI_CPSUIVI' : " & ocomp.GetLastErrorDescription)
-                            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
+                            modFileFormatTools.ReleaseComObject(oUDT)
                     End Select
                 Case Else
                     Return clsFileFormatType.en_ResultType.Ignore
@@ -1343,7 +1343,7 @@ Public Class Format_Chronopost
         Catch ex As Exception
             ' On failure the recordset is released and the error goes to the caller after
             ' being stored in LastErrorString.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
             Me.LastErrorString = ex.Message
             Throw ex
         End Try

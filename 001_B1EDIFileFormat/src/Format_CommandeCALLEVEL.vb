@@ -94,7 +94,7 @@ Public Class Format_CommandeCALLEVEL
             oudf.Description = "B1-EDI : Avertissement"
             oudf.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             If oudf.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
+            modFileFormatTools.ReleaseComObject(oudf)
         End If
 
         If SBOTools.UDFExists("OCRD", "IXVINOR_B1E_EVLAREN_CN") = False Then
@@ -105,7 +105,7 @@ Public Class Format_CommandeCALLEVEL
             oudf.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oudf.Size = 250
             If oudf.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oudf)
+            modFileFormatTools.ReleaseComObject(oudf)
         End If
 
     End Sub

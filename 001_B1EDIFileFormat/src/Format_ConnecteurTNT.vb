@@ -225,7 +225,7 @@ Public Class Format_ConnecteurTNT
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
 
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
 
@@ -248,7 +248,7 @@ Public Class Format_ConnecteurTNT
             oUserField.DefaultValue = "J"
             oUserField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         'Montant de remboursement
@@ -261,7 +261,7 @@ Public Class Format_ConnecteurTNT
             oUserField.SubType = SAPbobsCOM.BoFldSubTypes.st_Sum
 
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         'Complément d'adresse opt.
@@ -274,7 +274,7 @@ Public Class Format_ConnecteurTNT
             oUserField.Size = "30"
 
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
 
@@ -288,7 +288,7 @@ Public Class Format_ConnecteurTNT
             oUserField.Size = "30"
 
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
 
@@ -302,7 +302,7 @@ Public Class Format_ConnecteurTNT
             oUserField.Size = "25"
 
             If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
     End Sub

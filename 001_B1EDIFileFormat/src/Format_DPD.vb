@@ -1,5 +1,5 @@
-Imports MG2S_SBOClass
-Imports MG2S_ClassLib
+Imports IXVINOR_SBOClass
+Imports IXVINOR_ClassLib
 
 Public Class Format_DPD
     Inherits clsFormatsTransporteurs
@@ -36,7 +36,7 @@ Public Class Format_DPD
 
             ' The DI API expects metadata objects to be released before further metadata work on
             ' the company.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         Dim DI = New SBOTools.DI.BusinessObjectManager

@@ -97,7 +97,7 @@ Public Class Format_Exports_XML
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
 
-            Runtime.InteropServices.Marshal.ReleaseComObject(oTable)
+            modFileFormatTools.ReleaseComObject(oTable)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_XMLEXP", "Main_Balise") Then
@@ -111,7 +111,7 @@ Public Class Format_Exports_XML
             If oUserFieldsMD.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_XMLEXP", "SQL_FileName") Then
             Dim oUserFieldsMD As SAPbobsCOM.UserFieldsMD
@@ -124,7 +124,7 @@ Public Class Format_Exports_XML
             If oUserFieldsMD.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_XMLEXP", "SQL_Check") Then
             Dim oUserFieldsMD As SAPbobsCOM.UserFieldsMD
@@ -137,7 +137,7 @@ Public Class Format_Exports_XML
             If oUserFieldsMD.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
         ' Line table of a process: one row per extraction query, tied to its process through
@@ -153,7 +153,7 @@ Public Class Format_Exports_XML
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
 
-            Runtime.InteropServices.Marshal.ReleaseComObject(oTable)
+            modFileFormatTools.ReleaseComObject(oTable)
         End If
 
         ' Linked to IXVINOR_EDI_XMLEXP, so that table has to be created before this field.
@@ -172,7 +172,7 @@ Public Class Format_Exports_XML
             If oUserFieldsMD.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
         ' Extraction queries run in ascending U_Ordre.
         If Not SBOTools.UDFExists("IXVINOR_EDI_XMLEXP1", "Ordre") Then
@@ -188,7 +188,7 @@ Public Class Format_Exports_XML
             If oUserFieldsMD.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_XMLEXP1", "Name") Then
@@ -204,7 +204,7 @@ Public Class Format_Exports_XML
             If oUserFieldsMD.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_XMLEXP1", "SQL_Extract") Then
@@ -219,7 +219,7 @@ Public Class Format_Exports_XML
             If oUserFieldsMD.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
         ' Assigns a process to the business partner. GenereDoc finds the process through this
@@ -238,7 +238,7 @@ Public Class Format_Exports_XML
             If oUserFieldsMD.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
-            Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
     End Sub

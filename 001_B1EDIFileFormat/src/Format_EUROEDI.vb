@@ -86,7 +86,7 @@ Partial Public Class Format_EUROEDI
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         ' The parameter table is created before its fields, because the fields below are added to
@@ -104,7 +104,7 @@ Partial Public Class Format_EUROEDI
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UDT)
+            modFileFormatTools.ReleaseComObject(UDT)
         End If
 
         If SBOTools.UDFExists("IXVINOR_EDI_PARAMEURO", "CardCodeClient") = False Then
@@ -120,7 +120,7 @@ Partial Public Class Format_EUROEDI
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         If SBOTools.UDFExists("IXVINOR_EDI_PARAMEURO", "OptionFormat") = False Then
@@ -145,7 +145,7 @@ Partial Public Class Format_EUROEDI
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         If SBOTools.UDFExists("IXVINOR_EDI_PARAMEURO", "Statut") = False Then
@@ -161,7 +161,7 @@ Partial Public Class Format_EUROEDI
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         If SBOTools.UDFExists("IXVINOR_EDI_PARAMEURO", "Capital") = False Then
@@ -177,7 +177,7 @@ Partial Public Class Format_EUROEDI
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         If SBOTools.UDFExists("IXVINOR_EDI_PARAMEURO", "Indemnite") = False Then
@@ -192,7 +192,7 @@ Partial Public Class Format_EUROEDI
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         If SBOTools.UDFExists("IXVINOR_EDI_PARAMEURO", "ExonerationTVA") = False Then
@@ -207,7 +207,7 @@ Partial Public Class Format_EUROEDI
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
         If SBOTools.UDFExists("IXVINOR_EDI_PARAMEURO", "Paiement") = False Then
             UserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -221,7 +221,7 @@ Partial Public Class Format_EUROEDI
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
         If SBOTools.UDFExists("IXVINOR_EDI_PARAMEURO", "Penalite") = False Then
             UserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -235,7 +235,7 @@ Partial Public Class Format_EUROEDI
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         If SBOTools.UDFExists("IXVINOR_EDI_PARAMEURO", "Tx_Penalite") = False Then
@@ -255,7 +255,7 @@ Partial Public Class Format_EUROEDI
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
         If SBOTools.UDFExists("IXVINOR_EDI_PARAMEURO", "Bio") = False Then
             UserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -269,7 +269,7 @@ Partial Public Class Format_EUROEDI
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         'Appel du CheckInstall du parent BASEEDI

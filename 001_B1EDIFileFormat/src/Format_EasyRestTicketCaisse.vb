@@ -82,7 +82,7 @@ Public Class Format_EasyRestTicketCaisse
                 sErrDesc = oCompany.GetLastErrorDescription
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         If Not SBOTools.UDFExists("OCRD", "IXVINOR_B1E_EASYREST_PANMOY") Then
@@ -96,7 +96,7 @@ Public Class Format_EasyRestTicketCaisse
                 sErrDesc = oCompany.GetLastErrorDescription
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
 
@@ -111,7 +111,7 @@ Public Class Format_EasyRestTicketCaisse
             If oTbl.Add <> 0 Then
                 Throw (New ExceptionSysteme(oCompany.GetLastErrorDescription))
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oTbl)
+            modFileFormatTools.ReleaseComObject(oTbl)
         End If
 
         'Champs supplémentaires dans la table 
@@ -126,7 +126,7 @@ Public Class Format_EasyRestTicketCaisse
                 sErrDesc = oCompany.GetLastErrorDescription
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_MAGFSF", "NumBoutiqueER") Then
@@ -140,7 +140,7 @@ Public Class Format_EasyRestTicketCaisse
                 sErrDesc = oCompany.GetLastErrorDescription
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_MAGFSF", "ClientComptoire") Then
@@ -154,7 +154,7 @@ Public Class Format_EasyRestTicketCaisse
                 sErrDesc = oCompany.GetLastErrorDescription
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_MAGFSF", "CompteCheque") Then
@@ -168,7 +168,7 @@ Public Class Format_EasyRestTicketCaisse
                 sErrDesc = oCompany.GetLastErrorDescription
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_MAGFSF", "CompteTR") Then
@@ -182,7 +182,7 @@ Public Class Format_EasyRestTicketCaisse
                 sErrDesc = oCompany.GetLastErrorDescription
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_MAGFSF", "CompteCB") Then
@@ -196,7 +196,7 @@ Public Class Format_EasyRestTicketCaisse
                 sErrDesc = oCompany.GetLastErrorDescription
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_MAGFSF", "CompteEspece") Then
@@ -210,7 +210,7 @@ Public Class Format_EasyRestTicketCaisse
                 sErrDesc = oCompany.GetLastErrorDescription
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_MAGFSF", "ItemsTP") Then
             UserField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -223,7 +223,7 @@ Public Class Format_EasyRestTicketCaisse
                 sErrDesc = oCompany.GetLastErrorDescription
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_MAGFSF", "MagasinCedant") Then
@@ -237,7 +237,7 @@ Public Class Format_EasyRestTicketCaisse
                 sErrDesc = oCompany.GetLastErrorDescription
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UserField)
+            modFileFormatTools.ReleaseComObject(UserField)
         End If
 
     End Sub

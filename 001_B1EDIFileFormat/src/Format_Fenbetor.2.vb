@@ -29,7 +29,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             ' The DI API allows only one live metadata object at a time, so each one is released
             ' before the next GetBusinessObject call. Without this, the following Add fails.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("RDR1", "IXVINOR_Fenbetor_Prep") Then
@@ -40,7 +40,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUserField.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         ' Alphanumeric fields are capped at 254 characters, which is why the prepared-lot details
@@ -53,7 +53,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 254
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         ' Shipped-parcel details can exceed the 254-character alphanumeric limit, so this field is
@@ -65,7 +65,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Détails des colis expédiés"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         ' The order line number is stored as text of up to 5 characters, not as a number.
@@ -77,7 +77,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 5
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         ' The order number is held as text of up to 10 characters.
@@ -89,7 +89,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         ' The received, prepared and shipped dates are text fields of 30 characters, not date
         ' fields. Whatever format is written is stored as is and compares as a string.
@@ -101,7 +101,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 30
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("ORDR", "IXVINOR_Dte_Prepare") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -111,7 +111,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 30
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("ORDR", "IXVINOR_Dte_Expe") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -121,7 +121,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 30
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("ORDR", "IXVINOR_Info") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -131,7 +131,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 250
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("ORDR", "IXVINOR_LivInstruc") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -141,7 +141,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 120
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         '''''''''Instructions de colisage stockées dans l'en-tête commande'''''''''
         If Not IXVINOR_SBOClass.SBOTools.UDTExists("IXVINOR_AXE_ICOL1") Then
@@ -152,7 +152,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserTable.TableDescription = "Instructions de colisage n°1"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUserTable.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTable)
+            modFileFormatTools.ReleaseComObject(oUserTable)
         End If
         ' The field name is unprefixed here too. The ERP stores the table with an "@" prefix and
         ' the field with a "U_" prefix.
@@ -164,7 +164,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 3
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         ' This field depends on the IXVINOR_AXE_ICOL1 table created above. Moving it before that
@@ -180,7 +180,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             ' that table.
             oUserField.LinkedTable = "IXVINOR_AXE_ICOL1"
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         'Date livraison (Factures)
@@ -192,7 +192,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             ' Unlike the other order dates, this one is a real date field.
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Date
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         '''''''''Numerotation des fichiers'''''''''
@@ -203,7 +203,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserTable.TableDescription = "Numérotation des fichiers"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUserTable.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTable)
+            modFileFormatTools.ReleaseComObject(oUserTable)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Nums", "TypeFichier") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -221,7 +221,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oUserField.DefaultValue = "L"
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Nums", "Prefixe") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -231,7 +231,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 4
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Nums", "Cpt") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -243,7 +243,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUserField.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Nums", "Suffixe") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -253,7 +253,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 4
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         '''''''''Synchronisation Article'''''''''
@@ -277,7 +277,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oUserField.DefaultValue = "Y"
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         ''LOT''
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("OBTN", "IXVINOR_AXE_LOT") Then
@@ -290,7 +290,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 100
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("OITM", "IXVINOR_AXE_STATE") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -300,7 +300,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 250
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("OITM", "IXVINOR_AXE_DESC") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -312,7 +312,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             ' the synchronisation table.
             oUserField.Size = 20
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("OITB", "IXVINOR_AXE_TYPE") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -322,7 +322,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 25
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         ''Position de stocks''
@@ -343,7 +343,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oUserField.DefaultValue = "Y"
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         ' Per-item synchronisation data: code, type, range, line, FR/EN descriptions, EAN-13 and
@@ -354,7 +354,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserTable.TableDescription = "Fenbetor : Synchronisations"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUserTable.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTable)
+            modFileFormatTools.ReleaseComObject(oUserTable)
         End If
 
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "ID") Then
@@ -366,7 +366,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             ' Item codes in this table and in the stock table are limited to 20 characters.
             oUserField.Size = 20
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "TYPE") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -376,7 +376,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 25
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "GAMME") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -386,7 +386,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "LIGNE") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -396,7 +396,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 20
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "FR_DESC") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -406,7 +406,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 50
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "EN_DESC") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -416,7 +416,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 50
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "FR_SHORTDESC") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -426,7 +426,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 20
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "EAN13") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -437,7 +437,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             ' 13 characters fits an EAN-13 code exactly. A longer value is rejected.
             oUserField.Size = 13
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "isLot") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -456,7 +456,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oUserField.DefaultValue = "Y"
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
         ''Stocks''
@@ -467,7 +467,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserTable.TableDescription = "Fenbetor : Stock articles"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUserTable.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTable)
+            modFileFormatTools.ReleaseComObject(oUserTable)
         End If
 
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Stock", "ID") Then
@@ -478,7 +478,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 20
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Stock", "Magasin") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -504,7 +504,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.ValidValues.Description = "Pilon"
             oUserField.Size = 1
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Stock", "LOT") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -516,7 +516,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             ' field allows 100.
             oUserField.Size = 10
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Stock", "Qte") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -526,7 +526,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUserField.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Stock", "Date") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -535,7 +535,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Date de position"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Date
             If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            modFileFormatTools.ReleaseComObject(oUserField)
         End If
         ' Saved query that compares ERP stock with provider stock per item and lot. The first part
         ' of the UNION takes every ERP lot with its provider figures, or 0 when there are none.

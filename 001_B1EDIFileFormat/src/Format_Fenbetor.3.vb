@@ -225,14 +225,14 @@ Partial Public Class Format_Fenbetor
 
             oRs.DoQuery(UpdateLine)
 
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRsArt)
+            modFileFormatTools.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRsArt)
             ' Me(0) now holds the file name instead of the "ASO" number. getRptExportName derives
             ' the PDF name from it.
             Me(0) = NoOrdre(0).ToString.PadLeft(8, "0") & ".txt"
         Catch ex As Exception
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRsArt)
+            modFileFormatTools.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRsArt)
             LastErrorString = ex.Message
             File.Clear()
         End Try
@@ -246,7 +246,7 @@ Partial Public Class Format_Fenbetor
         Dim Rqt As String = "update O" & DocType.TableName & " set U_IXVINOR_NoOrdre='' where DocEntry =" & DocEntry.ToString & ";"
         Dim oRs As SAPbobsCOM.Recordset = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         oRs.DoQuery(Rqt)
-        Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+        modFileFormatTools.ReleaseComObject(oRs)
     End Sub
 
 

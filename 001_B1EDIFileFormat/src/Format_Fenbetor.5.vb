@@ -326,7 +326,7 @@ Partial Public Class Format_Fenbetor
             End If
         End If
         ' Releases the recordset COM object as soon as the result is read.
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRec)
+        modFileFormatTools.ReleaseComObject(oRec)
         Return Result
 
     End Function
@@ -348,7 +348,7 @@ Partial Public Class Format_Fenbetor
                 Result = Nothing
             End If
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRec)
+        modFileFormatTools.ReleaseComObject(oRec)
         Return Result
 
     End Function

@@ -2,7 +2,7 @@ Imports B1_EDI_FileFormat.clsMappingSet
 Imports ADODB.CursorLocationEnum
 Imports B1_EDI_FileFormat.clsFileFormatType
 Imports B1_EDI_FileFormat.clsFileFormatType.en_ResultType
-Imports MG2S_ClassLib.Objets
+Imports IXVINOR_ClassLib.Objets
 Imports B1_EDI_FileFormat.clsFileFormatType.en_MessageType
 
 
@@ -161,9 +161,9 @@ Partial Public Class Format_Fenbetor
             UpdateDoc = clsFileFormatType.en_ResultType.Done
 
             ' The recordset is released on both the success path and the error path.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(orecordset)
+            modFileFormatTools.ReleaseComObject(orecordset)
         Catch ex As System.Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(orecordset)
+            modFileFormatTools.ReleaseComObject(orecordset)
             Throw ex
         End Try
 

@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.Text
-Imports MG2S_ClassLib
+Imports IXVINOR_ClassLib
 
 Partial Public Class Format_Fenbetor
     Inherits clsFileFormatType

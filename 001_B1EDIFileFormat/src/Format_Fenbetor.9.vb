@@ -114,12 +114,12 @@ Partial Public Class Format_Fenbetor
                 File.Clear()
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs2)
+            modFileFormatTools.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs2)
         Catch ex As Exception
             File.Clear()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs2)
+            modFileFormatTools.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs2)
             Throw ex
         End Try
 
@@ -171,9 +171,9 @@ Partial Public Class Format_Fenbetor
 
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
             Throw ex
         End Try
 

@@ -101,7 +101,7 @@ Public Class Format_GenerateurTS
 
             If oUserFieldsMD.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
 
 
         End If
@@ -126,7 +126,7 @@ Public Class Format_GenerateurTS
 
             If oUserFieldsMD.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
         ' The header function reads this as the transfer's CardCode through an inner join on
@@ -146,7 +146,7 @@ Public Class Format_GenerateurTS
 
             If oUserFieldsMD.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
     End Sub

@@ -1,4 +1,4 @@
-Imports MG2S_SBOClass
+Imports IXVINOR_SBOClass
 Imports System.Data.odbc
 Imports System.Windows.Forms
 Imports System.IO

@@ -50,7 +50,7 @@ Public Class Format_Logwin
             oUdtTable.TableType = BoUTBTableType.bott_NoObject
 
             If oUdtTable.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUdtTable)
+            modFileFormatTools.ReleaseComObject(oUdtTable)
         End If
         If Not SBOTools.UDFExists("OPT1_LOGWIN_FILES", "FileName") Then
             oUdf = oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
@@ -60,7 +60,7 @@ Public Class Format_Logwin
             oUdf.Type = BoFieldTypes.db_Alpha
             oUdf.Size = 250
             If oUdf.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUdf)
+            modFileFormatTools.ReleaseComObject(oUdf)
         End If
         If Not SBOTools.UDFExists("OPT1_LOGWIN_FILES", "Type") Then
             oUdf = oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
@@ -79,7 +79,7 @@ Public Class Format_Logwin
             oUdf.Mandatory = BoYesNoEnum.tYES
             oUdf.DefaultValue = "FC"
             If oUdf.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUdf)
+            modFileFormatTools.ReleaseComObject(oUdf)
         End If
         If Not SBOTools.UDFExists("OPT1_LOGWIN_FILES", "CardCode") Then
             oUdf = oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
@@ -89,7 +89,7 @@ Public Class Format_Logwin
             oUdf.Type = BoFieldTypes.db_Alpha
             oUdf.Size = 250
             If oUdf.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUdf)
+            modFileFormatTools.ReleaseComObject(oUdf)
         End If
         If Not SBOTools.UDFExists("OPT1_LOGWIN_FILES", "Discount") Then
             oUdf = oCompany.GetBusinessObject(BoObjectTypes.oUserFields)
@@ -99,7 +99,7 @@ Public Class Format_Logwin
             oUdf.Type = BoFieldTypes.db_Float
             oUdf.SubType = BoFldSubTypes.st_Percentage
             If oUdf.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUdf)
+            modFileFormatTools.ReleaseComObject(oUdf)
         End If
         ' The field is created on INV1. The check query reads it from draft lines (DRF1).
         If Not SBOTools.UDFExists("INV1", "OPT1_LOG_PRICE") Then
@@ -110,7 +110,7 @@ Public Class Format_Logwin
             oUdf.Type = BoFieldTypes.db_Float
             oUdf.SubType = BoFldSubTypes.st_Price
             If oUdf.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUdf)
+            modFileFormatTools.ReleaseComObject(oUdf)
         End If
         ' Check query on open drafts imported by B1-EDI. [%0] is a date and [%1] a DocEntry; an
         ' empty value, a date before 1980 or a zero entry means no filter. V adds up every open

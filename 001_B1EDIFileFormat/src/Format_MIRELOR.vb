@@ -148,10 +148,10 @@ Public Class Format_MIRELOR
             Me(1) = FileNameL
 
             ' The COM recordset is released on both the success path and the error path.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+            modFileFormatTools.ReleaseComObject(oRset)
 
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+            modFileFormatTools.ReleaseComObject(oRset)
             File.Clear()
 
             LastErrorString = ex.Message

@@ -69,7 +69,7 @@ Public Class Format_MIVAZA
             End If
             ' Each metadata object is released as soon as its Add is done, before the next one is
             ' created. The DI API expects metadata objects to be freed this way.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
+            modFileFormatTools.ReleaseComObject(oUDT)
         End If
 
         'Création du champ RCS
@@ -85,7 +85,7 @@ Public Class Format_MIVAZA
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         'Création du champ Statuts
@@ -101,7 +101,7 @@ Public Class Format_MIVAZA
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         'Création du champ Capital
@@ -119,7 +119,7 @@ Public Class Format_MIVAZA
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         'Création du champ Devise
@@ -148,12 +148,12 @@ Public Class Format_MIVAZA
 
                 oRs.MoveNext()
             Loop
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
 
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         'Champ IBAN
@@ -169,7 +169,7 @@ Public Class Format_MIVAZA
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         'Champ BIC
@@ -185,7 +185,7 @@ Public Class Format_MIVAZA
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         'Champ SettlementCond
@@ -204,7 +204,7 @@ Public Class Format_MIVAZA
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         'Champ PenalityCond
@@ -222,7 +222,7 @@ Public Class Format_MIVAZA
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         'Champ CardCodeMIVAZA
@@ -238,7 +238,7 @@ Public Class Format_MIVAZA
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         'Champ CM Code Saffran
@@ -254,7 +254,7 @@ Public Class Format_MIVAZA
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
     End Sub
@@ -719,15 +719,15 @@ Public Class Format_MIVAZA
                 Me(0) = "MIVAZA_" & DocType.TypeCourt & "_" & strNumDoc & ".xml"
                 xmlDoc.Save(Me.DirectoryName & "/" & Me(0))
                 'end save file
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+                modFileFormatTools.ReleaseComObject(oRS)
 
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+                modFileFormatTools.ReleaseComObject(oRS)
                 MsgBox("La DI API n'a pas réussi à acceder au document.", vbCritical, "Erreur")
             End If
 
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+            modFileFormatTools.ReleaseComObject(oRS)
             LastErrorString = ex.Message
             File.Clear()
         End Try
@@ -1094,7 +1094,7 @@ Public Class Format_MIVAZA
                 Throw New ExceptionSysteme("Ce qualifiant d'intervenant n'est pas géré.")
         End Select
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+        modFileFormatTools.ReleaseComObject(oRS)
 
     End Sub
 

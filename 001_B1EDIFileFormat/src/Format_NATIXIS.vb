@@ -1,5 +1,5 @@
-Imports MG2S_SBOClass
-Imports MG2S_ClassLib
+Imports IXVINOR_SBOClass
+Imports IXVINOR_ClassLib
 
 Public Class Format_NATIXIS
     Inherits clsFileFormatType
@@ -455,7 +455,7 @@ Public Class Format_NATIXIS
         End Try
     End Function
 
-    Private WithEvents frmSelect As MG2S_SBOClass.frmSelect
+    Private WithEvents frmSelect As IXVINOR_SBOClass.frmSelect
 
     Private Sub frmSelect_SelectCompleted(ParentFormUid As String, Colselected As Collection) Handles frmSelect.SelectCompleted
         Try
@@ -566,7 +566,7 @@ Public Class Format_NATIXIS
                 Case "bHisto"
                     If pEvent.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED Then
 
-                        frmSelect = New MG2S_SBOClass.frmSelect(SBOfrm.UniqueID, False, "")
+                        frmSelect = New IXVINOR_SBOClass.frmSelect(SBOfrm.UniqueID, False, "")
                         With frmSelect
                             .SQL_Select(False, Nothing) = "SELECT ""Code"", ""Name"" AS ""Nom"", CASE ""U_" & LA_ZU_AEXPORTER & """ WHEN 'Z' THEN 'Annuler' WHEN 'N' THEN 'En Cours' ELSE (CASE ""U_" & LA_ZU_EXPORTER & """ WHEN 'O' THEN 'Exporté' WHEN 'E' THEN 'En erreur' ELSE 'A Exporter' END) END AS ""Statut"",  ""U_" & LA_ZU_DATEEXPORT & """ AS ""Date Export"", ""U_NumFichier"" AS ""Numéro Fichier"", ""U_" & LA_ZU_ETATEXPORT & """ AS ""Etat Export"" FROM ""@MG2S_EDI_NATIXIS"""
                             .KeyColumn = "Code"
@@ -796,7 +796,7 @@ Public Class Format_NATIXIS
                 Case "bHisto"
                     If pEvent.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED Then
 
-                        frmSelect = New MG2S_SBOClass.frmSelect(SBOfrm.UniqueID, False, "")
+                        frmSelect = New IXVINOR_SBOClass.frmSelect(SBOfrm.UniqueID, False, "")
                         With frmSelect
                             .SQL_Select(False, Nothing) = "SELECT ""Code"", ""U_FileType"" AS ""Type Fichier"",  ""U_Activite"" AS ""Activité"",  ""U_DateDu"" AS ""Date Du"",  " &
                                 " ""U_DateAu"" AS ""Date Au"",  " &

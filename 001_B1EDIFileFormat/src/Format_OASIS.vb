@@ -2600,14 +2600,14 @@ Public Class Format_OASIS
 
             EndTransaction(BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
             ret = en_ResultType.Done
 
         Catch ex As Exception
             ' The rollback restores the previous staging content. The error is then rethrown
             ' so the caller sees the failure.
             If SBOTools.InTransaction Then EndTransaction(BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
             LastErrorString = ex.Message
             SBOTools.LastErrorSource = ex.StackTrace
             Throw

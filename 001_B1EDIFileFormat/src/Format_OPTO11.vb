@@ -213,12 +213,12 @@ Public Class Format_OPTO11
                     End Select
                 End If
 
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+                modFileFormatTools.ReleaseComObject(oRs)
 
             Catch ex As Exception
                 ' The recordset is released on both paths so the DI API COM object is freed at
                 ' once rather than left for the finalizer.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+                modFileFormatTools.ReleaseComObject(oRs)
                 .LastErrorString = ex.Message
                 AddLog(AppName & "->" & Me.FormatName & " : GenereDoc n°" & DocEntry & " : ERREUR => " & .LastErrorString, 1)
 
@@ -257,10 +257,10 @@ Public Class Format_OPTO11
 
                 End Select
 
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+                modFileFormatTools.ReleaseComObject(oRs)
 
             Catch ex As Exception
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+                modFileFormatTools.ReleaseComObject(oRs)
                 AddLog(AppName & "->" & Me.FormatName & " : CommitExport : ERREUR => " & ex.Message, 1)
                 ' Unlike GenereDoc, a failure here is rethrown to the caller, with the step name
                 ' added in front.

@@ -58,7 +58,7 @@ Public Class Format_OPTO33_Plat
             If oUDT.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
+            modFileFormatTools.ReleaseComObject(oUDT)
         End If
 
         ' U_ID holds the run number and is the key CommitExport uses to find the run's log
@@ -73,7 +73,7 @@ Public Class Format_OPTO33_Plat
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
             oUDF = Nothing
 
         End If
@@ -89,7 +89,7 @@ Public Class Format_OPTO33_Plat
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
 
             oUDF = Nothing
 
@@ -107,7 +107,7 @@ Public Class Format_OPTO33_Plat
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
             oUDF = Nothing
 
         End If

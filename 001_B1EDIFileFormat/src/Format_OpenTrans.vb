@@ -43,7 +43,7 @@ Public Class Format_OpenTrans
             ' Each metadata object is released before the next one is requested, because the
             ' DI API does not accept new metadata changes while such an object is still
             ' referenced.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(UDTV)
+            modFileFormatTools.ReleaseComObject(UDTV)
         End If
 
         If Not SBOTools.UDFExists("IXVINOR_EDI_OT_PARAMS", "EAN_SOC") Then
@@ -56,7 +56,7 @@ Public Class Format_OpenTrans
             If obj.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(obj)
+            modFileFormatTools.ReleaseComObject(obj)
         End If
 
         ' An alternative contact name used to match the CONTACT_NAME of the buyer party at
@@ -71,7 +71,7 @@ Public Class Format_OpenTrans
             If obj.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(obj)
+            modFileFormatTools.ReleaseComObject(obj)
         End If
 
         ' Holds the customer's line number at import. It is sent back in order responses and
@@ -86,7 +86,7 @@ Public Class Format_OpenTrans
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not SBOTools.UDFExists("RDR1", "IXVINOR_EDI_REMARKS") Then
@@ -98,7 +98,7 @@ Public Class Format_OpenTrans
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         ' The base install runs before the query on @IXVINOR_EDI_ZULDOC below.
@@ -113,7 +113,7 @@ Public Class Format_OpenTrans
             ' Code to be numeric.
             objRecordSet.DoQuery("Insert into ""@IXVINOR_EDI_ZULDOC"" (""Code"", ""Name"") Values (CAST(COALESCE((Select max(cast(""Code"" as integer)) from ""@IXVINOR_EDI_ZULDOC"" ), 0)+1 as nvarchar(30)) ,'IXVINOR_EDI_REMARKS')")
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(objRecordSet)
+        modFileFormatTools.ReleaseComObject(objRecordSet)
 
     End Sub
     Public Overrides Sub CheckSQLInstall(ByRef cn As ADODB.Connection)

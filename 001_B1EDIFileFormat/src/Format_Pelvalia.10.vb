@@ -167,12 +167,12 @@ Partial Public Class Format_Pelvalia
 
             ' The DI recordsets are COM objects and are released explicitly on both the
             ' success and the error path.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSetW)
+            modFileFormatTools.ReleaseComObject(oRecordSet)
+            modFileFormatTools.ReleaseComObject(oRecordSetW)
         Catch ex As Exception
             File.Clear()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSetW)
+            modFileFormatTools.ReleaseComObject(oRecordSet)
+            modFileFormatTools.ReleaseComObject(oRecordSetW)
             Throw ex
         End Try
     End Sub
@@ -280,9 +280,9 @@ Partial Public Class Format_Pelvalia
                     End Try
                 Next
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+            modFileFormatTools.ReleaseComObject(oRecordSet)
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+            modFileFormatTools.ReleaseComObject(oRecordSet)
             Throw ex
         End Try
     End Sub

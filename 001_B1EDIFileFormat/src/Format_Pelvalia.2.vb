@@ -34,7 +34,7 @@ Partial Public Class Format_Pelvalia
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             ' The DI API does not allow a new metadata object while another is still referenced.
             ' The object is released before oField is reused for the next field.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         If Not UDFExists("RDR1", "IXVINOR_Fenbetor_Prep") Then
@@ -45,7 +45,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oField.SubType = BoFldSubTypes.st_Quantity
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -59,7 +59,7 @@ Partial Public Class Format_Pelvalia
             ' a memo field like the parcel field below.
             oField.Size = 254
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -72,7 +72,7 @@ Partial Public Class Format_Pelvalia
             ' lot details above.
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         If Not UDFExists("RDR1", "IXVINOR_Fenbetor_Line") Then
@@ -84,7 +84,7 @@ Partial Public Class Format_Pelvalia
             ' Five characters, so a line number longer than five digits will not fit.
             oField.Size = 5
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         '************************************************** Ordre de livraison
@@ -101,7 +101,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 10
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         ' Recu le
@@ -115,7 +115,7 @@ Partial Public Class Format_Pelvalia
             ' a date. Only the delivery date further down is a real date field.
             oField.Size = 30
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         ' Date préparation
@@ -127,7 +127,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 30
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         ' Date expédition
@@ -139,7 +139,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 30
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -152,7 +152,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 250
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -165,7 +165,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 120
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -178,7 +178,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 20
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -192,7 +192,7 @@ Partial Public Class Format_Pelvalia
             ' Numeric with EditSize 7 holds at most 7 digits, so up to 9,999,999 lines.
             oField.EditSize = 7
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         ' Quantité livrée
@@ -206,7 +206,7 @@ Partial Public Class Format_Pelvalia
             ' on the lines.
             oField.EditSize = 7
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         'Create UDT Instruction de colisage
@@ -219,7 +219,7 @@ Partial Public Class Format_Pelvalia
             otable.TableDescription = "Instructions de colisage n°1"
             otable.TableType = BoUTBTableType.bott_NoObject
             If otable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(otable)
+            modFileFormatTools.ReleaseComObject(otable)
         End If
 
         ' The table must exist before its fields can be added, so the table step always comes
@@ -232,7 +232,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 3
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         ' The field links to IXVINOR_AXE_ICOL1, which must already exist. It is created just
@@ -248,7 +248,7 @@ Partial Public Class Format_Pelvalia
             ' chosen row's code.
             oField.LinkedTable = "IXVINOR_AXE_ICOL1"
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -261,7 +261,7 @@ Partial Public Class Format_Pelvalia
             ' Unlike the other dates on this header, this one is a real date field.
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Date
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -273,7 +273,7 @@ Partial Public Class Format_Pelvalia
             otable.TableDescription = "Numérotation des fichiers"
             otable.TableType = BoUTBTableType.bott_NoObject
             If otable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(otable)
+            modFileFormatTools.ReleaseComObject(otable)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Nums", "TypeFichier") Then
@@ -295,7 +295,7 @@ Partial Public Class Format_Pelvalia
 
 
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -307,7 +307,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 4
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -323,7 +323,7 @@ Partial Public Class Format_Pelvalia
 
             oField.SubType = BoFldSubTypes.st_Quantity
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Nums", "Suffixe") Then
@@ -334,7 +334,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 4
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -360,7 +360,7 @@ Partial Public Class Format_Pelvalia
             ' set to "N".
             oField.DefaultValue = "Y"
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         ' OBTN holds batch numbers. This lot field is 100 characters, while LOT in the stock table
@@ -373,7 +373,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 100
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -385,7 +385,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 250
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -397,7 +397,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 20
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -409,7 +409,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 25
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -428,7 +428,7 @@ Partial Public Class Format_Pelvalia
             oField.Mandatory = BoYesNoEnum.tYES
             oField.DefaultValue = "Y"
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -442,7 +442,7 @@ Partial Public Class Format_Pelvalia
             otable.TableDescription = "Fenbetor : Synchronisations"
             otable.TableType = BoUTBTableType.bott_NoObject
             If otable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(otable)
+            modFileFormatTools.ReleaseComObject(otable)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Items", "ID") Then
@@ -453,7 +453,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 20
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Items", "TYPE") Then
@@ -464,7 +464,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 25
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Items", "GAMME") Then
@@ -475,7 +475,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 10
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Items", "LIGNE") Then
@@ -486,7 +486,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 20
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Items", "FR_DESC") Then
@@ -497,7 +497,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 50
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Items", "EN_DESC") Then
@@ -508,7 +508,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 50
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Items", "FR_SHORTDESC") Then
@@ -519,7 +519,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 20
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Items", "EAN13") Then
@@ -532,7 +532,7 @@ Partial Public Class Format_Pelvalia
             ' rejects longer codes.
             oField.Size = 13
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -551,7 +551,7 @@ Partial Public Class Format_Pelvalia
             oField.Mandatory = BoYesNoEnum.tYES
             oField.DefaultValue = "Y"
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -565,7 +565,7 @@ Partial Public Class Format_Pelvalia
             ' *Unit field next to each one is a plain 5-digit number.
             oField.SubType = BoFldSubTypes.st_Measurement
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Items", "PoidsUnit") Then
@@ -576,7 +576,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oField.EditSize = 5
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -588,7 +588,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oField.SubType = BoFldSubTypes.st_Measurement
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Items", "LargUnit") Then
@@ -599,7 +599,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oField.EditSize = 5
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Items", "Long") Then
@@ -610,7 +610,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oField.SubType = BoFldSubTypes.st_Measurement
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Items", "LongUnit") Then
@@ -621,7 +621,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oField.EditSize = 5
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -633,7 +633,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oField.SubType = BoFldSubTypes.st_Measurement
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -645,7 +645,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oField.EditSize = 5
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         '******************************************************************************************* *********************************** TABLES COMPLEMENTAIRES SAP
@@ -657,7 +657,7 @@ Partial Public Class Format_Pelvalia
             otable.TableDescription = "Fenbetor : Stock articles"
             otable.TableType = BoUTBTableType.bott_NoObject
             If otable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(otable)
+            modFileFormatTools.ReleaseComObject(otable)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Stock", "ID") Then
@@ -668,7 +668,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 20
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         ' The four codes are meant to match the stock-gap search's Logistique, Ecart, Retour and
@@ -695,7 +695,7 @@ Partial Public Class Format_Pelvalia
             oField.Size = 1
 
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -707,7 +707,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 10
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -719,7 +719,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oField.SubType = BoFldSubTypes.st_Quantity
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         If Not UDFExists("IXVINOR_AXE_Stock", "Date") Then
@@ -730,7 +730,7 @@ Partial Public Class Format_Pelvalia
             ' A real date field, unlike the text dates on the order header.
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Date
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         '******************************************************************************************* SUIVI TRACKING
@@ -741,7 +741,7 @@ Partial Public Class Format_Pelvalia
             otable.TableDescription = "Fenbetor : Suivi Tracking"
             otable.TableType = BoUTBTableType.bott_NoObject
             If otable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(otable)
+            modFileFormatTools.ReleaseComObject(otable)
         End If
 
         If Not UDFExists("IXVINOR_AXE_TRACKING", "NoOL") Then
@@ -752,7 +752,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 20
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -764,7 +764,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 30
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -776,7 +776,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 30
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -787,7 +787,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Date Status"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Date
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
 
@@ -800,7 +800,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 30
             If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            modFileFormatTools.ReleaseComObject(oField)
         End If
 
         ' Index checks take the physical name with "@", while UDTExists and UDFExists take it

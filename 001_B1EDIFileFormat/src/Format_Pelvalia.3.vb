@@ -280,8 +280,8 @@ having Sum(T0.[AllocQty])<>0")
             ' All collected line updates run as one batch of statements separated by ";".
             oRs.DoQuery(sqlupdate)
 
-            Marshal.ReleaseComObject(oRs)
-            Marshal.ReleaseComObject(oRsTemp)
+            modFileFormatTools.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRsTemp)
 
             ' This replaces the "ASO" name set in LoadNextLivNum. getRptExportName derives the
             ' report name from it.
@@ -289,8 +289,8 @@ having Sum(T0.[AllocQty])<>0")
 
         Catch ex As Exception
             ' Exceptions from LoadNextLivNum, such as a bad numbering definition, also land here.
-            Marshal.ReleaseComObject(oRs)
-            Marshal.ReleaseComObject(oRsTemp)
+            modFileFormatTools.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRsTemp)
 
             LastErrorString = ex.Message
             File.Clear()
@@ -306,7 +306,7 @@ having Sum(T0.[AllocQty])<>0")
         Dim sql As String = "update O" & DocType.TableName & " set U_IXVINOR_NoOrdre='', U_IXVINOR_AXE_SLINES = 0, U_IXVINOR_AXE_QTOT =0 where DocEntry =" & DocEntry.ToString & ";"
         Dim oRs As SAPbobsCOM.Recordset = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         oRs.DoQuery(sql)
-        Marshal.ReleaseComObject(oRs)
+        modFileFormatTools.ReleaseComObject(oRs)
     End Sub
 
     Public Overrides Sub ConcatFiles()

@@ -28,7 +28,7 @@ Partial Public Class Format_Pelvalia
             ' gets a new form UID and several windows can stay open side by side.
             MG2S_EDI_Fenbetor = MG2S_EDI_Fenbetor + 1
             GridUID = "MG2S_Axe" + MG2S_EDI_Fenbetor.ToString
-            xmldoc = MG2S_SBOClass.SBOTools.LoadAndCleanSRF(My.Application.Info.DirectoryPath & "\FrmFenbetorParams.srf")
+            xmldoc = IXVINOR_SBOClass.SBOTools.LoadAndCleanSRF(My.Application.Info.DirectoryPath & "\FrmFenbetorParams.srf")
             ' The form UID from the .srf file is replaced before loading, so the window can be
             ' found again by GridUID.
             xmldoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = GridUID

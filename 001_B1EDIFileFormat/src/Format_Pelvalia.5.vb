@@ -364,7 +364,7 @@ Partial Public Class Format_Pelvalia
                 result = Nothing
             End If
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+        modFileFormatTools.ReleaseComObject(rs)
         Return result
     End Function
 
@@ -394,7 +394,7 @@ Partial Public Class Format_Pelvalia
                 result = Nothing
             End If
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+        modFileFormatTools.ReleaseComObject(rs)
         Return result
 
     End Function

@@ -136,10 +136,10 @@ Partial Public Class Format_Pelvalia
 
             End Select
 
-            ReleaseComObject(Rec)
+            modFileFormatTools.ReleaseComObject(Rec)
             Return en_ResultType.Done
         Catch ex As Exception
-            ReleaseComObject(Rec)
+            modFileFormatTools.ReleaseComObject(Rec)
             Throw ex
         End Try
     End Function

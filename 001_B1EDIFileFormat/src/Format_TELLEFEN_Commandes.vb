@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Text
-Imports MG2S_SBOClass
-Imports MG2S_ClassLib.Objets
+Imports IXVINOR_SBOClass
+Imports IXVINOR_ClassLib.Objets
 
 Public Class Format_TELLEFEN_Commandes
     Inherits clsFileFormatType

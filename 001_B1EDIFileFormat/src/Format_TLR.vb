@@ -1518,10 +1518,10 @@ ReCheck:
                 End Try
             Next
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecSet)
+            modFileFormatTools.ReleaseComObject(oRecSet)
 
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecSet)
+            modFileFormatTools.ReleaseComObject(oRecSet)
             Throw ex
         End Try
     End Sub

@@ -1,4 +1,4 @@
-Imports MG2S_SBOClass
+Imports IXVINOR_SBOClass
 Partial Public Class Format_TX2
     Inherits clsFileFormatType
 
@@ -56,7 +56,7 @@ Partial Public Class Format_TX2
             If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             ' Released before the next metadata object is created, because the DI API refuses
             ' a metadata Add while another metadata object is still held.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+            modFileFormatTools.ReleaseComObject(oUField)
         End If
 
         ' The table must exist before the fields below can be added to it.
@@ -68,7 +68,7 @@ Partial Public Class Format_TX2
             ' fields below.
             oUTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUTable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUTable)
+            modFileFormatTools.ReleaseComObject(oUTable)
         End If
 
         If Not SBOTools.UDFExists("MG2S_EDI_PARAMTX2", "CardCodeClient") Then
@@ -79,7 +79,7 @@ Partial Public Class Format_TX2
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUField.Size = 20
             If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+            modFileFormatTools.ReleaseComObject(oUField)
         End If
 
         If Not SBOTools.UDFExists("MG2S_EDI_PARAMTX2", "OptionFormat") Then
@@ -99,7 +99,7 @@ Partial Public Class Format_TX2
             oUField.ValidValues.Description = "Standard et Spec. BELRILOR"
             oUField.ValidValues.Add()
             If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+            modFileFormatTools.ReleaseComObject(oUField)
         End If
 
         If Not SBOTools.UDFExists("MG2S_EDI_PARAMTX2", "Statut") Then
@@ -110,7 +110,7 @@ Partial Public Class Format_TX2
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUField.Size = 70
             If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+            modFileFormatTools.ReleaseComObject(oUField)
         End If
 
         If Not SBOTools.UDFExists("MG2S_EDI_PARAMTX2", "Capital") Then
@@ -121,7 +121,7 @@ Partial Public Class Format_TX2
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUField.Size = 70
             If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+            modFileFormatTools.ReleaseComObject(oUField)
         End If
 
         If Not SBOTools.UDFExists("MG2S_EDI_PARAMTX2", "Indemnite") Then
@@ -132,7 +132,7 @@ Partial Public Class Format_TX2
             ' A memo field takes no Size, which leaves room for long legal text.
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+            modFileFormatTools.ReleaseComObject(oUField)
         End If
 
         If Not SBOTools.UDFExists("MG2S_EDI_PARAMTX2", "ExonerationTVA") Then
@@ -142,7 +142,7 @@ Partial Public Class Format_TX2
             oUField.Description = "Texte exonération TVA"
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+            modFileFormatTools.ReleaseComObject(oUField)
         End If
 
         If Not SBOTools.UDFExists("MG2S_EDI_PARAMTX2", "Paiement") Then
@@ -152,7 +152,7 @@ Partial Public Class Format_TX2
             oUField.Description = "Condition de paiement"
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+            modFileFormatTools.ReleaseComObject(oUField)
         End If
 
         If Not SBOTools.UDFExists("MG2S_EDI_PARAMTX2", "Penalite") Then
@@ -162,7 +162,7 @@ Partial Public Class Format_TX2
             oUField.Description = "Texte de pénalités de retard"
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+            modFileFormatTools.ReleaseComObject(oUField)
         End If
 
         If Not SBOTools.UDFExists("MG2S_EDI_PARAMTX2", "NomLegal") Then
@@ -173,7 +173,7 @@ Partial Public Class Format_TX2
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUField.Size = 50
             If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUField)
+            modFileFormatTools.ReleaseComObject(oUField)
         End If
 
         ' The shared base EDI structures are installed after the TX2-specific fields.
@@ -231,7 +231,7 @@ Partial Public Class Format_TX2
 
                 ' Written in ISO-8859-15 (Latin-9), not UTF-8, so the receiving side must read
                 ' the file as Latin-9. The path is DirectoryName plus the name built above.
-                MG2S_ClassLib.Objets.FileWrite(Me.DirectoryName & "\" & pFileName, pStr, False, False, System.Text.Encoding.GetEncoding("iso_8859-15"))
+                IXVINOR_ClassLib.Objets.FileWrite(Me.DirectoryName & "\" & pFileName, pStr, False, False, System.Text.Encoding.GetEncoding("iso_8859-15"))
 
                 ' Reached only when generation and writing both succeed, so the file name is
                 ' recorded only for a file that was written.

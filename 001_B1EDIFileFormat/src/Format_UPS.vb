@@ -60,7 +60,7 @@ Public Class Format_UPS
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             ' Released before the next metadata object of the same kind is requested.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTable)
+            modFileFormatTools.ReleaseComObject(oUserTable)
         End If
 
         ' When this field is null, the shipping functions use the preparer Code itself as the
@@ -75,7 +75,7 @@ Public Class Format_UPS
             If oUserFieldsMD.Add() <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
         If SBOTools.UDFExists("ODLN", "SYMETIX_PREPARATEUR") = False Then
@@ -89,7 +89,7 @@ Public Class Format_UPS
             If oUserFieldsMD.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
         If SBOTools.UDTExists("SYMETIX_UPS_SrvType") = False Then
@@ -100,7 +100,7 @@ Public Class Format_UPS
             If oUserTable.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTable)
+            modFileFormatTools.ReleaseComObject(oUserTable)
         End If
 
         If SBOTools.UDFExists("ODLN", "SYMETIX_UPS_SrvType") = False Then
@@ -114,7 +114,7 @@ Public Class Format_UPS
             If oUserFieldsMD.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
         If SBOTools.UDTExists("SYMETIX_UPS_PackType") = False Then
@@ -125,7 +125,7 @@ Public Class Format_UPS
             If oUserTable.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTable)
+            modFileFormatTools.ReleaseComObject(oUserTable)
         End If
 
         If SBOTools.UDFExists("OPKG", "SYMETIX_UPS_PackType") = False Then
@@ -139,7 +139,7 @@ Public Class Format_UPS
             If oUserFieldsMD.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
         If SBOTools.UDFExists("CRD1", "SYMETIX_UPS_Tel") = False Then
@@ -152,7 +152,7 @@ Public Class Format_UPS
             If oUserFieldsMD.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
         If SBOTools.UDFExists("CRD1", "SYMETIX_UPS_CONTACT") = False Then
@@ -165,7 +165,7 @@ Public Class Format_UPS
             If oUserFieldsMD.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
         If SBOTools.UDFExists("ORDR", "SYMETIX_UPS_Tel") = False Then
@@ -178,7 +178,7 @@ Public Class Format_UPS
             If oUserFieldsMD.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
         If SBOTools.UDFExists("ORDR", "SYMETIX_UPS_CONTACT") = False Then
@@ -191,7 +191,7 @@ Public Class Format_UPS
             If oUserFieldsMD.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
         ' Manual package weight; when it is non-zero, SYMETIX_fnUPSGetPackages uses it instead of
@@ -206,7 +206,7 @@ Public Class Format_UPS
             If oUserFieldsMD.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
         ' Filled by UpdateDoc from the TrackingNumbers of a processed file, one value per package
@@ -221,7 +221,7 @@ Public Class Format_UPS
             If oUserFieldsMD.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
 
@@ -237,7 +237,7 @@ Public Class Format_UPS
             If oUserFieldsMD.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserFieldsMD)
+            modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
 
 

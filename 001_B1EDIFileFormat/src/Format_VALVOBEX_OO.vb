@@ -1,5 +1,5 @@
-Imports MG2S_ClassLib.Objets
-Imports MG2S_SBOClass
+Imports IXVINOR_ClassLib.Objets
+Imports IXVINOR_SBOClass
 Imports System.Xml
 
 ''' <summary>
@@ -112,9 +112,9 @@ Public Class Format_VALVOBEX_OO
                 Next
                 ' The COM recordset is released on both paths rather than left to the garbage
                 ' collector.
-                Runtime.InteropServices.Marshal.ReleaseComObject(oRequest)
+                modFileFormatTools.ReleaseComObject(oRequest)
             Catch ex As Exception
-                Runtime.InteropServices.Marshal.ReleaseComObject(oRequest)
+                modFileFormatTools.ReleaseComObject(oRequest)
                 ' The error reported is the DI API's last error, not ex.Message.
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End Try

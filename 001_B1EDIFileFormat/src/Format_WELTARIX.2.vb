@@ -13,7 +13,7 @@ Partial Public Class Format_WELTARIX
     Public Function GenereINVOIC(pDocEntry As String, pDocTypeCourt As String) As String
 
         Dim StrBuild As New StringBuilder("")
-        Dim oCnxADO As ADODB.Connection = MG2S_SBOClass.SBOTools.GetADOcnx
+        Dim oCnxADO As ADODB.Connection = IXVINOR_SBOClass.SBOTools.GetADOcnx
         Dim strQuery As String = ""
 
         Dim dtOADM As DataTable
@@ -127,18 +127,18 @@ Partial Public Class Format_WELTARIX
         ' zeros or spaces are dropped.
         pDocEntry = CInt(pDocEntry).ToString
 
-        df = MG2S_SBOClass.SBOTools.GetSelect("SELECT ""U_OptionFormat"" FROM ""@MG2S_EDI_PARAMTX2""")
-        sCntc = MG2S_SBOClass.SBOTools.GetSelect("SELECT ""U_CardCodeClient"" FROM ""@MG2S_EDI_PARAMTX2""")
+        df = IXVINOR_SBOClass.SBOTools.GetSelect("SELECT ""U_OptionFormat"" FROM ""@MG2S_EDI_PARAMTX2""")
+        sCntc = IXVINOR_SBOClass.SBOTools.GetSelect("SELECT ""U_CardCodeClient"" FROM ""@MG2S_EDI_PARAMTX2""")
 
         ' COALESCE turns a NULL parameter into an empty string, which the <> "" tests on the
         ' optional FTX segments rely on.
-        sStatut = MG2S_SBOClass.SBOTools.GetSelect("SELECT COALESCE(""U_Statut"",'') FROM ""@MG2S_EDI_PARAMTX2""")
-        sCapital = MG2S_SBOClass.SBOTools.GetSelect("SELECT COALESCE(""U_Capital"",'') FROM ""@MG2S_EDI_PARAMTX2""")
+        sStatut = IXVINOR_SBOClass.SBOTools.GetSelect("SELECT COALESCE(""U_Statut"",'') FROM ""@MG2S_EDI_PARAMTX2""")
+        sCapital = IXVINOR_SBOClass.SBOTools.GetSelect("SELECT COALESCE(""U_Capital"",'') FROM ""@MG2S_EDI_PARAMTX2""")
         ' The cast width matches the 280-character text field these values fill.
-        sIndemnite = MG2S_SBOClass.SBOTools.GetSelect("SELECT COALESCE(CAST(""U_Indemnite"" AS NVARCHAR(280)),'') FROM ""@MG2S_EDI_PARAMTX2""")
-        sExonerationTVA = MG2S_SBOClass.SBOTools.GetSelect("SELECT COALESCE(CAST(""U_ExonerationTVA"" AS NVARCHAR(280)),'') FROM ""@MG2S_EDI_PARAMTX2""")
-        sPaiement = MG2S_SBOClass.SBOTools.GetSelect("SELECT COALESCE(CAST(""U_Paiement"" AS NVARCHAR(280)),'') FROM ""@MG2S_EDI_PARAMTX2""")
-        sPenalite = MG2S_SBOClass.SBOTools.GetSelect("SELECT COALESCE(CAST(""U_Penalite"" AS NVARCHAR(280)),'') FROM ""@MG2S_EDI_PARAMTX2""")
+        sIndemnite = IXVINOR_SBOClass.SBOTools.GetSelect("SELECT COALESCE(CAST(""U_Indemnite"" AS NVARCHAR(280)),'') FROM ""@MG2S_EDI_PARAMTX2""")
+        sExonerationTVA = IXVINOR_SBOClass.SBOTools.GetSelect("SELECT COALESCE(CAST(""U_ExonerationTVA"" AS NVARCHAR(280)),'') FROM ""@MG2S_EDI_PARAMTX2""")
+        sPaiement = IXVINOR_SBOClass.SBOTools.GetSelect("SELECT COALESCE(CAST(""U_Paiement"" AS NVARCHAR(280)),'') FROM ""@MG2S_EDI_PARAMTX2""")
+        sPenalite = IXVINOR_SBOClass.SBOTools.GetSelect("SELECT COALESCE(CAST(""U_Penalite"" AS NVARCHAR(280)),'') FROM ""@MG2S_EDI_PARAMTX2""")
 
         strQuery = "SELECT COALESCE(i.""FreeZoneNo"",'') AS ""FreeZoneNo"", COALESCE(i.""CompnyName"",'') AS ""CompnyName"", COALESCE(i.""RevOffice"",'') AS ""RevOffice"", COALESCE(i.""TaxIdNum"",'') AS ""TaxIdNum"", "
         strQuery &= "COALESCE(i.""SirenNo"",'') AS ""SirenNo"", COALESCE(li.""GlblLocNum"",'') AS ""GlblLocNum"", "
@@ -150,7 +150,7 @@ Partial Public Class Format_WELTARIX
         ' read.
         strQuery &= "COALESCE(li.""Building"",'') AS ""Building"", COALESCE(li.""City"",'') AS ""City"", COALESCE(li.""ZipCode"",'') AS ""ZipCode"", COALESCE(i.""Country"",'') AS ""Country"" FROM OADM i, ADM1 li"
 
-        dtOADM = MG2S_ClassLib.ADOTools.QueryToDataTable(oCnxADO, strQuery, "OADM")
+        dtOADM = IXVINOR_ClassLib.ADOTools.QueryToDataTable(oCnxADO, strQuery, "OADM")
         ' Company data is required; without it nothing is generated.
         If dtOADM.Rows.Count = 0 Then Throw New Exception("Aucune information dans la table OADM")
 
@@ -187,7 +187,7 @@ Partial Public Class Format_WELTARIX
         ' therefore read an unrelated document of the other kind instead of failing.
         If pDocTypeCourt = "FC" Then
             strQuery = "SELECT ""CardCode"", ""NumAtCard"", ""DocNum"", ""CntctCode"", ""CardName"", ""DocCur"", ""DiscPrcnt"", ""DocDate"",""DocDueDate"", ""ShipToCode"", ""PayToCode"", ""DocTotal"", ""VatSum"", ""VatPercent"" FROM OINV WHERE ""DocEntry"" = " & pDocEntry
-            dtINV_RIN = MG2S_ClassLib.ADOTools.QueryToDataTable(oCnxADO, strQuery, "OINV")
+            dtINV_RIN = IXVINOR_ClassLib.ADOTools.QueryToDataTable(oCnxADO, strQuery, "OINV")
             ' Exactly one header row is required; zero or several rows stop generation.
             If dtINV_RIN.Rows.Count <> 1 Then
                 Throw New Exception(modFileFormatTools.AppName & " ne peut pas récupérer la facture SAP avec le DocEntry = " & pDocEntry)
@@ -195,7 +195,7 @@ Partial Public Class Format_WELTARIX
         Else
             strQuery = "SELECT ""CardCode"", ""NumAtCard"", ""DocNum"", ""CntctCode"", """ & _
                             "CardName"", ""DocCur"", ""DiscPrcnt"", ""DocDate"",""DocDueDate"", ""ShipToCode"", ""PayToCode"", ""DocTotal"", ""VatSum"", ""VatPercent"" FROM ORIN WHERE ""DocEntry"" = " & pDocEntry
-            dtINV_RIN = MG2S_ClassLib.ADOTools.QueryToDataTable(oCnxADO, strQuery, "OINV")
+            dtINV_RIN = IXVINOR_ClassLib.ADOTools.QueryToDataTable(oCnxADO, strQuery, "OINV")
             If dtINV_RIN.Rows.Count <> 1 Then
                 Throw New Exception(modFileFormatTools.AppName & " ne peut pas récupérer l'avoir SAP avec le DocEntry = " & pDocEntry)
             End If
@@ -234,11 +234,11 @@ Partial Public Class Format_WELTARIX
         End With
 
         If pDocTypeCourt = "FC" Then
-            dtINV12_RIN12 = MG2S_ClassLib.ADOTools.QueryToDataTable(oCnxADO, "SELECT * FROM INV12 WHERE ""DocEntry"" = " & pDocEntry, "INV12")
+            dtINV12_RIN12 = IXVINOR_ClassLib.ADOTools.QueryToDataTable(oCnxADO, "SELECT * FROM INV12 WHERE ""DocEntry"" = " & pDocEntry, "INV12")
             ' The address extension row must exist exactly once for the document.
             If dtINV12_RIN12.Rows.Count <> 1 Then Throw New Exception(modFileFormatTools.AppName & " ne peut pas récupérer les adresses de la facture SAP avec le DocEntry = " & pDocEntry)
         Else
-            dtINV12_RIN12 = MG2S_ClassLib.ADOTools.QueryToDataTable(oCnxADO, "SELECT * FROM RIN12 WHERE ""DocEntry"" = " & pDocEntry, "RIN12")
+            dtINV12_RIN12 = IXVINOR_ClassLib.ADOTools.QueryToDataTable(oCnxADO, "SELECT * FROM RIN12 WHERE ""DocEntry"" = " & pDocEntry, "RIN12")
             If dtINV12_RIN12.Rows.Count <> 1 Then Throw New Exception(modFileFormatTools.AppName & " ne peut pas récupérer les adresses de l'avoir SAP avec le DocEntry = " & pDocEntry)
         End If
 
@@ -270,22 +270,22 @@ Partial Public Class Format_WELTARIX
         End With
 
 
-        strQuery = "SELECT ""GlblLocNum"" FROM ""CRD1"" WHERE ""CardCode"" = '" & MG2S_ClassLib.Objets.StrClean(sCardCode, False) & "' AND ""Address"" = '" & MG2S_ClassLib.Objets.StrClean(dShipCode, False) & "' AND ""AdresType"" = 'S'"
+        strQuery = "SELECT ""GlblLocNum"" FROM ""CRD1"" WHERE ""CardCode"" = '" & IXVINOR_ClassLib.Objets.StrClean(sCardCode, False) & "' AND ""Address"" = '" & IXVINOR_ClassLib.Objets.StrClean(dShipCode, False) & "' AND ""AdresType"" = 'S'"
         ' sGLN_MAG_D was just cleared, so this lookup always runs. The value is the GLN of the
         ' document's ship-to address (AdresType 'S') for this partner.
-        If sGLN_MAG_D = "" Then sGLN_MAG_D = MG2S_SBOClass.SBOTools.GetSelect(strQuery)
+        If sGLN_MAG_D = "" Then sGLN_MAG_D = IXVINOR_SBOClass.SBOTools.GetSelect(strQuery)
 
-        strQuery = "SELECT ""GlblLocNum"" FROM ""CRD1"" WHERE ""CardCode"" = '" & MG2S_ClassLib.Objets.StrClean(sCardCode, False) & "' AND ""Address"" = '" & MG2S_ClassLib.Objets.StrClean(dPayCode, False) & "' AND ""AdresType"" = 'B'"
-        If sGLN_MAG_U = "" Then sGLN_MAG_U = MG2S_SBOClass.SBOTools.GetSelect(strQuery)
+        strQuery = "SELECT ""GlblLocNum"" FROM ""CRD1"" WHERE ""CardCode"" = '" & IXVINOR_ClassLib.Objets.StrClean(sCardCode, False) & "' AND ""Address"" = '" & IXVINOR_ClassLib.Objets.StrClean(dPayCode, False) & "' AND ""AdresType"" = 'B'"
+        If sGLN_MAG_U = "" Then sGLN_MAG_U = IXVINOR_SBOClass.SBOTools.GetSelect(strQuery)
 
         ' The VA reference of the buyer and delivery parties uses the ship-to address's
         ' LicTradNum. The invoicee party uses the partner-level LicTradNum instead.
-        sInvoiceAT = MG2S_SBOClass.SBOTools.GetSelect("SELECT ""LicTradNum"" FROM ""CRD1"" WHERE ""CardCode"" = '" & MG2S_ClassLib.Objets.StrClean(sCardCode, False) & "' AND ""Address"" = '" & MG2S_ClassLib.Objets.StrClean(dShipCode, False) & "' AND ""AdresType"" = 'S'")
+        sInvoiceAT = IXVINOR_SBOClass.SBOTools.GetSelect("SELECT ""LicTradNum"" FROM ""CRD1"" WHERE ""CardCode"" = '" & IXVINOR_ClassLib.Objets.StrClean(sCardCode, False) & "' AND ""Address"" = '" & IXVINOR_ClassLib.Objets.StrClean(dShipCode, False) & "' AND ""AdresType"" = 'S'")
 
         If pDocTypeCourt = "FC" Then
-            dtINV3_RIN3 = MG2S_ClassLib.ADOTools.QueryToDataTable(oCnxADO, "SELECT ""ExpnsCode"", ""LineTotal"" FROM INV3 WHERE ""DocEntry"" = " & pDocEntry, "INV3")
+            dtINV3_RIN3 = IXVINOR_ClassLib.ADOTools.QueryToDataTable(oCnxADO, "SELECT ""ExpnsCode"", ""LineTotal"" FROM INV3 WHERE ""DocEntry"" = " & pDocEntry, "INV3")
         Else
-            dtINV3_RIN3 = MG2S_ClassLib.ADOTools.QueryToDataTable(oCnxADO, "SELECT ""ExpnsCode"", ""LineTotal"" FROM RIN3 WHERE ""DocEntry"" = " & pDocEntry, "RIN3")
+            dtINV3_RIN3 = IXVINOR_ClassLib.ADOTools.QueryToDataTable(oCnxADO, "SELECT ""ExpnsCode"", ""LineTotal"" FROM RIN3 WHERE ""DocEntry"" = " & pDocEntry, "RIN3")
         End If
 
         dFreightAmount = 0
@@ -296,11 +296,11 @@ Partial Public Class Format_WELTARIX
             dFreightAmount = drINV3_RIN3(0).Item("LineTotal")
         End If
 
-        dtOCRD = MG2S_ClassLib.ADOTools.QueryToDataTable(oCnxADO, _
+        dtOCRD = IXVINOR_ClassLib.ADOTools.QueryToDataTable(oCnxADO, _
                                         "SELECT a.""DeferrTax"", a.""AddID"", a.""VatIdUnCmp"", b.""CardName"" AS ""FatherCardName"", " & _
                                         "b.""AddID"" AS ""FatherAddID"", a.""GlblLocNum"", b.""GlblLocNum"" AS ""FatherGLN"", " & _
                                         "a.""LicTradNum"" " & _
-                                        "FROM OCRD a LEFT JOIN OCRD b ON b.""CardCode"" = a.""FatherCard"" WHERE a.""CardCode"" = '" & MG2S_ClassLib.Objets.StrClean(sCardCode, False) & "'", "OCRD")
+                                        "FROM OCRD a LEFT JOIN OCRD b ON b.""CardCode"" = a.""FatherCard"" WHERE a.""CardCode"" = '" & IXVINOR_ClassLib.Objets.StrClean(sCardCode, False) & "'", "OCRD")
 
         If dtOCRD.Rows.Count <> 1 Then Throw New Exception(modFileFormatTools.AppName & " ne peut pas récupérer le partenaire SAP de la commande avec le DocEntry = " & pDocEntry)
 
@@ -335,7 +335,7 @@ Partial Public Class Format_WELTARIX
         If sGLN_MAG_U = "" Then sGLN_MAG_U = sGlblLocNa1
 
         ' Exactly one contact row for the partner and the document's contact code is required.
-        dtOCPR = MG2S_ClassLib.ADOTools.QueryToDataTable(oCnxADO, "SELECT ""Name"" FROM OCPR WHERE ""CardCode"" = '" & MG2S_ClassLib.Objets.StrClean(sCardCode, False) & "' AND ""CntctCode"" = " & sCntc, "OCPR")
+        dtOCPR = IXVINOR_ClassLib.ADOTools.QueryToDataTable(oCnxADO, "SELECT ""Name"" FROM OCPR WHERE ""CardCode"" = '" & IXVINOR_ClassLib.Objets.StrClean(sCardCode, False) & "' AND ""CntctCode"" = " & sCntc, "OCPR")
         If dtOCPR.Rows.Count <> 1 Then Throw New Exception(modFileFormatTools.AppName & " ne peut pas récupérer le contact SAP de l" & IIf(pDocTypeCourt = "FC", "a facture", "'avoir") & " avec le DocEntry = " & pDocEntry)
         sCntcName = ""
         With dtOCPR.Rows(0)
@@ -379,7 +379,7 @@ Partial Public Class Format_WELTARIX
 
         modFileFormatTools.AddLog("Format TX2 GenereINVOIC : requête date et NumAtCard : " & strQuery, 6)
 
-        dtORDR_ODLN = MG2S_ClassLib.ADOTools.QueryToDataTable(oCnxADO, strQuery, "ORDR_ODLN")
+        dtORDR_ODLN = IXVINOR_ClassLib.ADOTools.QueryToDataTable(oCnxADO, strQuery, "ORDR_ODLN")
         ' Needs at least one row; because of the inner join to the lines, that means at least one
         ' document line. The query has no ORDER BY, so with several rows the database decides
         ' which due date is written with qualifier 11.
@@ -427,14 +427,14 @@ Partial Public Class Format_WELTARIX
 
         modFileFormatTools.AddLog("Format TX2 GenereINVOIC : requête ligne : " & strQuery, 6)
 
-        dtINV1_RIN1 = MG2S_ClassLib.ADOTools.QueryToDataTable(oCnxADO, strQuery, "INV1_RIN1")
+        dtINV1_RIN1 = IXVINOR_ClassLib.ADOTools.QueryToDataTable(oCnxADO, strQuery, "INV1_RIN1")
         ' Throws when no line survives the item join.
         If dtINV1_RIN1.Rows.Count = 0 Then Throw New Exception("Il n'y a pas de ligne de " & IIf(pDocTypeCourt = "FC", "la facture", "l'avoir") & " avec le DocEntry = " & pDocEntry)
 
         ' Column order matters here: the single-rate case reads VatPrcnt by position 2. The same
         ' grouped rows drive the TAX05 blocks in the summary.
         strQuery = "SELECT SUM(""LineTotal"") AS ""SumLineTotal"", SUM(""VatSum"") AS ""SumVatSum"", ""VatPrcnt"" FROM " & If(pDocTypeCourt = "FC", "INV1", "RIN1") & " WHERE ""DocEntry""= " & pDocEntry & " GROUP BY ""VatPrcnt"""
-        dtTVADoc = MG2S_ClassLib.ADOTools.QueryToDataTable(oCnxADO, strQuery, "TVALigne")
+        dtTVADoc = IXVINOR_ClassLib.ADOTools.QueryToDataTable(oCnxADO, strQuery, "TVALigne")
         ' A single grouped row means every line shares one rate, which is used as is. Zero rows
         ' also fall through to the derived rate below.
         If dtTVADoc.Rows.Count = 1 Then
@@ -1070,7 +1070,7 @@ Partial Public Class Format_WELTARIX
             modFileFormatTools.AddLog("Format TX2 GenereINVOIC : Before LIN01", TraceLevel.Info)
 
             With dr_INV1_RIN1
-                sVisOrder = (CInt(MG2S_ClassLib.Objets.GetStr(.Item("VisOrder"), False)) + 1).ToString
+                sVisOrder = (CInt(IXVINOR_ClassLib.Objets.GetStr(.Item("VisOrder"), False)) + 1).ToString
                 ' Keeps the rightmost 13 characters of the barcode. Shorter codes stay whole;
                 ' longer ones lose their leading characters.
                 sCodeBar = Right(.Item("CodeBars").ToString, 13)

@@ -502,10 +502,10 @@ LineErrorCreated:
                     sPRefCRef &= vbCrLf & "le fichier est transféré dans le dossier Retry pour qu'il soit retraité au prochaine import."
                     SendMailForRetry(LoginSubject, ADRDestMail, ObjetMail, sPRefCRef, MailServer, MailLogin, MailPass)
                     If InTransaction Then EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(otmpDoc)
+                    modFileFormatTools.ReleaseComObject(otmpDoc)
                     otmpDoc = Nothing
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet2)
+                    modFileFormatTools.ReleaseComObject(oRecordSet)
+                    modFileFormatTools.ReleaseComObject(oRecordSet2)
                     CreateDocument = en_ResultType.Retry
                     Exit Function
                 End If
@@ -531,23 +531,23 @@ LineErrorCreated:
 
                 ' A failed Add throws, and the catch then rolls back every draft in the file.
                 If otmpDoc.Add <> 0 Then Throw New Exception(SBOcomp.GetLastErrorDescription)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(otmpDoc)
+                modFileFormatTools.ReleaseComObject(otmpDoc)
                 otmpDoc = Nothing
             Loop
             ' The single commit point, reached only when every message was added without error.
             EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
             ' -- libération des objets
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet2)
+            modFileFormatTools.ReleaseComObject(oRecordSet)
+            modFileFormatTools.ReleaseComObject(oRecordSet2)
             CreateDocument = en_ResultType.Done
 
         Catch ex As Exception
             ' Rolls back, releases whatever COM objects exist and rethrows. The rethrown message
             ' carries the segment being read, or notes that the end of the file was reached.
             If InTransaction Then EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
-            If otmpDoc IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(otmpDoc)
-            If oRecordSet IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            If oRecordSet2 IsNot Nothing Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet2)
+            If otmpDoc IsNot Nothing Then modFileFormatTools.ReleaseComObject(otmpDoc)
+            If oRecordSet IsNot Nothing Then modFileFormatTools.ReleaseComObject(oRecordSet)
+            If oRecordSet2 IsNot Nothing Then modFileFormatTools.ReleaseComObject(oRecordSet2)
             LastErrorString = ex.Message
             LastErrorSource = ex.StackTrace
             If buf Is Nothing Then

@@ -60,7 +60,7 @@ Partial Public Class Format_WELTARIX
             oUDF.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
 
             If oUDF.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
 
         End If
 

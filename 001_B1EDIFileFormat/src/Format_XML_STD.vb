@@ -71,9 +71,9 @@ Public Class Format_XML_STD
                         exportAchat(oComp, DocType, CType(DocEntry, Integer))
 
                         'Libération des variables RecordSet et PickLists
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(Req)
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(Req2)
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(Req3)
+                        modFileFormatTools.ReleaseComObject(Req)
+                        modFileFormatTools.ReleaseComObject(Req2)
+                        modFileFormatTools.ReleaseComObject(Req3)
 
                         'et on quitte la procedure
                         Exit Sub
@@ -83,9 +83,9 @@ Public Class Format_XML_STD
                 ' No qualifying pick list: either none is flagged, or all its lines for this
                 ' document are already exported.
                 If Req.EoF Then 'Aucune liste de prélèvement
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(Req)
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(Req2)
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(Req3)
+                    modFileFormatTools.ReleaseComObject(Req)
+                    modFileFormatTools.ReleaseComObject(Req2)
+                    modFileFormatTools.ReleaseComObject(Req3)
                     MyBase.LastErrorString = "Il n'y a pas de liste de prélèvement sur le document"
                     MyBase.File.Clear() : Exit Sub
                 End If
@@ -322,8 +322,8 @@ Public Class Format_XML_STD
                                                                     Exit For
                                                                 Else
                                                                     'Quantité articles composés incompatible 
-                                                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(Req)
-                                                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(Req2)
+                                                                    modFileFormatTools.ReleaseComObject(Req)
+                                                                    modFileFormatTools.ReleaseComObject(Req2)
                                                                     MyBase.LastErrorString = "La quantité de l'article composé n'est pas compatible avec les quantités des articles composants."
                                                                     ' The offending line is marked E with the export
                                                                     ' date and the cleaned message, then File is cleared
@@ -332,19 +332,19 @@ Public Class Format_XML_STD
                                                                     sqlstr = "UPDATE " + DocType.TableName + "1 SET U_" & LA_ZU_EXPORTER & " = 'E', U_" & LA_ZU_DATEEXPORT & " = '" & Date2SQL(Now, False, False) & "', U_" & LA_ZU_ETATEXPORT & " = '" & StrClean(MyBase.LastErrorString, False) & "' WHERE DocEntry = " & DocEntry.ToString & " AND LineNum = " & .LineNum.ToString
                                                                     Req3.DoQuery(sqlstr)
                                                                     File.Clear()
-                                                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(Req3)
+                                                                    modFileFormatTools.ReleaseComObject(Req3)
                                                                     Exit Sub
                                                                 End If
                                                             End If
                                                         Next
 
                                                         If Not bLineencBC And bLineEncZU Then
-                                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(Req)
-                                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(Req2)
+                                                            modFileFormatTools.ReleaseComObject(Req)
+                                                            modFileFormatTools.ReleaseComObject(Req2)
                                                             MyBase.LastErrorString = "Il manque des articles composés dans l'article " & sknum & "."
                                                             sqlstr = "UPDATE " + DocType.TableName + "1 SET U_" & LA_ZU_EXPORTER & " = 'E', U_" & LA_ZU_DATEEXPORT & " = '" & Date2SQL(Now, False, False) & "', U_" & LA_ZU_ETATEXPORT & " = '" & StrClean(MyBase.LastErrorString, False) & "' WHERE DocEntry = " & DocEntry.ToString & " AND LineNum = " & .LineNum.ToString
                                                             Req3.DoQuery(sqlstr)
-                                                            System.Runtime.InteropServices.Marshal.ReleaseComObject(Req3)
+                                                            modFileFormatTools.ReleaseComObject(Req3)
                                                             File.Clear()
                                                             Exit Sub
                                                         Else
@@ -461,9 +461,9 @@ Public Class Format_XML_STD
                         Req.MoveNext()
 
                     Else
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(Req)
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(Req2)
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(Req3)
+                        modFileFormatTools.ReleaseComObject(Req)
+                        modFileFormatTools.ReleaseComObject(Req2)
+                        modFileFormatTools.ReleaseComObject(Req3)
                         MyBase.LastErrorString = "Impossible d'accéder à la liste de prélèvement"
                         MyBase.File.Clear()
                     End If
@@ -472,14 +472,14 @@ Public Class Format_XML_STD
                 MyBase.LastErrorString = "Impossible d'acceder au document"
                 MyBase.File.Clear()
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Req)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Req2)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Req3)
+            modFileFormatTools.ReleaseComObject(Req)
+            modFileFormatTools.ReleaseComObject(Req2)
+            modFileFormatTools.ReleaseComObject(Req3)
         Catch ex As Exception
             'ici, on gère l'erreur
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Req)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Req2)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Req3)
+            modFileFormatTools.ReleaseComObject(Req)
+            modFileFormatTools.ReleaseComObject(Req2)
+            modFileFormatTools.ReleaseComObject(Req3)
             MyBase.LastErrorString = ex.Message
             MyBase.File.Clear()
         End Try
@@ -960,7 +960,7 @@ Public Class Format_XML_STD
                     Return en_ResultType.Ignore
                 End If
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Req)
+            modFileFormatTools.ReleaseComObject(Req)
         End If
 
         For i As Integer = 0 To GetLinesCount() - 1 'Boucle sur les lignes du fichier
@@ -1134,7 +1134,7 @@ Suivant:
             cstmTable.TableDescription = "B1-EDI : Numérotation Commande"
             cstmTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If cstmTable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(cstmTable)
+            modFileFormatTools.ReleaseComObject(cstmTable)
         End If
 
         ' SerieNum holds a series number of up to three digits. TransformeDoc reads these numbers
@@ -1148,7 +1148,7 @@ Suivant:
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oUDF.EditSize = 3
             If oUDF.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
 
@@ -1173,7 +1173,7 @@ Suivant:
             oUDF.ValidValues.Value = "O"
             oUDF.ValidValues.Description = "Succés"
             If oUDF.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not UDFExists("RDR1", LA_ZU_DATEEXPORT) Then
@@ -1184,7 +1184,7 @@ Suivant:
             oUDF.Description = "B1-EDI : Date Export"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Date
             If oUDF.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If Not UDFExists("RDR1", LA_ZU_ETATEXPORT) Then
@@ -1197,7 +1197,7 @@ Suivant:
             ' 250 characters hold the status text written by GenereDoc, including error messages.
             oUDF.Size = 250
             If oUDF.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         ' Pick-list flag that the user sets to Y to make the pick list eligible for export; the
@@ -1218,7 +1218,7 @@ Suivant:
             oUDF.ValidValues.Value = "Y"
             oUDF.ValidValues.Description = "Oui"
             If oUDF.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         'Requête de formatted Search

@@ -63,7 +63,7 @@ Public Class Format__GP
             End If
             ' The DI API allows only one metadata object to be alive at a time, so each one is
             ' released before the next GetBusinessObject call.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oTable)
+            modFileFormatTools.ReleaseComObject(oTable)
         End If
 
         '@IXVINOR_EDI_PARAMAGP
@@ -78,7 +78,7 @@ Public Class Format__GP
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         If UDFExists("IXVINOR_EDI_PARAMAGP", "OptionFormat") = False Then
@@ -102,7 +102,7 @@ Public Class Format__GP
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         Else
             ' The field already exists but may lack the STDKS value. This branch adds only that
             ' value, so existing data and the other values stay untouched.
@@ -113,7 +113,7 @@ Public Class Format__GP
             Dim strSQLQuery As String = "SELECT ""FieldID"" FROM ""CUFD"" WHERE ""TableID"" = '@IXVINOR_EDI_PARAMAGP' AND ""AliasID"" = 'OptionFormat'"
             oRS.DoQuery(strSQLQuery)
             Dim pFieldID As Integer = CType(oRS.Fields.Item("FieldID").Value, Integer)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+            modFileFormatTools.ReleaseComObject(oRS)
 
             Dim oUDF As SAPbobsCOM.UserFieldsMD
             oUDF = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -138,7 +138,7 @@ Public Class Format__GP
                 Throw New System.Exception("Impossible de modifier le champ 'Option du format @GP' pour la table 'IXVINOR_EDI_PARAMAGP' : " & oCompany.GetLastErrorDescription)
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         '@IXVINOR_EDI_EAN pour le code EAN client
@@ -153,7 +153,7 @@ Public Class Format__GP
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         '@IXVINOR_EDI_SSCCPal
@@ -168,7 +168,7 @@ Public Class Format__GP
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
         '@IXVINOR_EDI_SSCCCol
@@ -183,7 +183,7 @@ Public Class Format__GP
             If oUDF.Add <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
     End Sub
@@ -317,10 +317,10 @@ Public Class Format__GP
             FileStreamWriter.Close()                                                            ' Fermetures des flux
             Item(0) = strFileName
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
 
         Catch ex As System.Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRs)
+            modFileFormatTools.ReleaseComObject(oRs)
             File.Clear()
             LastErrorString = ex.Message
             If FileStreamWriter IsNot Nothing Then                                      ' Si le fichier a était ouvert
@@ -589,7 +589,7 @@ Public Class Format__GP
             Return en_ResultType.Done
 
         Catch ex As System.Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRset)
+            modFileFormatTools.ReleaseComObject(oRset)
             LastErrorString = ex.Message
             Throw ex
         End Try

@@ -81,10 +81,10 @@ Public Class Format__GP_OO
                     mydrCorreUM.DoQuery("INSERT INTO ""@SYMETIX_EDI_ATGP_UM""(""Code"", ""Name"") VALUES('" & StrClean(myKey, False) & "', '" & StrClean(CStr(myHasTable(myKey)), False) & "')")
                 Next
                 ' The COM recordset is released on both the success and the error path.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(mydrCorreUM)
+                modFileFormatTools.ReleaseComObject(mydrCorreUM)
                 mydrCorreUM = Nothing
             Catch ex As Exception
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(mydrCorreUM)
+                modFileFormatTools.ReleaseComObject(mydrCorreUM)
                 mydrCorreUM = Nothing
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End Try
@@ -1023,7 +1023,7 @@ Public Class Format__GP_OO
                         End While
                         If isAddedGratuit Then indexGratuit += 1
 NoGratuit:
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRSGRT)
+                        modFileFormatTools.ReleaseComObject(oRSGRT)
                         oRSGRT = Nothing
                     End If
 

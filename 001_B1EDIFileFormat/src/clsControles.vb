@@ -1,6 +1,6 @@
-Imports MG2S_ClassLib
-Imports MG2S_ClassLib.Objets
-Imports MG2S_SBOClass
+Imports IXVINOR_ClassLib
+Imports IXVINOR_ClassLib.Objets
+Imports IXVINOR_SBOClass
 
 ''' <summary>
 ''' Validates one staged EDI order against company data: the header in Import_Entete and the lines
@@ -648,7 +648,7 @@ Public Class clsControles
                             End If
 
                         End If
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rsprd)
+                        modFileFormatTools.ReleaseComObject(rsprd)
 
                     Else
 
@@ -738,11 +738,11 @@ continue_Art:
 
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(sboRecordSet)
+            modFileFormatTools.ReleaseComObject(sboRecordSet)
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(sboRecordSet2)
+            modFileFormatTools.ReleaseComObject(sboRecordSet2)
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(sboRecordSet3)
+            modFileFormatTools.ReleaseComObject(sboRecordSet3)
 
             Return (statut = clsDocBaseEDI.en_statusB1EDI.Waiting)
 
@@ -753,11 +753,11 @@ continue_Art:
 
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(sboRecordSet)
+            modFileFormatTools.ReleaseComObject(sboRecordSet)
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(sboRecordSet2)
+            modFileFormatTools.ReleaseComObject(sboRecordSet2)
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(sboRecordSet3)
+            modFileFormatTools.ReleaseComObject(sboRecordSet3)
 
             If Not sboApp Is Nothing Then
                 sboApp.SetStatusBarMessage("B1 EDI Base : Controles : " & ex.Message & vbCrLf & ex.StackTrace, SAPbouiCOM.BoMessageTime.bmt_Long, True)
@@ -1384,7 +1384,7 @@ continue_Art:
                             End If
 
                         End If
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rsprd)
+                        modFileFormatTools.ReleaseComObject(rsprd)
 
                     Else
 
@@ -1527,11 +1527,11 @@ continue_Art:
 
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(sboRecordSet)
+            modFileFormatTools.ReleaseComObject(sboRecordSet)
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(sboRecordSet2)
+            modFileFormatTools.ReleaseComObject(sboRecordSet2)
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(sboRecordSet3)
+            modFileFormatTools.ReleaseComObject(sboRecordSet3)
 
             Return (statut = clsDocBaseEDI.en_statusB1EDI.Waiting)
 
@@ -1542,11 +1542,11 @@ continue_Art:
 
             End If
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(sboRecordSet)
+            modFileFormatTools.ReleaseComObject(sboRecordSet)
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(sboRecordSet2)
+            modFileFormatTools.ReleaseComObject(sboRecordSet2)
 
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(sboRecordSet3)
+            modFileFormatTools.ReleaseComObject(sboRecordSet3)
 
             ' With a UI application the error goes to the status bar and False is returned.
             If Not sboApp Is Nothing Then
@@ -1649,7 +1649,7 @@ continue_Art:
             End While
         Catch ex As Exception
             ' Releases the recordset before rethrowing.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(RsOrig)
+            modFileFormatTools.ReleaseComObject(RsOrig)
 
             Throw
 
@@ -1683,7 +1683,7 @@ continue_Art:
                 RsOrig.MoveNext()
             End While
         Catch ex As Exception
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(RsOrig)
+            modFileFormatTools.ReleaseComObject(RsOrig)
 
             Throw ex
 

@@ -2,12 +2,12 @@ Imports System.Xml
 Imports SAPbobsCOM
 Imports SAPbouiCOM
 Imports System.Data.SqlClient
-Imports MG2S_SBOClass.SBOTools
-Imports MG2S_ClassLib
-Imports MG2S_ClassLib.Objets
-Imports MG2S_ClassLib.ADOTools
+Imports IXVINOR_SBOClass.SBOTools
+Imports IXVINOR_ClassLib
+Imports IXVINOR_ClassLib.Objets
+Imports IXVINOR_ClassLib.ADOTools
 Imports System.Data
-Imports MG2S_Waiter.Excel
+Imports IXVINOR_Waiter.Excel
 
 ''' <summary>
 ''' Validates one imported order, made of an Import_Entete row and its Import_Ligne rows, against
@@ -654,7 +654,7 @@ not_exists:
                             End If
                         End If
 zap1:
-                        Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSetIL)
+                        modFileFormatTools.ReleaseComObject(oRecordSetIL)
 
                     ElseIf checkStdPrice Then
 
@@ -734,9 +734,9 @@ zap1:
                 pForm.Freeze(False)
             End If
 
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSetD)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSetB)
+            modFileFormatTools.ReleaseComObject(oRecordSet)
+            modFileFormatTools.ReleaseComObject(oRecordSetD)
+            modFileFormatTools.ReleaseComObject(oRecordSetB)
 
             ' Returns True only when no check set ErrorEDI.
             Return statutInsert = clsDocBaseEDI_Carton.en_statusB1EDI.Waiting
@@ -745,9 +745,9 @@ zap1:
                 pForm.Freeze(False)
             End If
 
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSetD)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSetB)
+            modFileFormatTools.ReleaseComObject(oRecordSet)
+            modFileFormatTools.ReleaseComObject(oRecordSetD)
+            modFileFormatTools.ReleaseComObject(oRecordSetB)
 
             ' With a UI application the exception goes to the status bar and False is returned.
             ' Without one it is raised as ExceptionSysteme, so callers without UI must catch it.
@@ -1293,7 +1293,7 @@ not_exists:
                             End If
                         End If
 zap1:
-                        Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSetIL)
+                        modFileFormatTools.ReleaseComObject(oRecordSetIL)
 
                     ElseIf checkStdPrice Then
 
@@ -1413,9 +1413,9 @@ zap1:
                 pForm.Freeze(False)
             End If
 
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSetD)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSetB)
+            modFileFormatTools.ReleaseComObject(oRecordSet)
+            modFileFormatTools.ReleaseComObject(oRecordSetD)
+            modFileFormatTools.ReleaseComObject(oRecordSetB)
 
             Return statutInsert = clsDocBaseEDI_Carton.en_statusB1EDI.Waiting
         Catch ex As Exception
@@ -1423,9 +1423,9 @@ zap1:
                 pForm.Freeze(False)
             End If
 
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSetD)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSetB)
+            modFileFormatTools.ReleaseComObject(oRecordSet)
+            modFileFormatTools.ReleaseComObject(oRecordSetD)
+            modFileFormatTools.ReleaseComObject(oRecordSetB)
 
             ' With a UI application the error is shown and False is returned. Without one the
             ' original exception is rethrown.
@@ -1520,7 +1520,7 @@ zap1:
                 rs.MoveNext()
             End While
         Catch ex As Exception
-            Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            modFileFormatTools.ReleaseComObject(rs)
             Throw
         End Try
 
@@ -1550,7 +1550,7 @@ zap1:
                 rs.MoveNext()
             End While
         Catch ex As Exception
-            Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+            modFileFormatTools.ReleaseComObject(rs)
             Throw ex
         End Try
 

@@ -71,7 +71,7 @@ Partial Public Class clsDocBaseEDI
 
                             Catch ex As Exception
                             Finally
-                                Runtime.InteropServices.Marshal.ReleaseComObject(recSTCD)
+                                modFileFormatTools.ReleaseComObject(recSTCD)
                             End Try
                         End If
                     End If
@@ -105,7 +105,7 @@ Partial Public Class clsDocBaseEDI
 
                             Catch ex As Exception
                             Finally
-                                Runtime.InteropServices.Marshal.ReleaseComObject(recBTCD)
+                                modFileFormatTools.ReleaseComObject(recBTCD)
                             End Try
                         End If
                     End If

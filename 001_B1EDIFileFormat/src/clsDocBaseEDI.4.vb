@@ -1,4 +1,4 @@
-Imports MG2S_ClassLib
+Imports IXVINOR_ClassLib
 
 Partial Public Class clsDocBaseEDI
 #Region "Properties"
@@ -23,7 +23,7 @@ Partial Public Class clsDocBaseEDI
         ' The import tables are addressed as "DB".."Table" (database, default schema, table)
         ' unless the company runs on HANA, where they are "DB"."Table". Both SELECTs below build
         ' the name this way.
-        Dim DBName As String = clsFileFormatType.buildImportDBName(MG2S_SBOClass.SBOTools.SBOcomp)
+        Dim DBName As String = clsFileFormatType.buildImportDBName(IXVINOR_SBOClass.SBOTools.SBOcomp)
 
         'Into Value object
         Dim Row As DataRow
@@ -31,7 +31,7 @@ Partial Public Class clsDocBaseEDI
         Dim Col As DataColumn
         '---------------------------------------------------------
 
-        StrReq = "SELECT * FROM """ & DBName & """." & IIf(MG2S_SBOClass.SBOTools.SBOcomp.DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB, "", ".") & """Import_Entete"" WHERE ""EntryB1EDI"" = " & EntryB1EDI.ToString
+        StrReq = "SELECT * FROM """ & DBName & """." & IIf(IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB, "", ".") & """Import_Entete"" WHERE ""EntryB1EDI"" = " & EntryB1EDI.ToString
 
         QueryDT = ADOTools.QueryToDataTable(pADOcn, StrReq, "")
 
@@ -115,7 +115,7 @@ Partial Public Class clsDocBaseEDI
         Row = Nothing
 
         'charge des lignes
-        StrReq = "SELECT ""LineNum"" FROM """ & DBName & """." & IIf(MG2S_SBOClass.SBOTools.SBOcomp.DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB, "", ".") & """Import_Ligne"" WHERE ""EntryB1EDI"" = " & EntryB1EDI.ToString & " ORDER BY ""LineNum"""
+        StrReq = "SELECT ""LineNum"" FROM """ & DBName & """." & IIf(IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB, "", ".") & """Import_Ligne"" WHERE ""EntryB1EDI"" = " & EntryB1EDI.ToString & " ORDER BY ""LineNum"""
         QueryDT = ADOTools.QueryToDataTable(pADOcn, StrReq, "")
 
         For Each RowLn In QueryDT.Rows

@@ -1,10 +1,10 @@
 Option Explicit On
 Imports System.Data.OleDb
-Imports MG2S_ExcelLibrary
-Imports MG2S_ClassLib.ADOTools
+Imports IXVINOR_ExcelLibrary
+Imports IXVINOR_ClassLib.ADOTools
 Imports B1_EDI_FileFormat.clsFileFormatType
-Imports MG2S_ClassLib
-Imports MG2S_SBOClass.SBOTools
+Imports IXVINOR_ClassLib
+Imports IXVINOR_SBOClass.SBOTools
 Imports System.Xml.Serialization
 Imports System.Net.Mail
 

@@ -62,7 +62,7 @@ Partial Public Class clsDocBaseEDI_Carton
                             Finally
                                 ' Released in Finally so the COM recordset is freed even when
                                 ' reading the fields fails.
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(pRsS)
+                                modFileFormatTools.ReleaseComObject(pRsS)
                             End Try
                         End If
                     End If
@@ -90,7 +90,7 @@ Partial Public Class clsDocBaseEDI_Carton
                             Catch pexc As Exception
                                 'Non blocking
                             Finally
-                                System.Runtime.InteropServices.Marshal.ReleaseComObject(pRsB)
+                                modFileFormatTools.ReleaseComObject(pRsB)
                             End Try
                         End If
                     End If

@@ -1,4 +1,4 @@
-Imports MG2S_ClassLib
+Imports IXVINOR_ClassLib
 Partial Public Class clsDocBaseEDI_Carton
     ''' <summary>
     ''' Returns the collection itself, so callers can add to or remove from it.
@@ -206,8 +206,8 @@ Partial Public Class clsDocBaseEDI_Carton
         '------------------------------------------------------------------------------------------------
         Public Shared Function Load(ByVal pCompany As SAPbobsCOM.Company, ByVal EntryB1EDI As Integer, ByVal pLineNum As Integer) As clsDocBaseEDI_Lines_Carton
             ' vchrono gives the total time and vchrono1 the stage marks.
-            Dim vchrono As MG2S_ClassLib.clsChrono = New MG2S_ClassLib.clsChrono(True, False)
-            Dim vchrono1 As MG2S_ClassLib.clsChrono = New MG2S_ClassLib.clsChrono(True, True)
+            Dim vchrono As IXVINOR_ClassLib.clsChrono = New IXVINOR_ClassLib.clsChrono(True, False)
+            Dim vchrono1 As IXVINOR_ClassLib.clsChrono = New IXVINOR_ClassLib.clsChrono(True, True)
 
             AddLog("clsDocBaseEDI_Lines_Carton.Load : start", 6)
             Dim aRet As New clsDocBaseEDI_Lines_Carton

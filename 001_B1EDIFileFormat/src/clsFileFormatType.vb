@@ -292,7 +292,7 @@ Public MustInherit Class clsFileFormatType
             oUdt.TableDescription = "B1-EDI : Paramétres"
             oUdt.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUdt.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUdt)
+            modFileFormatTools.ReleaseComObject(oUdt)
         End If
 
         Dim oFld As SAPbobsCOM.UserFieldsMD
@@ -304,7 +304,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oFld.Size = 100
             If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+            modFileFormatTools.ReleaseComObject(oFld)
         End If
 
         If Not UDFExists("IXVINOR_EDI_PARAMS", "Type") Then
@@ -322,7 +322,7 @@ Public MustInherit Class clsFileFormatType
             oFld.ValidValues.Value = "I"
             oFld.ValidValues.Description = "Import"
             If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+            modFileFormatTools.ReleaseComObject(oFld)
         End If
 
         If Not UDFExists("IXVINOR_EDI_PARAMS", "ObjType") Then
@@ -333,7 +333,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oFld.Size = 3
             If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+            modFileFormatTools.ReleaseComObject(oFld)
         End If
 
         If Not UDFExists("IXVINOR_EDI_PARAMS", "FileType") Then
@@ -344,7 +344,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oFld.Size = 20
             If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+            modFileFormatTools.ReleaseComObject(oFld)
         End If
 
         If Not UDFExists("IXVINOR_EDI_PARAMS", "SQLComp") Then
@@ -354,7 +354,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Description = "Complément de sélection"
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+            modFileFormatTools.ReleaseComObject(oFld)
         End If
 
         If Not UDFExists("IXVINOR_EDI_PARAMS", "ErrDir") Then
@@ -364,7 +364,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Description = "Répertoire des erreurs"
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+            modFileFormatTools.ReleaseComObject(oFld)
         End If
 
         ' Fields are added to ORDR only. The check procedure also updates OINV and ORIN with the
@@ -378,7 +378,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oFld.Size = 20
             If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+            modFileFormatTools.ReleaseComObject(oFld)
         End If
         If Not UDFExists("ORDR", LA_ZU_SYSTEM_ENTRY) Then
             oFld = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
@@ -388,7 +388,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oFld.Size = 20
             If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+            modFileFormatTools.ReleaseComObject(oFld)
         End If
 
 
@@ -409,7 +409,7 @@ Public MustInherit Class clsFileFormatType
             oFld.ValidValues.Value = "Y"
             oFld.ValidValues.Description = "Oui"
             If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+            modFileFormatTools.ReleaseComObject(oFld)
 
         End If
         ' The index is created after its field, which it needs to exist.
@@ -439,7 +439,7 @@ Public MustInherit Class clsFileFormatType
             oFld.ValidValues.Value = "O"
             oFld.ValidValues.Description = "Succès"
             If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+            modFileFormatTools.ReleaseComObject(oFld)
         End If
 
         If Not IndexExists("ORDR", "IB1E_ISE") Then
@@ -456,7 +456,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oFld.EditSize = 10
             If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+            modFileFormatTools.ReleaseComObject(oFld)
         End If
 
         If Not UDFExists("ORDR", LA_ZU_DATEEXPORT) Then
@@ -466,7 +466,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Description = "B1-EDI " & IIf(PrefixExport <> "", PrefixExport & " ", "") & ": Date Export"
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Date
             If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+            modFileFormatTools.ReleaseComObject(oFld)
         End If
 
         If Not UDFExists("ORDR", LA_ZU_ETATEXPORT) Then
@@ -477,7 +477,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oFld.Size = 250
             If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+            modFileFormatTools.ReleaseComObject(oFld)
         End If
 
         If Not UDFExists("ORDR", LA_ZU_STATUSIMPRESSION) Then
@@ -498,7 +498,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oFld.DefaultValue = "Z"
             If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+            modFileFormatTools.ReleaseComObject(oFld)
         End If
 
         If Not UDFExists("ORDR", LA_ZU_STATUSIMPRESSION) Then
@@ -519,7 +519,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oFld.DefaultValue = "Z"
             If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+            modFileFormatTools.ReleaseComObject(oFld)
         End If
 
         ' The source-file field exists only when the CheckImport setting is on.
@@ -533,7 +533,7 @@ Public MustInherit Class clsFileFormatType
                 oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
                 oFld.Size = 254
                 If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oFld)
+                modFileFormatTools.ReleaseComObject(oFld)
             End If
         End If
 

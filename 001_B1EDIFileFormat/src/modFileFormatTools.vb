@@ -1,7 +1,7 @@
 Imports System.IO
-Imports MG2S_SBOClass
-Imports MG2S_SBOClass.SBOTools
-Imports MG2S_ClassLib
+Imports IXVINOR_SBOClass
+Imports IXVINOR_SBOClass.SBOTools
+Imports IXVINOR_ClassLib
 
 
 Public Module modFileFormatTools
@@ -52,7 +52,7 @@ Public Module modFileFormatTools
             End If
 
             'Defining text file is name is not set
-            tmpFichier = Format(Now(), "yyyyMMdd-HHmmss") & "_" & MG2S_ClassLib.Objets.CleanNomChamp(My.Application.Info.ProductName) & "_" & Process.GetCurrentProcess.Id.ToString & ".log"
+            tmpFichier = Format(Now(), "yyyyMMdd-HHmmss") & "_" & IXVINOR_ClassLib.Objets.CleanNomChamp(My.Application.Info.ProductName) & "_" & Process.GetCurrentProcess.Id.ToString & ".log"
 
 
             'Suppression fichier logs qui ont plus de 15 jours (sur la base du nom du répertoire)
@@ -106,6 +106,12 @@ Public Module modFileFormatTools
             AddLog("Impossible de logger le message suivant : " & pStr, EventLogEntryType.Warning)
         End If
     End Sub
+
+    'Libère un objet COM ; les objets qui ne sont pas COM (hors DI API réelle) sont laissés au ramasse-miettes
+    Public Function ReleaseComObject(ByVal o As Object) As Integer
+        If o IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(o) Then Return System.Runtime.InteropServices.Marshal.ReleaseComObject(o)
+        Return 0
+    End Function
 
     Public Function GetPasswordSQL() As String
         ' Reads SQLPassword from the stored ConfigCon settings, with an empty default, and

@@ -524,9 +524,9 @@ Partial Public Class ExportDefinition
             Try
 
                 OR1.DoQuery("Delete from ""@IXVINOR_EDI_PARAMS"" where ""U_Name""='" & StrClean(Export_Name, False) & "'")
-                Runtime.InteropServices.Marshal.ReleaseComObject(OR1)
+                modFileFormatTools.ReleaseComObject(OR1)
             Catch ex As Exception
-                Runtime.InteropServices.Marshal.ReleaseComObject(OR1)
+                modFileFormatTools.ReleaseComObject(OR1)
                 Throw ex
             End Try
 
@@ -619,13 +619,13 @@ Partial Public Class ExportDefinition
                     End If
                 End If
                 i = OR1.Fields.Item(0).Value
-                Runtime.InteropServices.Marshal.ReleaseComObject(OR1)
-                Runtime.InteropServices.Marshal.ReleaseComObject(OR2)
+                modFileFormatTools.ReleaseComObject(OR1)
+                modFileFormatTools.ReleaseComObject(OR2)
                 Return i
 
             Catch ex As Exception
-                Runtime.InteropServices.Marshal.ReleaseComObject(OR1)
-                Runtime.InteropServices.Marshal.ReleaseComObject(OR2)
+                modFileFormatTools.ReleaseComObject(OR1)
+                modFileFormatTools.ReleaseComObject(OR2)
                 Throw ex
             End Try
 
@@ -702,13 +702,13 @@ Partial Public Class ExportDefinition
                     End If
                 End If
                 i = OR1.Fields.Item(0).Value
-                Runtime.InteropServices.Marshal.ReleaseComObject(OR1)
-                Runtime.InteropServices.Marshal.ReleaseComObject(OR2)
+                modFileFormatTools.ReleaseComObject(OR1)
+                modFileFormatTools.ReleaseComObject(OR2)
                 Return i
 
             Catch ex As Exception
-                Runtime.InteropServices.Marshal.ReleaseComObject(OR1)
-                Runtime.InteropServices.Marshal.ReleaseComObject(OR2)
+                modFileFormatTools.ReleaseComObject(OR1)
+                modFileFormatTools.ReleaseComObject(OR2)
                 Throw ex
             End Try
 

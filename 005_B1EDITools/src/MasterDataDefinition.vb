@@ -55,10 +55,10 @@ Partial Public Class MasterDataDefinition
     End Property
     Public Property Sap_Pass() As String
         Get
-            Return MG2S_ClassLib.Objets.StrDecrypt(DB_PASS, "", False)
+            Return IXVINOR_ClassLib.Objets.StrDecrypt(DB_PASS, "", False)
         End Get
         Set(ByVal value As String)
-            DB_PASS = MG2S_ClassLib.Objets.StrCrypt(value, "YOUR_ENCRYPTION_KEY")
+            DB_PASS = IXVINOR_ClassLib.Objets.StrCrypt(value, "YOUR_ENCRYPTION_KEY")
         End Set
     End Property
     Public Property MasterData_ImportActif() As Boolean
@@ -174,10 +174,10 @@ Partial Public Class MasterDataDefinition
     End Property
     Public Property Ftp_Server_Pass() As String
         Get
-            Return MG2S_ClassLib.Objets.StrDecrypt(FTPPASS, "", False)
+            Return IXVINOR_ClassLib.Objets.StrDecrypt(FTPPASS, "", False)
         End Get
         Set(ByVal value As String)
-            FTPPASS = MG2S_ClassLib.Objets.StrCrypt(value, "YOUR_ENCRYPTION_KEY")
+            FTPPASS = IXVINOR_ClassLib.Objets.StrCrypt(value, "YOUR_ENCRYPTION_KEY")
         End Set
     End Property
     Public Property Ftp_Server_SSL() As Boolean

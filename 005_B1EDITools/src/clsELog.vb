@@ -1,4 +1,4 @@
-Imports MG2S_ClassLib.Objets
+Imports IXVINOR_ClassLib.Objets
 
 Public Class clsELog
     Public Shared ELog As New System.Diagnostics.EventLog

@@ -1,9 +1,9 @@
 Imports System.Data.OleDb
 Imports System.IO
 Imports System.Windows.Forms
-Imports MG2S_ClassLib.ADOTools
-Imports MG2S_ClassLib.Objets
-Imports MG2S_ZIP.MG2S_ZIP
+Imports IXVINOR_ClassLib.ADOTools
+Imports IXVINOR_ClassLib.Objets
+Imports IXVINOR_ZIP.IXVINOR_ZIP
 Imports System.Text
 Imports System.Runtime.Serialization.Formatters.Soap
 Imports System.Runtime.Serialization
@@ -17,10 +17,10 @@ Imports System.Runtime.Serialization
     Private _FTPPassword As String
     Public Property FTPPassword() As String
         Get
-            Return MG2S_ClassLib.Objets.StrDecrypt(_FTPPassword, "", False)
+            Return IXVINOR_ClassLib.Objets.StrDecrypt(_FTPPassword, "", False)
         End Get
         Set(ByVal Value As String)
-            _FTPPassword = MG2S_ClassLib.Objets.StrCrypt(Value, "ENCRYPTION_KEY_PLACEHOLDER")
+            _FTPPassword = IXVINOR_ClassLib.Objets.StrCrypt(Value, "ENCRYPTION_KEY_PLACEHOLDER")
         End Set
     End Property
     Public FTPSSL As Boolean = False
@@ -38,7 +38,7 @@ Imports System.Runtime.Serialization
     Public Plannifs As New Hashtable
 
     Public Shared Function isLicenced() As Boolean
-        Return MG2S_SBOClass.LicenseLib.Options.ToUpper.Contains("FILESTRANSFERTS")
+        Return IXVINOR_SBOClass.LicenseLib.Options.ToUpper.Contains("FILESTRANSFERTS")
     End Function
 
     Public LastErrorSource As String
@@ -58,7 +58,7 @@ Imports System.Runtime.Serialization
     End Sub
 
 
-    Public Function AddPlannif(ByVal ExecProp As MG2S_ClassLib.ExecutionProperties) As Integer
+    Public Function AddPlannif(ByVal ExecProp As IXVINOR_ClassLib.ExecutionProperties) As Integer
         Dim Max As Integer = 0
         For Each Key As Integer In Plannifs.Keys
             If Key > Max Then
@@ -164,7 +164,7 @@ Imports System.Runtime.Serialization
 
             If Not Manuel Then
                 Dim Executed As Boolean = False
-                For Each o As MG2S_ClassLib.ExecutionProperties In Plannifs.Values
+                For Each o As IXVINOR_ClassLib.ExecutionProperties In Plannifs.Values
                     If o.isExecutable Then
                         o.LastExecution = Now
                         GlobalSaveSetting("B1-EDI", "FilesTransferts", Name, Me.ToXML, Nothing)
@@ -254,7 +254,7 @@ Imports System.Runtime.Serialization
                             FullFileName = GetAFileFromFtp(FTPServer, FTPLogin, FTPPassword, FTPSSL, Dir.Replace(FileName, ""), WorkDirectory, FileName)
                         Case modB1EDI.enSrcType.HTTP
                             If CheckColumns Then
-                                FullFileName = modB1EDI.GetAFileFromHttp(Row(0), WorkDirectory, MG2S_ClassLib.Objets.GetStr(Row(1), False), FrmProgressBar)
+                                FullFileName = modB1EDI.GetAFileFromHttp(Row(0), WorkDirectory, IXVINOR_ClassLib.Objets.GetStr(Row(1), False), FrmProgressBar)
                             Else
                                 FullFileName = modB1EDI.GetAFileFromHttp(Row(0), WorkDirectory, "", FrmProgressBar)
                             End If
@@ -344,9 +344,9 @@ Imports System.Runtime.Serialization
     End Sub
 
     Public Shared Sub AddLog(ByVal pMessage As String, ByVal pIsError As Boolean)
-        Dim myGeneralSetting As MG2S_GeneralServiceSettings.clsGeneralSetting = MG2S_GeneralServiceSettings.clsGeneralSetting.FromXML(GlobalGetSetting("B1-EDI", "Cnx", "XML", "", Nothing))
-        Dim myLogger As MG2S_GeneralServiceSettings.clsGeneralSetting.Logger = myGeneralSetting.getLogger("B1-EDI_FilesTransferts.log", Nothing)
-        myLogger.AddLog(pMessage, IIf(pIsError, MG2S_GeneralServiceSettings.clsGeneralSetting.Logger.En_LogDetail.Error, MG2S_GeneralServiceSettings.clsGeneralSetting.Logger.En_LogDetail.Info))
+        Dim myGeneralSetting As IXVINOR_GeneralServiceSettings.clsGeneralSetting = IXVINOR_GeneralServiceSettings.clsGeneralSetting.FromXML(GlobalGetSetting("B1-EDI", "Cnx", "XML", "", Nothing))
+        Dim myLogger As IXVINOR_GeneralServiceSettings.clsGeneralSetting.Logger = myGeneralSetting.getLogger("B1-EDI_FilesTransferts.log", Nothing)
+        myLogger.AddLog(pMessage, IIf(pIsError, IXVINOR_GeneralServiceSettings.clsGeneralSetting.Logger.En_LogDetail.Error, IXVINOR_GeneralServiceSettings.clsGeneralSetting.Logger.En_LogDetail.Info))
 
     End Sub
 
