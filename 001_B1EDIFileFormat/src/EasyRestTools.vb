@@ -341,6 +341,15 @@ Public Class EasyRestTools
             initValues(prod_nom, prod_couleur, interne, ordre, code)
         End Sub
 
+        ' Names each field of the family record with its label in the file.
+        Private Sub init()
+            Me.fam_prod_nom = New Champ("prod_nom")
+            Me.fam_prod_couleur = New Champ("prod_couleur")
+            Me.fam_interne = New Champ("interne")
+            Me.fam_ordre = New Champ("ordre")
+            Me.fam_code = New Champ("code")
+        End Sub
+
         Private Sub initValues(ByVal prod_nom As String, ByVal prod_couleur As String, ByVal interne As String, _
                                ByVal ordre As String, ByVal code As String)
             Me.fam_prod_nom.Value = prod_nom
@@ -541,7 +550,7 @@ Public Class EasyRestTools
         strReq = "SELECT U_NumBoutiqueSAP, U_NumBoutiqueER, U_ClientComptoire, U_CompteCheque, " & _
                         "U_CompteTR, U_CompteCB, U_CompteEspece, U_ItemsTP, U_MagasinCedant " & _
             "FROM ""@IXVINOR_EDI_MAGFSF"" WHERE U_NumBoutiqueER = '" & Replace(boutique, "'", "''") & "' --"
-        AddLog("EasyRestTools.LoadDataBoutique(" & boutique & ").ReqSql=" & strReq, ClassLib.LogTraceType.DEBUG)
+        AddLog("EasyRestTools.LoadDataBoutique(" & boutique & ").ReqSql=" & strReq, IXVINOR_ClassLib.LogTraceType.DEBUG)
         rs.DoQuery(strReq)
         RetourBoutique = New Boutique
         If rs.EoF = False Then
@@ -555,7 +564,7 @@ Public Class EasyRestTools
             RetourBoutique.itemTP = rs.Fields.Item("U_ItemsTP").Value.ToString
             RetourBoutique.magasinCedant = rs.Fields.Item("U_MagasinCedant").Value.ToString
         Else
-            AddLog("EasyRestTools.LoadDataBoutique(" & boutique & ").ReqSql=>EOF", ClassLib.LogTraceType.ERR)
+            AddLog("EasyRestTools.LoadDataBoutique(" & boutique & ").ReqSql=>EOF", IXVINOR_ClassLib.LogTraceType.ERR)
             Throw (New Exception("Impossible de charger le paramétrage de la boutique EasyRest '" & boutique & "'"))
         End If
         Return RetourBoutique

@@ -231,7 +231,7 @@ Partial Public Class Format_BaseEDI
             If IsB1HVersion Then query += "("
             query += "1"
             If IsB1HVersion Then query += ")"
-            Dim dTable As DataTable = QueryToDataTable(cnADO, query, "")
+            Dim dTable As System.Data.DataTable = QueryToDataTable(cnADO, query, "")
             If Not dTable.Columns.Contains("LineNum") Then
                 If messageError = "" Then messageError = errorMessageUpdate
                 messageError += vbTab + "- Ajouter la colonne ""LineNum"" dans le retour de la procédure"

@@ -1,7 +1,6 @@
 #Region "Imports"
 Imports System.Runtime.InteropServices
 Imports sapbobsco = SAPbobsCOM
-Imports sapbouiCOM = sapbouiCOM
 Imports IXVINOR_ClassLib
 Imports IXVINOR_SBOClass
 Imports System

@@ -74,7 +74,7 @@ Partial Public Class Format_BaseEDI_Carton
     ''' Reads only the first row of the parameter table. Returns an empty string when there is no
     ''' row or the query fails.
     ''' </summary>
-    Public Shared Function getRFPrix(ByRef sboApp As SAPbouiCOM.Application, ByRef sbocomp As SAPbobsCOM.Company) As String
+    Public Shared Function getRFPrix(Optional ByRef sboApp As SAPbouiCOM.Application = Nothing, Optional ByRef sbocomp As SAPbobsCOM.Company = Nothing) As String
         Dim oRs As SAPbobsCOM.Recordset = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         Try
             Dim sSql As String = "SELECT ""U_ReqPrix"" FROM ""@IXVINOR_EDI_PARAMBASE"""

@@ -246,7 +246,7 @@ Public Class Format_CLIENTCALVAREX
                 AddLog(AppName + "->" + FormatName + " : GenereDoc n°" + DocEntry + " : Enregistrement du fichier " + DirectoryName + "\" + FileName, 5)
                 fs.Close()
                 AddLog(AppName + "->" + FormatName + " : GenereDoc n°" + DocEntry + " : Ajout du fichier dans la liste EDI à traiter pour les envois", 5)
-                File.Add(FileName)
+                File.Add(File.Count, FileName)
             Else
                 AddLog(AppName + "->" + FormatName + " : GenereDoc n°" + DocEntry + " : Il n'y a pas d'enregistrement pour la requête : " + SQLstr, 4)
                 Select Case DocType.ObjType
@@ -345,7 +345,7 @@ Public Class Format_CLIENTCALVAREX
             End If
         Next
         fich.Close()
-        File.Add(NomFichier)
+        File.Add(File.Count, NomFichier)
     End Sub
 
     Public Overrides Sub RollbackExport(ByRef oComp As SAPbobsCOM.Company, ByVal DocType As clsDocTypeDefinition, ByVal DocEntry As String, Optional ByVal errorString As String = "")

@@ -37,12 +37,12 @@ Public Class Format_CommandeCALLEVEL
     Dim DocDetail As FileDetail
     Dim FileContent As New Dictionary(Of String, Object)
 
-    Default Public Overrides Property FileName(ByVal i As Integer) As String
+    Default Public Overrides Property Item(ByVal i As Integer) As String
         Get
-            Return MyBase.FileName(i)
+            Return MyBase.Item(i)
         End Get
         Set(ByVal value As String)
-            MyBase.FileName(i) = value
+            MyBase.Item(i) = value
             DocDetail = Nothing
         End Set
     End Property

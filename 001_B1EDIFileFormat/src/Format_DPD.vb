@@ -344,7 +344,7 @@ WHERE @ObjType='15' and T0.DocEntry =  @DocEntry ")
             [oR].MoveNext()
         End While
         ' The name is the DocEntry plus a timestamp to the second.
-        Me.Item(0) = DocEntry & "-" & Format$(Now(), "yyyyMMddHHmmss") & ".txt"
+        Me.Item(0) = DocEntry & "-" & Strings.Format$(Now(), "yyyyMMddHHmmss") & ".txt"
         ' ISO-8859-1 uses one byte per character, so byte offsets match the character positions
         ' built in Enr_V100.ToString. Characters outside Latin-1 are written as "?".
         FileWrite(Dir & "\" & Me.Item(0), file, pEncoding:=System.Text.Encoding.GetEncoding("iso-8859-1"))
@@ -672,7 +672,7 @@ WHERE @ObjType='15' and T0.DocEntry =  @DocEntry ")
             If ExpDate <> Nothing Then
                 ' ExpDate is compared with DateTime.MinValue, its value when the query supplies
                 ' none. The "/" in the pattern is the current culture's date separator.
-                r.Append(Format$(ExpDate, "dd/MM/yyyy"))
+                r.Append(Strings.Format$(ExpDate, "dd/MM/yyyy"))
             Else
                 r.Append(" ".PadLeft(10, " "c))
             End If
@@ -696,7 +696,7 @@ WHERE @ObjType='15' and T0.DocEntry =  @DocEntry ")
                 ' Format$ uses the culture's decimal separator, hence the comma swap. 12.5 gives
                 ' 00012.50, and 0.5 gives 000000.50 because "#" drops the leading zero. Values of
                 ' 1,000,000 or more exceed 9 characters.
-                r.Append(Format$(Valeur, "#.00").Replace(",", ".").PadLeft(9, "0"c))
+                r.Append(Strings.Format$(Valeur, "#.00").Replace(",", ".").PadLeft(9, "0"c))
             Else
                 r.Append(" ".PadLeft(9, " "c))
             End If

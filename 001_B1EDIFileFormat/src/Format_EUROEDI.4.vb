@@ -627,11 +627,11 @@ Partial Public Class Format_EUROEDI
         ' separator. A name without a dot makes Substring throw.
         Dim sDestFile As String = DirDest & Me(0).Substring(0, Me(0).LastIndexOf(".")) & "-SAV.rcv"
         ' File.Copy does not overwrite, so an earlier output is deleted first.
-        If File.Exists(sDestFile) Then File.Delete(sDestFile)
+        If IO.File.Exists(sDestFile) Then IO.File.Delete(sDestFile)
         ' Without an encoding the file is copied byte for byte. With one, it is read in that
         ' encoding and rewritten as UTF-16 (Encoding.Unicode).
         If pEncoding Is Nothing Then
-            File.Copy(DirDest & Me(0), sDestFile)
+            IO.File.Copy(DirDest & Me(0), sDestFile)
             Exit Sub
         End If
         IXVINOR_ClassLib.Objets.FileWrite(sDestFile, IXVINOR_ClassLib.Objets.FileRead(DirDest & Me(0), False, True, pEncoding, False), False, False, System.Text.Encoding.Unicode)

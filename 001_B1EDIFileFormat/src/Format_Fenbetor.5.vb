@@ -307,18 +307,18 @@ Partial Public Class Format_Fenbetor
 
 
     Public Overrides Function GetBaseNum(ByRef ocomp As SAPbobsCom.Company) As String
-        ' The file must be open before get_NoOrdre is read.
+        ' The file must be open before NoOrdre is read.
         OpenFile()
         Dim Result As String
         Dim oRec As SAPbobsCom.Recordset
         oRec = ocomp.GetBusinessObject(SAPbobsCom.BoObjectTypes.BoRecordset)
         ' Orders are searched first, then invoices with IsIns = 'Y'. Nothing found returns
         ' Nothing.
-        oRec.DoQuery("Select DocNum from ORDR where U_IXVINOR_NoOrdre='" & StrClean(get_NoOrdre(0), False) & "'")
+        oRec.DoQuery("Select DocNum from ORDR where U_IXVINOR_NoOrdre='" & StrClean(NoOrdre(0), False) & "'")
         If Not oRec.EoF Then
             Result = oRec.Fields.Item(0).Value.ToString
         Else
-            oRec.DoQuery("Select DocNum from OINV where IsIns='Y' and U_IXVINOR_NoOrdre='" & StrClean(get_NoOrdre(0), False) & "'")
+            oRec.DoQuery("Select DocNum from OINV where IsIns='Y' and U_IXVINOR_NoOrdre='" & StrClean(NoOrdre(0), False) & "'")
             If Not oRec.EoF Then
                 Result = oRec.Fields.Item(0).Value.ToString
             Else
@@ -337,11 +337,11 @@ Partial Public Class Format_Fenbetor
         oRec = ocomp.GetBusinessObject(SAPbobsCom.BoObjectTypes.BoRecordset)
         ' Same lookup order as GetBaseNum, so the type ('CC' or 'FAP') matches the number it
         ' returns.
-        oRec.DoQuery("Select 'CC' from ORDR where U_IXVINOR_NoOrdre='" & StrClean(get_NoOrdre(0), False) & "'")
+        oRec.DoQuery("Select 'CC' from ORDR where U_IXVINOR_NoOrdre='" & StrClean(NoOrdre(0), False) & "'")
         If Not oRec.EoF Then
             Result = oRec.Fields.Item(0).Value.ToString
         Else
-            oRec.DoQuery("Select 'FAP' from OINV where IsIns='Y' and U_IXVINOR_NoOrdre='" & StrClean(get_NoOrdre(0), False) & "'")
+            oRec.DoQuery("Select 'FAP' from OINV where IsIns='Y' and U_IXVINOR_NoOrdre='" & StrClean(NoOrdre(0), False) & "'")
             If Not oRec.EoF Then
                 Result = oRec.Fields.Item(0).Value.ToString
             Else

@@ -1,4 +1,3 @@
-Imports B1_EDI_FileFormat.clsMappingSet
 Imports ADODB.CursorLocationEnum
 Imports B1_EDI_FileFormat.clsFileFormatType
 Imports B1_EDI_FileFormat.clsFileFormatType.en_ResultType
@@ -37,7 +36,7 @@ Partial Public Class Format_Fenbetor
 
                     ' Only the first line's status decides success or error for the whole order.
                     If KSOStatus(0) = True Then
-                        oDocSource.UserFields.Fields.Item("U_MG2S_Dte_Recu").Value = Format(Now, "Le dd/MM/yyyy à HH:mm")
+                        oDocSource.UserFields.Fields.Item("U_MG2S_Dte_Recu").Value = Strings.Format(Now, "Le dd/MM/yyyy à HH:mm")
                         oDocSource.UserFields.Fields.Item("U_MG2S_Info").Value = ""
                     Else
                         Anomalies = New Hashtable
@@ -103,7 +102,7 @@ Partial Public Class Format_Fenbetor
 
                             ' Each lot keeps its own quantity, e.g. "L1 (Qte:12.5)". An empty lot
                             ' adds to the total only.
-                            If Lot(LineNum) <> "" Then Lots.Add(Lot(LineNum) & " (Qte:" & Format(QTE(LineNum), "####.##") & ")")
+                            If Lot(LineNum) <> "" Then Lots.Add(Lot(LineNum) & " (Qte:" & Strings.Format(QTE(LineNum), "####.##") & ")")
 
                             SAPInvLots.Add(SAPInvNum, Lots)
                             SAPInvQtes.Add(SAPInvNum, QteTotal)
@@ -113,7 +112,7 @@ Partial Public Class Format_Fenbetor
                     ' The preparation date is written only when at least one line had a positive
                     ' quantity.
                     If SAPInvQtes.Count <> 0 Then
-                        oDocSource.UserFields.Fields.Item("U_MG2S_Dte_Prepare").Value = Format(DateLiv(0), "Le dd/MM/yyyy")
+                        oDocSource.UserFields.Fields.Item("U_MG2S_Dte_Prepare").Value = Strings.Format(DateLiv(0), "Le dd/MM/yyyy")
                         If oDocSource.Update <> 0 Then Throw New ExceptionSysteme("Erreur lors de la mise à jour du documents de base : " & ocomp.GetLastErrorDescription())
                     End If
 

@@ -280,7 +280,7 @@ Public Class Format_OpenTrans
         oDocB1EDI.DocTotalHT = 0
         ' File values are strings or Nothing. xVal converts the numeric ones.
         Dim tmp As Hashtable = Me.FileContent("Lines")
-        For Each key In tmp.Keys
+        For Each key As Object In tmp.Keys
             Dim xx As Hashtable = tmp.Item(key)
             Dim Ligne As clsDocBaseEDI.clsDocBaseEDI_Lines = oDocB1EDI.AddLine
             Ligne.ItemClientCode = xx("SuppCatNum")

@@ -1,6 +1,5 @@
 Imports IXVINOR_SBOClass.SBOTools
 Imports SAPbobsCOM
-Imports B1_EDI_FileFormat.B1_EDI_FileFormat
 Imports IXVINOR_Waiter
 
 

@@ -345,11 +345,11 @@ Partial Public Class Format_Pelvalia
         ' For FC, a delivery is searched. The first matching DocNum is returned, or Nothing when
         ' none matches.
         If GetDocType(0, ocomp) <> "FC" Then
-            rs.DoQuery("Select DocNum from ORDR where U_IXVINOR_NoOrdre='" & StrClean(get_NoOrdre(0), False) & "'")
+            rs.DoQuery("Select DocNum from ORDR where U_IXVINOR_NoOrdre='" & StrClean(NoOrdre(0), False) & "'")
             If rs.EoF = False Then
                 result = rs.Fields.Item(0).Value.ToString
             Else
-                rs.DoQuery("Select DocNum from OINV where IsIns='Y' and U_IXVINOR_NoOrdre='" & StrClean(get_NoOrdre(0), False) & "'")
+                rs.DoQuery("Select DocNum from OINV where IsIns='Y' and U_IXVINOR_NoOrdre='" & StrClean(NoOrdre(0), False) & "'")
                 If rs.EoF = False Then
                     result = rs.Fields.Item(0).Value.ToString
                 Else
@@ -357,7 +357,7 @@ Partial Public Class Format_Pelvalia
                 End If
             End If
         Else
-            rs.DoQuery("Select DocNum from ODLN where U_IXVINOR_NoOrdre='" & StrClean(get_NoOrdre(0), False) & "'")
+            rs.DoQuery("Select DocNum from ODLN where U_IXVINOR_NoOrdre='" & StrClean(NoOrdre(0), False) & "'")
             If rs.EoF = False Then
                 result = rs.Fields.Item(0).Value.ToString
             Else
@@ -375,11 +375,11 @@ Partial Public Class Format_Pelvalia
         ' Uses the same lookup order as GetBaseNum, so the type returned here describes the
         ' document whose number GetBaseNum returns.
         If GetDocType(0, ocomp) <> "FC" Then
-            rs.DoQuery("Select 'CC' from ORDR where U_IXVINOR_NoOrdre='" & StrClean(get_NoOrdre(0), False) & "'")
+            rs.DoQuery("Select 'CC' from ORDR where U_IXVINOR_NoOrdre='" & StrClean(NoOrdre(0), False) & "'")
             If rs.EoF = False Then
                 result = rs.Fields.Item(0).Value.ToString
             Else
-                rs.DoQuery("Select 'FAP' from OINV where IsIns='Y' and U_IXVINOR_NoOrdre='" & StrClean(get_NoOrdre(0), False) & "'")
+                rs.DoQuery("Select 'FAP' from OINV where IsIns='Y' and U_IXVINOR_NoOrdre='" & StrClean(NoOrdre(0), False) & "'")
                 If rs.EoF = False Then
                     result = rs.Fields.Item(0).Value.ToString
                 Else
@@ -387,7 +387,7 @@ Partial Public Class Format_Pelvalia
                 End If
             End If
         Else
-            rs.DoQuery("Select 'LC' from ODLN where U_IXVINOR_NoOrdre='" & StrClean(get_NoOrdre(0), False) & "'")
+            rs.DoQuery("Select 'LC' from ODLN where U_IXVINOR_NoOrdre='" & StrClean(NoOrdre(0), False) & "'")
             If rs.EoF = False Then
                 result = rs.Fields.Item(0).Value.ToString
             Else

@@ -355,18 +355,6 @@ Partial Public Class Format_Pelvalia
         End Set
     End Property
 
-    ''' <summary>
-    ''' This is the last field: it ends at offset 572, so a type-1 ASO line shorter than 572
-    ''' characters makes this getter throw. It has no setter.
-    ''' </summary>
-    Private ReadOnly Property AdresseFactVille(i As Integer) As String
-        Get
-            If Me(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
-                Return ColLines(i).Substring(532, 40).Trim
-            End If
-            Return ""
-        End Get
-    End Property
 #End Region
 
 End Class

@@ -26,7 +26,12 @@ Partial Public Class Format_Pelvalia
             End If
         End Set
         Get
-
+            ' The field ends at offset 572, so a type-1 ASO line shorter than 572 characters makes
+            ' this getter throw.
+            If Me(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
+                Return ColLines(i).Substring(532, 40).Trim
+            End If
+            Return ""
         End Get
     End Property
     Private Property AdresseFactCP(ByVal i As Integer) As String
@@ -355,7 +360,16 @@ Partial Public Class Format_Pelvalia
             Return ""
         End Get
         Set(ByVal value As String)
-
+            ' Only type 2 lines of an ASO document are changed. The value must be at most 10
+            ' characters: PadRight does not truncate, so a longer value would push every later
+            ' field to the right.
+            If Me.Item(0).Substring(0, 3) = "ASO" And LineType(i) = "2" Then
+                'pour le moment la longeur
+                Dim tmp As String = Me.ColLines(i)
+                tmp = tmp.Remove(36, 10)
+                tmp = tmp.Insert(36, value.PadRight(10))
+                Me.ColLines(i) = tmp
+            End If
         End Set
     End Property
 End Class

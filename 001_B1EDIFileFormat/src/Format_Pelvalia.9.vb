@@ -8,20 +8,6 @@ Partial Public Class Format_Pelvalia : Inherits clsFileFormatType
 
 #Region "ASO - Ordres"
 #Region "ASO3 - Lignes"
-    Private WriteOnly Property Lot(ByVal i As Integer) As String
-        Set(ByVal value As String)
-            ' Only type 2 lines of an ASO document are changed. The value must be at most 10
-            ' characters: PadRight does not truncate, so a longer value would push every later
-            ' field to the right.
-            If Me.Item(0).Substring(0, 3) = "ASO" And LineType(i) = "2" Then
-                'pour le moment la longeur
-                Dim tmp As String = Me.ColLines(i)
-                tmp = tmp.Remove(36, 10)
-                tmp = tmp.Insert(36, value.PadRight(10))
-                Me.ColLines(i) = tmp
-            End If
-        End Set
-    End Property
 #End Region
 #End Region
 

@@ -46,7 +46,7 @@ Public Class Format_TELLEFEN_Commandes
                             If ligneLue.Contains(";") Then
                                 Dim curDoc As New clsDocBaseEDI(ocomp)
 
-                                curDoc.StatusB1EDI = clsDocBaseEDI.en_StatusB1EDI.[New]
+                                curDoc.StatusB1EDI = clsDocBaseEDI.en_StatusB1EDI.Waiting
                                 curDoc.AccuseB1EDI = False
                                 curDoc.DocTypeB1EDI = "CF"
 

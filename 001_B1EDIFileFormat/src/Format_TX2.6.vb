@@ -46,7 +46,7 @@ Partial Public Class Format_TX2
                     Case "CC"
                         AddLog(AppName & "->" & FormatName & " : CreateDocument : Fichier = Commande", en_MsgType.Debug)
 
-                        objDoc.StatusB1EDI = clsDocBaseEDI.en_StatusB1EDI.Creation
+                        objDoc.StatusB1EDI = clsDocBaseEDI.en_StatusB1EDI.Waiting
                         objDoc.AccuseB1EDI = False
                         objDoc.DocTypeB1EDI = "CC"
                         ' SubtractTaxes is 1 only when the format imports taxes and the caller

@@ -15,12 +15,12 @@ Public Class Format_VALVOBEX_OO
     ''' <summary>
     ''' Setting a file name discards the cached document, so OpenFile reads the new file.
     ''' </summary>
-    Default Public Overrides Property FileName(i As Integer) As String
+    Default Public Overrides Property Item(i As Integer) As String
         Get
-            Return MyBase.FileName(i)
+            Return MyBase.Item(i)
         End Get
         Set(value As String)
-            MyBase.FileName(i) = value
+            MyBase.Item(i) = value
             XmlDoc = Nothing
         End Set
     End Property

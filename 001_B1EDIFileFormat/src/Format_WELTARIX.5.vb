@@ -151,7 +151,7 @@ Partial Public Class Format_WELTARIX
             IO.File.Copy(DirDest & Me(0), DestFile)
         Else
             ' pEncoding only governs reading. The copy is always written as UTF-16.
-            FileWrite(DestFile, FileRead(DirDest & Me(0), , , pEncoding), encoding:=System.Text.Encoding.Unicode)
+            FileWrite(DestFile, FileRead(DirDest & Me(0), , , pEncoding), pEncoding:=System.Text.Encoding.Unicode)
         End If
     End Sub
 

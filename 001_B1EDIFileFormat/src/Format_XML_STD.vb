@@ -16,12 +16,12 @@ Public Class Format_XML_STD
 
     Protected XmlDoc As XmlDocument
 
-    Default Public Overrides Property FileName(ByVal i As Integer) As String
+    Default Public Overrides Property Item(ByVal i As Integer) As String
         Get
-            Return MyBase.FileName(i)
+            Return MyBase.Item(i)
         End Get
         Set(ByVal value As String)
-            MyBase.FileName(i) = value
+            MyBase.Item(i) = value
             ' Dropping the parsed document keeps the readers from serving the previous file.
             XmlDoc = Nothing
         End Set

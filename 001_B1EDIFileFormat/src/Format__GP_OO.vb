@@ -139,9 +139,9 @@ Public Class Format__GP_OO
         ' The file name must contain a dot. For example, "order.txt" becomes "order-SAV.csv",
         ' and an existing backup is replaced.
         PATHFileSave = DirDest & Me(0).Substring(0, Me(0).LastIndexOf(".")) & "-SAV.csv"
-        If File.Exists(PATHFileSave) Then File.Delete(PATHFileSave)
+        If IO.File.Exists(PATHFileSave) Then IO.File.Delete(PATHFileSave)
         If pEncoding Is Nothing Then
-            File.Copy(DirDest & Me(0), PATHFileSave)
+            IO.File.Copy(DirDest & Me(0), PATHFileSave)
         Else
             ' When an encoding is given, the file is re-read and rewritten in that encoding
             ' instead of copied byte for byte.

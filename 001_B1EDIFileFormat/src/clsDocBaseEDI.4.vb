@@ -3,7 +3,6 @@ Imports IXVINOR_ClassLib
 Partial Public Class clsDocBaseEDI
 #Region "Properties"
 
-    Property UserFields As Dictionary(Of String, Object)
 
 #End Region
 

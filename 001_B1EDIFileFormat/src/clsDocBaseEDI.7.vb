@@ -772,7 +772,7 @@ Partial Public Class clsDocBaseEDI
                 ' keeps no state from this query.
                 Dim cnn As ADODB.Connection = SBOTools.GetADOcnx()
                 AddLog(AppName & "->" & sFcName & " : CreateDocument n°" & _EntryB1EDI.ToString & " - " & .ItemCode & " : Connexion ADODB créée", 5)
-                Dim dt As DataTable = ADOTools.QueryToDataTable(cnn, sSQL)
+                Dim dt As System.Data.DataTable = ADOTools.QueryToDataTable(cnn, sSQL)
 
                 If dt.Rows.Count > 0 Then
                     AddLog(AppName & "->" & sFcName & " : CreateDocument n°" & _EntryB1EDI.ToString & " - " & .ItemCode & " : Nomenclature " & dt.Rows.Count.ToString & " articles", 5)

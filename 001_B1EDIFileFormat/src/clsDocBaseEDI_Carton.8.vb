@@ -296,7 +296,7 @@ Partial Public Class clsDocBaseEDI_Carton
             oDocDI.Lines.SetProp("LineNum", Objets.GetStr(iLig), True, True)
 
             Dim oLig As clsDocBaseEDI_Lines_Carton
-            oLig = Me.Item(i)
+            oLig = Me.LinesByIndex(i)
 
             AddLog(AppName & "->" & sActualHead & " : CreateDocument n°" & _EntryB1EDI.ToString _
                                                & " : Récupération du LineNumEDI pour rappatrier le LineNumSAP dans la base EDI", 5)

@@ -47,6 +47,17 @@ Public MustInherit Class clsFileFormatType
         Ignore = 1
         Retry = 2
     End Enum
+
+    ''' <summary>
+    ''' Level of a message given to AddLog(String, Integer); same scale as the enums of LogLevels.vb.
+    ''' </summary>
+    Public Enum en_MessageType
+        msgError = 1
+        msgWarning = 2
+        msgInfo = 3
+        msgDetail = 5
+        msgDebug = 6
+    End Enum
 #End Region
 
 
@@ -276,6 +287,14 @@ Public MustInherit Class clsFileFormatType
                 End Select
 
         End Select
+    End Function
+
+    ''' <summary>
+    ''' The older form still called by some formats: runs the query on SBOTools' company and
+    ''' returns the first column of its first row.
+    ''' </summary>
+    Public Shared Function getselect(ByVal pSQL As String) As String
+        Return SBOTools.GetSelect(pSQL)
     End Function
 
     Public Overridable Sub CheckInstall(ByRef oCompany As SAPbobsCOM.Company)
@@ -834,7 +853,7 @@ Public MustInherit Class clsFileFormatType
     Protected FileString As String
 
     'Procedure permettant de changer ou de lire une ligne 
-    Default Public Overridable Property FileName(ByVal i As Integer) As String
+    Default Public Overridable Property Item(ByVal i As Integer) As String
         Get
             ' A Hashtable returns Nothing for a key it does not hold.
             Return File(i)

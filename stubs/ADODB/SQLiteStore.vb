@@ -23,6 +23,7 @@
 '   [db.]sys.objects/tables/views     -> rows of that database's sqlite_master (name, object_id, type U/V/TR)
 '   OBJECT_ID('[dbo].[x]'[, type])    -> rowid of x in sqlite_master
 '   "SYS"."TABLES" (HANA)             -> every attached table as SCHEMA_NAME, TABLE_NAME
+'   CREATE COLUMN|ROW TABLE (HANA)    -> CREATE TABLE
 '   CREATE DATABASE x                 -> kept: Execute creates <folder>/x.db and attaches it
 ' Execute runs statements split on ';' and GO lines; there the open database named by its own name is SQLite's main.
 ' A statement SQLite still cannot run (T-SQL/SQLScript procedures, functions, IF blocks...) fails with SQLite's
@@ -130,6 +131,7 @@ Public NotInheritable Class SQLiteStore
         Const NowSql As String = "(datetime('now','localtime'))"
         s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", O)
         s = Regex.Replace(s, "\bLEN\s*\(", "LENGTH(", O)
+        s = Regex.Replace(s, "\bCREATE\s+(COLUMN|ROW)\s+TABLE\b", "CREATE TABLE", O)
         s = Regex.Replace(s, "\b(GETDATE|NOW)\s*\(\s*\)|(?<![\w$""])CURRENT_TIMESTAMP(?![\w$""])", NowSql, O)
         s = Regex.Replace(s, "(?<![\w$""])CURRENT_DATE(?![\w$""])", "(date('now','localtime'))", O)
         s = Regex.Replace(s, "\bWITH\s*\(\s*NOLOCK\s*\)|\s(NON)?CLUSTERED\b|\s(TEXTIMAGE_)?ON\s+(""PRIMARY""|\[PRIMARY\])", "", O)

@@ -1,0 +1,71 @@
+Imports IXVINOR_SBOClass
+
+''' <summary>
+''' Start of the formats inside the SAP Business One client (UI API). Start hands the client's
+''' Application and company to SBOTools, lets each format of clsFormatTypeDefinition.FileTypes add
+''' its menus, then passes the client's events to the formats: a menu event to every format (until
+''' one has handled it), an item event to the formats owning the form's type (formType), and the
+''' save of a document (form data add / update) to ControlSaisies before it, DoAfterActions and
+''' Controls after it. A handler that sets BubbleEvent to False stops the event.
+''' </summary>
+Public Class clsAddOn
+
+    Private WithEvents SBOapp As SAPbouiCOM.Application
+    Private SBOcomp As SAPbobsCOM.Company
+
+    Public Sub Start(ByRef pSBOapp As SAPbouiCOM.Application, ByRef pSBOcomp As SAPbobsCOM.Company)
+        SBOapp = pSBOapp
+        SBOcomp = pSBOcomp
+        SBOTools.SBOapp = pSBOapp
+        SBOTools.SBOcomp = pSBOcomp
+        For Each xFormat As clsFileFormatType In clsFormatTypeDefinition.FileTypes
+            xFormat.InitMenus(SBOapp)
+        Next
+    End Sub
+
+    Private Sub SBOapp_MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean) Handles SBOapp.MenuEvent
+        Try
+            For Each xFormat As clsFileFormatType In clsFormatTypeDefinition.FileTypes
+                If xFormat.menuEvents(pVal, BubbleEvent, SBOapp, SBOcomp) OrElse Not BubbleEvent Then Exit For
+            Next
+        Catch ex As Exception
+            SBOapp.SetStatusBarMessage(AppName & " : Menu Events : " & ex.Message)
+        End Try
+    End Sub
+
+    Private Sub SBOapp_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean) Handles SBOapp.ItemEvent
+        Try
+            For Each xFormat As clsFileFormatType In clsFormatTypeDefinition.FileTypes
+                If xFormat.formType.Contains(pVal.FormTypeEx) Then xFormat.ItemEvents(pVal, BubbleEvent, SBOapp, SBOcomp)
+                If Not BubbleEvent Then Exit For
+            Next
+        Catch ex As Exception
+            SBOapp.SetStatusBarMessage(AppName & " : Item Events : " & ex.Message)
+        End Try
+    End Sub
+
+    Private Sub SBOapp_FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles SBOapp.FormDataEvent
+        If BusinessObjectInfo.EventType <> SAPbouiCOM.BoEventTypes.et_FORM_DATA_ADD AndAlso BusinessObjectInfo.EventType <> SAPbouiCOM.BoEventTypes.et_FORM_DATA_UPDATE Then Return
+        If Not BusinessObjectInfo.BeforeAction AndAlso Not BusinessObjectInfo.ActionSuccess Then Return
+        ' The key comes as XML, e.g. <DocumentParams><DocEntry>12</DocEntry></DocumentParams>.
+        Dim DocKey As String = ""
+        If Not BusinessObjectInfo.BeforeAction Then
+            Dim xmlKey As New Xml.XmlDocument
+            xmlKey.LoadXml(BusinessObjectInfo.ObjectKey)
+            DocKey = xmlKey.DocumentElement.FirstChild.InnerText
+        End If
+        For Each xFormat As clsFileFormatType In clsFormatTypeDefinition.FileTypes
+            Try
+                If BusinessObjectInfo.BeforeAction Then
+                    If Not xFormat.ControlSaisies(BusinessObjectInfo.FormUID, SBOapp, SBOcomp) Then BubbleEvent = False : Exit For
+                Else
+                    If xFormat.DoAfterActions(SBOcomp, BusinessObjectInfo, DocKey) <> 0 Then SBOapp.SetStatusBarMessage(AppName & " " & xFormat.FormatName & " : " & xFormat.LastErrorString, SAPbouiCOM.BoMessageTime.bmt_Medium, False)
+                    If Not xFormat.Controls(SBOcomp, BusinessObjectInfo.Type, DocKey) Then SBOapp.MessageBox("Ce document ne pourra pas être exporté : " & xFormat.LastErrorString)
+                End If
+            Catch ex As Exception
+                SBOapp.SetStatusBarMessage(AppName & " " & xFormat.FormatName & " : Form Data Events : " & ex.Message)
+            End Try
+        Next
+    End Sub
+
+End Class
