@@ -131,7 +131,7 @@ Partial Public Class Format_Pelvalia
             If pEvent.BeforeAction Then
 
                 Select Case pEvent.FormTypeEx
-                    Case "MG2S_Fenbetor_Params"
+                    Case "IXVINOR_Fenbetor_Params"
                         Select Case pEvent.ItemUID
                             Case "1"
 
@@ -169,7 +169,7 @@ Partial Public Class Format_Pelvalia
 
             Else
                 Select Case pEvent.FormTypeEx
-                    Case "MG2S_Fenbetor_Params"
+                    Case "IXVINOR_Fenbetor_Params"
                         Select Case pEvent.ItemUID
                             Case "1"
                                 ' The window closes after the action, once the save and check

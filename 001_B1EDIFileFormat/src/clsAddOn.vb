@@ -59,7 +59,9 @@ Public Class clsAddOn
                 If BusinessObjectInfo.BeforeAction Then
                     If Not xFormat.ControlSaisies(BusinessObjectInfo.FormUID, SBOapp, SBOcomp) Then BubbleEvent = False : Exit For
                 Else
-                    If xFormat.DoAfterActions(SBOcomp, BusinessObjectInfo, DocKey) <> 0 Then SBOapp.SetStatusBarMessage(AppName & " " & xFormat.FormatName & " : " & xFormat.LastErrorString, SAPbouiCOM.BoMessageTime.bmt_Medium, False)
+                    ' DoAfterActions gives 0 when it had nothing to do, 1 when done, -1 on failure.
+                    Dim iResult As Integer = xFormat.DoAfterActions(SBOcomp, BusinessObjectInfo, DocKey)
+                    If iResult <> 0 Then SBOapp.SetStatusBarMessage(AppName & " " & xFormat.FormatName & " : " & xFormat.LastErrorString, SAPbouiCOM.BoMessageTime.bmt_Medium, iResult < 0)
                     If Not xFormat.Controls(SBOcomp, BusinessObjectInfo.Type, DocKey) Then SBOapp.MessageBox("Ce document ne pourra pas être exporté : " & xFormat.LastErrorString)
                 End If
             Catch ex As Exception

@@ -765,7 +765,7 @@ Partial Public MustInherit Class clsObjectForBaseRef
     ''' The mapping definition is cached and rebuilt only when it is missing or the requested object
     ''' type differs from the last one.
     ''' </summary>
-    Public Overridable ReadOnly Property MappageDefinition(ByVal pTypeImportDefinition As enImportObjectType) As clsMapps
+    Public Overridable ReadOnly Property MappageDefinition(Optional ByVal pTypeImportDefinition As enImportObjectType = enImportObjectType.Articles) As clsMapps
         Get
             If _MappageDefinition Is Nothing OrElse pTypeImportDefinition <> _ImportObjectType Then
                 _ImportObjectType = pTypeImportDefinition

@@ -238,7 +238,7 @@ Public MustInherit Class DIObject
             End If
             Insert(Table, Row)
             WriteChildren()
-            Comp.SetNewObject(GetV(KeyColumn), ObjectType)
+            Comp.SetNewObject(NewObjectKey(), ObjectType)
             Return 0
         Catch ex As Exception
             Return Comp.SetError(-10, ex.Message)
@@ -282,6 +282,11 @@ Public MustInherit Class DIObject
         Catch ex As Exception
             Return Comp.SetError(-10, ex.Message)
         End Try
+    End Function
+
+    ''' <summary>The key GetNewObjectKey gives after Add.</summary>
+    Friend Overridable Function NewObjectKey() As String
+        Return CStr(GetV(KeyColumn))
     End Function
 
     ''' <summary>Fills what SAP fills on Add (defaults of the object type).</summary>

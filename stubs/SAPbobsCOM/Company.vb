@@ -158,6 +158,11 @@ Public Class Company
             Case BoObjectTypes.oStockTransfer : Return New StockTransfer(Me)
             Case BoObjectTypes.oPickLists : Return New PickLists(Me)
             Case BoObjectTypes.oIncomingPayments : Return New Payments(Me, CInt(objectType))
+            Case BoObjectTypes.oQueryCategories : Return New QueryCategories(Me)
+            Case BoObjectTypes.oUserQueries : Return New UserQueries(Me)
+            Case BoObjectTypes.oFormattedSearches : Return New FormattedSearches(Me)
+            Case BoObjectTypes.oSpecialPrices : Return New SpecialPrices(Me)
+            Case BoObjectTypes.oMultiLanguageTranslations : Return New MultiLanguageTranslations(Me)
         End Select
         If Documents.IsDocumentType(CInt(objectType)) Then Return New Documents(Me, CInt(objectType))
         Throw New Runtime.InteropServices.COMException("Object type " & CInt(objectType) & " is not supported", -5002)

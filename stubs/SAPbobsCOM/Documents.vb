@@ -104,11 +104,14 @@ Public Class Documents
         End Get
     End Property
 
-    ''' <summary>The object type as text (ObjType).</summary>
-    Public ReadOnly Property DocObjectCodeEx As String
+    ''' <summary>The object type as text (ObjType); on a draft, the type of the document it will become.</summary>
+    Public Property DocObjectCodeEx As String
         Get
             Return GetS("ObjType")
         End Get
+        Set(value As String)
+            SetV("ObjType", value)
+        End Set
     End Property
 
     Public ReadOnly Property DocEntry As Integer
@@ -401,7 +404,7 @@ Public Class Document_Lines
     ''' <summary>The lineExpenses of the current line (<xxx>2 rows of this document line).</summary>
     Public ReadOnly Property Expenses As DocumentsAdditionalExpenses
         Get
-            If Not lineExpenses.ContainsKey(Row) Then lineExpenses(Row) = New DocumentsAdditionalExpenses(Comp, doc.Root & "2", False)
+            If Not lineExpenses.ContainsKey(Row) Then lineExpenses(Row) = New DocumentsAdditionalExpenses(Comp, doc.Root & "2", True)
             Return lineExpenses(Row)
         End Get
     End Property
@@ -428,7 +431,8 @@ Public Class Document_Lines
                 Dim n = 0
                 For Each er In e.Rows
                     If er.Count = 0 Then Continue For
-                    er("DocEntry") = entry : er("LineNum") = r("LineNum") : er("GroupNum") = n
+                    er("DocEntry") = entry : er("LineNum") = r("LineNum")
+                    If Not er.ContainsKey("GroupNum") Then er("GroupNum") = n
                     doc.InsertRow(e.Table, er)
                     n += 1
                 Next
@@ -462,7 +466,7 @@ Public Class Document_Lines
 
     Private ReadOnly Property ExpensesOf(r As Dictionary(Of String, Object)) As DocumentsAdditionalExpenses
         Get
-            If Not lineExpenses.ContainsKey(r) Then lineExpenses(r) = New DocumentsAdditionalExpenses(Comp, doc.Root & "2", False)
+            If Not lineExpenses.ContainsKey(r) Then lineExpenses(r) = New DocumentsAdditionalExpenses(Comp, doc.Root & "2", True)
             Return lineExpenses(r)
         End Get
     End Property
@@ -554,6 +558,34 @@ Public Class Document_Lines
         End Get
         Set(value As Double)
             SetV("VatPrcnt", value)
+        End Set
+    End Property
+
+    Public Property VatGroup As String
+        Get
+            Return GetS("VatGroup")
+        End Get
+        Set(value As String)
+            SetV("VatGroup", value)
+        End Set
+    End Property
+
+    Public Property TaxOnly As BoYesNoEnum
+        Get
+            Return GetE(Of BoYesNoEnum)("TaxOnly")
+        End Get
+        Set(value As BoYesNoEnum)
+            SetE("TaxOnly", value)
+        End Set
+    End Property
+
+    ''' <summary>Quantity in the item's base unit (Y) rather than in the line's unit of measure.</summary>
+    Public Property UseBaseUnits As BoYesNoEnum
+        Get
+            Return GetE(Of BoYesNoEnum)("UseBaseUn")
+        End Get
+        Set(value As BoYesNoEnum)
+            SetE("UseBaseUn", value)
         End Set
     End Property
 
@@ -855,7 +887,17 @@ Public Class DocumentsAdditionalExpenses
         End Set
     End Property
 
-    Public Property GroupCode As String
+    ''' <summary>The expense group of a line's expense (its number among the line's expenses).</summary>
+    Public Property GroupCode As Integer
+        Get
+            Return GetI("GroupNum")
+        End Get
+        Set(value As Integer)
+            SetV("GroupNum", value)
+        End Set
+    End Property
+
+    Public Property VatGroup As String
         Get
             Return GetS("VatGroup")
         End Get

@@ -4,6 +4,7 @@
 Public Enum BoObjectTypes
     oBusinessPartners = 2
     oItems = 4
+    oSpecialPrices = 7
     oInvoices = 13
     oDeliveryNotes = 15
     oOrders = 17
@@ -16,9 +17,13 @@ Public Enum BoObjectTypes
     oInventoryGenExit = 60
     oStockTransfer = 67
     oDrafts = 112
+    oQueryCategories = 134
     oUserFields = 152
     oUserTables = 153
     oPickLists = 156
+    oUserQueries = 160
+    oFormattedSearches = 170
+    oMultiLanguageTranslations = 171
     BoRecordset = 300
     oRecordSet = 300
     BoBridge = 305

@@ -239,6 +239,33 @@ Public Class BPAddresses
             SetV("ZipCode", value)
         End Set
     End Property
+
+    Public Property Block As String
+        Get
+            Return GetS("Block")
+        End Get
+        Set(value As String)
+            SetV("Block", value)
+        End Set
+    End Property
+
+    Public Property State As String
+        Get
+            Return GetS("State")
+        End Get
+        Set(value As String)
+            SetV("State", value)
+        End Set
+    End Property
+
+    Public Property Country As String
+        Get
+            Return GetS("Country")
+        End Get
+        Set(value As String)
+            SetV("Country", value)
+        End Set
+    End Property
 End Class
 
 Public Class ContactEmployees

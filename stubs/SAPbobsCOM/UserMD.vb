@@ -111,6 +111,23 @@ Public Class UserFieldsMD
         End Try
     End Function
 
+    ''' <summary>Removes the loaded field: its column U_&lt;Name&gt;, its CUFD row and its valid values; 0 or an error code.</summary>
+    Public Function Remove() As Integer
+        comp.ClearError()
+        Try
+            If fieldId < 0 Then Return comp.SetError(-2028, "No matching records found")
+            If comp.Columns(TableName).ContainsKey("U_" & Name) Then
+                comp.Run("ALTER TABLE " & Company.Quote(TableName) & " DROP COLUMN " & Company.Quote("U_" & Name))
+            End If
+            comp.Run("DELETE FROM ""UFD1"" WHERE ""TableID"" = @p0 AND ""FieldID"" = @p1", TableName, fieldId)
+            comp.Run("DELETE FROM ""CUFD"" WHERE ""TableID"" = @p0 AND ""FieldID"" = @p1", TableName, fieldId)
+            fieldId = -1
+            Return 0
+        Catch ex As Exception
+            Return comp.SetError(-10, ex.Message)
+        End Try
+    End Function
+
     Private Sub WriteValidValues(table As String)
         Dim i = 0
         For Each e In ValidValues.Entries

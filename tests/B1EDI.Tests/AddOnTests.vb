@@ -1,0 +1,169 @@
+Imports System.IO
+Imports Xunit
+Imports B1_EDI_FileFormat
+
+Public Class AddOnTests
+    Implements IDisposable
+
+    Private ReadOnly ServerDir As String = Path.Combine(Path.GetTempPath(), "b1edi_addon_" & Guid.NewGuid().ToString("N"))
+    Private Const CompanyDB As String = "SBO_ADDON"
+
+    Public Sub New()
+        Directory.CreateDirectory(ServerDir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Directory.Delete(ServerDir, True)
+        Catch
+        End Try
+    End Sub
+
+    ' Runs sqlite3 on the company file with pSql as its input.
+    Private Sub Sqlite(ByVal pSql As String)
+        Dim psi As New ProcessStartInfo("sqlite3", """" & Path.Combine(ServerDir, CompanyDB & ".db") & """") With {
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardError = True}
+        Using p As Process = Process.Start(psi)
+            p.StandardInput.Write(pSql)
+            p.StandardInput.Close()
+            Dim err As String = p.StandardError.ReadToEnd()
+            p.WaitForExit()
+            Assert.True(p.ExitCode = 0 AndAlso err = "", "sqlite3: " & err)
+        End Using
+    End Sub
+
+    Private Shared Function CompanySql() As String
+        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While dir IsNot Nothing AndAlso Not File.Exists(Path.Combine(dir.FullName, "stubs", "SAPbobsCOM", "company.sql"))
+            dir = dir.Parent
+        End While
+        Assert.True(dir IsNot Nothing, "stubs/SAPbobsCOM/company.sql not found")
+        Return Path.Combine(dir.FullName, "stubs", "SAPbobsCOM", "company.sql")
+    End Function
+
+    ' A user table with alphanumeric user fields, made as SAP makes them (UserTablesMD / UserFieldsMD).
+    Private Shared Sub AddUserTable(ByVal comp As SAPbobsCOM.Company, ByVal pTable As String, ByVal pFields As String())
+        Dim oUdt As SAPbobsCOM.UserTablesMD = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
+        oUdt.TableName = pTable
+        oUdt.TableDescription = pTable
+        oUdt.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
+        Assert.True(oUdt.Add() = 0, comp.GetLastErrorDescription())
+        For Each field As String In pFields
+            Dim oFld As SAPbobsCOM.UserFieldsMD = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+            oFld.TableName = pTable
+            oFld.Name = field
+            oFld.Description = field
+            oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
+            oFld.Size = 100
+            Assert.True(oFld.Add() = 0, comp.GetLastErrorDescription())
+        Next
+    End Sub
+
+    ' The layout of the NATIXIS export screen (FrmNatixisExports.srf, read from the program's folder): the
+    ' items its menu and its item events use.
+    Private Shared Sub WriteNatixisForm()
+        Dim items As New Text.StringBuilder
+        For Each it In {"ZeGrid:128", "cFiltreCli:113", "tExpNum:16", "tDateExp:16", "tMessage:16", "tStatut:16",
+                        "bPrecharge:4", "bHisto:4", "bValide:4", "bAnnule:4", "bValideCli:4", "bAnnuleCli:4"}
+            items.Append("<item uid=""" & it.Split(":"c)(0) & """ type=""" & it.Split(":"c)(1) & """/>")
+        Next
+        Dim srf As String = "<?xml version=""1.0"" encoding=""utf-8""?><Application><forms><action type=""add"">" &
+            "<form uid=""MG2S_Natixis_Params"" FormType=""MG2S_Natixis_Params"" title=""Exports EDI Natixis"">" &
+            "<items><action type=""add"">" & items.ToString & "</action></items></form></action></forms></Application>"
+        For Each sDir As String In {New ApplicationServices.ApplicationBase().Info.DirectoryPath, Path.GetDirectoryName(GetType(clsAddOn).Assembly.Location)}
+            File.WriteAllText(Path.Combine(sDir, "FrmNatixisExports.srf"), srf)
+        Next
+    End Sub
+
+    ' J38: the formats inside the SAP client. Started on the client's Application, the formats add their
+    ' menus; choosing NATIXIS's menu opens its export screen on the export in progress, and pressing the
+    ' screen's cancel button (confirmed by the user) cancels that export in the company and reloads the
+    ' screen.
+    <Fact>
+    Public Sub ClientMenuAndItemEventsReachTheNatixisExportScreen()
+        Sqlite(File.ReadAllText(CompanySql()))
+        Dim comp As New SAPbobsCOM.Company With {.Server = ServerDir, .CompanyDB = CompanyDB}
+        Assert.Equal(0, comp.Connect())
+        Dim natixis As clsFileFormatType = CType(clsFormatTypeDefinition.FileTypes("NATIXIS"), clsFileFormatType)
+        AddUserTable(comp, "MG2S_EDI_NATIXISP", {"Version"})
+        AddUserTable(comp, "MG2S_EDI_NATIXIS", {natixis.LA_ZU_AEXPORTER, natixis.LA_ZU_EXPORTER, natixis.LA_ZU_DATEEXPORT,
+                                                natixis.LA_ZU_ETATEXPORT, natixis.LA_ZU_IDEXPORT, "NumFichier"})
+        AddUserTable(comp, "MG2S_EDI_NAT1", {"Export", "Validated", "CardCode", "CardName", "TransId", "RefPiece", "PieceNF",
+                                            "TypePiece", "PeyMethod", "DatePiece", "DateEchPiece", "Montant", "Currency", "Effet",
+                                            "MontantEffet", "MontantEffetI", "RIB", "DateEchEffet", "MethodEffet"})
+        ' Export 1 is in progress (AEXPORTER 'N') with one partner line.
+        Sqlite("INSERT INTO ""@MG2S_EDI_NATIXIS"" (""Code"", ""Name"", ""U_" & natixis.LA_ZU_AEXPORTER & """, ""U_" & natixis.LA_ZU_EXPORTER &
+               """, ""U_" & natixis.LA_ZU_DATEEXPORT & """) VALUES ('1', 'Export n°1', 'N', 'N', '2026-12-01');" & vbLf &
+               "INSERT INTO ""@MG2S_EDI_NAT1"" (""Code"", ""Name"", ""U_Export"", ""U_Validated"", ""U_CardCode"", ""U_CardName"", ""U_PieceNF"", ""U_Montant"") " &
+               "VALUES ('1', '1', '1', 'N', 'C001', 'Client 1', 'F0001', '120.5');")
+        WriteNatixisForm()
+
+        Dim app As New SAPbouiCOM.Application(comp) With {.MessageBoxResponder = Function(text, buttons) 1}
+        Dim addOn As New clsAddOn
+        addOn.Start(app, comp)
+
+        ' InitMenus of the formats: NATIXIS under the client's menu 43535, BaseEDI under 2048.
+        Assert.True(app.Menus.Exists("MG2S_NATIXIS_EXP"))
+        Assert.True(app.Menus.Exists("MG2S_B_EDIERR"))
+        Assert.True(app.Menus.Exists("MG2S_B_EDILC"))
+
+        ' Menu event: the export screen opens; an export is in progress, so no new one can be prepared.
+        app.ActivateMenuItem("MG2S_NATIXIS_EXP")
+        Dim frm As SAPbouiCOM.Form = Nothing
+        For Each f As SAPbouiCOM.Form In app.Forms
+            If f.TypeEx = "MG2S_Natixis_Params" Then frm = f
+        Next
+        Assert.True(frm IsNot Nothing, "no NATIXIS export screen; status bar: " & String.Join(" | ", app.StatusBarLog))
+        Assert.StartsWith("MG2S_NAT", frm.UniqueID)
+        Assert.False(frm.Items.Item("bPrecharge").Enabled)
+
+        ' Item event: the user picks export 1 and presses the cancel button, then confirms.
+        CType(frm.Items.Item("tExpNum").Specific, SAPbouiCOM.EditText).String = "1"
+        Assert.True(app.RaiseItemEvent(frm.UniqueID, "bAnnule", SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED, True))
+        Assert.True(app.RaiseItemEvent(frm.UniqueID, "bAnnule", SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED, False))
+
+        Assert.Contains("L'export va être annulé. Confirmer?", app.MessageBoxLog)
+        Dim rs As SAPbobsCOM.Recordset = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        rs.DoQuery("SELECT ""U_" & natixis.LA_ZU_AEXPORTER & """ FROM ""@MG2S_EDI_NATIXIS"" WHERE ""Code"" = '1'")
+        Assert.False(rs.EoF)
+        Assert.Equal("Z", CStr(rs.Fields.Item(0).Value))
+        ' The screen is reloaded on the cancelled export: its status, its line, and a new export may be prepared.
+        Assert.Equal("Annuler", CType(frm.Items.Item("tStatut").Specific, SAPbouiCOM.EditText).String)
+        Assert.True(frm.Items.Item("bPrecharge").Enabled)
+        Assert.False(frm.Items.Item("bAnnule").Enabled)
+        Dim grid As SAPbouiCOM.Grid = CType(frm.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid)
+        Assert.Equal(1, grid.Rows.Count)
+        Assert.Equal("C001", CStr(grid.DataTable.GetValue("Partenaire", 0)))
+        comp.Disconnect()
+    End Sub
+
+    ' J38: the save of a document in the SAP client goes through the formats' entry checks first. The
+    ' delivery address of the order (item 92) names a country the company does not know: the EDI check
+    ' tells the user and the save is refused; with a known country the save goes on.
+    <Fact>
+    Public Sub ClientDocumentSaveGoesThroughTheFormatsEntryChecks()
+        Sqlite(File.ReadAllText(CompanySql()) & vbLf & "INSERT INTO ""OCRY"" (""Code"", ""Name"") VALUES ('FR', 'France');")
+        Dim comp As New SAPbobsCOM.Company With {.Server = ServerDir, .CompanyDB = CompanyDB}
+        Assert.Equal(0, comp.Connect())
+        Dim app As New SAPbouiCOM.Application(comp) With {.MessageBoxResponder = Function(text, buttons) 1}
+        Dim addOn As New clsAddOn
+        addOn.Start(app, comp)
+        ' The client's sales order form, with its delivery address.
+        app.LoadBatchActions("<Application><forms><action type=""add""><form uid=""ORDR1"" FormType=""139"" title=""Commande client"">" &
+                             "<items><action type=""add""><item uid=""92"" type=""118""/></action></items></form></action></forms></Application>")
+        Dim address As SAPbouiCOM.EditText = CType(app.Forms.Item("ORDR1").Items.Item("92").Specific, SAPbouiCOM.EditText)
+        Dim save As New SAPbouiCOM.BusinessObjectInfo With {.FormUID = "ORDR1", .FormTypeEx = "139", .Type = "17",
+                                                            .EventType = SAPbouiCOM.BoEventTypes.et_FORM_DATA_ADD, .BeforeAction = True}
+
+        address.String = "12 rue des Lilas" & vbCr & "75001 PARIS" & vbCr & "ATLANTIDE"
+        Assert.False(app.RaiseFormDataEvent(save))
+        Assert.Contains(app.MessageBoxLog, Function(m) m.Contains("ATLANTIDE n'est pas un pays reconnu"))
+
+        app.MessageBoxLog.Clear()
+        address.String = "12 rue des Lilas" & vbCr & "75001 PARIS" & vbCr & "FRANCE"
+        Assert.True(app.RaiseFormDataEvent(save))
+        Assert.Empty(app.MessageBoxLog)
+        comp.Disconnect()
+    End Sub
+
+End Class

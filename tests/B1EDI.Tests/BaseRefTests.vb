@@ -1,0 +1,134 @@
+Imports System.IO
+Imports Xunit
+Imports B1_SolriTix_BaseRefLib
+
+Public Class BaseRefTests
+    Implements IDisposable
+
+    Private ReadOnly ServerDir As String = Path.Combine(Path.GetTempPath(), "b1edi_baseref_" & Guid.NewGuid().ToString("N"))
+    Private Const CompanyDB As String = "SBO_BASEREF"
+
+    Public Sub New()
+        Directory.CreateDirectory(ServerDir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Directory.Delete(ServerDir, True)
+        Catch
+        End Try
+    End Sub
+
+    ' Runs sqlite3 on the company file with pSql as its input.
+    Private Sub Sqlite(ByVal pSql As String)
+        Dim psi As New ProcessStartInfo("sqlite3", """" & Path.Combine(ServerDir, CompanyDB & ".db") & """") With {
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardError = True}
+        Using p As Process = Process.Start(psi)
+            p.StandardInput.Write(pSql)
+            p.StandardInput.Close()
+            Dim err As String = p.StandardError.ReadToEnd()
+            p.WaitForExit()
+            Assert.True(p.ExitCode = 0 AndAlso err = "", "sqlite3: " & err)
+        End Using
+    End Sub
+
+    Private Shared Function CompanySql() As String
+        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While dir IsNot Nothing AndAlso Not File.Exists(Path.Combine(dir.FullName, "stubs", "SAPbobsCOM", "company.sql"))
+            dir = dir.Parent
+        End While
+        Assert.True(dir IsNot Nothing, "stubs/SAPbobsCOM/company.sql not found")
+        Return Path.Combine(dir.FullName, "stubs", "SAPbobsCOM", "company.sql")
+    End Function
+
+    ' The base-reference tables, made as their add-on makes them in SAP: user tables and fields.
+    Private Shared Sub InstallBaseRef(ByVal comp As SAPbobsCOM.Company)
+        Dim fields As New Dictionary(Of String, String()) From {
+            {"IXVINOR_DVT_OITM", {"Field1", "Field2"}},
+            {"IXVINOR_DVT_OITM_P", {"UDT_Prop", "#UDT_ZU"}},
+            {"IXVINOR_DVT_ITM10", {"ParentKey"}},
+            {"IXVINOR_DVT_MAPP", {"Config", "#ObjType", "TableName", "#LineNum", "TargetZU", "TargetField", "SrcField", "SrcValue", "SrcDevise"}},
+            {"OITM", {"SYMETIX_DVT_ItemCode"}}}
+        For Each table As String In fields.Keys
+            If table <> "OITM" Then
+                Dim oUdt As SAPbobsCOM.UserTablesMD = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
+                oUdt.TableName = table
+                oUdt.TableDescription = table
+                oUdt.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
+                Assert.True(oUdt.Add() = 0, comp.GetLastErrorDescription())
+            End If
+            For Each field As String In fields(table)
+                Dim oFld As SAPbobsCOM.UserFieldsMD = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+                oFld.TableName = table
+                oFld.Name = field.TrimStart("#"c)
+                oFld.Description = oFld.Name
+                oFld.Type = If(field.StartsWith("#"), SAPbobsCOM.BoFieldTypes.db_Numeric, SAPbobsCOM.BoFieldTypes.db_Alpha)
+                oFld.Size = If(field.StartsWith("#"), 11, 100)
+                Assert.True(oFld.Add() = 0, comp.GetLastErrorDescription())
+            Next
+        Next
+    End Sub
+
+    ' J32: one row of a base-reference file (separator format) goes through the import of items:
+    ' LoadFile, the mapping configuration (Load, Apply), TranscoddedLoad, then ImportToSAP creates the
+    ' item in SAP (the row asks for it with "Créer dans SAP" = Y) and its line in the base reference.
+    ' The company is a HANA one, so the staging table is filled by prepared statements.
+    <Fact>
+    Public Sub OneBaseRefRowBecomesAnItemInSAPAndInTheBaseRef()
+        Sqlite(File.ReadAllText(CompanySql()))
+        Dim comp As New SAPbobsCOM.Company With {.Server = ServerDir, .CompanyDB = CompanyDB, .DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB}
+        Assert.Equal(0, comp.Connect())
+        InstallBaseRef(comp)
+        ' The item group, the base-reference zones of ItemCode and ItemName, an item already in the base
+        ' reference, and a mapping configuration.
+        Sqlite("INSERT INTO OITB (""ItmsGrpCod"", ""ItmsGrpNam"") VALUES (100, 'Articles');" & vbLf &
+               "INSERT INTO ""@IXVINOR_DVT_OITM"" (""Code"", ""Name"", ""U_Field1"", ""U_Field2"") VALUES ('00000001', '00000001', 'ART000', 'Article existant');" & vbLf &
+               "INSERT INTO ""@IXVINOR_DVT_OITM_P"" (""Code"", ""Name"", ""U_UDT_Prop"", ""U_UDT_ZU"") VALUES ('1', '1', 'ItemCode', 1), ('2', '2', 'ItemName', 2);" & vbLf &
+               "INSERT INTO ""@IXVINOR_DVT_MAPP"" (""Code"", ""Name"", ""U_Config"", ""U_ObjType"", ""U_TableName"", ""U_LineNum"", ""U_TargetZU"", ""U_TargetField"", ""U_SrcField"", ""U_SrcValue"", ""U_SrcDevise"") VALUES " &
+               "('1', '1', 'ARTICLES', 0, '', 1, 'Field1', 'ItemCode', 'Code', '', '')," &
+               "('2', '2', 'ARTICLES', 0, '', 2, 'Field2', 'ItemName', 'Libelle', '', '')," &
+               "('3', '3', 'ARTICLES', 0, '', 3, 'Create@SAP', 'Créer', 'UDV', 'Y', '');" & vbLf)
+
+        Dim cn As ADODB.Connection = IXVINOR_ClassLib.ADOTools.CreateADOCnx(ServerDir, comp.DbServerType, "", "", True, CompanyDB)
+
+        Dim fileName As String = Path.Combine(ServerDir, "articles.csv")
+        File.WriteAllText(fileName, "Code;Libelle" & vbCrLf & "ART001;Article de test" & vbCrLf, Text.Encoding.GetEncoding("iso-8859-1"))
+
+        Dim messages As New List(Of String)
+        Dim import As New clsArticleForBaseRef("BaseRefTests", comp, cn, Sub(m, isErr) messages.Add(m))
+        Dim format As New clsObjectForBaseRef.str_FileFormat With {.format = clsObjectForBaseRef.Ref_Format.Separateur, .Separateur = ";", .HasColName = True}
+        Assert.Equal("OK", import.LoadFile(fileName, format))
+
+        Assert.Contains("ARTICLES", import.MappageDefinition().ListOfConfiguration.Cast(Of String)())
+        import.MappageDefinition().Load("ARTICLES")
+        import.MappageDefinition().Apply()
+
+        Dim data As New DataTable
+        Assert.True(import.TranscoddedLoad(data, True), import.LastImportErrors)
+        Assert.Equal(1, data.Rows.Count)
+        Assert.Equal("ART001", data.Rows(0)("ItemCode"))
+
+        import.ImportToSAP_ImportMode = clsObjectForBaseRef.enImportMode.Add_Update
+        Assert.True(import.ImportToSAP(data), data.Rows(0)("Détail").ToString)
+        Assert.Equal("OK", data.Rows(0)("Statut Import"))
+        Assert.Equal("Création", data.Rows(0)("Détail"))
+
+        ' The item is in SAP, tied to its base-reference code, and the base reference holds its line.
+        Dim oItem As SAPbobsCOM.Items = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oItems)
+        Assert.True(oItem.GetByKey("ART001"))
+        Assert.Equal("Article de test", oItem.ItemName)
+        Assert.Equal("ART001", oItem.UserFields.Fields.Item("U_SYMETIX_DVT_ItemCode").Value)
+        Dim rs As SAPbobsCOM.Recordset = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        rs.DoQuery("SELECT ""Code"", ""U_Field1"", ""U_Field2"" FROM ""@IXVINOR_DVT_OITM"" ORDER BY ""Code""")
+        Dim baseRef As New List(Of String)
+        Do While Not rs.EoF
+            baseRef.Add(rs.Fields.Item("Code").Value & "|" & rs.Fields.Item("U_Field1").Value & "|" & rs.Fields.Item("U_Field2").Value)
+            rs.MoveNext()
+        Loop
+        Assert.Equal({"00000001|ART000|Article existant", "00000002|ART001|Article de test"}, baseRef.ToArray())
+
+        cn.Close()
+        comp.Disconnect()
+    End Sub
+
+End Class
