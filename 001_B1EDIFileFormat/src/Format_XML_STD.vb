@@ -409,7 +409,7 @@ Public Class Format_XML_STD
 
                             ' One file per pick list, named TypeCourt_DocNum_AbsEntry.xml, e.g.
                             ' order 1250 and pick list 37 give <TypeCourt>_1250_37.xml.
-                            FileName(FileName.Length) = Typedoc.InnerText & "_" & odoc.DocNum.ToString & "_" & sAbsEntry & ".xml"
+                            Item(FileName.Length) = Typedoc.InnerText & "_" & odoc.DocNum.ToString & "_" & sAbsEntry & ".xml"
                             ' The file is saved before any line is marked O below. If the save
                             ' throws, no line is marked and the Catch clears File.
                             doc.Save(DirectoryName & "/" & FileName(FileName.Length - 1))
@@ -623,7 +623,7 @@ Public Class Format_XML_STD
                 Next
 
                 ' A single file named TypeCourt_DocNum.xml, always held in slot 0.
-                FileName(0) = Typedoc.InnerText & "_" & nodoc.InnerText & ".xml"
+                Item(0) = Typedoc.InnerText & "_" & nodoc.InnerText & ".xml"
                 doc.Save(DirectoryName & "/" & FileName(0))
             Else
                 MyBase.LastErrorString = "Impossible d'acceder au document"

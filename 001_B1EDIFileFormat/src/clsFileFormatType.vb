@@ -933,7 +933,7 @@ Public MustInherit Class clsFileFormatType
             CreateZip(Dir, My.Application.Info.DirectoryPath & "\Tmp.zip")
             IO.File.Copy(My.Application.Info.DirectoryPath & "\Tmp.zip", Dir & "\" & nFile, True)
             File.Clear()
-            FileName(0) = nFile
+            Item(0) = nFile
         Else
             Dim writer As StreamWriter
             Dim subreader As System.IO.StreamReader
@@ -942,7 +942,7 @@ Public MustInherit Class clsFileFormatType
             ' byte for byte, whatever their own encoding.
             writer = New IO.StreamWriter(Dir & "\" & nFile, False, System.Text.Encoding.GetEncoding(28591))
             File.Clear()
-            FileName(0) = nFile
+            Item(0) = nFile
             For Each subFile In System.IO.Directory.GetFiles(Dir)
                 ' The new .edi file is already in Dir, so it is skipped by name to avoid reading
                 ' it into itself.
@@ -954,7 +954,7 @@ Public MustInherit Class clsFileFormatType
                     Else
                         ' PDF files are not appended. They stay in the list after the .edi file at
                         ' index 0.
-                        FileName(File.Count) = subFile.Substring(subFile.Replace("/", "\").LastIndexOf("\") + 1)
+                        Item(File.Count) = subFile.Substring(subFile.Replace("/", "\").LastIndexOf("\") + 1)
                     End If
                 End If
             Next

@@ -206,7 +206,7 @@ Public Class FrmVueGlobale
         Err = modB1EDI.CheckLicenses(True)
         If Err <> "OK" Then
             MsgBox(Err, MsgBoxStyle.Critical, Me.Text)
-        ElseIf modB1EDI.DoEDIJob(True, modB1EDI.en_TypeExec.Manuel) Then
+        ElseIf modB1EDI.DoEDIJob(True, modB1EDI.en_TypeExec.All) Then
             ' An empty LastStatus after a successful run means no process produced any action.
             If modB1EDI.LastStatus <> "" Then
                 MsgBox("Processus exécutés avec succés : " & vbCrLf & LastStatus, MsgBoxStyle.Information, Me.Text)

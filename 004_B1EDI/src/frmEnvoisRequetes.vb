@@ -364,11 +364,10 @@ Public Class frmEnvoisRequetes
                     Dim Status As modB1EDI.execState = LoadedEnvois.Execute(True)
 
                     Select Case Status
-                        Case modB1EDI.execState.execFINISH
+                        Case modB1EDI.execState.OK
                             MsgBox("Execution de l'envoi effectué.", MsgBoxStyle.Information, Me.Text)
 
-                        ' A partial run is reported the same way as a failure.
-                        Case modB1EDI.execState.execPARTIAL, modB1EDI.execState.execERROR
+                        Case modB1EDI.execState.InError
                             MsgBox("Erreur lors de l'exécution de l'envoi : " & LoadedEnvois.LastErrorDescription, MsgBoxStyle.Exclamation, Me.Text)
 
                         Case Else

@@ -175,7 +175,7 @@ Public Class frmExports
             exp.Sap_Pass = tSapPass.Text
             'Données de planification :
             If crExecRegul.Checked Then
-                exp.Export_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.Exec_Regul
+                exp.Export_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.Regulier
                 ' The mask "99" allows at most two digits, so the interval runs from 0 to 99
                 ' units. An empty field makes CInt throw, and the outer Catch reports it.
                 exp.Export_ExecProperties.FreqScan = CInt(tFreqScan.Text)
@@ -183,14 +183,14 @@ Public Class frmExports
                 ' ExecIntervalType unchanged.
                 Select Case cInterval.Text
                     Case "heures"
-                        exp.Export_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.Int_Hours
+                        exp.Export_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.heures
                     Case "minutes"
-                        exp.Export_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.Int_Minutes
+                        exp.Export_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.minutes
                     Case "secondes"
-                        exp.Export_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.Int_Seconds
+                        exp.Export_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.secondes
                 End Select
             Else
-                exp.Export_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.Exec_Planif
+                exp.Export_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.Planifié
                 exp.Export_ExecProperties.PlanifTime = tPlanifHeure.Text
                 ' Trim is needed because the designer list holds "chaque mois " with a trailing
                 ' space, while the default text is "chaque mois". Without it, the monthly choice
@@ -198,19 +198,19 @@ Public Class frmExports
                 ' loaded value.
                 Select Case cPlanifName.Text.Trim
                     Case "chaque mois"
-                        exp.Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Planif_Monthly
+                        exp.Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_mois
                         exp.Export_ExecProperties.ExecPlanifDay = cPlanifLe.Text
                     Case "chaque semaine"
-                        exp.Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Planif_Weekly
+                        exp.Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_semaine
                         exp.Export_ExecProperties.ExecPlanifDay = cPlanifLe.Text
                     Case "une fois"
-                        exp.Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Planif_OneTime
+                        exp.Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Une_fois
                         ' A one-time plan stores the picked date. Weekly and monthly plans store
                         ' the combo text, a day number or a weekday name, which loading writes
                         ' back as text.
                         exp.Export_ExecProperties.ExecPlanifDay = cPlanifUneFois_Date.Value
                     Case "chaque jour"
-                        exp.Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Planif_Daily
+                        exp.Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_jour
                 End Select
             End If
 
@@ -305,33 +305,33 @@ Public Class frmExports
                 tSapPass.Text = def.Sap_Pass
                 'Données de planification :
                 Select Case def.Export_ExecProperties.ExecutionType
-                    Case ExecutionProperties.Exec_Type.Exec_Regul
+                    Case ExecutionProperties.Exec_Type.Regulier
                         crExecPlanif.Checked = False
                         crExecRegul.Checked = True
                         tFreqScan.Text = def.Export_ExecProperties.FreqScan
                         Select Case def.Export_ExecProperties.ExecIntervalType
-                            Case ExecutionProperties.Interval_Type.Int_Hours
+                            Case ExecutionProperties.Interval_Type.heures
                                 cInterval.Text = "heures"
-                            Case ExecutionProperties.Interval_Type.Int_Minutes
+                            Case ExecutionProperties.Interval_Type.minutes
                                 cInterval.Text = "minutes"
-                            Case ExecutionProperties.Interval_Type.Int_Seconds
+                            Case ExecutionProperties.Interval_Type.secondes
                                 cInterval.Text = "secondes"
                         End Select
-                    Case ExecutionProperties.Exec_Type.Exec_Planif
+                    Case ExecutionProperties.Exec_Type.Planifié
                         crExecRegul.Checked = False
                         crExecPlanif.Checked = True
                         tPlanifHeure.Text = def.Export_ExecProperties.PlanifTime
                         Select Case def.Export_ExecProperties.ExecPlanifType
-                            Case ExecutionProperties.Planif_Type.Planif_Monthly
+                            Case ExecutionProperties.Planif_Type.Chaque_mois
                                 cPlanifName.Text = "chaque mois"
                                 cPlanifLe.Text = def.Export_ExecProperties.ExecPlanifDay.ToString
-                            Case ExecutionProperties.Planif_Type.Planif_Weekly
+                            Case ExecutionProperties.Planif_Type.Chaque_semaine
                                 cPlanifName.Text = "chaque semaine"
                                 cPlanifLe.Text = def.Export_ExecProperties.ExecPlanifDay.ToString
-                            Case ExecutionProperties.Planif_Type.Planif_OneTime
+                            Case ExecutionProperties.Planif_Type.Une_fois
                                 cPlanifName.Text = "une fois"
                                 cPlanifUneFois_Date.Value = def.Export_ExecProperties.ExecPlanifDay
-                            Case ExecutionProperties.Planif_Type.Planif_Daily
+                            Case ExecutionProperties.Planif_Type.Chaque_jour
                                 cPlanifName.Text = "chaque jour"
                         End Select
                 End Select

@@ -428,10 +428,10 @@ Public Class frmFilesTransferts
                         Case B1_EDI_Tools.modB1EDI.execState.OK
                             MsgBox("Execution du transfert de fichiers effectuée.", MsgBoxStyle.Information, Me.Text)
 
-                        Case B1_EDI_Tools.modB1EDI.execState.Erreur
+                        Case B1_EDI_Tools.modB1EDI.execState.InError
                             MsgBox("Erreur lors de l'exécution du transfert de fichiers : " & LoadedFilesTransfert.LastErrorDescription, MsgBoxStyle.Exclamation, Me.Text)
 
-                        Case B1_EDI_Tools.modB1EDI.execState.Undone
+                        Case B1_EDI_Tools.modB1EDI.execState.NotExecute
                             MsgBox("Exécution du transfert de fichiers non effectuée avec le message suivant : " & vbCrLf & LoadedFilesTransfert.LastErrorDescription, MsgBoxStyle.Information, Me.Text)
 
                         Case Else

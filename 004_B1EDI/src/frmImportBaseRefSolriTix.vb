@@ -11,6 +11,11 @@ Public Class frmImportBaseRefSolriTix
     Public ImportSolriTix As B1_SolriTix_BaseRefLib.clsObjectForBaseRef
 
     ''' <summary>
+    ''' The import shown in the form: read from the settings, or new once the name is validated.
+    ''' </summary>
+    Public LoadedImportBaseRefSolriTix As clsImportBaseRefSolriTix
+
+    ''' <summary>
     ''' Maps a type to the sub-types it may offer. It is filled lazily by dicSousTypeImbrication and
     ''' only holds an entry for SpecialPrices.
     ''' </summary>
@@ -158,7 +163,7 @@ Public Class frmImportBaseRefSolriTix
             If Not cbSousType.SelectedItem Is Nothing Then
                 ' For UserTable the sub-type combo lists table names rather than enum names, so it
                 ' fills TableName instead of SousType.
-                If LoadedImportBaseRefSolriTix.Type = clsImportBaseRefSolriTix.en_Types.UserTable Then
+                If LoadedImportBaseRefSolriTix.Type = clsImportBaseRefSolriTix.en_Types.UserTables Then
                     LoadedImportBaseRefSolriTix.TableName = cbSousType.SelectedItem.ToString
                 Else
                     LoadedImportBaseRefSolriTix.SousType = [Enum].Parse(GetType(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType), cbSousType.SelectedItem)
@@ -392,7 +397,7 @@ Public Class frmImportBaseRefSolriTix
                 ' The sub-type list depends on the type just selected, so it is filled only after
                 ' cbType is set.
                 cbSousType_DropDown(Nothing, Nothing)
-                If .Type = clsImportBaseRefSolriTix.en_Types.UserTable Then
+                If .Type = clsImportBaseRefSolriTix.en_Types.UserTables Then
                     cbSousType.SelectedItem = .TableName
                 Else
                     cbSousType.SelectedItem = [Enum].GetName(GetType(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType), .SousType)
@@ -443,15 +448,15 @@ Public Class frmImportBaseRefSolriTix
                 pParamsDedicatedItems.Visible = (.Type = B1_EDI_Tools.clsImportBaseRefSolriTix.en_Types.Items)
                 Duplet.SelectCodeInCB(cbParamsDedicatedItems_ImportMethod, .ParamsItems_Method)
 
-                pParamsDedicatedSPP.Visible = (.Type = B1_EDI_Tools.clsImportBaseRefSolriTix.en_Types.SpecialPrices)
+                pParamsDedicatedSPP.Visible = (.Type = B1_EDI_Tools.clsImportBaseRefSolriTix.en_Types.SpecificPrices)
                 cParamsDedicatedSPP_DelOldSPP1.Checked = .ParamsSPP_DeleteOldSPP1
                 cParamsDedicatedSPP_DelOldSPP2.Checked = .ParamsSPP_DeleteOldSPP2
 
-                pParamsDedicatedUDT.Visible = (.Type = B1_EDI_Tools.clsImportBaseRefSolriTix.en_Types.UserTable)
+                pParamsDedicatedUDT.Visible = (.Type = B1_EDI_Tools.clsImportBaseRefSolriTix.en_Types.UserTables)
                 Duplet.SelectCodeInCB(cbParamsDedicatedUDT_ImportMethod, .ParamsUDT_Method)
                 ' Key columns are queried only for UserTable, because the query needs a table
                 ' chosen in the sub-type combo.
-                If .Type = B1_EDI_Tools.clsImportBaseRefSolriTix.en_Types.UserTable Then cbParamsDedicatedUDT_Key_DropDown(cbParamsDedicatedUDT_Key, Nothing)
+                If .Type = B1_EDI_Tools.clsImportBaseRefSolriTix.en_Types.UserTables Then cbParamsDedicatedUDT_Key_DropDown(cbParamsDedicatedUDT_Key, Nothing)
                 cbParamsDedicatedUDT_Key.SelectedItem = .ParamsUDT_Key
 
             End With
@@ -511,14 +516,14 @@ Public Class frmImportBaseRefSolriTix
                         Application.DoEvents()
                     End While
 
-                    ' Any value other than defined, errors or undefined is reported as an
+                    ' Any value other than OK, InError or NotExecute is reported as an
                     ' unhandled return.
                     Select Case Result
-                        Case execState.defined
+                        Case execState.OK
                             MsgBox("Execution de l'import base référence SolriTix effectuée.", MsgBoxStyle.Information, Me.Text)
-                        Case execState.errors
+                        Case execState.InError
                             MsgBox("Erreur lors de l'exécution de l'import base référence SolriTix : " & LoadedImportBaseRefSolriTix.LastErrorDescription, MsgBoxStyle.Exclamation, Me.Text)
-                        Case execState.undefined
+                        Case execState.NotExecute
                             MsgBox("Exécution de 'import base référence SolriTix non effectuée avec le message suivant : " & vbNewLine & LoadedImportBaseRefSolriTix.LastErrorDescription, MsgBoxStyle.Information, Me.Text)
                         Case Else
                             MsgBox("Erreur lors de l'exécution de l'import base référence SolriTix : Le renvoi " & Result.ToString & " n'est pas géré !", MsgBoxStyle.Critical, Me.Text)
@@ -620,14 +625,14 @@ Public Class frmImportBaseRefSolriTix
         ' A sub-type exists only for SpecialPrices, a list of enum names, and UserTable, a list of
         ' table names.
         Select Case o2
-            Case clsImportBaseRefSolriTix.en_Types.SpecialPrices, clsImportBaseRefSolriTix.en_Types.UserTable : b = True
+            Case clsImportBaseRefSolriTix.en_Types.SpecificPrices, clsImportBaseRefSolriTix.en_Types.UserTables : b = True
             Case Else : b = False
         End Select
         lSousType.Visible = b
         cbSousType.Visible = b
         pParamsDedicatedItems.Visible = (o2 = clsImportBaseRefSolriTix.en_Types.Items)
-        pParamsDedicatedSPP.Visible = (o2 = clsImportBaseRefSolriTix.en_Types.SpecialPrices)
-        pParamsDedicatedUDT.Visible = (o2 = clsImportBaseRefSolriTix.en_Types.UserTable)
+        pParamsDedicatedSPP.Visible = (o2 = clsImportBaseRefSolriTix.en_Types.SpecificPrices)
+        pParamsDedicatedUDT.Visible = (o2 = clsImportBaseRefSolriTix.en_Types.UserTables)
 
     End Sub
 
@@ -637,9 +642,9 @@ Public Class frmImportBaseRefSolriTix
             ' Prices.
             If _dicSousTypeImbrication.Count = 0 Then
                 Dim en2 As New List(Of B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType)
-                en2.Add(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType.ItemGroups)
-                en2.Add(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType.Prices)
-                _dicSousTypeImbrication.Add(clsImportBaseRefSolriTix.en_Types.SpecialPrices, en2)
+                en2.Add(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType.Remise_Qte_Periodes)
+                en2.Add(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType.Prix_Speciaux)
+                _dicSousTypeImbrication.Add(clsImportBaseRefSolriTix.en_Types.SpecificPrices, en2)
             End If
             Return _dicSousTypeImbrication
         End Get
@@ -651,13 +656,13 @@ Public Class frmImportBaseRefSolriTix
 
         ' A type must already be selected. Parsing a missing selection throws.
         Select Case CInt([Enum].Parse(GetType(clsImportBaseRefSolriTix.en_Types), cbType.SelectedItem))
-            Case clsImportBaseRefSolriTix.en_Types.SpecialPrices
+            Case clsImportBaseRefSolriTix.en_Types.SpecificPrices
                 ' The dictionary is only consulted for SpecialPrices, the one type with an entry.
                 For Each enumValue In dicSousTypeImbrication(CType([Enum].Parse(GetType(clsImportBaseRefSolriTix.en_Types), cbType.SelectedItem), clsImportBaseRefSolriTix.en_Types))
                     cbSousType.Items.Add([Enum].GetName(GetType(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType), enumValue))
                 Next
 
-            Case clsImportBaseRefSolriTix.en_Types.UserTable
+            Case clsImportBaseRefSolriTix.en_Types.UserTables
                 If cbCnx.SelectedItem Is Nothing Then MsgBox("Veullez sélectionner la connexion", MsgBoxStyle.Exclamation) : Exit Sub
 
                 Dim Cnx As structCnx = GetGSCnx(cbCnx.SelectedItem.ToString)
@@ -690,8 +695,8 @@ Public Class frmImportBaseRefSolriTix
     Private Sub cbFormat_SelectedValueChanged(sender As System.Object, e As System.EventArgs) Handles cbFormat.SelectedValueChanged
         ' The separator settings apply only to the Delimited format and the XPath choice only to
         ' XMLXPath. Each is matched by enum name.
-        gbFormatSeparator.Visible = (Not cbFormat.SelectedItem Is Nothing) AndAlso DirectCast(cbFormat.SelectedItem, Duplet).Value = [Enum].GetName(GetType(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format), B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format.Delimited)
-        cbXMLXPath.Visible = (Not cbFormat.SelectedItem Is Nothing) AndAlso DirectCast(cbFormat.SelectedItem, Duplet).Value = [Enum].GetName(GetType(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format), B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format.XMLXPath)
+        gbFormatSeparator.Visible = (Not cbFormat.SelectedItem Is Nothing) AndAlso DirectCast(cbFormat.SelectedItem, Duplet).Value = [Enum].GetName(GetType(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format), B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format.Separateur)
+        cbXMLXPath.Visible = (Not cbFormat.SelectedItem Is Nothing) AndAlso DirectCast(cbFormat.SelectedItem, Duplet).Value = [Enum].GetName(GetType(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format), B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format.Xml_ByXPath)
     End Sub
 
     Private Sub cbSeparator_DropDown(sender As System.Object, e As System.EventArgs) Handles cbSeparator.DropDown
@@ -716,7 +721,7 @@ Public Class frmImportBaseRefSolriTix
         ' is chosen.
         Dim objectforbaseref As B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType = CType(0, B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType)
         ' Types with a sub-type need it chosen first, because the configurations depend on it.
-        If oi = clsImportBaseRefSolriTix.en_Types.SpecialPrices OrElse oi = clsImportBaseRefSolriTix.en_Types.UserTable Then
+        If oi = clsImportBaseRefSolriTix.en_Types.SpecificPrices OrElse oi = clsImportBaseRefSolriTix.en_Types.UserTables Then
             If cbSousType.SelectedItem Is Nothing Then
                 MsgBox("Veuillez renseigner le sous-type", MsgBoxStyle.Exclamation)
                 Exit Sub
@@ -724,11 +729,11 @@ Public Class frmImportBaseRefSolriTix
         End If
         ' For UserTable the sub-type is a table name, not an enum name, so it is passed as
         ' TableName instead.
-        If oi <> clsImportBaseRefSolriTix.en_Types.UserTable AndAlso Not cbSousType.SelectedItem Is Nothing Then
+        If oi <> clsImportBaseRefSolriTix.en_Types.UserTables AndAlso Not cbSousType.SelectedItem Is Nothing Then
             objectforbaseref = [Enum].Parse(GetType(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType), cbSousType.SelectedItem)
         End If
         Dim TableName As String = ""
-        If oi = clsImportBaseRefSolriTix.en_Types.UserTable AndAlso Not cbSousType.SelectedItem Is Nothing Then TableName = cbSousType.SelectedItem.ToString
+        If oi = clsImportBaseRefSolriTix.en_Types.UserTables AndAlso Not cbSousType.SelectedItem Is Nothing Then TableName = cbSousType.SelectedItem.ToString
 
         For Each s As String In clsImportBaseRefSolriTix.GetListOfConfigurationForObjectForBaseRef([Enum].Parse(GetType(clsImportBaseRefSolriTix.en_Types), cbType.SelectedItem), GetGSCnx(Cnx).CompanyDI, GetGSCnx(Cnx).ADOCnx, AddressOf clsImportBaseRefSolriTix.AddLog, objectforbaseref, TableName)
             cbConfiguration.Items.Add(s)
@@ -817,14 +822,14 @@ Public Class frmImportBaseRefSolriTix
 
         Dim oi As clsImportBaseRefSolriTix.en_Types = [Enum].Parse(GetType(clsImportBaseRefSolriTix.en_Types), cbType.SelectedItem)
         ' The sub-type is required only for the types that offer one, SpecialPrices and UserTable.
-        If oi = clsImportBaseRefSolriTix.en_Types.SpecialPrices OrElse oi = clsImportBaseRefSolriTix.en_Types.UserTable Then
+        If oi = clsImportBaseRefSolriTix.en_Types.SpecificPrices OrElse oi = clsImportBaseRefSolriTix.en_Types.UserTables Then
             If cbSousType.SelectedItem Is Nothing Then Throw New Exception("Veuillez sélectionner le sous-type")
         End If
 
         If cbFormat.SelectedItem Is Nothing Then Throw New Exception("Veuillez sélectionner le format")
         Dim format As B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format = CType(DirectCast(cbFormat.SelectedItem, Duplet).Code, B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format)
         ' A separator is required only for the Delimited format.
-        If format = B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format.Delimited AndAlso cbSeparator.SelectedItem Is Nothing Then Throw New Exception("Veuillez sélectionner le caractère séparateur")
+        If format = B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format.Separateur AndAlso cbSeparator.SelectedItem Is Nothing Then Throw New Exception("Veuillez sélectionner le caractère séparateur")
 
         ' Only the chosen source is checked. Saving with no source chosen passes these three
         ' tests.
@@ -837,7 +842,7 @@ Public Class frmImportBaseRefSolriTix
         ' An import method is required for Items and UserTable. SpecialPrices uses only its two
         ' checkboxes.
         If oi = clsImportBaseRefSolriTix.en_Types.Items AndAlso cbParamsDedicatedItems_ImportMethod.SelectedItem Is Nothing Then Throw New Exception("Veuillez sélectionner la méthode d'import")
-        If oi = clsImportBaseRefSolriTix.en_Types.UserTable AndAlso cbParamsDedicatedUDT_ImportMethod.SelectedItem Is Nothing Then Throw New Exception("Veuillez sélectionner la méthode d'import")
+        If oi = clsImportBaseRefSolriTix.en_Types.UserTables AndAlso cbParamsDedicatedUDT_ImportMethod.SelectedItem Is Nothing Then Throw New Exception("Veuillez sélectionner la méthode d'import")
 
     End Sub
 

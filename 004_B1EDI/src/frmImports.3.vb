@@ -64,31 +64,31 @@ Partial Public Class frmImports
                 ' already held by the definition.
                 Select Case cImpInterval.Text
                     Case "heures"
-                        NewImportdef.Import_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.Hour
+                        NewImportdef.Import_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.heures
                     Case "minutes"
-                        NewImportdef.Import_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.Minut
+                        NewImportdef.Import_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.minutes
                     Case "secondes"
-                        NewImportdef.Import_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.Second
+                        NewImportdef.Import_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.secondes
                 End Select
 
             Else
-                NewImportdef.Import_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.Planifie
+                NewImportdef.Import_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.Planifié
                 NewImportdef.Import_ExecProperties.PlanifTime = Me.tImpPlanifHeure.Text
 
                 ' "chaque jour" needs no day, and unknown texts leave the plan type unchanged. For
                 ' "une fois", ExecPlanifDay holds the date text rather than a day.
                 Select Case cImpPlanifName.Text.Trim
                     Case "chaque mois"
-                        NewImportdef.Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.EveryMonth
+                        NewImportdef.Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_mois
                         NewImportdef.Import_ExecProperties.ExecPlanifDay = Me.cImpPlanifLe.Text
                     Case "chaque semaine"
-                        NewImportdef.Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.EveryWeek
+                        NewImportdef.Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_semaine
                         NewImportdef.Import_ExecProperties.ExecPlanifDay = Me.cImpPlanifLe.Text
                     Case "une fois"
-                        NewImportdef.Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Unique
+                        NewImportdef.Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Une_fois
                         NewImportdef.Import_ExecProperties.ExecPlanifDay = Me.cImpPlanifUneFois_Date.Text
                     Case "chaque jour"
-                        NewImportdef.Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.EveryDay
+                        NewImportdef.Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_jour
                     Case Else
                 End Select
             End If
@@ -106,13 +106,13 @@ Partial Public Class frmImports
 
             ' The action defaults to CheckOnly. ImportDoc is tested last, so it wins if both
             ' options are checked.
-            NewImportdef.Import_Action = ImportDefinition.enTypeAction.CheckOnly
+            NewImportdef.Import_Action = ImportDefinition.enTypeAction.UpdateDoc
             If Me.crTransDoc.Checked Then
-                NewImportdef.Import_Action = ImportDefinition.enTypeAction.TransfertDoc
+                NewImportdef.Import_Action = ImportDefinition.enTypeAction.TransformeDoc
             End If
 
             If Me.crImportDoc.Checked Then
-                NewImportdef.Import_Action = ImportDefinition.enTypeAction.ImportDoc
+                NewImportdef.Import_Action = ImportDefinition.enTypeAction.NewDoc
 
                 For Each myDoctype As clsDocTypeDefinition In clsDocTypeDefinition.DocList.Values
                     If myDoctype.TypeLong = Me.cTypeDocSource.Text Then
@@ -274,35 +274,35 @@ Partial Public Class frmImports
                         crImpExecRegul.Checked = True
                         Me.tImpFreq.Text = NewImportdef.Import_ExecProperties.FreqScan
                         Select Case NewImportdef.Import_ExecProperties.ExecIntervalType
-                            Case ExecutionProperties.Interval_Type.Hour
+                            Case ExecutionProperties.Interval_Type.heures
                                 cImpInterval.Text = "heures"
-                            Case ExecutionProperties.Interval_Type.Minut
+                            Case ExecutionProperties.Interval_Type.minutes
                                 cImpInterval.Text = "minutes"
-                            Case ExecutionProperties.Interval_Type.Second
+                            Case ExecutionProperties.Interval_Type.secondes
                                 cImpInterval.Text = "secondes"
                         End Select
 
-                    Case ExecutionProperties.Exec_Type.Planifie
+                    Case ExecutionProperties.Exec_Type.Planifié
                         crImpExecRegul.Checked = False
                         crImpExecPlanif.Checked = True
                         Me.tImpPlanifHeure.Text = NewImportdef.Import_ExecProperties.PlanifTime
 
                         Select Case NewImportdef.Import_ExecProperties.ExecPlanifType
-                            Case ExecutionProperties.Planif_Type.EveryMonth
+                            Case ExecutionProperties.Planif_Type.Chaque_mois
                                 cImpPlanifName.Text = "chaque mois"
                                 cImpPlanifLe.Text = CStr(NewImportdef.Import_ExecProperties.ExecPlanifDay)
 
-                            Case ExecutionProperties.Planif_Type.EveryWeek
+                            Case ExecutionProperties.Planif_Type.Chaque_semaine
                                 cImpPlanifName.Text = "chaque semaine"
                                 cImpPlanifLe.Text = CStr(NewImportdef.Import_ExecProperties.ExecPlanifDay)
 
-                            Case ExecutionProperties.Planif_Type.Unique
+                            Case ExecutionProperties.Planif_Type.Une_fois
                                 cImpPlanifName.Text = "une fois"
                                 ' CDate parses the stored date text using the current culture, and
                                 ' the result is shown as dd/MM/yyyy.
                                 cImpPlanifUneFois_Date.Text = Format(CDate(NewImportdef.Import_ExecProperties.ExecPlanifDay), "dd/MM/yyyy")
 
-                            Case ExecutionProperties.Planif_Type.EveryDay
+                            Case ExecutionProperties.Planif_Type.Chaque_jour
                                 cImpPlanifName.Text = "chaque jour"
 
                         End Select
@@ -317,13 +317,13 @@ Partial Public Class frmImports
                 End If
 
                 Select Case NewImportdef.Import_Action
-                    Case ImportDefinition.enTypeAction.ImportDoc
+                    Case ImportDefinition.enTypeAction.NewDoc
                         crImportDoc.Checked = True
 
-                    Case ImportDefinition.enTypeAction.TransfertDoc
+                    Case ImportDefinition.enTypeAction.TransformeDoc
                         crTransDoc.Checked = True
 
-                    Case ImportDefinition.enTypeAction.CheckOnly
+                    Case ImportDefinition.enTypeAction.UpdateDoc
                         crUpdateSrc.Checked = True
 
                 End Select
@@ -347,7 +347,7 @@ Partial Public Class frmImports
 
                 ' A CheckOnly definition may hold no generated document type, so the lookup is
                 ' skipped for it.
-                If NewImportdef.Import_Action <> ImportDefinition.enTypeAction.CheckOnly Then
+                If NewImportdef.Import_Action <> ImportDefinition.enTypeAction.UpdateDoc Then
                     Me.cTypeDocGen.Text = clsDocTypeDefinition.DocList(NewImportdef.Import_SapGenere_DocType).TypeLong
                 End If
                 Me.tRptGenDoc.Text = NewImportdef.Import_SapGenere_RptFile

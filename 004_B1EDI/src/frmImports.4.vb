@@ -127,7 +127,7 @@ Partial Public Class frmImports
             ' Only the fields of the chosen mode are filled. An interval text outside the three
             ' cases leaves ExecIntervalType at whatever SourceDefinition starts with.
             If Me.crExecRegul.Checked Then
-                xSrce.Source_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.Regul
+                xSrce.Source_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.Regulier
                 xSrce.Source_ExecProperties.FreqScan = Me.tFreqScan.Text
                 Select Case Me.cInterval.Text
                     Case "heures"
@@ -138,23 +138,23 @@ Partial Public Class frmImports
                         xSrce.Source_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.secondes
                 End Select
             Else
-                xSrce.Source_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.Planification
+                xSrce.Source_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.Planifié
                 xSrce.Source_ExecProperties.PlanifTime = Me.tPlanifHeure.Text
                 ' The schedule name is trimmed before matching, but the interval text is matched
                 ' as typed.
                 Select Case Me.cPlanifName.Text.Trim
                     Case "chaque mois"
-                        xSrce.Source_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Mois
+                        xSrce.Source_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_mois
                         xSrce.Source_ExecProperties.ExecPlanifDay = Me.cPlanifLe.Text
                     Case "chaque semaine"
-                        xSrce.Source_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Semaine
+                        xSrce.Source_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_semaine
                         xSrce.Source_ExecProperties.ExecPlanifDay = Me.cPlanifLe.Text
                     Case "une fois"
-                        xSrce.Source_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.UneFoisParPeriode
+                        xSrce.Source_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Une_fois
                         xSrce.Source_ExecProperties.ExecPlanifDay = Me.cPlanifUneFois_Date.Text
                     ' A daily schedule stores no day.
                     Case "chaque jour"
-                        xSrce.Source_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Quotidien
+                        xSrce.Source_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_jour
                 End Select
             End If
             ' The last format whose name matches wins. When none matches, Input_File_Type stays
@@ -390,7 +390,7 @@ Partial Public Class frmImports
 
             'Methode source
             Select Case xCurSrce.Source_ExecProperties.ExecutionType
-                Case ExecutionProperties.Exec_Type.Regul
+                Case ExecutionProperties.Exec_Type.Regulier
                     ' Each assignment fires UpdateExec, and the one that runs last leaves the
                     ' fields enabled for regular scanning.
                     crExecPlanif.Checked = False
@@ -404,28 +404,28 @@ Partial Public Class frmImports
                         Case ExecutionProperties.Interval_Type.secondes
                             cInterval.Text = "secondes"
                     End Select
-                Case ExecutionProperties.Exec_Type.Planification
+                Case ExecutionProperties.Exec_Type.Planifié
                     ' The same applies here, leaving the fields enabled for a scheduled run.
                     crExecRegul.Checked = False
                     crExecPlanif.Checked = True
                     tPlanifHeure.Text = xCurSrce.Source_ExecProperties.PlanifTime
                     Select Case xCurSrce.Source_ExecProperties.ExecPlanifType
-                        Case ExecutionProperties.Planif_Type.Mois
+                        Case ExecutionProperties.Planif_Type.Chaque_mois
                             ' Setting the schedule name can fire cPlanifName_SelectedIndexChanged,
                             ' which rebuilds cPlanifLe and resets it to "1" or "Lundi". The stored
                             ' day must therefore be assigned after the name, never before.
                             cPlanifName.Text = "chaque mois"
                             cPlanifLe.Text = xCurSrce.Source_ExecProperties.ExecPlanifDay.ToString
-                        Case ExecutionProperties.Planif_Type.Semaine
+                        Case ExecutionProperties.Planif_Type.Chaque_semaine
                             cPlanifName.Text = "chaque semaine"
                             cPlanifLe.Text = xCurSrce.Source_ExecProperties.ExecPlanifDay.ToString
-                        Case ExecutionProperties.Planif_Type.UneFoisParPeriode
+                        Case ExecutionProperties.Planif_Type.Une_fois
                             ' The "une fois" handler sets the picker to today, so the stored date
                             ' written on the next line has to come after it.
                             cPlanifName.Text = "une fois"
                             ' Written day first, the same order the picker was given on selection.
                             cPlanifUneFois_Date.Text = Format(xCurSrce.Source_ExecProperties.ExecPlanifDay, "dd/MM/yyyy")
-                        Case ExecutionProperties.Planif_Type.Quotidien
+                        Case ExecutionProperties.Planif_Type.Chaque_jour
                             cPlanifName.Text = "chaque jour"
                     End Select
             End Select

@@ -1,4 +1,3 @@
-Imports B1_SolriTix.clsB1_EDI
 Imports B1_EDI_Tools
 Imports B1_EDI_FileFormat
 

@@ -632,7 +632,9 @@ Partial Class frmMaster
         '
         'ImageList1
         '
-        Me.ImageList1.ImageStream = CType(resources.GetObject("ImageList1.ImageStream"), System.Windows.Forms.ImageListStreamer)
+        Me.ImageList1.ColorDepth = System.Windows.Forms.ColorDepth.Depth32Bit
+        Me.ImageList1.ImageSize = New System.Drawing.Size(32, 32)
+        Me.ImageList1.Images.AddRange(New System.Drawing.Image() {CType(resources.GetObject("Boule_verte_32_fg"), System.Drawing.Image), CType(resources.GetObject("Boule_rouge_32_fg"), System.Drawing.Image), CType(resources.GetObject("Boule_jaune_32_fg"), System.Drawing.Image), CType(resources.GetObject("Boule_eteinte_16_fg"), System.Drawing.Image)})
         Me.ImageList1.TransparentColor = System.Drawing.Color.Transparent
         Me.ImageList1.Images.SetKeyName(0, "Boule_verte_32_fg.gif")
         Me.ImageList1.Images.SetKeyName(1, "Boule_rouge_32_fg.gif")

@@ -419,7 +419,7 @@ FinErreur:
         ' Saving first makes the check run with the values on screen. Reloading afterwards shows
         ' the new last-check time.
         SaveSettings()
-        If modB1EDI.DoEDIJob(True, modB1EDI.en_TypeExec.enVerifImport) Then
+        If modB1EDI.DoEDIJob(True, modB1EDI.en_TypeExec.CheckImport) Then
             LoadSettings()
             MsgBox("Vérifications effectuées. Les éventuelles erreurs ont été transmises aux adresses mail définis dans les imports.", MsgBoxStyle.Information)
         Else

@@ -104,41 +104,41 @@ Public Class frmMasterData
             End Select
         Else
             Select Case MasterData_Export_ExecProperties.ExecutionType
-                Case ExecutionProperties.Exec_Type.ExecRegulier
+                Case ExecutionProperties.Exec_Type.Regulier
                     ' Setting the radio buttons fires their CheckedChanged handlers. Those call
                     ' this method without an argument to refresh the enabled state.
                     Me.crExecExportPlanif.Checked = False
                     Me.crExecExportRegul.Checked = True
                     Me.tExportFreqScan.Text = MasterData_Export_ExecProperties.FreqScan
                     Select Case MasterData_Export_ExecProperties.ExecIntervalType
-                        Case ExecutionProperties.Interval_Type.Hour
+                        Case ExecutionProperties.Interval_Type.heures
                             Me.cExportInterval.Text = "heures"
-                        Case ExecutionProperties.Interval_Type.Minute
+                        Case ExecutionProperties.Interval_Type.minutes
                             Me.cExportInterval.Text = "minutes"
-                        Case ExecutionProperties.Interval_Type.Second
+                        Case ExecutionProperties.Interval_Type.secondes
                             Me.cExportInterval.Text = "secondes"
                     End Select
-                Case ExecutionProperties.Exec_Type.ExecPlanifie
+                Case ExecutionProperties.Exec_Type.Planifié
                     Me.crExecExportPlanif.Checked = True
                     Me.crExecExportRegul.Checked = False
                     Me.tExportPlanifHeure.Text = MasterData_Export_ExecProperties.PlanifTime
                     Select Case MasterData_Export_ExecProperties.ExecPlanifType
-                        Case ExecutionProperties.Planif_Type.EveryMonth
+                        Case ExecutionProperties.Planif_Type.Chaque_mois
                             ' Set the schedule name before the day. A selection change of the name
                             ' runs UpdateExportExec through SelectedIndexChanged, and that refills
                             ' the day list and resets it to "1" or "Lundi". A day set first would
                             ' be overwritten.
                             Me.cExportPlanifName.Text = "chaque mois"
                             Me.cExportPlanifLe.Text = MasterData_Export_ExecProperties.ExecPlanifDay.ToString
-                        Case ExecutionProperties.Planif_Type.EveryWeek
+                        Case ExecutionProperties.Planif_Type.Chaque_semaine
                             Me.cExportPlanifName.Text = "chaque semaine"
                             Me.cExportPlanifLe.Text = MasterData_Export_ExecProperties.ExecPlanifDay.ToString
-                        Case ExecutionProperties.Planif_Type.OnceADay
+                        Case ExecutionProperties.Planif_Type.Une_fois
                             ' In refresh mode, "une fois" puts today into the date picker, so the
                             ' stored date must be written after the name.
                             Me.cExportPlanifName.Text = "une fois"
                             Me.cExportPlanifUneFois_Date.Text = Format(MasterData_Export_ExecProperties.ExecPlanifDay, "dd/MM/yyyy")
-                        Case ExecutionProperties.Planif_Type.EveryDay
+                        Case ExecutionProperties.Planif_Type.Chaque_jour
                             Me.cExportPlanifName.Text = "chaque jour"
                     End Select
             End Select
@@ -207,39 +207,39 @@ Public Class frmMasterData
             End Select
         Else
             Select Case MasterData_Import_ExecProperties.ExecutionType
-                Case ExecutionProperties.Exec_Type.ExecRegulier
+                Case ExecutionProperties.Exec_Type.Regulier
                     ' These assignments fire CheckedChanged, which refreshes the import controls
                     ' through the no-argument mode.
                     Me.crExecImportPlanif.Checked = False
                     Me.crExecImportRegul.Checked = True
                     Me.tImportFreqScan.Text = MasterData_Import_ExecProperties.FreqScan
                     Select Case MasterData_Import_ExecProperties.ExecIntervalType
-                        Case ExecutionProperties.Interval_Type.Hour
+                        Case ExecutionProperties.Interval_Type.heures
                             Me.cImportInterval.Text = "heures"
-                        Case ExecutionProperties.Interval_Type.Minute
+                        Case ExecutionProperties.Interval_Type.minutes
                             Me.cImportInterval.Text = "minutes"
-                        Case ExecutionProperties.Interval_Type.Second
+                        Case ExecutionProperties.Interval_Type.secondes
                             Me.cImportInterval.Text = "secondes"
                     End Select
-                Case ExecutionProperties.Exec_Type.ExecPlanifie
+                Case ExecutionProperties.Exec_Type.Planifié
                     Me.crExecImportPlanif.Checked = True
                     Me.crExecImportRegul.Checked = False
                     Me.tImportPlanifHeure.Text = MasterData_Import_ExecProperties.PlanifTime
                     Select Case MasterData_Import_ExecProperties.ExecPlanifType
-                        Case ExecutionProperties.Planif_Type.EveryMonth
+                        Case ExecutionProperties.Planif_Type.Chaque_mois
                             ' Set the name before the day, for the same reason as on the export
                             ' side: a name change refills cImportPlanifLe and resets its value.
                             Me.cImportPlanifName.Text = "chaque mois"
                             Me.cImportPlanifLe.Text = MasterData_Import_ExecProperties.ExecPlanifDay.ToString
-                        Case ExecutionProperties.Planif_Type.EveryWeek
+                        Case ExecutionProperties.Planif_Type.Chaque_semaine
                             Me.cImportPlanifName.Text = "chaque semaine"
                             Me.cImportPlanifLe.Text = MasterData_Import_ExecProperties.ExecPlanifDay.ToString
-                        Case ExecutionProperties.Planif_Type.OnceADay
+                        Case ExecutionProperties.Planif_Type.Une_fois
                             ' Name first, then the stored date, because refresh mode puts today
                             ' into the picker for "une fois".
                             Me.cImportPlanifName.Text = "une fois"
                             Me.cImportPlanifUneFois_Date.Text = Format(MasterData_Import_ExecProperties.ExecPlanifDay, "dd/MM/yyyy")
-                        Case ExecutionProperties.Planif_Type.EveryDay
+                        Case ExecutionProperties.Planif_Type.Chaque_jour
                             Me.cImportPlanifName.Text = "chaque jour"
                     End Select
             End Select
@@ -469,39 +469,39 @@ foundmdef:
                     .RegexFiltre = tMasque.Text
                     .MasterData_Export_Error_Adr = tExportErrMail.Text
                     If Me.crExecExportRegul.Checked Then
-                        .MasterData_Export_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.ExecRegulier
+                        .MasterData_Export_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.Regulier
                         ' The mask "99" allows at most two digits, so FreqScan ranges from 0 to
                         ' 99. An empty field makes the conversion throw, and the catch below shows
                         ' the error box before anything is saved.
                         .MasterData_Export_ExecProperties.FreqScan = CType(tExportFreqScan.Text, Integer)
                         Select Case Me.cExportInterval.Text
                             Case "heures"
-                                .MasterData_Export_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.Hour
+                                .MasterData_Export_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.heures
                             Case "minutes"
-                                .MasterData_Export_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.Minute
+                                .MasterData_Export_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.minutes
                             Case "secondes"
-                                .MasterData_Export_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.Second
+                                .MasterData_Export_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.secondes
                         End Select
                     Else
-                        .MasterData_Export_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.ExecPlanifie
+                        .MasterData_Export_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.Planifié
                         .MasterData_Export_ExecProperties.PlanifTime = tExportPlanifHeure.Text
                         ' Trim is needed because the list item is "chaque mois " with a trailing
                         ' space.
                         Select Case Me.cExportPlanifName.Text.Trim
                             Case "chaque mois"
-                                .MasterData_Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.EveryMonth
+                                .MasterData_Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_mois
                                 ' ExecPlanifDay holds the day number as text for monthly runs, the
                                 ' weekday name for weekly runs and the picker's date text for "une
                                 ' fois". A daily run leaves it as it was.
                                 .MasterData_Export_ExecProperties.ExecPlanifDay = cExportPlanifLe.Text
                             Case "chaque semaine"
-                                .MasterData_Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.EveryWeek
+                                .MasterData_Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_semaine
                                 .MasterData_Export_ExecProperties.ExecPlanifDay = cExportPlanifLe.Text
                             Case "une fois"
-                                .MasterData_Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.OnceADay
+                                .MasterData_Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Une_fois
                                 .MasterData_Export_ExecProperties.ExecPlanifDay = cExportPlanifUneFois_Date.Text
                             Case "chaque jour"
-                                .MasterData_Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.EveryDay
+                                .MasterData_Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_jour
                         End Select
                     End If
                     .MasterData_Export_Ftp_Dir = tExportFtpRep.Text
@@ -510,33 +510,33 @@ foundmdef:
                     .MasterData_ImportActif = cImportActive.Checked
                     .MasterData_Import_Error_Adr = tImportErrMail.Text
                     If Me.crExecImportRegul.Checked Then
-                        .MasterData_Import_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.ExecRegulier
+                        .MasterData_Import_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.Regulier
                         ' Same two-digit range as the export frequency; an empty field throws
                         ' before anything is saved.
                         .MasterData_Import_ExecProperties.FreqScan = CType(tImportFreqScan.Text, Integer)
                         Select Case Me.cImportInterval.Text
                             Case "heures"
-                                .MasterData_Import_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.Hour
+                                .MasterData_Import_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.heures
                             Case "minutes"
-                                .MasterData_Import_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.Minute
+                                .MasterData_Import_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.minutes
                             Case "secondes"
-                                .MasterData_Import_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.Second
+                                .MasterData_Import_ExecProperties.ExecIntervalType = ExecutionProperties.Interval_Type.secondes
                         End Select
                     Else
-                        .MasterData_Import_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.ExecPlanifie
+                        .MasterData_Import_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.Planifié
                         .MasterData_Import_ExecProperties.PlanifTime = tImportPlanifHeure.Text
                         Select Case Me.cImportPlanifName.Text.Trim
                             Case "chaque mois"
-                                .MasterData_Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.EveryMonth
+                                .MasterData_Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_mois
                                 .MasterData_Import_ExecProperties.ExecPlanifDay = cImportPlanifLe.Text
                             Case "chaque semaine"
-                                .MasterData_Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.EveryWeek
+                                .MasterData_Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_semaine
                                 .MasterData_Import_ExecProperties.ExecPlanifDay = cImportPlanifLe.Text
                             Case "une fois"
-                                .MasterData_Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.OnceADay
+                                .MasterData_Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Une_fois
                                 .MasterData_Import_ExecProperties.ExecPlanifDay = cImportPlanifUneFois_Date.Text
                             Case "chaque jour"
-                                .MasterData_Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.EveryDay
+                                .MasterData_Import_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_jour
                         End Select
                     End If
                     .MasterData_Import_Ftp_Dir = tImportFtpRep.Text

@@ -3,7 +3,7 @@ Imports IXVINOR_ClassLib
 
 
 <Serializable()> _
-Public Class EnvoisRequeteDefinition
+Partial Public Class EnvoisRequeteDefinition
     Implements System.Runtime.Serialization.ISerializable
 
     Public Name As String = ""
@@ -41,7 +41,7 @@ Public Class EnvoisRequeteDefinition
     Public Sub New()
     End Sub
 
-    Public Function AddPlannif(ExecProp As IXVINOR_ClassLib.ExecutionProperties) As Integer
+    Public Function AddPlannif(ExecProp As ExecutionProperties) As Integer
         Dim HasKey As Integer = 0
         Dim key As Integer
         For Each key In Plannifs.Keys
@@ -166,7 +166,7 @@ Public Class EnvoisRequeteDefinition
             'Vérification si l'execution planifiée est bien executable
             If Not Manuel Then
                 Dim HasPlanif As Boolean = False
-                For Each oExecPlanif As IXVINOR_ClassLib.ExecutionProperties In Plannifs.Values
+                For Each oExecPlanif As ExecutionProperties In Plannifs.Values
                     If oExecPlanif.isExecutable Then
                         oExecPlanif.LastExecution = Now
                         HasPlanif = True

@@ -2,7 +2,7 @@ Imports B1_EDI_FileFormat
 Imports IXVINOR_ClassLib
 Imports System.Collections.ObjectModel
 
-<Serializable()> Public Class ImportDefinition
+<Serializable()> Partial Public Class ImportDefinition
     Implements System.Runtime.Serialization.ISerializable
 
     Public LastErrorSource As String

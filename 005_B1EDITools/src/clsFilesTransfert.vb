@@ -58,7 +58,7 @@ Imports System.Runtime.Serialization
     End Sub
 
 
-    Public Function AddPlannif(ByVal ExecProp As IXVINOR_ClassLib.ExecutionProperties) As Integer
+    Public Function AddPlannif(ByVal ExecProp As ExecutionProperties) As Integer
         Dim Max As Integer = 0
         For Each Key As Integer In Plannifs.Keys
             If Key > Max Then
@@ -164,7 +164,7 @@ Imports System.Runtime.Serialization
 
             If Not Manuel Then
                 Dim Executed As Boolean = False
-                For Each o As IXVINOR_ClassLib.ExecutionProperties In Plannifs.Values
+                For Each o As ExecutionProperties In Plannifs.Values
                     If o.isExecutable Then
                         o.LastExecution = Now
                         GlobalSaveSetting("B1-EDI", "FilesTransferts", Name, Me.ToXML, Nothing)

@@ -420,7 +420,7 @@ Partial Public Class clsImportBaseRefSolriTix
         ElseIf pObjectForBaseRef.GetType Is GetType(B1_SolriTix_BaseRefLib.clsTraductionForBaseRef) Then
             Return pObjectForBaseRef.MappageDefinition(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType.Traduction)
         ElseIf pObjectForBaseRef.GetType Is GetType(B1_SolriTix_BaseRefLib.clsUserTableForBaseRef) Then
-            Return pObjectForBaseRef.MappageDefinition(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType.UserTable)
+            Return pObjectForBaseRef.MappageDefinition(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType.Tables_Utlisateur)
         Else
             Throw New Exception("GetMappageDefinitionForObjectForBaseRef : Le type d'object ""ForBaseRef"" '" & pObjectForBaseRef.GetType.Name & "' n'est pas géré")
         End If

@@ -414,7 +414,7 @@ Public NotInheritable Class SQLiteStore
                     typ = GetType(Object) : Exit For
                 End If
             Next
-            If typ Is Nothing Then typ = DeclaredType(decl(i))
+            If typ Is Nothing Then typ = DeclaredType(If(decl(i) = "", ExpressionType(r.GetName(i)), decl(i)))
             Dim name = r.GetName(i)
             Dim uniq = name, k = 1
             While dt.Columns.Contains(uniq) : k += 1 : uniq = name & k : End While
@@ -428,6 +428,14 @@ Public NotInheritable Class SQLiteStore
         Next
         dt.EndLoadData()
         Return dt
+    End Function
+
+    ''' <summary>The type a server gives an unnamed expression column (its name is its text): COUNT / SUM
+    ''' are numbers, and CAST(... AS t), alone or inside MAX / MIN / COALESCE, is of type t.</summary>
+    Private Shared Function ExpressionType(expr As String) As String
+        If Regex.IsMatch(expr, "^\s*(COUNT|SUM)\s*\(", RegexOptions.IgnoreCase) Then Return "INTEGER"
+        Dim m = Regex.Match(expr, "^\s*((MAX|MIN|COALESCE|IFNULL)\s*\(\s*)*CAST\s*\(.*\bAS\s+(\w+)", RegexOptions.IgnoreCase)
+        Return If(m.Success, m.Groups(3).Value, "")
     End Function
 
     Private Shared Function DeclaredType(decl As String) As Type

@@ -1,0 +1,244 @@
+Imports System.IO
+Imports Xunit
+Imports IXVINOR_ClassLib.Objets
+Imports B1_EDI_Tools
+Imports B1_EDI_FileFormat
+
+' The run of each kind of definition on a stand-in SAP company (a SQLite file made from company.sql in a
+' temporary server folder): an export (J14), an import (J20), a master-data synchronisation (J24) and a CSV
+' query send (J28). Each run starts as the forms start it, behind the licence check; the licence stand-in
+' refuses it, so after asserting the refusal each test calls the definition's run itself.
+' The controller settings and the named connections are the machine's stand-in registry: each test puts back
+' what it found. Paths are written the program's way (with "\"): run with MONO_IOMAP=all, as .ci/run does.
+<Collection("B1-EDI settings")>
+Public Class DefinitionsRunTests
+    Implements IDisposable
+
+    Private Const App As String = "B1-EDI"
+    Private Shared ReadOnly Keys As String()() = {
+        New String() {"ConfigCon", "SQLServer"}, New String() {"ConfigCon", "SQLUser"}, New String() {"ConfigCon", "SQLPassword"},
+        New String() {"ConfigCon", "TypeServeur"}, New String() {"ConfigCon", "SQLAuthModeWindows"},
+        New String() {"ConfigCon", "CurrentProcess"}, New String() {"ConfigCon", "ActiveFrom"}, New String() {"Cnx", "XML"}}
+
+    Private ReadOnly Saved As New Dictionary(Of String, Object)
+    Private ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "b1edi_run_" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly Db As String = "SBO_RUN_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+    ' The program's folder as the formats see it (My.Application.Info: the entry assembly's, else their own
+    ' assembly's), where they read their SQL templates and settings files.
+    Private ReadOnly AppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
+    Private ReadOnly AppFiles As New List(Of String)
+
+    Public Sub New()
+        For Each k In Keys
+            Saved(k(0) & "\" & k(1)) = GlobalGetSetting(App, k(0), k(1), Nothing, Nothing)
+        Next
+        Dim lSchema As String = File.ReadAllText(CompanySql())
+        Directory.CreateDirectory(Root)
+        Sql(lSchema)
+        GlobalSaveSetting(App, "ConfigCon", "SQLServer", Root, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "TypeServeur", "MSSQL2012", Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "SQLAuthModeWindows", False, Nothing)
+
+        ' The document types the definitions name (DocType.txt of an installation).
+        If clsDocTypeDefinition.DocList Is Nothing Then clsDocTypeDefinition.DocList = New Hashtable
+        AddDocType("Factures clients", "13", "INV", "FC")
+        AddDocType("Commandes clients", "17", "RDR", "CC")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each k In Keys
+            If Saved(k(0) & "\" & k(1)) Is Nothing Then
+                GlobalDropSetting(App, k(0), k(1))
+            Else
+                GlobalSaveSetting(App, k(0), k(1), Saved(k(0) & "\" & k(1)), Nothing)
+            End If
+        Next
+        For Each f In AppFiles
+            File.Delete(f)
+        Next
+        Try
+            Directory.Delete(Root, True)
+        Catch
+        End Try
+    End Sub
+
+    ' J14: an invoice flagged for export by the TXT_COL format becomes the format's header and lines files
+    ' (from the installation's SQL templates), copied to the delivery folder, and is marked exported with the
+    ' run's number; an invoice not flagged is left alone.
+    <Fact>
+    Public Sub ExportTurnsAFlaggedInvoiceIntoAFileOfItsFormatAndMarksItExported()
+        Assert.NotEqual("OK", modB1EDI.CheckLicenses(True))
+
+        Sql("ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_TOEXP NVARCHAR(1); ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_ISEXP NVARCHAR(1);" &
+            "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_IDEXP INTEGER; ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_DAEXP DATETIME;" &
+            "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_STEXP NVARCHAR(250); ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_TYPE NVARCHAR(20);" &
+            "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_ENTRY NVARCHAR(20);" &
+            "INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C001', 'Client 1', 'C');" &
+            "INSERT INTO OINV (DocEntry, DocNum, ObjType, DocType, CardCode, DocTotal, U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (1, 1001, '13', 'I', 'C001', 120, 'Y', 'N', '13', '1');" &
+            "INSERT INTO OINV (DocEntry, DocNum, ObjType, DocType, CardCode, DocTotal, U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (2, 1002, '13', 'I', 'C001', 50, 'N', 'N', '13', '2');" &
+            "INSERT INTO INV1 (DocEntry, LineNum, ItemCode, Quantity, Price) VALUES (1, 0, 'A1', 2, 60);")
+        WriteAppFile("ReqSql_COL_Entete.sql", "SELECT 'E;' || ""DocNum"" || ';' || ""CardCode"" || ';' || ""DocTotal"" AS ""Document"" FROM ""OLaTable"" WHERE ""DocEntry"" = @DocEntry")
+        WriteAppFile("ReqSql_COL_Lignes.sql", "SELECT 'L;' || ""ItemCode"" || ';' || ""Quantity"" AS ""LigneDocument"" FROM ""LaTable1"" WHERE ""DocEntry"" = @DocEntry ORDER BY ""LineNum""")
+
+        Dim exp As New ExportDefinition With {
+            .Export_Name = "Factures TXT", .Sap_DB = Db, .Sap_Log = "manager", .Sap_Pass = "manager",
+            .Export_input_doctype = "FC", .Export_Output_fileType = "TXT_COL", .Export_Actif = True,
+            .Export_Ouput_SaveFile_Dir = Path.Combine(Root, "out"),
+            .Export_ToDirectory = True, .Export_CopyDirectory = Path.Combine(Root, "copy")}
+
+        Assert.True(exp.Execute(True), exp.LastErrorDescription)
+
+        Assert.Equal("", String.Join(vbCrLf, exp.NotExported.Values.Cast(Of String)))
+        Assert.Equal(New String() {"1"}, exp.Exported.Keys.Cast(Of String).ToArray())
+        Assert.Single(Directory.GetFiles(Path.Combine(Root, "out"), "FC1-ENTETE.TXT", SearchOption.AllDirectories))
+        Assert.Equal(New String() {"E;1001;C001;120"}, File.ReadAllLines(Path.Combine(Root, "copy", "FC1-ENTETE.TXT")))
+        Assert.Equal(New String() {"L;A1;2"}, File.ReadAllLines(Path.Combine(Root, "copy", "FC1-LIGNE.TXT")))
+        Assert.Equal("O|1|Export effectué", Scalar("SELECT U_IXVINOR_B1E_ISEXP || '|' || U_IXVINOR_B1E_IDEXP || '|' || U_IXVINOR_B1E_STEXP FROM OINV WHERE DocEntry = 1"))
+        Assert.Equal("N", Scalar("SELECT U_IXVINOR_B1E_ISEXP FROM OINV WHERE DocEntry = 2"))
+    End Sub
+
+    ' J20: an order file of the @GP format dropped in the import's folder becomes an SAP sales order for the
+    ' partner and the item the file names (by EAN and bar code); the file moves to "Imported".
+    <Fact>
+    Public Sub ImportTurnsAnOrderFileIntoAnSapOrder()
+        Assert.NotEqual("OK", modB1EDI.CheckLicenses(True))
+
+        Sql("CREATE TABLE ""@IXVINOR_EDI_PARAMAGP"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), ""U_CardCodeClient"" NVARCHAR(50));" &
+            "INSERT INTO ""@IXVINOR_EDI_PARAMAGP"" VALUES ('1', '1', 'FOURN01');" &
+            "ALTER TABLE OCRD ADD COLUMN U_IXVINOR_EDI_EAN NVARCHAR(50);" &
+            "ALTER TABLE ORDR ADD COLUMN U_IXVINOR_NoAGP NVARCHAR(50); ALTER TABLE ORDR ADD COLUMN U_IXVINOR_DateAGP NVARCHAR(50);" &
+            "ALTER TABLE ORDR ADD COLUMN U_IXVINOR_DocAGP NVARCHAR(50);" &
+            "INSERT INTO OCRD (CardCode, CardName, CardType, U_IXVINOR_EDI_EAN) VALUES ('C100', 'Client EDI', 'C', '3000000000001');" &
+            "INSERT INTO OITM (ItemCode, ItemName, CodeBars, SalPackUn) VALUES ('ART1', 'Article 1', '3760000000011', 1);")
+        Dim impDir As String = Path.Combine(Root, "imp")
+        Directory.CreateDirectory(impDir)
+        File.WriteAllText(Path.Combine(impDir, "CDE42.txt"),
+                          "@GP;1;ORDERS;0;0;0;FOURN01;0;AGP42;14/12/2026" & vbCrLf &
+                          "ENT;220;CMD42;14/12/2026;0;0;21/12/2026;0;0;0;0" & vbCrLf &
+                          "PAR;BY;3000000000001" & vbCrLf &
+                          "LIG;1;3760000000011;0;0;0;5" & vbCrLf &
+                          "END" & vbCrLf &
+                          "@ND" & vbCrLf)
+
+        Dim imp As New ImportDefinition With {
+            .Import_Name = "Commandes GP", .Sap_DB = Db, .Sap_Log = "manager", .Sap_Pass = "manager",
+            .Import_Input_EdiFileType = "ATGP", .Import_Input_EdiDocType = "CC", .Import_Actif = True,
+            .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CC",
+            .Import_Dir_Save_ImportFile = impDir}
+
+        Assert.True(imp.Execute(True), imp.LastErrorDescription)
+
+        Assert.Equal(1, imp.Imported)
+        Assert.Equal(0, imp.NotImported)
+        Assert.Equal("C100|AGP42", Scalar("SELECT CardCode || '|' || U_IXVINOR_NoAGP FROM ORDR"))
+        Assert.Equal("ART1", Scalar("SELECT ItemCode FROM RDR1"))
+        Assert.True(File.Exists(Path.Combine(impDir, "Imported", "CDE42.txt")))
+        Assert.Empty(Directory.GetFiles(impDir))
+    End Sub
+
+    ' J24: the TLR format writes the articles flagged for export (from the installation's view) into an XML
+    ' file of the export folder, which is copied to the partner's local folder.
+    <Fact>
+    Public Sub MasterDataRunWritesAFile()
+        Assert.NotEqual("OK", modB1EDI.CheckLicenses(True))
+
+        Sql("CREATE TABLE ""@OPT1_TLR_ITMDATA"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), ""U_ItemCode"" NVARCHAR(50), ""U_FieldName"" NVARCHAR(50), ""U_Valeur"" NVARCHAR(254));" &
+            "ALTER TABLE OITM ADD COLUMN U_OPT1_TLR_TOEXP NVARCHAR(1); ALTER TABLE OITM ADD COLUMN U_OPT1_TLR_STATE NVARCHAR(254);" &
+            "ALTER TABLE OITM ADD COLUMN U_OPT1_TLR_LAST NVARCHAR(50);" &
+            "INSERT INTO OITM (ItemCode, ItemName, CodeBars, U_OPT1_TLR_TOEXP) VALUES ('ART1', 'Article 1', '3760000000011', 'Y');" &
+            "INSERT INTO OITM (ItemCode, ItemName, CodeBars, U_OPT1_TLR_TOEXP) VALUES ('ART2', 'Article 2', '3760000000028', 'N');" &
+            "CREATE VIEW ""OPT1_TLR_vwExp_Items"" AS SELECT ""ItemCode"", 'ACT1' AS ""ACT_CODE"", ""ItemName"" AS ""ART_DESL"", ""CodeBars"" AS ""ART_EANU"" FROM OITM;")
+        WriteAppFile("Format_TLR.ini", "--ARTICLE" & vbCrLf & "ACT_CODE;Code activité" & vbCrLf & "ART_DESL;Désignation" & vbCrLf)
+        Dim localDir As String = Path.Combine(Root, "partner")
+        Directory.CreateDirectory(localDir)
+
+        Dim md As New MasterDataDefinition With {
+            .Sap_DB = Db, .Sap_Log = "manager", .Sap_Pass = "manager", .MasterData_EDIFile_Type = "TLR",
+            .MasterData_Actif = True, .MasterData_UseFTP = False,
+            .MasterData_Exported_Save_Dir = Path.Combine(Root, "md"), .MasterData_Export_Local_Dir = localDir}
+
+        Assert.True(md.Execute(True), md.LastErrorDescription)
+
+        Assert.Equal(1, md.Exported)
+        Assert.Equal(0, md.NotExported)
+        Dim written As String = Assert.Single(Directory.GetFiles(Path.Combine(Root, "md"), "ARTICLE_ACT1_*.xml"))
+        Dim sent As String = Path.Combine(localDir, Path.GetFileName(written))
+        Assert.True(File.Exists(sent))
+        Dim xml As XElement = XElement.Load(sent)
+        Assert.Equal("Article 1", xml.Element("ligne").Element("ART_DESL").Value)
+        Assert.Single(xml.Elements("ligne"))
+    End Sub
+
+    ' J27 then J28: the send's date table is installed in the company of its named connection, then the send
+    ' writes the query's rows as CSV in its work folder and records the time of the send.
+    <Fact>
+    Public Sub CsvSendWritesTheQueryCsv()
+        Assert.NotEqual("OK", modB1EDI.CheckLicenses(True))
+
+        Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C001', 'Client 1', 'C');" &
+            "INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C002', 'Client 2', 'C');")
+        Dim cnxName As String = "CNX_" & Db
+        GlobalSaveSetting(App, "Cnx", "XML",
+                          New XElement("GeneralSettings", New XElement("DataBases",
+                              New XElement("DataBase", New XAttribute("Name", cnxName), New XAttribute("Server", Root),
+                                           New XAttribute("ServerType", "10"), New XAttribute("Database", Db),
+                                           New XAttribute("WinAuth", "false"), New XAttribute("SapUser", "manager"),
+                                           New XAttribute("SapPassword", "manager")))).ToString(), Nothing)
+
+        Dim send As New EnvoisRequeteDefinition With {
+            .Name = "Clients", .Cnx = cnxName, .Request = "SELECT ""CardCode"", ""CardName"" FROM OCRD ORDER BY ""CardCode""",
+            .WorkDirectory = Path.Combine(Root, "csv"), .FileName = "clients.csv",
+            .SaveDatetimeLastSend = True, .DatetimeSaveName = "Clients"}
+
+        Assert.True(send.Install(), send.LastErrorDescription)
+        Assert.True(send.Execute(True) = modB1EDI.execState.OK, send.LastErrorDescription)
+
+        Assert.Equal(New String() {"""CardCode"";""CardName""", """C001"";""Client 1""", """C002"";""Client 2"""},
+                     File.ReadAllLines(Path.Combine(Root, "csv", "clients.csv")))
+        Assert.NotEqual("", Scalar("SELECT U_DateTime FROM ""@OPT1_EDI_CSVDATE"" WHERE U_CSVSendName = 'Clients'"))
+    End Sub
+
+#Region "Helpers"
+    Private Shared Function CompanySql() As String
+        Dim d As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While d IsNot Nothing AndAlso Not File.Exists(Path.Combine(d.FullName, "stubs", "SAPbobsCOM", "company.sql"))
+            d = d.Parent
+        End While
+        Assert.NotNull(d)
+        Return Path.Combine(d.FullName, "stubs", "SAPbobsCOM", "company.sql")
+    End Function
+
+    ''' <summary>Runs SQL on the company database with sqlite3; answers what it prints.</summary>
+    Private Function Sql(ByVal pScript As String) As String
+        Dim psi As New ProcessStartInfo("sqlite3", """" & Path.Combine(Root, Db & ".db") & """") With {
+            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        Using p As Process = Process.Start(psi)
+            p.StandardInput.WriteLine(pScript)
+            p.StandardInput.Close()
+            Dim lOut As String = p.StandardOutput.ReadToEnd()
+            Dim lErr As String = p.StandardError.ReadToEnd()
+            p.WaitForExit()
+            Assert.True(p.ExitCode = 0 AndAlso lErr = "", "sqlite3 : " & lErr)
+            Return lOut.TrimEnd()
+        End Using
+    End Function
+
+    Private Function Scalar(ByVal pQuery As String) As String
+        Return Sql(pQuery & ";")
+    End Function
+
+    Private Sub WriteAppFile(ByVal pName As String, ByVal pText As String)
+        Dim f As String = Path.Combine(AppDir, pName)
+        File.WriteAllText(f, pText)
+        AppFiles.Add(f)
+    End Sub
+
+    Private Shared Sub AddDocType(ByVal pLong As String, ByVal pObjType As String, ByVal pTable As String, ByVal pCourt As String)
+        If clsDocTypeDefinition.DocList.ContainsKey(pCourt) Then Return
+        clsDocTypeDefinition.DocList.Add(pCourt, New clsDocTypeDefinition With {
+            .TypeLong = pLong, .Domaine = "V", .ObjType = pObjType, .TableName = pTable, .TypeCourt = pCourt,
+            .Exportable = True, .Importable = True, .CanBaseDoc = True, .CanGenDoc = True, .IsDiDocuments = True})
+    End Sub
+#End Region
+
+End Class
