@@ -28,7 +28,7 @@ Partial Public Class Format_WELTARIX
         Dim MailServer As String = GlobalGetSetting(AppName, "ConfigCon", "ServeurSMTP", "", Nothing)
         Dim MailLogin As String = GlobalGetSetting(AppName, "ConfigCon", "LoginSMTP", "", Nothing)
         ' The SMTP password is stored encrypted in the settings and is only decrypted here.
-        Dim MailPass As String = StrDecrypt(GlobalGetSetting(AppName, "ConfigCon", "passSMTP", "", Nothing), "<ENCRYPTION_KEY>", False)
+        Dim MailPass As String = StrDecrypt(GlobalGetSetting(AppName, "ConfigCon", "passSMTP", "", Nothing), "ENCRYPTION_KEY_PLACEHOLDER", False)
         Dim sSQL As String = ""
         Dim sSupAdrCode As String = ""
         Dim CardCode As String = ""

@@ -14,7 +14,7 @@ Public Module modFileFormatTools
 
     Public Const RegEntryService As String = "ConfigCon"
 
-    Public Const Key As String = "YOUR_ENCRYPTION_KEY"
+    Public Const Key As String = "ENCRYPTION_KEY_PLACEHOLDER"
 
 #End Region
 

@@ -53,7 +53,7 @@ Partial Public Class EnvoisRequeteDefinition
 
     Public Property FTPPassword() As String
         Get
-            Return Objets.StrDecrypt(_FTPPassword, "", False)
+            Return Objets.StrDecrypt(_FTPPassword, "CRYPT_KEY_PLACEHOLDER", False)
         End Get
         Set(Value As String)
             _FTPPassword = Objets.StrCrypt(Value, "CRYPT_KEY_PLACEHOLDER")

@@ -80,7 +80,7 @@ Partial Public Class ExportDefinition
 
     Public Property Sap_Pass() As String
         Get
-            Return StrDecrypt(DB_PASS, "", False)
+            Return StrDecrypt(DB_PASS, "ENCRYPTION_KEY_PLACEHOLDER", False)
         End Get
         Set(ByVal Value As String)
             DB_PASS = StrCrypt(Value, "ENCRYPTION_KEY_PLACEHOLDER")
@@ -168,7 +168,7 @@ Partial Public Class ExportDefinition
 
     Public Property Ftp_Server_Pass() As String
         Get
-            Return StrDecrypt(FTPPASS, "", False)
+            Return StrDecrypt(FTPPASS, "ENCRYPTION_KEY_PLACEHOLDER", False)
         End Get
         Set(ByVal Value As String)
             FTPPASS = StrCrypt(Value, "ENCRYPTION_KEY_PLACEHOLDER")

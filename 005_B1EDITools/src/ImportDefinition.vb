@@ -80,7 +80,7 @@ Imports System.Collections.ObjectModel
     End Property
     Public Property Sap_Pass() As String
         Get
-            Sap_Pass = Objets.StrDecrypt(DB_PASS, "", False)
+            Sap_Pass = Objets.StrDecrypt(DB_PASS, "ENCRYPTION_KEY_PLACEHOLDER", False)
         End Get
         Set(ByVal value As String)
             DB_PASS = Objets.StrCrypt(value, "ENCRYPTION_KEY_PLACEHOLDER")

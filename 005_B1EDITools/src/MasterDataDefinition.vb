@@ -55,7 +55,7 @@ Partial Public Class MasterDataDefinition
     End Property
     Public Property Sap_Pass() As String
         Get
-            Return IXVINOR_ClassLib.Objets.StrDecrypt(DB_PASS, "", False)
+            Return IXVINOR_ClassLib.Objets.StrDecrypt(DB_PASS, "YOUR_ENCRYPTION_KEY", False)
         End Get
         Set(ByVal value As String)
             DB_PASS = IXVINOR_ClassLib.Objets.StrCrypt(value, "YOUR_ENCRYPTION_KEY")
@@ -174,7 +174,7 @@ Partial Public Class MasterDataDefinition
     End Property
     Public Property Ftp_Server_Pass() As String
         Get
-            Return IXVINOR_ClassLib.Objets.StrDecrypt(FTPPASS, "", False)
+            Return IXVINOR_ClassLib.Objets.StrDecrypt(FTPPASS, "YOUR_ENCRYPTION_KEY", False)
         End Get
         Set(ByVal value As String)
             FTPPASS = IXVINOR_ClassLib.Objets.StrCrypt(value, "YOUR_ENCRYPTION_KEY")

@@ -17,7 +17,7 @@ Imports System.Runtime.Serialization
     Private _FTPPassword As String
     Public Property FTPPassword() As String
         Get
-            Return IXVINOR_ClassLib.Objets.StrDecrypt(_FTPPassword, "", False)
+            Return IXVINOR_ClassLib.Objets.StrDecrypt(_FTPPassword, "ENCRYPTION_KEY_PLACEHOLDER", False)
         End Get
         Set(ByVal Value As String)
             _FTPPassword = IXVINOR_ClassLib.Objets.StrCrypt(Value, "ENCRYPTION_KEY_PLACEHOLDER")

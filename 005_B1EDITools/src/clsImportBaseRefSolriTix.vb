@@ -42,7 +42,7 @@ Partial Public Class clsImportBaseRefSolriTix
     Private _FTPPassword As String
     Public Property FTPPassword() As String
         Get
-            Return StrDecrypt(_FTPPassword, "", False)
+            Return StrDecrypt(_FTPPassword, "CHANGE_ME_ENCRYPTION_KEY", False)
         End Get
         Set(ByVal value As String)
             _FTPPassword = StrCrypt(value, "CHANGE_ME_ENCRYPTION_KEY")
