@@ -11,6 +11,7 @@ Public Class frmAPropos
             Me.Text = "A propos de " & lProduit.Text
             lVersion.Text = "Version " & .Version.ToString
             lCopyright.Text = .Copyright
+            lCopyright.Visible = .Copyright <> ""
             tDescription.Text = .Description
         End With
     End Sub

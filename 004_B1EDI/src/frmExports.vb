@@ -267,7 +267,7 @@ Public Class frmExports
             exp.Export_bParam1 = chParam1.Checked
 
             'Valide l'export avant enregistrement
-            If exp.isvalid And exp.Install Then
+            If exp.isvalid AndAlso exp.Install Then
                 'si pas de modification du nom
                 If tExportName.ReadOnly Then
                     GlobalSaveSetting("B1-EDI", "ConfigExp", exp.Export_Name, exp.ToXML)

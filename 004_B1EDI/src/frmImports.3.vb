@@ -104,7 +104,7 @@ Partial Public Class frmImports
             NewImportdef.Sap_Log = Me.tSapUser.Text
             NewImportdef.Sap_Pass = Me.tSapPass.Text
 
-            ' The action defaults to CheckOnly. ImportDoc is tested last, so it wins if both
+            ' The action defaults to UpdateDoc. NewDoc is tested last, so it wins if both
             ' options are checked.
             NewImportdef.Import_Action = ImportDefinition.enTypeAction.UpdateDoc
             If Me.crTransDoc.Checked Then
@@ -345,7 +345,7 @@ Partial Public Class frmImports
                 Me.tRepSauvFiles.Text = NewImportdef.Import_Dir_Save_ImportFile
                 Me.cbTaxesSubtract.Checked = NewImportdef.Import_TaxesSubtract
 
-                ' A CheckOnly definition may hold no generated document type, so the lookup is
+                ' An UpdateDoc definition may hold no generated document type, so the lookup is
                 ' skipped for it.
                 If NewImportdef.Import_Action <> ImportDefinition.enTypeAction.UpdateDoc Then
                     Me.cTypeDocGen.Text = clsDocTypeDefinition.DocList(NewImportdef.Import_SapGenere_DocType).TypeLong

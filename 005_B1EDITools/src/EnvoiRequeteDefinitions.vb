@@ -413,7 +413,8 @@ Public Class ExecutionProperties
 
     Public Overridable Sub GetObjectData(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext) Implements System.Runtime.Serialization.ISerializable.GetObjectData
         Try
-            info.AddValue("LastExecution", LastExecution)
+            ' Dates go as ISO text (Mono's SOAP reader can't read an xsd:dateTime back); GetDateTime reads both forms.
+            info.AddValue("LastExecution", LastExecution.ToString("o"))
 
             info.AddValue("IsPlanif", IsPlanif)
             info.AddValue("FreqScan", FreqScan)
@@ -421,7 +422,7 @@ Public Class ExecutionProperties
 
             info.AddValue("PlanifType", PlanifType)
             info.AddValue("PlanifTime", PlanifTime)
-            info.AddValue("PlanifLe", PlanifLe)
+            info.AddValue("PlanifLe", If(TypeOf PlanifLe Is Date, CDate(PlanifLe).ToString("o"), PlanifLe))
         Catch ex As Exception
         End Try
 

@@ -18,46 +18,7 @@ Imports Microsoft.Win32
 Public Module Objets
 
 #Region "Log levels"
-    ' Levels passed to the program's AddLog(text, level As Integer): the number is written in front of each
-    ' log line. Several spellings of the same scale are in use in the code.
-    Public Enum EDILogType
-        logWarning = 2
-        logMonitor = 3
-        logDetailed = 5
-        logDebug = 6
-    End Enum
-
-    Public Enum tLogType
-        LOG_TYPE_ERROR = 1
-        LOG_TYPE_SQL = 5
-        LOG_TYPE_DEBUG = 6
-    End Enum
-
-    Public Enum en_LogType
-        LightTrace = 2
-        IntermediaryTrace = 4
-        FullTrace = 5
-        DeepTrace = 6
-    End Enum
-
-    Public Enum ec_Tracelevel
-        tlError = 1
-        tlTimeStampSub = 4
-        tlTimeStampSubSub = 5
-        tlTimeStampSubSubSub = 6
-    End Enum
-
-    Public Enum PanelLogLevel
-        Full = 6
-    End Enum
-
-    Public Enum en_MsgType
-        Warning = 2
-        Info = 3
-        Verbose = 5
-        Debug = 6
-    End Enum
-
+    ' Levels of the library's own traces, as the callers name them (the program's log levels are its own).
     Public Enum eTraceType
         Erreur = 1
     End Enum
