@@ -159,7 +159,8 @@ CREATE TABLE "UFD1" ("TableID" NVARCHAR(254), "FieldID" INTEGER, "IndexID" INTEG
 CREATE TABLE "UGP1" ("AltQty" NUMERIC(19,6), "BaseQty" NUMERIC(19,6), "UgpEntry" INTEGER, "UomEntry" INTEGER);
 CREATE TABLE "WTR1" ("DocEntry" INTEGER, "LineNum" INTEGER, "VisOrder" INTEGER, "ObjType" NVARCHAR(20), "ItemCode" NVARCHAR(254), "Dscription" NVARCHAR(254), "Text" NVARCHAR(254), "Quantity" NUMERIC(19,6), "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "PriceBefDi" NUMERIC(19,6), "DiscPrcnt" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "VatPrcnt" NUMERIC(19,6), "VatGroup" NVARCHAR(254), "WhsCode" NVARCHAR(254), "BaseType" INTEGER, "BaseEntry" INTEGER, "BaseLine" INTEGER, "BaseAtCard" NVARCHAR(254), "LineStatus" NVARCHAR(254), "TreeType" NVARCHAR(254), "ShipDate" DATETIME, "ShipToCode" NVARCHAR(254), "ShipToDesc" NVARCHAR(254), "SlpCode" INTEGER, "SubCatNum" NVARCHAR(254), "OcrCode" NVARCHAR(254), "OcrCode2" NVARCHAR(254), "unitMsr" NVARCHAR(254), "UomEntry" INTEGER, "NumPerMsr" NUMERIC(19,6), "Factor1" NUMERIC(19,6), "Factor2" NUMERIC(19,6), "NoInvtryMv" NVARCHAR(254), "Height1" NUMERIC(19,6), "Width1" NUMERIC(19,6), "Length1" NUMERIC(19,6), "Weight1" NUMERIC(19,6), "TaxOnly" NVARCHAR(254), "UseBaseUn" NVARCHAR(254));
 
--- the one row of the company's settings, as every SAP company has
+-- the one row of the company's settings and the default item group, as every SAP company has
 INSERT INTO "OADM" ("CompnyName") VALUES ('');
 INSERT INTO "CINF" ("Version") VALUES ('');
 INSERT INTO "OADP" ("AttachPath") VALUES ('');
+INSERT INTO "OITB" ("ItmsGrpCod", "ItmsGrpNam") VALUES (100, 'Items');

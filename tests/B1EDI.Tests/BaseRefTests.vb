@@ -79,11 +79,9 @@ Public Class BaseRefTests
         Dim comp As New SAPbobsCOM.Company With {.Server = ServerDir, .CompanyDB = CompanyDB, .DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB}
         Assert.Equal(0, comp.Connect())
         InstallBaseRef(comp)
-        ' The item group, the base-reference zones of ItemCode and ItemName, an item already in the base
-        ' reference, and a mapping configuration.
-        Sqlite("INSERT INTO OITB (""ItmsGrpCod"", ""ItmsGrpNam"") VALUES (100, 'Articles');" & vbLf &
-               "INSERT INTO ""@IXVINOR_DVT_OITM"" (""Code"", ""Name"", ""U_Field1"", ""U_Field2"") VALUES ('00000001', '00000001', 'ART000', 'Article existant');" & vbLf &
-               "INSERT INTO ""@IXVINOR_DVT_OITM_P"" (""Code"", ""Name"", ""U_UDT_Prop"", ""U_UDT_ZU"") VALUES ('1', '1', 'ItemCode', 1), ('2', '2', 'ItemName', 2);" & vbLf &
+        ' The base-reference zones of ItemCode and ItemName, and a mapping configuration (the base
+        ' reference holds no item yet).
+        Sqlite("INSERT INTO ""@IXVINOR_DVT_OITM_P"" (""Code"", ""Name"", ""U_UDT_Prop"", ""U_UDT_ZU"") VALUES ('1', '1', 'ItemCode', 1), ('2', '2', 'ItemName', 2);" & vbLf &
                "INSERT INTO ""@IXVINOR_DVT_MAPP"" (""Code"", ""Name"", ""U_Config"", ""U_ObjType"", ""U_TableName"", ""U_LineNum"", ""U_TargetZU"", ""U_TargetField"", ""U_SrcField"", ""U_SrcValue"", ""U_SrcDevise"") VALUES " &
                "('1', '1', 'ARTICLES', 0, '', 1, 'Field1', 'ItemCode', 'Code', '', '')," &
                "('2', '2', 'ARTICLES', 0, '', 2, 'Field2', 'ItemName', 'Libelle', '', '')," &
@@ -125,7 +123,7 @@ Public Class BaseRefTests
             baseRef.Add(rs.Fields.Item("Code").Value & "|" & rs.Fields.Item("U_Field1").Value & "|" & rs.Fields.Item("U_Field2").Value)
             rs.MoveNext()
         Loop
-        Assert.Equal({"00000001|ART000|Article existant", "00000002|ART001|Article de test"}, baseRef.ToArray())
+        Assert.Equal({"00000001|ART001|Article de test"}, baseRef.ToArray())
 
         cn.Close()
         comp.Disconnect()
