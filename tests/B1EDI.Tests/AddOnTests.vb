@@ -5,41 +5,12 @@ Imports B1_EDI_FileFormat
 Public Class AddOnTests
     Implements IDisposable
 
-    Private ReadOnly ServerDir As String = Path.Combine(Path.GetTempPath(), "b1edi_addon_" & Guid.NewGuid().ToString("N"))
-    Private Const CompanyDB As String = "SBO_ADDON"
-
-    Public Sub New()
-        Directory.CreateDirectory(ServerDir)
-    End Sub
+    ' The stand-in company of the test (stubs/SAPbobsCOM/company.sql).
+    Private ReadOnly Co As New StandInCompany("SBO_ADDON")
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Try
-            Directory.Delete(ServerDir, True)
-        Catch
-        End Try
+        Co.Dispose()
     End Sub
-
-    ' Runs sqlite3 on the company file with pSql as its input.
-    Private Sub Sqlite(ByVal pSql As String)
-        Dim psi As New ProcessStartInfo("sqlite3", """" & Path.Combine(ServerDir, CompanyDB & ".db") & """") With {
-            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardError = True}
-        Using p As Process = Process.Start(psi)
-            p.StandardInput.Write(pSql)
-            p.StandardInput.Close()
-            Dim err As String = p.StandardError.ReadToEnd()
-            p.WaitForExit()
-            Assert.True(p.ExitCode = 0 AndAlso err = "", "sqlite3: " & err)
-        End Using
-    End Sub
-
-    Private Shared Function CompanySql() As String
-        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While dir IsNot Nothing AndAlso Not File.Exists(Path.Combine(dir.FullName, "stubs", "SAPbobsCOM", "company.sql"))
-            dir = dir.Parent
-        End While
-        Assert.True(dir IsNot Nothing, "stubs/SAPbobsCOM/company.sql not found")
-        Return Path.Combine(dir.FullName, "stubs", "SAPbobsCOM", "company.sql")
-    End Function
 
     ' A user table with alphanumeric user fields, made as SAP makes them (UserTablesMD / UserFieldsMD).
     Private Shared Sub AddUserTable(ByVal comp As SAPbobsCOM.Company, ByVal pTable As String, ByVal pFields As String())
@@ -81,8 +52,7 @@ Public Class AddOnTests
     ' screen.
     <Fact>
     Public Sub ClientMenuAndItemEventsReachTheNatixisExportScreen()
-        Sqlite(File.ReadAllText(CompanySql()))
-        Dim comp As New SAPbobsCOM.Company With {.Server = ServerDir, .CompanyDB = CompanyDB}
+        Dim comp As New SAPbobsCOM.Company With {.Server = Co.ServerDir, .CompanyDB = Co.CompanyDB}
         Assert.Equal(0, comp.Connect())
         Dim natixis As clsFileFormatType = CType(clsFormatTypeDefinition.FileTypes("NATIXIS"), clsFileFormatType)
         AddUserTable(comp, "MG2S_EDI_NATIXISP", {"Version"})
@@ -92,7 +62,7 @@ Public Class AddOnTests
                                             "TypePiece", "PeyMethod", "DatePiece", "DateEchPiece", "Montant", "Currency", "Effet",
                                             "MontantEffet", "MontantEffetI", "RIB", "DateEchEffet", "MethodEffet"})
         ' Export 1 is in progress (AEXPORTER 'N') with one partner line.
-        Sqlite("INSERT INTO ""@MG2S_EDI_NATIXIS"" (""Code"", ""Name"", ""U_" & natixis.LA_ZU_AEXPORTER & """, ""U_" & natixis.LA_ZU_EXPORTER &
+        Co.Sql("INSERT INTO ""@MG2S_EDI_NATIXIS"" (""Code"", ""Name"", ""U_" & natixis.LA_ZU_AEXPORTER & """, ""U_" & natixis.LA_ZU_EXPORTER &
                """, ""U_" & natixis.LA_ZU_DATEEXPORT & """) VALUES ('1', 'Export n°1', 'N', 'N', '2026-12-01');" & vbLf &
                "INSERT INTO ""@MG2S_EDI_NAT1"" (""Code"", ""Name"", ""U_Export"", ""U_Validated"", ""U_CardCode"", ""U_CardName"", ""U_PieceNF"", ""U_Montant"") " &
                "VALUES ('1', '1', '1', 'N', 'C001', 'Client 1', 'F0001', '120.5');")
@@ -142,8 +112,8 @@ Public Class AddOnTests
     ' tells the user and the save is refused; with a known country the save goes on.
     <Fact>
     Public Sub ClientDocumentSaveGoesThroughTheFormatsEntryChecks()
-        Sqlite(File.ReadAllText(CompanySql()) & vbLf & "INSERT INTO ""OCRY"" (""Code"", ""Name"") VALUES ('FR', 'France');")
-        Dim comp As New SAPbobsCOM.Company With {.Server = ServerDir, .CompanyDB = CompanyDB}
+        Co.Sql("INSERT INTO ""OCRY"" (""Code"", ""Name"") VALUES ('FR', 'France');")
+        Dim comp As New SAPbobsCOM.Company With {.Server = Co.ServerDir, .CompanyDB = Co.CompanyDB}
         Assert.Equal(0, comp.Connect())
         Dim app As New SAPbouiCOM.Application(comp) With {.MessageBoxResponder = Function(text, buttons) 1}
         Dim addOn As New clsAddOn

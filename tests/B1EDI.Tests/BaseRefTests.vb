@@ -5,41 +5,12 @@ Imports B1_SolriTix_BaseRefLib
 Public Class BaseRefTests
     Implements IDisposable
 
-    Private ReadOnly ServerDir As String = Path.Combine(Path.GetTempPath(), "b1edi_baseref_" & Guid.NewGuid().ToString("N"))
-    Private Const CompanyDB As String = "SBO_BASEREF"
-
-    Public Sub New()
-        Directory.CreateDirectory(ServerDir)
-    End Sub
+    ' The stand-in company of the test (stubs/SAPbobsCOM/company.sql).
+    Private ReadOnly Co As New StandInCompany("SBO_BASEREF")
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Try
-            Directory.Delete(ServerDir, True)
-        Catch
-        End Try
+        Co.Dispose()
     End Sub
-
-    ' Runs sqlite3 on the company file with pSql as its input.
-    Private Sub Sqlite(ByVal pSql As String)
-        Dim psi As New ProcessStartInfo("sqlite3", """" & Path.Combine(ServerDir, CompanyDB & ".db") & """") With {
-            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardError = True}
-        Using p As Process = Process.Start(psi)
-            p.StandardInput.Write(pSql)
-            p.StandardInput.Close()
-            Dim err As String = p.StandardError.ReadToEnd()
-            p.WaitForExit()
-            Assert.True(p.ExitCode = 0 AndAlso err = "", "sqlite3: " & err)
-        End Using
-    End Sub
-
-    Private Shared Function CompanySql() As String
-        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While dir IsNot Nothing AndAlso Not File.Exists(Path.Combine(dir.FullName, "stubs", "SAPbobsCOM", "company.sql"))
-            dir = dir.Parent
-        End While
-        Assert.True(dir IsNot Nothing, "stubs/SAPbobsCOM/company.sql not found")
-        Return Path.Combine(dir.FullName, "stubs", "SAPbobsCOM", "company.sql")
-    End Function
 
     ' The base-reference tables, made as their add-on makes them in SAP: user tables and fields.
     Private Shared Sub InstallBaseRef(ByVal comp As SAPbobsCOM.Company)
@@ -75,21 +46,20 @@ Public Class BaseRefTests
     ' The company is a HANA one, so the staging table is filled by prepared statements.
     <Fact>
     Public Sub OneBaseRefRowBecomesAnItemInSAPAndInTheBaseRef()
-        Sqlite(File.ReadAllText(CompanySql()))
-        Dim comp As New SAPbobsCOM.Company With {.Server = ServerDir, .CompanyDB = CompanyDB, .DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB}
+        Dim comp As New SAPbobsCOM.Company With {.Server = Co.ServerDir, .CompanyDB = Co.CompanyDB, .DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB}
         Assert.Equal(0, comp.Connect())
         InstallBaseRef(comp)
         ' The base-reference zones of ItemCode and ItemName, and a mapping configuration (the base
         ' reference holds no item yet).
-        Sqlite("INSERT INTO ""@IXVINOR_DVT_OITM_P"" (""Code"", ""Name"", ""U_UDT_Prop"", ""U_UDT_ZU"") VALUES ('1', '1', 'ItemCode', 1), ('2', '2', 'ItemName', 2);" & vbLf &
+        Co.Sql("INSERT INTO ""@IXVINOR_DVT_OITM_P"" (""Code"", ""Name"", ""U_UDT_Prop"", ""U_UDT_ZU"") VALUES ('1', '1', 'ItemCode', 1), ('2', '2', 'ItemName', 2);" & vbLf &
                "INSERT INTO ""@IXVINOR_DVT_MAPP"" (""Code"", ""Name"", ""U_Config"", ""U_ObjType"", ""U_TableName"", ""U_LineNum"", ""U_TargetZU"", ""U_TargetField"", ""U_SrcField"", ""U_SrcValue"", ""U_SrcDevise"") VALUES " &
                "('1', '1', 'ARTICLES', 0, '', 1, 'Field1', 'ItemCode', 'Code', '', '')," &
                "('2', '2', 'ARTICLES', 0, '', 2, 'Field2', 'ItemName', 'Libelle', '', '')," &
                "('3', '3', 'ARTICLES', 0, '', 3, 'Create@SAP', 'Créer', 'UDV', 'Y', '');" & vbLf)
 
-        Dim cn As ADODB.Connection = IXVINOR_ClassLib.ADOTools.CreateADOCnx(ServerDir, comp.DbServerType, "", "", True, CompanyDB)
+        Dim cn As ADODB.Connection = IXVINOR_ClassLib.ADOTools.CreateADOCnx(Co.ServerDir, comp.DbServerType, "", "", True, Co.CompanyDB)
 
-        Dim fileName As String = Path.Combine(ServerDir, "articles.csv")
+        Dim fileName As String = Path.Combine(Co.ServerDir, "articles.csv")
         File.WriteAllText(fileName, "Code;Libelle" & vbCrLf & "ART001;Article de test" & vbCrLf, Text.Encoding.GetEncoding("iso-8859-1"))
 
         Dim messages As New List(Of String)

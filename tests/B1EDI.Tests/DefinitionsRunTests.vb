@@ -15,29 +15,21 @@ Public Class DefinitionsRunTests
     Implements IDisposable
 
     Private Const App As String = "B1-EDI"
-    Private Shared ReadOnly Keys As String()() = {
-        New String() {"ConfigCon", "SQLServer"}, New String() {"ConfigCon", "SQLUser"}, New String() {"ConfigCon", "SQLPassword"},
-        New String() {"ConfigCon", "TypeServeur"}, New String() {"ConfigCon", "SQLAuthModeWindows"},
-        New String() {"ConfigCon", "CurrentProcess"}, New String() {"ConfigCon", "ActiveFrom"}, New String() {"Cnx", "XML"}}
-
-    Private ReadOnly Saved As New Dictionary(Of String, Object)
-    Private ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "b1edi_run_" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly Db As String = "SBO_RUN_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+    Private ReadOnly Settings As New SavedSettings(App, "ConfigCon\SQLServer", "ConfigCon\SQLUser", "ConfigCon\SQLPassword",
+        "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows", "ConfigCon\CurrentProcess", "ConfigCon\ActiveFrom", "ConfigCon\CheckImport", "Cnx\XML")
+    Private ReadOnly Co As New StandInCompany("SBO_RUN_" & Guid.NewGuid().ToString("N").Substring(0, 8))
+    Private ReadOnly Root As String = Co.ServerDir
+    Private ReadOnly Db As String = Co.CompanyDB
     ' The program's folder as the formats see it (My.Application.Info: the entry assembly's, else their own
     ' assembly's), where they read their SQL templates and settings files.
     Private ReadOnly AppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
     Private ReadOnly AppFiles As New List(Of String)
 
     Public Sub New()
-        For Each k In Keys
-            Saved(k(0) & "\" & k(1)) = GlobalGetSetting(App, k(0), k(1), Nothing, Nothing)
-        Next
-        Dim lSchema As String = File.ReadAllText(CompanySql())
-        Directory.CreateDirectory(Root)
-        Sql(lSchema)
         GlobalSaveSetting(App, "ConfigCon", "SQLServer", Root, Nothing)
         GlobalSaveSetting(App, "ConfigCon", "TypeServeur", "MSSQL2012", Nothing)
         GlobalSaveSetting(App, "ConfigCon", "SQLAuthModeWindows", False, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "CheckImport", False, Nothing)
 
         ' The document types the definitions name (DocType.txt of an installation).
         If clsDocTypeDefinition.DocList Is Nothing Then clsDocTypeDefinition.DocList = New Hashtable
@@ -46,20 +38,11 @@ Public Class DefinitionsRunTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        For Each k In Keys
-            If Saved(k(0) & "\" & k(1)) Is Nothing Then
-                GlobalDropSetting(App, k(0), k(1))
-            Else
-                GlobalSaveSetting(App, k(0), k(1), Saved(k(0) & "\" & k(1)), Nothing)
-            End If
-        Next
+        Settings.Dispose()
         For Each f In AppFiles
             File.Delete(f)
         Next
-        Try
-            Directory.Delete(Root, True)
-        Catch
-        End Try
+        Co.Dispose()
     End Sub
 
     ' J14: an invoice flagged for export by the TXT_COL format becomes the format's header and lines files
@@ -69,7 +52,7 @@ Public Class DefinitionsRunTests
     Public Sub ExportTurnsAFlaggedInvoiceIntoAFileOfItsFormatAndMarksItExported()
         Assert.NotEqual("OK", modB1EDI.CheckLicenses(True))
 
-        Sql("ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_TOEXP NVARCHAR(1); ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_ISEXP NVARCHAR(1);" &
+        Co.Sql("ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_TOEXP NVARCHAR(1); ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_ISEXP NVARCHAR(1);" &
             "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_IDEXP INTEGER; ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_DAEXP DATETIME;" &
             "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_STEXP NVARCHAR(250); ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_TYPE NVARCHAR(20);" &
             "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_ENTRY NVARCHAR(20);" &
@@ -103,7 +86,7 @@ Public Class DefinitionsRunTests
     Public Sub ImportTurnsAnOrderFileIntoAnSapOrder()
         Assert.NotEqual("OK", modB1EDI.CheckLicenses(True))
 
-        Sql("CREATE TABLE ""@IXVINOR_EDI_PARAMAGP"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), ""U_CardCodeClient"" NVARCHAR(50));" &
+        Co.Sql("CREATE TABLE ""@IXVINOR_EDI_PARAMAGP"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), ""U_CardCodeClient"" NVARCHAR(50));" &
             "INSERT INTO ""@IXVINOR_EDI_PARAMAGP"" VALUES ('1', '1', 'FOURN01');" &
             "ALTER TABLE OCRD ADD COLUMN U_IXVINOR_EDI_EAN NVARCHAR(50);" &
             "ALTER TABLE ORDR ADD COLUMN U_IXVINOR_NoAGP NVARCHAR(50); ALTER TABLE ORDR ADD COLUMN U_IXVINOR_DateAGP NVARCHAR(50);" &
@@ -142,7 +125,7 @@ Public Class DefinitionsRunTests
     Public Sub MasterDataRunWritesAFile()
         Assert.NotEqual("OK", modB1EDI.CheckLicenses(True))
 
-        Sql("CREATE TABLE ""@OPT1_TLR_ITMDATA"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), ""U_ItemCode"" NVARCHAR(50), ""U_FieldName"" NVARCHAR(50), ""U_Valeur"" NVARCHAR(254));" &
+        Co.Sql("CREATE TABLE ""@OPT1_TLR_ITMDATA"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), ""U_ItemCode"" NVARCHAR(50), ""U_FieldName"" NVARCHAR(50), ""U_Valeur"" NVARCHAR(254));" &
             "ALTER TABLE OITM ADD COLUMN U_OPT1_TLR_TOEXP NVARCHAR(1); ALTER TABLE OITM ADD COLUMN U_OPT1_TLR_STATE NVARCHAR(254);" &
             "ALTER TABLE OITM ADD COLUMN U_OPT1_TLR_LAST NVARCHAR(50);" &
             "INSERT INTO OITM (ItemCode, ItemName, CodeBars, U_OPT1_TLR_TOEXP) VALUES ('ART1', 'Article 1', '3760000000011', 'Y');" &
@@ -175,7 +158,7 @@ Public Class DefinitionsRunTests
     Public Sub CsvSendWritesTheQueryCsv()
         Assert.NotEqual("OK", modB1EDI.CheckLicenses(True))
 
-        Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C001', 'Client 1', 'C');" &
+        Co.Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C001', 'Client 1', 'C');" &
             "INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C002', 'Client 2', 'C');")
         Dim cnxName As String = "CNX_" & Db
         GlobalSaveSetting(App, "Cnx", "XML",
@@ -199,32 +182,8 @@ Public Class DefinitionsRunTests
     End Sub
 
 #Region "Helpers"
-    Private Shared Function CompanySql() As String
-        Dim d As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While d IsNot Nothing AndAlso Not File.Exists(Path.Combine(d.FullName, "stubs", "SAPbobsCOM", "company.sql"))
-            d = d.Parent
-        End While
-        Assert.NotNull(d)
-        Return Path.Combine(d.FullName, "stubs", "SAPbobsCOM", "company.sql")
-    End Function
-
-    ''' <summary>Runs SQL on the company database with sqlite3; answers what it prints.</summary>
-    Private Function Sql(ByVal pScript As String) As String
-        Dim psi As New ProcessStartInfo("sqlite3", """" & Path.Combine(Root, Db & ".db") & """") With {
-            .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        Using p As Process = Process.Start(psi)
-            p.StandardInput.WriteLine(pScript)
-            p.StandardInput.Close()
-            Dim lOut As String = p.StandardOutput.ReadToEnd()
-            Dim lErr As String = p.StandardError.ReadToEnd()
-            p.WaitForExit()
-            Assert.True(p.ExitCode = 0 AndAlso lErr = "", "sqlite3 : " & lErr)
-            Return lOut.TrimEnd()
-        End Using
-    End Function
-
     Private Function Scalar(ByVal pQuery As String) As String
-        Return Sql(pQuery & ";")
+        Return Co.Sql(pQuery & ";")
     End Function
 
     Private Sub WriteAppFile(ByVal pName As String, ByVal pText As String)
