@@ -546,7 +546,7 @@ Public Class Format_UPS
         RootNewNode = NewNode
 
         '============Récupérer les entetes de documents à exporter======================
-        Using DBJ As New BusinessObjectManager
+        Using DBJ As New BusinessObjectManager(pComp)
 
             tbValues = DBJ.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             tbExtract = DBJ.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)

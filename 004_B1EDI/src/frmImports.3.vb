@@ -111,8 +111,8 @@ Partial Public Class frmImports
                 NewImportdef.Import_Action = ImportDefinition.enTypeAction.TransformeDoc
             End If
 
-            If Me.crImportDoc.Checked Then
-                NewImportdef.Import_Action = ImportDefinition.enTypeAction.NewDoc
+            If Me.crImportDoc.Checked Then NewImportdef.Import_Action = ImportDefinition.enTypeAction.NewDoc
+            If Me.crImportDoc.Checked OrElse Me.crTransDoc.Checked OrElse Me.crUpdateSrc.Checked Then
 
                 For Each myDoctype As clsDocTypeDefinition In clsDocTypeDefinition.DocList.Values
                     If myDoctype.TypeLong = Me.cTypeDocSource.Text Then

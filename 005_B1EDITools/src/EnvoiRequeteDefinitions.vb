@@ -457,6 +457,13 @@ Public Class ExecutionProperties
     Public Sub New()
     End Sub
 
+    ''' <summary>The schedule as the forms' "Planification" column shows it.</summary>
+    Public Overrides Function ToString() As String
+        If Not IsPlanif Then Return "Toutes les " & FreqScan & " " & Freqtype & "(s)"
+        If ExecPlanifType = Planif_Type.Chaque_jour Then Return PlanifType & " à " & PlanifTime
+        Return PlanifType & " le " & If(TypeOf PlanifLe Is Date, Format(PlanifLe, "dd/MM/yyyy"), CStr(PlanifLe)) & " à " & PlanifTime
+    End Function
+
     Public Function isExecutable() As Boolean
         If Not IsPlanif Then
             'Si exec non planifié

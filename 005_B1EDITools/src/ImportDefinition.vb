@@ -842,7 +842,7 @@ Imports System.Collections.ObjectModel
         End Get
     End Property
     Public Sub DoCheckImports(ByVal pManuel As Boolean)
-        If Not Objets.GlobalGetSetting("B1-EDI", "ConfigCon", "CheckImport", False, Nothing) Then Return
+        If Not CBool(Objets.GlobalGetSetting("B1-EDI", "ConfigCon", "CheckImport", False, Nothing)) Then Return
         Dim oex As New ExecutionProperties
         oex.ExecutionType = ExecutionProperties.Exec_Type.Planifié
         oex.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_jour

@@ -21,6 +21,7 @@ Partial Public Class MasterDataDefinition
     Private Sub ExecuteExport()
         Dim FT As B1_EDI_FileFormat.clsFileFormatType = FileFormat()
         Dim oComp As SAPbobsCOM.Company = GetConnection(Me.Sap_DB, Me.Sap_Log, Me.Sap_Pass, Nothing, False)
+        IXVINOR_SBOClass.SBOTools.SBOcomp = oComp ' the formats' master-data code works on SBOTools' company
         Exported = 0
         NotExported = 0
         Directory.CreateDirectory(Me.MasterData_Exported_Save_Dir)
@@ -45,6 +46,7 @@ Partial Public Class MasterDataDefinition
     Private Sub ExecuteImport()
         Dim FT As B1_EDI_FileFormat.clsFileFormatType = FileFormat()
         Dim oComp As SAPbobsCOM.Company = GetConnection(Me.Sap_DB, Me.Sap_Log, Me.Sap_Pass, Nothing, False)
+        IXVINOR_SBOClass.SBOTools.SBOcomp = oComp ' the formats' master-data code works on SBOTools' company
         Imported = 0
         NotImported = 0
         Directory.CreateDirectory(Me.MasterData_Imported_Save_Dir)

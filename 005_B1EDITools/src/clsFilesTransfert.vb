@@ -264,9 +264,10 @@ Imports System.Runtime.Serialization
                             If FileName = File Then
                                 FileName = File.Split("\")(File.Split("\").Length - 1)
                             End If
-                            FullFileName = GetAFileFromLocal(File, WorkDirectory, FileName)
+                            FullFileName = GetAFileFromLocal(File.Substring(0, File.LastIndexOfAny({"/"c, "\"c})), WorkDirectory, FileName)
                     End Select
                     SrcFiles.Add(FullFileName, SrcType)
+                    SrcPaths(FullFileName) = Row(0)
                 Catch ex As Exception
                     Dim SrcPath As String = Row(0)
                     FullFileName = SrcPath.Split("/")(SrcPath.Split("/").Length - 1)
@@ -316,7 +317,7 @@ Imports System.Runtime.Serialization
         IgnoreDirectory = WorkDirectory + "\Ignores\" + Now().ToString("yyyyMMddHHmmss")
         For Each strFullFile As String In SrcFiles.Keys
             Dim FI As New FileInfo(WorkDirectory + "\" + strFullFile)
-            If FI.Length = 0 Then
+            If FI.Exists AndAlso FI.Length = 0 Then
                 DropFileInSrc(strFullFile, SrcFiles(strFullFile), IgnoreDirectory)
             Else
                 RetCol.Add(strFullFile)
@@ -335,7 +336,15 @@ Imports System.Runtime.Serialization
 
     End Function
 
+    ' Source path (row of the file list) of each file brought into the work folder
+    Private SrcPaths As New Dictionary(Of String, String)
     Private Sub DropFileInSrc(ByVal pFileName As String, ByVal pSrcType As modB1EDI.enSrcType, Optional ByVal pIgnoreDirectory As String = "")
+        Select Case pSrcType
+            Case modB1EDI.enSrcType.FTP
+                RemoveAFileOnFtp(FTPServer, FTPLogin, FTPPassword, FTPSSL, SrcPaths(pFileName).Replace(pFileName, ""), pFileName)
+            Case modB1EDI.enSrcType.Network
+                RemoveAFileOnLocal(SrcPaths(pFileName).Substring(0, SrcPaths(pFileName).LastIndexOfAny({"/"c, "\"c})), pFileName)
+        End Select
         If Not pIgnoreDirectory = "" Then
             If My.Computer.FileSystem.FileExists(WorkDirectory + "\" + pFileName) Then
                 My.Computer.FileSystem.MoveFile(WorkDirectory + "\" + pFileName, pIgnoreDirectory & "\" & pFileName, False)

@@ -392,7 +392,7 @@ Partial Public Class clsImportBaseRefSolriTix
             Case enSrcType.FTP
                 RemoveAFileOnFtp(FTPServer, FTPLogin, FTPPassword, FTPSSL, FTPFile.Replace(pFileName, ""), pFileName)
             Case enSrcType.Network
-                RemoveAFileOnLocal(NetworkFile, pFileName)
+                RemoveAFileOnLocal(NetworkFile.Substring(0, NetworkFile.LastIndexOfAny({"/"c, "\"c})), pFileName)
         End Select
         If pIgnoreDirectory <> "" Then
             If My.Computer.FileSystem.FileExists(WorkDirectory & "\" & pFileName) Then

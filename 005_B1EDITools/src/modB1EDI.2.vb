@@ -51,7 +51,7 @@ Partial Public Module modB1EDI
     ''' <summary>
     ''' A DI company on the configured server for database pDataBase, connected with the SAP user
     ''' pLogin / pPassword. Connections are kept in Companies by database name and handed out
-    ''' again while they stay connected; pNewConnection opens a fresh one in any case (and keeps it
+    ''' again while they stay connected to the configured server; pNewConnection opens a fresh one in any case (and keeps it
     ''' in place of the old one).
     ''' Without a database the company is returned unconnected, set up for the server, so that
     ''' GetCompanyList can list the server's companies.
@@ -70,7 +70,7 @@ Partial Public Module modB1EDI
         SyncLock Companies
             If Not pNewConnection AndAlso Companies.ContainsKey(pDataBase) Then
                 lComp = Companies(pDataBase)
-                If Not lComp.Connected Then lComp = Nothing
+                If Not lComp.Connected OrElse lComp.Server <> leServerSQL Then lComp = Nothing
             End If
             If lComp Is Nothing Then
                 lComp = NewCompany(lServerType)
@@ -107,17 +107,18 @@ Partial Public Module modB1EDI
     ''' <summary>
     ''' An ADO connection to database pDataBase of the configured server, with the configured SQL
     ''' login or Windows authentication. Without a database it reaches the server alone. Open
-    ''' connections are kept in CompaniesSQL by database name.
+    ''' connections are kept in CompaniesSQL by server and database name.
     ''' </summary>
     Public Function GetADOConnection(ByVal pDataBase As String) As ADODB.Connection
         LoadSettings()
-        Dim lKey As String = If(pDataBase, "")
+        ' Kept per server too, so a change of the SQL server in the settings opens new connections.
+        Dim lKey As String = leServerSQL & "|" & If(pDataBase, "")
         SyncLock CompaniesSQL
             If CompaniesSQL.ContainsKey(lKey) Then
                 Dim lCnx As ADODB.Connection = CompaniesSQL(lKey)
                 If lCnx.State = ADODB.ObjectStateEnum.adStateOpen Then Return lCnx
             End If
-            Dim lNewCnx As ADODB.Connection = ADOTools.CreateADOCnx(leServerSQL, ServerType(), userSQL, passSQL, isAuthWin, lKey)
+            Dim lNewCnx As ADODB.Connection = ADOTools.CreateADOCnx(leServerSQL, ServerType(), userSQL, passSQL, isAuthWin, If(pDataBase, ""))
             CompaniesSQL(lKey) = lNewCnx
             Return lNewCnx
         End SyncLock

@@ -14,6 +14,7 @@
 '   LEN(x)                            -> LENGTH(x)
 '   LEFT(s, n), RIGHT(s, n)           -> substr(s, 1, n), substr(s, -n)
 '   CHARINDEX(a, b)                   -> instr(b, a)
+'   YEAR(d), MONTH(d), DAY(d), DAYOFMONTH(d) -> the number from d kept as 'yyyyMMdd' or 'yyyy-MM-dd ...'
 '   'lit' + x, x + 'lit'              -> 'lit' || x, x || 'lit'   (a + next to a string literal joins text)
 '   CONVERT(type, x [, style])        -> CAST(x AS type); to text with a date style 23/103/104/108/112/120/121:
 '                                        strftime(...); to a date from a literal: the literal as 'yyyy-MM-dd HH:mm:ss'
@@ -26,7 +27,9 @@
 '   CREATE COLUMN|ROW TABLE (HANA)    -> CREATE TABLE
 '   CREATE DATABASE x                 -> kept: Execute creates <folder>/x.db and attaches it
 ' Execute runs statements split on ';' and GO lines; there the open database named by its own name is SQLite's main.
-' A statement SQLite still cannot run (T-SQL/SQLScript procedures, functions, IF blocks...) fails with SQLite's
+'   CREATE [OR REPLACE|ALTER] FUNCTION|PROC|PROCEDURE ..., [IF EXISTS (...)] DROP FUNCTION|PROC ... (whole batch)
+'                                     -> taken and not kept (SQLite holds no T-SQL/SQLScript code): a call of it fails
+' A statement SQLite still cannot run (calls of such procedures and functions, IF blocks...) fails with SQLite's
 ' message, as a server would.
 Imports System.IO
 Imports System.Text
@@ -153,6 +156,10 @@ Public NotInheritable Class SQLiteStore
         s = RewriteCalls(s, "LEFT", Function(a) If(a.Count = 2, "substr(" & a(0) & ", 1, " & a(1) & ")", Nothing))
         s = RewriteCalls(s, "RIGHT", Function(a) If(a.Count = 2, "substr(" & a(0) & ", -(" & a(1) & "))", Nothing))
         s = RewriteCalls(s, "CHARINDEX", Function(a) If(a.Count = 2, "instr(" & a(1) & ", " & a(0) & ")", Nothing))
+        ' A date kept as 'yyyyMMdd' or 'yyyy-MM-dd HH:mm:ss': its year, month and day as numbers.
+        s = RewriteCalls(s, "YEAR", Function(a) If(a.Count = 1, "CAST(substr(replace(" & a(0) & ", '-', ''), 1, 4) AS INTEGER)", Nothing))
+        s = RewriteCalls(s, "MONTH", Function(a) If(a.Count = 1, "CAST(substr(replace(" & a(0) & ", '-', ''), 5, 2) AS INTEGER)", Nothing))
+        s = RewriteCalls(s, "DAY(OFMONTH)?", Function(a) If(a.Count = 1, "CAST(substr(replace(" & a(0) & ", '-', ''), 7, 2) AS INTEGER)", Nothing))
         s = RewriteCalls(s, "CAST", Function(a)
                                        Dim m = Regex.Match(a(0), "^(.*)\s+AS\s+(date|datetime|datetime2|smalldatetime|timestamp)\s*$", O Or RegexOptions.Singleline)
                                        If a.Count <> 1 OrElse Not m.Success Then Return Nothing
@@ -336,6 +343,9 @@ Public NotInheritable Class SQLiteStore
     ''' statement that gave rows, or Nothing.</summary>
     Public Shared Function Execute(cn As SqliteConnection, sql As String, server As String) As DataTable
         Dim result As DataTable = Nothing
+        ' A T-SQL / SQLScript function or procedure (its whole batch) and the DROP of one: SQLite holds no such
+        ' code, so the definition is taken and not kept; a later call of it fails with SQLite's message.
+        If Regex.IsMatch(sql, "^\s*(CREATE\s+(OR\s+(REPLACE|ALTER)\s+)?|(IF\s+EXISTS\s*\(.*\)\s*)?DROP\s+)(FUNCTION|PROC|PROCEDURE)\b", RegexOptions.IgnoreCase Or RegexOptions.Singleline) Then Return Nothing
         For Each st In SplitStatements(sql)
             Dim cd = Regex.Match(st, "^CREATE\s+DATABASE\s+[""\[]?([^""\]\s;]+)[""\]]?", RegexOptions.IgnoreCase)
             If cd.Success Then

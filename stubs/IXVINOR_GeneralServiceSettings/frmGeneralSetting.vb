@@ -119,6 +119,8 @@ Friend Class frmGeneralSetting
             For i As Integer = 0 To cServerType.Items.Count - 1
                 If String.Equals(cServerType.Items(i).ToString(), pDb.P_SERVEUR_TYPE, StringComparison.OrdinalIgnoreCase) Then cServerType.SelectedIndex = i
             Next
+            ' A stored type the list doesn't name (a type number, another server) is kept as it is.
+            If cServerType.SelectedIndex < 0 AndAlso pDb.P_SERVEUR_TYPE <> "" Then cServerType.SelectedIndex = cServerType.Items.Add(pDb.P_SERVEUR_TYPE)
         End If
         tDataBase.Text = If(lHas, pDb.P_SERVEUR_DB, "")
         tDbUser.Text = If(lHas, pDb.P_SERVEUR_LOGIN, "")

@@ -45,7 +45,7 @@ CREATE TABLE "INV8" ("DocEntry" INTEGER, "PackageNum" INTEGER, "ItemCode" NVARCH
 CREATE TABLE "ITL1" ("AllocQty" NUMERIC(19,6), "DocEntry" INTEGER, "ItemCode" NVARCHAR(254), "LogEntry" INTEGER, "Quantity" NUMERIC(19,6), "SysNumber" INTEGER);
 CREATE TABLE "ITM1" ("ItemCode" NVARCHAR(254), "PriceList" INTEGER, "Price" NUMERIC(19,6), "Currency" NVARCHAR(254));
 CREATE TABLE "MLT1" ("TranslationCode" INTEGER, "LangCode" INTEGER, "Trans" NVARCHAR(254));
-CREATE TABLE "OADM" ("CompnyName" NVARCHAR(254), "CompnyAddr" NVARCHAR(254), "DflBnkAcct" NVARCHAR(254), "DflBnkCode" NVARCHAR(254), "FreeZoneNo" NVARCHAR(254));
+CREATE TABLE "OADM" ("CompnyName" NVARCHAR(254), "CompnyAddr" NVARCHAR(254), "DflBnkAcct" NVARCHAR(254), "DflBnkCode" NVARCHAR(254), "FreeZoneNo" NVARCHAR(254), "PriceDec" INTEGER, "PercentDec" INTEGER);
 CREATE TABLE "OADP" ("AttachPath" NVARCHAR(254));
 CREATE TABLE "OBIN" ("AbsEntry" INTEGER, "BinCode" NVARCHAR(254));
 CREATE TABLE "OBTN" ("DistNumber" NVARCHAR(254), "ExpDate" DATETIME, "ItemCode" NVARCHAR(254), "ManBtchNum" NVARCHAR(254), "MnfDate" DATETIME, "Status" NVARCHAR(254), "SysNumber" INTEGER, "WhsCode" NVARCHAR(254));
@@ -160,7 +160,7 @@ CREATE TABLE "UGP1" ("AltQty" NUMERIC(19,6), "BaseQty" NUMERIC(19,6), "UgpEntry"
 CREATE TABLE "WTR1" ("DocEntry" INTEGER, "LineNum" INTEGER, "VisOrder" INTEGER, "ObjType" NVARCHAR(20), "ItemCode" NVARCHAR(254), "Dscription" NVARCHAR(254), "Text" NVARCHAR(254), "Quantity" NUMERIC(19,6), "OpenQty" NUMERIC(19,6), "Price" NUMERIC(19,6), "PriceBefDi" NUMERIC(19,6), "DiscPrcnt" NUMERIC(19,6), "LineTotal" NUMERIC(19,6), "VatPrcnt" NUMERIC(19,6), "VatGroup" NVARCHAR(254), "WhsCode" NVARCHAR(254), "BaseType" INTEGER, "BaseEntry" INTEGER, "BaseLine" INTEGER, "BaseAtCard" NVARCHAR(254), "LineStatus" NVARCHAR(254), "TreeType" NVARCHAR(254), "ShipDate" DATETIME, "ShipToCode" NVARCHAR(254), "ShipToDesc" NVARCHAR(254), "SlpCode" INTEGER, "SubCatNum" NVARCHAR(254), "OcrCode" NVARCHAR(254), "OcrCode2" NVARCHAR(254), "unitMsr" NVARCHAR(254), "UomEntry" INTEGER, "NumPerMsr" NUMERIC(19,6), "Factor1" NUMERIC(19,6), "Factor2" NUMERIC(19,6), "NoInvtryMv" NVARCHAR(254), "Height1" NUMERIC(19,6), "Width1" NUMERIC(19,6), "Length1" NUMERIC(19,6), "Weight1" NUMERIC(19,6), "TaxOnly" NVARCHAR(254), "UseBaseUn" NVARCHAR(254));
 
 -- the one row of the company's settings and the default item group, as every SAP company has
-INSERT INTO "OADM" ("CompnyName") VALUES ('');
+INSERT INTO "OADM" ("CompnyName", "PriceDec", "PercentDec") VALUES ('', 2, 2);
 INSERT INTO "CINF" ("Version") VALUES ('');
 INSERT INTO "OADP" ("AttachPath") VALUES ('');
 INSERT INTO "OITB" ("ItmsGrpCod", "ItmsGrpNam") VALUES (100, 'Items');

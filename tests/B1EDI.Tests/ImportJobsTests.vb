@@ -1,0 +1,570 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports Xunit
+Imports IXVINOR_ClassLib.Objets
+Imports B1_EDI
+Imports B1_EDI_Tools
+Imports B1_EDI_FileFormat
+
+' The import jobs on a stand-in SAP company: an import definition (J18) and its sources (J19) made in
+' frmImports, one import run (J20) and every import run (J21), the reprint of documents whose report
+' failed (J22) and the check of the imported files (J04). The runs start as the forms start them, behind
+' the licence check; the licence stand-in refuses, so after asserting the refusal each test calls what
+' the button calls behind it. The forms' message boxes are answered (first button) and their texts kept.
+' The error mails go to a small SMTP sink on 127.0.0.1. The controller settings are the machine's
+' stand-in registry: each test puts back what it found. Run with MONO_IOMAP=all, as .ci/run does.
+<Collection("B1-EDI settings")>
+Public Class ImportJobsTests
+    Implements IDisposable
+
+    Private Const App As String = "B1-EDI"
+    Private ReadOnly Company As New StandInCompany("SBO_IMP_" & Guid.NewGuid().ToString("N").Substring(0, 8))
+    Private ReadOnly Root As String = Path.Combine(Company.ServerDir, "files")
+    Private ReadOnly Settings As SavedSettings
+    Private ReadOnly Mails As New List(Of String)
+    Private ReadOnly Smtp As TcpListener
+
+    Public Sub New()
+        Dim lKeys As New List(Of String) From {
+            "ConfigCon\SQLServer", "ConfigCon\SQLUser", "ConfigCon\SQLPassword", "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows",
+            "ConfigCon\ServeurSMTP", "ConfigCon\LoginSMTP", "ConfigCon\passSMTP", "ConfigCon\MailSupport", "ConfigCon\DefaultExpMail",
+            "ConfigCon\RepLogImport", "ConfigCon\CheckImport", "ConfigCon\LastCheckImport", "ConfigCon\HeureCheckImport",
+            "ConfigCon\CurrentProcess", "ConfigCon\ActiveFrom", "ConfigImp\NbImports", "ConfigExp\NbExports"}
+        For i As Integer = 0 To 3
+            lKeys.Add("ConfigImp\Import" & i.ToString)
+        Next
+        For Each k In {"Cdes XML", "Cdes XML bis", "Cdes GP", "SourceXML_STD_Depot", "SourceXML_STD_Depot bis", "SourceXML_STD_Ftp", "SourceATGP_Depot"}
+            lKeys.Add("ConfigImp\" & k)
+        Next
+        Settings = New SavedSettings(App, lKeys.ToArray())
+        Directory.CreateDirectory(Root)
+        GlobalSaveSetting(App, "ConfigCon", "SQLServer", Company.ServerDir, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "TypeServeur", "MSSQL2012", Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "SQLAuthModeWindows", False, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "MailSupport", "support@example.com", Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "DefaultExpMail", "edi@example.com", Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "RepLogImport", Path.Combine(Root, "logs"), Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "CheckImport", False, Nothing)
+        GlobalDropSetting(App, "ConfigCon", "ActiveFrom")
+        ' Only this test's definitions are run by the jobs.
+        GlobalSaveSetting(App, "ConfigImp", "NbImports", -1, Nothing)
+        GlobalSaveSetting(App, "ConfigExp", "NbExports", -1, Nothing)
+
+        Smtp = New TcpListener(IPAddress.Loopback, 0)
+        Smtp.Start()
+        GlobalSaveSetting(App, "ConfigCon", "ServeurSMTP", "127.0.0.1:" & CType(Smtp.LocalEndpoint, IPEndPoint).Port.ToString, Nothing)
+        Smtp.BeginAcceptTcpClient(AddressOf OnSmtpClient, Nothing)
+
+        ' The document types of the installation (DocType.txt beside the program, as the formats see it).
+        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
+        If Not File.Exists(Path.Combine(lAppDir, "DocType.txt")) Then File.Copy(StandInCompany.RepoPath("004_B1EDI", "src", "DocType.txt"), Path.Combine(lAppDir, "DocType.txt"))
+        clsDocTypeDefinition.DocList = Nothing
+        clsDocTypeDefinition.LoadDocDefinition()
+
+        Company.Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C100', 'Client EDI', 'C');" &
+                    "INSERT INTO OITM (ItemCode, ItemName, CodeBars, SalPackUn) VALUES ('ART1', 'Article 1', '3760000000011', 1), ('ART2', 'Article 2', '3760000000028', 1);")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Smtp.Stop()
+        Settings.Dispose()
+        Company.Dispose()
+    End Sub
+
+#Region "J18 J19 : définitions"
+
+    ' J18: an import is refused while an error kind has no handling, with the definition's message; once
+    ' complete it is saved (settings ConfigImp and the row of "@IXVINOR_EDI_PARAMS"), read back, duplicated
+    ' under another name and deleted (made inactive, its row removed).
+    <Fact>
+    Public Sub ImportDefinitionIsCreatedDuplicatedAndDeletedInTheForm()
+        Using f As New frmImports
+            f.Show()
+            Ctl(Of ComboBox)(f, "cTypeFichier").Text = "Standard XML"
+            FillXmlImport(f, "Cdes XML")
+            Ctl(Of CheckBox)(f, "chSendErrPrest").Checked = False
+
+            Dim shown = Answering(Sub() Click(f, "bSaveImport_Click"))
+            Assert.Equal({"La définition de l'import n'est pas valide." & vbCrLf & "Vous devez choisir une option pour la gestion des erreurs prestataire"}, shown)
+            Assert.Equal(-1, CInt(GlobalGetSetting(App, "ConfigImp", "NbImports", -1, Nothing)))
+
+            Ctl(Of CheckBox)(f, "chSendErrPrest").Checked = True
+            shown = Answering(Sub() Click(f, "bSaveImport_Click"))
+            Assert.Equal({"Sauvegarde de l'import effectuée"}, shown)
+            Assert.Equal("Cdes XML", GlobalGetSetting(App, "ConfigImp", "Import0", "", Nothing))
+            Dim saved As ImportDefinition = ImportDefinition.FromXML(GlobalGetSetting(App, "ConfigImp", "Cdes XML", "", Nothing))
+            Assert.Equal({"XML_STD", "LC", "CC", "LC", Company.CompanyDB, Path.Combine(Root, "imp")},
+                         {saved.Import_Input_EdiFileType, saved.Import_Input_EdiDocType, saved.Import_SapBased_DocType, saved.Import_SapGenere_DocType, saved.Sap_DB, saved.Import_Dir_Save_ImportFile})
+            Assert.Equal(ImportDefinition.enTypeAction.TransformeDoc, saved.Import_Action)
+            Assert.Equal("I|LC|XML_STD", Company.Sql("SELECT U_Type || '|' || U_ObjType || '|' || U_FileType FROM ""@IXVINOR_EDI_PARAMS"" WHERE U_Name = 'Cdes XML'"))
+
+            ' Read back from the list, duplicated under a new name.
+            Dim lst = Ctl(Of ComboBox)(f, "cImportList")
+            lst.SelectedIndex = lst.Items.IndexOf("Cdes XML")
+            Assert.Equal("BL Clients", Ctl(Of ComboBox)(f, "cTypeDocGen").Text)
+            Click(f, "bDuplique_Click")
+            Ctl(Of TextBox)(f, "tImportName").Text = "Cdes XML bis"
+            Assert.Equal({"Sauvegarde de l'import effectuée"}, Answering(Sub() Click(f, "bSaveImport_Click")))
+            Assert.Equal("Cdes XML bis", GlobalGetSetting(App, "ConfigImp", "Import1", "", Nothing))
+            Assert.Equal("2", Company.Sql("SELECT COUNT(*) FROM ""@IXVINOR_EDI_PARAMS"""))
+
+            lst.SelectedIndex = lst.Items.IndexOf("Cdes XML")
+            Click(f, "bDelImport_Click")
+            Assert.False(ImportDefinition.FromXML(GlobalGetSetting(App, "ConfigImp", "Cdes XML", "", Nothing)).Import_Actif)
+            Assert.Equal({"Cdes XML bis"}, lst.Items.Cast(Of String).ToArray())
+            Assert.Equal("Cdes XML bis", Company.Sql("SELECT U_Name FROM ""@IXVINOR_EDI_PARAMS"""))
+        End Using
+    End Sub
+
+    ' J19: a local source with a mask and an encoding is refused while its mask is no regular expression,
+    ' then saved under ConfigImp\Source<FormatID>_<name>, read back, duplicated and deleted.
+    <Fact>
+    Public Sub ImportSourceIsCreatedDuplicatedAndDeletedInTheForm()
+        Using f As New frmImports
+            f.Show()
+            Ctl(Of ComboBox)(f, "cTypeFichier").Text = "Standard XML"
+            Click(f, "bNewSource_Click")
+            Ctl(Of ComboBox)(f, "cbSourceName").Text = "Depot"
+            Ctl(Of RadioButton)(f, "crRepLocal").Checked = True
+            Ctl(Of TextBox)(f, "tRepLocal").Text = Path.Combine(Root, "in")
+            Ctl(Of TextBox)(f, "tMasque").Text = "(\.xml$"
+            Ctl(Of CheckBox)(f, "cbEncoding").Checked = True
+            Ctl(Of ComboBox)(f, "cbEncodingFile").SelectedItem = SourceDefinition.enEncoding.UTF8
+
+            Dim shown = Answering(Sub() Click(f, "bSaveSource_Click"))
+            Assert.Single(shown)
+            Assert.StartsWith("La définition de la source n'est pas valide." & vbCrLf & "Le masque des fichiers n'est pas une expression régulière valide", shown(0))
+            Assert.Equal("", GlobalGetSetting(App, "ConfigImp", "SourceXML_STD_Depot", "", Nothing))
+
+            Ctl(Of TextBox)(f, "tMasque").Text = "\.xml$"
+            Assert.Equal({"Source sauvegardée pour les fichiers ""Standard XML"""}, Answering(Sub() Click(f, "bSaveSource_Click")))
+            Dim saved = SourceDefinition.LoadFromXML("SourceXML_STD_Depot", "XML_STD")
+            Assert.Equal({"Depot", "XML_STD", Path.Combine(Root, "in"), "\.xml$"}, {saved.Name, saved.Input_File_Type, saved.Local_Dir, saved.RegexFiltre})
+            Assert.True(saved.FromLocal)
+            Assert.Equal(SourceDefinition.enEncoding.UTF8, saved.FileEncoding)
+            Assert.Contains("Depot", Ctl(Of CheckedListBox)(f, "clbImportSource").Items.Cast(Of String))
+
+            ' Read back into a cleared form, then duplicated.
+            Click(f, "bNewSource_Click")
+            Ctl(Of ComboBox)(f, "cbSourceName").Text = "Depot"
+            Click(f, "cbSourceName_SelectedIndexChanged")
+            Assert.Equal(Path.Combine(Root, "in"), Ctl(Of TextBox)(f, "tRepLocal").Text)
+            Assert.True(Ctl(Of CheckBox)(f, "cbEncoding").Checked)
+            Click(f, "bDupSource_Click")
+            Ctl(Of ComboBox)(f, "cbSourceName").Text = "Depot bis"
+            Answering(Sub() Click(f, "bSaveSource_Click"))
+            Assert.Equal(Path.Combine(Root, "in"), SourceDefinition.LoadFromXML("SourceXML_STD_Depot bis", "XML_STD").Local_Dir)
+
+            Ctl(Of ComboBox)(f, "cbSourceName").Text = "Depot"
+            Click(f, "bSupSource_Click")
+            Assert.Equal("", GlobalGetSetting(App, "ConfigImp", "SourceXML_STD_Depot", "", Nothing))
+            Assert.NotEqual("", GlobalGetSetting(App, "ConfigImp", "SourceXML_STD_Depot bis", "", Nothing))
+        End Using
+    End Sub
+
+#End Region
+
+#Region "J20 J21 : exécution"
+
+    ' J20: "Exécuter" stops at the licence check; behind it the local source brings the delivery file of
+    ' the XML_STD format (the partner's answer to order 501, two lines) into the import's folder, and the
+    ' import turns it into a delivery of those two lines based on the order; the file moves to "Imported".
+    <Fact>
+    Public Sub RunOneImportBringsTheSourceFileAndMakesTheDeliveryOfItsLines()
+        Dim imp = SaveXmlImport()
+        SaveLocalSource("XML_STD", "Depot")
+        File.WriteAllText(Path.Combine(Root, "in", "LC_501.xml"), DeliveryXml("501", {"0", "1"}, {"2", "3"}))
+        File.WriteAllText(Path.Combine(Root, "in", "autre.txt"), "pas pour cette source")
+
+        Using f As New frmImports
+            f.Show()
+            Ctl(Of ComboBox)(f, "cTypeFichier").Text = "Standard XML"
+            Dim lst = Ctl(Of ComboBox)(f, "cImportList")
+            lst.SelectedIndex = lst.Items.IndexOf("Cdes XML")
+            Dim shown = Answering(Sub() Click(f, "bExecImport_Click"))
+            Assert.Equal({CheckLicenses(True)}, shown)
+            Assert.NotEqual("OK", shown(0))
+        End Using
+        Assert.True(File.Exists(Path.Combine(Root, "in", "LC_501.xml")))
+
+        ' Behind the gate: the source, then the import, as the button calls them.
+        Dim src = SourceDefinition.LoadFromXML("SourceXML_STD_Depot", "XML_STD")
+        Assert.True(src.LoadImportsFromSource(True), src.LastErrorDescription)
+        Assert.Equal(1, src.Loaded)
+        Assert.Equal({"autre.txt"}, Directory.GetFiles(Path.Combine(Root, "in")).Select(Function(p) Path.GetFileName(p)).ToArray())
+        Dim run = ImportDefinition.FromXML(GlobalGetSetting(App, "ConfigImp", imp, "", Nothing))
+        Assert.True(run.Execute(True), run.LastErrorDescription)
+
+        Assert.Equal(1, run.Imported)
+        Assert.Equal(0, run.NotImported)
+        Assert.Equal("C100", Company.Sql("SELECT CardCode FROM ODLN"))
+        Assert.Equal("ART1|2|17|0" & vbLf & "ART2|3|17|1", Company.Sql("SELECT ItemCode || '|' || CAST(Quantity AS INTEGER) || '|' || BaseType || '|' || BaseLine FROM DLN1 ORDER BY LineNum"))
+        Assert.True(File.Exists(Path.Combine(Root, "imp", "Imported", "LC_501.xml")))
+    End Sub
+
+    ' J20, error path: an order file of the @GP format naming a customer (by EAN) or an item (by bar code)
+    ' unknown to SAP makes no document: it ends in "Error" and the SBO error mail is sent with it.
+    <Theory>
+    <InlineData("3000000000999", "3760000000011", "Il n'y a pas de partenaire avec le code EAN = 3000000000999.")>
+    <InlineData("3000000000001", "3760000000999", "Il n'y a pas d'article avec le code bare '3760000000999'.")>
+    Public Sub AFileNamingAnUnknownCustomerOrItemEndsInErrorWithTheSboMail(ByVal pEan As String, ByVal pBarCode As String, ByVal pMessage As String)
+        Company.Sql("CREATE TABLE ""@IXVINOR_EDI_PARAMAGP"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), ""U_CardCodeClient"" NVARCHAR(50));" &
+                    "INSERT INTO ""@IXVINOR_EDI_PARAMAGP"" VALUES ('1', '1', 'FOURN01');" &
+                    "ALTER TABLE OCRD ADD COLUMN U_IXVINOR_EDI_EAN NVARCHAR(50); UPDATE OCRD SET U_IXVINOR_EDI_EAN = '3000000000001';" &
+                    "ALTER TABLE ORDR ADD COLUMN U_IXVINOR_NoAGP NVARCHAR(50); ALTER TABLE ORDR ADD COLUMN U_IXVINOR_DateAGP NVARCHAR(50);" &
+                    "ALTER TABLE ORDR ADD COLUMN U_IXVINOR_DocAGP NVARCHAR(50);")
+        Dim impDir As String = Path.Combine(Root, "imp")
+        Directory.CreateDirectory(impDir)
+        File.WriteAllText(Path.Combine(impDir, "CDE77.txt"),
+                          "@GP;1;ORDERS;0;0;0;FOURN01;0;AGP77;14/12/2026" & vbCrLf &
+                          "ENT;220;CMD77;14/12/2026;0;0;21/12/2026;0;0;0;0" & vbCrLf &
+                          "PAR;BY;" & pEan & vbCrLf &
+                          "LIG;1;" & pBarCode & ";0;0;0;5" & vbCrLf &
+                          "END" & vbCrLf & "@ND" & vbCrLf)
+        Dim imp As New ImportDefinition With {
+            .Import_Name = "Cdes GP", .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
+            .Import_Input_EdiFileType = "ATGP", .Import_Input_EdiDocType = "CC", .Import_Actif = True,
+            .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CC",
+            .Import_Dir_Save_ImportFile = impDir,
+            .Error_SBO_Send = True, .Error_SBO_Adr = "sbo@example.com", .Error_Prestataire_Send = True, .Error_Prestataire_Adr = "prest@example.com",
+            .Error_Sys_Send = True, .Error_Sys_Adr = "sys@example.com"}
+
+        Assert.True(imp.Execute(True), imp.LastErrorDescription)
+
+        Assert.Equal(0, imp.Imported)
+        Assert.Equal(1, imp.NotImported)
+        Assert.Equal("0", Company.Sql("SELECT COUNT(*) FROM ORDR"))
+        Assert.True(File.Exists(Path.Combine(impDir, "Error", "CDE77.txt")))
+        Dim mail As String = WaitMail()
+        Assert.Contains("sbo@example.com", mail)
+        Assert.Contains("Erreur lors de l'import du fichier CDE77.txt", mail)
+        Assert.Contains(pMessage, mail)
+    End Sub
+
+    ' J21: "Exécuter tous les imports" stops at the licence check; behind it DoEDIJob brings the files of
+    ' an FTP source (a server on this machine) into the import's folder and runs the import, which makes
+    ' the delivery; the status tells it, and the source's last scan is saved.
+    <Fact>
+    Public Sub RunAllImportsTakesTheFilesOfAnFtpSource()
+        Dim ftpDir As String = Path.Combine(Root, "ftp")
+        Directory.CreateDirectory(ftpDir)
+        File.WriteAllText(Path.Combine(ftpDir, "LC_501.xml"), DeliveryXml("501", {"0", "1"}, {"2", "3"}))
+        Dim port As Integer = FreePort()
+        Dim ftp As Process = StartFtp(ftpDir, port)
+        Try
+            SaveXmlImport()
+            Dim src As New SourceDefinition With {.Name = "Ftp", .Input_File_Type = "XML_STD", .FromFtp = True,
+                .Ftp_Server_Name = "127.0.0.1:" & port.ToString, .Ftp_Server_Log = "u", .Ftp_Server_Pass = "p", .Ftp_Server_Dir = "/"}
+            src.Source_ExecProperties.FreqScan = 10
+            GlobalSaveSetting(App, "ConfigImp", "SourceXML_STD_Ftp", src.ToXML, Nothing)
+
+            Using f As New frmImports
+                f.Show()
+                Dim shown = Answering(Sub() Click(f, "bImportAll_Click"))
+                Assert.Equal({CheckLicenses(True)}, shown)
+            End Using
+            Assert.True(File.Exists(Path.Combine(ftpDir, "LC_501.xml")))
+
+            Assert.True(modB1EDI.DoEDIJob(True, modB1EDI.en_TypeExec.Import), modB1EDI.LastStatus)
+
+            Assert.Equal("L'import Cdes XML a été exécuté : 1 documents importés avec succés et 0 en erreurs.", modB1EDI.LastStatus)
+            Assert.Equal("2", Company.Sql("SELECT COUNT(*) FROM DLN1"))
+            Assert.False(File.Exists(Path.Combine(ftpDir, "LC_501.xml")))
+            Assert.NotEqual(Date.MinValue, SourceDefinition.LoadFromXML("SourceXML_STD_Ftp", "XML_STD").Source_ExecProperties.LastExecution)
+        Finally
+            ftp.Kill()
+        End Try
+    End Sub
+
+#End Region
+
+#Region "J22 J04 : réimpression et vérification"
+
+    ' J22: the reprint counts the deliveries of the import whose print flag is 'N', has each reprinted by
+    ' the Crystal stand-in (saved as PDF) and marks it printed.
+    <Fact>
+    Public Sub RePrintPrintsTheDocumentsWhoseReportFailedAndMarksThemPrinted()
+        Dim imp = SaveXmlImport(Sub(d)
+                                    d.Import_SapGenere_RptFile = Path.Combine(Root, "BL.rpt")
+                                    d.Report_SaveReports = True
+                                    d.Report_SaveDir = Path.Combine(Root, "pdf")
+                                End Sub)
+        File.WriteAllText(Path.Combine(Root, "BL.rpt"), "rapport")
+        Directory.CreateDirectory(Path.Combine(Root, "pdf"))
+        Dim fmt = clsFormatTypeDefinition.FileTypes("XML_STD")
+        Company.Sql("ALTER TABLE ODLN ADD COLUMN U_" & fmt.LA_ZU_STATUSIMPRESSION & " NVARCHAR(1);" &
+                    "INSERT INTO ODLN (DocEntry, DocNum, ObjType, CardCode, U_" & fmt.LA_ZU_STATUSIMPRESSION & ") VALUES (7, 70, '15', 'C100', 'N');")
+
+        Using f As New frmRePrintImports
+            f.Show()
+            Ctl(Of RadioButton)(f, "crAllImports").Checked = True
+            Dim shown = Answering(Sub() Click(f, "bRePrint_Click"))
+            Assert.Equal({"Vous allez relancer le processus d'édition pour l'import Cdes XML. Cela concerne 1 documents en erreurs. Confirmer ?",
+                          "Impression des documents en erreurs effectué"}, shown)
+        End Using
+
+        Assert.Equal("O", Company.Sql("SELECT U_" & fmt.LA_ZU_STATUSIMPRESSION & " FROM ODLN WHERE DocEntry = 7"))
+        Assert.Single(Directory.GetFiles(Path.Combine(Root, "pdf"), "LC_70.pdf"))
+        Assert.Equal(0, ImportDefinition.FromXML(GlobalGetSetting(App, "ConfigImp", imp, "", Nothing)).RePrint(True))
+    End Sub
+
+    ' J04: "Vérifier maintenant" runs DoEDIJob(True, CheckImport): a file of the import log whose document
+    ' is not in SAP is reported by mail to the system address, the log is kept aside, and LastCheckImport
+    ' is saved.
+    <Fact>
+    Public Sub CheckImportMailsTheLoggedFilesMissingInSap()
+        Dim imp = SaveXmlImport()
+        GlobalSaveSetting(App, "ConfigCon", "CheckImport", True, Nothing)
+        Dim fmt = clsFormatTypeDefinition.FileTypes("XML_STD")
+        Company.Sql("ALTER TABLE ODLN ADD COLUMN U_" & fmt.LA_ZU_IMPORT_FROM_FILE & " NVARCHAR(254);" &
+                    "INSERT INTO ODLN (DocEntry, DocNum, ObjType, CardCode, U_" & fmt.LA_ZU_IMPORT_FROM_FILE & ") VALUES (1, 10, '15', 'C100', 'LC_1.xml');")
+        Directory.CreateDirectory(Path.Combine(Root, "logs"))
+        File.WriteAllText(Path.Combine(Root, "logs", "FileImported_" & imp & ".log"), "LC_1.xml|DLN|15|1" & vbCrLf & "LC_2.xml|DLN|15|2" & vbCrLf)
+        Directory.CreateDirectory(Path.Combine(Root, "imp", "Imported"))
+        File.WriteAllText(Path.Combine(Root, "imp", "Imported", "LC_2.xml"), DeliveryXml("502", {"0"}, {"1"}))
+        Dim before As Date = Now.AddSeconds(-1)
+
+        Assert.True(modB1EDI.DoEDIJob(True, modB1EDI.en_TypeExec.CheckImport), modB1EDI.LastStatus)
+
+        Dim mail As String = WaitMail()
+        Assert.Contains("RCPT TO:<sys@example.com>", mail)
+        Assert.Contains("malgré un import en succés : " & vbCrLf & "ODLN.DocEntry = 2 (Livraison) : LC_2.xml", mail)
+        Assert.Contains("filename=LC_2.xml", mail)
+        Assert.DoesNotContain("LC_1.xml", mail)
+        Assert.False(File.Exists(Path.Combine(Root, "logs", "FileImported_" & imp & ".log")))
+        Assert.Single(Directory.GetFiles(Path.Combine(Root, "logs"), "Save_*_FileImported_" & imp & ".log"))
+        Assert.True(CDate(GlobalGetSetting(App, "ConfigCon", "LastCheckImport", Nothing, Nothing)) >= before)
+    End Sub
+
+#End Region
+
+    <Fact>
+    Public Sub ZZBaseEdiProbe()
+        Dim edi As String = Company.CompanyDB & "_B1EDIImport"
+        Dim psi As New ProcessStartInfo("sqlite3", """" & Path.Combine(Company.ServerDir, edi & ".db") & """") With {.UseShellExecute = False, .RedirectStandardInput = True}
+        Using p As Process = Process.Start(psi)
+            p.StandardInput.WriteLine("CREATE TABLE Import_Entete (EntryB1EDI INTEGER PRIMARY KEY AUTOINCREMENT, DocTypeB1EDI NVARCHAR(10), StatusB1EDI INTEGER NOT NULL DEFAULT 0, LogsB1EDI NVARCHAR(4000), AccuseB1EDI BIT NOT NULL DEFAULT 0, TestCode NVARCHAR(10), InterchangeCode NVARCHAR(50), InterchangeDate DATETIME, EmetteurCode NVARCHAR(50), DocEntrySAP INTEGER, DocClientNum NVARCHAR(100), DocClientDate DATETIME, DocClientDueDate DATETIME, EANDocCardCode NVARCHAR(20), DocCardCode NVARCHAR(15), DocCardName NVARCHAR(100), DocCardClientCode NVARCHAR(50), DocCardClientName NVARCHAR(100), CntctName NVARCHAR(70), Commentaire NVARCHAR(254), CommentaireCode NVARCHAR(50), PickRmrk NVARCHAR(254), TrnspName NVARCHAR(40), EANCodeAddressS NVARCHAR(99), CodeAddressS NVARCHAR(99), AddressS NVARCHAR(100), Address2S NVARCHAR(100), ZipCodeS NVARCHAR(20), CityS NVARCHAR(100), CountryS NVARCHAR(3), EANCodeAddressB NVARCHAR(99), CodeAddressB NVARCHAR(99), AddressB NVARCHAR(100), Address2B NVARCHAR(100), ZipCodeB NVARCHAR(20), CityB NVARCHAR(100), CountryB NVARCHAR(3), DocTotalHT FLOAT, DiscPrcnt FLOAT NOT NULL DEFAULT 0, ShippingCosts FLOAT NOT NULL DEFAULT 0, SubtractTaxes BIT NOT NULL DEFAULT 0, OwnerCode INTEGER, SlpCode INTEGER, Series INTEGER);" &
+              "CREATE TABLE Import_Ligne (EntryB1EDI INTEGER NOT NULL, LineNum INTEGER NOT NULL, LineNumSAP INTEGER, ItemEAN NVARCHAR(254), ItemClientCode NVARCHAR(50), ItemCode NVARCHAR(50), ItemDescription NVARCHAR(100), Quantity FLOAT, UnitPrice FLOAT, PriceBase FLOAT, DiscPrcnt FLOAT, LineTotal FLOAT, Expected_UnitPrice FLOAT NOT NULL DEFAULT -1, Expected_DiscPrcnt FLOAT NOT NULL DEFAULT -1, WhsCode NVARCHAR(20), ShipDate DATETIME, OcrCode NVARCHAR(8), OcrCode2 NVARCHAR(8), Text NTEXT, UoMEntry INTEGER, UoMCode NVARCHAR(20), PRIMARY KEY (EntryB1EDI, LineNum));" &
+              "INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocClientDueDate, DocCardCode) VALUES (1, 'CC', 3, 'CMD1', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C100');" &
+              "INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES (1, 0, 'ART1', 2, 10), (1, 1, 'ART2', 3, 20);")
+            p.StandardInput.Close()
+            p.WaitForExit()
+        End Using
+        Dim impDir As String = Path.Combine(Root, "imp")
+        Directory.CreateDirectory(impDir)
+        File.WriteAllText(Path.Combine(impDir, "CC_1.txt"), "1;" & Company.CompanyDB & vbCrLf)
+        Dim imp As New ImportDefinition With {
+            .Import_Name = "Cdes BaseEDI", .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
+            .Import_Input_EdiFileType = "BASEEDI", .Import_Input_EdiDocType = "CC", .Import_Actif = True,
+            .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CC",
+            .Import_Dir_Save_ImportFile = impDir,
+            .Error_SBO_Send = True, .Error_SBO_Adr = "sbo@example.com", .Error_Prestataire_Send = True, .Error_Prestataire_Adr = "prest@example.com",
+            .Error_Sys_Send = True, .Error_Sys_Adr = "sys@example.com"}
+        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
+        If Not File.Exists(Path.Combine(lAppDir, "Format_BaseEDI.o1umd")) Then File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd"), Path.Combine(lAppDir, "Format_BaseEDI.o1umd"))
+        Dim shown0 = Answering(Sub() CType(clsFormatTypeDefinition.FileTypes("BASEEDI"), clsFileFormatType).CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager")))
+        For Each c In {"U_AutoLots", "U_AutoLotsPMX", "U_Magasin", "U_EmplPMX", "U_GereCntct", "U_GereTrnsp", "U_GereSubstitute", "U_MetAdrS", "U_MetAdrB", "U_UseFileCardName", "U_UseStdPriceDet", "U_OptPrixSAP", "U_ApplyFretFor0", "U_FretPortSAP"}
+            Try
+                Company.Sql("ALTER TABLE ""@IXVINOR_EDI_PARAMBASE"" ADD COLUMN " & c & " NVARCHAR(50);")
+                File.AppendAllText("/tmp/h19/missingcols.txt", c & vbLf)
+            Catch ex As Exception
+            End Try
+        Next
+        Company.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_EmplPMX, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_MetAdrS, U_MetAdrB, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP, U_ApplyFretFor0, U_FretPortSAP) VALUES ('1', '1', 'N', 'N', '01', '', 'N', 'N', 'N', '', '', 'N', 'N', 'N', 'N', '');")
+        Dim ok As Boolean
+        Dim shown = Answering(Sub() ok = imp.Execute(True))
+        Threading.Thread.Sleep(500)
+        File.WriteAllText("/tmp/h19/probe.txt", ok.ToString & vbLf & imp.Imported & "/" & imp.NotImported & vbLf & String.Join(vbLf, shown) & vbLf & imp.LastErrorDescription & vbLf & String.Join(vbLf, Directory.GetFiles(Root, "*", SearchOption.AllDirectories)) & vbLf & String.Join(vbLf, Mails.Select(AddressOf Decode)) & vbLf & Company.Sql("SELECT * FROM RDR1"))
+    End Sub
+
+#Region "Outils"
+
+    ''' <summary>Fills frmImports with an XML_STD import named pName: deliveries made from the customer orders.</summary>
+    Private Sub FillXmlImport(ByVal f As frmImports, ByVal pName As String)
+        Ctl(Of TabControl)(f, "TabControl1").SelectedTab = Ctl(Of TabPage)(f, "TabPage6")
+        Ctl(Of TextBox)(f, "tImportName").Text = pName
+        Ctl(Of ComboBox)(f, "cSociete").Text = Company.CompanyDB
+        Ctl(Of TextBox)(f, "tSapUser").Text = "manager"
+        Ctl(Of TextBox)(f, "tSapPass").Text = "manager"
+        Ctl(Of ComboBox)(f, "cTypeDoc").Text = "BL Clients"
+        Ctl(Of RadioButton)(f, "crTransDoc").Checked = True
+        Ctl(Of ComboBox)(f, "cTypeDocSource").Text = "Commandes clients"
+        Ctl(Of ComboBox)(f, "cTypeDocGen").Text = "BL Clients"
+        Ctl(Of TextBox)(f, "tRepSauvFiles").Text = Path.Combine(Root, "imp")
+        For Each k In {"SBO", "Prest", "Sys"}
+            Ctl(Of CheckBox)(f, "chSendErr" & k).Checked = True
+            Ctl(Of TextBox)(f, "tAdrMailErr" & k).Text = k.ToLower & "@example.com"
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Saves through frmImports the XML_STD import "Cdes XML" (then changed by pChange) and the customer
+    ''' order 501 it transforms (two lines made from quotation lines 0 and 1, which the format's files name;
+    ''' exported by EDI); answers the import's name.
+    ''' </summary>
+    Private Function SaveXmlImport(Optional ByVal pChange As Action(Of ImportDefinition) = Nothing) As String
+        Using f As New frmImports
+            f.Show()
+            Ctl(Of ComboBox)(f, "cTypeFichier").Text = "Standard XML"
+            FillXmlImport(f, "Cdes XML")
+            Assert.Equal({"Sauvegarde de l'import effectuée"}, Answering(Sub() Click(f, "bSaveImport_Click")))
+        End Using
+        If pChange IsNot Nothing Then
+            Dim d = ImportDefinition.FromXML(GlobalGetSetting(App, "ConfigImp", "Cdes XML", "", Nothing))
+            pChange(d)
+            GlobalSaveSetting(App, "ConfigImp", "Cdes XML", d.ToXML, Nothing)
+        End If
+        Dim fmt = clsFormatTypeDefinition.FileTypes("XML_STD")
+        ' The order is of a series the format delivers (@IXVINOR_EDI_SERIECMD, made by the format's install).
+        Company.Sql("INSERT INTO ""@IXVINOR_EDI_SERIECMD"" (Code, Name, U_SerieNum) VALUES ('1', '1', 3);" &
+                    "INSERT INTO ORDR (DocEntry, DocNum, ObjType, DocType, DocStatus, CANCELED, CardCode, Series, U_" & fmt.LA_ZU_AEXPORTER & ", U_" & fmt.LA_ZU_EXPORTER & ") VALUES (5, 501, '17', 'I', 'O', 'N', 'C100', 3, 'Y', 'O');" &
+                    "INSERT INTO RDR1 (DocEntry, LineNum, ObjType, ItemCode, Quantity, OpenQty, Price, LineStatus, BaseType, BaseEntry, BaseLine) VALUES (5, 0, '17', 'ART1', 2, 2, 10, 'O', 23, 1, 0), (5, 1, '17', 'ART2', 5, 5, 20, 'O', 23, 1, 1);")
+        Return "Cdes XML"
+    End Function
+
+    Private Sub SaveLocalSource(ByVal pFormat As String, ByVal pName As String)
+        Dim src As New SourceDefinition With {.Name = pName, .Input_File_Type = pFormat, .FromLocal = True, .Local_Dir = Path.Combine(Root, "in"), .RegexFiltre = "\.xml$"}
+        src.Source_ExecProperties.FreqScan = 10
+        Directory.CreateDirectory(src.Local_Dir)
+        GlobalSaveSetting(App, "ConfigImp", "Source" & pFormat & "_" & pName, src.ToXML, Nothing)
+    End Sub
+
+    ''' <summary>The delivery file of the XML_STD format answering order pOrder: its lines (LineNum) and quantities.</summary>
+    Private Shared Function DeliveryXml(ByVal pOrder As String, ByVal pLines As String(), ByVal pQty As String()) As String
+        Dim s As String = "<?xml version=""1.0"" encoding=""utf-8""?><Document><Entete><Typedocument>LC</Typedocument><NoDocSource>" & pOrder & "</NoDocSource><NoDocExterne>EXT" & pOrder & "</NoDocExterne></Entete>"
+        For i As Integer = 0 To pLines.Length - 1
+            s &= "<Ligne><LineNum>" & pLines(i) & "</LineNum><ItemCode>ART" & (i + 1).ToString & "</ItemCode><QteSource>" & pQty(i) & "</QteSource><QteExterne>" & pQty(i) & "</QteExterne></Ligne>"
+        Next
+        Return s & "</Document>"
+    End Function
+
+    Private Shared Function Ctl(Of T)(ByVal f As Form, ByVal pName As String) As T
+        Return CType(f.GetType().GetProperty(pName, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(f), T)
+    End Function
+
+    Private Shared Sub Click(ByVal f As Form, ByVal pHandler As String)
+        Try
+            f.GetType().GetMethod(pHandler, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, {Nothing, EventArgs.Empty})
+        Catch ex As TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Sub
+
+    ''' <summary>Runs pAction answering each message box it shows with its first button; answers their texts.</summary>
+    Private Shared Function Answering(ByVal pAction As Action) As List(Of String)
+        Dim shown As New List(Of String)
+        Dim done As New HashSet(Of Form)
+        Using t As New System.Windows.Forms.Timer With {.Interval = 50}
+            AddHandler t.Tick, Sub()
+                                   For Each box As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                       If box.GetType().Name = "MessageBoxForm" AndAlso box.Visible AndAlso done.Add(box) Then
+                                           shown.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(box)))
+                                           box.Controls.OfType(Of Button)().OrderBy(Function(b) b.Left).First().PerformClick()
+                                       End If
+                                   Next
+                               End Sub
+            t.Start()
+            pAction()
+        End Using
+        Return shown
+    End Function
+
+    Private Sub OnSmtpClient(ByVal ar As IAsyncResult)
+        Dim client As TcpClient
+        Try
+            client = Smtp.EndAcceptTcpClient(ar)
+            Smtp.BeginAcceptTcpClient(AddressOf OnSmtpClient, Nothing)
+        Catch
+            Return
+        End Try
+        Using client
+            Dim stream = client.GetStream()
+            Dim reader As New StreamReader(stream)
+            Dim writer As New StreamWriter(stream) With {.AutoFlush = True, .NewLine = vbCrLf}
+            Dim mail As New Text.StringBuilder
+            writer.WriteLine("220 sink")
+            Dim inData As Boolean = False
+            Do
+                Dim line As String = reader.ReadLine()
+                If line Is Nothing Then Exit Do
+                If inData Then
+                    If line = "." Then
+                        inData = False
+                        SyncLock Mails
+                            Mails.Add(mail.ToString())
+                        End SyncLock
+                        writer.WriteLine("250 OK")
+                    Else
+                        mail.AppendLine(line)
+                    End If
+                ElseIf line.StartsWith("DATA", StringComparison.OrdinalIgnoreCase) Then
+                    inData = True
+                    writer.WriteLine("354 go")
+                ElseIf line.StartsWith("QUIT", StringComparison.OrdinalIgnoreCase) Then
+                    writer.WriteLine("221 bye")
+                    Exit Do
+                Else
+                    If line.StartsWith("RCPT", StringComparison.OrdinalIgnoreCase) Then mail.AppendLine(line)
+                    writer.WriteLine(If(line.StartsWith("EHLO", StringComparison.OrdinalIgnoreCase), "250 sink", "250 OK"))
+                End If
+            Loop
+        End Using
+    End Sub
+
+    ''' <summary>The first mail the sink received (decoded when sent as base64 or quoted-printable).</summary>
+    Private Function WaitMail() As String
+        For i As Integer = 0 To 100
+            SyncLock Mails
+                If Mails.Count > 0 Then Return Decode(Mails(0))
+            End SyncLock
+            Threading.Thread.Sleep(100)
+        Next
+        Throw New Xunit.Sdk.XunitException("Aucun mail reçu")
+    End Function
+
+    Private Shared Function Decode(ByVal pMail As String) As String
+        Dim sb As New Text.StringBuilder(pMail)
+        For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(pMail, "=\?utf-8\?B\?([^?]+)\?=", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            sb.AppendLine(Text.Encoding.UTF8.GetString(Convert.FromBase64String(m.Groups(1).Value)))
+        Next
+        For Each block As String In Text.RegularExpressions.Regex.Split(pMail, "\r?\n\r?\n")
+            Dim b64 As String = block.Replace(vbCr, "").Replace(vbLf, "")
+            If b64.Length >= 8 AndAlso Text.RegularExpressions.Regex.IsMatch(b64, "^[A-Za-z0-9+/=]+$") Then
+                Try
+                    sb.AppendLine(Text.Encoding.UTF8.GetString(Convert.FromBase64String(b64)))
+                Catch
+                End Try
+            End If
+        Next
+        Return sb.ToString()
+    End Function
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    ''' <summary>An FTP server on 127.0.0.1 serving pDir (user u, password p), through python3-pyftpdlib.</summary>
+    Private Shared Function StartFtp(ByVal pDir As String, ByVal pPort As Integer) As Process
+        Dim p = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & pPort.ToString & " -u u -P p -d """ & pDir & """ -w") With {
+            .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
+        For i As Integer = 0 To 50
+            Try
+                Using c As New TcpClient("127.0.0.1", pPort)
+                End Using
+                Return p
+            Catch ex As SocketException
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
+        Throw New Xunit.Sdk.XunitException("Serveur FTP non démarré")
+    End Function
+
+#End Region
+
+End Class

@@ -1,0 +1,255 @@
+Imports System.IO
+Imports Xunit
+Imports IXVINOR_ClassLib.Objets
+Imports B1_EDI_Tools
+Imports B1_EDI_FileFormat
+
+' The master-data synchronisations (J23, J24), the overview of the processes (J25) and a format's prefix of
+' system fields (J26), through the forms' own handlers as a user starts them (the message boxes they show are
+' read and answered "Yes"/"OK"), then through the definition they call. The settings they write are put back.
+' Paths are written the program's way (with "\"): run with MONO_IOMAP=all, as .ci/run does.
+<Collection("B1-EDI settings")>
+Public Class MasterDataJobsTests
+
+    Private Const App As String = "B1-EDI"
+    Private Const EasyRest As String = "EasyRest export de clients"
+
+    ' J23: with no folder given the save is refused with Isvalid's message and nothing is stored; completed
+    ' with local folders and a schedule, the synchronisation is stored in the next ConfigData slot, loads back
+    ' into the form, and its delete flags the slot inactive.
+    <Fact>
+    Public Sub TheFormRefusesAnIncompleteSynchronisationThenStoresAndDeletesIt()
+        Dim slot As Integer = CInt(GlobalGetSetting(App, "ConfigData", "NbData", -1, Nothing)) + 1
+        Using comp As New StandInCompany("SBO_MD" & Guid.NewGuid().ToString("N").Substring(0, 6)),
+              saved As New SavedSettings(App, "ConfigCon\SQLServer", "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows",
+                                         "ConfigData\NbData", "ConfigData\DATA" & slot)
+            PointSettingsAt(comp)
+            Using frm As New B1_EDI.frmMasterData
+                Assert.Empty(Answering(Sub() OpenOn(frm, comp.CompanyDB)))
+                Ctl(Of TextBox)(frm, "tSapUser").Text = "manager"
+                Ctl(Of TextBox)(frm, "tSapPass").Text = "manager"
+
+                Assert.Equal({"Définition de la synchronisation non valide " & vbCrLf & "La définition des paramètres FTP n'est pas correcte"},
+                             Answering(Sub() Click(frm, "bSaveParams")))
+                Assert.Equal(slot - 1, CInt(GlobalGetSetting(App, "ConfigData", "NbData", -1, Nothing)))
+
+                Ctl(Of RadioButton)(frm, "crLocal").Checked = True
+                Ctl(Of TextBox)(frm, "tExportLocalRep").Text = Path.Combine(comp.ServerDir, "partner_out")
+                Ctl(Of TextBox)(frm, "tImportLocalRep").Text = Path.Combine(comp.ServerDir, "partner_in")
+                Ctl(Of TextBox)(frm, "tExportSaveDir").Text = Path.Combine(comp.ServerDir, "sent")
+                Ctl(Of Control)(frm, "tExportFreqScan").Text = "15"
+                Assert.Equal({"Sauvegarde de la synchronisation effectuée"}, Answering(Sub() Click(frm, "bSaveParams")))
+
+                Assert.Equal(slot, CInt(GlobalGetSetting(App, "ConfigData", "NbData", -1, Nothing)))
+                Dim md As MasterDataDefinition = Stored(slot)
+                Assert.True(md.MasterData_Actif)
+                Assert.Equal(comp.CompanyDB & "|EasyRestClient|False|manager|" & Path.Combine(comp.ServerDir, "partner_in") & "|15",
+                             String.Join("|", md.Sap_DB, md.MasterData_EDIFile_Type, md.MasterData_UseFTP, md.Sap_Pass,
+                                         md.MasterData_Import_Local_Dir, md.MasterData_Export_ExecProperties.FreqScan))
+                Assert.True(Ctl(Of Button)(frm, "bDelParams").Visible)
+                Assert.Equal("Pas encore exécuté", Ctl(Of Control)(frm, "tLastExpDate").Text)
+
+                Assert.Empty(Answering(Sub() Click(frm, "bDelParams")))
+                Assert.False(Stored(slot).MasterData_Actif)
+                Assert.False(Ctl(Of Button)(frm, "bDelParams").Visible)
+                Assert.Equal("", Ctl(Of Control)(frm, "tExportLocalRep").Text)
+            End Using
+        End Using
+    End Sub
+
+    ' J24 (import half): "Synchroniser" stops at the licence; behind it the EasyRest client file dropped in the
+    ' import folder becomes two customers of the company (with the first one's billing address and contact);
+    ' the file leaves the import folder and stays, dated, in the folder of integrated files.
+    <Fact>
+    Public Sub TheSynchronisationReadsAClientFileIntoTheCompany()
+        Dim slot As Integer = CInt(GlobalGetSetting(App, "ConfigData", "NbData", -1, Nothing)) + 1
+        Using comp As New StandInCompany("SBO_MD" & Guid.NewGuid().ToString("N").Substring(0, 6)),
+              saved As New SavedSettings(App, "ConfigCon\SQLServer", "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows",
+                                         "ConfigCon\CurrentProcess", "ConfigCon\ActiveFrom", "ConfigData\NbData", "ConfigData\DATA" & slot)
+            PointSettingsAt(comp)
+            comp.Sql("CREATE TABLE ""@IXVINOR_EDI_MAGFSF"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), ""U_NumBoutiqueSAP"" NVARCHAR(50), ""U_NumBoutiqueER"" NVARCHAR(50)," &
+                     " ""U_ClientComptoire"" NVARCHAR(50), ""U_CompteCheque"" NVARCHAR(50), ""U_CompteTR"" NVARCHAR(50), ""U_CompteCB"" NVARCHAR(50)," &
+                     " ""U_CompteEspece"" NVARCHAR(50), ""U_ItemsTP"" NVARCHAR(50), ""U_MagasinCedant"" NVARCHAR(50));" &
+                     "INSERT INTO ""@IXVINOR_EDI_MAGFSF"" (""Code"", ""Name"", ""U_NumBoutiqueSAP"", ""U_NumBoutiqueER"") VALUES ('1', '1', '01', 'B01');")
+            Dim inDir As String = Path.Combine(comp.ServerDir, "partner_in")
+            Dim keptDir As String = Path.Combine(comp.ServerDir, "integrated")
+            Directory.CreateDirectory(inDir)
+            File.WriteAllText(Path.Combine(inDir, "clients.csv"), String.Join(vbCrLf,
+                "FMT;CLI_1.0", "BTQ;B01",
+                "ENT;C900;Client Neuf", "ADR;FAC;Siege;1 rue A;Bat B;75001;Paris", "CNT;Jean;Dupont;0102030405;jean@example.com",
+                "ENT;C901;Client Deux"))
+            Dim md As New MasterDataDefinition With {
+                .Sap_DB = comp.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager", .MasterData_EDIFile_Type = "EasyRestClient",
+                .MasterData_Actif = True, .MasterData_UseFTP = False, .MasterData_ImportActif = True,
+                .MasterData_Exported_Save_Dir = Path.Combine(comp.ServerDir, "sent"), .MasterData_Export_Local_Dir = Path.Combine(comp.ServerDir, "partner_out"),
+                .MasterData_Import_Local_Dir = inDir, .MasterData_Imported_Save_Dir = keptDir}
+            Assert.True(md.Isvalid(), md.LastErrorDescription)
+            GlobalSaveSetting(App, "ConfigData", "DATA" & slot, md.ToXML(), Nothing)
+            GlobalSaveSetting(App, "ConfigData", "NbData", slot, Nothing)
+
+            Dim refusal As String = modB1EDI.CheckLicenses(True)
+            Assert.NotEqual("OK", refusal)
+            Using frm As New B1_EDI.frmMasterData
+                Assert.Empty(Answering(Sub() OpenOn(frm, comp.CompanyDB)))
+                Assert.True(Ctl(Of Button)(frm, "bExecSync").Visible)
+                Dim shown As String() = Answering(Sub() Click(frm, "bExecSync"))
+                Assert.NotEmpty(shown)
+                Assert.All(shown, Sub(m) Assert.Equal(refusal, m))
+            End Using
+            Assert.True(File.Exists(Path.Combine(inDir, "clients.csv")))
+
+            Assert.True(md.Execute(True), md.LastErrorDescription)
+
+            Assert.Equal(1, md.Imported)
+            Assert.Equal(0, md.NotImported)
+            Assert.Equal("C900|Client Neuf|C" & vbLf & "C901|Client Deux|C", comp.Sql("SELECT CardCode || '|' || CardName || '|' || CardType FROM OCRD ORDER BY CardCode;"))
+            Assert.Equal("Siege|Paris|75001|B", comp.Sql("SELECT Address || '|' || City || '|' || ZipCode || '|' || AdresType FROM CRD1 WHERE CardCode = 'C900';"))
+            Assert.Equal("Jean Dupont|Jean|Dupont|0102030405", comp.Sql("SELECT Name || '|' || FirstName || '|' || LastName || '|' || Tel1 FROM OCPR WHERE CardCode = 'C900';"))
+            Assert.Empty(Directory.GetFiles(inDir))
+            Assert.Single(Directory.GetFiles(keptDir, "*_clients.csv"))
+        End Using
+    End Sub
+
+    ' J25: the overview lists the active export, import and master-data synchronisation with their format and
+    ' last run (not the inactive one); its run buttons stop at the licence as the processes' own forms do; its
+    ' delete deactivates the selected process, which leaves the list.
+    <Fact>
+    Public Sub TheOverviewListsTheActiveProcessesRunsBehindTheLicenceAndDeactivates()
+        Dim nExp As Integer = CInt(GlobalGetSetting(App, "ConfigExp", "NbExports", -1, Nothing)) + 1
+        Dim nImp As Integer = CInt(GlobalGetSetting(App, "ConfigImp", "NbImports", -1, Nothing)) + 1
+        Dim nData As Integer = CInt(GlobalGetSetting(App, "ConfigData", "NbData", -1, Nothing)) + 1
+        Dim tag As String = Guid.NewGuid().ToString("N").Substring(0, 6)
+        Using saved As New SavedSettings(App, "ConfigExp\NbExports", "ConfigExp\Export" & nExp, "ConfigExp\Factures " & tag,
+                                         "ConfigImp\NbImports", "ConfigImp\Import" & nImp, "ConfigImp\Commandes " & tag,
+                                         "ConfigData\NbData", "ConfigData\DATA" & nData, "ConfigData\DATA" & nData + 1,
+                                         "ConfigCon\CurrentProcess", "ConfigCon\ActiveFrom")
+            Dim exp As New ExportDefinition With {.Export_Name = "Factures " & tag, .Sap_DB = "SBO_" & tag, .Export_Output_fileType = "TXT_COL", .Export_Actif = True}
+            exp.Export_ExecProperties.LastExecution = New Date(2026, 3, 1, 8, 30, 0)
+            GlobalSaveSetting(App, "ConfigExp", "Export" & nExp, exp.Export_Name, Nothing)
+            GlobalSaveSetting(App, "ConfigExp", exp.Export_Name, exp.ToXML(), Nothing)
+            GlobalSaveSetting(App, "ConfigExp", "NbExports", nExp, Nothing)
+            Dim imp As New ImportDefinition With {.Import_Name = "Commandes " & tag, .Sap_DB = "SBO_" & tag, .Import_Input_EdiFileType = "ATGP", .Import_Actif = True}
+            GlobalSaveSetting(App, "ConfigImp", "Import" & nImp, imp.Import_Name, Nothing)
+            GlobalSaveSetting(App, "ConfigImp", imp.Import_Name, imp.ToXML(), Nothing)
+            GlobalSaveSetting(App, "ConfigImp", "NbImports", nImp, Nothing)
+            Dim md As New MasterDataDefinition With {.Sap_DB = "SBO_" & tag, .MasterData_EDIFile_Type = "TLR", .MasterData_Actif = True}
+            md.MasterData_Export_ExecProperties.LastExecution = New Date(2026, 4, 2, 9, 45, 0)
+            GlobalSaveSetting(App, "ConfigData", "DATA" & nData, md.ToXML(), Nothing)
+            md.MasterData_Actif = False
+            md.Sap_DB = "SBO_OFF_" & tag
+            GlobalSaveSetting(App, "ConfigData", "DATA" & nData + 1, md.ToXML(), Nothing)
+            GlobalSaveSetting(App, "ConfigData", "NbData", nData + 1, Nothing)
+
+            Dim refusal As String = modB1EDI.CheckLicenses(True)
+            Assert.NotEqual("OK", refusal)
+            Using frm As New B1_EDI.FrmVueGlobale
+                Assert.Empty(Answering(AddressOf frm.Show))
+                Dim list As ListView = Ctl(Of ListView)(frm, "tbProcess")
+                Dim rows = list.Items.Cast(Of ListViewItem).Where(Function(r) r.Text.Contains(tag)).
+                    Select(Function(r) String.Join("|", r.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text))).ToArray()
+                Assert.Equal({"Export ""Factures " & tag & """|TXT_COL|01/03/2026 à 08:30",
+                              "Import ""Commandes " & tag & """|ATGP|01/01/0001 à 00:00",
+                              "Données de base TLR pour SBO_" & tag & "|TLR|02/04/2026 à 09:45"}, rows)
+
+                Dim mdRow As ListViewItem = list.Items.Cast(Of ListViewItem).Single(Function(r) r.Text = "Données de base TLR pour SBO_" & tag)
+                mdRow.Selected = True
+                Assert.Equal({refusal}, Answering(Sub() Click(frm, "bExecProcess")))
+                Assert.Equal({refusal}, Answering(Sub() Click(frm, "bExecAll")))
+                Assert.Equal(New Date(2026, 4, 2, 9, 45, 0), Stored(nData).MasterData_Export_ExecProperties.LastExecution)
+
+                Assert.Equal({"Confirmer la suppression des données de base des fichiers TLR pour SBO_" & tag & "?"},
+                             Answering(Sub() Click(frm, "bDelProcess")))
+                Assert.False(Stored(nData).MasterData_Actif)
+                list.Items.Cast(Of ListViewItem).Single(Function(r) r.Text = "Export ""Factures " & tag & """").Selected = True
+                Answering(Sub() Click(frm, "bDelProcess"))
+                Assert.False(ExportDefinition.FromXML(GlobalGetSetting(App, "ConfigExp", exp.Export_Name, "")).Export_Actif)
+                Assert.Equal({"Import ""Commandes " & tag & """"}, list.Items.Cast(Of ListViewItem).Select(Function(r) r.Text).Where(Function(t) t.Contains(tag)).ToArray())
+            End Using
+        End Using
+    End Sub
+
+    ' J26: a prefix saved for a format on the format settings form names that format's system fields, and
+    ' comes back when the format is picked again; the export-only formats are not offered.
+    <Fact>
+    Public Sub ThePrefixSavedForAFormatNamesItsSystemFields()
+        Const Fmt As String = "ATGP"
+        Using saved As New SavedSettings(modFileFormatTools.AppName, "ParamsFormat\" & Fmt & "\PrefixZU")
+            Dim format As clsFileFormatType = CType(clsFormatTypeDefinition.FileTypes(Fmt), clsFileFormatType)
+            Using frm As New B1_EDI.frmParamsFormats
+                frm.Show()
+                Dim formats As ComboBox = Ctl(Of ComboBox)(frm, "cbFileFormat")
+                Assert.DoesNotContain(CType(clsFormatTypeDefinition.FileTypes("EasyRestClient"), clsFileFormatType).FormatName, formats.Items.Cast(Of String))
+                Assert.Empty(Answering(Sub() formats.SelectedItem = format.FormatName))
+                Ctl(Of MaskedTextBox)(frm, "mtbPrefixZU").Text = "GP"
+                Assert.Equal({"La sauvegarde a été effectuée."}, Answering(Sub() Click(frm, "bSave")))
+
+                Assert.Equal("IXVINOR_B1EGP_TOEXP", format.LA_ZU_AEXPORTER)
+                Assert.Equal("IXVINOR_B1EGP_ISEXP", format.LA_ZU_EXPORTER)
+            End Using
+            Using frm As New B1_EDI.frmParamsFormats
+                frm.Show()
+                Assert.Empty(Answering(Sub() Ctl(Of ComboBox)(frm, "cbFileFormat").SelectedItem = format.FormatName))
+                Assert.Equal("GP", Ctl(Of MaskedTextBox)(frm, "mtbPrefixZU").Text)
+            End Using
+        End Using
+    End Sub
+
+#Region "Helpers"
+    ''' <summary>Opens the master-data form on a company of the drop-down list and the EasyRest format.</summary>
+    Private Shared Sub OpenOn(ByVal pForm As Form, ByVal pCompanyDB As String)
+        pForm.Show()
+        Invoke(pForm, "cSociete_DropDown")
+        Ctl(Of ComboBox)(pForm, "cSociete").SelectedItem = pCompanyDB
+        Ctl(Of ComboBox)(pForm, "cTypeFichier").SelectedItem = EasyRest
+    End Sub
+
+    Private Shared Sub PointSettingsAt(ByVal pComp As StandInCompany)
+        GlobalSaveSetting(App, "ConfigCon", "SQLServer", pComp.ServerDir, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "TypeServeur", "MSSQL2012", Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "SQLAuthModeWindows", False, Nothing)
+    End Sub
+
+    Private Shared Function Stored(ByVal pSlot As Integer) As MasterDataDefinition
+        Return MasterDataDefinition.FromXML(CStr(GlobalGetSetting(App, "ConfigData", "DATA" & pSlot, Nothing, Nothing)))
+    End Function
+
+    Private Shared Function Ctl(Of T As Control)(ByVal pForm As Form, ByVal pName As String) As T
+        Return CType(pForm.Controls.Find(pName, True)(0), T)
+    End Function
+
+    Private Shared Sub Click(ByVal pForm As Form, ByVal pButton As String)
+        Invoke(pForm, pButton & "_Click")
+    End Sub
+
+    ''' <summary>Runs a private handler of the form as its control's event would.</summary>
+    Private Shared Sub Invoke(ByVal pForm As Form, ByVal pHandler As String)
+        Try
+            pForm.GetType().GetMethod(pHandler, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(pForm, {pForm, EventArgs.Empty})
+        Catch ex As Reflection.TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Sub
+
+    ''' <summary>Runs pAction; answers each message box it shows with "Yes" (or its only button) and gives back
+    ''' their texts.</summary>
+    Private Shared Function Answering(ByVal pAction As Action) As String()
+        Dim texts As New List(Of String)
+        Using t As New Timer With {.Interval = 50}
+            AddHandler t.Tick, Sub()
+                                   For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray()
+                                       Dim fld = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                                       If fld IsNot Nothing AndAlso f.Visible Then
+                                           texts.Add(CStr(fld.GetValue(f)))
+                                           f.DialogResult = DialogResult.Yes
+                                       End If
+                                   Next
+                               End Sub
+            t.Start()
+            pAction()
+            t.Stop()
+        End Using
+        Return texts.ToArray()
+    End Function
+#End Region
+
+End Class
