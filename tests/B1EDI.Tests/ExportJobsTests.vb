@@ -145,7 +145,7 @@ Public Class ExportJobsTests
     ' format's message and counted in NotExported.
     <Fact>
     Public Sub RunOneExportWritesStandardXmlAndMarksTheFailingInvoiceInError()
-        Company.Sql("ALTER TABLE PKL1 ADD COLUMN RelQtty NUMERIC(19,6); ALTER TABLE OPKL ADD COLUMN U_IXVINOR_B1E_TOEXP NVARCHAR(1);" &
+        Company.Sql("ALTER TABLE OPKL ADD COLUMN U_IXVINOR_B1E_TOEXP NVARCHAR(1);" &
                     "INSERT INTO OPKL (AbsEntry, Status, U_IXVINOR_B1E_TOEXP) VALUES (10, 'R', 'Y');" &
                     "INSERT INTO OPKL (AbsEntry, Status, U_IXVINOR_B1E_TOEXP) VALUES (11, 'R', 'Y');" &
                     "INSERT INTO PKL1 (AbsEntry, PickEntry, BaseObject, OrderEntry, OrderLine, RelQtty) VALUES (10, 0, 13, 1, 0, 2);" &

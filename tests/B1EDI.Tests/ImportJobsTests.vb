@@ -340,18 +340,25 @@ Public Class ImportJobsTests
 
 #End Region
 
+    ' J20, Base EDI: the format's install (user tables and fields, then its EDI database made by the install's
+    ' own script) and its settings row; an order left in the EDI database with two lines, named by the file
+    ' "CC_<n>" of the import's folder, becomes an SAP order with those lines, and the EDI record is marked
+    ' integrated with the order's key.
     <Fact>
-    Public Sub ZZBaseEdiProbe()
-        Dim edi As String = Company.CompanyDB & "_B1EDIImport"
-        Dim psi As New ProcessStartInfo("sqlite3", """" & Path.Combine(Company.ServerDir, edi & ".db") & """") With {.UseShellExecute = False, .RedirectStandardInput = True}
-        Using p As Process = Process.Start(psi)
-            p.StandardInput.WriteLine("CREATE TABLE Import_Entete (EntryB1EDI INTEGER PRIMARY KEY AUTOINCREMENT, DocTypeB1EDI NVARCHAR(10), StatusB1EDI INTEGER NOT NULL DEFAULT 0, LogsB1EDI NVARCHAR(4000), AccuseB1EDI BIT NOT NULL DEFAULT 0, TestCode NVARCHAR(10), InterchangeCode NVARCHAR(50), InterchangeDate DATETIME, EmetteurCode NVARCHAR(50), DocEntrySAP INTEGER, DocClientNum NVARCHAR(100), DocClientDate DATETIME, DocClientDueDate DATETIME, EANDocCardCode NVARCHAR(20), DocCardCode NVARCHAR(15), DocCardName NVARCHAR(100), DocCardClientCode NVARCHAR(50), DocCardClientName NVARCHAR(100), CntctName NVARCHAR(70), Commentaire NVARCHAR(254), CommentaireCode NVARCHAR(50), PickRmrk NVARCHAR(254), TrnspName NVARCHAR(40), EANCodeAddressS NVARCHAR(99), CodeAddressS NVARCHAR(99), AddressS NVARCHAR(100), Address2S NVARCHAR(100), ZipCodeS NVARCHAR(20), CityS NVARCHAR(100), CountryS NVARCHAR(3), EANCodeAddressB NVARCHAR(99), CodeAddressB NVARCHAR(99), AddressB NVARCHAR(100), Address2B NVARCHAR(100), ZipCodeB NVARCHAR(20), CityB NVARCHAR(100), CountryB NVARCHAR(3), DocTotalHT FLOAT, DiscPrcnt FLOAT NOT NULL DEFAULT 0, ShippingCosts FLOAT NOT NULL DEFAULT 0, SubtractTaxes BIT NOT NULL DEFAULT 0, OwnerCode INTEGER, SlpCode INTEGER, Series INTEGER);" &
-              "CREATE TABLE Import_Ligne (EntryB1EDI INTEGER NOT NULL, LineNum INTEGER NOT NULL, LineNumSAP INTEGER, ItemEAN NVARCHAR(254), ItemClientCode NVARCHAR(50), ItemCode NVARCHAR(50), ItemDescription NVARCHAR(100), Quantity FLOAT, UnitPrice FLOAT, PriceBase FLOAT, DiscPrcnt FLOAT, LineTotal FLOAT, Expected_UnitPrice FLOAT NOT NULL DEFAULT -1, Expected_DiscPrcnt FLOAT NOT NULL DEFAULT -1, WhsCode NVARCHAR(20), ShipDate DATETIME, OcrCode NVARCHAR(8), OcrCode2 NVARCHAR(8), Text NTEXT, UoMEntry INTEGER, UoMCode NVARCHAR(20), PRIMARY KEY (EntryB1EDI, LineNum));" &
-              "INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocClientDueDate, DocCardCode) VALUES (1, 'CC', 3, 'CMD1', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C100');" &
-              "INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES (1, 0, 'ART1', 2, 10), (1, 1, 'ART2', 3, 20);")
-            p.StandardInput.Close()
-            p.WaitForExit()
-        End Using
+    Public Sub BaseEdiImportTurnsTheEdiOrderNamedByTheFileIntoAnSapOrder()
+        Assert.NotEqual("OK", CheckLicenses(True))
+        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
+        If Not File.Exists(Path.Combine(lAppDir, "Format_BaseEDI.o1umd")) Then File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd"), Path.Combine(lAppDir, "Format_BaseEDI.o1umd"))
+        Dim fmt = CType(clsFormatTypeDefinition.FileTypes("BASEEDI"), clsFileFormatType)
+        Answering(Sub() fmt.CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager")))
+        Dim edi As String = clsFileFormatType.buildImportDBName(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager"))
+        modB1EDI.GetADOConnection(Company.CompanyDB).Execute("CREATE DATABASE [" & edi & "]")
+        Dim script As String = New Resources.ResourceManager("B1_EDI_FileFormat.resBaseEDI_MSSQL", GetType(clsFileFormatType).Assembly).GetString("CreateTables")
+        Dim cnEdi = modB1EDI.GetADOConnection(edi)
+        cnEdi.Execute(script.Replace("[$DataBaseEDI]", "[" & edi & "]"))
+        cnEdi.Execute("INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocClientDueDate, DocCardCode) VALUES (1, 'CC', 3, 'CMD1', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C100')")
+        cnEdi.Execute("INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES (1, 0, 'ART1', 2, 10), (1, 1, 'ART2', 3, 20)")
+        Company.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP, U_ApplyFretFor0) VALUES ('1', '1', 'N', 'N', '01', 'N', 'N', 'N', 'N', 'N', '', 'N');")
         Dim impDir As String = Path.Combine(Root, "imp")
         Directory.CreateDirectory(impDir)
         File.WriteAllText(Path.Combine(impDir, "CC_1.txt"), "1;" & Company.CompanyDB & vbCrLf)
@@ -362,21 +369,17 @@ Public Class ImportJobsTests
             .Import_Dir_Save_ImportFile = impDir,
             .Error_SBO_Send = True, .Error_SBO_Adr = "sbo@example.com", .Error_Prestataire_Send = True, .Error_Prestataire_Adr = "prest@example.com",
             .Error_Sys_Send = True, .Error_Sys_Adr = "sys@example.com"}
-        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
-        If Not File.Exists(Path.Combine(lAppDir, "Format_BaseEDI.o1umd")) Then File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd"), Path.Combine(lAppDir, "Format_BaseEDI.o1umd"))
-        Dim shown0 = Answering(Sub() CType(clsFormatTypeDefinition.FileTypes("BASEEDI"), clsFileFormatType).CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager")))
-        For Each c In {"U_AutoLots", "U_AutoLotsPMX", "U_Magasin", "U_EmplPMX", "U_GereCntct", "U_GereTrnsp", "U_GereSubstitute", "U_MetAdrS", "U_MetAdrB", "U_UseFileCardName", "U_UseStdPriceDet", "U_OptPrixSAP", "U_ApplyFretFor0", "U_FretPortSAP"}
-            Try
-                Company.Sql("ALTER TABLE ""@IXVINOR_EDI_PARAMBASE"" ADD COLUMN " & c & " NVARCHAR(50);")
-                File.AppendAllText("/tmp/h19/missingcols.txt", c & vbLf)
-            Catch ex As Exception
-            End Try
-        Next
-        Company.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_EmplPMX, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_MetAdrS, U_MetAdrB, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP, U_ApplyFretFor0, U_FretPortSAP) VALUES ('1', '1', 'N', 'N', '01', '', 'N', 'N', 'N', '', '', 'N', 'N', 'N', 'N', '');")
-        Dim ok As Boolean
-        Dim shown = Answering(Sub() ok = imp.Execute(True))
-        Threading.Thread.Sleep(500)
-        File.WriteAllText("/tmp/h19/probe.txt", ok.ToString & vbLf & imp.Imported & "/" & imp.NotImported & vbLf & String.Join(vbLf, shown) & vbLf & imp.LastErrorDescription & vbLf & String.Join(vbLf, Directory.GetFiles(Root, "*", SearchOption.AllDirectories)) & vbLf & String.Join(vbLf, Mails.Select(AddressOf Decode)) & vbLf & Company.Sql("SELECT * FROM RDR1"))
+
+        Assert.True(imp.Execute(True), imp.LastErrorDescription)
+
+        Assert.Equal(1, imp.Imported)
+        Assert.Equal(0, imp.NotImported)
+        Assert.Equal("C100", Company.Sql("SELECT CardCode FROM ORDR"))
+        Assert.Equal("ART1|2" & vbLf & "ART2|3", Company.Sql("SELECT ItemCode || '|' || CAST(Quantity AS INTEGER) FROM RDR1 ORDER BY LineNum"))
+        Dim rs = cnEdi.Execute("SELECT StatusB1EDI, DocEntrySAP FROM Import_Entete WHERE EntryB1EDI = 1")
+        Assert.Equal("5", rs.Fields(0).Value.ToString)
+        Assert.Equal(Company.Sql("SELECT DocEntry FROM ORDR"), rs.Fields(1).Value.ToString)
+        Assert.True(File.Exists(Path.Combine(impDir, "Imported", "CC_1.txt")))
     End Sub
 
 #Region "Outils"

@@ -264,6 +264,8 @@ Public Class ModulesJobsTests
     ' stops the run with its message, and a fetched file goes to the errors folder.
     <Fact>
     Public Sub BaseRefImportStopsOnAMissingFileOrAnUnknownConfiguration()
+        Assert.False(clsImportBaseRefSolriTix.isLicenced())
+
         InstallBaseRef()
         Dim src As String = Path.Combine(Root, "src")
         Directory.CreateDirectory(src)
