@@ -304,10 +304,10 @@ Public Class ContactEmployees
 
     Public Property E_Mail As String
         Get
-            Return GetS("E_Mail")
+            Return GetS("E_MailL")
         End Get
         Set(value As String)
-            SetV("E_Mail", value)
+            SetV("E_MailL", value)
         End Set
     End Property
 
