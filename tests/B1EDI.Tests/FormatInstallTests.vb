@@ -1,0 +1,63 @@
+Imports System.IO
+Imports System.Reflection
+Imports Xunit
+Imports IXVINOR_ClassLib.Objets
+Imports B1_EDI_Tools
+Imports B1_EDI_FileFormat
+
+' Saving a definition installs its format in the company: ExportDefinition.Install connects through
+' modB1EDI.GetConnection, which runs the format's CheckInstall and CheckSQLInstall. The TLR format takes its
+' user tables and fields from the install file Format_TLR.o1umd shipped beside the program.
+<Collection("B1-EDI settings")>
+Public Class FormatInstallTests
+    Implements IDisposable
+
+    Private Const App As String = "B1-EDI"
+    Private ReadOnly Company As New StandInCompany("SBO_FMT_" & Guid.NewGuid().ToString("N").Substring(0, 8))
+    Private ReadOnly Settings As New SavedSettings(App, "ConfigCon\SQLServer", "ConfigCon\SQLUser", "ConfigCon\SQLPassword",
+                                                   "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows")
+    ' The program's folder as the formats see it, where they read their install files.
+    Private ReadOnly AppDir As String = Path.GetDirectoryName(If(Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
+    Private ReadOnly AppFiles As New List(Of String)
+
+    Public Sub New()
+        GlobalSaveSetting(App, "ConfigCon", "SQLServer", Company.ServerDir, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "TypeServeur", "MSSQL2012", Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "SQLAuthModeWindows", False, Nothing)
+        If Not File.Exists(Path.Combine(AppDir, "Format_TLR.o1umd")) Then
+            File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", "Format_TLR.o1umd"), Path.Combine(AppDir, "Format_TLR.o1umd"))
+            AppFiles.Add(Path.Combine(AppDir, "Format_TLR.o1umd"))
+        End If
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Settings.Dispose()
+        For Each f In AppFiles
+            File.Delete(f)
+        Next
+        Company.Dispose()
+    End Sub
+
+    ' A TLR export saved on a fresh company: the install makes the format's user tables and fields (with their
+    ' CUFD rows), the index and views its own code adds, and the definition's "@IXVINOR_EDI_PARAMS" row.
+    <Fact>
+    Public Sub SavingATlrExportInstallsTheFormatsTablesAndFields()
+        Dim def As New ExportDefinition With {.Export_Name = "Commandes TLR", .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
+                                              .Export_input_doctype = "CC", .Export_Output_fileType = "TLR", .Export_Actif = True,
+                                              .Export_Ouput_SaveFile_Dir = Path.Combine(Company.ServerDir, "out")}
+
+        Assert.True(def.isvalid() AndAlso def.Install(), def.LastErrorDescription)
+
+        Assert.Equal("@OPT1_B1E_TLR_PARAMS" & vbLf & "@OPT1_TLR_ITMDATA", Company.Sql("SELECT name FROM sqlite_master WHERE type = 'table' AND name LIKE '@OPT1%' ORDER BY name"))
+        Assert.Equal("CoefTolerance", Company.Sql("SELECT AliasID FROM CUFD WHERE TableID = '@OPT1_B1E_TLR_PARAMS'"))
+        Assert.Equal("FieldName|ItemCode|Valeur", Company.Sql("SELECT group_concat(AliasID, '|') FROM (SELECT AliasID FROM CUFD WHERE TableID = '@OPT1_TLR_ITMDATA' ORDER BY AliasID)"))
+        For Each tf In {"OITM.U_OPT1_TLR_TOEXP", "OITM.U_OPT1_TLR_STK", "OITM.U_OPT1_TLR_DTESTK", "OWHS.U_OPT1_TLR_WHS", "ORDR.U_OPT1_TLR_MULDEP", "DLN7.U_OPT1_UPS_TRACK"}
+            Dim p = tf.Split("."c)
+            Assert.Equal("1", Company.Sql("SELECT COUNT(*) FROM pragma_table_info('" & p(0) & "') WHERE name = '" & p(1) & "'"))
+        Next
+        Assert.Equal("IB1E_ID", Company.Sql("SELECT name FROM sqlite_master WHERE type = 'index' AND tbl_name = '@OPT1_TLR_ITMDATA' AND name = 'IB1E_ID'"))
+        Assert.Equal("OPT1_TLR_vwExp_Items", Company.Sql("SELECT name FROM sqlite_master WHERE type = 'view' AND name = 'OPT1_TLR_vwExp_Items'"))
+        Assert.Equal("Commandes TLR|E|TLR", Company.Sql("SELECT U_Name || '|' || U_Type || '|' || U_FileType FROM ""@IXVINOR_EDI_PARAMS"""))
+    End Sub
+
+End Class
