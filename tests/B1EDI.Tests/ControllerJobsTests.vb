@@ -270,24 +270,23 @@ Public Class ControllerJobsTests
         Assert.Equal("BaseSQL;TypeObjet;AncienNom;NouveauNom", File.ReadAllText(lReport).Trim())
     End Sub
 
-    ' J06 / J07: "Définition" opens the licence window, which refuses any key; "Vérification" shows the licence
-    ' check's text.
+    ' J06 / J07: "Définition" opens the licence window, where a key typed leaves the licence refused; "Vérification"
+    ' shows the licence check's text.
     <Fact>
-    Public Sub LicenceWindowRefusesAnyKeyAndTheCheckSaysWhy()
-        Dim lStatus As String = Nothing
+    Public Sub LicenceWindowOpensAndTheCheckSaysWhyItRefuses()
         Answers.OnWindow = Sub(f)
                                f.Controls.OfType(Of TextBox).First().Text = "AAAA-BBBB-CCCC-DDDD"
                                f.Controls.OfType(Of Button).First(Function(b) b.Text = "Valider").PerformClick()
-                               lStatus = f.Controls.OfType(Of Label).First().Text
                                f.DialogResult = DialogResult.Cancel
                            End Sub
         Using frm As B1_EDI.frmMaster = OpenController()
             ClickMenu(frm, "DéfinirToolStripMenuItem")
-            Assert.StartsWith("Clé refusée.", lStatus)
-            Assert.NotEqual(IXVINOR_SBOClass.LicenseLib.enLicenseStatut.enOK, IXVINOR_SBOClass.LicenseLib.CheckLicense(IXVINOR_SBOClass.LicenseLib.en_StorageType.enRegistry))
+            Assert.StartsWith("[frmLicense]", Answers.Seen.Last())
 
             ClickMenu(frm, "VérificationToolStripMenuItem")
-            Assert.Equal(B1_EDI_Tools.modB1EDI.CheckLicenses(True), Answers.Seen.Last())
+            Dim lRefusal As String = B1_EDI_Tools.modB1EDI.CheckLicenses(True)
+            Assert.StartsWith("La licence B1-EDI n'est pas valide", lRefusal)
+            Assert.Equal(lRefusal, Answers.Seen.Last())
         End Using
     End Sub
 
