@@ -237,6 +237,70 @@ Partial Public MustInherit Class clsObjectForBaseRef
     End Function
 
     ''' <summary>
+    ''' Mappe une zone source sur un des champs cibles pTargetFields (champ -> type .NET). Un champ inconnu est
+    ''' une erreur (pWhat : nature des champs, ex. "de traduction").
+    ''' </summary>
+    Protected Sub MapTargetField(ByVal pTargetFields As Dictionary(Of String, Type), ByVal pWhat As String, ByVal TargetZU As String, ByVal TargetField As String, ByVal SourceField As String, ByVal SourceValue As String)
+        If SourceField = "-1" Then Return
+        If Not pTargetFields.ContainsKey(TargetField) Then Throw New Exception("Impossible de mapper le champ " & TargetField & " : champ " & pWhat & " inconnu.")
+        AddTrancodedColumn(TargetZU, TargetField, SourceField, SourceValue, pTargetFields(TargetField).ToString)
+    End Sub
+
+    Protected Delegate Function dlg_ImportRowBody(ByVal ThisRow As Hashtable, ByVal RetunStatut() As String) As Boolean
+    ''' <summary>
+    ''' Import de la ligne recodifiée pRow : rend {statut, "ADD"/"UPD", détail}. pBody fait l'import de la ligne
+    ''' (ouvre la transaction) et rend False après avoir rempli statut et détail pour une ligne refusée ou en
+    ''' erreur (la transaction ouverte est alors annulée). Sinon la transaction est annulée (pTest) ou validée
+    ''' puis pOnCommit est appelé. Une exception annule la transaction et met la ligne en erreur.
+    ''' </summary>
+    Protected Function ImportTrancodedRow(ByVal pRow As Integer, ByVal pTest As Boolean, ByVal pBody As dlg_ImportRowBody, Optional ByVal pOnCommit As Action = Nothing) As String()
+        Dim RetunStatut(2) As String
+        RetunStatut(0) = ""
+        RetunStatut(1) = "ADD"
+        RetunStatut(2) = ""
+        Try
+            Dim ThisRow As Hashtable = GetTrancodedRowByField(pRow)
+            If ThisRow Is Nothing Then
+                RetunStatut(0) = "ERREUR"
+                RetunStatut(2) = "Ligne inéxistante"
+                Exit Try
+            End If
+            If Not pBody(ThisRow, RetunStatut) Then
+                If sbocomp.InTransaction Then sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+                Exit Try
+            End If
+
+            If pTest Then
+                sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+            Else
+                sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
+                If pOnCommit IsNot Nothing Then pOnCommit()
+            End If
+            RetunStatut(0) = "OK"
+
+        Catch ex As Exception
+            If sbocomp.InTransaction Then sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
+            RetunStatut(0) = "ERREUR"
+            RetunStatut(2) = ErrorText(ex)
+        End Try
+        Return RetunStatut
+    End Function
+
+    ''' <summary>
+    ''' Report dans SAP par pExport, qui rend 0 si OK, sinon le code d'erreur SAP. Une exception rend -1.
+    ''' LastImportErrors donne le message d'erreur ("" si OK).
+    ''' </summary>
+    Protected Function TryExportToSAP(ByVal pExport As Func(Of Integer)) As Integer
+        LastImportErrors = ""
+        Try
+            Return pExport()
+        Catch ex As Exception
+            LastImportErrors = ErrorText(ex)
+            Return -1
+        End Try
+    End Function
+
+    ''' <summary>
     ''' Crée (pCode Nothing : code suivant de la table) ou met à jour la ligne pCode de la table utilisateur
     ''' pTableName (sans @) avec les valeurs pValues (champ U_xxx -> valeur, Nothing = champ non modifié).
     ''' Rend le code de la ligne ; une erreur DI est levée en exception.

@@ -37,44 +37,33 @@ Public Class clsSPPriceForBaseRef
     ''' Discount, et pour les remises FromDate, ToDate, Quantity
     ''' </summary>
     Public Overrides Sub SetMapps(ByVal TargetZU As String, ByVal TargetField As String, ByVal SourceField As String, ByVal SourceValue As String, ByVal SourceDevise As String)
-        If SourceField = "-1" Then Return
-        If Not ListOfTargetFields.ContainsKey(TargetField) Then Throw New Exception("Impossible de mapper le champ " & TargetField & " : champ de prix spécial inconnu.")
-        AddTrancodedColumn(TargetZU, TargetField, SourceField, SourceValue, ListOfTargetFields(TargetField).ToString)
+        MapTargetField(ListOfTargetFields, "de prix spécial", TargetZU, TargetField, SourceField, SourceValue)
     End Sub
 
     ''' <summary>
     ''' Importe une ligne recodifiée dans la base de référence puis dans SAP (si l'article et le partenaire y sont)
     ''' </summary>
     Public Function ImportRowNumber(ByVal pRow As Integer, ByVal pTest As Boolean) As String()
-        Dim RetunStatut(2) As String
-        RetunStatut(0) = ""
-        RetunStatut(1) = "ADD"
-        RetunStatut(2) = ""
-        Try
-            Dim ThisRow As Hashtable = GetTrancodedRowByField(pRow)
-            If ThisRow Is Nothing Then
-                RetunStatut(0) = "ERREUR"
-                RetunStatut(2) = "Ligne inéxistante"
-                Exit Try
-            End If
+        Dim OSPPCode As String = Nothing
+        Return ImportTrancodedRow(pRow, pTest, Function(ThisRow As Hashtable, RetunStatut() As String)
             Dim ItemCode As String = ThisRow("ItemCode")
             Dim CardCode As String = ThisRow("CardCode")
             If ItemCode Is Nothing OrElse ItemCode = "" OrElse CardCode Is Nothing OrElse CardCode = "" Then
                 RetunStatut(0) = "ERREUR"
                 RetunStatut(2) = "Code article ou code partenaire non défini"
-                Exit Try
+                Return False
             End If
             Dim IsPeriod As Boolean = ImportObjectType = enImportObjectType.Remise_Qte_Periodes
             If IsPeriod AndAlso ThisRow("FromDate") Is Nothing Then
                 RetunStatut(0) = "ERREUR"
                 RetunStatut(2) = "Date de début de période non définie"
-                Exit Try
+                Return False
             End If
 
             sbocomp.StartTransaction()
 
             'En-tête article / partenaire
-            Dim OSPPCode As String = Nothing
+            OSPPCode = Nothing
             For Each r As Hashtable In SelectRows("SELECT ""Code"", ""U_ItemCode"", ""U_CardCode"" FROM ""@IXVINOR_DVT_OSPP""")
                 If RowText(r, "U_ItemCode").ToUpper = ItemCode.ToUpper AndAlso RowText(r, "U_CardCode").ToUpper = CardCode.ToUpper Then OSPPCode = RowText(r, "Code")
             Next
@@ -140,27 +129,15 @@ Public Class clsSPPriceForBaseRef
             'Report dans SAP
             Dim ErrCode As Integer = ExportToSAP(OSPPCode)
             If ErrCode <> 0 Then
-                If sbocomp.InTransaction Then sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                 RetunStatut(0) = "ERREUR"
                 RetunStatut(2) = LastImportErrors
-                Exit Try
+                Return False
             End If
             If GetSAPItemCode(ItemCode) Is Nothing Then RetunStatut(2) = "Article absent de SAP : prix enregistré dans la base de référence"
-
-            If pTest Then
-                sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-            Else
-                sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
-                If ImportToSAP_RemoveOldPer AndAlso Not CleanedOSPP.Contains(OSPPCode) Then CleanedOSPP.Add(OSPPCode)
-            End If
-            RetunStatut(0) = "OK"
-
-        Catch ex As Exception
-            If sbocomp.InTransaction Then sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-            RetunStatut(0) = "ERREUR"
-            RetunStatut(2) = ErrorText(ex)
-        End Try
-        Return RetunStatut
+            Return True
+        End Function, Sub()
+            If ImportToSAP_RemoveOldPer AndAlso Not CleanedOSPP.Contains(OSPPCode) Then CleanedOSPP.Add(OSPPCode)
+        End Sub)
     End Function
 
     ''' <summary>
@@ -179,18 +156,14 @@ Public Class clsSPPriceForBaseRef
     ''' (LastImportErrors donne le message).
     ''' </summary>
     Public Function GetPricesFromBaseRef(ByVal ItemCode As String) As Integer
-        LastImportErrors = ""
-        Try
+        Return TryExportToSAP(Function()
             For Each r As Hashtable In SelectRows("SELECT ""Code"", ""U_ItemCode"" FROM ""@IXVINOR_DVT_OSPP""")
                 If RowText(r, "U_ItemCode").ToUpper <> ItemCode.ToUpper Then Continue For
                 Dim ErrCode As Integer = ExportToSAP(RowText(r, "Code"))
                 If ErrCode <> 0 Then Return ErrCode
             Next
             Return 0
-        Catch ex As Exception
-            LastImportErrors = ErrorText(ex)
-            Return -1
-        End Try
+        End Function)
     End Function
 
     ''' <summary>

@@ -25,32 +25,20 @@ Public Class clsTraductionForBaseRef
     ''' défaut), LangCode (code langue SAP) et Translation
     ''' </summary>
     Public Overrides Sub SetMapps(ByVal TargetZU As String, ByVal TargetField As String, ByVal SourceField As String, ByVal SourceValue As String, ByVal SourceDevise As String)
-        If SourceField = "-1" Then Return
-        If Not ListOfTargetFields.ContainsKey(TargetField) Then Throw New Exception("Impossible de mapper le champ " & TargetField & " : champ de traduction inconnu.")
-        AddTrancodedColumn(TargetZU, TargetField, SourceField, SourceValue, ListOfTargetFields(TargetField).ToString)
+        MapTargetField(ListOfTargetFields, "de traduction", TargetZU, TargetField, SourceField, SourceValue)
     End Sub
 
     ''' <summary>
     ''' Importe une ligne recodifiée dans la base de référence puis dans SAP (si l'article y est)
     ''' </summary>
     Public Function ImportRowNumber(ByVal pRow As Integer, ByVal pTest As Boolean) As String()
-        Dim RetunStatut(2) As String
-        RetunStatut(0) = ""
-        RetunStatut(1) = "ADD"
-        RetunStatut(2) = ""
-        Try
-            Dim ThisRow As Hashtable = GetTrancodedRowByField(pRow)
-            If ThisRow Is Nothing Then
-                RetunStatut(0) = "ERREUR"
-                RetunStatut(2) = "Ligne inéxistante"
-                Exit Try
-            End If
+        Return ImportTrancodedRow(pRow, pTest, Function(ThisRow As Hashtable, RetunStatut() As String)
             Dim ItemCode As String = ThisRow("ItemCode")
             Dim Field As String = IIf(ThisRow("Field") Is Nothing, DefaultField, ThisRow("Field"))
             If ItemCode Is Nothing OrElse ItemCode = "" OrElse ThisRow("LangCode") Is Nothing OrElse ThisRow("Translation") Is Nothing Then
                 RetunStatut(0) = "ERREUR"
                 RetunStatut(2) = "Code article, langue ou traduction non défini"
-                Exit Try
+                Return False
             End If
             Dim LangCode As Integer = ThisRow("LangCode")
             Dim Translation As String = ThisRow("Translation")
@@ -74,25 +62,12 @@ Public Class clsTraductionForBaseRef
             If SAPItemCode Is Nothing Then
                 RetunStatut(2) = "Article absent de SAP : traduction enregistrée dans la base de référence"
             ElseIf ExportToSAP(SAPItemCode, Field, LangCode, Translation, True) <> 0 Then
-                If sbocomp.InTransaction Then sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
                 RetunStatut(0) = "ERREUR"
                 RetunStatut(2) = LastImportErrors
-                Exit Try
+                Return False
             End If
-
-            If pTest Then
-                sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-            Else
-                sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
-            End If
-            RetunStatut(0) = "OK"
-
-        Catch ex As Exception
-            If sbocomp.InTransaction Then sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-            RetunStatut(0) = "ERREUR"
-            RetunStatut(2) = ErrorText(ex)
-        End Try
-        Return RetunStatut
+            Return True
+        End Function)
     End Function
 
     ''' <summary>
@@ -100,8 +75,7 @@ Public Class clsTraductionForBaseRef
     ''' qui y manquent. Rend 0 si OK, sinon le code d'erreur SAP (LastImportErrors donne le message).
     ''' </summary>
     Public Function GetTraductionsFromBaseRef(ByVal ItemCode As String) As Integer
-        LastImportErrors = ""
-        Try
+        Return TryExportToSAP(Function()
             Dim SAPItemCode As String = GetSAPItemCode(ItemCode)
             If SAPItemCode Is Nothing Then Return 0
             For Each r As Hashtable In SelectRows("SELECT ""U_ItemCode"", ""U_Field"", ""U_LangCode"", ""U_Trans"" FROM ""@IXVINOR_DVT_MLT1""")
@@ -111,10 +85,7 @@ Public Class clsTraductionForBaseRef
                 If ErrCode <> 0 Then Return ErrCode
             Next
             Return 0
-        Catch ex As Exception
-            LastImportErrors = ErrorText(ex)
-            Return -1
-        End Try
+        End Function)
     End Function
 
     ''' <summary>

@@ -77,25 +77,17 @@ Public Class clsUserTableForBaseRef
     ''' Importe/Met à jour une ligne de la table utilisateur depuis la ligne recodifiée pRow
     ''' </summary>
     Public Function ImportRowNumber(ByVal pRow As Integer, ByVal pTypeImport As enImportMode, ByVal pTest As Boolean) As String()
-        Dim RetunStatut(2) As String
-        RetunStatut(0) = ""
-        RetunStatut(1) = "ADD"
-        RetunStatut(2) = ""
-        Try
-            Dim ThisRow As Hashtable = GetTrancodedRowByField(pRow)
-            If ThisRow Is Nothing Then
-                RetunStatut(0) = "ERREUR"
-                RetunStatut(2) = "Ligne inéxistante"
-                Exit Try
-            End If
+        Dim Code As String = Nothing
+        Dim Exists As Boolean = False
+        Dim KeyValue As String = Nothing
+        Return ImportTrancodedRow(pRow, pTest, Function(ThisRow As Hashtable, RetunStatut() As String)
 
             'Recherche de la ligne existante : par le champ clé si défini, sinon par le Code
-            Dim Code As String = Nothing
             If ImportToSAP_SpecificKeyField <> "" Then
                 If ThisRow(ImportToSAP_SpecificKeyField) Is Nothing Then
                     RetunStatut(0) = "ERREUR"
                     RetunStatut(2) = "Valeur de la clé " & ImportToSAP_SpecificKeyField & " non définie"
-                    Exit Try
+                    Return False
                 End If
                 If ListOfKeys Is Nothing Then
                     ListOfKeys = New Dictionary(Of String, String)
@@ -110,18 +102,18 @@ Public Class clsUserTableForBaseRef
             End If
 
             Dim oUDT As SAPbobsCOM.UserTable = sbocomp.UserTables.Item(_TableName)
-            Dim Exists As Boolean = Code IsNot Nothing AndAlso oUDT.GetByKey(Code)
+            Exists = Code IsNot Nothing AndAlso oUDT.GetByKey(Code)
             If Exists Then RetunStatut(1) = "UPD"
 
             If Exists AndAlso pTypeImport = enImportMode.Add Then
                 RetunStatut(0) = "IGNORE"
                 RetunStatut(2) = "Cette ligne existe déja dans la table"
-                Exit Try
+                Return False
             End If
             If Not Exists AndAlso pTypeImport = enImportMode.Update Then
                 RetunStatut(0) = "IGNORE"
                 RetunStatut(2) = "Ligne introuvable pour mise à jour..."
-                Exit Try
+                Return False
             End If
 
             If Not Exists Then
@@ -149,24 +141,13 @@ Public Class clsUserTableForBaseRef
             If ImportReturn <> 0 Then
                 RetunStatut(0) = "ERREUR"
                 RetunStatut(2) = sbocomp.GetLastErrorDescription
-                If sbocomp.InTransaction Then sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-                Exit Try
+                Return False
             End If
-
-            If pTest Then
-                sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-            Else
-                sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit)
-                If ImportToSAP_SpecificKeyField <> "" AndAlso Not Exists Then ListOfKeys(ThisRow(ImportToSAP_SpecificKeyField).ToString.ToUpper) = Code
-            End If
-            RetunStatut(0) = "OK"
-
-        Catch ex As Exception
-            If sbocomp.InTransaction Then sbocomp.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
-            RetunStatut(0) = "ERREUR"
-            RetunStatut(2) = ErrorText(ex)
-        End Try
-        Return RetunStatut
+            If ImportToSAP_SpecificKeyField <> "" Then KeyValue = ThisRow(ImportToSAP_SpecificKeyField).ToString.ToUpper
+            Return True
+        End Function, Sub()
+            If ImportToSAP_SpecificKeyField <> "" AndAlso Not Exists Then ListOfKeys(KeyValue) = Code
+        End Sub)
     End Function
 
     ''' <summary>

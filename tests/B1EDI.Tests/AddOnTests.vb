@@ -12,24 +12,6 @@ Public Class AddOnTests
         Co.Dispose()
     End Sub
 
-    ' A user table with alphanumeric user fields, made as SAP makes them (UserTablesMD / UserFieldsMD).
-    Private Shared Sub AddUserTable(ByVal comp As SAPbobsCOM.Company, ByVal pTable As String, ByVal pFields As String())
-        Dim oUdt As SAPbobsCOM.UserTablesMD = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
-        oUdt.TableName = pTable
-        oUdt.TableDescription = pTable
-        oUdt.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
-        Assert.True(oUdt.Add() = 0, comp.GetLastErrorDescription())
-        For Each field As String In pFields
-            Dim oFld As SAPbobsCOM.UserFieldsMD = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-            oFld.TableName = pTable
-            oFld.Name = field
-            oFld.Description = field
-            oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
-            oFld.Size = 100
-            Assert.True(oFld.Add() = 0, comp.GetLastErrorDescription())
-        Next
-    End Sub
-
     ' The layout of the NATIXIS export screen (FrmNatixisExports.srf, read from the program's folder): the
     ' items its menu and its item events use.
     Private Shared Sub WriteNatixisForm()
@@ -55,10 +37,10 @@ Public Class AddOnTests
         Dim comp As New SAPbobsCOM.Company With {.Server = Co.ServerDir, .CompanyDB = Co.CompanyDB}
         Assert.Equal(0, comp.Connect())
         Dim natixis As clsFileFormatType = CType(clsFormatTypeDefinition.FileTypes("NATIXIS"), clsFileFormatType)
-        AddUserTable(comp, "MG2S_EDI_NATIXISP", {"Version"})
-        AddUserTable(comp, "MG2S_EDI_NATIXIS", {natixis.LA_ZU_AEXPORTER, natixis.LA_ZU_EXPORTER, natixis.LA_ZU_DATEEXPORT,
+        StandInCompany.AddUserTable(comp, "MG2S_EDI_NATIXISP", {"Version"})
+        StandInCompany.AddUserTable(comp, "MG2S_EDI_NATIXIS", {natixis.LA_ZU_AEXPORTER, natixis.LA_ZU_EXPORTER, natixis.LA_ZU_DATEEXPORT,
                                                 natixis.LA_ZU_ETATEXPORT, natixis.LA_ZU_IDEXPORT, "NumFichier"})
-        AddUserTable(comp, "MG2S_EDI_NAT1", {"Export", "Validated", "CardCode", "CardName", "TransId", "RefPiece", "PieceNF",
+        StandInCompany.AddUserTable(comp, "MG2S_EDI_NAT1", {"Export", "Validated", "CardCode", "CardName", "TransId", "RefPiece", "PieceNF",
                                             "TypePiece", "PeyMethod", "DatePiece", "DateEchPiece", "Montant", "Currency", "Effet",
                                             "MontantEffet", "MontantEffetI", "RIB", "DateEchEffet", "MethodEffet"})
         ' Export 1 is in progress (AEXPORTER 'N') with one partner line.

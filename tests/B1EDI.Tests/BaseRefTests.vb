@@ -20,24 +20,7 @@ Public Class BaseRefTests
             {"IXVINOR_DVT_ITM10", {"ParentKey"}},
             {"IXVINOR_DVT_MAPP", {"Config", "#ObjType", "TableName", "#LineNum", "TargetZU", "TargetField", "SrcField", "SrcValue", "SrcDevise"}},
             {"OITM", {"SYMETIX_DVT_ItemCode"}}}
-        For Each table As String In fields.Keys
-            If table <> "OITM" Then
-                Dim oUdt As SAPbobsCOM.UserTablesMD = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
-                oUdt.TableName = table
-                oUdt.TableDescription = table
-                oUdt.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
-                Assert.True(oUdt.Add() = 0, comp.GetLastErrorDescription())
-            End If
-            For Each field As String In fields(table)
-                Dim oFld As SAPbobsCOM.UserFieldsMD = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-                oFld.TableName = table
-                oFld.Name = field.TrimStart("#"c)
-                oFld.Description = oFld.Name
-                oFld.Type = If(field.StartsWith("#"), SAPbobsCOM.BoFieldTypes.db_Numeric, SAPbobsCOM.BoFieldTypes.db_Alpha)
-                oFld.Size = If(field.StartsWith("#"), 11, 100)
-                Assert.True(oFld.Add() = 0, comp.GetLastErrorDescription())
-            Next
-        Next
+        StandInCompany.AddUserTables(comp, fields)
     End Sub
 
     ' J32: one row of a base-reference file (separator format) goes through the import of items:

@@ -1,8 +1,5 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Reflection
-Imports System.Threading
 Imports Xunit
 Imports IXVINOR_ClassLib.Objets
 
@@ -41,56 +38,6 @@ Public Class ControllerJobsTests
     End Sub
 
 #Region "What the user does"
-    ''' <summary>Answers the modal windows a job opens, from a timer of the job's own thread: an input box gets the
-    ''' next of Inputs, a message box is noted in Seen and gets Reply (OK by default), any other window is handed
-    ''' to OnWindow (closed by default).</summary>
-    Private Class Dialogs
-        Implements IDisposable
-        Public ReadOnly Seen As New List(Of String)
-        Public ReadOnly Inputs As New Queue(Of String)
-        Public Reply As Func(Of String, DialogResult) = Function(m) DialogResult.OK
-        Public OnWindow As Action(Of Form) = Sub(f) f.DialogResult = DialogResult.Cancel
-        Private ReadOnly Done As New HashSet(Of Form)
-        Private WithEvents Tick As New System.Windows.Forms.Timer With {.Interval = 50, .Enabled = True}
-
-        Private Sub Tick_Tick(sender As Object, e As EventArgs) Handles Tick.Tick
-            For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
-                If Not f.Modal OrElse Done.Contains(f) Then Continue For
-                Done.Add(f)
-                If f.GetType().Name.Contains("MessageBox") Then
-                    Dim m As String = MessageOf(f)
-                    Seen.Add(m)
-                    f.DialogResult = Reply(m)
-                ElseIf f.Controls.OfType(Of TextBox).Count = 1 AndAlso f.Controls.OfType(Of Button).Any(Function(b) b.Text = "Annuler") AndAlso Inputs.Count > 0 Then
-                    f.Controls.OfType(Of TextBox).First().Text = Inputs.Dequeue()
-                    f.DialogResult = DialogResult.OK
-                Else
-                    Seen.Add("[" & f.GetType().Name & "] " & f.Text)
-                    OnWindow(f)
-                End If
-            Next
-        End Sub
-
-        ' The text of a message box: the box draws it itself and keeps it in a field.
-        Private Shared Function MessageOf(ByVal f As Form) As String
-            For Each fi In f.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic)
-                If fi.FieldType Is GetType(String) Then
-                    Dim s As String = CStr(fi.GetValue(f))
-                    If s IsNot Nothing AndAlso s <> "" AndAlso s <> f.Text Then Return s
-                End If
-            Next
-            Return f.Text
-        End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Tick.Dispose()
-        End Sub
-    End Class
-
-    Private Shared Function Ctl(Of T As Control)(ByVal pForm As Form, ByVal pName As String) As T
-        Return CType(pForm.Controls.Find(pName, True)(0), T)
-    End Function
-
     ''' <summary>Clicks a menu item of the window, hidden ones included (as the developer menu's).</summary>
     Private Shared Sub ClickMenu(ByVal pForm As Form, ByVal pItem As String)
         Dim p As PropertyInfo = pForm.GetType().GetProperty(pItem, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
@@ -151,13 +98,7 @@ Public Class ControllerJobsTests
     ' server or a bad support address stops it with the window's messages.
     <Fact>
     Public Sub TestMailGoesThroughTheSmtpServerToSupport()
-        Dim lListener As New TcpListener(IPAddress.Loopback, 0)
-        lListener.Start()
-        Dim lPort As Integer = CType(lListener.LocalEndpoint, IPEndPoint).Port
-        Dim lReceived As New List(Of String)
-        Dim lSink As New Thread(Sub() SmtpSink(lListener, lReceived)) With {.IsBackground = True}
-        lSink.Start()
-        Try
+        Using lSink As New SmtpSink
             Using frm As B1_EDI.frmMaster = OpenController()
                 Ctl(Of TabControl)(frm, "TabControl1").SelectedTab = Ctl(Of TabPage)(frm, "TabPage2")
                 Ctl(Of TextBox)(frm, "tConSMTPName").Text = ""
@@ -165,50 +106,18 @@ Public Class ControllerJobsTests
                 Ctl(Of Button)(frm, "bTestMail").PerformClick()
                 Assert.Equal({"Veuillez saisir un serveur SMTP !", "Le mail de support n'est pas une adresse email valide !"}, Answers.Seen.Skip(Answers.Seen.Count - 2))
 
-                Ctl(Of TextBox)(frm, "tConSMTPName").Text = "127.0.0.1:" & lPort
+                Ctl(Of TextBox)(frm, "tConSMTPName").Text = "127.0.0.1:" & lSink.Port
                 Ctl(Of TextBox)(frm, "tConSMTPExp").Text = "edi@example.com"
                 Ctl(Of TextBox)(frm, "tConSMTPSupport").Text = "support@example.com"
                 Ctl(Of Button)(frm, "bTestMail").PerformClick()
                 Assert.Equal("Message de test correctement envoyé à l'adresse de support", Answers.Seen.Last())
             End Using
-            SyncLock lReceived
-                Dim lMail As String = String.Join(vbLf, lReceived)
+            SyncLock lSink.Mails
+                Dim lMail As String = String.Join(vbLf, lSink.Mails)
                 Assert.Contains("RCPT TO:<support@example.com>", lMail)
                 Assert.Contains("Subject: Message de test", lMail)
             End SyncLock
-        Finally
-            lListener.Stop()
-        End Try
-    End Sub
-
-    ' A one-connection SMTP server that keeps the lines it is sent.
-    Private Shared Sub SmtpSink(ByVal pListener As TcpListener, ByVal pLines As List(Of String))
-        Try
-            Using c As TcpClient = pListener.AcceptTcpClient(), s As NetworkStream = c.GetStream(),
-                  r As New StreamReader(s), w As New StreamWriter(s) With {.AutoFlush = True, .NewLine = vbCrLf}
-                w.WriteLine("220 sink")
-                Dim inData As Boolean = False
-                Do
-                    Dim l As String = r.ReadLine()
-                    If l Is Nothing Then Exit Do
-                    SyncLock pLines
-                        pLines.Add(l)
-                    End SyncLock
-                    If inData Then
-                        If l = "." Then inData = False : w.WriteLine("250 queued")
-                    ElseIf l.ToUpper.StartsWith("DATA") Then
-                        inData = True : w.WriteLine("354 go")
-                    ElseIf l.ToUpper.StartsWith("QUIT") Then
-                        w.WriteLine("221 bye") : Exit Do
-                    ElseIf l.ToUpper.StartsWith("EHLO") Then
-                        w.WriteLine("250-sink") : w.WriteLine("250 OK")
-                    Else
-                        w.WriteLine("250 OK")
-                    End If
-                Loop
-            End Using
-        Catch ex As Exception
-        End Try
+        End Using
     End Sub
 
     ' J03: under Mono the "B1-EDI" service can't be reached: the icon shows "could not be queried"; Start is refused

@@ -1,8 +1,5 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Reflection
-Imports System.Text
 Imports Xunit
 Imports IXVINOR_ClassLib.Objets
 Imports B1_EDI
@@ -46,11 +43,11 @@ Public Class CsvSendJobsTests
     ' combo box then lists the connection, which gives a connected DI company and an ADO connection.
     <Fact>
     Public Sub ConnexionsMenuListsTheConnectionThatGivesACompanyAndAnAdoConnection()
-        Using f As New frmEnvoisRequetes, d As New Dialogs(Function(w) Press(w, "OK"))
+        Using f As New frmEnvoisRequetes, d As New Dialogs With {.OnWindow = Sub(w) Press(w, "OK")}
             f.Show()
             Dim menu = CType(f.GetType().GetProperty("ConnexionsToolStripMenuItem", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f), ToolStripMenuItem)
             menu.PerformClick()
-            Assert.Contains("frmGeneralSetting", d.Seen)
+            Assert.Contains("frmGeneralSetting", d.Windows)
             Assert.Equal(New Object() {CnxName}, Ctl(Of ComboBox)(f, "cbCnx").Items.Cast(Of Object)().ToArray())
         End Using
         Assert.Contains(CnxName, GlobalGetSetting(App, "Cnx", "XML", "", Nothing).ToString())
@@ -68,7 +65,7 @@ Public Class CsvSendJobsTests
     ' its date table, duplicated and the copy deleted.
     <Fact>
     Public Sub SendIsCreatedWithAScheduleDuplicatedAndTheCopyDeleted()
-        Using f As New frmEnvoisRequetes, d As New Dialogs(Function(w) Press(w, "Valider"))
+        Using f As New frmEnvoisRequetes, d As New Dialogs With {.OnWindow = Sub(w) Press(w, "Valider")}
             f.Show()
             Handler(f, "bNew_Click")
             Ctl(Of TextBox)(f, "tNom").Text = "Clients J27"
@@ -212,155 +209,5 @@ Public Class CsvSendJobsTests
             End Try
         End Using
     End Sub
-
-#Region "Helpers"
-    Private Shared Function Ctl(Of T As Control)(ByVal f As Form, ByVal pName As String) As T
-        Return CType(Assert.Single(f.Controls.Find(pName, True)), T)
-    End Function
-
-    ''' <summary>Runs a handler of the form, as its control's event does.</summary>
-    Private Shared Sub Handler(ByVal f As Form, ByVal pName As String)
-        f.GetType().GetMethod(pName, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, New Object() {Nothing, EventArgs.Empty})
-    End Sub
-
-    ''' <summary>Clicks the button of that text in a dialog.</summary>
-    Private Shared Function Press(ByVal w As Form, ByVal pText As String) As Boolean
-        Dim b = All(w).OfType(Of Button)().FirstOrDefault(Function(x) x.Text = pText)
-        If b Is Nothing Then Return False
-        b.PerformClick()
-        Return True
-    End Function
-
-    Private Shared Function All(ByVal c As Control) As IEnumerable(Of Control)
-        Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(All(x)))
-    End Function
-
-    ''' <summary>Answers the modal windows the code opens while it is alive: a message box is closed (its text
-    ''' kept in Texts), another window is handed to pAnswer. Seen: the type names of the windows met.</summary>
-    Private Class Dialogs
-        Implements IDisposable
-        Public ReadOnly Texts As New List(Of String)
-        Public ReadOnly Seen As New List(Of String)
-        Private ReadOnly Answer As Func(Of Form, Boolean)
-        Private WithEvents Tick As New System.Windows.Forms.Timer With {.Interval = 100}
-
-        Public Sub New(Optional ByVal pAnswer As Func(Of Form, Boolean) = Nothing)
-            Answer = pAnswer
-            Tick.Start()
-        End Sub
-
-        Private Sub Tick_Tick(sender As Object, e As EventArgs) Handles Tick.Tick
-            For Each w As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                If Not w.Modal OrElse Not w.Visible Then Continue For
-                Seen.Add(w.GetType().Name)
-                If w.GetType().Name = "MessageBoxForm" Then
-                    Texts.Add(String.Join("", w.GetType().GetFields(BindingFlags.NonPublic Or BindingFlags.Instance).
-                                          Where(Function(fi) fi.FieldType Is GetType(String) AndAlso fi.Name.Contains("text")).Select(Function(fi) CStr(fi.GetValue(w)))))
-                    w.DialogResult = DialogResult.OK
-                ElseIf Answer IsNot Nothing Then
-                    Answer(w)
-                End If
-            Next
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Tick.Dispose()
-        End Sub
-    End Class
-
-    ''' <summary>An FTP server of this machine (python3-pyftpdlib, login edi/secret, writable) on a free port of
-    ''' 127.0.0.1, serving a new folder; Log holds its lines.</summary>
-    Private Class FtpServer
-        Implements IDisposable
-        Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "b1edi_ftp_" & Guid.NewGuid().ToString("N"))
-        Public ReadOnly Port As Integer = FreePort()
-        Public ReadOnly Log As New List(Of String)
-        Private ReadOnly P As Process
-
-        Public Sub New()
-            Directory.CreateDirectory(Dir)
-            P = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & Port & " -u edi -P secret -w -d """ & Dir & """") With {
-                              .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
-            AddHandler P.ErrorDataReceived, Sub(s, e) If e.Data IsNot Nothing Then SyncLock Log : Log.Add(e.Data) : End SyncLock
-            P.BeginErrorReadLine()
-            For i = 1 To 100
-                Try
-                    Using c As New TcpClient("127.0.0.1", Port)
-                    End Using
-                    Return
-                Catch ex As SocketException
-                    Assert.False(P.HasExited, "pyftpdlib ne démarre pas (paquet python3-pyftpdlib)")
-                    Threading.Thread.Sleep(100)
-                End Try
-            Next
-        End Sub
-
-        Private Shared Function FreePort() As Integer
-            Dim l As New TcpListener(IPAddress.Loopback, 0)
-            l.Start()
-            FreePort = CType(l.LocalEndpoint, IPEndPoint).Port
-            l.Stop()
-        End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            If Not P.HasExited Then P.Kill()
-            P.WaitForExit()
-            Directory.Delete(Dir, True)
-        End Sub
-    End Class
-
-    ''' <summary>An SMTP server of this machine that accepts every mail: Mails holds each conversation.</summary>
-    Private Class SmtpSink
-        Implements IDisposable
-        Public ReadOnly Mails As New List(Of String)
-        Private ReadOnly L As New TcpListener(IPAddress.Loopback, 0)
-        Public ReadOnly Port As Integer
-
-        Public Sub New()
-            L.Start()
-            Port = CType(L.LocalEndpoint, IPEndPoint).Port
-            Dim t As New Threading.Thread(AddressOf Serve) With {.IsBackground = True}
-            t.Start()
-        End Sub
-
-        Private Sub Serve()
-            Try
-                Do
-                    Using c As TcpClient = L.AcceptTcpClient(), s As NetworkStream = c.GetStream(), r As New StreamReader(s), w As New StreamWriter(s)
-                        w.NewLine = vbCrLf : w.AutoFlush = True
-                        w.WriteLine("220 sink")
-                        Dim text As New StringBuilder, inData As Boolean = False
-                        Do
-                            Dim line As String = r.ReadLine()
-                            If line Is Nothing Then Exit Do
-                            text.AppendLine(line)
-                            If inData Then
-                                If line = "." Then inData = False : SyncLock Mails : Mails.Add(text.ToString()) : End SyncLock : w.WriteLine("250 ok")
-                            ElseIf line.ToUpper().StartsWith("DATA") Then
-                                inData = True : w.WriteLine("354 go")
-                            ElseIf line.ToUpper().StartsWith("QUIT") Then
-                                w.WriteLine("221 bye") : Exit Do
-                            Else
-                                w.WriteLine("250 ok")
-                            End If
-                        Loop
-                    End Using
-                Loop
-            Catch ex As Exception
-                ' The listener is stopped.
-            End Try
-        End Sub
-
-        ''' <summary>The text of a one-part mail (base64 as the framework sends it).</summary>
-        Public Shared Function Body(ByVal pMail As String) As String
-            Dim lines = pMail.Split({vbCrLf, vbLf}, StringSplitOptions.None).SkipWhile(Function(l) l <> "").TakeWhile(Function(l) l <> ".")
-            Return Encoding.UTF8.GetString(Convert.FromBase64String(String.Concat(lines)))
-        End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            L.Stop()
-        End Sub
-    End Class
-#End Region
 
 End Class

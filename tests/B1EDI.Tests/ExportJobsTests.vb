@@ -8,7 +8,7 @@ Imports B1_EDI_FileFormat
 ' The export jobs as a user runs them from frmExports and frmReactiveExport (J13, J14, J15, J17) on a
 ' stand-in company: the definitions are kept in the ConfigExp settings, the runs start behind the licence
 ' check (the stand-in refuses it: each test asserts the refusal the button shows, then calls what the button
-' calls behind it). The message boxes the handlers show are answered and read by MessageBoxes.
+' calls behind it). The message boxes the handlers show are answered and read by Dialogs.
 ' The export settings, the controller settings and the format prefixes are the machine's: each test puts back
 ' what it found. Paths are written the program's way (with "\"): run with MONO_IOMAP=all, as .ci/run does.
 <Collection("B1-EDI settings")>
@@ -105,23 +105,23 @@ Public Class ExportJobsTests
 
         Using frm As New B1_EDI.frmExports
             frm.Show()
-            Dim list = CType(Field(frm, "cExportList"), ComboBox)
+            Dim list = CType(Ctl(Of Control)(frm, "cExportList"), ComboBox)
             Assert.Equal(New String() {"Factures XML"}, list.Items.Cast(Of String).ToArray())
             list.SelectedIndex = 0
-            Assert.Equal("Factures XML", Field(frm, "tExportName").Text)
-            Assert.Equal(Company.CompanyDB, Field(frm, "cSociete").Text)
-            Assert.Equal("Factures clients", Field(frm, "cTypeDoc").Text)
-            Assert.Equal("Standard XML", Field(frm, "cTypeFichier").Text)
-            Assert.Equal(Path.Combine(Root, "out"), Field(frm, "tRepFiles").Text)
-            Assert.True(CType(Field(frm, "crExecPlanif"), RadioButton).Checked)
-            Assert.Equal("chaque jour", Field(frm, "cPlanifName").Text)
+            Assert.Equal("Factures XML", Ctl(Of Control)(frm, "tExportName").Text)
+            Assert.Equal(Company.CompanyDB, Ctl(Of Control)(frm, "cSociete").Text)
+            Assert.Equal("Factures clients", Ctl(Of Control)(frm, "cTypeDoc").Text)
+            Assert.Equal("Standard XML", Ctl(Of Control)(frm, "cTypeFichier").Text)
+            Assert.Equal(Path.Combine(Root, "out"), Ctl(Of Control)(frm, "tRepFiles").Text)
+            Assert.True(CType(Ctl(Of Control)(frm, "crExecPlanif"), RadioButton).Checked)
+            Assert.Equal("chaque jour", Ctl(Of Control)(frm, "cPlanifName").Text)
 
             Click(frm, "bDuplique")
-            Assert.Equal("", Field(frm, "tExportName").Text)
-            Using boxes As New MessageBoxes
+            Assert.Equal("", Ctl(Of Control)(frm, "tExportName").Text)
+            Using boxes As New Dialogs
                 Click(frm, "bSaveExport")
-                Field(frm, "tExportName").Text = "Factures XML 2"
-                Field(frm, "tRepFiles").Text = ""
+                Ctl(Of Control)(frm, "tExportName").Text = "Factures XML 2"
+                Ctl(Of Control)(frm, "tRepFiles").Text = ""
                 Click(frm, "bSaveExport")
                 Assert.Equal(New String() {"La définition de l'export n'est pas valide." & vbCrLf & "Le nom de l'export n'est pas correct",
                                            "La définition de l'export n'est pas valide." & vbCrLf & "La définition d'un répertoire de sauvegarde des fichers exportés est obligatoire"},
@@ -154,8 +154,8 @@ Public Class ExportJobsTests
 
         Using frm As New B1_EDI.frmExports
             frm.Show()
-            CType(Field(frm, "cExportList"), ComboBox).SelectedIndex = 0
-            Using boxes As New MessageBoxes
+            CType(Ctl(Of Control)(frm, "cExportList"), ComboBox).SelectedIndex = 0
+            Using boxes As New Dialogs
                 Click(frm, "bExecExport")
                 Assert.Equal(New String() {CheckLicenses(True)}, boxes.Texts.ToArray())
             End Using
@@ -197,7 +197,7 @@ Public Class ExportJobsTests
 
         Using frm As New B1_EDI.frmExports
             frm.Show()
-            Using boxes As New MessageBoxes
+            Using boxes As New Dialogs
                 Click(frm, "bExportAll")
                 Assert.Equal(New String() {CheckLicenses(True)}, boxes.Texts.ToArray())
             End Using
@@ -231,9 +231,9 @@ Public Class ExportJobsTests
 
         Using frm As New B1_EDI.frmReactiveExport
             frm.Show()
-            CType(Field(frm, "crExportNo"), RadioButton).Checked = True
-            Field(frm, "tNoExport").Text = "1"
-            Using boxes As New MessageBoxes(DialogResult.Yes)
+            CType(Ctl(Of Control)(frm, "crExportNo"), RadioButton).Checked = True
+            Ctl(Of Control)(frm, "tNoExport").Text = "1"
+            Using boxes As New Dialogs(DialogResult.Yes)
                 Click(frm, "bReactivate")
                 Assert.Equal(New String() {"Vous allez réactiver l'export n° 1. Cet export est une exécution de l'export Factures TXT et concerne 2 documents . Confirmer la réactivation ?",
                                            "Réactivation de l'export effectué"}, boxes.Texts.ToArray())
@@ -244,20 +244,20 @@ Public Class ExportJobsTests
             Assert.Equal(2, def.Exported.Count)
             Assert.Equal(Exported, Company.Sql(State))
 
-            CType(Field(frm, "crUnExport"), RadioButton).Checked = True
-            Dim list = CType(Field(frm, "cExportList"), ComboBox)
+            CType(Ctl(Of Control)(frm, "crUnExport"), RadioButton).Checked = True
+            Dim list = CType(Ctl(Of Control)(frm, "cExportList"), ComboBox)
             Handler(frm, "cExportList_DropDown")
             list.SelectedIndex = list.Items.IndexOf("Factures TXT")
-            CType(Field(frm, "cDebDate"), DateTimePicker).Value = Today
-            Using boxes As New MessageBoxes(DialogResult.No)
+            CType(Ctl(Of Control)(frm, "cDebDate"), DateTimePicker).Value = Today
+            Using boxes As New Dialogs(DialogResult.No)
                 Click(frm, "bReactivate")
                 Assert.Equal(New String() {"Vous allez réactiver l'export Factures TXT pour les documents exportés le " & Format(Today, "dd/MM/yyyy") & ". Cela concerne 2 documents . Confirmer la réactivation ?"},
                              boxes.Texts.ToArray())
             End Using
             Assert.Equal(Exported, Company.Sql(State))
 
-            CType(Field(frm, "crAllExport"), RadioButton).Checked = True
-            Using boxes As New MessageBoxes(DialogResult.Yes)
+            CType(Ctl(Of Control)(frm, "crAllExport"), RadioButton).Checked = True
+            Using boxes As New Dialogs(DialogResult.Yes)
                 Click(frm, "bReactivate")
                 Assert.Equal(2, boxes.Texts.Count)
                 Assert.Equal("Réactivation de l'export effectué", boxes.Texts(1))
@@ -296,50 +296,6 @@ Public Class ExportJobsTests
         AppFiles.Add(f)
     End Sub
 
-    Private Shared Function Field(ByVal pForm As Form, ByVal pName As String) As Control
-        Return pForm.Controls.Find(pName, True)(0)
-    End Function
-
-    ''' <summary>Clicks the button: raises its Click event, which runs the form's handler.</summary>
-    Private Shared Sub Click(ByVal pForm As Form, ByVal pButton As String)
-        Dim b = Field(pForm, pButton)
-        GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(b, New Object() {EventArgs.Empty})
-    End Sub
-
-    Private Shared Sub Handler(ByVal pForm As Form, ByVal pName As String)
-        pForm.GetType().GetMethod(pName, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(pForm, New Object() {Nothing, EventArgs.Empty})
-    End Sub
-
-    ''' <summary>While it lives, answers the message boxes shown on this thread (with the answers given, in order,
-    ''' then OK) and keeps their texts.</summary>
-    Private NotInheritable Class MessageBoxes
-        Implements IDisposable
-
-        Public ReadOnly Texts As New List(Of String)
-        Private ReadOnly Answers As Queue(Of DialogResult)
-        Private ReadOnly Seen As New HashSet(Of Form)
-        Private WithEvents Tick As New System.Windows.Forms.Timer With {.Interval = 50}
-
-        Public Sub New(ByVal ParamArray pAnswers As DialogResult())
-            Answers = New Queue(Of DialogResult)(pAnswers)
-            Tick.Start()
-        End Sub
-
-        Private Sub Tick_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Tick.Tick
-            For Each f In Application.OpenForms.Cast(Of Form).ToArray()
-                If f.GetType().Name <> "MessageBoxForm" OrElse Not f.Visible OrElse Seen.Contains(f) Then Continue For
-                Seen.Add(f)
-                Dim t = f.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
-                Texts.Add(CStr(t.GetValue(f)))
-                f.DialogResult = If(Answers.Count > 0, Answers.Dequeue(), DialogResult.OK)
-            Next
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Tick.Stop()
-            Tick.Dispose()
-        End Sub
-    End Class
 #End Region
 
 End Class

@@ -1,7 +1,4 @@
 Imports System.IO
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Reflection
 Imports Xunit
 Imports IXVINOR_ClassLib.Objets
 Imports B1_EDI
@@ -23,8 +20,7 @@ Public Class ImportJobsTests
     Private ReadOnly Company As New StandInCompany("SBO_IMP_" & Guid.NewGuid().ToString("N").Substring(0, 8))
     Private ReadOnly Root As String = Path.Combine(Company.ServerDir, "files")
     Private ReadOnly Settings As SavedSettings
-    Private ReadOnly Mails As New List(Of String)
-    Private ReadOnly Smtp As TcpListener
+    Private ReadOnly Smtp As New SmtpSink
 
     Public Sub New()
         Dim lKeys As New List(Of String) From {
@@ -52,10 +48,7 @@ Public Class ImportJobsTests
         GlobalSaveSetting(App, "ConfigImp", "NbImports", -1, Nothing)
         GlobalSaveSetting(App, "ConfigExp", "NbExports", -1, Nothing)
 
-        Smtp = New TcpListener(IPAddress.Loopback, 0)
-        Smtp.Start()
-        GlobalSaveSetting(App, "ConfigCon", "ServeurSMTP", "127.0.0.1:" & CType(Smtp.LocalEndpoint, IPEndPoint).Port.ToString, Nothing)
-        Smtp.BeginAcceptTcpClient(AddressOf OnSmtpClient, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "ServeurSMTP", "127.0.0.1:" & Smtp.Port.ToString, Nothing)
 
         ' The document types of the installation (DocType.txt beside the program, as the formats see it).
         Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
@@ -68,7 +61,7 @@ Public Class ImportJobsTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Smtp.Stop()
+        Smtp.Dispose()
         Settings.Dispose()
         Company.Dispose()
     End Sub
@@ -86,12 +79,12 @@ Public Class ImportJobsTests
             FillXmlImport(f, "Cdes XML")
             Ctl(Of CheckBox)(f, "chSendErrPrest").Checked = False
 
-            Dim shown = Answering(Sub() Click(f, "bSaveImport_Click"))
+            Dim shown = Dialogs.Answering(Sub() Handler(f, "bSaveImport_Click"))
             Assert.Equal({"La définition de l'import n'est pas valide." & vbCrLf & "Vous devez choisir une option pour la gestion des erreurs prestataire"}, shown)
             Assert.Equal(-1, CInt(GlobalGetSetting(App, "ConfigImp", "NbImports", -1, Nothing)))
 
             Ctl(Of CheckBox)(f, "chSendErrPrest").Checked = True
-            shown = Answering(Sub() Click(f, "bSaveImport_Click"))
+            shown = Dialogs.Answering(Sub() Handler(f, "bSaveImport_Click"))
             Assert.Equal({"Sauvegarde de l'import effectuée"}, shown)
             Assert.Equal("Cdes XML", GlobalGetSetting(App, "ConfigImp", "Import0", "", Nothing))
             Dim saved As ImportDefinition = ImportDefinition.FromXML(GlobalGetSetting(App, "ConfigImp", "Cdes XML", "", Nothing))
@@ -104,14 +97,14 @@ Public Class ImportJobsTests
             Dim lst = Ctl(Of ComboBox)(f, "cImportList")
             lst.SelectedIndex = lst.Items.IndexOf("Cdes XML")
             Assert.Equal("BL Clients", Ctl(Of ComboBox)(f, "cTypeDocGen").Text)
-            Click(f, "bDuplique_Click")
+            Handler(f, "bDuplique_Click")
             Ctl(Of TextBox)(f, "tImportName").Text = "Cdes XML bis"
-            Assert.Equal({"Sauvegarde de l'import effectuée"}, Answering(Sub() Click(f, "bSaveImport_Click")))
+            Assert.Equal({"Sauvegarde de l'import effectuée"}, Dialogs.Answering(Sub() Handler(f, "bSaveImport_Click")))
             Assert.Equal("Cdes XML bis", GlobalGetSetting(App, "ConfigImp", "Import1", "", Nothing))
             Assert.Equal("2", Company.Sql("SELECT COUNT(*) FROM ""@IXVINOR_EDI_PARAMS"""))
 
             lst.SelectedIndex = lst.Items.IndexOf("Cdes XML")
-            Click(f, "bDelImport_Click")
+            Handler(f, "bDelImport_Click")
             Assert.False(ImportDefinition.FromXML(GlobalGetSetting(App, "ConfigImp", "Cdes XML", "", Nothing)).Import_Actif)
             Assert.Equal({"Cdes XML bis"}, lst.Items.Cast(Of String).ToArray())
             Assert.Equal("Cdes XML bis", Company.Sql("SELECT U_Name FROM ""@IXVINOR_EDI_PARAMS"""))
@@ -125,7 +118,7 @@ Public Class ImportJobsTests
         Using f As New frmImports
             f.Show()
             Ctl(Of ComboBox)(f, "cTypeFichier").Text = "Standard XML"
-            Click(f, "bNewSource_Click")
+            Handler(f, "bNewSource_Click")
             Ctl(Of ComboBox)(f, "cbSourceName").Text = "Depot"
             Ctl(Of RadioButton)(f, "crRepLocal").Checked = True
             Ctl(Of TextBox)(f, "tRepLocal").Text = Path.Combine(Root, "in")
@@ -133,13 +126,13 @@ Public Class ImportJobsTests
             Ctl(Of CheckBox)(f, "cbEncoding").Checked = True
             Ctl(Of ComboBox)(f, "cbEncodingFile").SelectedItem = SourceDefinition.enEncoding.UTF8
 
-            Dim shown = Answering(Sub() Click(f, "bSaveSource_Click"))
+            Dim shown = Dialogs.Answering(Sub() Handler(f, "bSaveSource_Click"))
             Assert.Single(shown)
             Assert.StartsWith("La définition de la source n'est pas valide." & vbCrLf & "Le masque des fichiers n'est pas une expression régulière valide", shown(0))
             Assert.Equal("", GlobalGetSetting(App, "ConfigImp", "SourceXML_STD_Depot", "", Nothing))
 
             Ctl(Of TextBox)(f, "tMasque").Text = "\.xml$"
-            Assert.Equal({"Source sauvegardée pour les fichiers ""Standard XML"""}, Answering(Sub() Click(f, "bSaveSource_Click")))
+            Assert.Equal({"Source sauvegardée pour les fichiers ""Standard XML"""}, Dialogs.Answering(Sub() Handler(f, "bSaveSource_Click")))
             Dim saved = SourceDefinition.LoadFromXML("SourceXML_STD_Depot", "XML_STD")
             Assert.Equal({"Depot", "XML_STD", Path.Combine(Root, "in"), "\.xml$"}, {saved.Name, saved.Input_File_Type, saved.Local_Dir, saved.RegexFiltre})
             Assert.True(saved.FromLocal)
@@ -147,18 +140,18 @@ Public Class ImportJobsTests
             Assert.Contains("Depot", Ctl(Of CheckedListBox)(f, "clbImportSource").Items.Cast(Of String))
 
             ' Read back into a cleared form, then duplicated.
-            Click(f, "bNewSource_Click")
+            Handler(f, "bNewSource_Click")
             Ctl(Of ComboBox)(f, "cbSourceName").Text = "Depot"
-            Click(f, "cbSourceName_SelectedIndexChanged")
+            Handler(f, "cbSourceName_SelectedIndexChanged")
             Assert.Equal(Path.Combine(Root, "in"), Ctl(Of TextBox)(f, "tRepLocal").Text)
             Assert.True(Ctl(Of CheckBox)(f, "cbEncoding").Checked)
-            Click(f, "bDupSource_Click")
+            Handler(f, "bDupSource_Click")
             Ctl(Of ComboBox)(f, "cbSourceName").Text = "Depot bis"
-            Answering(Sub() Click(f, "bSaveSource_Click"))
+            Dialogs.Answering(Sub() Handler(f, "bSaveSource_Click"))
             Assert.Equal(Path.Combine(Root, "in"), SourceDefinition.LoadFromXML("SourceXML_STD_Depot bis", "XML_STD").Local_Dir)
 
             Ctl(Of ComboBox)(f, "cbSourceName").Text = "Depot"
-            Click(f, "bSupSource_Click")
+            Handler(f, "bSupSource_Click")
             Assert.Equal("", GlobalGetSetting(App, "ConfigImp", "SourceXML_STD_Depot", "", Nothing))
             Assert.NotEqual("", GlobalGetSetting(App, "ConfigImp", "SourceXML_STD_Depot bis", "", Nothing))
         End Using
@@ -183,7 +176,7 @@ Public Class ImportJobsTests
             Ctl(Of ComboBox)(f, "cTypeFichier").Text = "Standard XML"
             Dim lst = Ctl(Of ComboBox)(f, "cImportList")
             lst.SelectedIndex = lst.Items.IndexOf("Cdes XML")
-            Dim shown = Answering(Sub() Click(f, "bExecImport_Click"))
+            Dim shown = Dialogs.Answering(Sub() Handler(f, "bExecImport_Click"))
             Assert.Equal({CheckLicenses(True)}, shown)
             Assert.NotEqual("OK", shown(0))
         End Using
@@ -237,7 +230,7 @@ Public Class ImportJobsTests
         Assert.Equal(1, imp.NotImported)
         Assert.Equal("0", Company.Sql("SELECT COUNT(*) FROM ORDR"))
         Assert.True(File.Exists(Path.Combine(impDir, "Error", "CDE77.txt")))
-        Dim mail As String = WaitMail()
+        Dim mail As String = Smtp.WaitMail()
         Assert.Contains("sbo@example.com", mail)
         Assert.Contains("Erreur lors de l'import du fichier CDE77.txt", mail)
         Assert.Contains(pMessage, mail)
@@ -251,18 +244,16 @@ Public Class ImportJobsTests
         Dim ftpDir As String = Path.Combine(Root, "ftp")
         Directory.CreateDirectory(ftpDir)
         File.WriteAllText(Path.Combine(ftpDir, "LC_501.xml"), DeliveryXml("501", {"0", "1"}, {"2", "3"}))
-        Dim port As Integer = FreePort()
-        Dim ftp As Process = StartFtp(ftpDir, port)
-        Try
+        Using ftp As New FtpServer(ftpDir, "u", "p")
             SaveXmlImport()
             Dim src As New SourceDefinition With {.Name = "Ftp", .Input_File_Type = "XML_STD", .FromFtp = True,
-                .Ftp_Server_Name = "127.0.0.1:" & port.ToString, .Ftp_Server_Log = "u", .Ftp_Server_Pass = "p", .Ftp_Server_Dir = "/"}
+                .Ftp_Server_Name = "127.0.0.1:" & ftp.Port.ToString, .Ftp_Server_Log = "u", .Ftp_Server_Pass = "p", .Ftp_Server_Dir = "/"}
             src.Source_ExecProperties.FreqScan = 10
             GlobalSaveSetting(App, "ConfigImp", "SourceXML_STD_Ftp", src.ToXML, Nothing)
 
             Using f As New frmImports
                 f.Show()
-                Dim shown = Answering(Sub() Click(f, "bImportAll_Click"))
+                Dim shown = Dialogs.Answering(Sub() Handler(f, "bImportAll_Click"))
                 Assert.Equal({CheckLicenses(True)}, shown)
             End Using
             Assert.True(File.Exists(Path.Combine(ftpDir, "LC_501.xml")))
@@ -273,9 +264,7 @@ Public Class ImportJobsTests
             Assert.Equal("2", Company.Sql("SELECT COUNT(*) FROM DLN1"))
             Assert.False(File.Exists(Path.Combine(ftpDir, "LC_501.xml")))
             Assert.NotEqual(Date.MinValue, SourceDefinition.LoadFromXML("SourceXML_STD_Ftp", "XML_STD").Source_ExecProperties.LastExecution)
-        Finally
-            ftp.Kill()
-        End Try
+        End Using
     End Sub
 
 #End Region
@@ -300,7 +289,7 @@ Public Class ImportJobsTests
         Using f As New frmRePrintImports
             f.Show()
             Ctl(Of RadioButton)(f, "crAllImports").Checked = True
-            Dim shown = Answering(Sub() Click(f, "bRePrint_Click"))
+            Dim shown = Dialogs.Answering(Sub() Handler(f, "bRePrint_Click"))
             Assert.Equal({"Vous allez relancer le processus d'édition pour l'import Cdes XML. Cela concerne 1 documents en erreurs. Confirmer ?",
                           "Impression des documents en erreurs effectué"}, shown)
         End Using
@@ -328,7 +317,7 @@ Public Class ImportJobsTests
 
         Assert.True(modB1EDI.DoEDIJob(True, modB1EDI.en_TypeExec.CheckImport), modB1EDI.LastStatus)
 
-        Dim mail As String = WaitMail()
+        Dim mail As String = Smtp.WaitMail()
         Assert.Contains("RCPT TO:<sys@example.com>", mail)
         Assert.Contains("malgré un import en succés : " & vbCrLf & "ODLN.DocEntry = 2 (Livraison) : LC_2.xml", mail)
         Assert.Contains("filename=LC_2.xml", mail)
@@ -350,7 +339,7 @@ Public Class ImportJobsTests
         Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
         If Not File.Exists(Path.Combine(lAppDir, "Format_BaseEDI.o1umd")) Then File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd"), Path.Combine(lAppDir, "Format_BaseEDI.o1umd"))
         Dim fmt = CType(clsFormatTypeDefinition.FileTypes("BASEEDI"), clsFileFormatType)
-        Answering(Sub() fmt.CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager")))
+        Dialogs.Answering(Sub() fmt.CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager")))
         Dim edi As String = clsFileFormatType.buildImportDBName(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager"))
         modB1EDI.GetADOConnection(Company.CompanyDB).Execute("CREATE DATABASE [" & edi & "]")
         Dim script As String = New Resources.ResourceManager("B1_EDI_FileFormat.resBaseEDI_MSSQL", GetType(clsFileFormatType).Assembly).GetString("CreateTables")
@@ -412,7 +401,7 @@ Public Class ImportJobsTests
             f.Show()
             Ctl(Of ComboBox)(f, "cTypeFichier").Text = "Standard XML"
             FillXmlImport(f, "Cdes XML")
-            Assert.Equal({"Sauvegarde de l'import effectuée"}, Answering(Sub() Click(f, "bSaveImport_Click")))
+            Assert.Equal({"Sauvegarde de l'import effectuée"}, Dialogs.Answering(Sub() Handler(f, "bSaveImport_Click")))
         End Using
         If pChange IsNot Nothing Then
             Dim d = ImportDefinition.FromXML(GlobalGetSetting(App, "ConfigImp", "Cdes XML", "", Nothing))
@@ -441,131 +430,6 @@ Public Class ImportJobsTests
             s &= "<Ligne><LineNum>" & pLines(i) & "</LineNum><ItemCode>ART" & (i + 1).ToString & "</ItemCode><QteSource>" & pQty(i) & "</QteSource><QteExterne>" & pQty(i) & "</QteExterne></Ligne>"
         Next
         Return s & "</Document>"
-    End Function
-
-    Private Shared Function Ctl(Of T)(ByVal f As Form, ByVal pName As String) As T
-        Return CType(f.GetType().GetProperty(pName, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(f), T)
-    End Function
-
-    Private Shared Sub Click(ByVal f As Form, ByVal pHandler As String)
-        Try
-            f.GetType().GetMethod(pHandler, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(f, {Nothing, EventArgs.Empty})
-        Catch ex As TargetInvocationException
-            Throw ex.InnerException
-        End Try
-    End Sub
-
-    ''' <summary>Runs pAction answering each message box it shows with its first button; answers their texts.</summary>
-    Private Shared Function Answering(ByVal pAction As Action) As List(Of String)
-        Dim shown As New List(Of String)
-        Dim done As New HashSet(Of Form)
-        Using t As New System.Windows.Forms.Timer With {.Interval = 50}
-            AddHandler t.Tick, Sub()
-                                   For Each box As Form In Application.OpenForms.Cast(Of Form).ToList()
-                                       If box.GetType().Name = "MessageBoxForm" AndAlso box.Visible AndAlso done.Add(box) Then
-                                           shown.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(box)))
-                                           box.Controls.OfType(Of Button)().OrderBy(Function(b) b.Left).First().PerformClick()
-                                       End If
-                                   Next
-                               End Sub
-            t.Start()
-            pAction()
-        End Using
-        Return shown
-    End Function
-
-    Private Sub OnSmtpClient(ByVal ar As IAsyncResult)
-        Dim client As TcpClient
-        Try
-            client = Smtp.EndAcceptTcpClient(ar)
-            Smtp.BeginAcceptTcpClient(AddressOf OnSmtpClient, Nothing)
-        Catch
-            Return
-        End Try
-        Using client
-            Dim stream = client.GetStream()
-            Dim reader As New StreamReader(stream)
-            Dim writer As New StreamWriter(stream) With {.AutoFlush = True, .NewLine = vbCrLf}
-            Dim mail As New Text.StringBuilder
-            writer.WriteLine("220 sink")
-            Dim inData As Boolean = False
-            Do
-                Dim line As String = reader.ReadLine()
-                If line Is Nothing Then Exit Do
-                If inData Then
-                    If line = "." Then
-                        inData = False
-                        SyncLock Mails
-                            Mails.Add(mail.ToString())
-                        End SyncLock
-                        writer.WriteLine("250 OK")
-                    Else
-                        mail.AppendLine(line)
-                    End If
-                ElseIf line.StartsWith("DATA", StringComparison.OrdinalIgnoreCase) Then
-                    inData = True
-                    writer.WriteLine("354 go")
-                ElseIf line.StartsWith("QUIT", StringComparison.OrdinalIgnoreCase) Then
-                    writer.WriteLine("221 bye")
-                    Exit Do
-                Else
-                    If line.StartsWith("RCPT", StringComparison.OrdinalIgnoreCase) Then mail.AppendLine(line)
-                    writer.WriteLine(If(line.StartsWith("EHLO", StringComparison.OrdinalIgnoreCase), "250 sink", "250 OK"))
-                End If
-            Loop
-        End Using
-    End Sub
-
-    ''' <summary>The first mail the sink received (decoded when sent as base64 or quoted-printable).</summary>
-    Private Function WaitMail() As String
-        For i As Integer = 0 To 100
-            SyncLock Mails
-                If Mails.Count > 0 Then Return Decode(Mails(0))
-            End SyncLock
-            Threading.Thread.Sleep(100)
-        Next
-        Throw New Xunit.Sdk.XunitException("Aucun mail reçu")
-    End Function
-
-    Private Shared Function Decode(ByVal pMail As String) As String
-        Dim sb As New Text.StringBuilder(pMail)
-        For Each m As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(pMail, "=\?utf-8\?B\?([^?]+)\?=", Text.RegularExpressions.RegexOptions.IgnoreCase)
-            sb.AppendLine(Text.Encoding.UTF8.GetString(Convert.FromBase64String(m.Groups(1).Value)))
-        Next
-        For Each block As String In Text.RegularExpressions.Regex.Split(pMail, "\r?\n\r?\n")
-            Dim b64 As String = block.Replace(vbCr, "").Replace(vbLf, "")
-            If b64.Length >= 8 AndAlso Text.RegularExpressions.Regex.IsMatch(b64, "^[A-Za-z0-9+/=]+$") Then
-                Try
-                    sb.AppendLine(Text.Encoding.UTF8.GetString(Convert.FromBase64String(b64)))
-                Catch
-                End Try
-            End If
-        Next
-        Return sb.ToString()
-    End Function
-
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
-    End Function
-
-    ''' <summary>An FTP server on 127.0.0.1 serving pDir (user u, password p), through python3-pyftpdlib.</summary>
-    Private Shared Function StartFtp(ByVal pDir As String, ByVal pPort As Integer) As Process
-        Dim p = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p " & pPort.ToString & " -u u -P p -d """ & pDir & """ -w") With {
-            .UseShellExecute = False, .RedirectStandardError = True, .RedirectStandardOutput = True})
-        For i As Integer = 0 To 50
-            Try
-                Using c As New TcpClient("127.0.0.1", pPort)
-                End Using
-                Return p
-            Catch ex As SocketException
-                Threading.Thread.Sleep(100)
-            End Try
-        Next
-        Throw New Xunit.Sdk.XunitException("Serveur FTP non démarré")
     End Function
 
 #End Region

@@ -25,12 +25,12 @@ Public Class MasterDataJobsTests
                                          "ConfigData\NbData", "ConfigData\DATA" & slot)
             PointSettingsAt(comp)
             Using frm As New B1_EDI.frmMasterData
-                Assert.Empty(Answering(Sub() OpenOn(frm, comp.CompanyDB)))
+                Assert.Empty(Dialogs.Answering(Sub() OpenOn(frm, comp.CompanyDB), DialogResult.Yes))
                 Ctl(Of TextBox)(frm, "tSapUser").Text = "manager"
                 Ctl(Of TextBox)(frm, "tSapPass").Text = "manager"
 
                 Assert.Equal({"Définition de la synchronisation non valide " & vbCrLf & "La définition des paramètres FTP n'est pas correcte"},
-                             Answering(Sub() Click(frm, "bSaveParams")))
+                             Dialogs.Answering(Sub() Handler(frm, "bSaveParams_Click", frm), DialogResult.Yes))
                 Assert.Equal(slot - 1, CInt(GlobalGetSetting(App, "ConfigData", "NbData", -1, Nothing)))
 
                 Ctl(Of RadioButton)(frm, "crLocal").Checked = True
@@ -38,7 +38,7 @@ Public Class MasterDataJobsTests
                 Ctl(Of TextBox)(frm, "tImportLocalRep").Text = Path.Combine(comp.ServerDir, "partner_in")
                 Ctl(Of TextBox)(frm, "tExportSaveDir").Text = Path.Combine(comp.ServerDir, "sent")
                 Ctl(Of Control)(frm, "tExportFreqScan").Text = "15"
-                Assert.Equal({"Sauvegarde de la synchronisation effectuée"}, Answering(Sub() Click(frm, "bSaveParams")))
+                Assert.Equal({"Sauvegarde de la synchronisation effectuée"}, Dialogs.Answering(Sub() Handler(frm, "bSaveParams_Click", frm), DialogResult.Yes))
 
                 Assert.Equal(slot, CInt(GlobalGetSetting(App, "ConfigData", "NbData", -1, Nothing)))
                 Dim md As MasterDataDefinition = Stored(slot)
@@ -49,7 +49,7 @@ Public Class MasterDataJobsTests
                 Assert.True(Ctl(Of Button)(frm, "bDelParams").Visible)
                 Assert.Equal("Pas encore exécuté", Ctl(Of Control)(frm, "tLastExpDate").Text)
 
-                Assert.Empty(Answering(Sub() Click(frm, "bDelParams")))
+                Assert.Empty(Dialogs.Answering(Sub() Handler(frm, "bDelParams_Click", frm), DialogResult.Yes))
                 Assert.False(Stored(slot).MasterData_Actif)
                 Assert.False(Ctl(Of Button)(frm, "bDelParams").Visible)
                 Assert.Equal("", Ctl(Of Control)(frm, "tExportLocalRep").Text)
@@ -90,9 +90,9 @@ Public Class MasterDataJobsTests
             Dim refusal As String = modB1EDI.CheckLicenses(True)
             Assert.NotEqual("OK", refusal)
             Using frm As New B1_EDI.frmMasterData
-                Assert.Empty(Answering(Sub() OpenOn(frm, comp.CompanyDB)))
+                Assert.Empty(Dialogs.Answering(Sub() OpenOn(frm, comp.CompanyDB), DialogResult.Yes))
                 Assert.True(Ctl(Of Button)(frm, "bExecSync").Visible)
-                Dim shown As String() = Answering(Sub() Click(frm, "bExecSync"))
+                Dim shown As String() = Dialogs.Answering(Sub() Handler(frm, "bExecSync_Click", frm), DialogResult.Yes)
                 Assert.NotEmpty(shown)
                 Assert.All(shown, Sub(m) Assert.Equal(refusal, m))
             End Using
@@ -143,7 +143,7 @@ Public Class MasterDataJobsTests
             Dim refusal As String = modB1EDI.CheckLicenses(True)
             Assert.NotEqual("OK", refusal)
             Using frm As New B1_EDI.FrmVueGlobale
-                Assert.Empty(Answering(AddressOf frm.Show))
+                Assert.Empty(Dialogs.Answering(AddressOf frm.Show, DialogResult.Yes))
                 Dim list As ListView = Ctl(Of ListView)(frm, "tbProcess")
                 Dim rows = list.Items.Cast(Of ListViewItem).Where(Function(r) r.Text.Contains(tag)).
                     Select(Function(r) String.Join("|", r.SubItems.Cast(Of ListViewItem.ListViewSubItem).Select(Function(s) s.Text))).ToArray()
@@ -153,15 +153,15 @@ Public Class MasterDataJobsTests
 
                 Dim mdRow As ListViewItem = list.Items.Cast(Of ListViewItem).Single(Function(r) r.Text = "Données de base TLR pour SBO_" & tag)
                 mdRow.Selected = True
-                Assert.Equal({refusal}, Answering(Sub() Click(frm, "bExecProcess")))
-                Assert.Equal({refusal}, Answering(Sub() Click(frm, "bExecAll")))
+                Assert.Equal({refusal}, Dialogs.Answering(Sub() Handler(frm, "bExecProcess_Click", frm), DialogResult.Yes))
+                Assert.Equal({refusal}, Dialogs.Answering(Sub() Handler(frm, "bExecAll_Click", frm), DialogResult.Yes))
                 Assert.Equal(New Date(2026, 4, 2, 9, 45, 0), Stored(nData).MasterData_Export_ExecProperties.LastExecution)
 
                 Assert.Equal({"Confirmer la suppression des données de base des fichiers TLR pour SBO_" & tag & "?"},
-                             Answering(Sub() Click(frm, "bDelProcess")))
+                             Dialogs.Answering(Sub() Handler(frm, "bDelProcess_Click", frm), DialogResult.Yes))
                 Assert.False(Stored(nData).MasterData_Actif)
                 list.Items.Cast(Of ListViewItem).Single(Function(r) r.Text = "Export ""Factures " & tag & """").Selected = True
-                Answering(Sub() Click(frm, "bDelProcess"))
+                Dialogs.Answering(Sub() Handler(frm, "bDelProcess_Click", frm), DialogResult.Yes)
                 Assert.False(ExportDefinition.FromXML(GlobalGetSetting(App, "ConfigExp", exp.Export_Name, "")).Export_Actif)
                 Assert.Equal({"Import ""Commandes " & tag & """"}, list.Items.Cast(Of ListViewItem).Select(Function(r) r.Text).Where(Function(t) t.Contains(tag)).ToArray())
             End Using
@@ -179,16 +179,16 @@ Public Class MasterDataJobsTests
                 frm.Show()
                 Dim formats As ComboBox = Ctl(Of ComboBox)(frm, "cbFileFormat")
                 Assert.DoesNotContain(CType(clsFormatTypeDefinition.FileTypes("EasyRestClient"), clsFileFormatType).FormatName, formats.Items.Cast(Of String))
-                Assert.Empty(Answering(Sub() formats.SelectedItem = format.FormatName))
+                Assert.Empty(Dialogs.Answering(Sub() formats.SelectedItem = format.FormatName, DialogResult.Yes))
                 Ctl(Of MaskedTextBox)(frm, "mtbPrefixZU").Text = "GP"
-                Assert.Equal({"La sauvegarde a été effectuée."}, Answering(Sub() Click(frm, "bSave")))
+                Assert.Equal({"La sauvegarde a été effectuée."}, Dialogs.Answering(Sub() Handler(frm, "bSave_Click", frm), DialogResult.Yes))
 
                 Assert.Equal("IXVINOR_B1EGP_TOEXP", format.LA_ZU_AEXPORTER)
                 Assert.Equal("IXVINOR_B1EGP_ISEXP", format.LA_ZU_EXPORTER)
             End Using
             Using frm As New B1_EDI.frmParamsFormats
                 frm.Show()
-                Assert.Empty(Answering(Sub() Ctl(Of ComboBox)(frm, "cbFileFormat").SelectedItem = format.FormatName))
+                Assert.Empty(Dialogs.Answering(Sub() Ctl(Of ComboBox)(frm, "cbFileFormat").SelectedItem = format.FormatName, DialogResult.Yes))
                 Assert.Equal("GP", Ctl(Of MaskedTextBox)(frm, "mtbPrefixZU").Text)
             End Using
         End Using
@@ -198,7 +198,7 @@ Public Class MasterDataJobsTests
     ''' <summary>Opens the master-data form on a company of the drop-down list and the EasyRest format.</summary>
     Private Shared Sub OpenOn(ByVal pForm As Form, ByVal pCompanyDB As String)
         pForm.Show()
-        Invoke(pForm, "cSociete_DropDown")
+        Handler(pForm, "cSociete_DropDown", pForm)
         Ctl(Of ComboBox)(pForm, "cSociete").SelectedItem = pCompanyDB
         Ctl(Of ComboBox)(pForm, "cTypeFichier").SelectedItem = EasyRest
     End Sub
@@ -213,43 +213,6 @@ Public Class MasterDataJobsTests
         Return MasterDataDefinition.FromXML(CStr(GlobalGetSetting(App, "ConfigData", "DATA" & pSlot, Nothing, Nothing)))
     End Function
 
-    Private Shared Function Ctl(Of T As Control)(ByVal pForm As Form, ByVal pName As String) As T
-        Return CType(pForm.Controls.Find(pName, True)(0), T)
-    End Function
-
-    Private Shared Sub Click(ByVal pForm As Form, ByVal pButton As String)
-        Invoke(pForm, pButton & "_Click")
-    End Sub
-
-    ''' <summary>Runs a private handler of the form as its control's event would.</summary>
-    Private Shared Sub Invoke(ByVal pForm As Form, ByVal pHandler As String)
-        Try
-            pForm.GetType().GetMethod(pHandler, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(pForm, {pForm, EventArgs.Empty})
-        Catch ex As Reflection.TargetInvocationException
-            Throw ex.InnerException
-        End Try
-    End Sub
-
-    ''' <summary>Runs pAction; answers each message box it shows with "Yes" (or its only button) and gives back
-    ''' their texts.</summary>
-    Private Shared Function Answering(ByVal pAction As Action) As String()
-        Dim texts As New List(Of String)
-        Using t As New Timer With {.Interval = 50}
-            AddHandler t.Tick, Sub()
-                                   For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray()
-                                       Dim fld = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                                       If fld IsNot Nothing AndAlso f.Visible Then
-                                           texts.Add(CStr(fld.GetValue(f)))
-                                           f.DialogResult = DialogResult.Yes
-                                       End If
-                                   Next
-                               End Sub
-            t.Start()
-            pAction()
-            t.Stop()
-        End Using
-        Return texts.ToArray()
-    End Function
 #End Region
 
 End Class

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Reflection
 Imports Xunit
 Imports IXVINOR_ClassLib.Objets
 Imports B1_EDI_Tools
@@ -61,24 +60,7 @@ Public Class ModulesJobsTests
             {"IXVINOR_DVT_ITM10", {"ParentKey"}},
             {"TARIFS", {"Ref", "#Qty"}},
             {"OITM", {"SYMETIX_DVT_ItemCode"}}}
-        For Each table As String In fields.Keys
-            If table <> "OITM" Then
-                Dim oUdt As SAPbobsCOM.UserTablesMD = di.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
-                oUdt.TableName = table
-                oUdt.TableDescription = table
-                oUdt.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
-                Assert.True(oUdt.Add() = 0, di.GetLastErrorDescription())
-            End If
-            For Each field As String In fields(table)
-                Dim oFld As SAPbobsCOM.UserFieldsMD = di.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-                oFld.TableName = table
-                oFld.Name = field.TrimStart("#"c, "$"c)
-                oFld.Description = oFld.Name
-                oFld.Type = If(field.StartsWith("#"), SAPbobsCOM.BoFieldTypes.db_Numeric, If(field.StartsWith("$"), SAPbobsCOM.BoFieldTypes.db_Float, SAPbobsCOM.BoFieldTypes.db_Alpha))
-                oFld.Size = If(field.StartsWith("#"), 11, 100)
-                Assert.True(oFld.Add() = 0, di.GetLastErrorDescription())
-            Next
-        Next
+        StandInCompany.AddUserTables(di, fields)
         di.Disconnect()
     End Sub
 
@@ -117,7 +99,7 @@ Public Class ModulesJobsTests
         DefNames.Add(Section & "|" & name)
         DefNames.Add(Section & "|" & name & " (bis)")
 
-        Using answers As New MsgBoxAnswerer, frm As New B1_EDI.frmImportBaseRefSolriTix
+        Using answers As New Dialogs, frm As New B1_EDI.frmImportBaseRefSolriTix
             frm.Show()
             Handler(frm, "bNew_Click")
             Ctl(Of TextBox)(frm, "tNom").Text = name
@@ -142,7 +124,7 @@ Public Class ModulesJobsTests
             Ctl(Of CheckBox)(frm, "cParamsDedicatedSPP_DelOldSPP1").Checked = True
 
             Handler(frm, "bSave_Click")
-            Assert.Equal({"Veuillez sélectioner le dossier de travail" & vbCrLf & "ATTENTION : L'import n'a pas été sauvegardé !"}, answers.Said.ToArray())
+            Assert.Equal({"Veuillez sélectioner le dossier de travail" & vbCrLf & "ATTENTION : L'import n'a pas été sauvegardé !"}, answers.Texts.ToArray())
             Assert.Null(GlobalGetSetting("B1-EDI", Section, name, Nothing, Nothing))
 
             Ctl(Of TextBox)(frm, "tbSrcWorkPath").Text = Path.Combine(Root, "work")
@@ -184,7 +166,7 @@ Public Class ModulesJobsTests
             Assert.Null(GlobalGetSetting("B1-EDI", Section, name, Nothing, Nothing))
             Assert.DoesNotContain(name, Ctl(Of ListBox)(frm, "lbImportBaseRefDevTec").Items.Cast(Of String))
             Assert.Contains(name & " (bis)", Ctl(Of ListBox)(frm, "lbImportBaseRefDevTec").Items.Cast(Of String))
-            Assert.Equal(2, answers.Said.Count)
+            Assert.Equal(2, answers.Texts.Count)
         End Using
     End Sub
 
@@ -339,7 +321,7 @@ Public Class ModulesJobsTests
         DefNames.Add(Section & "|" & name)
         DefNames.Add(Section & "|" & name & " (bis)")
 
-        Using answers As New MsgBoxAnswerer, frm As New B1_EDI.frmFilesTransferts
+        Using answers As New Dialogs, frm As New B1_EDI.frmFilesTransferts
             frm.Show()
             Handler(frm, "bNew_Click")
             Ctl(Of TextBox)(frm, "tbName").Text = name
@@ -353,7 +335,7 @@ Public Class ModulesJobsTests
             Ctl(Of CheckBox)(frm, "cZIP").Checked = True
 
             Handler(frm, "bSave_Click")
-            Assert.Equal({"Veuillez sélectionner le dossier de décompression ZIP" & vbCrLf & "ATTENTION : L'import n'a pas été sauvegardé !"}, answers.Said.ToArray())
+            Assert.Equal({"Veuillez sélectionner le dossier de décompression ZIP" & vbCrLf & "ATTENTION : L'import n'a pas été sauvegardé !"}, answers.Texts.ToArray())
             Assert.Null(GlobalGetSetting("B1-EDI", Section, name, Nothing, Nothing))
 
             Ctl(Of TextBox)(frm, "tbZIPPath").Text = Path.Combine(Root, "unzip")
@@ -388,7 +370,7 @@ Public Class ModulesJobsTests
             Handler(frm, "bDelete_Click")
             Assert.Null(GlobalGetSetting("B1-EDI", Section, name, Nothing, Nothing))
             Assert.Contains(name & " (bis)", Ctl(Of ListBox)(frm, "lbFilesTransferts").Items.Cast(Of String))
-            Assert.Equal(2, answers.Said.Count)
+            Assert.Equal(2, answers.Texts.Count)
         End Using
     End Sub
 
@@ -467,40 +449,6 @@ Public Class ModulesJobsTests
 #End Region
 
 #Region "Helpers"
-
-    ''' <summary>Runs the form's event handler pName as the control would.</summary>
-    Private Shared Sub Handler(ByVal pForm As Form, ByVal pName As String, Optional ByVal pSender As Object = Nothing)
-        pForm.GetType().GetMethod(pName, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(pForm, New Object() {pSender, EventArgs.Empty})
-    End Sub
-
-    Private Shared Function Ctl(Of T As Control)(ByVal pForm As Form, ByVal pName As String) As T
-        Return CType(pForm.Controls.Find(pName, True)(0), T)
-    End Function
-
-    ''' <summary>Answers the message boxes shown meanwhile (closing them), keeping what they said.</summary>
-    Private Class MsgBoxAnswerer
-        Implements IDisposable
-        Public ReadOnly Said As New List(Of String)
-        Private WithEvents Ticker As New Windows.Forms.Timer With {.Interval = 50}
-
-        Public Sub New()
-            Ticker.Start()
-        End Sub
-
-        Private Sub Ticker_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Ticker.Tick
-            For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray()
-                If f.GetType().Name.Contains("MessageBox") Then
-                    Dim text As FieldInfo = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                    Said.Add(If(text Is Nothing, f.Text, CStr(text.GetValue(f))))
-                    f.Close()
-                End If
-            Next
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Ticker.Dispose()
-        End Sub
-    End Class
 
     Private Sub SaveDefinition(ByVal pSection As String, ByVal pName As String, ByVal pXML As String)
         DefNames.Add(pSection & "|" & pName)
