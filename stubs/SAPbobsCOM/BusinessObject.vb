@@ -74,6 +74,53 @@ Public MustInherit Class DIRow
         If Letters.TryGetValue(t, l) AndAlso Not IsNumeric(v) Then Return Math.Max(0, l.IndexOf(CStr(v).ToUpperInvariant()(0)))
         Return CInt(v)
     End Function
+
+    ''' <summary>Makes the first row the query gives the current one; False (and SAP's error) when there is none.</summary>
+    Friend Function LoadRow(sql As String, ParamArray args As Object()) As Boolean
+        Comp.ClearError()
+        Dim dt = Comp.Run(sql, args)
+        If dt Is Nothing OrElse dt.Rows.Count = 0 Then
+            Comp.SetError(-2028, "No matching records found")
+            Return False
+        End If
+        Row = DIObject.ToDictionary(dt.Rows(0))
+        Return True
+    End Function
+
+    ' Columns the table lacks are added, as a property set is a column of SAP's table.
+    Friend Function EnsureColumns(table As String, values As Dictionary(Of String, Object)) As Dictionary(Of String, String)
+        Dim cols = Comp.Columns(table)
+        If cols.Count = 0 Then
+            ' a child table company.sql leaves out is made when a row is first written to it
+            If table = Me.Table Then Throw New Exception("Table " & table & " does not exist in the company database")
+            Comp.Run("CREATE TABLE " & Company.Quote(table) & " (" & String.Join(", ", values.Keys.Select(Function(k) Company.Quote(k))) & ")")
+            cols = Comp.Columns(table)
+        End If
+        For Each k In values.Keys
+            If Not cols.ContainsKey(k) Then
+                Comp.Run("ALTER TABLE " & Company.Quote(table) & " ADD COLUMN " & Company.Quote(k))
+                cols(k) = ""
+            End If
+        Next
+        Return cols
+    End Function
+
+    Friend Sub InsertRow(table As String, values As Dictionary(Of String, Object))
+        EnsureColumns(table, values)
+        Dim names = values.Keys.ToList()
+        Comp.Run("INSERT INTO " & Company.Quote(table) & " (" & String.Join(", ", names.Select(Function(k) Company.Quote(k))) & ") VALUES (" &
+                 String.Join(", ", names.Select(Function(k, i) "@p" & i)) & ")", names.Select(Function(k) values(k)).ToArray())
+    End Sub
+
+    ''' <summary>Writes the columns of the row but its key columns back to the table's row of those key values.</summary>
+    Friend Sub UpdateRow(keys As String(), keyValues As Object())
+        Dim cols = EnsureColumns(Table, Row)
+        Dim names = Row.Keys.Where(Function(k) cols.ContainsKey(k) AndAlso Not keys.Contains(k, StringComparer.OrdinalIgnoreCase)).ToList()
+        If names.Count = 0 Then Return
+        Dim values = names.Select(Function(k) Row(k)).Concat(keyValues).ToArray()
+        Comp.Run("UPDATE " & Company.Quote(Table) & " SET " & String.Join(", ", names.Select(Function(k, i) Company.Quote(k) & " = @p" & i)) &
+                 " WHERE " & String.Join(" AND ", keys.Select(Function(k, i) Company.Quote(k) & " = @p" & (names.Count + i))), values)
+    End Sub
 End Class
 
 ''' <summary>The rows of a child table (document lines, expenses ...): Count, SetCurrentLine, Add.</summary>
@@ -128,6 +175,96 @@ Public MustInherit Class DILines
         Get
             Return New UserFields(Me)
         End Get
+    End Property
+End Class
+
+''' <summary>Rows of an item and its quantity (document lines, stock transfer lines, package contents).</summary>
+Public MustInherit Class DIItemLines
+    Inherits DILines
+
+    Friend Sub New(company As Company, table As String)
+        MyBase.New(company, table)
+    End Sub
+
+    Public Property ItemCode As String
+        Get
+            Return GetS("ItemCode")
+        End Get
+        Set(value As String)
+            SetV("ItemCode", value)
+        End Set
+    End Property
+
+    Public Property Quantity As Double
+        Get
+            Return GetD("Quantity")
+        End Get
+        Set(value As Double)
+            SetV("Quantity", value)
+        End Set
+    End Property
+End Class
+
+''' <summary>Lines that move an item, copied from a base document (document lines, stock transfer lines): the columns they share.</summary>
+Public MustInherit Class DIDocumentLines
+    Inherits DIItemLines
+
+    Friend Sub New(company As Company, table As String)
+        MyBase.New(company, table)
+    End Sub
+
+    Public Property LineNum As Integer
+        Get
+            Return GetI("LineNum")
+        End Get
+        Set(value As Integer)
+            SetV("LineNum", value)
+        End Set
+    End Property
+
+    Public Property WarehouseCode As String
+        Get
+            Return GetS("WhsCode")
+        End Get
+        Set(value As String)
+            SetV("WhsCode", value)
+        End Set
+    End Property
+
+    Public Property BaseType As Integer
+        Get
+            Return GetI("BaseType")
+        End Get
+        Set(value As Integer)
+            SetV("BaseType", value)
+        End Set
+    End Property
+
+    Public Property BaseEntry As Integer
+        Get
+            Return GetI("BaseEntry")
+        End Get
+        Set(value As Integer)
+            SetV("BaseEntry", value)
+        End Set
+    End Property
+
+    Public Property BaseLine As Integer
+        Get
+            Return GetI("BaseLine")
+        End Get
+        Set(value As Integer)
+            SetV("BaseLine", value)
+        End Set
+    End Property
+
+    Public Property LineStatus As BoStatus
+        Get
+            Return GetE(Of BoStatus)("LineStatus")
+        End Get
+        Set(value As BoStatus)
+            SetE("LineStatus", value)
+        End Set
     End Property
 End Class
 
@@ -206,13 +343,7 @@ Public MustInherit Class DIObject
 
     ''' <summary>Loads the object of that key; False when there is none.</summary>
     Public Function GetByKey(key As Object) As Boolean
-        Comp.ClearError()
-        Dim dt = Comp.Run("SELECT * FROM " & Company.Quote(Table) & " WHERE " & Company.Quote(KeyColumn) & " = @p0", key)
-        If dt Is Nothing OrElse dt.Rows.Count = 0 Then
-            Comp.SetError(-2028, "No matching records found")
-            Return False
-        End If
-        Row = ToDictionary(dt.Rows(0))
+        If Not LoadRow("SELECT * FROM " & Company.Quote(Table) & " WHERE " & Company.Quote(KeyColumn) & " = @p0", key) Then Return False
         For Each c In Children
             If Not Comp.TableExists(c.Lines.Table) Then c.Lines.Clear() : Continue For
             c.Lines.Load(Comp.Run("SELECT * FROM " & Company.Quote(c.Lines.Table) & " WHERE " & Company.Quote(c.KeyColumn) & " = @p0" &
@@ -236,7 +367,7 @@ Public MustInherit Class DIObject
                 Dim dt = Comp.Run("SELECT 1 FROM " & Company.Quote(Table) & " WHERE " & Company.Quote(KeyColumn) & " = @p0", GetV(KeyColumn))
                 If dt.Rows.Count > 0 Then Return Comp.SetError(-2035, "This entry already exists in the following tables (" & Table & ")")
             End If
-            Insert(Table, Row)
+            InsertRow(Table, Row)
             WriteChildren()
             Comp.SetNewObject(NewObjectKey(), ObjectType)
             Return 0
@@ -250,14 +381,7 @@ Public MustInherit Class DIObject
         Comp.ClearError()
         Try
             If GetV(KeyColumn) Is Nothing Then Return Comp.SetError(-2028, "No matching records found")
-            Dim cols = EnsureColumns(Table, Row)
-            Dim names = Row.Keys.Where(Function(k) cols.ContainsKey(k) AndAlso Not k.Equals(KeyColumn, StringComparison.OrdinalIgnoreCase)).ToList()
-            If names.Count > 0 Then
-                Dim values = names.Select(Function(k) Row(k)).ToList()
-                values.Add(GetV(KeyColumn))
-                Comp.Run("UPDATE " & Company.Quote(Table) & " SET " & String.Join(", ", names.Select(Function(k, i) Company.Quote(k) & " = @p" & i)) &
-                         " WHERE " & Company.Quote(KeyColumn) & " = @p" & names.Count, values.ToArray())
-            End If
+            UpdateRow({KeyColumn}, {GetV(KeyColumn)})
             For Each c In Children
                 If Comp.TableExists(c.Lines.Table) Then Comp.Run("DELETE FROM " & Company.Quote(c.Lines.Table) & " WHERE " & Company.Quote(c.KeyColumn) & " = @p0", GetV(KeyColumn))
             Next
@@ -314,39 +438,48 @@ Public MustInherit Class DIObject
                 If c.LineColumn IsNot Nothing Then
                     If Not r.ContainsKey(c.LineColumn) OrElse IsDBNull(r(c.LineColumn)) Then r(c.LineColumn) = n
                 End If
-                Insert(c.Lines.Table, r)
+                InsertRow(c.Lines.Table, r)
                 n += 1
             Next
         Next
         AfterWrite()
     End Sub
+End Class
 
-    ' Columns the table lacks are added, as a property set is a column of SAP's table.
-    Private Function EnsureColumns(table As String, values As Dictionary(Of String, Object)) As Dictionary(Of String, String)
-        Dim cols = Comp.Columns(table)
-        If cols.Count = 0 Then
-            ' a child table company.sql leaves out is made when a row is first written to it
-            If table = Me.Table Then Throw New Exception("Table " & table & " does not exist in the company database")
-            Comp.Run("CREATE TABLE " & Company.Quote(table) & " (" & String.Join(", ", values.Keys.Select(Function(k) Company.Quote(k))) & ")")
-            cols = Comp.Columns(table)
-        End If
-        For Each k In values.Keys
-            If Not cols.ContainsKey(k) Then
-                Comp.Run("ALTER TABLE " & Company.Quote(table) & " ADD COLUMN " & Company.Quote(k))
-                cols(k) = ""
-            End If
-        Next
-        Return cols
-    End Function
+''' <summary>A document of a partner, numbered on Add (marketing documents, stock transfers, payments): the columns
+''' they share; DocDate is today when left unset.</summary>
+Public MustInherit Class DIDocument
+    Inherits DIObject
 
-    Friend Sub InsertRow(table As String, values As Dictionary(Of String, Object))
-        Insert(table, values)
+    Friend Sub New(company As Company, table As String, objectType As Integer)
+        MyBase.New(company, table, "DocEntry", objectType, True)
     End Sub
 
-    Private Sub Insert(table As String, values As Dictionary(Of String, Object))
-        EnsureColumns(table, values)
-        Dim names = values.Keys.ToList()
-        Comp.Run("INSERT INTO " & Company.Quote(table) & " (" & String.Join(", ", names.Select(Function(k) Company.Quote(k))) & ") VALUES (" &
-                 String.Join(", ", names.Select(Function(k, i) "@p" & i)) & ")", names.Select(Function(k) values(k)).ToArray())
+    Friend Overrides Sub BeforeAdd()
+        If GetV("DocDate") Is Nothing Then SetV("DocDate", Today)
     End Sub
+
+    Public ReadOnly Property DocEntry As Integer
+        Get
+            Return GetI("DocEntry")
+        End Get
+    End Property
+
+    Public Property CardCode As String
+        Get
+            Return GetS("CardCode")
+        End Get
+        Set(value As String)
+            SetV("CardCode", value)
+        End Set
+    End Property
+
+    Public Property DocDate As Date
+        Get
+            Return GetT("DocDate")
+        End Get
+        Set(value As Date)
+            SetV("DocDate", value)
+        End Set
+    End Property
 End Class

@@ -4,7 +4,7 @@
 ' A property is the column of SAP's table; UserFields are its U_ columns.
 
 Public Class Documents
-    Inherits DIObject
+    Inherits DIDocument
 
     ' object type -> table root (ORDR / RDR1 ...)
     Private Shared ReadOnly Roots As New Dictionary(Of Integer, String) From {
@@ -22,7 +22,7 @@ Public Class Documents
     End Function
 
     Friend Sub New(company As Company, objectType As Integer)
-        MyBase.New(company, "O" & Roots(objectType), "DocEntry", objectType, True)
+        MyBase.New(company, "O" & Roots(objectType), objectType)
         Dim root = Roots(objectType)
         mLines = Child(New Document_Lines(company, root & "1", Me), "DocEntry", "LineNum")
         mExpenses = Child(New DocumentsAdditionalExpenses(company, root & "3", True), "DocEntry", "LineNum")
@@ -39,7 +39,7 @@ Public Class Documents
     End Property
 
     Friend Overrides Sub BeforeAdd()
-        If GetV("DocDate") Is Nothing Then SetV("DocDate", Today)
+        MyBase.BeforeAdd()
         If GetV("DocStatus") Is Nothing Then SetV("DocStatus", "O")
         If GetV("CardCode") IsNot Nothing AndAlso GetV("CardName") Is Nothing Then
             Dim dt = Comp.Run("SELECT ""CardName"" FROM ""OCRD"" WHERE ""CardCode"" = @p0", GetV("CardCode"))
@@ -114,12 +114,6 @@ Public Class Documents
         End Set
     End Property
 
-    Public ReadOnly Property DocEntry As Integer
-        Get
-            Return GetI("DocEntry")
-        End Get
-    End Property
-
     Public Property DocNum As Integer
         Get
             Return GetI("DocNum")
@@ -156,15 +150,6 @@ Public Class Documents
         End Set
     End Property
 
-    Public Property CardCode As String
-        Get
-            Return GetS("CardCode")
-        End Get
-        Set(value As String)
-            SetV("CardCode", value)
-        End Set
-    End Property
-
     Public Property CardName As String
         Get
             Return GetS("CardName")
@@ -180,15 +165,6 @@ Public Class Documents
         End Get
         Set(value As String)
             SetV("NumAtCard", value)
-        End Set
-    End Property
-
-    Public Property DocDate As Date
-        Get
-            Return GetT("DocDate")
-        End Get
-        Set(value As Date)
-            SetV("DocDate", value)
         End Set
     End Property
 
@@ -383,7 +359,7 @@ Public Class Documents
 End Class
 
 Public Class Document_Lines
-    Inherits DILines
+    Inherits DIDocumentLines
     Private ReadOnly doc As Documents
     Private ReadOnly lineBatches As New Dictionary(Of Dictionary(Of String, Object), BatchNumbers)
     Private ReadOnly lineExpenses As New Dictionary(Of Dictionary(Of String, Object), DocumentsAdditionalExpenses)
@@ -471,24 +447,6 @@ Public Class Document_Lines
         End Get
     End Property
 
-    Public Property LineNum As Integer
-        Get
-            Return GetI("LineNum")
-        End Get
-        Set(value As Integer)
-            SetV("LineNum", value)
-        End Set
-    End Property
-
-    Public Property ItemCode As String
-        Get
-            Return GetS("ItemCode")
-        End Get
-        Set(value As String)
-            SetV("ItemCode", value)
-        End Set
-    End Property
-
     Public Property ItemDescription As String
         Get
             Return GetS("Dscription")
@@ -504,15 +462,6 @@ Public Class Document_Lines
         End Get
         Set(value As String)
             SetV("Text", value)
-        End Set
-    End Property
-
-    Public Property Quantity As Double
-        Get
-            Return GetD("Quantity")
-        End Get
-        Set(value As Double)
-            SetV("Quantity", value)
         End Set
     End Property
 
@@ -586,51 +535,6 @@ Public Class Document_Lines
         End Get
         Set(value As BoYesNoEnum)
             SetE("UseBaseUn", value)
-        End Set
-    End Property
-
-    Public Property WarehouseCode As String
-        Get
-            Return GetS("WhsCode")
-        End Get
-        Set(value As String)
-            SetV("WhsCode", value)
-        End Set
-    End Property
-
-    Public Property BaseType As Integer
-        Get
-            Return GetI("BaseType")
-        End Get
-        Set(value As Integer)
-            SetV("BaseType", value)
-        End Set
-    End Property
-
-    Public Property BaseEntry As Integer
-        Get
-            Return GetI("BaseEntry")
-        End Get
-        Set(value As Integer)
-            SetV("BaseEntry", value)
-        End Set
-    End Property
-
-    Public Property BaseLine As Integer
-        Get
-            Return GetI("BaseLine")
-        End Get
-        Set(value As Integer)
-            SetV("BaseLine", value)
-        End Set
-    End Property
-
-    Public Property LineStatus As BoStatus
-        Get
-            Return GetE(Of BoStatus)("LineStatus")
-        End Get
-        Set(value As BoStatus)
-            SetE("LineStatus", value)
         End Set
     End Property
 
@@ -1006,29 +910,11 @@ Public Class DocumentPackages
 End Class
 
 Public Class DocumentPackageItems
-    Inherits DILines
+    Inherits DIItemLines
 
     Friend Sub New(company As Company, table As String)
         MyBase.New(company, table)
     End Sub
-
-    Public Property ItemCode As String
-        Get
-            Return GetS("ItemCode")
-        End Get
-        Set(value As String)
-            SetV("ItemCode", value)
-        End Set
-    End Property
-
-    Public Property Quantity As Double
-        Get
-            Return GetD("Quantity")
-        End Get
-        Set(value As Double)
-            SetV("Quantity", value)
-        End Set
-    End Property
 
     Public Property UoMEntry As Integer
         Get

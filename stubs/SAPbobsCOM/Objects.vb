@@ -322,18 +322,18 @@ Public Class ContactEmployees
 End Class
 
 Public Class StockTransfer
-    Inherits DIObject
+    Inherits DIDocument
     Private ReadOnly mLines As StockTransfer_Lines
     Private mBrowser As DataBrowser
 
     Friend Sub New(company As Company)
-        MyBase.New(company, "OWTR", "DocEntry", BoObjectTypes.oStockTransfer, True)
+        MyBase.New(company, "OWTR", BoObjectTypes.oStockTransfer)
         mLines = Child(New StockTransfer_Lines(company), "DocEntry", "LineNum")
         SetV("ObjType", CInt(BoObjectTypes.oStockTransfer).ToString())
     End Sub
 
     Friend Overrides Sub BeforeAdd()
-        If GetV("DocDate") Is Nothing Then SetV("DocDate", Today)
+        MyBase.BeforeAdd()
         If GetV("DocStatus") Is Nothing Then SetV("DocStatus", "O")
     End Sub
 
@@ -359,30 +359,6 @@ Public Class StockTransfer
         End Get
     End Property
 
-    Public ReadOnly Property DocEntry As Integer
-        Get
-            Return GetI("DocEntry")
-        End Get
-    End Property
-
-    Public Property CardCode As String
-        Get
-            Return GetS("CardCode")
-        End Get
-        Set(value As String)
-            SetV("CardCode", value)
-        End Set
-    End Property
-
-    Public Property DocDate As Date
-        Get
-            Return GetT("DocDate")
-        End Get
-        Set(value As Date)
-            SetV("DocDate", value)
-        End Set
-    End Property
-
     Public Property FromWarehouse As String
         Get
             Return GetS("Filler")
@@ -403,7 +379,7 @@ Public Class StockTransfer
 End Class
 
 Public Class StockTransfer_Lines
-    Inherits DILines
+    Inherits DIDocumentLines
     Private ReadOnly bins As New Dictionary(Of Dictionary(Of String, Object), StockTransferLinesBinAllocations)
 
     Friend Sub New(company As Company)
@@ -442,78 +418,6 @@ Public Class StockTransfer_Lines
         Next
         If Rows.Count > 0 Then Row = Rows(0)
     End Sub
-
-    Public Property LineNum As Integer
-        Get
-            Return GetI("LineNum")
-        End Get
-        Set(value As Integer)
-            SetV("LineNum", value)
-        End Set
-    End Property
-
-    Public Property ItemCode As String
-        Get
-            Return GetS("ItemCode")
-        End Get
-        Set(value As String)
-            SetV("ItemCode", value)
-        End Set
-    End Property
-
-    Public Property Quantity As Double
-        Get
-            Return GetD("Quantity")
-        End Get
-        Set(value As Double)
-            SetV("Quantity", value)
-        End Set
-    End Property
-
-    Public Property WarehouseCode As String
-        Get
-            Return GetS("WhsCode")
-        End Get
-        Set(value As String)
-            SetV("WhsCode", value)
-        End Set
-    End Property
-
-    Public Property LineStatus As BoStatus
-        Get
-            Return GetE(Of BoStatus)("LineStatus")
-        End Get
-        Set(value As BoStatus)
-            SetE("LineStatus", value)
-        End Set
-    End Property
-
-    Public Property BaseType As Integer
-        Get
-            Return GetI("BaseType")
-        End Get
-        Set(value As Integer)
-            SetV("BaseType", value)
-        End Set
-    End Property
-
-    Public Property BaseEntry As Integer
-        Get
-            Return GetI("BaseEntry")
-        End Get
-        Set(value As Integer)
-            SetV("BaseEntry", value)
-        End Set
-    End Property
-
-    Public Property BaseLine As Integer
-        Get
-            Return GetI("BaseLine")
-        End Get
-        Set(value As Integer)
-            SetV("BaseLine", value)
-        End Set
-    End Property
 End Class
 
 Public Class StockTransferLinesBinAllocations
@@ -573,21 +477,17 @@ Public Class PickLists
 End Class
 
 Public Class Payments
-    Inherits DIObject
+    Inherits DIDocument
     Private ReadOnly mInvoices As Payments_Invoices
     Private ReadOnly mChecks As Payments_Checks
     Private ReadOnly mCards As Payments_CreditCards
 
     Friend Sub New(company As Company, objectType As Integer)
-        MyBase.New(company, "ORCT", "DocEntry", objectType, True)
+        MyBase.New(company, "ORCT", objectType)
         mInvoices = Child(New Payments_Invoices(company), "DocNum", "InvoiceId")
         mChecks = Child(New Payments_Checks(company), "DocNum", "LineID")
         mCards = Child(New Payments_CreditCards(company), "DocNum", "LineID")
         SetV("ObjType", objectType.ToString())
-    End Sub
-
-    Friend Overrides Sub BeforeAdd()
-        If GetV("DocDate") Is Nothing Then SetV("DocDate", Today)
     End Sub
 
     Public ReadOnly Property Invoices As Payments_Invoices
@@ -619,36 +519,12 @@ Public Class Payments
         Return New XElement(name, From kv In r Select New XElement(kv.Key, If(TypeOf kv.Value Is Date, CDate(kv.Value).ToString("yyyyMMdd"), If(kv.Value, "").ToString())))
     End Function
 
-    Public ReadOnly Property DocEntry As Integer
-        Get
-            Return GetI("DocEntry")
-        End Get
-    End Property
-
-    Public Property CardCode As String
-        Get
-            Return GetS("CardCode")
-        End Get
-        Set(value As String)
-            SetV("CardCode", value)
-        End Set
-    End Property
-
     Public Property DocType As BoRcptTypes
         Get
             Return GetE(Of BoRcptTypes)("DocType")
         End Get
         Set(value As BoRcptTypes)
             SetE("DocType", value)
-        End Set
-    End Property
-
-    Public Property DocDate As Date
-        Get
-            Return GetT("DocDate")
-        End Get
-        Set(value As Date)
-            SetV("DocDate", value)
         End Set
     End Property
 

@@ -19,13 +19,7 @@ Public Class SpecialPrices
 
     ''' <summary>Loads the special price of the item for the partner; False when there is none.</summary>
     Public Function GetByKey(itemCode As String, cardCode As String) As Boolean
-        Comp.ClearError()
-        Dim dt = Comp.Run("SELECT * FROM ""OSPP"" WHERE ""ItemCode"" = @p0 AND ""CardCode"" = @p1", itemCode, cardCode)
-        If dt Is Nothing OrElse dt.Rows.Count = 0 Then
-            Comp.SetError(-2028, "No matching records found")
-            Return False
-        End If
-        Row = DIObject.ToDictionary(dt.Rows(0))
+        If Not LoadRow("SELECT * FROM ""OSPP"" WHERE ""ItemCode"" = @p0 AND ""CardCode"" = @p1", itemCode, cardCode) Then Return False
         mPeriods.Load(Comp.Run("SELECT * FROM ""SPP1"" WHERE ""ItemCode"" = @p0 AND ""CardCode"" = @p1 ORDER BY ""LINENUM""", itemCode, cardCode))
         mPeriods.Steps.Clear()
         For Each p In mPeriods.Rows
@@ -44,7 +38,7 @@ Public Class SpecialPrices
             If ItemCode = "" OrElse CardCode = "" Then Return Comp.SetError(-10, "ItemCode and CardCode are required")
             Dim dt = Comp.Run("SELECT 1 FROM ""OSPP"" WHERE ""ItemCode"" = @p0 AND ""CardCode"" = @p1", ItemCode, CardCode)
             If dt.Rows.Count > 0 Then Return Comp.SetError(-2035, "This entry already exists in the following tables (OSPP)")
-            Insert("OSPP", Row)
+            InsertRow("OSPP", Row)
             WritePeriods()
             Comp.SetNewObject(ItemCode & vbTab & CardCode, BoObjectTypes.oSpecialPrices)
             Return 0
@@ -58,15 +52,7 @@ Public Class SpecialPrices
         Comp.ClearError()
         Try
             If Not loaded Then Return Comp.SetError(-2028, "No matching records found")
-            Dim cols = Columns("OSPP", Row)
-            Dim names = Row.Keys.Where(Function(k) cols.ContainsKey(k) AndAlso Not k.Equals("ItemCode", StringComparison.OrdinalIgnoreCase) AndAlso
-                                                   Not k.Equals("CardCode", StringComparison.OrdinalIgnoreCase)).ToList()
-            If names.Count > 0 Then
-                Dim values = names.Select(Function(k) Row(k)).ToList()
-                values.Add(ItemCode) : values.Add(CardCode)
-                Comp.Run("UPDATE ""OSPP"" SET " & String.Join(", ", names.Select(Function(k, i) Company.Quote(k) & " = @p" & i)) &
-                         " WHERE ""ItemCode"" = @p" & names.Count & " AND ""CardCode"" = @p" & (names.Count + 1), values.ToArray())
-            End If
+            UpdateRow({"ItemCode", "CardCode"}, {ItemCode, CardCode})
             Comp.Run("DELETE FROM ""SPP1"" WHERE ""ItemCode"" = @p0 AND ""CardCode"" = @p1", ItemCode, CardCode)
             Comp.Run("DELETE FROM ""SPP2"" WHERE ""ItemCode"" = @p0 AND ""CardCode"" = @p1", ItemCode, CardCode)
             WritePeriods()
@@ -81,39 +67,19 @@ Public Class SpecialPrices
         For Each p In mPeriods.Rows
             If p.Count = 0 Then Continue For
             p("ItemCode") = ItemCode : p("CardCode") = CardCode : p("LINENUM") = n
-            Insert("SPP1", p)
+            InsertRow("SPP1", p)
             Dim s As SpecialPricesQuantityAreas = Nothing
             If mPeriods.Steps.TryGetValue(p, s) Then
                 Dim m = 0
                 For Each q In s.Rows
                     If q.Count = 0 Then Continue For
                     q("ItemCode") = ItemCode : q("CardCode") = CardCode : q("SPP1LNum") = n : q("SPP2LNum") = m
-                    Insert("SPP2", q)
+                    InsertRow("SPP2", q)
                     m += 1
                 Next
             End If
             n += 1
         Next
-    End Sub
-
-    ' The columns of the table, the ones a set property needs added first.
-    Private Function Columns(table As String, values As Dictionary(Of String, Object)) As Dictionary(Of String, String)
-        Dim cols = Comp.Columns(table)
-        If cols.Count = 0 Then Throw New Exception("Table " & table & " does not exist in the company database")
-        For Each k In values.Keys
-            If Not cols.ContainsKey(k) Then
-                Comp.Run("ALTER TABLE " & Company.Quote(table) & " ADD COLUMN " & Company.Quote(k))
-                cols(k) = ""
-            End If
-        Next
-        Return cols
-    End Function
-
-    Private Sub Insert(table As String, values As Dictionary(Of String, Object))
-        Columns(table, values)
-        Dim names = values.Keys.ToList()
-        Comp.Run("INSERT INTO " & Company.Quote(table) & " (" & String.Join(", ", names.Select(Function(k) Company.Quote(k))) & ") VALUES (" &
-                 String.Join(", ", names.Select(Function(k, i) "@p" & i)) & ")", names.Select(Function(k) values(k)).ToArray())
     End Sub
 
     Public Property ItemCode As String
@@ -171,9 +137,36 @@ Public Class SpecialPrices
     End Property
 End Class
 
+''' <summary>The rows of a special price's periods and quantity steps: the price and currency they both hold.</summary>
+Public MustInherit Class SpecialPriceLines
+    Inherits DILines
+
+    Friend Sub New(company As Company, table As String)
+        MyBase.New(company, table)
+    End Sub
+
+    Public Property SpecialPrice As Double
+        Get
+            Return GetD("Price")
+        End Get
+        Set(value As Double)
+            SetV("Price", value)
+        End Set
+    End Property
+
+    Public Property PriceCurrency As String
+        Get
+            Return GetS("Currency")
+        End Get
+        Set(value As String)
+            SetV("Currency", value)
+        End Set
+    End Property
+End Class
+
 ''' <summary>The periods of a special price (SPP1): dates, price, discount, and their quantity steps.</summary>
 Public Class SpecialPricesDataAreas
-    Inherits DILines
+    Inherits SpecialPriceLines
     Friend ReadOnly Steps As New Dictionary(Of Dictionary(Of String, Object), SpecialPricesQuantityAreas)
 
     Friend Sub New(company As Company)
@@ -219,24 +212,6 @@ Public Class SpecialPricesDataAreas
         End Set
     End Property
 
-    Public Property SpecialPrice As Double
-        Get
-            Return GetD("Price")
-        End Get
-        Set(value As Double)
-            SetV("Price", value)
-        End Set
-    End Property
-
-    Public Property PriceCurrency As String
-        Get
-            Return GetS("Currency")
-        End Get
-        Set(value As String)
-            SetV("Currency", value)
-        End Set
-    End Property
-
     Public Property Discount As Double
         Get
             Return GetD("Discount")
@@ -249,7 +224,7 @@ End Class
 
 ''' <summary>The quantity steps of a special price's period (SPP2): from a quantity, a price or a discount.</summary>
 Public Class SpecialPricesQuantityAreas
-    Inherits DILines
+    Inherits SpecialPriceLines
 
     Friend Sub New(company As Company)
         MyBase.New(company, "SPP2")
@@ -261,24 +236,6 @@ Public Class SpecialPricesQuantityAreas
         End Get
         Set(value As Double)
             SetV("Amount", value)
-        End Set
-    End Property
-
-    Public Property SpecialPrice As Double
-        Get
-            Return GetD("Price")
-        End Get
-        Set(value As Double)
-            SetV("Price", value)
-        End Set
-    End Property
-
-    Public Property PriceCurrency As String
-        Get
-            Return GetS("Currency")
-        End Get
-        Set(value As String)
-            SetV("Currency", value)
         End Set
     End Property
 

@@ -261,29 +261,19 @@ End Module
 
 ''' <summary>The open forms of the client.</summary>
 Public Class Forms
-    Implements IEnumerable
+    Inherits UIList(Of Form)
 
-    Private ReadOnly _list As New List(Of Form)
+    Friend Overrides Function ById(ByVal uid As String) As Form
+        Return Find(uid)
+    End Function
 
-    Public ReadOnly Property Count As Integer
-        Get
-            Return _list.Count
-        End Get
-    End Property
+    Friend Overrides Function NotFound(ByVal uid As String) As String
+        Return "Form - Invalid Form: " & uid
+    End Function
 
-    ''' <summary>A form by its unique id, or by its 0-based index.</summary>
-    Default Public ReadOnly Property Item(ByVal Index As Object) As Form
-        Get
-            If TypeOf Index Is String Then
-                Dim f As Form = Find(CStr(Index))
-                If f Is Nothing Then Throw New Exception("Form - Invalid Form: " & CStr(Index))
-                Return f
-            End If
-            Dim i As Integer = CInt(Index)
-            If i < 0 OrElse i >= _list.Count Then Throw New Exception("Form - Invalid Form index: " & i.ToString)
-            Return _list(i)
-        End Get
-    End Property
+    Friend Overrides Function BadIndex(ByVal i As Integer) As String
+        Return "Form - Invalid Form index: " & i.ToString
+    End Function
 
     Friend Function Find(ByVal uid As String) As Form
         SyncLock _list
@@ -305,10 +295,6 @@ Public Class Forms
             _list.Remove(f)
         End SyncLock
     End Sub
-
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return _list.ToList.GetEnumerator
-    End Function
 End Class
 
 Public Class StatusBar

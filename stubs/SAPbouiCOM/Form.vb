@@ -146,15 +146,12 @@ Public Class FormSettings
     Public Property Enabled As Boolean
 End Class
 
-Public Class Items
+''' <summary>A list of the client's objects, taken by unique id or by 0-based index (forms, items, data sources,
+''' menus, valid values): an unknown id, or an index out of range, is an error with the client's message.</summary>
+Public MustInherit Class UIList(Of T As Class)
     Implements IEnumerable
 
-    Private ReadOnly _form As Form
-    Private ReadOnly _list As New List(Of Item)
-
-    Friend Sub New(ByVal form As Form)
-        _form = form
-    End Sub
+    Friend ReadOnly _list As New List(Of T)
 
     Public ReadOnly Property Count As Integer
         Get
@@ -162,19 +159,55 @@ Public Class Items
         End Get
     End Property
 
-    ''' <summary>An item by its unique id, or by its 0-based index.</summary>
-    Default Public ReadOnly Property Item(ByVal Index As Object) As Item
+    ''' <summary>An entry by its unique id, or by its 0-based index.</summary>
+    Default Public ReadOnly Property Item(ByVal Index As Object) As T
         Get
             If TypeOf Index Is String Then
-                Dim it As Item = Find(CStr(Index))
-                If it Is Nothing Then Throw New Exception("Item - Invalid item: " & CStr(Index) & " (form " & _form.UniqueID & ")")
-                Return it
+                Dim x As T = ById(CStr(Index))
+                If x Is Nothing Then Throw New Exception(NotFound(CStr(Index)))
+                Return x
             End If
             Dim i As Integer = CInt(Index)
-            If i < 0 OrElse i >= _list.Count Then Throw New Exception("Item - Invalid index: " & i.ToString & " (form " & _form.UniqueID & ")")
+            If (i < 0 OrElse i >= _list.Count) AndAlso BadIndex(i) IsNot Nothing Then Throw New Exception(BadIndex(i))
             Return _list(i)
         End Get
     End Property
+
+    ''' <summary>The entry of that unique id, or Nothing.</summary>
+    Friend MustOverride Function ById(ByVal uid As String) As T
+
+    ''' <summary>The message of an unknown unique id.</summary>
+    Friend MustOverride Function NotFound(ByVal uid As String) As String
+
+    ''' <summary>The message of an index out of range; Nothing leaves the list's own error.</summary>
+    Friend Overridable Function BadIndex(ByVal i As Integer) As String
+        Return Nothing
+    End Function
+
+    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+        Return _list.ToList.GetEnumerator
+    End Function
+End Class
+
+Public Class Items
+    Inherits UIList(Of Item)
+    Private ReadOnly _form As Form
+
+    Friend Sub New(ByVal form As Form)
+        _form = form
+    End Sub
+
+    Friend Overrides Function ById(ByVal uid As String) As Item
+        Return Find(uid)
+    End Function
+
+    Friend Overrides Function NotFound(ByVal uid As String) As String
+        Return "Item - Invalid item: " & uid & " (form " & _form.UniqueID & ")"
+    End Function
+
+    Friend Overrides Function BadIndex(ByVal i As Integer) As String
+        Return "Item - Invalid index: " & i.ToString & " (form " & _form.UniqueID & ")"
+    End Function
 
     Public Function Add(ByVal UniqueID As String, ByVal Type As BoFormItemTypes) As Item
         If String.IsNullOrEmpty(UniqueID) Then Throw New Exception("Item - Unique ID is empty (form " & _form.UniqueID & ")")
@@ -194,10 +227,6 @@ Public Class Items
     Friend Sub RemoveItem(ByVal it As Item)
         _list.Remove(it)
     End Sub
-
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return _list.ToList.GetEnumerator
-    End Function
 End Class
 
 Public Class Item
@@ -289,30 +318,20 @@ Public Class DataSources
 End Class
 
 Public Class UserDataSources
+    Inherits UIList(Of UserDataSource)
     Private ReadOnly _form As Form
-    Private ReadOnly _list As New List(Of UserDataSource)
 
     Friend Sub New(ByVal form As Form)
         _form = form
     End Sub
 
-    Public ReadOnly Property Count As Integer
-        Get
-            Return _list.Count
-        End Get
-    End Property
+    Friend Overrides Function ById(ByVal uid As String) As UserDataSource
+        Return _list.Find(Function(u) u.UID = uid)
+    End Function
 
-    Default Public ReadOnly Property Item(ByVal Index As Object) As UserDataSource
-        Get
-            If TypeOf Index Is String Then
-                For Each u As UserDataSource In _list
-                    If u.UID = CStr(Index) Then Return u
-                Next
-                Throw New Exception("UserDataSource - Invalid data source: " & CStr(Index) & " (form " & _form.UniqueID & ")")
-            End If
-            Return _list(CInt(Index))
-        End Get
-    End Property
+    Friend Overrides Function NotFound(ByVal uid As String) As String
+        Return "UserDataSource - Invalid data source: " & uid & " (form " & _form.UniqueID & ")"
+    End Function
 
     Friend Sub AddSource(ByVal uid As String, ByVal dataType As Integer, ByVal length As Integer)
         For Each u As UserDataSource In _list
@@ -336,29 +355,20 @@ Public Class UserDataSource
 End Class
 
 Public Class DataTables
+    Inherits UIList(Of DataTable)
     Private ReadOnly _form As Form
-    Private ReadOnly _list As New List(Of DataTable)
 
     Friend Sub New(ByVal form As Form)
         _form = form
     End Sub
 
-    Public ReadOnly Property Count As Integer
-        Get
-            Return _list.Count
-        End Get
-    End Property
+    Friend Overrides Function ById(ByVal uid As String) As DataTable
+        Return Find(uid)
+    End Function
 
-    Default Public ReadOnly Property Item(ByVal Index As Object) As DataTable
-        Get
-            If TypeOf Index Is String Then
-                Dim d As DataTable = Find(CStr(Index))
-                If d Is Nothing Then Throw New Exception("DataTable - Invalid data table: " & CStr(Index) & " (form " & _form.UniqueID & ")")
-                Return d
-            End If
-            Return _list(CInt(Index))
-        End Get
-    End Property
+    Friend Overrides Function NotFound(ByVal uid As String) As String
+        Return "DataTable - Invalid data table: " & uid & " (form " & _form.UniqueID & ")"
+    End Function
 
     Public Function Add(ByVal UniqueID As String) As DataTable
         If Find(UniqueID) IsNot Nothing Then Throw New Exception("DataTable - Already exists: " & UniqueID & " (form " & _form.UniqueID & ")")

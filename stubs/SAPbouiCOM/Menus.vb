@@ -6,36 +6,28 @@
 Imports System.Xml
 
 Public Class Menus
-    Implements IEnumerable
+    Inherits UIList(Of MenuItem)
 
     Private ReadOnly _app As Application
     Private ReadOnly _owner As MenuItem
-    Private ReadOnly _list As New List(Of MenuItem)
 
     Friend Sub New(ByVal app As Application, ByVal owner As MenuItem)
         _app = app
         _owner = owner
     End Sub
 
-    Public ReadOnly Property Count As Integer
-        Get
-            Return _list.Count
-        End Get
-    End Property
+    ''' <summary>A menu by unique id is searched in the whole tree; by index, it is a sub-menu of this one.</summary>
+    Friend Overrides Function ById(ByVal uid As String) As MenuItem
+        Return Lookup(uid)
+    End Function
 
-    ''' <summary>A menu by unique id (searched in the whole tree), or a sub-menu by 0-based index.</summary>
-    Default Public ReadOnly Property Item(ByVal Index As Object) As MenuItem
-        Get
-            If TypeOf Index Is String Then
-                Dim m As MenuItem = Lookup(CStr(Index))
-                If m Is Nothing Then Throw New Exception("Menu - Invalid menu item: " & CStr(Index))
-                Return m
-            End If
-            Dim i As Integer = CInt(Index)
-            If i < 0 OrElse i >= _list.Count Then Throw New Exception("Menu - Invalid index: " & i.ToString)
-            Return _list(i)
-        End Get
-    End Property
+    Friend Overrides Function NotFound(ByVal uid As String) As String
+        Return "Menu - Invalid menu item: " & uid
+    End Function
+
+    Friend Overrides Function BadIndex(ByVal i As Integer) As String
+        Return "Menu - Invalid index: " & i.ToString
+    End Function
 
     Public Function Exists(ByVal UniqueID As String) As Boolean
         Return Lookup(UniqueID) IsNot Nothing
@@ -96,10 +88,6 @@ Public Class Menus
             Next
         Next
     End Sub
-
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return _list.ToList.GetEnumerator
-    End Function
 End Class
 
 Public Class MenuItem

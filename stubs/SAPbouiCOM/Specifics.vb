@@ -29,27 +29,15 @@ Public Class ValidValue
 End Class
 
 Public Class ValidValues
-    Implements IEnumerable
+    Inherits UIList(Of ValidValue)
 
-    Private ReadOnly _list As New List(Of ValidValue)
+    Friend Overrides Function ById(ByVal uid As String) As ValidValue
+        Return Find(uid)
+    End Function
 
-    Public ReadOnly Property Count As Integer
-        Get
-            Return _list.Count
-        End Get
-    End Property
-
-    ''' <summary>A valid value by its 0-based index, or by its value.</summary>
-    Default Public ReadOnly Property Item(ByVal Index As Object) As ValidValue
-        Get
-            If TypeOf Index Is String Then
-                Dim v As ValidValue = Find(CStr(Index))
-                If v Is Nothing Then Throw New Exception("ValidValues - Invalid value: " & CStr(Index))
-                Return v
-            End If
-            Return _list(CInt(Index))
-        End Get
-    End Property
+    Friend Overrides Function NotFound(ByVal uid As String) As String
+        Return "ValidValues - Invalid value: " & uid
+    End Function
 
     Public Function Add(ByVal Value As String, ByVal Description As String) As ValidValue
         If Find(Value) IsNot Nothing Then Throw New Exception("ValidValues - Value already exists: " & Value)
@@ -97,10 +85,6 @@ Public Class ValidValues
             Next
         Next
     End Sub
-
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return _list.ToList.GetEnumerator
-    End Function
 End Class
 
 #Region "Kinds of item"
