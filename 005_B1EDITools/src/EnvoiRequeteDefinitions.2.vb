@@ -26,13 +26,9 @@ Partial Public Class EnvoisRequeteDefinition
             AddField(oComp, "CSVSendName", "Nom de l'envoi CSV", SAPbobsCOM.BoFieldTypes.db_Alpha, 100)
             AddField(oComp, "DateTime", "Date/heure du dernier envoi", SAPbobsCOM.BoFieldTypes.db_Date, 0)
 
-            Dim ors As SAPbobsCOM.Recordset = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            ors.DoQuery("Select 1 from ""@OPT1_EDI_CSVDATE"" where ""U_CSVSendName""='" & Objets.StrClean(DatetimeSaveName, False) & "'")
-            If ors.EoF Then
-                ors.DoQuery("Insert into ""@OPT1_EDI_CSVDATE"" (""Code"", ""Name"", ""U_CSVSendName"") " & _
-                            " Select cast(coalesce(max(cast(""Code"" as integer)+1),'0')  as varchar(8)), cast(coalesce(max(cast(""Code"" as integer)+1),'0')  as varchar(8)), '" & Objets.StrClean(DatetimeSaveName, False) & "' from ""@OPT1_EDI_CSVDATE"" ")
-            End If
-            modFileFormatTools.ReleaseComObject(ors)
+            ExecuteSQLParams(GetGSCnx(Cnx).ADOCnx, "Insert into ""@OPT1_EDI_CSVDATE"" (""Code"", ""Name"", ""U_CSVSendName"") " & _
+                             " Select cast(coalesce(max(cast(""Code"" as integer)+1),'0')  as varchar(8)), cast(coalesce(max(cast(""Code"" as integer)+1),'0')  as varchar(8)), ? from ""@OPT1_EDI_CSVDATE"" " & _
+                             " where not exists (Select 1 from ""@OPT1_EDI_CSVDATE"" where ""U_CSVSendName""=?)", DatetimeSaveName, DatetimeSaveName)
             Return True
         Catch ex As Exception
             LastErrorSource = ex.Source

@@ -150,9 +150,7 @@ Partial Public Class ExportDefinition
 
     Private Sub MarkPrinted(ByRef oComp As SAPbobsCOM.Company, ByVal UDT As B1_EDI_FileFormat.clsDocTypeDefinition, ByVal DocEntry As String)
         If Not Export_MarqueInputDocPrinted Then Return
-        Dim OR1 As SAPbobsCOM.Recordset = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-        OR1.DoQuery("Update ""O" & UDT.TableName & """ set ""Printed""='Y' where ""DocEntry""=" & CLng(DocEntry).ToString)
-        modFileFormatTools.ReleaseComObject(OR1)
+        ExecuteSQLParams(GetADOConnection(Sap_DB), "Update ""O" & UDT.TableName & """ set ""Printed""='Y' where ""DocEntry""=?", CLng(DocEntry))
     End Sub
 
     ''' <summary>
@@ -162,16 +160,11 @@ Partial Public Class ExportDefinition
     Public Function Install() As Boolean
         Try
             Dim oCmp As SAPbobsCOM.Company = GetConnection(Sap_DB, Sap_Log, Sap_Pass, Export_Output_fileType, False)
-            Dim OR1 As SAPbobsCOM.Recordset = oCmp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            Try
-                OR1.DoQuery("Delete from ""@IXVINOR_EDI_PARAMS"" where ""U_Name""='" & StrClean(Export_Name, False) & "'")
-                OR1.DoQuery("Insert into ""@IXVINOR_EDI_PARAMS"" (""Code"", ""Name"", ""U_Name"", ""U_Type"", ""U_ObjType"", ""U_FileType"", ""U_SQLComp"", ""U_ErrDir"") " & _
-                            " Select cast(coalesce(max(cast(""Code"" as integer)+1),'0')  as varchar(8)), cast(coalesce(max(cast(""Code"" as integer)+1),'0')  as varchar(8)), '" & StrClean(Export_Name, False) & "', 'E','" & StrClean(Export_input_doctype, False) & "','" & StrClean(Export_Output_fileType, False) & "', '" & StrClean(Export_ReqSql_Complement, False) & "', '' from ""@IXVINOR_EDI_PARAMS"" ")
-                modFileFormatTools.ReleaseComObject(OR1)
-            Catch ex As Exception
-                modFileFormatTools.ReleaseComObject(OR1)
-                Throw ex
-            End Try
+            Dim lCnx As ADODB.Connection = GetADOConnection(Sap_DB)
+            ExecuteSQLParams(lCnx, "Delete from ""@IXVINOR_EDI_PARAMS"" where ""U_Name""=?", Export_Name)
+            ExecuteSQLParams(lCnx, "Insert into ""@IXVINOR_EDI_PARAMS"" (""Code"", ""Name"", ""U_Name"", ""U_Type"", ""U_ObjType"", ""U_FileType"", ""U_SQLComp"", ""U_ErrDir"") " & _
+                             " Select cast(coalesce(max(cast(""Code"" as integer)+1),'0')  as varchar(8)), cast(coalesce(max(cast(""Code"" as integer)+1),'0')  as varchar(8)), ?, 'E', ?, ?, ?, '' from ""@IXVINOR_EDI_PARAMS"" ",
+                             Export_Name, Export_input_doctype, Export_Output_fileType, Export_ReqSql_Complement)
             Return True
         Catch ex As Exception
             Me.LastErrorSource = ex.Source

@@ -148,8 +148,12 @@ Partial Public Class ImportDefinition
                 RePrint(DocEntry, DocTypeDef, oCorr.RPTFile)
             Catch ex As Exception
                 'Statut d'impression en erreur : le document est proposé à la réimpression
-                Dim ors As SAPbobsCOM.Recordset = ocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-                ors.DoQuery("Update ""O" & DocTypeDef.TableName & """ set ""U_" & oformatDef.LA_ZU_STATUSIMPRESSION & """='N' where ""DocEntry""=" & CLng(DocEntry).ToString)
+                Dim oDoc As SAPbobsCOM.Documents = ocomp.GetBusinessObject(DocTypeDef.ObjType)
+                If oDoc.GetByKey(CInt(DocEntry)) Then
+                    oDoc.UserFields.Fields.Item("U_" & oformatDef.LA_ZU_STATUSIMPRESSION).Value = "N"
+                    oDoc.Update()
+                End If
+                modFileFormatTools.ReleaseComObject(oDoc)
                 SendSysErr("[" & Import_Name & "] Erreur lors de l'édition du rapport du document " & DocEntry, "Le fichier " & FileName & " a été importé mais son rapport n'a pu être édité : " & ex.Message)
             End Try
         End If

@@ -296,4 +296,23 @@ Partial Public Module modB1EDI
     End Function
 #End Region
 
+#Region "SQL with values"
+    ''' <summary>
+    ''' Runs one statement whose values are given as parameters (one ? each, in order) on an ADO
+    ''' connection of the company's database; gives the rows changed.
+    ''' </summary>
+    Public Function ExecuteSQLParams(ByVal pCnx As ADODB.Connection, ByVal pSQL As String, ByVal ParamArray pValues() As Object) As Integer
+        Dim lName As String = "ExecuteSQLParams_" & Guid.NewGuid.ToString("N")
+        Dim lStmt As ADOTools.Statement = ADOTools.Statement.Add(lName, pSQL, pCnx, pValues)
+        Try
+            For i As Integer = 0 To pValues.Length - 1
+                lStmt.SetParams(i, pValues(i))
+            Next
+            Return lStmt.ExecuteNonQuery()
+        Finally
+            ADOTools.Statement.remove(lName)
+        End Try
+    End Function
+#End Region
+
 End Module
