@@ -16,7 +16,6 @@ Partial Public Class Format_BaseEDI
         Dim IMPDBName As String = buildImportDBName(sbocomp)
         Dim FormUID As String = pForm.UniqueID
         Dim oDoc As clsDocBaseEDI = clsDocBaseEDI.Load(SBOTools.GetADOcnx, pEntry)
-        Dim CardCode As String = Objets.StrClean(oDoc.DocCardCode, False)
 
         ' The controls' map of the form: header fields to their items, line fields to grid columns.
         Dim oControles As New clsControles
@@ -40,11 +39,11 @@ Partial Public Class Format_BaseEDI
             .Item("tCliName").Specific.Value = oDoc.DocCardClientName
 
             ' Contacts and addresses of the partner; the stored text is selected by description.
-            SBOTools.UI.ComboBox.LoadValidValuesByXML(FormUID, "cContact", "SELECT ""CntctCode"", ""Name"" FROM OCPR WHERE ""CardCode"" = '" & CardCode & "'", False)
+            LoadCardCombo(sbocomp, pForm, "cContact", "SELECT ""CardCode"", ""CntctCode"", ""Name"" FROM OCPR", oDoc.DocCardCode)
             SelectCombo(pForm, "cContact", oDoc.CntctName, True)
-            SBOTools.UI.ComboBox.LoadValidValuesByXML(FormUID, "cShipTo", "SELECT ""Address"", ""Address"" FROM CRD1 WHERE ""AdresType"" = 'S' AND ""CardCode"" = '" & CardCode & "'", False)
+            LoadCardCombo(sbocomp, pForm, "cShipTo", "SELECT ""CardCode"", ""Address"", ""Address"" FROM CRD1 WHERE ""AdresType"" = 'S'", oDoc.DocCardCode)
             SelectCombo(pForm, "cShipTo", oDoc.CodeAddressS, True)
-            SBOTools.UI.ComboBox.LoadValidValuesByXML(FormUID, "cBillTo", "SELECT ""Address"", ""Address"" FROM CRD1 WHERE ""AdresType"" = 'B' AND ""CardCode"" = '" & CardCode & "'", False)
+            LoadCardCombo(sbocomp, pForm, "cBillTo", "SELECT ""CardCode"", ""Address"", ""Address"" FROM CRD1 WHERE ""AdresType"" = 'B'", oDoc.DocCardCode)
             SelectCombo(pForm, "cBillTo", oDoc.CodeAddressB, True)
             .Item("tAddress").Specific.Value = oDoc.AddressS
             .Item("tAddress2").Specific.Value = oDoc.Address2S
@@ -123,5 +122,21 @@ Partial Public Class Format_BaseEDI
         End Try
     End Sub
 #End Region
+
+    ''' <summary>
+    ''' Fills a combo box of the form with the rows of pSQL (card code, value, description) whose card
+    ''' is pCardCode: the SQL carries no value, the card is compared here.
+    ''' </summary>
+    Friend Shared Sub LoadCardCombo(ByVal sbocomp As SAPbobsCOM.Company, ByVal pForm As SAPbouiCOM.Form, ByVal pItemUID As String, ByVal pSQL As String, ByVal pCardCode As String)
+        Dim cb As SAPbouiCOM.ComboBox = pForm.Items.Item(pItemUID).Specific
+        SBOTools.UI.ComboBox.Clear(cb)
+        Dim oRs As SAPbobsCOM.Recordset = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        oRs.DoQuery(pSQL)
+        While Not oRs.EoF
+            If CStr(oRs.Fields.Item(0).Value) = pCardCode Then cb.ValidValues.Add(CStr(oRs.Fields.Item(1).Value), CStr(oRs.Fields.Item(2).Value))
+            oRs.MoveNext()
+        End While
+        modFileFormatTools.ReleaseComObject(oRs)
+    End Sub
 
 End Class

@@ -25,7 +25,6 @@ Partial Public Class Format_BaseEDI_Carton
         Dim IMPDBName As String = buildImportDBName(sbocomp)
         Dim FormUID As String = pForm.UniqueID
         Dim oDoc As clsDocBaseEDI_Carton = clsDocBaseEDI_Carton.Load(SBOTools.GetADOcnx, pEntry)
-        Dim CardCode As String = Objets.StrClean(oDoc.DocCardCode, False)
 
         ' The controls' map of the form: header fields to their items, line fields to grid columns.
         Dim oControles As New clsControles_Carton
@@ -49,11 +48,11 @@ Partial Public Class Format_BaseEDI_Carton
             .Item("tCliName").Specific.Value = oDoc.DocCardClientName
 
             ' Contacts and addresses of the partner; the stored text is selected by description.
-            SBOTools.UI.ComboBox.LoadValidValuesByXML(FormUID, "cContact", "SELECT ""CntctCode"", ""Name"" FROM OCPR WHERE ""CardCode"" = '" & CardCode & "'", False)
+            Format_BaseEDI.LoadCardCombo(sbocomp, pForm, "cContact", "SELECT ""CardCode"", ""CntctCode"", ""Name"" FROM OCPR", oDoc.DocCardCode)
             SelectCombo(pForm, "cContact", oDoc.CntctName, True)
-            SBOTools.UI.ComboBox.LoadValidValuesByXML(FormUID, "cShipTo", "SELECT ""Address"", ""Address"" FROM CRD1 WHERE ""AdresType"" = 'S' AND ""CardCode"" = '" & CardCode & "'", False)
+            Format_BaseEDI.LoadCardCombo(sbocomp, pForm, "cShipTo", "SELECT ""CardCode"", ""Address"", ""Address"" FROM CRD1 WHERE ""AdresType"" = 'S'", oDoc.DocCardCode)
             SelectCombo(pForm, "cShipTo", oDoc.CodeAddressS, True)
-            SBOTools.UI.ComboBox.LoadValidValuesByXML(FormUID, "cBillTo", "SELECT ""Address"", ""Address"" FROM CRD1 WHERE ""AdresType"" = 'B' AND ""CardCode"" = '" & CardCode & "'", False)
+            Format_BaseEDI.LoadCardCombo(sbocomp, pForm, "cBillTo", "SELECT ""CardCode"", ""Address"", ""Address"" FROM CRD1 WHERE ""AdresType"" = 'B'", oDoc.DocCardCode)
             SelectCombo(pForm, "cBillTo", oDoc.CodeAddressB, True)
             .Item("tAddress").Specific.Value = oDoc.AddressS
             .Item("tAddress2").Specific.Value = oDoc.Address2S

@@ -78,8 +78,12 @@ Public MustInherit Class clsFormatsTransporteurs
             If Lines.Count = 0 Then Throw New ExceptionPrestataire("La facture " & NoFacture & " ne contient pas de ligne")
 
             Dim oRs As SAPbobsCOM.Recordset = ocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-            oRs.DoQuery("SELECT 1 FROM ""O" & IIf(oDoc.DocObjectCode = SAPbobsCOM.BoObjectTypes.oPurchaseInvoices, "PCH", "PDN") & """ WHERE ""CardCode""='" & Objets.StrClean(sCardCode, False) & "' AND ""NumAtCard""='" & Objets.StrClean(NoFacture, False) & "'")
-            If Not oRs.EoF Then Return clsFileFormatType.en_ResultType.Ignore
+            ' The supplier's documents are read without values in the SQL and compared here.
+            oRs.DoQuery("SELECT ""CardCode"", ""NumAtCard"" FROM ""O" & IIf(oDoc.DocObjectCode = SAPbobsCOM.BoObjectTypes.oPurchaseInvoices, "PCH", "PDN") & """")
+            While Not oRs.EoF
+                If CStr(oRs.Fields.Item(0).Value) = sCardCode AndAlso CStr(oRs.Fields.Item(1).Value) = NoFacture Then Return clsFileFormatType.en_ResultType.Ignore
+                oRs.MoveNext()
+            End While
 
             oDoc.CardCode = sCardCode
             oDoc.NumAtCard = NoFacture
