@@ -114,14 +114,13 @@ Partial Public Class Format_BaseEDI
     ''' Selects in a combo the entry whose value (or description) is pText; an empty text or one
     ''' the combo doesn't hold leaves it without selection.
     ''' </summary>
-    Private Shared Sub SelectCombo(ByVal pForm As SAPbouiCOM.Form, ByVal pItem As String, ByVal pText As String, ByVal pByDescription As Boolean)
+    Friend Shared Sub SelectCombo(ByVal pForm As SAPbouiCOM.Form, ByVal pItem As String, ByVal pText As String, ByVal pByDescription As Boolean)
         If pText Is Nothing OrElse pText = "" Then Return
         Try
             CType(pForm.Items.Item(pItem).Specific, SAPbouiCOM.ComboBox).Select(pText, If(pByDescription, SAPbouiCOM.BoSearchKey.psk_ByDescription, SAPbouiCOM.BoSearchKey.psk_ByValue))
         Catch ex As Exception
         End Try
     End Sub
-#End Region
 
     ''' <summary>
     ''' Fills a combo box of the form with the rows of pSQL (card code, value, description) whose card
@@ -138,5 +137,6 @@ Partial Public Class Format_BaseEDI
         End While
         modFileFormatTools.ReleaseComObject(oRs)
     End Sub
+#End Region
 
 End Class

@@ -38,7 +38,7 @@ Partial Public Class Format_BaseEDI_Carton
         With pForm.Items
             .Item("sEntry").Specific.Caption = pEntry.ToString
             SBOTools.UI.ComboBox.LoadValidValuesByXML(FormUID, "cbSeries", "SELECT ""Series"", ""SeriesName"" FROM NNM1 WHERE ""ObjectCode"" = '17'", False)
-            SelectCombo(pForm, "cbSeries", oDoc.Series.ToString, False)
+            Format_BaseEDI.SelectCombo(pForm, "cbSeries", oDoc.Series.ToString, False)
             .Item("tDocCliNum").Specific.Value = oDoc.DocClientNum
             .Item("tCardCode").Specific.Value = oDoc.DocCardCode
             .Item("sCardName").Specific.Caption = oDoc.DocCardName
@@ -49,22 +49,22 @@ Partial Public Class Format_BaseEDI_Carton
 
             ' Contacts and addresses of the partner; the stored text is selected by description.
             Format_BaseEDI.LoadCardCombo(sbocomp, pForm, "cContact", "SELECT ""CardCode"", ""CntctCode"", ""Name"" FROM OCPR", oDoc.DocCardCode)
-            SelectCombo(pForm, "cContact", oDoc.CntctName, True)
+            Format_BaseEDI.SelectCombo(pForm, "cContact", oDoc.CntctName, True)
             Format_BaseEDI.LoadCardCombo(sbocomp, pForm, "cShipTo", "SELECT ""CardCode"", ""Address"", ""Address"" FROM CRD1 WHERE ""AdresType"" = 'S'", oDoc.DocCardCode)
-            SelectCombo(pForm, "cShipTo", oDoc.CodeAddressS, True)
+            Format_BaseEDI.SelectCombo(pForm, "cShipTo", oDoc.CodeAddressS, True)
             Format_BaseEDI.LoadCardCombo(sbocomp, pForm, "cBillTo", "SELECT ""CardCode"", ""Address"", ""Address"" FROM CRD1 WHERE ""AdresType"" = 'B'", oDoc.DocCardCode)
-            SelectCombo(pForm, "cBillTo", oDoc.CodeAddressB, True)
+            Format_BaseEDI.SelectCombo(pForm, "cBillTo", oDoc.CodeAddressB, True)
             .Item("tAddress").Specific.Value = oDoc.AddressS
             .Item("tAddress2").Specific.Value = oDoc.Address2S
             .Item("tZipCode").Specific.Value = oDoc.ZipCodeS
             .Item("tCity").Specific.Value = oDoc.CityS
-            SelectCombo(pForm, "cCountry", oDoc.CountryS, False)
+            Format_BaseEDI.SelectCombo(pForm, "cCountry", oDoc.CountryS, False)
             .Item("tAddressB").Specific.Value = oDoc.AddressB
             .Item("tAddress2B").Specific.Value = oDoc.Address2B
             .Item("tZipCodeB").Specific.Value = oDoc.ZipCodeB
             .Item("tCityB").Specific.Value = oDoc.CityB
-            SelectCombo(pForm, "cCountryB", oDoc.CountryB, False)
-            SelectCombo(pForm, "cTrnspName", oDoc.TrnspName, True)
+            Format_BaseEDI.SelectCombo(pForm, "cCountryB", oDoc.CountryB, False)
+            Format_BaseEDI.SelectCombo(pForm, "cTrnspName", oDoc.TrnspName, True)
             .Item("tPickRmrck").Specific.Value = oDoc.PickRmrk
             .Item("tDocTotal").Specific.Value = oDoc.DocTotalHT.ToString
             .Item("tDiscPrcnt").Specific.Value = oDoc.DiscPrcnt.ToString
@@ -117,18 +117,6 @@ Partial Public Class Format_BaseEDI_Carton
             SetEnabledForm(enEnabledFormMethod.ForFormItems, pForm)
         End If
         FormBCResize(pForm)
-    End Sub
-
-    ''' <summary>
-    ''' Selects in a combo the entry whose value (or description) is pText; an empty text or one
-    ''' the combo doesn't hold leaves it without selection.
-    ''' </summary>
-    Private Shared Sub SelectCombo(ByVal pForm As SAPbouiCOM.Form, ByVal pItem As String, ByVal pText As String, ByVal pByDescription As Boolean)
-        If pText Is Nothing OrElse pText = "" Then Return
-        Try
-            CType(pForm.Items.Item(pItem).Specific, SAPbouiCOM.ComboBox).Select(pText, If(pByDescription, SAPbouiCOM.BoSearchKey.psk_ByDescription, SAPbouiCOM.BoSearchKey.psk_ByValue))
-        Catch ex As Exception
-        End Try
     End Sub
 #End Region
 
