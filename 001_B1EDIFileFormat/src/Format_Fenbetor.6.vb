@@ -1,3 +1,4 @@
+Imports B1_EDI_FileFormat.clsMappingSet
 Imports ADODB.CursorLocationEnum
 Imports B1_EDI_FileFormat.clsFileFormatType
 Imports B1_EDI_FileFormat.clsFileFormatType.en_ResultType

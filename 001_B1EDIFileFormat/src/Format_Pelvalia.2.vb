@@ -1,5 +1,6 @@
 Imports IXVINOR_SBOClass.SBOTools
 Imports SAPbobsCOM
+Imports B1_EDI_FileFormat.B1_EDI_FileFormat
 Imports IXVINOR_Waiter
 
 

@@ -136,10 +136,10 @@ Partial Public Class Format_Pelvalia
 
             End Select
 
-            modFileFormatTools.ReleaseComObject(Rec)
+            ReleaseComObject(Rec)
             Return en_ResultType.Done
         Catch ex As Exception
-            modFileFormatTools.ReleaseComObject(Rec)
+            ReleaseComObject(Rec)
             Throw ex
         End Try
     End Function

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports B1_EDI_FileFormat.clsTools
 Imports IXVINOR_ClassLib
 Imports IXVINOR_SBOClass
 Imports IXVINOR_ZIP.clsWinRar

@@ -47,17 +47,6 @@ Public MustInherit Class clsFileFormatType
         Ignore = 1
         Retry = 2
     End Enum
-
-    ''' <summary>
-    ''' Level of a message given to AddLog(String, Integer); same scale as the enums of LogLevels.vb.
-    ''' </summary>
-    Public Enum en_MessageType
-        msgError = 1
-        msgWarning = 2
-        msgInfo = 3
-        msgDetail = 5
-        msgDebug = 6
-    End Enum
 #End Region
 
 

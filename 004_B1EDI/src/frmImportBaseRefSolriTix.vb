@@ -516,7 +516,7 @@ Public Class frmImportBaseRefSolriTix
                         Application.DoEvents()
                     End While
 
-                    ' Any value other than OK, InError or NotExecute is reported as an
+                    ' Any value other than defined, errors or undefined is reported as an
                     ' unhandled return.
                     Select Case Result
                         Case execState.OK
@@ -638,8 +638,8 @@ Public Class frmImportBaseRefSolriTix
 
     Private ReadOnly Property dicSousTypeImbrication As Dictionary(Of clsImportBaseRefSolriTix.en_Types, List(Of B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType))
         Get
-            ' Built once on first use. Only SpecialPrices gets an entry, offering Remise_Qte_Periodes and
-            ' Prix_Speciaux.
+            ' Built once on first use. Only SpecialPrices gets an entry, offering ItemGroups and
+            ' Prices.
             If _dicSousTypeImbrication.Count = 0 Then
                 Dim en2 As New List(Of B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType)
                 en2.Add(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType.Remise_Qte_Periodes)
@@ -693,8 +693,8 @@ Public Class frmImportBaseRefSolriTix
     End Sub
 
     Private Sub cbFormat_SelectedValueChanged(sender As System.Object, e As System.EventArgs) Handles cbFormat.SelectedValueChanged
-        ' The separator settings apply only to the Separateur format and the XPath choice only to
-        ' Xml_ByXPath. Each is matched by enum name.
+        ' The separator settings apply only to the Delimited format and the XPath choice only to
+        ' XMLXPath. Each is matched by enum name.
         gbFormatSeparator.Visible = (Not cbFormat.SelectedItem Is Nothing) AndAlso DirectCast(cbFormat.SelectedItem, Duplet).Value = [Enum].GetName(GetType(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format), B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format.Separateur)
         cbXMLXPath.Visible = (Not cbFormat.SelectedItem Is Nothing) AndAlso DirectCast(cbFormat.SelectedItem, Duplet).Value = [Enum].GetName(GetType(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format), B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format.Xml_ByXPath)
     End Sub

@@ -1,3 +1,4 @@
+Imports B1_SolriTix.clsB1_EDI
 Imports B1_EDI_Tools
 Imports B1_EDI_FileFormat
 

@@ -26,15 +26,6 @@ Public Class B1EDIService
         ServiceBase.Run(New B1EDIService)
     End Sub
 
-    ''' <summary>Starts and stops the service as the service host does (for a run without one).</summary>
-    Public Sub StartService(ByVal args() As String)
-        OnStart(args)
-    End Sub
-
-    Public Sub StopService()
-        OnStop()
-    End Sub
-
     Protected Overrides Sub OnStart(ByVal args() As String)
         Stopping = False
         ServiceLog("Le service " & AppName & " a démarré.")

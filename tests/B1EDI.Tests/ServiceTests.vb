@@ -54,13 +54,13 @@ Public Class ServiceTests
 
             Dim svc As New B1EDIService
             Try
-                svc.StartService(Nothing)
+                HostCall(svc, "OnStart", New Object() {Nothing})
                 Dim lEnd As Date = Now.AddSeconds(30)
                 While Not File.Exists(Path.Combine(lCopy, "FC1-LIGNE.TXT")) AndAlso Now < lEnd
                     Threading.Thread.Sleep(200)
                 End While
             Finally
-                svc.StopService()
+                HostCall(svc, "OnStop")
                 For Each t In lTemplates
                     File.Delete(Path.Combine(lAppDir, t.Key))
                 Next
@@ -74,6 +74,11 @@ Public Class ServiceTests
             Assert.True(ExportDefinition.FromXML(GlobalGetSetting("B1-EDI", "ConfigExp", exp.Export_Name, "")).Export_ExecProperties.LastExecution > Now.AddMinutes(-1))
             Assert.Null(GlobalGetSetting("B1-EDI", "ConfigCon", "ActiveFrom", Nothing))
         End Using
+    End Sub
+
+    ' What the service host calls: ServiceBase's protected OnStart / OnStop.
+    Private Shared Sub HostCall(ByVal pSvc As B1EDIService, ByVal pName As String, Optional ByVal pArgs As Object() = Nothing)
+        GetType(B1EDIService).GetMethod(pName, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(pSvc, pArgs)
     End Sub
 
 End Class
