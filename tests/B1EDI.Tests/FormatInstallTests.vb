@@ -6,8 +6,8 @@ Imports B1_EDI_Tools
 Imports B1_EDI_FileFormat
 
 ' Saving a definition installs its format in the company: ExportDefinition.Install connects through
-' modB1EDI.GetConnection, which runs the format's CheckInstall and CheckSQLInstall. The TLR format takes its
-' user tables and fields from the install file Format_TLR.o1umd shipped beside the program.
+' modB1EDI.GetConnection, which runs the format's CheckInstall and CheckSQLInstall. The TLR and Base EDI Carton
+' formats take their user tables and fields from the install files Format_*.o1umd shipped beside the program.
 <Collection("B1-EDI settings")>
 Public Class FormatInstallTests
     Implements IDisposable
@@ -24,10 +24,12 @@ Public Class FormatInstallTests
         GlobalSaveSetting(App, "ConfigCon", "SQLServer", Company.ServerDir, Nothing)
         GlobalSaveSetting(App, "ConfigCon", "TypeServeur", "MSSQL2012", Nothing)
         GlobalSaveSetting(App, "ConfigCon", "SQLAuthModeWindows", False, Nothing)
-        If Not File.Exists(Path.Combine(AppDir, "Format_TLR.o1umd")) Then
-            File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", "Format_TLR.o1umd"), Path.Combine(AppDir, "Format_TLR.o1umd"))
-            AppFiles.Add(Path.Combine(AppDir, "Format_TLR.o1umd"))
-        End If
+        For Each f In {"Format_TLR.o1umd", "Format_BaseEDI_Carton.o1umd"}
+            If Not File.Exists(Path.Combine(AppDir, f)) Then
+                File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", f), Path.Combine(AppDir, f))
+                AppFiles.Add(Path.Combine(AppDir, f))
+            End If
+        Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -58,6 +60,11 @@ Public Class FormatInstallTests
         Assert.Equal("IB1E_ID", Company.Sql("SELECT name FROM sqlite_master WHERE type = 'index' AND tbl_name = '@OPT1_TLR_ITMDATA' AND name = 'IB1E_ID'"))
         Assert.Equal("OPT1_TLR_vwExp_Items", Company.Sql("SELECT name FROM sqlite_master WHERE type = 'view' AND name = 'OPT1_TLR_vwExp_Items'"))
         Assert.Equal("Commandes TLR|E|TLR", Company.Sql("SELECT U_Name || '|' || U_Type || '|' || U_FileType FROM ""@IXVINOR_EDI_PARAMS"""))
+
+        ' Base EDI Carton's SQL install (SQL Server's catalog) can't run on SQLite: the save says why.
+        def.Export_Output_fileType = "BASEEDICarton"
+        Dialogs.Answering(Sub() Assert.False(def.Install()))
+        Assert.StartsWith("SQLite error", def.LastErrorDescription)
     End Sub
 
 End Class
