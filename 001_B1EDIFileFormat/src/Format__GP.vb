@@ -156,6 +156,23 @@ Public Class Format__GP
             modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
+        'N°, date et n° de document @GP de la commande
+        For Each sName As String In New String() {"NoAGP", "DateAGP", "DocAGP"}
+            If UDFExists("ORDR", "IXVINOR_" & sName) = False Then
+                Dim oUDF As SAPbobsCOM.UserFieldsMD
+                oUDF = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+                oUDF.TableName = "ORDR"
+                oUDF.Name = "IXVINOR_" & sName
+                oUDF.Description = "B1-EDI : " & sName
+                oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
+                oUDF.Size = 50
+                If oUDF.Add <> 0 Then
+                    Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+                End If
+                modFileFormatTools.ReleaseComObject(oUDF)
+            End If
+        Next
+
         '@IXVINOR_EDI_SSCCPal
         If UDFExists("DLN7", "IXVINOR_EDI_SSCCPal") = False Then
             Dim oUDF As SAPbobsCOM.UserFieldsMD

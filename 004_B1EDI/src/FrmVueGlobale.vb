@@ -115,15 +115,15 @@ Public Class FrmVueGlobale
                 Dim CurImp As ImportDefinition = ImportDefinition.FromXML(GlobalGetSetting("B1-EDI", "ConfigImp", GlobalGetSetting("B1-EDI", "ConfigImp", CurProc)))
 
                 'on tente un chargement à la volée si aucun document à traiter!
-                Dim CurFormat As clsFileFormatType
+                Dim CurFormat As clsFileFormatType = clsFormatTypeDefinition.FileTypes(CurImp.Import_Input_EdiFileType)
 
-                ' Every importable format with a configured source whose input type equals this
-                ' import's file type is loaded first. A load failure only shows a message and the
-                ' import still runs.
-                For Each CurFormat In clsFormatTypeDefinition.FileTypes
-                    If CurFormat.isImportable AndAlso GlobalGetSetting("B1-EDI", "ConfigImp", "Source" & CurFormat.FormatID, "") <> "" Then
+                ' Every configured source of this import's format (Source<FormatID>_<name>) whose
+                ' input type equals this import's file type is loaded first. A load failure only
+                ' shows a message and the import still runs.
+                For Each CurSource As String In GlobalGetSettingsList("B1-EDI", "ConfigImp")
+                    If CurFormat.isImportable AndAlso CurSource.StartsWith("Source" & CurFormat.FormatID & "_") AndAlso GlobalGetSetting("B1-EDI", "ConfigImp", CurSource, "") <> "" Then
                         Dim curS As SourceDefinition
-                        curS = SourceDefinition.LoadFromXML("Source" & CurFormat.FormatID, CurFormat.FormatID)
+                        curS = SourceDefinition.LoadFromXML(CurSource, CurFormat.FormatID)
 
                         If curS.Input_File_Type = CurImp.Import_Input_EdiFileType Then
                             If Not curS.LoadImportsFromSource(True) Then

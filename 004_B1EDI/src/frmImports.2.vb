@@ -170,10 +170,10 @@ Partial Public Class frmImports
                     If sKey.StartsWith("Source") Then ' Is a Source
                         Dim suffixe As String = sKey.Replace("Source", "")
                         If Not suffixe.StartsWith("_") Then
-                            ' Source keys have the form Source<FT><ID>. Keys whose suffix starts
+                            ' Source keys have the form Source<FT>_<ID>. Keys whose suffix starts
                             ' with "_" are skipped, and only sources of the selected import's file
                             ' type are reloaded.
-                            If suffixe.StartsWith(listIMPx.Import_Input_EdiFileType) Then ' Sources have the form: Source<FT><ID>
+                            If sKey.StartsWith("Source" & listIMPx.Import_Input_EdiFileType & "_") Then ' Sources have the form: Source<FT>_<ID>
                                 Dim RefType As clsFileFormatType = clsFormatTypeDefinition.FileTypes(listIMPx.Import_Input_EdiFileType)
                                 ' Replace removes every occurrence of FormatID, not just the
                                 ' prefix. For example, with FormatID "AB", key "SourceAB12" gives

@@ -466,7 +466,7 @@ Partial Public Class frmImports
                 ' For format ID "F1", the value "SourceF1_Depot" gives "Depot". A bare "SourceF1"
                 ' is excluded because sourceName then equals the ID.
                 Dim sourceName As String = configName.Replace("Source", "")
-                If configName.StartsWith("Source" & IdFormatName) AndAlso sourceName <> IdFormatName Then
+                If configName.StartsWith("Source" & IdFormatName & "_") AndAlso sourceName <> IdFormatName Then
                     iSources.Add(configName.Replace("Source" & IdFormatName & "_", ""))
                 End If
             Next

@@ -36,6 +36,7 @@ Partial Public Class ImportDefinition
             For Each sRep As String In New String() {"Current", "Imported", "Error"}
                 IO.Directory.CreateDirectory(Import_Dir_Save_ImportFile & "\" & sRep)
             Next
+            If Boucle_ErrDir <> "" Then IO.Directory.CreateDirectory(Boucle_ErrDir & "\ForRetry")
 
             For Each FileName As String In GetFiles()
                 Dim sTmpFile As String = GetFile(FileName)
@@ -134,7 +135,7 @@ Partial Public Class ImportDefinition
                 Res = oformatDef.CreateDocument(ocomp, oDoc, Import_TaxesSubtract, ADOcn, Error_SBO_Adr)
             Case Else
                 If CheckImport Then CType(oDocDest, SAPbobsCOM.Documents).UserFields.Fields.Item("U_" & oformatDef.LA_ZU_IMPORT_FROM_FILE).Value = FileName
-                Res = oformatDef.TransformeDoc(ocomp, oDocSource, oDocDest, IIf(Import_CopieTexteItems, Import_ListTexteItems, ""), , ADOcn)
+                Res = oformatDef.TransformeDoc(ocomp, oDocSource, oDocDest, IIf(Import_CopieTexteItems, Import_ListTexteItems, ""), oCorr.BaseDocType <> Import_SapBased_DocType, ADOcn)
         End Select
         If Res <> clsFileFormatType.en_ResultType.Done Then Return Res
         Imported += 1

@@ -573,12 +573,10 @@ Partial Public Module modB1EDI
                                 Dim lSubString As String = lImportSource.Replace("Source", "")
                                 If lSubString.StartsWith("_") = False Then
                                     For Each lFileFormat As B1_EDI_FileFormat.clsFileFormatType In B1_EDI_FileFormat.clsFormatTypeDefinition.FileTypes
-                                        If lSubString.StartsWith(lFileFormat.FormatID) Then
+                                        If lImportSource.StartsWith("Source" & lFileFormat.FormatID & "_") Then
                                             ' For "SourceABC_1" with format ABC, the extent is
                                             ' "_1". A name equal to "Source" plus the format ID
-                                            ' alone has an empty extent and is skipped. A format
-                                            ' whose ID is a prefix of another also matches that
-                                            ' other format's names.
+                                            ' alone has an empty extent and is skipped.
                                             Dim lExtent As String = lSubString.Replace(lFileFormat.FormatID, "")
                                             If lExtent <> "" AndAlso lFileFormat.isImportable AndAlso GlobalGetSetting(AppName, RegEntryImports, lImportSource, "") <> "" Then
                                                 Dim SourceDef As SourceDefinition = SourceDefinition.LoadFromXML(lImportSource, lFileFormat.FormatID)

@@ -80,17 +80,15 @@ Public Class DefinitionsRunTests
         Assert.Equal("N", Scalar("SELECT U_IXVINOR_B1E_ISEXP FROM OINV WHERE DocEntry = 2"))
     End Sub
 
-    ' J20: an order file of the @GP format dropped in the import's folder becomes an SAP sales order for the
-    ' partner and the item the file names (by EAN and bar code); the file moves to "Imported".
+    ' J20: on a company where the @GP format is installed, an order file of the format dropped in the import's
+    ' folder becomes an SAP sales order for the partner and the item the file names (by EAN and bar code),
+    ' with the file's @GP number; the file moves to "Imported".
     <Fact>
     Public Sub ImportTurnsAnOrderFileIntoAnSapOrder()
         Assert.NotEqual("OK", modB1EDI.CheckLicenses(True))
 
-        Co.Sql("CREATE TABLE ""@IXVINOR_EDI_PARAMAGP"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), ""U_CardCodeClient"" NVARCHAR(50));" &
-            "INSERT INTO ""@IXVINOR_EDI_PARAMAGP"" VALUES ('1', '1', 'FOURN01');" &
-            "ALTER TABLE OCRD ADD COLUMN U_IXVINOR_EDI_EAN NVARCHAR(50);" &
-            "ALTER TABLE ORDR ADD COLUMN U_IXVINOR_NoAGP NVARCHAR(50); ALTER TABLE ORDR ADD COLUMN U_IXVINOR_DateAGP NVARCHAR(50);" &
-            "ALTER TABLE ORDR ADD COLUMN U_IXVINOR_DocAGP NVARCHAR(50);" &
+        CType(clsFormatTypeDefinition.FileTypes("ATGP"), clsFileFormatType).CheckInstall(modB1EDI.GetConnection(Db, "manager", "manager"))
+        Co.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMAGP"" (Code, Name, U_CardCodeClient) VALUES ('1', '1', 'FOURN01');" &
             "INSERT INTO OCRD (CardCode, CardName, CardType, U_IXVINOR_EDI_EAN) VALUES ('C100', 'Client EDI', 'C', '3000000000001');" &
             "INSERT INTO OITM (ItemCode, ItemName, CodeBars, SalPackUn) VALUES ('ART1', 'Article 1', '3760000000011', 1);")
         Dim impDir As String = Path.Combine(Root, "imp")

@@ -31,7 +31,7 @@ Public Class ImportJobsTests
         For i As Integer = 0 To 3
             lKeys.Add("ConfigImp\Import" & i.ToString)
         Next
-        For Each k In {"Cdes XML", "Cdes XML bis", "Cdes GP", "SourceXML_STD_Depot", "SourceXML_STD_Depot bis", "SourceXML_STD_Ftp", "SourceATGP_Depot"}
+        For Each k In {"Cdes XML", "Cdes XML bis", "Cdes GP", "SourceXML_STD_Depot", "SourceXML_STD_Depot bis", "SourceXML_STD_Ftp", "SourceATGP_Depot", "SourceBASEEDICarton_Cartons"}
             lKeys.Add("ConfigImp\" & k)
         Next
         Settings = New SavedSettings(App, lKeys.ToArray())
@@ -112,7 +112,8 @@ Public Class ImportJobsTests
     End Sub
 
     ' J19: a local source with a mask and an encoding is refused while its mask is no regular expression,
-    ' then saved under ConfigImp\Source<FormatID>_<name>, read back, duplicated and deleted.
+    ' then saved under ConfigImp\Source<FormatID>_<name>, read back, duplicated and deleted; each format
+    ' lists its own sources.
     <Fact>
     Public Sub ImportSourceIsCreatedDuplicatedAndDeletedInTheForm()
         Using f As New frmImports
@@ -154,6 +155,11 @@ Public Class ImportJobsTests
             Handler(f, "bSupSource_Click")
             Assert.Equal("", GlobalGetSetting(App, "ConfigImp", "SourceXML_STD_Depot", "", Nothing))
             Assert.NotEqual("", GlobalGetSetting(App, "ConfigImp", "SourceXML_STD_Depot bis", "", Nothing))
+
+            ' Base EDI lists its own sources only, not those of Base EDI Carton (whose ID starts alike).
+            SaveLocalSource("BASEEDICarton", "Cartons")
+            Ctl(Of ComboBox)(f, "cTypeFichier").Text = "Base EDI"
+            Assert.Empty(Ctl(Of CheckedListBox)(f, "clbImportSource").Items)
         End Using
     End Sub
 
@@ -197,17 +203,16 @@ Public Class ImportJobsTests
         Assert.True(File.Exists(Path.Combine(Root, "imp", "Imported", "LC_501.xml")))
     End Sub
 
-    ' J20, error path: an order file of the @GP format naming a customer (by EAN) or an item (by bar code)
-    ' unknown to SAP makes no document: it ends in "Error" and the SBO error mail is sent with it.
+    ' J20, error path: on a company where the @GP format is installed, an order file naming a customer (by
+    ' EAN) or an item (by bar code) unknown to SAP makes no document: it ends in "Error", and in the error loop
+    ' folder its SBO errors go to, and the SBO error mail is sent with it.
     <Theory>
     <InlineData("3000000000999", "3760000000011", "Il n'y a pas de partenaire avec le code EAN = 3000000000999.")>
     <InlineData("3000000000001", "3760000000999", "Il n'y a pas d'article avec le code bare '3760000000999'.")>
     Public Sub AFileNamingAnUnknownCustomerOrItemEndsInErrorWithTheSboMail(ByVal pEan As String, ByVal pBarCode As String, ByVal pMessage As String)
-        Company.Sql("CREATE TABLE ""@IXVINOR_EDI_PARAMAGP"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), ""U_CardCodeClient"" NVARCHAR(50));" &
-                    "INSERT INTO ""@IXVINOR_EDI_PARAMAGP"" VALUES ('1', '1', 'FOURN01');" &
-                    "ALTER TABLE OCRD ADD COLUMN U_IXVINOR_EDI_EAN NVARCHAR(50); UPDATE OCRD SET U_IXVINOR_EDI_EAN = '3000000000001';" &
-                    "ALTER TABLE ORDR ADD COLUMN U_IXVINOR_NoAGP NVARCHAR(50); ALTER TABLE ORDR ADD COLUMN U_IXVINOR_DateAGP NVARCHAR(50);" &
-                    "ALTER TABLE ORDR ADD COLUMN U_IXVINOR_DocAGP NVARCHAR(50);")
+        CType(clsFormatTypeDefinition.FileTypes("ATGP"), clsFileFormatType).CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager"))
+        Company.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMAGP"" (Code, Name, U_CardCodeClient) VALUES ('1', '1', 'FOURN01');" &
+                    "UPDATE OCRD SET U_IXVINOR_EDI_EAN = '3000000000001';")
         Dim impDir As String = Path.Combine(Root, "imp")
         Directory.CreateDirectory(impDir)
         File.WriteAllText(Path.Combine(impDir, "CDE77.txt"),
@@ -220,7 +225,7 @@ Public Class ImportJobsTests
             .Import_Name = "Cdes GP", .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
             .Import_Input_EdiFileType = "ATGP", .Import_Input_EdiDocType = "CC", .Import_Actif = True,
             .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CC",
-            .Import_Dir_Save_ImportFile = impDir,
+            .Import_Dir_Save_ImportFile = impDir, .Boucle_ErrDir = Path.Combine(Root, "boucle"), .Error_SBO_Boucle = True,
             .Error_SBO_Send = True, .Error_SBO_Adr = "sbo@example.com", .Error_Prestataire_Send = True, .Error_Prestataire_Adr = "prest@example.com",
             .Error_Sys_Send = True, .Error_Sys_Adr = "sys@example.com"}
 
@@ -230,6 +235,7 @@ Public Class ImportJobsTests
         Assert.Equal(1, imp.NotImported)
         Assert.Equal("0", Company.Sql("SELECT COUNT(*) FROM ORDR"))
         Assert.True(File.Exists(Path.Combine(impDir, "Error", "CDE77.txt")))
+        Assert.True(File.Exists(Path.Combine(Root, "boucle", "CDE77.txt")))
         Dim mail As String = Smtp.WaitMail()
         Assert.Contains("sbo@example.com", mail)
         Assert.Contains("Erreur lors de l'import du fichier CDE77.txt", mail)
@@ -393,8 +399,8 @@ Public Class ImportJobsTests
 
     ''' <summary>
     ''' Saves through frmImports the XML_STD import "Cdes XML" (then changed by pChange) and the customer
-    ''' order 501 it transforms (two lines made from quotation lines 0 and 1, which the format's files name;
-    ''' exported by EDI); answers the import's name.
+    ''' order 501 it transforms (two lines keyed directly, 0 and 1, which the format's files name; exported
+    ''' by EDI); answers the import's name.
     ''' </summary>
     Private Function SaveXmlImport(Optional ByVal pChange As Action(Of ImportDefinition) = Nothing) As String
         Using f As New frmImports
@@ -412,7 +418,7 @@ Public Class ImportJobsTests
         ' The order is of a series the format delivers (@IXVINOR_EDI_SERIECMD, made by the format's install).
         Company.Sql("INSERT INTO ""@IXVINOR_EDI_SERIECMD"" (Code, Name, U_SerieNum) VALUES ('1', '1', 3);" &
                     "INSERT INTO ORDR (DocEntry, DocNum, ObjType, DocType, DocStatus, CANCELED, CardCode, Series, U_" & fmt.LA_ZU_AEXPORTER & ", U_" & fmt.LA_ZU_EXPORTER & ") VALUES (5, 501, '17', 'I', 'O', 'N', 'C100', 3, 'Y', 'O');" &
-                    "INSERT INTO RDR1 (DocEntry, LineNum, ObjType, ItemCode, Quantity, OpenQty, Price, LineStatus, BaseType, BaseEntry, BaseLine) VALUES (5, 0, '17', 'ART1', 2, 2, 10, 'O', 23, 1, 0), (5, 1, '17', 'ART2', 5, 5, 20, 'O', 23, 1, 1);")
+                    "INSERT INTO RDR1 (DocEntry, LineNum, ObjType, ItemCode, Quantity, OpenQty, Price, LineStatus, BaseType, BaseEntry, BaseLine) VALUES (5, 0, '17', 'ART1', 2, 2, 10, 'O', -1, NULL, NULL), (5, 1, '17', 'ART2', 5, 5, 20, 'O', -1, NULL, NULL);")
         Return "Cdes XML"
     End Function
 
