@@ -245,16 +245,16 @@ Public Class Format_EasyRestClient
     Private Sub ajoutClient(ByRef oComp As SAPbobsCOM.Company, ByRef clients As Collection)
 
         Dim oBpl As SAPbobsCOM.BusinessPartners
-        oBpl = CType(oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners), SAPbobsCOM.BusinessPartners)
 
         Dim client As EasyRestTools.Client
         Dim c As Integer
 
-        ' Clients that VerificationPresenceClient reports as present are skipped. The same
-        ' BusinessPartners object is refilled for each new client.
+        ' Clients that VerificationPresenceClient reports as present are skipped. Each new client
+        ' gets a BusinessPartners object of its own, so no line of the one before stays on it.
         For Each client In clients
 
             If Not EasyRestTools.VerificationPresenceClient(oComp, client.code) Then
+                oBpl = CType(oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oBusinessPartners), SAPbobsCOM.BusinessPartners)
                 oBpl.CardCode = client.code
                 oBpl.CardName = client.nom
                 oBpl.CardType = BoCardTypes.cCustomer

@@ -58,7 +58,7 @@ Public Class MasterDataJobsTests
     End Sub
 
     ' J24 (import half): "Synchroniser" stops at the licence; behind it the EasyRest client file dropped in the
-    ' import folder becomes two customers of the company (with the first one's billing address and contact);
+    ' import folder becomes two customers of the company (each with its own addresses and contact only);
     ' the file leaves the import folder and stays, dated, in the folder of integrated files.
     <Fact>
     Public Sub TheSynchronisationReadsAClientFileIntoTheCompany()
@@ -77,7 +77,7 @@ Public Class MasterDataJobsTests
             File.WriteAllText(Path.Combine(inDir, "clients.csv"), String.Join(vbCrLf,
                 "FMT;CLI_1.0", "BTQ;B01",
                 "ENT;C900;Client Neuf", "ADR;FAC;Siege;1 rue A;Bat B;75001;Paris", "CNT;Jean;Dupont;0102030405;jean@example.com",
-                "ENT;C901;Client Deux"))
+                "ENT;C901;Client Deux", "ADR;LIV;Depot;2 rue B;;69001;Lyon"))
             Dim md As New MasterDataDefinition With {
                 .Sap_DB = comp.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager", .MasterData_EDIFile_Type = "EasyRestClient",
                 .MasterData_Actif = True, .MasterData_UseFTP = False, .MasterData_ImportActif = True,
@@ -105,6 +105,7 @@ Public Class MasterDataJobsTests
             Assert.Equal("C900|Client Neuf|C" & vbLf & "C901|Client Deux|C", comp.Sql("SELECT CardCode || '|' || CardName || '|' || CardType FROM OCRD ORDER BY CardCode;"))
             Assert.Equal("Siege|Paris|75001|B", comp.Sql("SELECT Address || '|' || City || '|' || ZipCode || '|' || AdresType FROM CRD1 WHERE CardCode = 'C900';"))
             Assert.Equal("Jean Dupont|Jean|Dupont|0102030405", comp.Sql("SELECT Name || '|' || FirstName || '|' || LastName || '|' || Tel1 FROM OCPR WHERE CardCode = 'C900';"))
+            Assert.Equal("Depot|Lyon|69001|S|0", comp.Sql("SELECT Address || '|' || City || '|' || ZipCode || '|' || AdresType || '|' || (SELECT COUNT(*) FROM OCPR WHERE CardCode = 'C901') FROM CRD1 WHERE CardCode = 'C901';"))
             Assert.Empty(Directory.GetFiles(inDir))
             Assert.Single(Directory.GetFiles(keptDir, "*_clients.csv"))
         End Using
