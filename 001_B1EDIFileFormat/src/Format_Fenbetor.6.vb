@@ -210,7 +210,7 @@ Partial Public Class Format_Fenbetor
     ''' 227 wide with "N" in the last column.
     ''' </summary>
     Private Sub AddFileLine(Optional ByVal LineType As String = Nothing)
-        Select Case FileLine(0).Substring(0, 3)
+        Select Case Me(0).Substring(0, 3)
 
             Case "ASO"
                 If LineType Is Nothing Then Throw New ExceptionSysteme("Le type de la ligne à ajouter n'est pas valide")

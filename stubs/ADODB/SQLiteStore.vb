@@ -8,6 +8,7 @@
 '   db..table, db.dbo.table           -> db.table;  dbo.table -> table
 '   [x]                               -> "x"
 '   N'..'                             -> '..'
+'   INSERT table (cols) ...           -> INSERT INTO table (cols) ...
 '   SELECT [DISTINCT] TOP n ...       -> SELECT [DISTINCT] ... LIMIT n   (TOP n PERCENT: dropped)
 '   GETDATE(), NOW(), CURRENT_TIMESTAMP -> (datetime('now','localtime'));  CURRENT_DATE -> (date('now','localtime'))
 '   FROM DUMMY, FROM "SYS"."DUMMY"    -> (nothing)
@@ -140,6 +141,7 @@ Public NotInheritable Class SQLiteStore
         s = Regex.Replace(s, "\bWITH\s*\(\s*NOLOCK\s*\)|\s(NON)?CLUSTERED\b|\s(TEXTIMAGE_)?ON\s+(""PRIMARY""|\[PRIMARY\])", "", O)
         s = Regex.Replace(s, "\s+FROM\s+(""?SYS""?\s*\.\s*)?""?DUMMY""?(?![\w$""])", "", O)
         s = Regex.Replace(s, "\[([^\]\r\n]*)\]", """$1""")
+        s = Regex.Replace(s, "\bINSERT\s+(?=(""[^""]+""|\w+)\s*\()", "INSERT INTO ", O)
         s = Regex.Replace(s, "(?<![\w$])""?(BIG)?INT(EGER)?""?\s+(NOT\s+NULL\s+)?(IDENTITY\s*(\(\s*\d+\s*,\s*\d+\s*\))?|GENERATED\s+(BY\s+DEFAULT|ALWAYS)\s+AS\s+IDENTITY(\s*\([^)]*\))?)(\s+NOT\s+NULL)?(\s+PRIMARY\s+KEY)?",
                           "INTEGER PRIMARY KEY AUTOINCREMENT", O)
         s = Regex.Replace(s, "(?<![\w$"".])""SYS""\s*\.\s*""TABLES""", "(SELECT CASE schema WHEN 'main' THEN " & MainNameSql & " ELSE schema END AS ""SCHEMA_NAME"", name AS ""TABLE_NAME"" FROM pragma_table_list WHERE type = 'table' AND schema <> 'temp' AND name NOT LIKE 'sqlite%')")

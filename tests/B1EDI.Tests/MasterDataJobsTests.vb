@@ -111,6 +111,35 @@ Public Class MasterDataJobsTests
         End Using
     End Sub
 
+    ' J24 (export half): Fenbetor's synchronisation writes the items to send into its items file (AARjjjHHmm.TXT),
+    ' kept in the folder of sent files and copied to the partner's folder, and records what was sent. The
+    ' format's SQL install can't run on SQLite (see README): its category view is made here as that install does.
+    <Fact>
+    Public Sub TheSynchronisationWritesFenbetorsItemsFile()
+        Using comp As New StandInCompany("SBO_MD" & Guid.NewGuid().ToString("N").Substring(0, 6)),
+              saved As New SavedSettings(App, "ConfigCon\SQLServer", "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows")
+            PointSettingsAt(comp)
+            CType(clsFormatTypeDefinition.FileTypes("Fenbetor"), clsFileFormatType).CheckInstall(comp.Connect())
+            comp.Sql("CREATE VIEW IXVINOR_vwItems_Categories AS SELECT ItemCode, OITG.ItmsTypCod AS CATCODE, OITG.ItmsGrpNam AS CATNAME FROM OITM INNER JOIN OITG ON OITG.ItmsTypCod = 1 WHERE QryGroup1 = 'Y';" &
+                     "INSERT INTO OITG VALUES ('Rouges', 1); UPDATE OITB SET U_IXVINOR_AXE_TYPE = 'Vin'; INSERT INTO OMRC VALUES (1, 'Bordeaux');" &
+                     "INSERT INTO OWHS (WhsCode, U_IXVINOR_AXE_SYNC) VALUES ('01', 'Y'); INSERT INTO OITW (ItemCode, WhsCode) VALUES ('V1', '01');" &
+                     "INSERT INTO OITM (ItemCode, ItemName, FrgnName, ItmsGrpCod, FirmCode, CodeBars, ManBtchNum, QryGroup1, U_IXVINOR_AXE_SYNC, U_IXVINOR_AXE_DESC) " &
+                     "VALUES ('V1', 'Vin rouge', 'Red wine', 100, 1, '', 'N', 'Y', 'Y', 'Rouge 75');")
+            Dim outDir As String = Directory.CreateDirectory(Path.Combine(comp.ServerDir, "partner_out")).FullName
+            Dim md As New MasterDataDefinition With {
+                .Sap_DB = comp.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager", .MasterData_EDIFile_Type = "Fenbetor", .MasterData_Actif = True,
+                .MasterData_Exported_Save_Dir = Path.Combine(comp.ServerDir, "sent"), .MasterData_Export_Local_Dir = outDir}
+
+            Assert.True(md.Execute(True), md.LastErrorDescription)
+
+            Assert.Equal(1, md.Exported)
+            Dim line As String = File.ReadAllLines(Directory.GetFiles(outDir, "AAR*.TXT").Single()).Single()
+            Assert.Equal("V1|Vin|Bordeaux|Rouges|Vin rouge|Red wine|Rouge 75|00000000NN|N", String.Join("|", Text.RegularExpressions.Regex.Split(line.Trim(), "\s{2,}")))
+            Assert.Single(Directory.GetFiles(Path.Combine(comp.ServerDir, "sent"), "AAR*.TXT"))
+            Assert.Equal("V1|Rouges", comp.Sql("SELECT U_ID || '|' || U_LIGNE FROM ""@IXVINOR_AXE_Items"";"))
+        End Using
+    End Sub
+
     ' J25: the overview lists the active export, import and master-data synchronisation with their format and
     ' last run (not the inactive one); its run buttons stop at the licence as the processes' own forms do; its
     ' delete deactivates the selected process, which leaves the list.
