@@ -180,7 +180,7 @@ Public Class frmEnvoisRequetes
         bDelete.Enabled = False
         bExe.Enabled = False
         tNom.Text = ""
-        cbCnx.SelectedText = ""
+        cbCnx.SelectedIndex = -1
         tReq.Text = ""
         tRepFiles.Text = ""
         tFileName.Text = ""

@@ -62,7 +62,7 @@ Public Class CsvSendJobsTests
     End Sub
 
     ' J27: a send is created on the form (a missing save name is refused first), given a schedule, saved with
-    ' its date table, duplicated and the copy deleted.
+    ' its date table, shown again and updated with its connection, duplicated and the copy deleted.
     <Fact>
     Public Sub SendIsCreatedWithAScheduleDuplicatedAndTheCopyDeleted()
         Using f As New frmEnvoisRequetes, d As New Dialogs With {.OnWindow = Sub(w) Press(w, "Valider")}
@@ -89,6 +89,10 @@ Public Class CsvSendJobsTests
             Assert.Equal("SELECT ""CardCode"" FROM ""OCRD""", saved.Request)
             Assert.Equal(1, saved.Plannifs.Count)
             Assert.Equal("Clients J27", Company.Sql("SELECT U_CSVSendName FROM ""@OPT1_EDI_CSVDATE"";"))
+            Handler(f, "lbEnvois_SelectedIndexChanged")
+            Assert.Equal(CnxName, Ctl(Of ComboBox)(f, "cbCnx").Text)
+            Handler(f, "bSave_Click")
+            Assert.Equal(CnxName, EnvoisRequeteDefinition.FromXML(GlobalGetSetting(App, "EnvoisReq", "Clients J27", "", Nothing)).Cnx)
 
             Handler(f, "bDuplication_Click")
             Handler(f, "bSave_Click")
