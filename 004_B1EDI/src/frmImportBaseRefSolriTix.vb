@@ -132,7 +132,7 @@ Public Class frmImportBaseRefSolriTix
     End Sub
 
     Private Sub bFTPTest_Click(sender As System.Object, e As System.EventArgs) Handles bSrcTestFTP.Click
-        FTPTest(tbSrcFTPServer.Text, tbSrcFTPLogin.Text, tbSrcFTPPass.Text, cSrcFTPSSL.Checked, tbSrcFTPFile.Text)
+        FTPTest(tbSrcFTPServer.Text, tbSrcFTPLogin.Text, tbSrcFTPPass.Text, cSrcFTPSSL.Checked, tbSrcFTPFile.Text.Substring(0, tbSrcFTPFile.Text.LastIndexOf("/") + 1))
     End Sub
 
 

@@ -184,12 +184,13 @@ Public Class CsvSendJobsTests
         End Using
     End Sub
 
-    ' J30: the FTP test buttons of the sends, exports and imports list the folder, upload testFTP.txt (from
-    ' the program's folder), list again and delete it; a refused login is reported with the server's answer.
+    ' J30: the FTP test buttons of the sends, exports, imports and base-reference imports (the folder of its
+    ' file) list the folder, upload testFTP.txt (from the program's folder), list again and delete it; a refused
+    ' login is reported with the server's answer.
     <Fact>
     Public Sub FtpTestButtonsUploadAndDeleteTheTestFileAndReportARefusedLogin()
         Dim cwd As String = Environment.CurrentDirectory
-        Using ftp As New FtpServer(), d As New Dialogs(), sends As New frmEnvoisRequetes, exps As New frmExports, imps As New frmImports
+        Using ftp As New FtpServer(), d As New Dialogs(), sends As New frmEnvoisRequetes, exps As New frmExports, imps As New frmImports, baseRef As New frmImportBaseRefSolriTix
             Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
             Try
                 For Each t In {Tuple.Create(CType(sends, Form), "bFTPTest_Click"), Tuple.Create(CType(exps, Form), "bTestFTP_Click"), Tuple.Create(CType(imps, Form), "bTestFTP_Click")}
@@ -200,8 +201,14 @@ Public Class CsvSendJobsTests
                     Handler(t.Item1, t.Item2)
                     Assert.Equal("La connexion fonctionne.", d.Texts.Last())
                 Next
-                Assert.Equal(3, ftp.Log.Where(Function(l) l.Contains("STOR") AndAlso l.Contains("testFTP.txt")).Count())
-                Assert.Equal(3, ftp.Log.Where(Function(l) l.Contains("DELE") AndAlso l.Contains("testFTP.txt")).Count())
+                Ctl(Of TextBox)(baseRef, "tbSrcFTPServer").Text = "127.0.0.1:" & ftp.Port
+                Ctl(Of TextBox)(baseRef, "tbSrcFTPLogin").Text = "edi"
+                Ctl(Of TextBox)(baseRef, "tbSrcFTPPass").Text = "secret"
+                Ctl(Of TextBox)(baseRef, "tbSrcFTPFile").Text = "/articles.csv"
+                Handler(baseRef, "bFTPTest_Click")
+                Assert.Equal("La connexion fonctionne.", d.Texts.Last())
+                Assert.Equal(4, ftp.Log.Where(Function(l) l.Contains("STOR") AndAlso l.Contains("testFTP.txt")).Count())
+                Assert.Equal(4, ftp.Log.Where(Function(l) l.Contains("DELE") AndAlso l.Contains("testFTP.txt")).Count())
                 Assert.Empty(Directory.GetFiles(ftp.Dir))
 
                 Ctl(Of TextBox)(sends, "tPassFtp").Text = "faux"
