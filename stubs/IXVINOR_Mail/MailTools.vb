@@ -116,6 +116,7 @@ Public Class MailTools
     ''' <summary>Frees the message and closes its attached files.</summary>
     Public Sub Release()
         If mMessage IsNot Nothing Then
+            mMessage.Attachments.Dispose() ' Mono's MailMessage.Dispose leaves them open
             mMessage.Dispose()
             mMessage = Nothing
         End If

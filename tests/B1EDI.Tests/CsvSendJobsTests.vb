@@ -110,7 +110,7 @@ Public Class CsvSendJobsTests
     End Sub
 
     ' J28: "Exécuter" stops at the licence; behind it the saved send writes the customers' CSV, sends it by
-    ' FTP and by mail, copies it to the network folder and marks the sent rows (post-action).
+    ' FTP and by mail, copies it to the network folder and marks the sent rows (post-action); it runs again.
     <Fact>
     Public Sub SendGoesByFtpMailAndCopyThenMarksTheSentRows()
         Using ftp As New FtpServer(), smtp As New SmtpSink()
@@ -148,6 +148,9 @@ Public Class CsvSendJobsTests
             Assert.Contains("clients.csv", mail)
             Assert.Equal("C001|CSV envoyé" & vbLf & "C002|CSV envoyé" & vbLf & "F001|",
                          Company.Sql("SELECT CardCode, IFNULL(Phone1, '') FROM OCRD ORDER BY CardCode;").Replace(vbCr, ""))
+            ' A second run in the same process writes the file again: the mail has let it go.
+            loaded = EnvoisRequeteDefinition.FromXML(GlobalGetSetting(App, "EnvoisReq", "Clients J28", Nothing, Nothing))
+            Assert.True(loaded.Execute(True) = modB1EDI.execState.OK, loaded.LastErrorDescription)
         End Using
     End Sub
 
