@@ -208,7 +208,7 @@ Public Class ControllerJobsTests
             Assert.StartsWith("[frmAPropos]", Answers.Seen.Last())
         End Using
         Dim lProgramDir As String = StandInCompany.RepoPath("004_B1EDI", "src", "bin", "Debug", "net48")
-        Assert.True(File.Exists(Path.Combine(lProgramDir, "B1EDI.exe")) AndAlso File.Exists(Path.Combine(lProgramDir, "IXVINOR_CrystalViewer.exe")))
+        Assert.True(File.Exists(Path.Combine(lProgramDir, "B1-EDI.exe")) AndAlso File.Exists(Path.Combine(lProgramDir, "IXVINOR_CrystalViewer.exe")))
     End Sub
 
     ' J10: Ecotaxe countries: the company's countries are offered on its ADO connection and the ones ticked are
