@@ -21,6 +21,16 @@ Public Class Documents
         Return Roots.ContainsKey(objectType)
     End Function
 
+    ''' <summary>The tables a user field of this table is a column of: as in SAP, a field of a marketing document's
+    ''' header (O&lt;xxx&gt;) or lines (&lt;xxx&gt;1) is one of every marketing document; another table's is its own.</summary>
+    Friend Shared Function FieldTables(table As String) As List(Of String)
+        For Each level In {"O{0}", "{0}1"}
+            Dim tables = Roots.Values.Select(Function(r) String.Format(level, r)).ToList()
+            If tables.Contains(table, StringComparer.OrdinalIgnoreCase) Then Return tables
+        Next
+        Return New List(Of String) From {table}
+    End Function
+
     Friend Sub New(company As Company, objectType As Integer)
         MyBase.New(company, "O" & Roots(objectType), objectType)
         Dim root = Roots(objectType)
@@ -40,7 +50,10 @@ Public Class Documents
 
     Friend Overrides Sub BeforeAdd()
         MyBase.BeforeAdd()
-        If GetV("DocStatus") Is Nothing Then SetV("DocStatus", "O")
+        ' SAP's values of a new document: open, not cancelled, of items, its stock not closed
+        For Each d In {({"DocStatus", "O"}), ({"CANCELED", "N"}), ({"DocType", "I"}), ({"InvntSttus", "O"})}
+            If GetV(d(0)) Is Nothing Then SetV(d(0), d(1))
+        Next
         If GetV("CardCode") IsNot Nothing AndAlso GetV("CardName") Is Nothing Then
             Dim dt = Comp.Run("SELECT ""CardName"" FROM ""OCRD"" WHERE ""CardCode"" = @p0", GetV("CardCode"))
             If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then SetV("CardName", dt.Rows(0)(0))
@@ -53,6 +66,9 @@ Public Class Documents
             r("VisOrder") = n
             n += 1
             If Not r.ContainsKey("LineStatus") Then r("LineStatus") = "O"
+            ' with packs (Factor1 x Factor2) SAP computes the quantity
+            Dim packs = {"Factor1", "Factor2"}.Where(Function(k) r.ContainsKey(k) AndAlso Not IsDBNull(r(k))).ToList()
+            If packs.Count > 0 Then r("Quantity") = packs.Aggregate(1.0, Function(q, k) q * CDbl(r(k)))
             If Not r.ContainsKey("OpenQty") AndAlso r.ContainsKey("Quantity") Then r("OpenQty") = r("Quantity")
             If Not r.ContainsKey("LineTotal") Then
                 Dim q = If(r.ContainsKey("Quantity"), CDbl(r("Quantity")), 1.0)

@@ -1,5 +1,6 @@
 ' Stand-in for SAP Business One's DI API (SAPbobsCOM): user-defined fields and tables, as SAP keeps them. A user
-' field is the column U_<Name> of its table with a row of CUFD (and its valid values in UFD1); a user table is the
+' field is the column U_<Name> of its table with a row of CUFD (and its valid values in UFD1); a field of a marketing
+' document's header or lines is the column of every marketing document's, with one CUFD row; a user table is the
 ' table "@<NAME>" with Code and Name and a row of OUTB. UserTable is a row of such a table.
 
 Public Class UserFieldsMD
@@ -57,7 +58,9 @@ Public Class UserFieldsMD
             Dim sqlType = {"NVARCHAR(" & Math.Max(Size, 1) & ")", "TEXT", "INTEGER", "DATETIME", "REAL"}(CInt(Type))
             If Type = BoFieldTypes.db_Float Then sqlType = "NUMERIC(19,6)"
             Dim dflt = If(DefaultValue = "", "", " DEFAULT " & If(Type = BoFieldTypes.db_Numeric OrElse Type = BoFieldTypes.db_Float, Val(DefaultValue).ToString(Globalization.CultureInfo.InvariantCulture), "'" & DefaultValue.Replace("'", "''") & "'"))
-            comp.Run("ALTER TABLE " & Company.Quote(table) & " ADD COLUMN " & Company.Quote("U_" & Name) & " " & sqlType & dflt)
+            For Each t In FieldTables(table, False)
+                comp.Run("ALTER TABLE " & Company.Quote(t) & " ADD COLUMN " & Company.Quote("U_" & Name) & " " & sqlType & dflt)
+            Next
             Dim ids = comp.Run("SELECT IFNULL(MAX(""FieldID""), -1) + 1 FROM ""CUFD"" WHERE ""TableID"" = @p0", table)
             fieldId = CInt(ids.Rows(0)(0))
             comp.Run("INSERT INTO ""CUFD"" (""TableID"", ""FieldID"", ""AliasID"", ""Descr"", ""TypeID"", ""EditType"", ""SizeID"", ""EditSize"", ""Dflt"", ""NotNull"", ""RTable"") " &
@@ -116,9 +119,9 @@ Public Class UserFieldsMD
         comp.ClearError()
         Try
             If fieldId < 0 Then Return comp.SetError(-2028, "No matching records found")
-            If comp.Columns(TableName).ContainsKey("U_" & Name) Then
-                comp.Run("ALTER TABLE " & Company.Quote(TableName) & " DROP COLUMN " & Company.Quote("U_" & Name))
-            End If
+            For Each t In FieldTables(TableName, True)
+                comp.Run("ALTER TABLE " & Company.Quote(t) & " DROP COLUMN " & Company.Quote("U_" & Name))
+            Next
             comp.Run("DELETE FROM ""UFD1"" WHERE ""TableID"" = @p0 AND ""FieldID"" = @p1", TableName, fieldId)
             comp.Run("DELETE FROM ""CUFD"" WHERE ""TableID"" = @p0 AND ""FieldID"" = @p1", TableName, fieldId)
             fieldId = -1
@@ -126,6 +129,11 @@ Public Class UserFieldsMD
         Catch ex As Exception
             Return comp.SetError(-10, ex.Message)
         End Try
+    End Function
+
+    ' the tables of the field's level (Documents.FieldTables) that have its column, or lack it
+    Private Function FieldTables(table As String, withColumn As Boolean) As List(Of String)
+        Return Documents.FieldTables(table).Where(Function(t) comp.TableExists(t) AndAlso comp.Columns(t).ContainsKey("U_" & Name) = withColumn).ToList()
     End Function
 
     Private Sub WriteValidValues(table As String)

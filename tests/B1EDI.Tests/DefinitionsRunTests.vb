@@ -52,22 +52,18 @@ Public Class DefinitionsRunTests
     Public Sub ExportTurnsAFlaggedInvoiceIntoAFileOfItsFormatAndMarksItExported()
         Assert.NotEqual("OK", modB1EDI.CheckLicenses(True))
 
-        Co.Sql("ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_TOEXP NVARCHAR(1); ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_ISEXP NVARCHAR(1);" &
-            "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_IDEXP INTEGER; ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_DAEXP DATETIME;" &
-            "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_STEXP NVARCHAR(250); ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_TYPE NVARCHAR(20);" &
-            "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_ENTRY NVARCHAR(20);" &
-            "INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C001', 'Client 1', 'C');" &
-            "INSERT INTO OINV (DocEntry, DocNum, ObjType, DocType, CardCode, DocTotal, U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (1, 1001, '13', 'I', 'C001', 120, 'Y', 'N', '13', '1');" &
-            "INSERT INTO OINV (DocEntry, DocNum, ObjType, DocType, CardCode, DocTotal, U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (2, 1002, '13', 'I', 'C001', 50, 'N', 'N', '13', '2');" &
-            "INSERT INTO INV1 (DocEntry, LineNum, ItemCode, Quantity, Price) VALUES (1, 0, 'A1', 2, 60);")
-        WriteAppFile("ReqSql_COL_Entete.sql", "SELECT 'E;' || ""DocNum"" || ';' || ""CardCode"" || ';' || ""DocTotal"" AS ""Document"" FROM ""OLaTable"" WHERE ""DocEntry"" = @DocEntry")
-        WriteAppFile("ReqSql_COL_Lignes.sql", "SELECT 'L;' || ""ItemCode"" || ';' || ""Quantity"" AS ""LigneDocument"" FROM ""LaTable1"" WHERE ""DocEntry"" = @DocEntry ORDER BY ""LineNum""")
-
         Dim exp As New ExportDefinition With {
             .Export_Name = "Factures TXT", .Sap_DB = Db, .Sap_Log = "manager", .Sap_Pass = "manager",
             .Export_input_doctype = "FC", .Export_Output_fileType = "TXT_COL", .Export_Actif = True,
             .Export_Ouput_SaveFile_Dir = Path.Combine(Root, "out"),
             .Export_ToDirectory = True, .Export_CopyDirectory = Path.Combine(Root, "copy")}
+        Assert.True(exp.Install(), exp.LastErrorDescription)
+        Co.Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C001', 'Client 1', 'C');" &
+            "INSERT INTO OINV (DocEntry, DocNum, ObjType, DocType, CardCode, DocTotal, U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (1, 1001, '13', 'I', 'C001', 120, 'Y', 'N', '13', '1');" &
+            "INSERT INTO OINV (DocEntry, DocNum, ObjType, DocType, CardCode, DocTotal, U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (2, 1002, '13', 'I', 'C001', 50, 'N', 'N', '13', '2');" &
+            "INSERT INTO INV1 (DocEntry, LineNum, ItemCode, Quantity, Price) VALUES (1, 0, 'A1', 2, 60);")
+        WriteAppFile("ReqSql_COL_Entete.sql", "SELECT 'E;' || ""DocNum"" || ';' || ""CardCode"" || ';' || ""DocTotal"" AS ""Document"" FROM ""OLaTable"" WHERE ""DocEntry"" = @DocEntry")
+        WriteAppFile("ReqSql_COL_Lignes.sql", "SELECT 'L;' || ""ItemCode"" || ';' || ""Quantity"" AS ""LigneDocument"" FROM ""LaTable1"" WHERE ""DocEntry"" = @DocEntry ORDER BY ""LineNum""")
 
         Assert.True(exp.Execute(True), exp.LastErrorDescription)
 

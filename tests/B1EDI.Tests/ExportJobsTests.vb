@@ -58,13 +58,10 @@ Public Class ExportJobsTests
         GlobalSaveSetting(App, "ConfigCon", "ServeurSMTP", "127.0.0.1", Nothing)
         GlobalSaveSetting(App, "ConfigCon", "MailSupport", "support@example.com", Nothing)
 
-        ' Invoices of a customer, with the export fields the formats install on them.
-        Company.Sql("ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_TOEXP NVARCHAR(1); ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_ISEXP NVARCHAR(1);" &
-                    "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_IDEXP INTEGER; ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_DAEXP DATETIME;" &
-                    "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_STEXP NVARCHAR(250); ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_TYPE NVARCHAR(20);" &
-                    "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_ENTRY NVARCHAR(20); ALTER TABLE INV1 ADD COLUMN U_IXVINOR_B1E_ISEXP NVARCHAR(1);" &
-                    "ALTER TABLE INV1 ADD COLUMN U_IXVINOR_B1E_DAEXP DATETIME; ALTER TABLE INV1 ADD COLUMN U_IXVINOR_B1E_STEXP NVARCHAR(250);" &
-                    "INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C001', 'Client 1', 'C');")
+        ' Invoices of a customer, with the export fields the XML_STD install (the definition's save) puts on them.
+        Dim installed = Definition("Factures XML", "XML_STD")
+        Assert.True(installed.Install(), installed.LastErrorDescription)
+        Company.Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C001', 'Client 1', 'C');")
         For n = 1 To 3
             Company.Sql("INSERT INTO OINV (DocEntry, DocNum, ObjType, DocType, CardCode, CardName, DocDate, DocTotal, U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) " &
                         "VALUES (" & n & ", " & (1000 + n) & ", '13', 'I', 'C001', 'Client 1', '2026-12-14 00:00:00', " & (100 * n) & ", 'Y', 'N', '13', '" & n & "');" &
@@ -94,9 +91,6 @@ Public Class ExportJobsTests
     ' "@IXVINOR_EDI_PARAMS" row (UnInstall).
     <Fact>
     Public Sub ExportDefinitionIsListedShownDuplicatedAndDeleted()
-        Company.Sql("CREATE TABLE ""@IXVINOR_EDI_PARAMS"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), ""U_Name"" NVARCHAR(100), ""U_Type"" NVARCHAR(1), " &
-                    """U_ObjType"" NVARCHAR(20), ""U_FileType"" NVARCHAR(50), ""U_SQLComp"" NVARCHAR(254), ""U_ErrDir"" NVARCHAR(254));" &
-                    "INSERT INTO ""@IXVINOR_EDI_PARAMS"" VALUES ('0', '0', 'Factures XML', 'E', 'FC', 'XML_STD', '', '');")
         Dim def = Definition("Factures XML", "XML_STD")
         def.Export_ExecProperties.ExecutionType = ExecutionProperties.Exec_Type.Planifié
         def.Export_ExecProperties.ExecPlanifType = ExecutionProperties.Planif_Type.Chaque_jour
@@ -145,8 +139,7 @@ Public Class ExportJobsTests
     ' format's message and counted in NotExported.
     <Fact>
     Public Sub RunOneExportWritesStandardXmlAndMarksTheFailingInvoiceInError()
-        Company.Sql("ALTER TABLE OPKL ADD COLUMN U_IXVINOR_B1E_TOEXP NVARCHAR(1);" &
-                    "INSERT INTO OPKL (AbsEntry, Status, U_IXVINOR_B1E_TOEXP) VALUES (10, 'R', 'Y');" &
+        Company.Sql("INSERT INTO OPKL (AbsEntry, Status, U_IXVINOR_B1E_TOEXP) VALUES (10, 'R', 'Y');" &
                     "INSERT INTO OPKL (AbsEntry, Status, U_IXVINOR_B1E_TOEXP) VALUES (11, 'R', 'Y');" &
                     "INSERT INTO PKL1 (AbsEntry, PickEntry, BaseObject, OrderEntry, OrderLine, RelQtty) VALUES (10, 0, 13, 1, 0, 2);" &
                     "INSERT INTO PKL1 (AbsEntry, PickEntry, BaseObject, OrderEntry, OrderLine, RelQtty) VALUES (11, 0, 13, 2, 0, 2);")

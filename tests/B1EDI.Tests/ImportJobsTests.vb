@@ -283,8 +283,7 @@ Public Class ImportJobsTests
         File.WriteAllText(Path.Combine(Root, "BL.rpt"), "rapport")
         Directory.CreateDirectory(Path.Combine(Root, "pdf"))
         Dim fmt = clsFormatTypeDefinition.FileTypes("XML_STD")
-        Company.Sql("ALTER TABLE ODLN ADD COLUMN U_" & fmt.LA_ZU_STATUSIMPRESSION & " NVARCHAR(1);" &
-                    "INSERT INTO ODLN (DocEntry, DocNum, ObjType, CardCode, U_" & fmt.LA_ZU_STATUSIMPRESSION & ") VALUES (7, 70, '15', 'C100', 'N');")
+        Company.Sql("INSERT INTO ODLN (DocEntry, DocNum, ObjType, CardCode, U_" & fmt.LA_ZU_STATUSIMPRESSION & ") VALUES (7, 70, '15', 'C100', 'N');")
 
         Using f As New frmRePrintImports
             f.Show()

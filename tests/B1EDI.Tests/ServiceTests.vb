@@ -18,13 +18,6 @@ Public Class ServiceTests
         Using comp As New StandInCompany(lDB), saved As New SavedSettings("B1-EDI", "ConfigCon\SQLServer", "ConfigCon\TypeServeur",
                 "ConfigCon\SQLAuthModeWindows", "ConfigCon\ServeurSMTP", "ConfigCon\MailSupport", "ConfigCon\CurrentProcess",
                 "ConfigCon\ActiveFrom", "ConfigExp\NbExports", "ConfigExp\Export0", "ConfigExp\Factures service")
-            comp.Sql("ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_TOEXP NVARCHAR(1); ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_ISEXP NVARCHAR(1);" &
-                "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_IDEXP INTEGER; ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_DAEXP DATETIME;" &
-                "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_STEXP NVARCHAR(250); ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_TYPE NVARCHAR(20);" &
-                "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_ENTRY NVARCHAR(20);" &
-                "INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C001', 'Client 1', 'C');" &
-                "INSERT INTO OINV (DocEntry, DocNum, ObjType, DocType, CardCode, DocTotal, U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (1, 1001, '13', 'I', 'C001', 120, 'Y', 'N', '13', '1');" &
-                "INSERT INTO INV1 (DocEntry, LineNum, ItemCode, Quantity, Price) VALUES (1, 0, 'A1', 2, 60);")
             ' The format's SQL templates, in the program's folder; the invoice document type.
             Dim lTemplates As New Dictionary(Of String, String) From {
                 {"ReqSql_COL_Entete.sql", "SELECT 'E;' || ""DocNum"" || ';' || ""CardCode"" AS ""Document"" FROM ""OLaTable"" WHERE ""DocEntry"" = @DocEntry"},
@@ -48,6 +41,10 @@ Public Class ServiceTests
                 .Export_Name = "Factures service", .Sap_DB = lDB, .Sap_Log = "manager", .Sap_Pass = "manager",
                 .Export_input_doctype = "FC", .Export_Output_fileType = "TXT_COL", .Export_Actif = True,
                 .Export_Ouput_SaveFile_Dir = Path.Combine(comp.ServerDir, "out"), .Export_ToDirectory = True, .Export_CopyDirectory = lCopy}
+            Assert.True(exp.Install(), exp.LastErrorDescription)
+            comp.Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C001', 'Client 1', 'C');" &
+                "INSERT INTO OINV (DocEntry, DocNum, ObjType, DocType, CardCode, DocTotal, U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (1, 1001, '13', 'I', 'C001', 120, 'Y', 'N', '13', '1');" &
+                "INSERT INTO INV1 (DocEntry, LineNum, ItemCode, Quantity, Price) VALUES (1, 0, 'A1', 2, 60);")
             GlobalSaveSetting("B1-EDI", "ConfigExp", "NbExports", 0, Nothing)
             GlobalSaveSetting("B1-EDI", "ConfigExp", "Export0", exp.Export_Name, Nothing)
             GlobalSaveSetting("B1-EDI", "ConfigExp", exp.Export_Name, exp.ToXML(), Nothing)
