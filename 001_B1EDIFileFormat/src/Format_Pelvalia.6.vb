@@ -220,7 +220,7 @@ Partial Public Class Format_Pelvalia
         Get
             Dim Bh As String = ""
             For i As Integer = 0 To FileLineCount - 1
-                Bh &= Me(i) & vbCrLf
+                Bh &= FileLine(i) & vbCrLf
             Next
             Return Bh
         End Get

@@ -12,6 +12,7 @@
 '   GETDATE(), NOW(), CURRENT_TIMESTAMP -> (datetime('now','localtime'));  CURRENT_DATE -> (date('now','localtime'))
 '   FROM DUMMY, FROM "SYS"."DUMMY"    -> (nothing)
 '   LEN(x)                            -> LENGTH(x)
+'   INSERT x ... (INTO left out)      -> INSERT INTO x ...
 '   LEFT(s, n), RIGHT(s, n)           -> substr(s, 1, n), substr(s, -n)
 '   CHARINDEX(a, b)                   -> instr(b, a)
 '   YEAR(d), MONTH(d), DAY(d), DAYOFMONTH(d) -> the number from d kept as 'yyyyMMdd' or 'yyyy-MM-dd ...'
@@ -134,6 +135,7 @@ Public NotInheritable Class SQLiteStore
         Const NowSql As String = "(datetime('now','localtime'))"
         s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", O)
         s = Regex.Replace(s, "\bLEN\s*\(", "LENGTH(", O)
+        s = Regex.Replace(s, "\bINSERT\s+(?!INTO\b|OR\b)", "INSERT INTO ", O)
         s = Regex.Replace(s, "\bCREATE\s+(COLUMN|ROW)\s+TABLE\b", "CREATE TABLE", O)
         s = Regex.Replace(s, "\b(GETDATE|NOW)\s*\(\s*\)|(?<![\w$""])CURRENT_TIMESTAMP(?![\w$""])", NowSql, O)
         s = Regex.Replace(s, "(?<![\w$""])CURRENT_DATE(?![\w$""])", "(date('now','localtime'))", O)

@@ -110,6 +110,43 @@ Public Class MasterDataJobsTests
         End Using
     End Sub
 
+    ' J24 (export half), Pelvalia: behind the licence, the two items to synchronise (flagged, stocked in a
+    ' synchronised warehouse) are written to the partner's AAR file, weight and sizes turned into g and mm by
+    ' OWGT / OLGT, and each is stamped synchronised. The format's SQL install stops at its ALTER PROC on the
+    ' stand-in: its category view is made here.
+    <Fact>
+    Public Sub ThePelvaliaSynchronisationWritesTheItemsFile()
+        Using comp As New StandInCompany("SBO_MD" & Guid.NewGuid().ToString("N").Substring(0, 6)),
+              saved As New SavedSettings(App, "ConfigCon\SQLServer", "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows", "ConfigCon\CurrentProcess", "ConfigCon\ActiveFrom")
+            PointSettingsAt(comp)
+            Assert.NotEqual("OK", modB1EDI.CheckLicenses(True))
+            CType(clsFormatTypeDefinition.FileTypes("Pelvalia"), clsFileFormatType).CheckInstall(modB1EDI.GetConnection(comp.CompanyDB, "manager", "manager"))
+            comp.Sql("CREATE VIEW IXVINOR_vwItems_Categories AS SELECT ItemCode, ItmsTypCod AS CATCODE, ItmsGrpNam AS CATNAME FROM OITM INNER JOIN OITG ON ItmsTypCod = 1 WHERE QryGroup1 = 'Y';" &
+                     "INSERT INTO OITG (ItmsTypCod, ItmsGrpNam) VALUES (1, 'Vins'); UPDATE OITB SET U_IXVINOR_AXE_TYPE = 'STANDARD';" &
+                     "INSERT INTO OMRC (FirmCode, FirmName) VALUES (1, 'GAMME1'); INSERT INTO OWHS (WhsCode, U_IXVINOR_AXE_SYNC) VALUES ('01', 'Y');" &
+                     "INSERT INTO OWGT (UnitCode, UnitDisply, WightInMG) VALUES (2, 'g', 1000), (3, 'kg', 1000000);" &
+                     "INSERT INTO OLGT (UnitCode, UnitDisply, SizeInMM) VALUES (1, 'mm', 1), (2, 'cm', 10);" &
+                     "INSERT INTO OITM (ItemCode, ItemName, FrgnName, ItmsGrpCod, FirmCode, CodeBars, ManBtchNum, QryGroup1, U_IXVINOR_AXE_SYNC, U_IXVINOR_AXE_DESC," &
+                     " SWeight1, SWght1Unit, SWidth1, SWdth1Unit, SLength1, SLen1Unit, SHeight1, SHght1Unit) VALUES" &
+                     " ('ART1', 'Article 1', 'Item 1', 100, 1, '3760000000011', 'Y', 'Y', 'Y', 'Art 1', 2.5, 3, 12, 2, 4, 1, 30, 2)," &
+                     " ('ART2', 'Article 2', 'Item 2', 100, 1, '', 'N', 'N', 'Y', 'Art 2', 0, 0, 0, 0, 0, 0, 0, 0);" &
+                     "INSERT INTO OITW (ItemCode, WhsCode, OnHand) VALUES ('ART1', '01', 5), ('ART2', '01', 0);")
+            Dim partner As String = Path.Combine(comp.ServerDir, "partner_out")
+            Directory.CreateDirectory(partner)
+            Dim md As New MasterDataDefinition With {
+                .Sap_DB = comp.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager", .MasterData_EDIFile_Type = "Pelvalia", .MasterData_Actif = True,
+                .MasterData_UseFTP = False, .MasterData_Exported_Save_Dir = Path.Combine(comp.ServerDir, "sent"), .MasterData_Export_Local_Dir = partner}
+
+            Assert.True(md.Execute(True), md.LastErrorDescription)
+
+            Assert.Equal(2, md.Exported)
+            Dim lines As String() = File.ReadAllLines(Assert.Single(Directory.GetFiles(partner, "AAR*.TXT")))
+            Assert.Equal({"ART1", "ART2"}, lines.Select(Function(l) l.Substring(0, 20).Trim()).ToArray())
+            Assert.Equal("000000002500000" & "000000000120000" & "000000000004000" & "000000000300000", lines(0).Substring(227))
+            Assert.Equal("2", comp.Sql("SELECT COUNT(*) FROM OITM WHERE U_IXVINOR_AXE_STATE LIKE 'Synchronisation effectuée%';"))
+        End Using
+    End Sub
+
     ' J25: the overview lists the active export, import and master-data synchronisation with their format and
     ' last run (not the inactive one); its run buttons stop at the licence as the processes' own forms do; its
     ' delete deactivates the selected process, which leaves the list.
