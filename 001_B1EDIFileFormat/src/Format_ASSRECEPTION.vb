@@ -55,7 +55,7 @@ Public Class Format_ASSRECEPTION
 
         ' Each database object is created only when it is missing; an existing one is never
         ' replaced.
-        If cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[OPTI_EDI_vw_EDICRM_DemandesReceptionsAchatsList]') AND type = N'V'").EOF Then cn.Execute(FileRead(My.Application.Info.DirectoryPath & "\OPT1_EDI_vw_EDICRM_DemandesReceptionsAchatsList.sql", False, True, Nothing, True))
+        If cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[OPT1_EDI_vw_EDICRM_DemandesReceptionsAchatsList]') AND type = N'V'").EOF Then cn.Execute(FileRead(My.Application.Info.DirectoryPath & "\OPT1_EDI_vw_EDICRM_DemandesReceptionsAchatsList.sql", False, True, Nothing, True))
 
         If cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[OPT1_EDI_fn_EDICRM_GenereReceptionsAchats]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')").EOF Then cn.Execute(FileRead(My.Application.Info.DirectoryPath & "\OPT1_EDI_fn_EDICRM_GenereReceptionsAchats.sql", False, True, Nothing, True))
 
@@ -74,7 +74,7 @@ Public Class Format_ASSRECEPTION
         Select Case DocDef.ObjType
             Case SAPbobsCOM.BoObjectTypes.oPurchaseDeliveryNotes
                 AddLog(AppName & "->" & FormatName & " : getselect : Réceptions Achats : Création de la liste des demandes de mise en réceptions d'achats", 5)
-                Return "SELECT * FROM ""dbo"".""OPTI_EDI_vw_EDICRM_DemandesReceptionsAchatsList"" ""v"" " & complement
+                Return "SELECT * FROM ""dbo"".""OPT1_EDI_vw_EDICRM_DemandesReceptionsAchatsList"" ""v"" " & complement
 
             Case Else
                 AddLog(AppName & "->" & FormatName & " : getselect : Autre : Pas de retour", 5)

@@ -109,6 +109,7 @@ Public Class Format_Agena3000
             Throw New Exception("L'interpréteur de formats BASEEDICarton n'est pas la liste des options de la licence")
         End Try
         baseEDICarton.CheckSQLInstall(cn)
+        CheckSQLInstallDocsSAPEDIInitial(cn)
 
     End Sub
 

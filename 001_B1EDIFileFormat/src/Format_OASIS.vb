@@ -25,6 +25,7 @@ Public Class Format_OASIS
     End Sub
     Public Overrides Sub CheckSQLInstall(ByRef cn As ADODB.Connection)
         MyBase.CheckSQLInstall(cn)
+        CheckSQLInstallDocsSAPEDIInitial(cn)
     End Sub
     Public Overrides ReadOnly Property withImportTaxes As Boolean
         Get

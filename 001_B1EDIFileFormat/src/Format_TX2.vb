@@ -193,6 +193,7 @@ Partial Public Class Format_TX2
         End Try
         oBaseEDI.CheckSQLInstall(cn)
         oBaseEDI = Nothing
+        CheckSQLInstallDocsSAPEDIInitial(cn)
     End Sub
     ''' <summary>
     ''' Builds the text for one document and writes it to DirectoryName. The outcome is reported

@@ -172,6 +172,7 @@ Partial Public Class Format_WELTARIX
 
             cn.Execute(strSQL)
         End If
+        CheckSQLInstallDocsSAPEDIInitial(cn)
     End Sub
 
 #End Region

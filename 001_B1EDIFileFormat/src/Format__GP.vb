@@ -221,18 +221,7 @@ Public Class Format__GP
         ' database exists. CC export in GenereDoc depends on the ORDRSP function created here.
         If IsB1HVersion = False Then                                                      ' Limitation SQL base HANA
             If DataBaseExists(cn, buildImportDBName(SBOcomp), SBOcomp.DbServerType) = True Then         ' On a bien crée la base EDI
-                If FunctionExists(cn, SBOcomp.CompanyDB, "OPT1_EDI_fnDocsSAPEDIInitial", SBOcomp.DbServerType) = False Then
-                    Dim funcScript As String = ""
-                    If IsB1HVersion = True Then
-                        funcScript = My.Resources.resFormat_GP_HANA.CreateFunction_DocEDIInitial
-                        funcScript = funcScript.Replace("@[BaseEDI]", """" & buildImportDBName(SBOcomp) & """")
-                    Else
-                        funcScript = My.Resources.resFormat_GP_MSSQL.CreateFunction_DocEDIInitial
-                        funcScript = funcScript.Replace("@[BaseEDI]", """" & buildImportDBName(SBOcomp) & """")
-                    End If
-                    ' Remplacement du texte "@BaseEDI" par le nom de la Base EDI si besoin
-                    cn.Execute(funcScript)
-                End If
+                CheckSQLInstallDocsSAPEDIInitial(cn)
                 If FunctionExists(cn, SBOcomp.CompanyDB, "IXVINOR_ATGP_fnGenereORDRSP", SBOcomp.DbServerType) = False Then
                     Dim funcScript As String = ""
                     If IsB1HVersion = True Then

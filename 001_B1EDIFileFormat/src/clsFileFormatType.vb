@@ -833,6 +833,17 @@ Public MustInherit Class clsFileFormatType
     End Sub
 
     ''' <summary>
+    ''' Creates SYMETIX_EDI_fnDocsSAPEDIInitial (the lines of a sales order beside those of its EDI
+    ''' order as first imported, read by the order responses of TX2, OASIS, WELTARIX, Agena3000) in
+    ''' the company database, when it is missing and the EDI import database exists.
+    ''' </summary>
+    Protected Sub CheckSQLInstallDocsSAPEDIInitial(ByRef cn As ADODB.Connection)
+        If DataBaseExists(cn, buildImportDBName(SBOcomp), SBOcomp.DbServerType) AndAlso Not FunctionExists(cn, SBOcomp.CompanyDB, "SYMETIX_EDI_fnDocsSAPEDIInitial", SBOcomp.DbServerType) Then
+            cn.Execute(If(IsB1HVersion, My.Resources.resFormat_GP_HANA.CreateFunction_DocEDIInitial, My.Resources.resFormat_GP_MSSQL.CreateFunction_DocEDIInitial).Replace("@[BaseEDI]", """" & buildImportDBName(SBOcomp) & """"))
+        End If
+    End Sub
+
+    ''' <summary>
     ''' For example, database "SBODEMO" gives "SBODEMO_B1EDIImport". Both overloads follow the same
     ''' rule.
     ''' </summary>

@@ -20,10 +20,8 @@ Public Class DefinitionsRunTests
     Private ReadOnly Co As New StandInCompany("SBO_RUN_" & Guid.NewGuid().ToString("N").Substring(0, 8))
     Private ReadOnly Root As String = Co.ServerDir
     Private ReadOnly Db As String = Co.CompanyDB
-    ' The program's folder as the formats see it (My.Application.Info: the entry assembly's, else their own
-    ' assembly's), where they read their SQL templates and settings files.
-    Private ReadOnly AppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
-    Private ReadOnly AppFiles As New List(Of String)
+    ' The program's folder as the formats see it, with the files shipped beside the program that these runs read.
+    Private ReadOnly Files As New AppFolder
 
     Public Sub New()
         GlobalSaveSetting(App, "ConfigCon", "SQLServer", Root, Nothing)
@@ -35,18 +33,19 @@ Public Class DefinitionsRunTests
         If clsDocTypeDefinition.DocList Is Nothing Then clsDocTypeDefinition.DocList = New Hashtable
         AddDocType("Factures clients", "13", "INV", "FC")
         AddDocType("Commandes clients", "17", "RDR", "CC")
+        For Each f In {"ReqSql_COL_Entete.sql", "ReqSql_COL_Lignes.sql", "Format_TLR.ini"}
+            Files.Ship("001_B1EDIFileFormat", "src", f)
+        Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Settings.Dispose()
-        For Each f In AppFiles
-            File.Delete(f)
-        Next
+        Files.Dispose()
         Co.Dispose()
     End Sub
 
     ' J14: an invoice flagged for export by the TXT_COL format becomes the format's header and lines files
-    ' (from the installation's SQL templates), copied to the delivery folder, and is marked exported with the
+    ' (from its SQL queries shipped beside the program), copied to the delivery folder, and is marked exported with the
     ' run's number; an invoice not flagged is left alone.
     <Fact>
     Public Sub ExportTurnsAFlaggedInvoiceIntoAFileOfItsFormatAndMarksItExported()
@@ -60,8 +59,6 @@ Public Class DefinitionsRunTests
             "INSERT INTO OINV (DocEntry, DocNum, ObjType, DocType, CardCode, DocTotal, U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (1, 1001, '13', 'I', 'C001', 120, 'Y', 'N', '13', '1');" &
             "INSERT INTO OINV (DocEntry, DocNum, ObjType, DocType, CardCode, DocTotal, U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (2, 1002, '13', 'I', 'C001', 50, 'N', 'N', '13', '2');" &
             "INSERT INTO INV1 (DocEntry, LineNum, ItemCode, Quantity, Price) VALUES (1, 0, 'A1', 2, 60);")
-        WriteAppFile("ReqSql_COL_Entete.sql", "SELECT 'E;' || ""DocNum"" || ';' || ""CardCode"" || ';' || ""DocTotal"" AS ""Document"" FROM ""OLaTable"" WHERE ""DocEntry"" = @DocEntry")
-        WriteAppFile("ReqSql_COL_Lignes.sql", "SELECT 'L;' || ""ItemCode"" || ';' || ""Quantity"" AS ""LigneDocument"" FROM ""LaTable1"" WHERE ""DocEntry"" = @DocEntry ORDER BY ""LineNum""")
 
         Dim exp As New ExportDefinition With {
             .Export_Name = "Factures TXT", .Sap_DB = Db, .Sap_Log = "manager", .Sap_Pass = "manager",
@@ -131,7 +128,6 @@ Public Class DefinitionsRunTests
             "INSERT INTO OITM (ItemCode, ItemName, CodeBars, U_OPT1_TLR_TOEXP) VALUES ('ART1', 'Article 1', '3760000000011', 'Y');" &
             "INSERT INTO OITM (ItemCode, ItemName, CodeBars, U_OPT1_TLR_TOEXP) VALUES ('ART2', 'Article 2', '3760000000028', 'N');" &
             "CREATE VIEW ""OPT1_TLR_vwExp_Items"" AS SELECT ""ItemCode"", 'ACT1' AS ""ACT_CODE"", ""ItemName"" AS ""ART_DESL"", ""CodeBars"" AS ""ART_EANU"" FROM OITM;")
-        WriteAppFile("Format_TLR.ini", "--ARTICLE" & vbCrLf & "ACT_CODE;Code activité" & vbCrLf & "ART_DESL;Désignation" & vbCrLf)
         Dim localDir As String = Path.Combine(Root, "partner")
         Directory.CreateDirectory(localDir)
 
@@ -185,12 +181,6 @@ Public Class DefinitionsRunTests
     Private Function Scalar(ByVal pQuery As String) As String
         Return Co.Sql(pQuery & ";")
     End Function
-
-    Private Sub WriteAppFile(ByVal pName As String, ByVal pText As String)
-        Dim f As String = Path.Combine(AppDir, pName)
-        File.WriteAllText(f, pText)
-        AppFiles.Add(f)
-    End Sub
 
     Private Shared Sub AddDocType(ByVal pLong As String, ByVal pObjType As String, ByVal pTable As String, ByVal pCourt As String)
         If clsDocTypeDefinition.DocList.ContainsKey(pCourt) Then Return

@@ -27,20 +27,18 @@ Public Class ExportJobsTests
     Private ReadOnly Prefixes As New SavedSettings(modFileFormatTools.AppName, "ParamsFormat\XML_STD\PrefixZU", "ParamsFormat\TXT_COL\PrefixZU")
     Private ReadOnly SavedSections As New Dictionary(Of String, Dictionary(Of String, Object))
     Private ReadOnly Root As String
-    ' The program's folder as the formats see it, where they read their SQL templates.
-    Private ReadOnly AppDir As String = Path.GetDirectoryName(If(Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
-    Private ReadOnly AppFiles As New List(Of String)
+    ' The program's folder as the formats see it, with the files shipped beside the program that these jobs read.
+    Private ReadOnly Files As New AppFolder
 
     Public Sub New()
         Root = Company.ServerDir
         ' The document types of the installation: the DocType.txt the program ships, in the program's folder.
         If clsDocTypeDefinition.DocList Is Nothing Then
-            If Not File.Exists(Path.Combine(AppDir, "DocType.txt")) Then
-                File.Copy(StandInCompany.RepoPath("004_B1EDI", "src", "DocType.txt"), Path.Combine(AppDir, "DocType.txt"))
-                AppFiles.Add(Path.Combine(AppDir, "DocType.txt"))
-            End If
+            Files.Ship("004_B1EDI", "src", "DocType.txt")
             clsDocTypeDefinition.LoadDocDefinition()
         End If
+        Files.Ship("001_B1EDIFileFormat", "src", "ReqSql_COL_Entete.sql")
+        Files.Ship("001_B1EDIFileFormat", "src", "ReqSql_COL_Lignes.sql")
         For Each s In Sections
             Dim values As New Dictionary(Of String, Object)
             For Each k In If(GlobalGetSettingsList(App, s), New String() {})
@@ -82,9 +80,7 @@ Public Class ExportJobsTests
         Next
         Prefixes.Dispose()
         Settings.Dispose()
-        For Each f In AppFiles
-            File.Delete(f)
-        Next
+        Files.Dispose()
         Company.Dispose()
     End Sub
 
@@ -185,7 +181,6 @@ Public Class ExportJobsTests
     <Fact>
     Public Sub RunAllExportsConcatenatesEveryFlaggedInvoiceOfTheActiveExports()
         Company.Sql("UPDATE OINV SET U_IXVINOR_B1E_TOEXP = 'N' WHERE DocEntry = 3;")
-        WriteColTemplates()
         Dim txt = Definition("Factures TXT", "TXT_COL")
         txt.ExportConcat = True
         txt.Export_ToDirectory = True
@@ -220,7 +215,6 @@ Public Class ExportJobsTests
     <Fact>
     Public Sub ReactivatedDocumentsAreExportedAgain()
         Company.Sql("UPDATE OINV SET U_IXVINOR_B1E_TOEXP = 'N' WHERE DocEntry = 3;")
-        WriteColTemplates()
         Store(Definition("Factures TXT", "TXT_COL"))
         Dim def = ExportDefinition.FromXML(GlobalGetSetting(App, "ConfigExp", "Factures TXT", Nothing, Nothing))
         Assert.True(def.Execute(True), def.LastErrorDescription)
@@ -282,18 +276,6 @@ Public Class ExportJobsTests
         GlobalSaveSetting(App, "ConfigExp", "NbExports", i, Nothing)
         GlobalSaveSetting(App, "ConfigExp", "Export" & i.ToString, pDef.Export_Name, Nothing)
         GlobalSaveSetting(App, "ConfigExp", pDef.Export_Name, pDef.ToXML, Nothing)
-    End Sub
-
-    ''' <summary>The SQL templates of the TXT_COL format in the program's folder (an installation's files).</summary>
-    Private Sub WriteColTemplates()
-        WriteAppFile("ReqSql_COL_Entete.sql", "SELECT 'E;' || ""DocNum"" || ';' || ""CardCode"" || ';' || CAST(""DocTotal"" AS INTEGER) AS ""Document"" FROM ""OLaTable"" WHERE ""DocEntry"" = @DocEntry")
-        WriteAppFile("ReqSql_COL_Lignes.sql", "SELECT 'L;' || ""ItemCode"" || ';' || CAST(""Quantity"" AS INTEGER) AS ""LigneDocument"" FROM ""LaTable1"" WHERE ""DocEntry"" = @DocEntry ORDER BY ""LineNum""")
-    End Sub
-
-    Private Sub WriteAppFile(ByVal pName As String, ByVal pText As String)
-        Dim f As String = Path.Combine(AppDir, pName)
-        File.WriteAllText(f, pText)
-        AppFiles.Add(f)
     End Sub
 
 #End Region

@@ -95,6 +95,28 @@ Public Class StandInCompany
 
 End Class
 
+''' <summary>The program's folder as the formats see it (My.Application.Info: the entry assembly's, else their own
+''' assembly's, which the test runner may load from a shadow copy without the files shipped beside it). Ship copies
+''' there a file a part ships (its path in the repository) when it is missing; those copied are removed at the end.</summary>
+Public Class AppFolder
+    Implements IDisposable
+    Public ReadOnly Dir As String = Path.GetDirectoryName(If(Assembly.GetEntryAssembly(), GetType(B1_EDI_FileFormat.clsFileFormatType).Assembly).Location)
+    Private ReadOnly Copied As New List(Of String)
+
+    Public Sub Ship(ByVal ParamArray pRepoPath As String())
+        Dim f As String = Path.Combine(Dir, Path.GetFileName(pRepoPath(pRepoPath.Length - 1)))
+        If File.Exists(f) Then Return
+        File.Copy(StandInCompany.RepoPath(pRepoPath), f)
+        Copied.Add(f)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each f In Copied
+            File.Delete(f)
+        Next
+    End Sub
+End Class
+
 ''' <summary>Settings of the program (application, section, key) a test changes: saved when made, put back
 ''' (or dropped when they didn't exist) when disposed.</summary>
 Public Class SavedSettings

@@ -1,0 +1,8 @@
+CREATE FUNCTION MG2S_EDI_fnStocksCLIENTCALVAREX (@CardCode NVARCHAR(15))
+RETURNS TABLE AS RETURN
+SELECT ISNULL(S.Substitute, '') + ';' + I.ItemCode + ';'
+     + CAST(CAST(CASE WHEN W.Dispo < ISNULL(I.U_MG2S_EDI_CPLSeuil, 0) THEN 0 ELSE W.Dispo END AS INT) AS NVARCHAR(20)) AS txt
+FROM OSCN S
+INNER JOIN OITM I ON I.ItemCode = S.ItemCode
+INNER JOIN (SELECT ItemCode, SUM(OnHand - IsCommited) AS Dispo FROM OITW GROUP BY ItemCode) W ON W.ItemCode = I.ItemCode
+WHERE S.CardCode = @CardCode
