@@ -141,11 +141,7 @@ Public Class ExportJobsTests
     ' format's message and counted in NotExported.
     <Fact>
     Public Sub RunOneExportWritesStandardXmlAndMarksTheFailingInvoiceInError()
-        Company.Sql("ALTER TABLE OPKL ADD COLUMN U_IXVINOR_B1E_TOEXP NVARCHAR(1);" &
-                    "INSERT INTO OPKL (AbsEntry, Status, U_IXVINOR_B1E_TOEXP) VALUES (10, 'R', 'Y');" &
-                    "INSERT INTO OPKL (AbsEntry, Status, U_IXVINOR_B1E_TOEXP) VALUES (11, 'R', 'Y');" &
-                    "INSERT INTO PKL1 (AbsEntry, PickEntry, BaseObject, OrderEntry, OrderLine, RelQtty) VALUES (10, 0, 13, 1, 0, 2);" &
-                    "INSERT INTO PKL1 (AbsEntry, PickEntry, BaseObject, OrderEntry, OrderLine, RelQtty) VALUES (11, 0, 13, 2, 0, 2);")
+        AddPickLists()
         Store(Definition("Factures XML", "XML_STD"))
 
         Using frm As New B1_EDI.frmExports
@@ -173,6 +169,27 @@ Public Class ExportJobsTests
         Assert.Equal("1|O|Export effectué" & vbLf & "2|O|Export effectué" & vbLf & "3|E|Il n'y a pas de liste de prélèvement sur le document",
                      Company.Sql("SELECT DocEntry || '|' || U_IXVINOR_B1E_ISEXP || '|' || U_IXVINOR_B1E_STEXP FROM OINV ORDER BY DocEntry;"))
         Assert.Equal("O|O|N", Company.Sql("SELECT group_concat(U_IXVINOR_B1E_ISEXP, '|') FROM (SELECT U_IXVINOR_B1E_ISEXP FROM INV1 ORDER BY DocEntry);"))
+    End Sub
+
+    ' J14 with concatenation asked of a format that can't concatenate (XML_STD): the run's XML files are put into
+    ' one archive, made from the empty CompactSample.zip shipped beside the program, and that is what is delivered.
+    <Fact>
+    Public Sub ConcatenatedXmlExportIsDeliveredAsOneArchive()
+        AddPickLists()
+        Files.Ship("001_B1EDIFileFormat", "src", "CompactSample.zip")
+        Dim def = Definition("Factures XML", "XML_STD")
+        def.ExportConcat = True
+        def.Export_ToDirectory = True
+        def.Export_CopyDirectory = Path.Combine(Root, "copy")
+
+        Assert.True(def.Execute(True), def.LastErrorDescription)
+
+        Assert.Equal(2, def.Exported.Count)
+        Dim zip As String = Assert.Single(Directory.GetFiles(Path.Combine(Root, "copy")))
+        Assert.EndsWith(".zip", zip)
+        Dim unzipped As String = Path.Combine(Root, "unzipped")
+        IO.Compression.ZipFile.ExtractToDirectory(zip, unzipped)
+        Assert.Equal(New String() {"FC_1001_10.xml", "FC_1002_11.xml"}, Directory.GetFiles(unzipped).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
     End Sub
 
     ' J15: "Exécuter tous les exports" stops at the licence; behind it DoEDIJob(True) runs every active export
@@ -261,6 +278,15 @@ Public Class ExportJobsTests
     End Sub
 
 #Region "Helpers"
+    ''' <summary>Pick lists of invoices 1 and 2 (XML_STD exports an invoice through its pick list).</summary>
+    Private Sub AddPickLists()
+        Company.Sql("ALTER TABLE OPKL ADD COLUMN U_IXVINOR_B1E_TOEXP NVARCHAR(1);" &
+                    "INSERT INTO OPKL (AbsEntry, Status, U_IXVINOR_B1E_TOEXP) VALUES (10, 'R', 'Y');" &
+                    "INSERT INTO OPKL (AbsEntry, Status, U_IXVINOR_B1E_TOEXP) VALUES (11, 'R', 'Y');" &
+                    "INSERT INTO PKL1 (AbsEntry, PickEntry, BaseObject, OrderEntry, OrderLine, RelQtty) VALUES (10, 0, 13, 1, 0, 2);" &
+                    "INSERT INTO PKL1 (AbsEntry, PickEntry, BaseObject, OrderEntry, OrderLine, RelQtty) VALUES (11, 0, 13, 2, 0, 2);")
+    End Sub
+
     ''' <summary>An active export of the customer invoices of the stand-in company to &lt;Root&gt;/out.</summary>
     Private Function Definition(ByVal pName As String, ByVal pFormat As String) As ExportDefinition
         Return New ExportDefinition With {
