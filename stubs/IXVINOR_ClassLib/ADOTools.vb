@@ -6,10 +6,8 @@
 ' - The existence / size questions (TableExists, ColumnExists, ViewExists, TriggerExists, ...) read SQLite's own
 '   catalog (sqlite_master, pragma table_info) with parameterised queries on a connection of their own to the
 '   same database file.
-' - SQLite has no stored procedures nor functions: ProcedureExists / FunctionExists answer True only when the
-'   database holds an object of that name (a stand-in schema may provide one, e.g. a view); otherwise False, and
-'   a caller that then runs its SQL Server / HANA creation script gets SQLite's error for it, as a server would
-'   for a script it can't run. GetParametersOfProcedure gives "" for the same reason.
+' - SQLite has no stored procedures nor functions: ADODB.SQLiteStore keeps their text in the database as views
+'   "#<kind> <name>"; ProcedureExists / FunctionExists / TriggerExists and GetParametersOfProcedure read those.
 ' - The server type argument (SQL Server or HANA) does not change how the stand-in database answers; Windows
 '   authentication only changes the connection string.
 
@@ -58,10 +56,11 @@ Public Module ADOTools
     Private Function CatalogObjectExists(ByVal pCn As ADODB.Connection, ByVal pDBName As String, ByVal pName As String, ByVal pType As String) As Boolean
         Using cn As SqliteConnection = OpenCatalog(pCn, pDBName)
             Using cmd As SqliteCommand = cn.CreateCommand()
+                ' code the stand-in keeps (procedures, functions, triggers) is a view "#<kind> <name>" (ADODB.SQLiteStore)
                 If pType Is Nothing Then
-                    cmd.CommandText = "SELECT COUNT(*) FROM main.sqlite_master WHERE name = @name COLLATE NOCASE"
+                    cmd.CommandText = "SELECT COUNT(*) FROM main.sqlite_master WHERE name = @name COLLATE NOCASE OR (name LIKE '#%' AND substr(name, instr(name, ' ') + 1) = @name COLLATE NOCASE)"
                 Else
-                    cmd.CommandText = "SELECT COUNT(*) FROM main.sqlite_master WHERE type = @type AND name = @name COLLATE NOCASE"
+                    cmd.CommandText = "SELECT COUNT(*) FROM main.sqlite_master WHERE (type = @type AND name = @name COLLATE NOCASE) OR (@type = 'trigger' AND name = '#TR ' || @name COLLATE NOCASE)"
                     cmd.Parameters.AddWithValue("@type", pType)
                 End If
                 cmd.Parameters.AddWithValue("@name", pName)
@@ -317,22 +316,29 @@ Public Module ADOTools
         pCn.Execute("DROP TRIGGER IF EXISTS " & If(onMain, Q(pTriggerName), QualifiedName(pDBName, pTriggerName)))
     End Sub
 
-    ''' <summary>True when database pDBName holds an object named pProcName (SQLite has no stored procedures:
-    ''' see the file header).</summary>
+    ''' <summary>True when database pDBName holds an object named pProcName.</summary>
     Public Function ProcedureExists(ByVal pCn As ADODB.Connection, ByVal pDBName As String, ByVal pProcName As String, Optional ByVal pServerType As Object = Nothing) As Boolean
         Return CatalogObjectExists(pCn, pDBName, pProcName, Nothing)
     End Function
 
-    ''' <summary>True when database pDBName holds an object named pFunctionName (SQLite has no SQL functions:
-    ''' see the file header).</summary>
+    ''' <summary>True when database pDBName holds an object named pFunctionName.</summary>
     Public Function FunctionExists(ByVal pCn As ADODB.Connection, ByVal pDBName As String, ByVal pFunctionName As String, Optional ByVal pServerType As Object = Nothing) As Boolean
         Return CatalogObjectExists(pCn, pDBName, pFunctionName, Nothing)
     End Function
 
-    ''' <summary>Names of the parameters of stored procedure pProcName, in capitals, ";" separated. The
-    ''' stand-in database keeps no procedures, so there are none: "".</summary>
+    ''' <summary>Names of the parameters of stored procedure pProcName, in capitals, ";" separated ("" when
+    ''' there is no such procedure).</summary>
     Public Function GetParametersOfProcedure(ByVal pCn As ADODB.Connection, ByVal pDBName As String, ByVal pProcName As String, Optional ByVal pServerType As Object = Nothing) As String
-        Return ""
+        Using cn As SqliteConnection = OpenCatalog(pCn, pDBName)
+            Using cmd As SqliteCommand = cn.CreateCommand()
+                cmd.CommandText = "SELECT name FROM main.sqlite_master WHERE type = 'view' AND name = '#P ' || @name COLLATE NOCASE"
+                cmd.Parameters.AddWithValue("@name", pProcName)
+                Dim v As Object = cmd.ExecuteScalar()
+                If v Is Nothing Then Return ""
+                cmd.CommandText = "SELECT upper(replace(params, ',', ';')) FROM main." & Q(CStr(v))
+                Return CStr(cmd.ExecuteScalar())
+            End Using
+        End Using
     End Function
 #End Region
 

@@ -238,10 +238,8 @@ Public Class ControllerJobsTests
     End Sub
 
     ' J11: "Création de la base EDI" on a company: the format's user tables and fields made through the DI API, the
-    ' EDI database made beside the company with its tables; an unknown company gives the DI API's error.
-    ' Blocked here: the rest of CheckSQLInstall is SQL Server's own (its catalog views sys.columns / sys.types /
-    ' sys.key_constraints and INFORMATION_SCHEMA.COLUMNS, T-SQL procedures, functions and triggers), which the SQLite
-    ' stand-in can't run: the job ends with the server's error instead of "Ok".
+    ' EDI database made beside the company with its tables, procedures and functions (kept by the stand-in); an
+    ' unknown company gives the DI API's error.
     <Fact>
     Public Sub CreatingTheEdiBaseInstallsTheFormatOnTheCompany()
         ' The format reads its install files from its own folder: under the test runner's shadow copy, they are put
@@ -260,7 +258,7 @@ Public Class ControllerJobsTests
                 Answers.Inputs.Enqueue(s)
             Next
             ClickMenu(frm, "CréationDeLaBaseEDIToolStripMenuItem")
-            Assert.StartsWith("SQLite error", Answers.Seen.Last())
+            Assert.Equal("Ok", Answers.Seen.Last())
         End Using
         Assert.Equal("IXVINOR_EDI_PARAMBASE,IXVINOR_EDI_ZUDOC,IXVINOR_EDI_ZULDOC",
                      Company.Sql("SELECT group_concat(""TableName"") FROM (SELECT ""TableName"" FROM OUTB WHERE ""TableName"" IN ('IXVINOR_EDI_PARAMBASE', 'IXVINOR_EDI_ZUDOC', 'IXVINOR_EDI_ZULDOC') ORDER BY 1);"))
@@ -268,6 +266,8 @@ Public Class ControllerJobsTests
         Dim lEdiBase As String = Path.Combine(Company.ServerDir, Company.CompanyDB & "_B1EDIImport.db")
         Assert.Equal("Import_Entete,Import_Entete_INITIAL,Import_Ligne,Import_Ligne_INITIAL",
                      Company.Sql("ATTACH '" & lEdiBase & "' AS edi; SELECT group_concat(name) FROM (SELECT name FROM edi.sqlite_master WHERE type = 'table' AND name LIKE 'Import%' ORDER BY name);"))
+        Assert.Equal("#IF OPT1_fn_GetDocsEDI,#P OPT1_B1EDI_spCheckData_BaseEDI",
+                     Company.Sql("ATTACH '" & lEdiBase & "' AS edi; SELECT group_concat(name) FROM (SELECT name FROM edi.sqlite_master WHERE name IN ('#P OPT1_B1EDI_spCheckData_BaseEDI', '#IF OPT1_fn_GetDocsEDI') ORDER BY name);"))
     End Sub
 
     ' J12: "Tests de connexion DI API": "Ok" for a company, the DI API's error text for a missing one.
