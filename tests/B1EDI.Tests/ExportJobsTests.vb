@@ -24,7 +24,8 @@ Public Class ExportJobsTests
     Private ReadOnly Settings As New SavedSettings(App, "ConfigCon\SQLServer", "ConfigCon\SQLUser", "ConfigCon\SQLPassword",
                                                    "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows", "ConfigCon\ServeurSMTP",
                                                    "ConfigCon\MailSupport", "ConfigCon\CurrentProcess", "ConfigCon\ActiveFrom")
-    Private ReadOnly Prefixes As New SavedSettings(modFileFormatTools.AppName, "ParamsFormat\XML_STD\PrefixZU", "ParamsFormat\TXT_COL\PrefixZU")
+    Private Shared ReadOnly Formats As String() = {"XML_STD", "TXT_COL", "CHRONOPOST", "CLIENTCALVAREX", "ASSRECEPTION", "TX2"}
+    Private ReadOnly Prefixes As New SavedSettings(modFileFormatTools.AppName, Formats.Select(Function(f) "ParamsFormat\" & f & "\PrefixZU").ToArray())
     Private ReadOnly SavedSections As New Dictionary(Of String, Dictionary(Of String, Object))
     Private ReadOnly Root As String
     ' The program's folder as the formats see it, with the files shipped beside the program that these jobs read.
@@ -47,8 +48,9 @@ Public Class ExportJobsTests
             SavedSections(s) = values
             GlobalDropSetting(App, s, "", True)
         Next
-        GlobalDropSetting(modFileFormatTools.AppName, "ParamsFormat\XML_STD", "PrefixZU")
-        GlobalDropSetting(modFileFormatTools.AppName, "ParamsFormat\TXT_COL", "PrefixZU")
+        For Each f In Formats
+            GlobalDropSetting(modFileFormatTools.AppName, "ParamsFormat\" & f, "PrefixZU")
+        Next
         GlobalDropSetting(App, "ConfigCon", "CurrentProcess")
         GlobalSaveSetting(App, "ConfigCon", "SQLServer", Root, Nothing)
         GlobalSaveSetting(App, "ConfigCon", "TypeServeur", "MSSQL2012", Nothing)
@@ -57,10 +59,8 @@ Public Class ExportJobsTests
         GlobalSaveSetting(App, "ConfigCon", "MailSupport", "support@example.com", Nothing)
 
         ' Invoices of a customer, with the export fields the formats install on them.
-        Company.Sql("ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_TOEXP NVARCHAR(1); ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_ISEXP NVARCHAR(1);" &
-                    "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_IDEXP INTEGER; ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_DAEXP DATETIME;" &
-                    "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_STEXP NVARCHAR(250); ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_TYPE NVARCHAR(20);" &
-                    "ALTER TABLE OINV ADD COLUMN U_IXVINOR_B1E_ENTRY NVARCHAR(20); ALTER TABLE INV1 ADD COLUMN U_IXVINOR_B1E_ISEXP NVARCHAR(1);" &
+        ExportFields("OINV")
+        Company.Sql("ALTER TABLE INV1 ADD COLUMN U_IXVINOR_B1E_ISEXP NVARCHAR(1);" &
                     "ALTER TABLE INV1 ADD COLUMN U_IXVINOR_B1E_DAEXP DATETIME; ALTER TABLE INV1 ADD COLUMN U_IXVINOR_B1E_STEXP NVARCHAR(250);" &
                     "INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C001', 'Client 1', 'C');")
         For n = 1 To 3
@@ -192,6 +192,110 @@ Public Class ExportJobsTests
         Assert.Equal(New String() {"FC_1001_10.xml", "FC_1002_11.xml"}, Directory.GetFiles(unzipped).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray())
     End Sub
 
+    ' J13 then J14 for CHRONOPOST: the saved export has its function made from the shipped
+    ' fnt_IXVINOR_EDI_Chronopost.sql; the run writes one CSV per delivery, a line per package.
+    <Fact>
+    Public Sub ChronopostExportWritesALinePerPackageOfEachDelivery()
+        Dim def = Definition("Colis Chronopost", "CHRONOPOST", "LC")
+        Save(def, "Evenements_Chronopost.csv", "fnt_IXVINOR_EDI_Chronopost.sql")
+        AddDeliveries()
+        Company.Sql("ALTER TABLE ODLN ADD COLUMN U_IXVINOR_EDI_CPTypExp NVARCHAR(10); ALTER TABLE ODLN ADD COLUMN U_IXVINOR_EDI_CPCtcDes NVARCHAR(70);" &
+                    "ALTER TABLE ODLN ADD COLUMN U_IXVINOR_EDI_CPTelDes NVARCHAR(20); ALTER TABLE ODLN ADD COLUMN U_IXVINOR_EDI_CPMelDes NVARCHAR(35);" &
+                    "UPDATE OCRD SET U_IXVINOR_EDI_CPTypExp = '13H'; UPDATE ODLN SET U_IXVINOR_EDI_CPCtcDes = 'M. Martin', U_IXVINOR_EDI_CPTypExp = '10H' WHERE DocEntry = 2;" &
+                    "INSERT INTO DLN7 (DocEntry, PackageNum, PackageTyp) VALUES (1, 2, 'Carton');")
+
+        Assert.True(def.Execute(True), def.LastErrorDescription)
+
+        Assert.Equal(New String() {"1", "2"}, def.Exported.Keys.Cast(Of String).OrderBy(Function(k) k).ToArray())
+        Dim out As String = Path.Combine(Root, "out")
+        Assert.Equal(New String() {"2001;1;C001;Client 1;1 rue de la Paix;75001;Paris;FR;;;;13H;;S", "2001;2;C001;Client 1;1 rue de la Paix;75001;Paris;FR;;;;13H;;S"},
+                     File.ReadAllLines(Directory.GetFiles(out, "2001.csv", SearchOption.AllDirectories).Single()).OrderBy(Function(l) l).ToArray())
+        Assert.Equal(New String() {"2002;1;C001;Client 1;2 rue de la Paix;75002;Paris;FR;M. Martin;;;10H;;S"},
+                     File.ReadAllLines(Directory.GetFiles(out, "2002.csv", SearchOption.AllDirectories).Single()))
+    End Sub
+
+    ' J13 then J14 for CLIENTCALVAREX: the saved export of delivery tracking has the functions of its three shipped
+    ' scripts; the run lists the deliveries whose packages have tracking not yet sent (a Chronopost one, a ColiPoste
+    ' one) and writes the tracking file of each.
+    <Fact>
+    Public Sub ClientCalvarexExportWritesTheTrackingOfEachDelivery()
+        Dim def = Definition("Suivi BL", "CLIENTCALVAREX", "LC")
+        def.Export_ToDirectory = True
+        def.Export_CopyDirectory = Path.Combine(Root, "copy")
+        Save(def, "Evenements_Chronopost.csv", "fnt_MG2S_EDI_StocksCLIENTCALVAREX.sql", "fnt_MG2S_EDI_SuiviBLCLIENTCALVAREX.sql", "fnt_MG2S_EDI_SuiviBLCLIENTCALVAREX_List.sql")
+        AddDeliveries()
+        Company.Sql("ALTER TABLE ODLN ADD COLUMN U_IXVINOR_B1E_TOEXP_CPL NVARCHAR(1); ALTER TABLE ODLN ADD COLUMN U_IXVINOR_B1E_ISEXP_CPL NVARCHAR(1);" &
+                    "ALTER TABLE ODLN ADD COLUMN U_IXVINOR_B1E_STEXP_CPL NVARCHAR(250); ALTER TABLE ODLN ADD COLUMN U_MG2S_EDI_CPLNoCli NVARCHAR(100);" &
+                    "ALTER TABLE DLN7 ADD COLUMN U_IXVINOR_EDI_CPNumCol NVARCHAR(13);" &
+                    "UPDATE ODLN SET U_IXVINOR_B1E_TOEXP_CPL = 'Y'; UPDATE ODLN SET U_MG2S_EDI_CPLNoCli = 'DUPONT' WHERE DocEntry = 1;" &
+                    "UPDATE DLN7 SET U_IXVINOR_EDI_CPNumCol = 'XY' || DocEntry;" &
+                    "INSERT INTO ""@IXVINOR_EDI_CPSUIVI"" (Code, Name, U_NumLtChr, U_Statut, U_DatEvt_Date) VALUES ('1', '1', 'XY1', 'LIVRE', '2026-12-14 00:00:00');" &
+                    "INSERT INTO ""@IXVINOR_EDI_SCSUIVI"" (Code, Name, U_Colis, U_CodeEvt, U_DateEvt) VALUES ('1', '1', 'XY2', 'DI1', '2026-12-15 00:00:00');")
+
+        Assert.True(def.Execute(True), def.LastErrorDescription)
+
+        Dim copy As String = Path.Combine(Root, "copy")
+        Assert.Equal(New String() {"CDE1;DUPONT;2001;;CHRONOPOST;XY1;LIVRE;14/12/2026"}, File.ReadAllLines(Directory.GetFiles(copy, "SVBL_*_CDE1.csv").Single()))
+        Assert.Equal(New String() {"CDE2;;2002;;COLIPOSTE;XY2;DI1;15/12/2026"}, File.ReadAllLines(Directory.GetFiles(copy, "SVBL_*_CDE2.csv").Single()))
+    End Sub
+
+    ' J13 then J14 for ASSRECEPTION: the saved export has the view and the function of its shipped scripts; the
+    ' run turns each pending request for goods receipt into an SAP goods receipt based on its purchase order lines,
+    ' writes the file that tells it and marks the request "OK".
+    <Fact>
+    Public Sub ReceptionRequestsBecomeGoodsReceipts()
+        Dim def = Definition("Réceptions", "ASSRECEPTION", "LF")
+        Save(def, "Format_EDICRM_AssReception.o1umd", "OPT1_EDI_vw_EDICRM_DemandesReceptionsAchatsList.sql", "OPT1_EDI_fn_EDICRM_GenereReceptionsAchats.sql")
+        ExportFields("OPDN")
+        Company.Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('F001', 'Fournisseur 1', 'S');" &
+                    "INSERT INTO OPOR (DocEntry, DocNum, ObjType, DocType, CardCode, CardName, DocDate) VALUES (1, 3001, '22', 'I', 'F001', 'Fournisseur 1', '2026-12-01 00:00:00');" &
+                    "INSERT INTO OPOR (DocEntry, DocNum, ObjType, DocType, CardCode, CardName, DocDate) VALUES (2, 3002, '22', 'I', 'F001', 'Fournisseur 1', '2026-12-02 00:00:00');" &
+                    "INSERT INTO POR1 (DocEntry, LineNum, ItemCode, Quantity, OpenQty, Price, LineStatus) VALUES (1, 0, 'A1', 10, 10, 5, 'O'), (2, 0, 'A2', 4, 4, 5, 'O'), (2, 1, 'A3', 3, 3, 5, 'O');" &
+                    "INSERT INTO ""@MG2S_DVTC_ASR_ENT"" (Code, Name, U_DocDate) VALUES ('1', '1', '2026-12-14 00:00:00'), ('2', '2', '2026-12-15 00:00:00');" &
+                    "INSERT INTO ""@MG2S_DVTC_ASR_LIG"" (Code, Name, U_Demande, U_BaseEntry, U_BaseLine, U_Quantity) VALUES ('1', '1', '1', 1, 0, 6), ('2', '2', '2', 2, 0, 4), ('3', '3', '2', 2, 1, 3);")
+
+        Assert.True(def.Execute(True), def.LastErrorDescription)
+
+        Assert.Equal(New String() {"1", "2"}, def.Exported.Keys.Cast(Of String).OrderBy(Function(k) k).ToArray())
+        Assert.Equal("F001|2026-12-14" & vbLf & "F001|2026-12-15", Company.Sql("SELECT CardCode || '|' || substr(DocDate, 1, 10) FROM OPDN ORDER BY DocDate;"))
+        Assert.Equal("1|0|6" & vbLf & "2|0|4" & vbLf & "2|1|3", Company.Sql("SELECT BaseEntry || '|' || BaseLine || '|' || CAST(Quantity AS INTEGER) FROM PDN1 ORDER BY BaseEntry, BaseLine;"))
+        Assert.Equal("1|OK" & vbLf & "2|OK", Company.Sql("SELECT Code || '|' || U_StatutGeneration FROM ""@MG2S_DVTC_ASR_ENT"" ORDER BY Code;"))
+        Dim text As String = File.ReadAllText(Directory.GetFiles(Path.Combine(Root, "out"), "LF_*_2.txt", SearchOption.AllDirectories).Single())
+        Assert.StartsWith("La demande de génération de réception de marchandises n°2 a créée le document SAP (BL Fournisseurs) n°", text)
+    End Sub
+
+    ' J13 then J14 for TX2: saving the export of order responses installs the EDI base and the function
+    ' SYMETIX_EDI_fnDocsSAPEDIInitial; the run writes the response to an order imported by EDI, with one line
+    ' item per order line (the first as received, the second added in SAP).
+    <Fact>
+    Public Sub Tx2ExportWritesTheResponseToAnOrder()
+        Dim def = Definition("ORDRSP TX2", "TX2", "CC")
+        Using New Dialogs(DialogResult.Cancel) ' the install asks how ecotaxes are kept: none
+            Save(def, "Format_BaseEDI.o1umd")
+        End Using
+        Company.Sql("ALTER TABLE ORDR ADD COLUMN U_SYMETIX_EDI_EmtCode NVARCHAR(50);" &
+                    "INSERT INTO OADM (CompnyName, FreeZoneNo) VALUES ('Fournisseur SA', '123');" &
+                    "INSERT INTO OCPR (CntctCode, CardCode, Name) VALUES (1, 'C001', 'M. Martin');" &
+                    "INSERT INTO ORDR (DocEntry, DocNum, ObjType, DocType, CardCode, CardName, NumAtCard, CntctCode, DocCur, DiscPrcnt, DocDate, DocDueDate, U_SYMETIX_EDI_EmtCode, " &
+                    "U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (1, 4001, '17', 'I', 'C001', 'Client 1', 'CDE42', 1, 'EUR', 0, " &
+                    "'2026-12-14 00:00:00', '2026-12-21 00:00:00', '3000000000001', 'Y', 'N', '17', '1');" &
+                    "INSERT INTO RDR12 (DocEntry, StreetS, ZipCodeS, CityS, CountryS) VALUES (1, '1 rue de la Paix', '75001', 'Paris', 'FR');" &
+                    "INSERT INTO RDR1 (DocEntry, LineNum, VisOrder, ItemCode, Dscription, Quantity, Price, PriceBefDi, DiscPrcnt) VALUES (1, 0, 0, 'A1', 'Article 1', 5, 2, 2, 0), (1, 1, 1, 'A2', 'Article 2', 1, 3, 3, 0);" &
+                    "ATTACH DATABASE '" & Path.Combine(Root, Company.CompanyDB & "_B1EDIImport.db") & "' AS edi;" &
+                    "INSERT INTO edi.Import_Entete (EntryB1EDI, DocEntrySAP, DocClientDate, DocClientDueDate) VALUES (1, 1, '2026-12-13 00:00:00', '2026-12-20 00:00:00');" &
+                    "INSERT INTO edi.Import_Entete_INITIAL (EntryB1EDI, DocEntrySAP, DocClientDate, DocClientDueDate) VALUES (1, 1, '2026-12-13 00:00:00', '2026-12-20 00:00:00');" &
+                    "INSERT INTO edi.Import_Ligne (EntryB1EDI, LineNum, LineNumSAP, ItemCode, Quantity) VALUES (1, 1, 0, 'A1', 5);" &
+                    "INSERT INTO edi.Import_Ligne_INITIAL (EntryB1EDI, LineNum, LineNumSAP, ItemCode, Quantity) VALUES (1, 1, 0, 'A1', 5);")
+
+        Assert.True(def.Execute(True), def.LastErrorDescription)
+
+        Assert.Equal(New String() {"1"}, def.Exported.Keys.Cast(Of String).ToArray())
+        Dim lines As String() = File.ReadAllLines(Directory.GetFiles(Path.Combine(Root, "out"), "CC1.txt", SearchOption.AllDirectories).Single())
+        Assert.StartsWith("BGM01231CDE42", lines.Single(Function(l) l.StartsWith("BGM01")))
+        Assert.Equal(2, lines.Count(Function(l) l.StartsWith("LIN01")))
+        Assert.Equal(New String() {"QTY0321 000000000000005PCE", "QTY0321 000000000000000PCE"}, lines.Where(Function(l) l.StartsWith("QTY03")).ToArray())
+    End Sub
+
     ' J15: "Exécuter tous les exports" stops at the licence; behind it DoEDIJob(True) runs every active export
     ' (an inactive one is left alone): the flat-file TXT_COL export, concatenated, writes one header file and one
     ' lines file holding every flagged invoice, marks them exported under one run number and records the run.
@@ -278,6 +382,35 @@ Public Class ExportJobsTests
     End Sub
 
 #Region "Helpers"
+
+
+    ''' <summary>The formats' export fields on a document table (SAP gives every marketing document those of ORDR).</summary>
+    Private Sub ExportFields(ByVal pTable As String)
+        Company.Sql(String.Concat({"TOEXP NVARCHAR(1)", "ISEXP NVARCHAR(1)", "IDEXP INTEGER", "DAEXP DATETIME", "STEXP NVARCHAR(250)", "TYPE NVARCHAR(20)", "ENTRY NVARCHAR(20)"}.
+                                  Select(Function(f) "ALTER TABLE " & pTable & " ADD COLUMN U_IXVINOR_B1E_" & f & ";")))
+    End Sub
+
+    ''' <summary>The customer's deliveries 1 and 2 (DocNum 2001, 2002, order CDE1, CDE2), flagged for export, one package
+    ''' each, to its address in Paris.</summary>
+    Private Sub AddDeliveries()
+        ExportFields("ODLN")
+        For n = 1 To 2
+            Company.Sql("INSERT INTO ODLN (DocEntry, DocNum, ObjType, DocType, CardCode, CardName, NumAtCard, DocDate, U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) " &
+                        "VALUES (" & n & ", " & (2000 + n) & ", '15', 'I', 'C001', 'Client 1', 'CDE" & n & "', '2026-12-14 00:00:00', 'Y', 'N', '15', '" & n & "');" &
+                        "INSERT INTO DLN12 (DocEntry, StreetS, ZipCodeS, CityS, CountryS) VALUES (" & n & ", '" & n & " rue de la Paix', '7500" & n & "', 'Paris', 'FR');" &
+                        "INSERT INTO DLN7 (DocEntry, PackageNum, PackageTyp) VALUES (" & n & ", 1, 'Carton');")
+        Next
+    End Sub
+
+    ''' <summary>Saves the definition as frmExports' save does (isvalid, then Install: the format is installed on the
+    ''' company), with the files the format's install reads shipped beside the program.</summary>
+    Private Sub Save(ByVal pDef As ExportDefinition, ByVal ParamArray pShipped As String())
+        For Each f In pShipped
+            Files.Ship("001_B1EDIFileFormat", "src", f)
+        Next
+        Assert.True(pDef.isvalid() AndAlso pDef.Install(), pDef.LastErrorDescription)
+    End Sub
+
     ''' <summary>Pick lists of invoices 1 and 2 (XML_STD exports an invoice through its pick list).</summary>
     Private Sub AddPickLists()
         Company.Sql("ALTER TABLE OPKL ADD COLUMN U_IXVINOR_B1E_TOEXP NVARCHAR(1);" &
@@ -288,10 +421,10 @@ Public Class ExportJobsTests
     End Sub
 
     ''' <summary>An active export of the customer invoices of the stand-in company to &lt;Root&gt;/out.</summary>
-    Private Function Definition(ByVal pName As String, ByVal pFormat As String) As ExportDefinition
+    Private Function Definition(ByVal pName As String, ByVal pFormat As String, Optional ByVal pDocType As String = "FC") As ExportDefinition
         Return New ExportDefinition With {
             .Export_Name = pName, .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
-            .Export_input_doctype = "FC", .Export_Output_fileType = pFormat, .Export_Actif = True,
+            .Export_input_doctype = pDocType, .Export_Output_fileType = pFormat, .Export_Actif = True,
             .Export_Ouput_SaveFile_Dir = Path.Combine(Root, "out"), .Export_Crystal_PDFRep = "", .Export_SQLProcName = "",
             .Export_ReqSql_Complement = "", .Export_ErrMail = "", .Export_CopyDirectory = ""}
     End Function
