@@ -61,10 +61,9 @@ Public Class FormatInstallTests
         Assert.Equal("OPT1_TLR_vwExp_Items", Company.Sql("SELECT name FROM sqlite_master WHERE type = 'view' AND name = 'OPT1_TLR_vwExp_Items'"))
         Assert.Equal("Commandes TLR|E|TLR", Company.Sql("SELECT U_Name || '|' || U_Type || '|' || U_FileType FROM ""@IXVINOR_EDI_PARAMS"""))
 
-        ' Base EDI Carton's SQL install (SQL Server's catalog) can't run on SQLite: the save says why.
+        ' Base EDI Carton's save runs its SQL install (SQL Server's catalog) too.
         def.Export_Output_fileType = "BASEEDICarton"
-        Dialogs.Answering(Sub() Assert.False(def.Install()))
-        Assert.StartsWith("SQLite error", def.LastErrorDescription)
+        Dialogs.Answering(Sub() Assert.True(def.Install(), def.LastErrorDescription))
     End Sub
 
 End Class
