@@ -313,8 +313,8 @@ Public Class Format_CLIENTCALVAREX
                         ' Only package tracking rows not yet stamped get the date, so a later
                         ' re-export keeps the first export date. Rows are matched to this delivery
                         ' note through the package number on DLN7.
-                        SQLstr = SQLstr & "UPDATE [@MG2S_EDI_CPSUIVI] SET U_EDIExpDate = GETDATE() FROM [@MG2S_EDI_CPSUIVI] sc INNER JOIN DLN7 c ON c.U_MG2S_EDI_CPNumCol = sc.U_NumLtChr AND c.DocEntry = " + DocEntry.ToString + " WHERE sc.U_EDIExpDate IS NULL;"
-                        SQLstr = SQLstr & "UPDATE [@MG2S_EDI_SCSUIVI] SET U_EDIExpDate = GETDATE() FROM [@MG2S_EDI_SCSUIVI] sc INNER JOIN DLN7 c ON c.U_MG2S_EDI_CPNumCol = sc.U_Colis AND c.DocEntry = " + DocEntry.ToString + " WHERE sc.U_EDIExpDate IS NULL;"
+                        SQLstr = SQLstr & "UPDATE [@IXVINOR_EDI_CPSUIVI] SET U_EDIExpDate = GETDATE() FROM [@IXVINOR_EDI_CPSUIVI] sc INNER JOIN DLN7 c ON c.U_IXVINOR_EDI_CPNumCol = sc.U_NumLtChr AND c.DocEntry = " + DocEntry.ToString + " WHERE sc.U_EDIExpDate IS NULL;"
+                        SQLstr = SQLstr & "UPDATE [@IXVINOR_EDI_SCSUIVI] SET U_EDIExpDate = GETDATE() FROM [@IXVINOR_EDI_SCSUIVI] sc INNER JOIN DLN7 c ON c.U_IXVINOR_EDI_CPNumCol = sc.U_Colis AND c.DocEntry = " + DocEntry.ToString + " WHERE sc.U_EDIExpDate IS NULL;"
                     End If
                     AddLog(AppName + "->" + FormatName + " : CommitExport : Requête = " + SQLstr, 6)
                     oRS.DoQuery(SQLstr)

@@ -229,6 +229,8 @@ Public Class ExportJobsTests
         Dim copy As String = Path.Combine(Root, "copy")
         Assert.Equal(New String() {"CDE1;DUPONT;2001;;CHRONOPOST;XY1;LIVRE;14/12/2026"}, File.ReadAllLines(Directory.GetFiles(copy, "SVBL_*_CDE1.csv").Single()))
         Assert.Equal(New String() {"CDE2;;2002;;COLIPOSTE;XY2;DI1;15/12/2026"}, File.ReadAllLines(Directory.GetFiles(copy, "SVBL_*_CDE2.csv").Single()))
+        ' Each delivery is marked exported, and its tracking rows stamped so they are not sent again.
+        Assert.Equal("O|O|1|1", Company.Sql("SELECT group_concat(U_IXVINOR_B1E_ISEXP_CPL, '|') || '|' || (SELECT COUNT(*) FROM ""@IXVINOR_EDI_CPSUIVI"" WHERE U_EDIExpDate IS NOT NULL) || '|' || (SELECT COUNT(*) FROM ""@IXVINOR_EDI_SCSUIVI"" WHERE U_EDIExpDate IS NOT NULL) FROM ODLN;"))
     End Sub
 
     ' J13 then J14 for ASSRECEPTION: the saved export has the view and the function of its shipped scripts; the
