@@ -1,6 +1,6 @@
 ' Stand-in for SAP Business One's DI API (SAPbobsCOM): user-defined fields and tables, as SAP keeps them. A user
 ' field is the column U_<Name> of its table with a row of CUFD (and its valid values in UFD1); a field of a marketing
-' document's header or lines is the column of every marketing document's, with one CUFD row; a user table is the
+' document's header, lines or packages is the column of every marketing document's, with one CUFD row; a user table is the
 ' table "@<NAME>" with Code and Name and a row of OUTB. UserTable is a row of such a table.
 
 Public Class UserFieldsMD

@@ -218,8 +218,7 @@ Public Class ExportJobsTests
         def.Export_CopyDirectory = Path.Combine(Root, "copy")
         Save(def, "Evenements_Chronopost.csv", "fnt_MG2S_EDI_StocksCLIENTCALVAREX.sql", "fnt_MG2S_EDI_SuiviBLCLIENTCALVAREX.sql", "fnt_MG2S_EDI_SuiviBLCLIENTCALVAREX_List.sql")
         AddDeliveries()
-        Company.Sql("ALTER TABLE DLN7 ADD COLUMN U_IXVINOR_EDI_CPNumCol NVARCHAR(13);" &
-                    "UPDATE ODLN SET U_IXVINOR_B1E_TOEXP_CPL = 'Y'; UPDATE ODLN SET U_MG2S_EDI_CPLNoCli = 'DUPONT' WHERE DocEntry = 1;" &
+        Company.Sql("UPDATE ODLN SET U_IXVINOR_B1E_TOEXP_CPL = 'Y'; UPDATE ODLN SET U_MG2S_EDI_CPLNoCli = 'DUPONT' WHERE DocEntry = 1;" &
                     "UPDATE DLN7 SET U_IXVINOR_EDI_CPNumCol = 'XY' || DocEntry;" &
                     "INSERT INTO ""@IXVINOR_EDI_CPSUIVI"" (Code, Name, U_NumLtChr, U_Statut, U_DatEvt_Date) VALUES ('1', '1', 'XY1', 'LIVRE', '2026-12-14 00:00:00');" &
                     "INSERT INTO ""@IXVINOR_EDI_SCSUIVI"" (Code, Name, U_Colis, U_CodeEvt, U_DateEvt) VALUES ('1', '1', 'XY2', 'DI1', '2026-12-15 00:00:00');")
