@@ -8,24 +8,16 @@ Public Class AddOnTests
     ' The stand-in company of the test (stubs/SAPbobsCOM/company.sql).
     Private ReadOnly Co As New StandInCompany("SBO_ADDON")
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Co.Dispose()
+    ' The screens the formats open (the .srf files 001 ships), in the program's folder as the formats see it.
+    Public Sub New()
+        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
+        For Each f As String In Directory.GetFiles(StandInCompany.RepoPath("001_B1EDIFileFormat", "src"), "*.srf")
+            If Not File.Exists(Path.Combine(lAppDir, Path.GetFileName(f))) Then File.Copy(f, Path.Combine(lAppDir, Path.GetFileName(f)))
+        Next
     End Sub
 
-    ' The layout of the NATIXIS export screen (FrmNatixisExports.srf, read from the program's folder): the
-    ' items its menu and its item events use.
-    Private Shared Sub WriteNatixisForm()
-        Dim items As New Text.StringBuilder
-        For Each it In {"ZeGrid:128", "cFiltreCli:113", "tExpNum:16", "tDateExp:16", "tMessage:16", "tStatut:16",
-                        "bPrecharge:4", "bHisto:4", "bValide:4", "bAnnule:4", "bValideCli:4", "bAnnuleCli:4"}
-            items.Append("<item uid=""" & it.Split(":"c)(0) & """ type=""" & it.Split(":"c)(1) & """/>")
-        Next
-        Dim srf As String = "<?xml version=""1.0"" encoding=""utf-8""?><Application><forms><action type=""add"">" &
-            "<form uid=""MG2S_Natixis_Params"" FormType=""MG2S_Natixis_Params"" title=""Exports EDI Natixis"">" &
-            "<items><action type=""add"">" & items.ToString & "</action></items></form></action></forms></Application>"
-        For Each sDir As String In {New ApplicationServices.ApplicationBase().Info.DirectoryPath, Path.GetDirectoryName(GetType(clsAddOn).Assembly.Location)}
-            File.WriteAllText(Path.Combine(sDir, "FrmNatixisExports.srf"), srf)
-        Next
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Co.Dispose()
     End Sub
 
     ' J38: the formats inside the SAP client. Started on the client's Application, the formats add their
@@ -48,7 +40,6 @@ Public Class AddOnTests
                """, ""U_" & natixis.LA_ZU_DATEEXPORT & """) VALUES ('1', 'Export n°1', 'N', 'N', '2026-12-01');" & vbLf &
                "INSERT INTO ""@MG2S_EDI_NAT1"" (""Code"", ""Name"", ""U_Export"", ""U_Validated"", ""U_CardCode"", ""U_CardName"", ""U_PieceNF"", ""U_Montant"") " &
                "VALUES ('1', '1', '1', 'N', 'C001', 'Client 1', 'F0001', '120.5');")
-        WriteNatixisForm()
 
         Dim app As New SAPbouiCOM.Application(comp) With {.MessageBoxResponder = Function(text, buttons) 1}
         Dim addOn As New clsAddOn
