@@ -6,7 +6,8 @@ Imports IXVINOR_SBOClass
 ''' its menus, then passes the client's events to the formats: a menu event to every format (until
 ''' one has handled it), an item event to the formats owning the form's type (formType), and the
 ''' save of a document (form data add / update) to ControlSaisies before it, DoAfterActions and
-''' Controls after it. A handler that sets BubbleEvent to False stops the event.
+''' Controls after it, and its loading to ShowEDITools, both only to the formats of the definitions
+''' of that document's type. A handler that sets BubbleEvent to False stops the event.
 ''' </summary>
 Public Class clsAddOn
 
@@ -45,8 +46,28 @@ Public Class clsAddOn
     End Sub
 
     Private Sub SBOapp_FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles SBOapp.FormDataEvent
-        If BusinessObjectInfo.EventType <> SAPbouiCOM.BoEventTypes.et_FORM_DATA_ADD AndAlso BusinessObjectInfo.EventType <> SAPbouiCOM.BoEventTypes.et_FORM_DATA_UPDATE Then Return
+        If BusinessObjectInfo.EventType <> SAPbouiCOM.BoEventTypes.et_FORM_DATA_ADD AndAlso BusinessObjectInfo.EventType <> SAPbouiCOM.BoEventTypes.et_FORM_DATA_UPDATE AndAlso BusinessObjectInfo.EventType <> SAPbouiCOM.BoEventTypes.et_FORM_DATA_LOAD Then Return
         If Not BusinessObjectInfo.BeforeAction AndAlso Not BusinessObjectInfo.ActionSuccess Then Return
+        Dim DocDef As clsDocTypeDefinition = Nothing
+        Dim xFormats As List(Of clsFileFormatType)
+        Try
+            xFormats = FormatsOfDocForm(BusinessObjectInfo.FormTypeEx, DocDef)
+        Catch ex As Exception
+            SBOapp.SetStatusBarMessage(AppName & " : Form Data Events : " & ex.Message)
+            Return
+        End Try
+        If BusinessObjectInfo.EventType = SAPbouiCOM.BoEventTypes.et_FORM_DATA_LOAD Then
+            ' A document shown in its form: the formats' tools of that document (item 8 is its number).
+            If BusinessObjectInfo.BeforeAction Then Return
+            For Each xFormat As clsFileFormatType In xFormats
+                Try
+                    xFormat.ShowEDITools(DocDef, SBOapp.Forms.Item(BusinessObjectInfo.FormUID).Items.Item("8").Specific.Value, SBOapp, SBOcomp)
+                Catch ex As Exception
+                    SBOapp.SetStatusBarMessage(AppName & " " & xFormat.FormatName & " : Form Data Events : " & ex.Message)
+                End Try
+            Next
+            Return
+        End If
         ' The key comes as XML, e.g. <DocumentParams><DocEntry>12</DocEntry></DocumentParams>.
         Dim DocKey As String = ""
         If Not BusinessObjectInfo.BeforeAction Then
@@ -54,7 +75,7 @@ Public Class clsAddOn
             xmlKey.LoadXml(BusinessObjectInfo.ObjectKey)
             DocKey = xmlKey.DocumentElement.FirstChild.InnerText
         End If
-        For Each xFormat As clsFileFormatType In clsFormatTypeDefinition.FileTypes
+        For Each xFormat As clsFileFormatType In xFormats
             Try
                 If BusinessObjectInfo.BeforeAction Then
                     If Not xFormat.ControlSaisies(BusinessObjectInfo.FormUID, SBOapp, SBOcomp) Then BubbleEvent = False : Exit For
@@ -69,5 +90,28 @@ Public Class clsAddOn
             End Try
         Next
     End Sub
+
+    ''' <summary>
+    ''' The formats of the exports and imports defined ("@IXVINOR_EDI_PARAMS") for the document type
+    ''' whose client form is pFormTypeEx (DocType.txt), each once; that type in pDocDef.
+    ''' </summary>
+    Private Function FormatsOfDocForm(ByVal pFormTypeEx As String, ByRef pDocDef As clsDocTypeDefinition) As List(Of clsFileFormatType)
+        Dim xFormats As New List(Of clsFileFormatType)
+        clsDocTypeDefinition.LoadDocDefinition()
+        For Each xDoc As clsDocTypeDefinition In clsDocTypeDefinition.DocList.Values
+            If xDoc.FormType = pFormTypeEx Then pDocDef = xDoc
+        Next
+        If pDocDef Is Nothing Then Return xFormats
+        Dim rs As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        rs.DoQuery("SELECT ""U_ObjType"", ""U_FileType"" FROM ""@IXVINOR_EDI_PARAMS""")
+        While Not rs.EoF
+            Dim sFileType As String = CStr(rs.Fields.Item(1).Value)
+            If CStr(rs.Fields.Item(0).Value) = pDocDef.TypeCourt AndAlso clsFormatTypeDefinition.FileTypes.Contains(sFileType) Then
+                If Not xFormats.Contains(clsFormatTypeDefinition.FileTypes(sFileType)) Then xFormats.Add(clsFormatTypeDefinition.FileTypes(sFileType))
+            End If
+            rs.MoveNext()
+        End While
+        Return xFormats
+    End Function
 
 End Class

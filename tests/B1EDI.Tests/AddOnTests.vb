@@ -82,10 +82,16 @@ Public Class AddOnTests
 
     ' J38: the save of a document in the SAP client goes through the formats' entry checks first. The
     ' delivery address of the order (item 92) names a country the company does not know: the EDI check
-    ' tells the user and the save is refused; with a known country the save goes on.
+    ' of the format of the orders' export (Fenbetor) tells the user and the save is refused; with a
+    ' known country the save goes on, once the user has accepted (asked once) an address line cut to 30.
     <Fact>
     Public Sub ClientDocumentSaveGoesThroughTheFormatsEntryChecks()
-        Co.Sql("INSERT INTO ""OCRY"" (""Code"", ""Name"") VALUES ('FR', 'France');")
+        Co.Sql("INSERT INTO ""OCRY"" (""Code"", ""Name"") VALUES ('FR', 'France');" & vbLf &
+               "CREATE TABLE ""@IXVINOR_EDI_PARAMS"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), ""U_Name"" NVARCHAR(100), ""U_Type"" NVARCHAR(1), " &
+               """U_ObjType"" NVARCHAR(10), ""U_FileType"" NVARCHAR(50));" & vbLf &
+               "INSERT INTO ""@IXVINOR_EDI_PARAMS"" VALUES ('0', '0', 'Commandes Fenbetor', 'E', 'CC', 'Fenbetor');")
+        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
+        If Not File.Exists(Path.Combine(lAppDir, "DocType.txt")) Then File.Copy(StandInCompany.RepoPath("004_B1EDI", "src", "DocType.txt"), Path.Combine(lAppDir, "DocType.txt"))
         Dim comp As New SAPbobsCOM.Company With {.Server = Co.ServerDir, .CompanyDB = Co.CompanyDB}
         Assert.Equal(0, comp.Connect())
         Dim app As New SAPbouiCOM.Application(comp) With {.MessageBoxResponder = Function(text, buttons) 1}
@@ -103,9 +109,9 @@ Public Class AddOnTests
         Assert.Contains(app.MessageBoxLog, Function(m) m.Contains("ATLANTIDE n'est pas un pays reconnu"))
 
         app.MessageBoxLog.Clear()
-        address.String = "12 rue des Lilas" & vbCr & "75001 PARIS" & vbCr & "FRANCE"
+        address.String = "12 rue des Lilas, résidence des Tilleuls" & vbCr & "75001 PARIS" & vbCr & "FRANCE"
         Assert.True(app.RaiseFormDataEvent(save))
-        Assert.Empty(app.MessageBoxLog)
+        Assert.Single(app.MessageBoxLog, Function(m) m.Contains("dépasse les 30 caractères"))
         comp.Disconnect()
     End Sub
 
