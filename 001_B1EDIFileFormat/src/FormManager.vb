@@ -23,14 +23,14 @@ Public Class FormManager
         strXML.Append("<form uid=""" & pForm.UniqueID & """>")
 
         strXML.Append("<items><action type=""add"">")
-        strXML.Append("<item uid=""" & pItemUID & """, type=""16"" " + _
+        strXML.Append("<item uid=""" & pItemUID & """ type=""16"" " + _
                 "left=""246"" tab_order=""0"" width=""80"" top=""190"" height=""14"" " + _
                 "visible=""1"" enabled=""1"" from_pane=""2"" to_pane=""2"" disp_desc=""0"" " + _
                 "right_just=""0"" description="""" linkto="""" forecolor=""-1"" backcolor=""-1"" " + _
                 "text_style=""0"" font_size=""-1"" supp_zeros=""0"" AffectsFormMode=""1"">")
         strXML.Append("<specific>" + _
         "<ValidValues>" + _
-            "<action type=""add"">" + _
+            "<action type=""add""/></ValidValues></specific>" + _
             "</item>")
         strXML.Append("</action></items>")
 

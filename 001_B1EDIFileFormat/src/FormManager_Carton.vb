@@ -31,8 +31,8 @@ Public Class FormManager_Carton
         sbItemXML.Append("<forms><action type=""update"">")
         sbItemXML.Append("<form uid=""" & pForm.UniqueID & """>")
         sbItemXML.Append("<items><action type=""add"">")
-        sbItemXML.Append("<item uid=""" & pItemUID & """, type=""16"" left=""246"" tab_order=""0"" width=""80"" top=""190"" height=""14"" visible=""1"" enabled=""1"" from_pane=""2"" to_pane=""2"" disp_desc=""0"" right_just=""0"" description="""" linkto="""" forecolor=""-1"" backcolor=""-1"" text_style=""0"" font_size=""-1"" supp_zeros=""0"" AffectsFormMode=""1"">")
-        sbItemXML.Append("<specific><ValidValues><action type=""add"">")
+        sbItemXML.Append("<item uid=""" & pItemUID & """ type=""16"" left=""246"" tab_order=""0"" width=""80"" top=""190"" height=""14"" visible=""1"" enabled=""1"" from_pane=""2"" to_pane=""2"" disp_desc=""0"" right_just=""0"" description="""" linkto="""" forecolor=""-1"" backcolor=""-1"" text_style=""0"" font_size=""-1"" supp_zeros=""0"" AffectsFormMode=""1"">")
+        sbItemXML.Append("<specific><ValidValues><action type=""add""/></ValidValues></specific>")
 
         sbItemXML.Append("</item>")
         sbItemXML.Append("</action></items>")

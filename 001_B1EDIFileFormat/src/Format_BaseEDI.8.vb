@@ -37,6 +37,72 @@ Partial Public Class Format_BaseEDI : Inherits clsFileFormatType
         End If
     End Sub
 
+    ''' <summary>
+    ''' Each menu opens the list of the EDI documents of its type (orders CC, deliveries LC, the
+    ''' DocTypeB1EDI that OPT1_fn_GetDocsEDI takes), on those waiting and those in error.
+    ''' </summary>
+    Public Overrides Function menuEvents(pEvent As SAPbouiCOM.MenuEvent, ByRef pBubbleEvent As Boolean, ByRef sboapp As SAPbouiCOM.Application, ByRef sbocomp As SAPbobsCOM.Company) As Boolean
+        If pEvent.BeforeAction OrElse (pEvent.MenuUID <> "MG2S_B_EDIERR" AndAlso pEvent.MenuUID <> "MG2S_B_EDILC") Then Return False
+        Try
+            IXVINOR_EDI_B += 1
+            Dim formid As String = "IXVINOR_B" & IXVINOR_EDI_B.ToString
+            Dim xmlDoc As Xml.XmlDocument = LoadAndCleanSRF(My.Application.Info.DirectoryPath & "\FrmB.srf")
+            xmlDoc.SelectSingleNode("/Application/forms/action/form/@uid").Value = formid
+            sboapp.LoadBatchActions(xmlDoc.InnerXml)
+            Dim oForm As SAPbouiCOM.Form = sboapp.Forms.Item(formid)
+            oForm.Title = sboapp.Menus.Item(pEvent.MenuUID).String
+            oForm.DataSources.UserDataSources.Item("DocType").ValueEx = If(pEvent.MenuUID = "MG2S_B_EDIERR", "CC", "LC")
+            oForm.Items.Item("cAttente").Specific.Checked = True
+            oForm.Items.Item("cErr").Specific.Checked = True
+            LoadGrid(sboapp, sbocomp, oForm, oForm.DataSources.UserDataSources.Item("DocType").ValueEx)
+        Catch ex As Exception
+            sboapp.SetStatusBarMessage(AppName & " Base : Menu Events : " & ex.Message, BoMessageTime.bmt_Medium, True)
+        End Try
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The list: a status box reloads it, a double click on a column title sorts it by that column,
+    ''' on a row opens that EDI document. The document: its buttons save the edits (then run the
+    ''' controls), recompute the expected prices, validate, unvalidate or refuse it (the text of
+    ''' tLogs says why), or send a document in DI API error to SAP again; then it is shown anew.
+    ''' </summary>
+    Public Overrides Function ItemEvents(pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean, ByRef sboapp As SAPbouiCOM.Application, ByRef sbocomp As SAPbobsCOM.Company) As Boolean
+        If pEvent.BeforeAction OrElse pEvent.EventType = BoEventTypes.et_FORM_CLOSE Then Return True
+        Try
+            Dim oForm As SAPbouiCOM.Form = sboapp.Forms.Item(pEvent.FormUID)
+            If pEvent.FormTypeEx = "IXVINOR_EDI_B" Then
+                Dim sType As String = oForm.DataSources.UserDataSources.Item("DocType").ValueEx
+                Dim oGrid As SAPbouiCOM.Grid = oForm.Items.Item("gList").Specific
+                If pEvent.EventType = BoEventTypes.et_ITEM_PRESSED AndAlso pEvent.ItemUID.StartsWith("c") Then
+                    LoadGrid(sboApp, sbocomp, oForm, sType)
+                ElseIf pEvent.EventType = BoEventTypes.et_DOUBLE_CLICK AndAlso pEvent.ItemUID = "gList" AndAlso pEvent.Row < 0 Then
+                    LoadGrid(sboApp, sbocomp, oForm, sType, pEvent.ColUID)
+                ElseIf pEvent.EventType = BoEventTypes.et_DOUBLE_CLICK AndAlso pEvent.ItemUID = "gList" Then
+                    OpenBC(sboapp, pEvent, sbocomp, oGrid.DataTable.GetValue("EntryB1EDI", oGrid.GetDataTableRowIndex(pEvent.Row)))
+                End If
+            ElseIf pEvent.EventType = BoEventTypes.et_ITEM_PRESSED AndAlso pEvent.ItemUID.StartsWith("b") Then
+                Dim entry As Integer = CInt(oForm.Items.Item("sEntry").Specific.Caption)
+                Select Case pEvent.ItemUID
+                    Case "bMAJ"
+                        If CheckIfDocCanBeUpdated(sboapp, sbocomp, entry) AndAlso MAJDoc(sboapp, sbocomp, oForm) Then ControlImportUI(sboapp, sbocomp, oForm)
+                    Case "bMAJTarifs"
+                        MAJTarifs(sboapp, sbocomp, oForm)
+                    Case "bValid", "bDeValid", "bRefus"
+                        If CheckIfDocCanBeUpdated(sboapp, sbocomp, entry) Then ChangeStatusImport(sboapp, sbocomp, entry, If(pEvent.ItemUID = "bValid", 2, If(pEvent.ItemUID = "bRefus", 1, 0)), oForm.Items.Item("tLogs").Specific.Value)
+                    Case "bOToSAP"
+                        CreateDraft(sboapp, sbocomp, entry.ToString)
+                    Case Else
+                        Return True
+                End Select
+                LoadDoc(sboapp, sbocomp, oForm, entry)
+            End If
+        Catch ex As Exception
+            sboapp.SetStatusBarMessage(AppName & " Base : Item Events : " & ex.Message, BoMessageTime.bmt_Medium, True)
+        End Try
+        Return True
+    End Function
+
 #End Region
 
 #Region "Gestion des formulaires B"

@@ -36,6 +36,12 @@ Partial Public Class Format_BaseEDI
             Dim oEdit As SAPbouiCOM.EditText
             Dim strSQLQuery As String
             FormBCLoadSettings(formid)
+            ' One box for each user field of the EDI header (ZU_0, ZU_1 ...), which LoadDoc fills.
+            Dim oRsZU As SAPbobsCOM.Recordset = GetZUList(buildImportDBName(sbocomp), sbocomp.CompanyDB, "Import_Entete")
+            Dim oFormManager As New FormManager
+            For iZU As Integer = 0 To oRsZU.RecordCount - 1
+                oFormManager.AddItem(oForm, "ZU_" & iZU.ToString)
+            Next
             oForm.Title = "Commande EDI n°" & entryB1EDI.ToString
             clsWaiter.SetMessage("Ouverture de " & oForm.Title & "..." & vbNewLine & "Merci de bien vouloir patienter...")
             ' Hide menues
