@@ -41,6 +41,87 @@ Partial Public Class Format_BaseEDI_Carton
 
     End Sub
 
+    ''' <summary>
+    ''' The menu opens the list of the EDI orders (OPT1_fn_GetDocsEDI of CC), on those waiting and
+    ''' those in error.
+    ''' </summary>
+    Public Overrides Function menuEvents(ByVal pEvent As SAPbouiCOM.MenuEvent, ByRef pBubbleEvent As Boolean, ByRef sboapp As SAPbouiCOM.Application, ByRef sbocomp As SAPbobsCOM.Company) As Boolean
+        If pEvent.BeforeAction OrElse pEvent.MenuUID <> "IXVINOR_B_EDIERR" Then Return False
+        Try
+            MG2S_EDI_B_Carton = MG2S_EDI_B_Carton + 1
+            Dim formUID As String = "MG2S_B" & MG2S_EDI_B_Carton.ToString
+            Dim Document As Xml.XmlDocument = SBOTools.LoadAndCleanSRF(My.Application.Info.DirectoryPath & "\FrmB_Carton.srf")
+            Document.SelectSingleNode("/Application/forms/action/form/@uid").Value = formUID
+            sboapp.LoadBatchActions(Document.InnerXml)
+            Dim oform As SAPbouiCOM.Form = sboapp.Forms.Item(formUID)
+            oform.Title = sboapp.Menus.Item(pEvent.MenuUID).String
+            oform.Items.Item("cAttente").Specific.Checked = True
+            oform.Items.Item("cErr").Specific.Checked = True
+            LoadGrid(sboapp, sbocomp, oform, "CC")
+        Catch ex As Exception
+            sboapp.SetStatusBarMessage(AppName & " Base : Menu Events : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' The list: a status box reloads it, a double click on a column title sorts it by that column,
+    ''' on a row opens that EDI order, and bRegroup opens the orders ticked "A regrouper" together.
+    ''' An order (or grouped orders): its buttons save the edits (then run the controls), recompute
+    ''' the expected prices, validate, unvalidate or refuse it (the text of tLogs says why), or send
+    ''' it to SAP (grouped orders as one order); then it is shown anew.
+    ''' </summary>
+    Public Overrides Function ItemEvents(ByVal pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean, ByRef sboapp As SAPbouiCOM.Application, ByRef sbocomp As SAPbobsCOM.Company) As Boolean
+        If pEvent.BeforeAction OrElse pEvent.EventType = SAPbouiCOM.BoEventTypes.et_FORM_CLOSE Then Return True
+        Try
+            Dim oform As SAPbouiCOM.Form = sboapp.Forms.Item(pEvent.FormUID)
+            If pEvent.FormTypeEx = "MG2S_EDI_B_Carton" Then
+                Dim grdParam As SAPbouiCOM.Grid = oform.Items.Item("gList").Specific
+                If pEvent.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED AndAlso pEvent.ItemUID.StartsWith("c") Then
+                    LoadGrid(sboapp, sbocomp, oform, "CC")
+                ElseIf pEvent.EventType = SAPbouiCOM.BoEventTypes.et_DOUBLE_CLICK AndAlso pEvent.ItemUID = "gList" AndAlso pEvent.Row < 0 Then
+                    LoadGrid(sboapp, sbocomp, oform, "CC", pEvent.ColUID)
+                ElseIf pEvent.EventType = SAPbouiCOM.BoEventTypes.et_DOUBLE_CLICK AndAlso pEvent.ItemUID = "gList" Then
+                    OpenBC(sboapp, pEvent, sbocomp, grdParam.DataTable.GetValue("EntryB1EDI", grdParam.GetDataTableRowIndex(pEvent.Row)))
+                ElseIf pEvent.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED AndAlso pEvent.ItemUID = "bRegroup" Then
+                    ' The ticked orders; already in SAP when each of them is.
+                    Dim Entries As New Generic.List(Of Integer)
+                    Dim SAPIntegrated As Boolean = True
+                    For i As Integer = 0 To grdParam.DataTable.Rows.Count - 1
+                        If grdParam.DataTable.GetValue("A regrouper", i).ToString = "Y" Then
+                            Entries.Add(CInt(grdParam.DataTable.GetValue("EntryB1EDI", i)))
+                            SAPIntegrated = SAPIntegrated AndAlso CInt(grdParam.DataTable.GetValue("Status", i)) = clsDocBaseEDI_Carton.en_statusB1EDI.InSAP
+                        End If
+                    Next
+                    OpenBCRegroup(sboapp, pEvent, sbocomp, Entries, SAPIntegrated)
+                    sboapp.Forms.Item("MG2S_BC" & MG2S_EDI_B_Carton.ToString).DataSources.UserDataSources.Item("Entries").ValueEx = String.Join(",", Entries)
+                End If
+            ElseIf pEvent.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED AndAlso pEvent.ItemUID.StartsWith("b") Then
+                Dim entry As Integer = CInt(oform.Items.Item("sEntry").Specific.Caption)
+                Select Case pEvent.ItemUID
+                    Case "bMAJ"
+                        If CheckIfDocCanBeUpdated(sboapp, sbocomp, entry) AndAlso MAJDoc(sboapp, sbocomp, oform) Then ControlImportUI(sboapp, sbocomp, oform)
+                    Case "bMAJTarifs"
+                        MAJTarifs(sboapp, sbocomp, oform)
+                    Case "bValid", "bDeValid", "bRefus"
+                        If CheckIfDocCanBeUpdated(sboapp, sbocomp, entry) Then ChangeStatusImport(sboapp, sbocomp, entry, If(pEvent.ItemUID = "bValid", 2, If(pEvent.ItemUID = "bRefus", 1, 0)), oform.Items.Item("tLogs").Specific.Value)
+                    Case "bOToSAP"
+                        If pEvent.FormTypeEx = "MG2S_EDI_BC_Carton" Then CreateDraft(sboapp, sbocomp, entry.ToString) Else CreateOrder(sboapp, sbocomp, oform.DataSources.UserDataSources.Item("Entries").ValueEx)
+                    Case Else
+                        Return True
+                End Select
+                If pEvent.FormTypeEx = "MG2S_EDI_BC_Carton" Then
+                    LoadDoc(sboapp, sbocomp, oform, entry)
+                Else
+                    LoadDocRegroup(sboapp, sbocomp, oform, New Generic.List(Of Integer)(Array.ConvertAll(oform.DataSources.UserDataSources.Item("Entries").ValueEx.Split(","c), AddressOf Integer.Parse)))
+                End If
+            End If
+        Catch ex As Exception
+            sboapp.SetStatusBarMessage(AppName & " Base : Item Events : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+        End Try
+        Return True
+    End Function
+
 #End Region
 
 #Region "pricing EDI"

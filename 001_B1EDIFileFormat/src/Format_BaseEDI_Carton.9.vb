@@ -51,6 +51,7 @@ Partial Public Class Format_BaseEDI_Carton
                 'form initComponents
                 Dim oform As SAPbouiCOM.Form = sboapp.Forms.Item(formUID)
                 FormBCLoadSettings(formUID)
+                AddZUItems(oform, sbocomp)
 
                 Dim StrEntry As String = ""
                 For Each Entry As Integer In EntryB1EDIList
@@ -154,6 +155,7 @@ Partial Public Class Format_BaseEDI_Carton
                 'form initComponents
                 Dim oform As SAPbouiCOM.Form = sboapp.Forms.Item(formUID)
                 FormBCLoadSettings(formUID)
+                AddZUItems(oform, sbocomp)
 
                 oform.Title = "Commande EDI n°" & entryB1EDI.ToString
 
@@ -213,6 +215,15 @@ Partial Public Class Format_BaseEDI_Carton
                 sboapp.SetStatusBarMessage(AppName & " Base : OpenBC : " & ex.Message & " (Stacktrace=" & ex.StackTrace & ")", SAPbouiCOM.BoMessageTime.bmt_Long, True)
             End Try
         End If
+    End Sub
+
+    ''' <summary>One box for each user field of the EDI header (ZU_0, ZU_1 ...), which LoadDocRegroup fills.</summary>
+    Private Sub AddZUItems(ByVal pForm As SAPbouiCOM.Form, ByVal sbocomp As SAPbobsCOM.Company)
+        Dim oRsZU As SAPbobsCOM.Recordset = GetZUList(buildImportDBName(sbocomp), sbocomp.CompanyDB, "Import_Entete")
+        Dim oFormManager As New FormManager_Carton
+        For iZU As Integer = 0 To oRsZU.RecordCount - 1
+            oFormManager.AddItem(pForm, "ZU_" & iZU.ToString)
+        Next
     End Sub
 
     ''' <summary>
