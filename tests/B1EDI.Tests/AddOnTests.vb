@@ -80,6 +80,25 @@ Public Class AddOnTests
         comp.Disconnect()
     End Sub
 
+    ' J38: with NATIXIS's second version (parameter Version 2), its menu opens the V2 export screen, whose
+    ' buttons first ask for the file's parameters.
+    <Fact>
+    Public Sub ClientMenuOpensTheNatixisV2ExportScreen()
+        Dim comp As New SAPbobsCOM.Company With {.Server = Co.ServerDir, .CompanyDB = Co.CompanyDB}
+        Assert.Equal(0, comp.Connect())
+        StandInCompany.AddUserTable(comp, "MG2S_EDI_NATIXISP", {"Version"})
+        Co.Sql("INSERT INTO ""@MG2S_EDI_NATIXISP"" (""Code"", ""Name"", ""U_Version"") VALUES ('1', '1', '2');")
+        Dim app As New SAPbouiCOM.Application(comp)
+        Dim addOn As New clsAddOn
+        addOn.Start(app, comp)
+
+        app.ActivateMenuItem("MG2S_NATIXIS_EXP")
+        Dim frm As SAPbouiCOM.Form = app.Forms.Cast(Of SAPbouiCOM.Form).Single(Function(f) f.TypeEx = "MG2S_Natixis_V2")
+        Assert.True(app.RaiseItemEvent(frm.UniqueID, "bPrevisu", SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED, False))
+        Assert.Contains("Veuillez renseigner tous les paramètres", app.MessageBoxLog)
+        comp.Disconnect()
+    End Sub
+
     ' J38: the save of a document in the SAP client goes through the formats' entry checks first. The
     ' delivery address of the order (item 92) names a country the company does not know: the EDI check
     ' of the format of the orders' export (Fenbetor) tells the user and the save is refused; with a
