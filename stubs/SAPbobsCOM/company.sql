@@ -45,6 +45,7 @@ CREATE TABLE "INV8" ("DocEntry" INTEGER, "PackageNum" INTEGER, "ItemCode" NVARCH
 CREATE TABLE "ITL1" ("AllocQty" NUMERIC(19,6), "DocEntry" INTEGER, "ItemCode" NVARCHAR(254), "LogEntry" INTEGER, "Quantity" NUMERIC(19,6), "SysNumber" INTEGER);
 CREATE TABLE "ITM1" ("ItemCode" NVARCHAR(254), "PriceList" INTEGER, "Price" NUMERIC(19,6), "Currency" NVARCHAR(254));
 CREATE TABLE "MLT1" ("TranslationCode" INTEGER, "LangCode" INTEGER, "Trans" NVARCHAR(254));
+CREATE TABLE "NNM1" ("Series" INTEGER, "SeriesName" NVARCHAR(254), "ObjectCode" NVARCHAR(254));
 CREATE TABLE "OADM" ("CompnyName" NVARCHAR(254), "CompnyAddr" NVARCHAR(254), "DflBnkAcct" NVARCHAR(254), "DflBnkCode" NVARCHAR(254), "FreeZoneNo" NVARCHAR(254), "PriceDec" INTEGER, "PercentDec" INTEGER, "TreePricOn" NVARCHAR(254));
 CREATE TABLE "OADP" ("AttachPath" NVARCHAR(254));
 CREATE TABLE "OBIN" ("AbsEntry" INTEGER, "BinCode" NVARCHAR(254));

@@ -99,6 +99,61 @@ Public Class AddOnTests
         comp.Disconnect()
     End Sub
 
+    ' J38: with the BaseEDI format installed (its user tables, then its EDI database and SQL code) and an
+    ' EDI order imported in error, BaseEDI's menu "Intégrations commandes EDI" opens the list of the EDI
+    ' orders waiting or in error, and a double click on that order opens it in its screen.
+    <Fact>
+    Public Sub ClientMenuOpensTheEdiOrdersListAndOneOrder()
+        Dim app As SAPbouiCOM.Application = StartWithEdiOrder("BASEEDI", "Format_BaseEDI.o1umd")
+        OpenEdiListAndOrder(app, "MG2S_B_EDIERR", "IXVINOR_EDI_B", "IXVINOR_EDI_BC")
+    End Sub
+
+    ' J38: the same with the BaseEDI Carton format, whose menu (also "Intégrations commandes EDI") opens its
+    ' own list and order screen.
+    <Fact>
+    Public Sub ClientMenuOpensTheCartonEdiOrdersListAndOneOrder()
+        Dim app As SAPbouiCOM.Application = StartWithEdiOrder("BASEEDICarton", "Format_BaseEDI_Carton.o1umd")
+        OpenEdiListAndOrder(app, "IXVINOR_B_EDIERR", "MG2S_EDI_B_Carton", "MG2S_EDI_BC_Carton")
+    End Sub
+
+    ''' <summary>
+    ''' The add-on started on the company with the format installed (its user tables from pO1umd, its EDI
+    ''' database and SQL code) and the EDI order CMD1 (one line) imported in error.
+    ''' </summary>
+    Private Function StartWithEdiOrder(ByVal pFormatID As String, ByVal pO1umd As String) As SAPbouiCOM.Application
+        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
+        If Not File.Exists(Path.Combine(lAppDir, pO1umd)) Then File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", pO1umd), Path.Combine(lAppDir, pO1umd))
+        Dim comp As SAPbobsCOM.Company = Co.Connect()
+        Dim app As New SAPbouiCOM.Application(comp)
+        Dim addOn As New clsAddOn
+        addOn.Start(app, comp)
+        Dim fmt = CType(clsFormatTypeDefinition.FileTypes(pFormatID), clsFileFormatType)
+        Dialogs.Answering(Sub() fmt.CheckInstall(comp))
+        fmt.CheckSQLInstall(IXVINOR_SBOClass.SBOTools.GetADOcnx())
+        Dim cnEdi As New ADODB.Connection
+        cnEdi.Open("Data Source=" & Co.ServerDir & ";Initial Catalog=" & clsFileFormatType.buildImportDBName(comp))
+        cnEdi.Execute("INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocCardCode) VALUES (1, 'CC', 1, 'CMD1', '2026-12-14 00:00:00', 'C100')")
+        cnEdi.Execute("INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES (1, 0, 'ART1', 2, 10)")
+        Return app
+    End Function
+
+    ''' <summary>The menu pMenuUID opens the list pListType showing CMD1; a double click on it opens it in the screen pOrderType.</summary>
+    Private Sub OpenEdiListAndOrder(ByVal app As SAPbouiCOM.Application, ByVal pMenuUID As String, ByVal pListType As String, ByVal pOrderType As String)
+        app.ActivateMenuItem(pMenuUID)
+        Dim list As SAPbouiCOM.Form = app.Forms.Cast(Of SAPbouiCOM.Form).Single(Function(f) f.TypeEx = pListType)
+        Dim grid As SAPbouiCOM.Grid = CType(list.Items.Item("gList").Specific, SAPbouiCOM.Grid)
+        Assert.True(1 = grid.Rows.Count, "list: " & String.Join(" | ", app.StatusBarLog))
+        Assert.Equal("CMD1", CStr(grid.DataTable.GetValue("DocClientNum", 0)))
+
+        Assert.True(app.RaiseItemEvent(list.UniqueID, "gList", SAPbouiCOM.BoEventTypes.et_DOUBLE_CLICK, False, "", 0))
+        Dim order As SAPbouiCOM.Form = app.Forms.Cast(Of SAPbouiCOM.Form).SingleOrDefault(Function(f) f.TypeEx = pOrderType)
+        Assert.True(order IsNot Nothing, "order: " & String.Join(" | ", app.StatusBarLog))
+        Assert.Equal("Commande EDI n°1", order.Title)
+        Assert.Equal("CMD1", CType(order.Items.Item("tDocCliNum").Specific, SAPbouiCOM.EditText).Value)
+        Assert.Equal(1, CType(order.Items.Item("gLignes").Specific, SAPbouiCOM.Grid).Rows.Count)
+        app.Company.Disconnect()
+    End Sub
+
     ' J38: the save of a document in the SAP client goes through the formats' entry checks first. The
     ' delivery address of the order (item 92) names a country the company does not know: the EDI check
     ' of the format of the orders' export (Fenbetor) tells the user and the save is refused; with a
