@@ -1,12 +1,11 @@
 -- What the example's clicks need on a stand-in company (after stubs/SAPbobsCOM/company.sql), as B1-EDI's
--- definitions and installs leave it: an export of the orders in the Fenbetor format and an import of EDI
--- orders in the BaseEDI format ("@IXVINOR_EDI_PARAMS"), NATIXIS's tables with its export n°1 in progress
+-- definitions and installs leave it: an export of the orders in the Fenbetor format ("@IXVINOR_EDI_PARAMS"),
+-- NATIXIS's tables with its export n°1 in progress
 -- (one partner line), the user fields of the orders that Fenbetor's install adds, a partner, an item and a
 -- country for the order.
 CREATE TABLE "@IXVINOR_EDI_PARAMS" ("Code" NVARCHAR(50), "Name" NVARCHAR(100), "U_Name" NVARCHAR(100), "U_Type" NVARCHAR(1),
     "U_ObjType" NVARCHAR(10), "U_FileType" NVARCHAR(50), "U_SQLComp" NVARCHAR(254), "U_ErrDir" NVARCHAR(254));
-INSERT INTO "@IXVINOR_EDI_PARAMS" VALUES ('0', '0', 'Commandes Fenbetor', 'E', 'CC', 'Fenbetor', '', ''),
-                                         ('1', '1', 'Commandes EDI', 'I', 'CC', 'BASEEDI', '', '');
+INSERT INTO "@IXVINOR_EDI_PARAMS" VALUES ('0', '0', 'Commandes Fenbetor', 'E', 'CC', 'Fenbetor', '', '');
 CREATE TABLE "@MG2S_EDI_NATIXISP" ("Code" NVARCHAR(50), "Name" NVARCHAR(100), "U_Version" NVARCHAR(10));
 CREATE TABLE "@MG2S_EDI_NATIXIS" ("Code" NVARCHAR(50), "Name" NVARCHAR(100), "U_IXVINOR_B1E_TOEXP" NVARCHAR(1), "U_IXVINOR_B1E_ISEXP" NVARCHAR(1),
     "U_IXVINOR_B1E_DAEXP" DATETIME, "U_IXVINOR_B1E_STEXP" NVARCHAR(254), "U_IXVINOR_B1E_IDEXP" NVARCHAR(50), "U_NumFichier" NVARCHAR(50));
