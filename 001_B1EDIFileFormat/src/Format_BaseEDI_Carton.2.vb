@@ -166,8 +166,7 @@ Partial Public Class Format_BaseEDI_Carton
 
         If Not Me.IsB1HVersion Then
             'Supprimer les indexes sur les colonnes pour les remplacer par des colonnes NVARCHAR
-            Dim cdata As New System.Guid("00000535-0000-0010-8000-00AA006D2EA4")
-            rs = Activator.CreateInstance(System.Type.GetTypeFromCLSID(cdata))
+            rs = New ADODB.Recordset
 
             rs = cnEDI.Execute("SELECT ta.name AS 'TableName', " & _
                                "c.name AS 'ColumnName', " & _
