@@ -179,6 +179,20 @@ Public Class ExportJobsTests
         Assert.Equal("O|O|N", Company.Sql("SELECT group_concat(U_IXVINOR_B1E_ISEXP, '|') FROM (SELECT U_IXVINOR_B1E_ISEXP FROM INV1 ORDER BY DocEntry);"))
     End Sub
 
+    ' J13 + J14, @GP: saving the export installs the format, whose SQL functions give the file's lines; the run
+    ' writes one file per invoice from IXVINOR_ATGP_fnGenereFact.
+    <Fact>
+    Public Sub GpExportWritesTheInvoiceFromItsSqlFunction()
+        Dim def = Definition("Factures GP", "ATGP")
+        Assert.Empty(Dialogs.Answering(Sub() Assert.True(def.isvalid() AndAlso def.Install(), def.LastErrorDescription)))
+        Company.Sql("UPDATE INV1 SET VisOrder = 0, LineTotal = 100;") ' (a line without them gives no text, as on SQL Server)
+        Assert.True(def.Execute(True), def.LastErrorDescription)
+
+        Assert.Equal(New String() {"1", "2", "3"}, def.Exported.Keys.Cast(Of String).OrderBy(Function(k) k).ToArray())
+        Dim f = Directory.GetFiles(Path.Combine(Root, "out"), "*", SearchOption.AllDirectories).Single(Function(x) File.ReadAllText(x).Contains(";1002;"))
+        Assert.Equal({"ENT;FAC;1002;20261214;C001;;200", "LIG;A2;Article 2;2;50;100"}, File.ReadAllLines(f).Select(Function(l) Text.RegularExpressions.Regex.Replace(l, "\.0\b", "")).ToArray())
+    End Sub
+
     ' J15: "Exécuter tous les exports" stops at the licence; behind it DoEDIJob(True) runs every active export
     ' (an inactive one is left alone): the flat-file TXT_COL export, concatenated, writes one header file and one
     ' lines file holding every flagged invoice, marks them exported under one run number and records the run.

@@ -24,10 +24,12 @@ Public Class FormatInstallTests
         GlobalSaveSetting(App, "ConfigCon", "SQLServer", Company.ServerDir, Nothing)
         GlobalSaveSetting(App, "ConfigCon", "TypeServeur", "MSSQL2012", Nothing)
         GlobalSaveSetting(App, "ConfigCon", "SQLAuthModeWindows", False, Nothing)
-        If Not File.Exists(Path.Combine(AppDir, "Format_TLR.o1umd")) Then
-            File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", "Format_TLR.o1umd"), Path.Combine(AppDir, "Format_TLR.o1umd"))
-            AppFiles.Add(Path.Combine(AppDir, "Format_TLR.o1umd"))
-        End If
+        For Each f In {"Format_TLR.o1umd", "Format_BaseEDI.o1umd"}
+            If Not File.Exists(Path.Combine(AppDir, f)) Then
+                File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", f), Path.Combine(AppDir, f))
+                AppFiles.Add(Path.Combine(AppDir, f))
+            End If
+        Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -58,6 +60,25 @@ Public Class FormatInstallTests
         Assert.Equal("IB1E_ID", Company.Sql("SELECT name FROM sqlite_master WHERE type = 'index' AND tbl_name = '@OPT1_TLR_ITMDATA' AND name = 'IB1E_ID'"))
         Assert.Equal("OPT1_TLR_vwExp_Items", Company.Sql("SELECT name FROM sqlite_master WHERE type = 'view' AND name = 'OPT1_TLR_vwExp_Items'"))
         Assert.Equal("Commandes TLR|E|TLR", Company.Sql("SELECT U_Name || '|' || U_Type || '|' || U_FileType FROM ""@IXVINOR_EDI_PARAMS"""))
+    End Sub
+
+    ' A BaseEDI import saved on a fresh HANA company: the install makes the EDI database beside the company with
+    ' its tables, its triggers and the procedures and functions the jobs call, and calls its check procedure.
+    <Fact>
+    Public Sub SavingABaseEdiImportMakesItsEdiDatabase()
+        GlobalSaveSetting(App, "ConfigCon", "TypeServeur", "HANADB", Nothing)
+        Dim imp As New ImportDefinition With {.Import_Name = "Cdes EDI", .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
+                                              .Import_Input_EdiFileType = "BASEEDI", .Import_Input_EdiDocType = "CC", .Import_Actif = True,
+                                              .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CC"}
+
+        Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
+
+        Assert.Equal("#IF OPT1_fn_GetDocsEDI|#P OPT1_B1EDI_spCheckData_BaseEDI|#P OPT1_B1EDI_spPreCheckPrice_BaseEDI|" &
+                     "#P OPT1_B1EDI_spTransactionNotification_BaseATGPOO|#P OPT1_B1EDI_spTransactionNotification_BaseEDI|#P OPT1_B1EDI_spTransactionNotification_BaseTX2|" &
+                     "#P OPT1_B1EDI_spTransactionNotification_Docs|Import_Entete|Import_Entete_INITIAL|Import_Ligne|Import_Ligne_INITIAL|InsertDocEDI|InsertDocLineEDI",
+                     Company.Sql("ATTACH '" & Path.Combine(Company.ServerDir, Company.CompanyDB & "_B1EDIImport.db") & "' AS edi; " &
+                                 "SELECT group_concat(name, '|') FROM (SELECT name FROM edi.sqlite_master WHERE name NOT LIKE 'sqlite%' AND type <> 'index' ORDER BY name);"))
+        Assert.Equal("Cdes EDI|I|BASEEDI", Company.Sql("SELECT U_Name || '|' || U_Type || '|' || U_FileType FROM ""@IXVINOR_EDI_PARAMS"""))
     End Sub
 
 End Class
