@@ -166,8 +166,6 @@ Partial Public Class Format_BaseEDI_Carton
 
         If Not Me.IsB1HVersion Then
             'Supprimer les indexes sur les colonnes pour les remplacer par des colonnes NVARCHAR
-            rs = New ADODB.Recordset
-
             rs = cnEDI.Execute("SELECT ta.name AS 'TableName', " & _
                                "c.name AS 'ColumnName', " & _
                                "CASE WHEN c.max_length > 4000 THEN 4000 " & _

@@ -136,10 +136,10 @@ Partial Public Class Format_Pelvalia
 
             End Select
 
-            modFileFormatTools.ReleaseComObject(Rec)
+            ReleaseComObject(Rec)
             Return en_ResultType.Done
         Catch ex As Exception
-            modFileFormatTools.ReleaseComObject(Rec)
+            ReleaseComObject(Rec)
             Throw ex
         End Try
     End Function
@@ -220,7 +220,7 @@ Partial Public Class Format_Pelvalia
         Get
             Dim Bh As String = ""
             For i As Integer = 0 To FileLineCount - 1
-                Bh &= Me(i) & vbCrLf
+                Bh &= FileLine(i) & vbCrLf
             Next
             Return Bh
         End Get

@@ -156,6 +156,23 @@ Public Class Format__GP
             modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
+        'N°, date et n° de document @GP de la commande
+        For Each sName As String In New String() {"NoAGP", "DateAGP", "DocAGP"}
+            If UDFExists("ORDR", "IXVINOR_" & sName) = False Then
+                Dim oUDF As SAPbobsCOM.UserFieldsMD
+                oUDF = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+                oUDF.TableName = "ORDR"
+                oUDF.Name = "IXVINOR_" & sName
+                oUDF.Description = "B1-EDI : " & sName
+                oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
+                oUDF.Size = 50
+                If oUDF.Add <> 0 Then
+                    Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+                End If
+                modFileFormatTools.ReleaseComObject(oUDF)
+            End If
+        Next
+
         '@IXVINOR_EDI_SSCCPal
         If UDFExists("DLN7", "IXVINOR_EDI_SSCCPal") = False Then
             Dim oUDF As SAPbobsCOM.UserFieldsMD
@@ -221,18 +238,7 @@ Public Class Format__GP
         ' database exists. CC export in GenereDoc depends on the ORDRSP function created here.
         If IsB1HVersion = False Then                                                      ' Limitation SQL base HANA
             If DataBaseExists(cn, buildImportDBName(SBOcomp), SBOcomp.DbServerType) = True Then         ' On a bien crée la base EDI
-                If FunctionExists(cn, SBOcomp.CompanyDB, "OPT1_EDI_fnDocsSAPEDIInitial", SBOcomp.DbServerType) = False Then
-                    Dim funcScript As String = ""
-                    If IsB1HVersion = True Then
-                        funcScript = My.Resources.resFormat_GP_HANA.CreateFunction_DocEDIInitial
-                        funcScript = funcScript.Replace("@[BaseEDI]", """" & buildImportDBName(SBOcomp) & """")
-                    Else
-                        funcScript = My.Resources.resFormat_GP_MSSQL.CreateFunction_DocEDIInitial
-                        funcScript = funcScript.Replace("@[BaseEDI]", """" & buildImportDBName(SBOcomp) & """")
-                    End If
-                    ' Remplacement du texte "@BaseEDI" par le nom de la Base EDI si besoin
-                    cn.Execute(funcScript)
-                End If
+                CheckSQLInstallDocsSAPEDIInitial(cn)
                 If FunctionExists(cn, SBOcomp.CompanyDB, "IXVINOR_ATGP_fnGenereORDRSP", SBOcomp.DbServerType) = False Then
                     Dim funcScript As String = ""
                     If IsB1HVersion = True Then

@@ -47,17 +47,6 @@ Public MustInherit Class clsFileFormatType
         Ignore = 1
         Retry = 2
     End Enum
-
-    ''' <summary>
-    ''' Level of a message given to AddLog(String, Integer); same scale as the enums of LogLevels.vb.
-    ''' </summary>
-    Public Enum en_MessageType
-        msgError = 1
-        msgWarning = 2
-        msgInfo = 3
-        msgDetail = 5
-        msgDebug = 6
-    End Enum
 #End Region
 
 
@@ -829,6 +818,17 @@ Public MustInherit Class clsFileFormatType
             Else
                 cn.Execute(My.Resources.CreateFunction_GetIsCommCode_MSSQL)
             End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Creates SYMETIX_EDI_fnDocsSAPEDIInitial (the lines of a sales order beside those of its EDI
+    ''' order as first imported, read by the order responses of TX2, OASIS, WELTARIX, Agena3000) in
+    ''' the company database, when it is missing and the EDI import database exists.
+    ''' </summary>
+    Protected Sub CheckSQLInstallDocsSAPEDIInitial(ByRef cn As ADODB.Connection)
+        If DataBaseExists(cn, buildImportDBName(SBOcomp), SBOcomp.DbServerType) AndAlso Not FunctionExists(cn, SBOcomp.CompanyDB, "SYMETIX_EDI_fnDocsSAPEDIInitial", SBOcomp.DbServerType) Then
+            cn.Execute(If(IsB1HVersion, My.Resources.resFormat_GP_HANA.CreateFunction_DocEDIInitial, My.Resources.resFormat_GP_MSSQL.CreateFunction_DocEDIInitial).Replace("@[BaseEDI]", """" & buildImportDBName(SBOcomp) & """"))
         End If
     End Sub
 

@@ -62,7 +62,7 @@ Public Class CsvSendJobsTests
     End Sub
 
     ' J27: a send is created on the form (a missing save name is refused first), given a schedule, saved with
-    ' its date table, duplicated and the copy deleted.
+    ' its date table, shown again and updated with its connection, duplicated and the copy deleted.
     <Fact>
     Public Sub SendIsCreatedWithAScheduleDuplicatedAndTheCopyDeleted()
         Using f As New frmEnvoisRequetes, d As New Dialogs With {.OnWindow = Sub(w) Press(w, "Valider")}
@@ -89,6 +89,10 @@ Public Class CsvSendJobsTests
             Assert.Equal("SELECT ""CardCode"" FROM ""OCRD""", saved.Request)
             Assert.Equal(1, saved.Plannifs.Count)
             Assert.Equal("Clients J27", Company.Sql("SELECT U_CSVSendName FROM ""@OPT1_EDI_CSVDATE"";"))
+            Handler(f, "lbEnvois_SelectedIndexChanged")
+            Assert.Equal(CnxName, Ctl(Of ComboBox)(f, "cbCnx").Text)
+            Handler(f, "bSave_Click")
+            Assert.Equal(CnxName, EnvoisRequeteDefinition.FromXML(GlobalGetSetting(App, "EnvoisReq", "Clients J27", "", Nothing)).Cnx)
 
             Handler(f, "bDuplication_Click")
             Handler(f, "bSave_Click")
@@ -106,7 +110,7 @@ Public Class CsvSendJobsTests
     End Sub
 
     ' J28: "Exécuter" stops at the licence; behind it the saved send writes the customers' CSV, sends it by
-    ' FTP and by mail, copies it to the network folder and marks the sent rows (post-action).
+    ' FTP and by mail, copies it to the network folder and marks the sent rows (post-action); it runs again.
     <Fact>
     Public Sub SendGoesByFtpMailAndCopyThenMarksTheSentRows()
         Using ftp As New FtpServer(), smtp As New SmtpSink()
@@ -144,6 +148,9 @@ Public Class CsvSendJobsTests
             Assert.Contains("clients.csv", mail)
             Assert.Equal("C001|CSV envoyé" & vbLf & "C002|CSV envoyé" & vbLf & "F001|",
                          Company.Sql("SELECT CardCode, IFNULL(Phone1, '') FROM OCRD ORDER BY CardCode;").Replace(vbCr, ""))
+            ' A second run in the same process writes the file again: the mail has let it go.
+            loaded = EnvoisRequeteDefinition.FromXML(GlobalGetSetting(App, "EnvoisReq", "Clients J28", Nothing, Nothing))
+            Assert.True(loaded.Execute(True) = modB1EDI.execState.OK, loaded.LastErrorDescription)
         End Using
     End Sub
 
@@ -180,12 +187,13 @@ Public Class CsvSendJobsTests
         End Using
     End Sub
 
-    ' J30: the FTP test buttons of the sends, exports and imports list the folder, upload testFTP.txt (from
-    ' the program's folder), list again and delete it; a refused login is reported with the server's answer.
+    ' J30: the FTP test buttons of the sends, exports, imports and base-reference imports (the folder of its
+    ' file) list the folder, upload testFTP.txt (from the program's folder), list again and delete it; a refused
+    ' login is reported with the server's answer.
     <Fact>
     Public Sub FtpTestButtonsUploadAndDeleteTheTestFileAndReportARefusedLogin()
         Dim cwd As String = Environment.CurrentDirectory
-        Using ftp As New FtpServer(), d As New Dialogs(), sends As New frmEnvoisRequetes, exps As New frmExports, imps As New frmImports
+        Using ftp As New FtpServer(), d As New Dialogs(), sends As New frmEnvoisRequetes, exps As New frmExports, imps As New frmImports, baseRef As New frmImportBaseRefSolriTix
             Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
             Try
                 For Each t In {Tuple.Create(CType(sends, Form), "bFTPTest_Click"), Tuple.Create(CType(exps, Form), "bTestFTP_Click"), Tuple.Create(CType(imps, Form), "bTestFTP_Click")}
@@ -196,8 +204,14 @@ Public Class CsvSendJobsTests
                     Handler(t.Item1, t.Item2)
                     Assert.Equal("La connexion fonctionne.", d.Texts.Last())
                 Next
-                Assert.Equal(3, ftp.Log.Where(Function(l) l.Contains("STOR") AndAlso l.Contains("testFTP.txt")).Count())
-                Assert.Equal(3, ftp.Log.Where(Function(l) l.Contains("DELE") AndAlso l.Contains("testFTP.txt")).Count())
+                Ctl(Of TextBox)(baseRef, "tbSrcFTPServer").Text = "127.0.0.1:" & ftp.Port
+                Ctl(Of TextBox)(baseRef, "tbSrcFTPLogin").Text = "edi"
+                Ctl(Of TextBox)(baseRef, "tbSrcFTPPass").Text = "secret"
+                Ctl(Of TextBox)(baseRef, "tbSrcFTPFile").Text = "/articles.csv"
+                Handler(baseRef, "bFTPTest_Click")
+                Assert.Equal("La connexion fonctionne.", d.Texts.Last())
+                Assert.Equal(4, ftp.Log.Where(Function(l) l.Contains("STOR") AndAlso l.Contains("testFTP.txt")).Count())
+                Assert.Equal(4, ftp.Log.Where(Function(l) l.Contains("DELE") AndAlso l.Contains("testFTP.txt")).Count())
                 Assert.Empty(Directory.GetFiles(ftp.Dir))
 
                 Ctl(Of TextBox)(sends, "tPassFtp").Text = "faux"

@@ -6,8 +6,8 @@ Imports B1_EDI_Tools
 Imports B1_EDI_FileFormat
 
 ' Saving a definition installs its format in the company: ExportDefinition.Install connects through
-' modB1EDI.GetConnection, which runs the format's CheckInstall and CheckSQLInstall. The TLR format takes its
-' user tables and fields from the install file Format_TLR.o1umd shipped beside the program.
+' modB1EDI.GetConnection, which runs the format's CheckInstall and CheckSQLInstall. The TLR and Base EDI Carton
+' formats take their user tables and fields from the install files Format_*.o1umd shipped beside the program.
 <Collection("B1-EDI settings")>
 Public Class FormatInstallTests
     Implements IDisposable
@@ -24,7 +24,7 @@ Public Class FormatInstallTests
         GlobalSaveSetting(App, "ConfigCon", "SQLServer", Company.ServerDir, Nothing)
         GlobalSaveSetting(App, "ConfigCon", "TypeServeur", "MSSQL2012", Nothing)
         GlobalSaveSetting(App, "ConfigCon", "SQLAuthModeWindows", False, Nothing)
-        For Each f In {"Format_TLR.o1umd", "Format_BaseEDI.o1umd"}
+        For Each f In {"Format_TLR.o1umd", "Format_BaseEDI.o1umd", "Format_BaseEDI_Carton.o1umd"}
             If Not File.Exists(Path.Combine(AppDir, f)) Then
                 File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", f), Path.Combine(AppDir, f))
                 AppFiles.Add(Path.Combine(AppDir, f))
@@ -60,6 +60,10 @@ Public Class FormatInstallTests
         Assert.Equal("IB1E_ID", Company.Sql("SELECT name FROM sqlite_master WHERE type = 'index' AND tbl_name = '@OPT1_TLR_ITMDATA' AND name = 'IB1E_ID'"))
         Assert.Equal("OPT1_TLR_vwExp_Items", Company.Sql("SELECT name FROM sqlite_master WHERE type = 'view' AND name = 'OPT1_TLR_vwExp_Items'"))
         Assert.Equal("Commandes TLR|E|TLR", Company.Sql("SELECT U_Name || '|' || U_Type || '|' || U_FileType FROM ""@IXVINOR_EDI_PARAMS"""))
+
+        ' Base EDI Carton's save runs its SQL install (SQL Server's catalog) too.
+        def.Export_Output_fileType = "BASEEDICarton"
+        Dialogs.Answering(Sub() Assert.True(def.Install(), def.LastErrorDescription))
     End Sub
 
     ' A BaseEDI import saved on a fresh HANA company: the install makes the EDI database beside the company with

@@ -58,7 +58,7 @@ Public Class MasterDataJobsTests
     End Sub
 
     ' J24 (import half): "Synchroniser" stops at the licence; behind it the EasyRest client file dropped in the
-    ' import folder becomes two customers of the company (with the first one's billing address and contact);
+    ' import folder becomes two customers of the company (each with its own addresses and contact only);
     ' the file leaves the import folder and stays, dated, in the folder of integrated files.
     <Fact>
     Public Sub TheSynchronisationReadsAClientFileIntoTheCompany()
@@ -77,7 +77,7 @@ Public Class MasterDataJobsTests
             File.WriteAllText(Path.Combine(inDir, "clients.csv"), String.Join(vbCrLf,
                 "FMT;CLI_1.0", "BTQ;B01",
                 "ENT;C900;Client Neuf", "ADR;FAC;Siege;1 rue A;Bat B;75001;Paris", "CNT;Jean;Dupont;0102030405;jean@example.com",
-                "ENT;C901;Client Deux"))
+                "ENT;C901;Client Deux", "ADR;LIV;Depot;2 rue B;;69001;Lyon"))
             Dim md As New MasterDataDefinition With {
                 .Sap_DB = comp.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager", .MasterData_EDIFile_Type = "EasyRestClient",
                 .MasterData_Actif = True, .MasterData_UseFTP = False, .MasterData_ImportActif = True,
@@ -105,8 +105,75 @@ Public Class MasterDataJobsTests
             Assert.Equal("C900|Client Neuf|C" & vbLf & "C901|Client Deux|C", comp.Sql("SELECT CardCode || '|' || CardName || '|' || CardType FROM OCRD ORDER BY CardCode;"))
             Assert.Equal("Siege|Paris|75001|B", comp.Sql("SELECT Address || '|' || City || '|' || ZipCode || '|' || AdresType FROM CRD1 WHERE CardCode = 'C900';"))
             Assert.Equal("Jean Dupont|Jean|Dupont|0102030405", comp.Sql("SELECT Name || '|' || FirstName || '|' || LastName || '|' || Tel1 FROM OCPR WHERE CardCode = 'C900';"))
+            Assert.Equal("Depot|Lyon|69001|S|0", comp.Sql("SELECT Address || '|' || City || '|' || ZipCode || '|' || AdresType || '|' || (SELECT COUNT(*) FROM OCPR WHERE CardCode = 'C901') FROM CRD1 WHERE CardCode = 'C901';"))
             Assert.Empty(Directory.GetFiles(inDir))
             Assert.Single(Directory.GetFiles(keptDir, "*_clients.csv"))
+        End Using
+    End Sub
+
+    ' J24 (export half): Fenbetor's synchronisation writes the items to send into its items file (AARjjjHHmm.TXT),
+    ' kept in the folder of sent files and copied to the partner's folder, and records what was sent. The
+    ' format's SQL install can't run on SQLite (see README): its category view is made here as that install does.
+    <Fact>
+    Public Sub TheSynchronisationWritesFenbetorsItemsFile()
+        Using comp As New StandInCompany("SBO_MD" & Guid.NewGuid().ToString("N").Substring(0, 6)),
+              saved As New SavedSettings(App, "ConfigCon\SQLServer", "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows")
+            PointSettingsAt(comp)
+            CType(clsFormatTypeDefinition.FileTypes("Fenbetor"), clsFileFormatType).CheckInstall(comp.Connect())
+            comp.Sql("CREATE VIEW IXVINOR_vwItems_Categories AS SELECT ItemCode, OITG.ItmsTypCod AS CATCODE, OITG.ItmsGrpNam AS CATNAME FROM OITM INNER JOIN OITG ON OITG.ItmsTypCod = 1 WHERE QryGroup1 = 'Y';" &
+                     "INSERT INTO OITG VALUES ('Rouges', 1); UPDATE OITB SET U_IXVINOR_AXE_TYPE = 'Vin'; INSERT INTO OMRC VALUES (1, 'Bordeaux');" &
+                     "INSERT INTO OWHS (WhsCode, U_IXVINOR_AXE_SYNC) VALUES ('01', 'Y'); INSERT INTO OITW (ItemCode, WhsCode) VALUES ('V1', '01');" &
+                     "INSERT INTO OITM (ItemCode, ItemName, FrgnName, ItmsGrpCod, FirmCode, CodeBars, ManBtchNum, QryGroup1, U_IXVINOR_AXE_SYNC, U_IXVINOR_AXE_DESC) " &
+                     "VALUES ('V1', 'Vin rouge', 'Red wine', 100, 1, '', 'N', 'Y', 'Y', 'Rouge 75');")
+            Dim outDir As String = Directory.CreateDirectory(Path.Combine(comp.ServerDir, "partner_out")).FullName
+            Dim md As New MasterDataDefinition With {
+                .Sap_DB = comp.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager", .MasterData_EDIFile_Type = "Fenbetor", .MasterData_Actif = True,
+                .MasterData_Exported_Save_Dir = Path.Combine(comp.ServerDir, "sent"), .MasterData_Export_Local_Dir = outDir}
+
+            Assert.True(md.Execute(True), md.LastErrorDescription)
+
+            Assert.Equal(1, md.Exported)
+            Dim line As String = File.ReadAllLines(Directory.GetFiles(outDir, "AAR*.TXT").Single()).Single()
+            Assert.Equal("V1|Vin|Bordeaux|Rouges|Vin rouge|Red wine|Rouge 75|00000000NN|N", String.Join("|", Text.RegularExpressions.Regex.Split(line.Trim(), "\s{2,}")))
+            Assert.Single(Directory.GetFiles(Path.Combine(comp.ServerDir, "sent"), "AAR*.TXT"))
+            Assert.Equal("V1|Rouges", comp.Sql("SELECT U_ID || '|' || U_LIGNE FROM ""@IXVINOR_AXE_Items"";"))
+        End Using
+    End Sub
+
+    ' J24 (export half), Pelvalia: behind the licence, the two items to synchronise (flagged, stocked in a
+    ' synchronised warehouse) are written to the partner's AAR file, weight and sizes turned into g and mm by
+    ' OWGT / OLGT, and each is stamped synchronised. The format's SQL install stops at its ALTER PROC on the
+    ' stand-in: its category view is made here.
+    <Fact>
+    Public Sub ThePelvaliaSynchronisationWritesTheItemsFile()
+        Using comp As New StandInCompany("SBO_MD" & Guid.NewGuid().ToString("N").Substring(0, 6)),
+              saved As New SavedSettings(App, "ConfigCon\SQLServer", "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows", "ConfigCon\CurrentProcess", "ConfigCon\ActiveFrom")
+            PointSettingsAt(comp)
+            Assert.NotEqual("OK", modB1EDI.CheckLicenses(True))
+            CType(clsFormatTypeDefinition.FileTypes("Pelvalia"), clsFileFormatType).CheckInstall(modB1EDI.GetConnection(comp.CompanyDB, "manager", "manager"))
+            comp.Sql("CREATE VIEW IXVINOR_vwItems_Categories AS SELECT ItemCode, ItmsTypCod AS CATCODE, ItmsGrpNam AS CATNAME FROM OITM INNER JOIN OITG ON ItmsTypCod = 1 WHERE QryGroup1 = 'Y';" &
+                     "INSERT INTO OITG (ItmsTypCod, ItmsGrpNam) VALUES (1, 'Vins'); UPDATE OITB SET U_IXVINOR_AXE_TYPE = 'STANDARD';" &
+                     "INSERT INTO OMRC (FirmCode, FirmName) VALUES (1, 'GAMME1'); INSERT INTO OWHS (WhsCode, U_IXVINOR_AXE_SYNC) VALUES ('01', 'Y');" &
+                     "INSERT INTO OWGT (UnitCode, UnitDisply, WightInMG) VALUES (2, 'g', 1000), (3, 'kg', 1000000);" &
+                     "INSERT INTO OLGT (UnitCode, UnitDisply, SizeInMM) VALUES (1, 'mm', 1), (2, 'cm', 10);" &
+                     "INSERT INTO OITM (ItemCode, ItemName, FrgnName, ItmsGrpCod, FirmCode, CodeBars, ManBtchNum, QryGroup1, U_IXVINOR_AXE_SYNC, U_IXVINOR_AXE_DESC," &
+                     " SWeight1, SWght1Unit, SWidth1, SWdth1Unit, SLength1, SLen1Unit, SHeight1, SHght1Unit) VALUES" &
+                     " ('ART1', 'Article 1', 'Item 1', 100, 1, '3760000000011', 'Y', 'Y', 'Y', 'Art 1', 2.5, 3, 12, 2, 4, 1, 30, 2)," &
+                     " ('ART2', 'Article 2', 'Item 2', 100, 1, '', 'N', 'N', 'Y', 'Art 2', 0, 0, 0, 0, 0, 0, 0, 0);" &
+                     "INSERT INTO OITW (ItemCode, WhsCode, OnHand) VALUES ('ART1', '01', 5), ('ART2', '01', 0);")
+            Dim partner As String = Path.Combine(comp.ServerDir, "partner_out")
+            Directory.CreateDirectory(partner)
+            Dim md As New MasterDataDefinition With {
+                .Sap_DB = comp.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager", .MasterData_EDIFile_Type = "Pelvalia", .MasterData_Actif = True,
+                .MasterData_UseFTP = False, .MasterData_Exported_Save_Dir = Path.Combine(comp.ServerDir, "sent"), .MasterData_Export_Local_Dir = partner}
+
+            Assert.True(md.Execute(True), md.LastErrorDescription)
+
+            Assert.Equal(2, md.Exported)
+            Dim lines As String() = File.ReadAllLines(Assert.Single(Directory.GetFiles(partner, "AAR*.TXT")))
+            Assert.Equal({"ART1", "ART2"}, lines.Select(Function(l) l.Substring(0, 20).Trim()).ToArray())
+            Assert.Equal("000000002500000" & "000000000120000" & "000000000004000" & "000000000300000", lines(0).Substring(227))
+            Assert.Equal("2", comp.Sql("SELECT COUNT(*) FROM OITM WHERE U_IXVINOR_AXE_STATE LIKE 'Synchronisation effectuée%';"))
         End Using
     End Sub
 
