@@ -64,8 +64,9 @@ Partial Public Class Format_BaseEDI : Inherits clsFileFormatType
     ''' <summary>
     ''' The list: a status box reloads it, a double click on a column title sorts it by that column,
     ''' on a row opens that EDI document. The document: its buttons save the edits (then run the
-    ''' controls), recompute the expected prices, validate, unvalidate or refuse it (the text of
-    ''' tLogs says why), or send a document in DI API error to SAP again; then it is shown anew.
+    ''' controls), recompute the expected prices, add a line or delete the selected ones, validate,
+    ''' unvalidate or refuse it (the text of tLogs says why), or send a document in DI API error to
+    ''' SAP again; then it is shown anew (but for an added line, which the next save stores).
     ''' </summary>
     Public Overrides Function ItemEvents(pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean, ByRef sboapp As SAPbouiCOM.Application, ByRef sbocomp As SAPbobsCOM.Company) As Boolean
         If pEvent.BeforeAction OrElse pEvent.EventType = BoEventTypes.et_FORM_CLOSE Then Return True
@@ -92,6 +93,18 @@ Partial Public Class Format_BaseEDI : Inherits clsFileFormatType
                         If CheckIfDocCanBeUpdated(sboapp, sbocomp, entry) Then ChangeStatusImport(sboapp, sbocomp, entry, If(pEvent.ItemUID = "bValid", 2, If(pEvent.ItemUID = "bRefus", 1, 0)), oForm.Items.Item("tLogs").Specific.Value)
                     Case "bOToSAP"
                         CreateDraft(sboapp, sbocomp, entry.ToString)
+                    Case "bSupLig"
+                        ' The lines the user selected leave the EDI document.
+                        Dim gLignes As SAPbouiCOM.Grid = oForm.Items.Item("gLignes").Specific
+                        For i As Integer = 0 To If(CheckIfDocCanBeUpdated(sboapp, sbocomp, entry), gLignes.Rows.SelectedRows.Count - 1, -1)
+                            DeleteLine(sboapp, sbocomp, entry, gLignes.DataTable.GetValue("LineNum", gLignes.GetDataTableRowIndex(gLignes.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))))
+                        Next
+                    Case "bAddLig"
+                        ' A new line (LineNum -1), which MAJDoc adds to the document.
+                        Dim gLignes As SAPbouiCOM.Grid = oForm.Items.Item("gLignes").Specific
+                        gLignes.DataTable.Rows.Add()
+                        gLignes.DataTable.SetValue("LineNum", gLignes.DataTable.Rows.Count - 1, -1)
+                        Return True
                     Case Else
                         Return True
                 End Select

@@ -68,8 +68,9 @@ Partial Public Class Format_BaseEDI_Carton
     ''' The list: a status box reloads it, a double click on a column title sorts it by that column,
     ''' on a row opens that EDI order, and bRegroup opens the orders ticked "A regrouper" together.
     ''' An order (or grouped orders): its buttons save the edits (then run the controls), recompute
-    ''' the expected prices, validate, unvalidate or refuse it (the text of tLogs says why), or send
-    ''' it to SAP (grouped orders as one order); then it is shown anew.
+    ''' the expected prices, add a line or delete the selected ones, validate, unvalidate or refuse
+    ''' it (the text of tLogs says why), or send it to SAP (grouped orders as one order); then it is
+    ''' shown anew (but for an added line, which the next save stores).
     ''' </summary>
     Public Overrides Function ItemEvents(ByVal pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean, ByRef sboapp As SAPbouiCOM.Application, ByRef sbocomp As SAPbobsCOM.Company) As Boolean
         If pEvent.BeforeAction OrElse pEvent.EventType = SAPbouiCOM.BoEventTypes.et_FORM_CLOSE Then Return True
@@ -107,6 +108,18 @@ Partial Public Class Format_BaseEDI_Carton
                         If CheckIfDocCanBeUpdated(sboapp, sbocomp, entry) Then ChangeStatusImport(sboapp, sbocomp, entry, If(pEvent.ItemUID = "bValid", 2, If(pEvent.ItemUID = "bRefus", 1, 0)), oform.Items.Item("tLogs").Specific.Value)
                     Case "bOToSAP"
                         If pEvent.FormTypeEx = "MG2S_EDI_BC_Carton" Then CreateDraft(sboapp, sbocomp, entry.ToString) Else CreateOrder(sboapp, sbocomp, oform.DataSources.UserDataSources.Item("Entries").ValueEx)
+                    Case "bSupLig"
+                        ' The lines the user selected leave the EDI document.
+                        Dim gLignes As SAPbouiCOM.Grid = oform.Items.Item("gLignes").Specific
+                        For i As Integer = 0 To If(CheckIfDocCanBeUpdated(sboapp, sbocomp, entry), gLignes.Rows.SelectedRows.Count - 1, -1)
+                            DeleteLine(sboapp, sbocomp, entry, gLignes.DataTable.GetValue("LineNum", gLignes.GetDataTableRowIndex(gLignes.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))))
+                        Next
+                    Case "bAddLig"
+                        ' A new line (LineNum -1), which MAJDoc adds to the document.
+                        Dim gLignes As SAPbouiCOM.Grid = oform.Items.Item("gLignes").Specific
+                        gLignes.DataTable.Rows.Add()
+                        gLignes.DataTable.SetValue("LineNum", gLignes.DataTable.Rows.Count - 1, -1)
+                        Return True
                     Case Else
                         Return True
                 End Select

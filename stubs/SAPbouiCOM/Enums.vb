@@ -71,6 +71,11 @@ Public Enum BoExpandType
     et_ValueDescription = 2
 End Enum
 
+Public Enum BoOrderType
+    ot_SelectionOrder = 0
+    ot_RowOrder = 1
+End Enum
+
 Public Enum BoSearchKey
     psk_Index = 0
     psk_ByValue = 1

@@ -8,7 +8,8 @@
 '   (a check box through ValOn / ValOff).
 ' - Grid: shows its DataTable (the one the layout names, else one made for it); its columns follow the
 '   DataTable's (made anew by each ExecuteQuery, as in the client), as edit-text columns until a Type is set.
-'   There is no sorting or grouping here, so a grid row is the DataTable row of the same index.
+'   There is no sorting or grouping here, so a grid row is the DataTable row of the same index. The rows the user
+'   selected are Rows.SelectedRows (in the order of the rows).
 Imports System.Xml
 
 Public Interface IValidValue
@@ -224,15 +225,39 @@ End Class
 Public Class GridRows
     Private ReadOnly _grid As Grid
 
-    Friend Sub New(ByVal grid As Grid)
+    Friend Sub New(ByVal grid As Grid, ByVal selected As SelectedRows)
         _grid = grid
+        SelectedRows = selected
     End Sub
+
+    Public ReadOnly Property SelectedRows As SelectedRows
 
     Public ReadOnly Property Count As Integer
         Get
             Return _grid.DataTable.Rows.Count
         End Get
     End Property
+End Class
+
+''' <summary>The rows of a grid the user selected (grid row numbers).</summary>
+Public Class SelectedRows
+    Private ReadOnly _rows As New List(Of Integer)
+
+    Public ReadOnly Property Count As Integer
+        Get
+            Return _rows.Count
+        End Get
+    End Property
+
+    ''' <summary>The Index-th selected row: in the order of the rows (ot_RowOrder) or of the selection.</summary>
+    Public Function Item(ByVal Index As Object, Optional ByVal OrderType As BoOrderType = BoOrderType.ot_SelectionOrder) As Integer
+        Return If(OrderType = BoOrderType.ot_RowOrder, _rows.OrderBy(Function(r) r).ToList, _rows)(CInt(Index))
+    End Function
+
+    ''' <summary>Selects a row, as the user's click does.</summary>
+    Public Sub Add(ByVal RowIndex As Integer)
+        If Not _rows.Contains(RowIndex) Then _rows.Add(RowIndex)
+    End Sub
 End Class
 #End Region
 
@@ -251,6 +276,7 @@ Namespace StandIn
         Private _columnsGeneration As Integer = -1
         Private _columnsStamp As Integer = -1
         Private _commonSetting As CommonSetting
+        Private ReadOnly _selectedRows As New SelectedRows
         ''' <summary>The user data source the item shows, if bound to one.</summary>
         Friend Bound As UserDataSource
 
@@ -348,7 +374,7 @@ Namespace StandIn
 
         Public ReadOnly Property Rows As GridRows Implements Grid.Rows
             Get
-                Return New GridRows(Me)
+                Return New GridRows(Me, _selectedRows)
             End Get
         End Property
 
