@@ -137,6 +137,23 @@ Partial Public Class Format_BaseEDI
         End While
         modFileFormatTools.ReleaseComObject(oRs)
     End Sub
+
+    ''' <summary>The LineNum of the lines the user selected in the form's grid gLignes.</summary>
+    Friend Shared Function SelectedLineNums(ByVal pForm As SAPbouiCOM.Form) As Generic.List(Of Integer)
+        Dim gLignes As SAPbouiCOM.Grid = pForm.Items.Item("gLignes").Specific
+        Dim lLines As New Generic.List(Of Integer)
+        For i As Integer = 0 To gLignes.Rows.SelectedRows.Count - 1
+            lLines.Add(gLignes.DataTable.GetValue("LineNum", gLignes.GetDataTableRowIndex(gLignes.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))))
+        Next
+        Return lLines
+    End Function
+
+    ''' <summary>Adds to the form's grid gLignes a new line (LineNum -1), which MAJDoc adds to the document.</summary>
+    Friend Shared Sub AddGridLine(ByVal pForm As SAPbouiCOM.Form)
+        Dim gLignes As SAPbouiCOM.Grid = pForm.Items.Item("gLignes").Specific
+        gLignes.DataTable.Rows.Add()
+        gLignes.DataTable.SetValue("LineNum", gLignes.DataTable.Rows.Count - 1, -1)
+    End Sub
 #End Region
 
 End Class

@@ -95,15 +95,13 @@ Partial Public Class Format_BaseEDI : Inherits clsFileFormatType
                         CreateDraft(sboapp, sbocomp, entry.ToString)
                     Case "bSupLig"
                         ' The lines the user selected leave the EDI document.
-                        Dim gLignes As SAPbouiCOM.Grid = oForm.Items.Item("gLignes").Specific
-                        For i As Integer = 0 To If(CheckIfDocCanBeUpdated(sboapp, sbocomp, entry), gLignes.Rows.SelectedRows.Count - 1, -1)
-                            DeleteLine(sboapp, sbocomp, entry, gLignes.DataTable.GetValue("LineNum", gLignes.GetDataTableRowIndex(gLignes.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))))
-                        Next
+                        If CheckIfDocCanBeUpdated(sboapp, sbocomp, entry) Then
+                            For Each lineNum As Integer In SelectedLineNums(oForm)
+                                DeleteLine(sboapp, sbocomp, entry, lineNum)
+                            Next
+                        End If
                     Case "bAddLig"
-                        ' A new line (LineNum -1), which MAJDoc adds to the document.
-                        Dim gLignes As SAPbouiCOM.Grid = oForm.Items.Item("gLignes").Specific
-                        gLignes.DataTable.Rows.Add()
-                        gLignes.DataTable.SetValue("LineNum", gLignes.DataTable.Rows.Count - 1, -1)
+                        AddGridLine(oForm)
                         Return True
                     Case Else
                         Return True

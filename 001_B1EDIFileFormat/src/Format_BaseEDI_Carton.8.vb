@@ -110,15 +110,13 @@ Partial Public Class Format_BaseEDI_Carton
                         If pEvent.FormTypeEx = "MG2S_EDI_BC_Carton" Then CreateDraft(sboapp, sbocomp, entry.ToString) Else CreateOrder(sboapp, sbocomp, oform.DataSources.UserDataSources.Item("Entries").ValueEx)
                     Case "bSupLig"
                         ' The lines the user selected leave the EDI document.
-                        Dim gLignes As SAPbouiCOM.Grid = oform.Items.Item("gLignes").Specific
-                        For i As Integer = 0 To If(CheckIfDocCanBeUpdated(sboapp, sbocomp, entry), gLignes.Rows.SelectedRows.Count - 1, -1)
-                            DeleteLine(sboapp, sbocomp, entry, gLignes.DataTable.GetValue("LineNum", gLignes.GetDataTableRowIndex(gLignes.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_RowOrder))))
-                        Next
+                        If CheckIfDocCanBeUpdated(sboapp, sbocomp, entry) Then
+                            For Each lineNum As Integer In Format_BaseEDI.SelectedLineNums(oform)
+                                DeleteLine(sboapp, sbocomp, entry, lineNum)
+                            Next
+                        End If
                     Case "bAddLig"
-                        ' A new line (LineNum -1), which MAJDoc adds to the document.
-                        Dim gLignes As SAPbouiCOM.Grid = oform.Items.Item("gLignes").Specific
-                        gLignes.DataTable.Rows.Add()
-                        gLignes.DataTable.SetValue("LineNum", gLignes.DataTable.Rows.Count - 1, -1)
+                        Format_BaseEDI.AddGridLine(oform)
                         Return True
                     Case Else
                         Return True
