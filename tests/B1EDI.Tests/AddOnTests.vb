@@ -8,24 +8,16 @@ Public Class AddOnTests
     ' The stand-in company of the test (stubs/SAPbobsCOM/company.sql).
     Private ReadOnly Co As New StandInCompany("SBO_ADDON")
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Co.Dispose()
+    ' The screens the formats open (the .srf files 001 ships), in the program's folder as the formats see it.
+    Public Sub New()
+        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
+        For Each f As String In Directory.GetFiles(StandInCompany.RepoPath("001_B1EDIFileFormat", "src"), "*.srf")
+            If Not File.Exists(Path.Combine(lAppDir, Path.GetFileName(f))) Then File.Copy(f, Path.Combine(lAppDir, Path.GetFileName(f)))
+        Next
     End Sub
 
-    ' The layout of the NATIXIS export screen (FrmNatixisExports.srf, read from the program's folder): the
-    ' items its menu and its item events use.
-    Private Shared Sub WriteNatixisForm()
-        Dim items As New Text.StringBuilder
-        For Each it In {"ZeGrid:128", "cFiltreCli:113", "tExpNum:16", "tDateExp:16", "tMessage:16", "tStatut:16",
-                        "bPrecharge:4", "bHisto:4", "bValide:4", "bAnnule:4", "bValideCli:4", "bAnnuleCli:4"}
-            items.Append("<item uid=""" & it.Split(":"c)(0) & """ type=""" & it.Split(":"c)(1) & """/>")
-        Next
-        Dim srf As String = "<?xml version=""1.0"" encoding=""utf-8""?><Application><forms><action type=""add"">" &
-            "<form uid=""MG2S_Natixis_Params"" FormType=""MG2S_Natixis_Params"" title=""Exports EDI Natixis"">" &
-            "<items><action type=""add"">" & items.ToString & "</action></items></form></action></forms></Application>"
-        For Each sDir As String In {New ApplicationServices.ApplicationBase().Info.DirectoryPath, Path.GetDirectoryName(GetType(clsAddOn).Assembly.Location)}
-            File.WriteAllText(Path.Combine(sDir, "FrmNatixisExports.srf"), srf)
-        Next
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Co.Dispose()
     End Sub
 
     ' J38: the formats inside the SAP client. Started on the client's Application, the formats add their
@@ -48,7 +40,6 @@ Public Class AddOnTests
                """, ""U_" & natixis.LA_ZU_DATEEXPORT & """) VALUES ('1', 'Export n°1', 'N', 'N', '2026-12-01');" & vbLf &
                "INSERT INTO ""@MG2S_EDI_NAT1"" (""Code"", ""Name"", ""U_Export"", ""U_Validated"", ""U_CardCode"", ""U_CardName"", ""U_PieceNF"", ""U_Montant"") " &
                "VALUES ('1', '1', '1', 'N', 'C001', 'Client 1', 'F0001', '120.5');")
-        WriteNatixisForm()
 
         Dim app As New SAPbouiCOM.Application(comp) With {.MessageBoxResponder = Function(text, buttons) 1}
         Dim addOn As New clsAddOn
@@ -89,12 +80,92 @@ Public Class AddOnTests
         comp.Disconnect()
     End Sub
 
+    ' J38: with NATIXIS's second version (parameter Version 2), its menu opens the V2 export screen, whose
+    ' buttons first ask for the file's parameters.
+    <Fact>
+    Public Sub ClientMenuOpensTheNatixisV2ExportScreen()
+        Dim comp As New SAPbobsCOM.Company With {.Server = Co.ServerDir, .CompanyDB = Co.CompanyDB}
+        Assert.Equal(0, comp.Connect())
+        StandInCompany.AddUserTable(comp, "MG2S_EDI_NATIXISP", {"Version"})
+        Co.Sql("INSERT INTO ""@MG2S_EDI_NATIXISP"" (""Code"", ""Name"", ""U_Version"") VALUES ('1', '1', '2');")
+        Dim app As New SAPbouiCOM.Application(comp)
+        Dim addOn As New clsAddOn
+        addOn.Start(app, comp)
+
+        app.ActivateMenuItem("MG2S_NATIXIS_EXP")
+        Dim frm As SAPbouiCOM.Form = app.Forms.Cast(Of SAPbouiCOM.Form).Single(Function(f) f.TypeEx = "MG2S_Natixis_V2")
+        Assert.True(app.RaiseItemEvent(frm.UniqueID, "bPrevisu", SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED, False))
+        Assert.Contains("Veuillez renseigner tous les paramètres", app.MessageBoxLog)
+        comp.Disconnect()
+    End Sub
+
+    ' J38: with the BaseEDI format installed (its user tables, then its EDI database and SQL code) and an
+    ' EDI order imported in error, BaseEDI's menu "Intégrations commandes EDI" opens the list of the EDI
+    ' orders waiting or in error, and a double click on that order opens it in its screen.
+    <Fact>
+    Public Sub ClientMenuOpensTheEdiOrdersListAndOneOrder()
+        Dim app As SAPbouiCOM.Application = StartWithEdiOrder("BASEEDI", "Format_BaseEDI.o1umd")
+        OpenEdiListAndOrder(app, "MG2S_B_EDIERR", "IXVINOR_EDI_B", "IXVINOR_EDI_BC")
+    End Sub
+
+    ' J38: the same with the BaseEDI Carton format, whose menu (also "Intégrations commandes EDI") opens its
+    ' own list and order screen.
+    <Fact>
+    Public Sub ClientMenuOpensTheCartonEdiOrdersListAndOneOrder()
+        Dim app As SAPbouiCOM.Application = StartWithEdiOrder("BASEEDICarton", "Format_BaseEDI_Carton.o1umd")
+        OpenEdiListAndOrder(app, "IXVINOR_B_EDIERR", "MG2S_EDI_B_Carton", "MG2S_EDI_BC_Carton")
+    End Sub
+
+    ''' <summary>
+    ''' The add-on started on the company with the format installed (its user tables from pO1umd, its EDI
+    ''' database and SQL code) and the EDI order CMD1 (one line) imported in error.
+    ''' </summary>
+    Private Function StartWithEdiOrder(ByVal pFormatID As String, ByVal pO1umd As String) As SAPbouiCOM.Application
+        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
+        If Not File.Exists(Path.Combine(lAppDir, pO1umd)) Then File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", pO1umd), Path.Combine(lAppDir, pO1umd))
+        Dim comp As SAPbobsCOM.Company = Co.Connect()
+        Dim app As New SAPbouiCOM.Application(comp)
+        Dim addOn As New clsAddOn
+        addOn.Start(app, comp)
+        Dim fmt = CType(clsFormatTypeDefinition.FileTypes(pFormatID), clsFileFormatType)
+        Dialogs.Answering(Sub() fmt.CheckInstall(comp))
+        fmt.CheckSQLInstall(IXVINOR_SBOClass.SBOTools.GetADOcnx())
+        Dim cnEdi As New ADODB.Connection
+        cnEdi.Open("Data Source=" & Co.ServerDir & ";Initial Catalog=" & clsFileFormatType.buildImportDBName(comp))
+        cnEdi.Execute("INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocCardCode) VALUES (1, 'CC', 1, 'CMD1', '2026-12-14 00:00:00', 'C100')")
+        cnEdi.Execute("INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES (1, 0, 'ART1', 2, 10)")
+        Return app
+    End Function
+
+    ''' <summary>The menu pMenuUID opens the list pListType showing CMD1; a double click on it opens it in the screen pOrderType.</summary>
+    Private Sub OpenEdiListAndOrder(ByVal app As SAPbouiCOM.Application, ByVal pMenuUID As String, ByVal pListType As String, ByVal pOrderType As String)
+        app.ActivateMenuItem(pMenuUID)
+        Dim list As SAPbouiCOM.Form = app.Forms.Cast(Of SAPbouiCOM.Form).Single(Function(f) f.TypeEx = pListType)
+        Dim grid As SAPbouiCOM.Grid = CType(list.Items.Item("gList").Specific, SAPbouiCOM.Grid)
+        Assert.True(1 = grid.Rows.Count, "list: " & String.Join(" | ", app.StatusBarLog))
+        Assert.Equal("CMD1", CStr(grid.DataTable.GetValue("DocClientNum", 0)))
+
+        Assert.True(app.RaiseItemEvent(list.UniqueID, "gList", SAPbouiCOM.BoEventTypes.et_DOUBLE_CLICK, False, "", 0))
+        Dim order As SAPbouiCOM.Form = app.Forms.Cast(Of SAPbouiCOM.Form).SingleOrDefault(Function(f) f.TypeEx = pOrderType)
+        Assert.True(order IsNot Nothing, "order: " & String.Join(" | ", app.StatusBarLog))
+        Assert.Equal("Commande EDI n°1", order.Title)
+        Assert.Equal("CMD1", CType(order.Items.Item("tDocCliNum").Specific, SAPbouiCOM.EditText).Value)
+        Assert.Equal(1, CType(order.Items.Item("gLignes").Specific, SAPbouiCOM.Grid).Rows.Count)
+        app.Company.Disconnect()
+    End Sub
+
     ' J38: the save of a document in the SAP client goes through the formats' entry checks first. The
     ' delivery address of the order (item 92) names a country the company does not know: the EDI check
-    ' tells the user and the save is refused; with a known country the save goes on.
+    ' of the format of the orders' export (Fenbetor) tells the user and the save is refused; with a
+    ' known country the save goes on, once the user has accepted (asked once) an address line cut to 30.
     <Fact>
     Public Sub ClientDocumentSaveGoesThroughTheFormatsEntryChecks()
-        Co.Sql("INSERT INTO ""OCRY"" (""Code"", ""Name"") VALUES ('FR', 'France');")
+        Co.Sql("INSERT INTO ""OCRY"" (""Code"", ""Name"") VALUES ('FR', 'France');" & vbLf &
+               "CREATE TABLE ""@IXVINOR_EDI_PARAMS"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), ""U_Name"" NVARCHAR(100), ""U_Type"" NVARCHAR(1), " &
+               """U_ObjType"" NVARCHAR(10), ""U_FileType"" NVARCHAR(50));" & vbLf &
+               "INSERT INTO ""@IXVINOR_EDI_PARAMS"" VALUES ('0', '0', 'Commandes Fenbetor', 'E', 'CC', 'Fenbetor');")
+        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
+        If Not File.Exists(Path.Combine(lAppDir, "DocType.txt")) Then File.Copy(StandInCompany.RepoPath("004_B1EDI", "src", "DocType.txt"), Path.Combine(lAppDir, "DocType.txt"))
         Dim comp As New SAPbobsCOM.Company With {.Server = Co.ServerDir, .CompanyDB = Co.CompanyDB}
         Assert.Equal(0, comp.Connect())
         Dim app As New SAPbouiCOM.Application(comp) With {.MessageBoxResponder = Function(text, buttons) 1}
@@ -112,9 +183,9 @@ Public Class AddOnTests
         Assert.Contains(app.MessageBoxLog, Function(m) m.Contains("ATLANTIDE n'est pas un pays reconnu"))
 
         app.MessageBoxLog.Clear()
-        address.String = "12 rue des Lilas" & vbCr & "75001 PARIS" & vbCr & "FRANCE"
+        address.String = "12 rue des Lilas, résidence des Tilleuls" & vbCr & "75001 PARIS" & vbCr & "FRANCE"
         Assert.True(app.RaiseFormDataEvent(save))
-        Assert.Empty(app.MessageBoxLog)
+        Assert.Single(app.MessageBoxLog, Function(m) m.Contains("dépasse les 30 caractères"))
         comp.Disconnect()
     End Sub
 
