@@ -193,6 +193,35 @@ Public Class ExportJobsTests
         Assert.Equal({"ENT;FAC;1002;20261214;C001;;200", "LIG;A2;Article 2;2;50;100"}, File.ReadAllLines(f).Select(Function(l) Text.RegularExpressions.Regex.Replace(l, "\.0\b", "")).ToArray())
     End Sub
 
+    ' J16, the hidden UPS test button: once the UPS export is saved (its fields and SQL functions installed),
+    ' DoExtractXML gives delivery 4's shipment from SYMETIX_fnUPSGetShipDef and its package from
+    ' SYMETIX_fnUPSGetPackages.
+    <Fact>
+    Public Sub UpsTestButtonExtractsTheDeliveryFromItsSqlFunctions()
+        Dim def = Definition("Livraisons UPS", "UPS_AUTO_IMP")
+        Dialogs.Answering(Sub() Assert.True(def.Install(), def.LastErrorDescription), DialogResult.Cancel)
+        ' SAP gives every document header the fields added to ORDR's; the stand-in's UserFieldsMD adds them to ORDR only.
+        Company.Sql("ALTER TABLE ODLN ADD COLUMN U_SYMETIX_UPS_CONTACT NVARCHAR(50); ALTER TABLE ODLN ADD COLUMN U_SYMETIX_UPS_Tel NVARCHAR(30);" &
+                    "INSERT INTO ADM1 (Street, City, ZipCode, Country) VALUES ('2 quai B', 'Lyon', '69002', 'FR');" &
+                    "INSERT INTO OHEM (EmpID, FirstName, LastName, officeTel) VALUES (7, 'Jean', 'Martin', '0400');" &
+                    "INSERT INTO ""@SYMETIX_PREPARATEUR"" (Code, Name, U_UPS_EMPID) VALUES ('P1', 'P1', 7);" &
+                    "INSERT INTO ODLN (DocEntry, DocNum, ObjType, CardCode, CardName, U_SYMETIX_PREPARATEUR, U_SYMETIX_UPS_SrvType, U_SYMETIX_UPS_CONTACT, U_SYMETIX_UPS_Tel) VALUES (4, 1004, '15', 'C001', 'Client 1', 'P1', '11', 'M. Dupont', '0100');" &
+                    "INSERT INTO DLN12 (DocEntry, StreetS, CityS, ZipCodeS, CountryS) VALUES (4, '1 rue A', 'Paris', '75001', 'FR');" &
+                    "INSERT INTO OPKG (PkgCode, PkgType, U_SYMETIX_UPS_PackType) VALUES (1, 'Carton', '02');" &
+                    "INSERT INTO DLN7 (DocEntry, PackageNum, PackageTyp, U_SYMETIX_UPS_Wght) VALUES (4, 1, 'Carton', 2.5);" &
+                    "INSERT INTO DLN8 (DocEntry, PackageNum, ItemCode, Quantity) VALUES (4, 1, 'A1', 1);" &
+                    "INSERT INTO OITM (ItemCode) VALUES ('A1');")
+
+        Dim xml = New Format_UPS().DoExtractXML(4, 15, modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager"))
+
+        Dim ns As XNamespace = "x-schema:OpenShipments.xdr"
+        Dim ship = XElement.Parse(xml.OuterXml).Element(ns + "OpenShipment")
+        Dim values = Function(g As String, names As String()) String.Join("|", names.Select(Function(n) ship.Element(ns + g).Element(ns + n).Value))
+        Assert.Equal("Client 1|M. Dupont|1 rue A|75001|Paris|FR", values("ShipTo", {"CompanyOrName", "Attention", "Address1", "PostalCode", "CityOrTown", "CountryTerritory"}))
+        Assert.Equal("Martin Jean|2 quai B|69002", values("ShipFrom", {"Attention", "Address1", "PostalCode"}))
+        Assert.Equal("02|1004-1|2.5", values("Package", {"PackageType", "Reference1", "Weight"}))
+    End Sub
+
     ' J15: "Exécuter tous les exports" stops at the licence; behind it DoEDIJob(True) runs every active export
     ' (an inactive one is left alone): the flat-file TXT_COL export, concatenated, writes one header file and one
     ' lines file holding every flagged invoice, marks them exported under one run number and records the run.
