@@ -371,6 +371,32 @@ Public Class ImportJobsTests
         Assert.True(File.Exists(Path.Combine(impDir, "Imported", "CC_1.txt")))
     End Sub
 
+    ' J18 + J20, TELLEFEN orders into the EDI database that the BASEEDI install made (tables, procedures): the run
+    ' stores the file's order there and OPT1_B1EDI_spCheckData_BaseEDI's rows set its state: the order has no
+    ' customer, so it is flagged (AccuseB1EDI) with the procedure's message.
+    <Fact>
+    Public Sub TellefenOrderIsStoredInTheEdiDatabaseAndCheckedByItsProcedure()
+        Dim impDir As String = Path.Combine(Root, "imp")
+        Directory.CreateDirectory(impDir)
+        File.WriteAllText(Path.Combine(impDir, "CF_1.txt"), "E;REF1;;14/12/2026" & vbCrLf & "L;1;;;;Article 1;ART1;;;;2;;10" & vbCrLf)
+        Dim imp As New ImportDefinition With {
+            .Import_Name = "Cdes Tellefen", .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
+            .Import_Input_EdiFileType = "TELLEFEN_Commandes", .Import_Input_EdiDocType = "CF", .Import_Actif = True,
+            .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CF", .Import_Dir_Save_ImportFile = impDir}
+        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
+        If Not File.Exists(Path.Combine(lAppDir, "Format_BaseEDI.o1umd")) Then File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd"), Path.Combine(lAppDir, "Format_BaseEDI.o1umd"))
+        Dialogs.Answering(Sub() modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager", "BASEEDI"), DialogResult.Cancel)
+        ' The controls read their settings from "@MG2S_EDI_PARAMBASE", which no install here makes.
+        Company.Sql("CREATE TABLE ""@MG2S_EDI_PARAMBASE"" AS SELECT * FROM ""@IXVINOR_EDI_PARAMBASE"";")
+        Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
+
+        imp.Execute(True)
+
+        Dim rs = modB1EDI.GetADOConnection(Company.CompanyDB & "_B1EDIImport").Execute("SELECT E.DocClientNum, E.AccuseB1EDI, E.LogsB1EDI, L.ItemCode, L.LineTotal FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI")
+        Assert.Equal("REF1|True|ART1|20", String.Join("|", {0, 1, 3, 4}.Select(Function(i) rs.Fields(i).Value.ToString())))
+        Assert.EndsWith(vbLf & "Client absent du document", rs.Fields(2).Value.ToString().TrimEnd())
+    End Sub
+
 #Region "Outils"
 
     ''' <summary>Fills frmImports with an XML_STD import named pName: deliveries made from the customer orders.</summary>
