@@ -15,6 +15,7 @@
 '   LIKE 'U[_]%'                      -> LIKE 'U\_%' ESCAPE '\'
 '   REFERENCES "db"."t"               -> REFERENCES "t" (SQLite's foreign keys stay in their database)
 '   UPDATE t SET ... FROM t "T0" JOIN u ON c WHERE w -> UPDATE t AS "T0" SET ... FROM u WHERE c AND w
+'   UPDATE t E SET (HANA)            -> UPDATE t AS E SET;   BEGIN / COMMIT / ROLLBACK TRAN -> BEGIN / COMMIT / ROLLBACK
 '   LEN(x)                            -> LENGTH(x)
 '   LEFT(s, n), RIGHT(s, n)           -> substr(s, 1, n), substr(s, -n)
 '   CHARINDEX(a, b)                   -> instr(b, a)
@@ -197,6 +198,8 @@ Public NotInheritable Class SQLiteStore
                                              Return "strftime(" & AddLiteral(f, lits) & ", " & a(0) & ")"
                                          End Function)
         s = UpdateFromJoin(s)
+        s = Regex.Replace(s, "^(\s*UPDATE\s+(?:(?:""[^""]+""|\w+)\s*\.\s*)*(?:""[^""]+""|\w+))\s+(?!SET\b|AS\b)(""[^""]+""|\w+)\s+SET\b", "$1 AS $2 SET", O)
+        s = Regex.Replace(s, "^\s*(BEGIN|COMMIT|ROLLBACK)\s+TRAN\s*$", "$1", O)
         s = Regex.Replace(s, "(\x01\d+\x01)\s*\+(?!\+)", "$1 ||")
         s = Regex.Replace(s, "(?<!\+)\+\s*(?=\x01\d+\x01)", "|| ")
         s = TopToLimit(s)
