@@ -37,7 +37,7 @@
 ' Execute runs statements split on ';' and GO lines; there the open database named by its own name is SQLite's main.
 '   IF [NOT] EXISTS (q) statement     -> the statement when q gives rows (or none);  (SELECT ...) alone -> the SELECT
 '   CREATE [OR REPLACE|OR ALTER] / ALTER / DROP FUNCTION|PROC|PROCEDURE|TRIGGER (whole batch) -> kept (see Keep)
-'   f(args) of a kept inline table function -> (its SELECT with the arguments)
+'   f(args) of a kept function whose body is one SELECT (inline table / scalar) -> (that SELECT with the arguments)
 '   EXEC / CALL of a kept procedure   -> its plain statements run with the arguments (see CallProcedure)
 ' A statement SQLite still cannot run (procedural T-SQL / SQLScript: IF, SELECT @v =, dynamic SQL...) fails with a
 ' message naming the object, as a server would for a script it can't run.
@@ -603,6 +603,9 @@ Public NotInheritable Class SQLiteStore
                     If body.StartsWith("(") AndAlso Closing(body, 0) = body.Length - 1 Then body = body.Substring(1, body.Length - 2)
                     If Regex.IsMatch(body, "^\s*(SELECT|WITH)\b", O) AndAlso Not body.Contains(";") Then kind = "IF"
                 End If
+                ' a scalar function that returns one SELECT: RETURN (SELECT ...) / SELECT x INTO r FROM ... (HANA)
+                Dim sc = Regex.Match(rest, "\bBEGIN\s+(?:RETURN\s*\((.*)\)|SELECT\s+(.*?)\s+INTO\s+\w+\s+(FROM\b.*?))\s*;?\s*END\s*;?\s*$", O)
+                If kind = "FN" AndAlso sc.Success Then body = If(sc.Groups(1).Success, sc.Groups(1).Value, "SELECT " & sc.Groups(2).Value & " " & sc.Groups(3).Value)
             Case Else
                 Dim a = Regex.Match(rest, "\bAS\s+(?=BEGIN\b|SET\b|SELECT\b|UPDATE\b|INSERT\b|DELETE\b|EXEC|DECLARE\b|IF\b|RETURN\b|WITH\b)", O)
                 If rest.StartsWith("(") AndAlso Closing(rest, 0) > 0 Then
@@ -620,16 +623,16 @@ Public NotInheritable Class SQLiteStore
         Return True
     End Function
 
-    ' Calls of kept inline table functions f(args) -> (its SELECT with the arguments in place of the parameters);
-    ' a call of other kept functions fails, naming the function.
+    ' Calls of kept functions whose body is one SELECT (inline table functions, scalar functions returning a SELECT)
+    ' f(args) -> (that SELECT with the arguments in place of the parameters); a call of others fails, naming it.
     Private Shared Function CallFunctions(cn As SqliteConnection, t As String) As String
         Dim code = KeptCode(cn).Where(Function(k) k(1) = "IF" OrElse k(1) = "FN" OrElse k(1) = "TF").ToList()
         For depth = 1 To 10
             Dim before = t
             For Each k In code
                 t = RewriteCalls(t, "(?:(?:""[^""]+""|\w+)\s*\.\s*)?""?" & Regex.Escape(k(2)) & """?", Function(a)
-                    If k(1) <> "IF" Then Throw Fail("The stand-in database keeps function '" & k(2) & "' but can't run it: its body is procedural code.")
                     Dim pt = KeptText(cn, k)
+                    If Not Regex.IsMatch(pt(1), "^\s*(SELECT|WITH)\b", RegexOptions.IgnoreCase) OrElse pt(1).Contains(";") Then Throw Fail("The stand-in database keeps function '" & k(2) & "' but can't run it: its body is procedural code.")
                     Return "(" & WithArguments(pt(0), pt(1), a, True) & ")"
                 End Function)
             Next
