@@ -632,7 +632,7 @@ Public NotInheritable Class SQLiteStore
             For Each k In code
                 t = RewriteCalls(t, "(?:(?:""[^""]+""|\w+)\s*\.\s*)?""?" & Regex.Escape(k(2)) & """?", Function(a)
                     Dim pt = KeptText(cn, k)
-                    If Not Regex.IsMatch(pt(1), "^\s*(SELECT|WITH)\b", RegexOptions.IgnoreCase) OrElse pt(1).Contains(";") Then Throw Fail("The stand-in database keeps function '" & k(2) & "' but can't run it: its body is procedural code.")
+                    If Not Regex.IsMatch(pt(1), "^\s*(SELECT|WITH)\b", RegexOptions.IgnoreCase) OrElse Protect(pt(1), New List(Of String)).Contains(";") Then Throw Fail("The stand-in database keeps function '" & k(2) & "' but can't run it: its body is procedural code.")
                     Return "(" & WithArguments(pt(0), pt(1), a, True) & ")"
                 End Function)
             Next
