@@ -75,7 +75,7 @@ Partial Public Class Format_BaseEDI
     Public Shared Function getRFPrix(ByRef sboApp As SAPbouiCOM.Application, ByRef sbocomp As SAPbobsCOM.Company) As String
         Dim oRs As SAPbobsCOM.Recordset = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         Try
-            Dim sql As String = "SELECT ""U_ReqPrix"" FROM ""@MG2S_EDI_PARAMBASE"""
+            Dim sql As String = "SELECT ""U_ReqPrix"" FROM ""@IXVINOR_EDI_PARAMBASE"""
             oRs.DoQuery(sql)
             If Not oRs.EoF Then
                 sql = oRs.Fields.Item("U_ReqPrix").Value.ToString

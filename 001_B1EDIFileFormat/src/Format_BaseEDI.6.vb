@@ -45,7 +45,7 @@ Inherits clsFileFormatType
 
         If odoc.DocObjectCode = SAPbobsCOM.BoObjectTypes.oOrders Then
 
-            orec.DoQuery("SELECT ""U_ReqPartLiv"" FROM ""@MG2S_EDI_PARAMBASE""")
+            orec.DoQuery("SELECT ""U_ReqPartLiv"" FROM ""@IXVINOR_EDI_PARAMBASE""")
             ' An empty parameter skips the step. The parameter holds SQL text, not a flag.
             If Not orec.EoF AndAlso Not orec.Fields.Item(0).Value.ToString = "" Then
                 'Paramétrage de la demande de livraison partielle
@@ -77,7 +77,7 @@ Inherits clsFileFormatType
 
         AddLog(AppName & "->" & FormatName & " : DoPostActions (" & odoc.DocNum.ToString & ") : " & "Récupération du paramétrage BaseEDI", 5)
 
-        Dim sReq As String = "SELECT * FROM ""@MG2S_EDI_PARAMBASE"""
+        Dim sReq As String = "SELECT * FROM ""@IXVINOR_EDI_PARAMBASE"""
         AddLog(AppName & "->" & FormatName & " : DoPostActions (" & odoc.DocNum.ToString & ") : Requête = " & sReq, 6)
         orec.DoQuery(sReq)
 

@@ -137,7 +137,7 @@ Partial Public Class Format_BaseEDI : Inherits clsFileFormatType
         ' The code is reread from OITM, so a code that is not an item ends up as GetSelect's empty
         ' result, and the fallbacks below take over.
         If pItemCode IsNot Nothing Then pItemCode = GetSelect("SELECT ""ItemCode"" FROM ""OITM"" where ""ItemCode"" = '" & StrClean(pItemCode, False) & "'")
-        If GetSelect("SELECT ""U_UseStdPriceDet"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y" Then
+        If GetSelect("SELECT ""U_UseStdPriceDet"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y" Then
             ' The item is resolved in order: first by barcode, then by SuppCatNum, then by this
             ' customer's substitute code in OSCN.
             If pItemCode Is Nothing OrElse pItemCode = "" Then
@@ -191,7 +191,7 @@ Partial Public Class Format_BaseEDI : Inherits clsFileFormatType
         If pItemCode IsNot Nothing Then pItemCode = GetSelect("SELECT ""ItemCode"" FROM ""OITM"" where ""ItemCode"" = '" & StrClean(pItemCode, False) & "'")
         oRec.DoQuery(sSQL)
 
-        If GetSelect("SELECT ""U_UseStdPriceDet"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y" Then
+        If GetSelect("SELECT ""U_UseStdPriceDet"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y" Then
             If pItemCode Is Nothing OrElse pItemCode = "" Then
                 If pItemEAN IsNot Nothing AndAlso pItemEAN <> "" Then pItemCode = GetSelect("SELECT ""ItemCode"" FROM ""OPT1_fnGetItemCodeByBarCode""('" & StrClean(pItemEAN, False) & "')")
             End If
@@ -243,7 +243,7 @@ Partial Public Class Format_BaseEDI : Inherits clsFileFormatType
 
         ' This only applies to the custom price query. With standard pricing it returns Nothing
         ' before running any query.
-        If GetSelect("SELECT ""U_UseStdPriceDet"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y" Then Return Nothing
+        If GetSelect("SELECT ""U_UseStdPriceDet"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y" Then Return Nothing
 
         Dim oRec As SAPbobsCOM.Recordset = pComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
@@ -369,7 +369,7 @@ Partial Public Class Format_BaseEDI : Inherits clsFileFormatType
     Private ReadOnly Property LoadGridAutoRefresh As Boolean
         Get
             ' Auto refresh is on only when the parameter is exactly "Y".
-            Return (GetSelect("SELECT ""U_FrmB_Refresh"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y")
+            Return (GetSelect("SELECT ""U_FrmB_Refresh"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y")
         End Get
     End Property
 #End Region

@@ -39,7 +39,7 @@ Partial Public Class Format_BaseEDI_Carton
 
         ' When the parameter is "Y", prices are recomputed row by row from the grid on screen.
         ' Otherwise they are recomputed in bulk from the stored import lines.
-        If SBOTools.GetSelect("SELECT ""U_UseStdPriceDet"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y" Then
+        If SBOTools.GetSelect("SELECT ""U_UseStdPriceDet"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y" Then
             With pForm.Items
                 Dim oGrid As SAPbouiCOM.Grid = CType(.Item("gLignes").Specific, SAPbouiCOM.Grid)
 

@@ -99,23 +99,23 @@ Partial Public Class Format_BaseEDI_Carton
 
         'Suppression du champ lié à une option du module SBOControle
         'si utilisation des données de sbo controle, alors on force le contrôle des articles à non.
-        If UDFExists("MG2S_EDI_PARAMBASE", "OptionControle") Then
+        If UDFExists("IXVINOR_EDI_PARAMBASE", "OptionControle") Then
             ' The update must run before RemoveUDF, because it is the last point where
             ' U_OptionControle can still be read. Once the field is dropped, the rows that
             ' used 'KSTOOLS' can no longer be found.
-            SQLExec("UPDATE ""@MG2S_EDI_PARAMBASE"" SET ""U_StdCheckPrice"" = 'N' WHERE ""U_OptionControle"" = 'KSTOOLS' ")
-            If RemoveUDF("MG2S_EDI_PARAMBASE", "OptionControle") <> 0 Then
+            SQLExec("UPDATE ""@IXVINOR_EDI_PARAMBASE"" SET ""U_StdCheckPrice"" = 'N' WHERE ""U_OptionControle"" = 'KSTOOLS' ")
+            If RemoveUDF("IXVINOR_EDI_PARAMBASE", "OptionControle") <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
         End If
 
         'Suppression du champ lié à une option
         'si utilisation de l'adresse de facture alors met la facture dans le choix des adresses sinon on ne touche à rien
-        If UDFExists("MG2S_EDI_PARAMBASE", "AdrDftBP") Then
+        If UDFExists("IXVINOR_EDI_PARAMBASE", "AdrDftBP") Then
             ' The same order applies here: U_AdrDftBP is read to set U_MetAdrS before the
             ' field is removed.
-            SQLExec("UPDATE ""@MG2S_EDI_PARAMBASE"" SET ""U_MetAdrS"" = 'FP' WHERE ""U_AdrDftBP""='Y' ")
-            If RemoveUDF("MG2S_EDI_PARAMBASE", "AdrDftBP") <> 0 Then
+            SQLExec("UPDATE ""@IXVINOR_EDI_PARAMBASE"" SET ""U_MetAdrS"" = 'FP' WHERE ""U_AdrDftBP""='Y' ")
+            If RemoveUDF("IXVINOR_EDI_PARAMBASE", "AdrDftBP") <> 0 Then
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
         End If
@@ -124,7 +124,7 @@ Partial Public Class Format_BaseEDI_Carton
         'Ajout du 09/04/2019 pour tester l'alimentation ou non du port
         '===========================================================================
 
-        Dim SQLFnd As String = "SELECT ""U_ReqPrix"" FROM ""@MG2S_EDI_PARAMBASE"""
+        Dim SQLFnd As String = "SELECT ""U_ReqPrix"" FROM ""@IXVINOR_EDI_PARAMBASE"""
         Dim rs As SAPbobsCOM.Recordset = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         Dim ReqPrix As String
         Try
@@ -155,7 +155,7 @@ Partial Public Class Format_BaseEDI_Carton
             If CheckFormatedSearch("MG2S_EDI", "Integration/Remise", ReqPrix, "MG2S_EDI_BC_Carton", "gLignes", "Remise attendue", , True) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'Integration/Remise' : " & vbCrLf & oCompany.GetLastErrorDescription)
         End If
 
-        SQLFnd = "SELECT ""U_ReqPort"" FROM ""@MG2S_EDI_PARAMBASE"""
+        SQLFnd = "SELECT ""U_ReqPort"" FROM ""@IXVINOR_EDI_PARAMBASE"""
         rs = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         Dim ReqPort As String
         Try
@@ -186,26 +186,26 @@ Partial Public Class Format_BaseEDI_Carton
         'Paramétrage des requêtes pour les zu à ajouter sur les documents.
         '=======================================================================================
 
-        Req = "SELECT COUNT(""Code"") + 1 FROM ""@MG2S_EDI_ZUDOC"""
-        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsBase/Code", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_ZUDOC"), "3", "Code", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsBase/Code' : " & vbCrLf & oCompany.GetLastErrorDescription)
+        Req = "SELECT COUNT(""Code"") + 1 FROM ""@IXVINOR_EDI_ZUDOC"""
+        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsBase/Code", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("IXVINOR_EDI_ZUDOC"), "3", "Code", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsBase/Code' : " & vbCrLf & oCompany.GetLastErrorDescription)
 
         ' CUFD lists user-defined fields. ORDR limits the list to the sales order header here,
         ' and RDR1 to its lines below.
         Req = "SELECT ""AliasID"", ""Descr"" FROM ""CUFD"" WHERE ""TableID"" = 'ORDR'"
-        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsBase/Name", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_ZUDOC"), "3", "Name", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsBase/Name' : " & vbCrLf & oCompany.GetLastErrorDescription)
+        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsBase/Name", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("IXVINOR_EDI_ZUDOC"), "3", "Name", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsBase/Name' : " & vbCrLf & oCompany.GetLastErrorDescription)
 
-        Req = "SELECT COUNT(""Code"") + 1 FROM ""@MG2S_EDI_ZULDOC"""
-        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsLBase/Code", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_ZULDOC"), "3", "Code", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsLBase/Code' : " & vbCrLf & oCompany.GetLastErrorDescription)
+        Req = "SELECT COUNT(""Code"") + 1 FROM ""@IXVINOR_EDI_ZULDOC"""
+        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsLBase/Code", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("IXVINOR_EDI_ZULDOC"), "3", "Code", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsLBase/Code' : " & vbCrLf & oCompany.GetLastErrorDescription)
 
         Req = "SELECT ""AliasID"", ""Descr"" FROM ""CUFD"" WHERE ""TableID"" = 'RDR1'"
-        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsLBase/Name", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_ZULDOC"), "3", "Name", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsLBase/Name' : " & vbCrLf & oCompany.GetLastErrorDescription)
+        If CheckFormatedSearch("MG2S_EDI", "ParamsZUsLBase/Name", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("IXVINOR_EDI_ZULDOC"), "3", "Name", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsZUsLBase/Name' : " & vbCrLf & oCompany.GetLastErrorDescription)
 
         ' Only active employees are offered.
         Req = "SELECT ""empID"", ""lastName"", ""firstName"" FROM ""OHEM"" WHERE ""Active"" = 'Y'"
-        If CheckFormatedSearch("MG2S_EDI", "ParamsBase/ProrioCmd", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_PARAMBASE"), "3", "U_ProprioCmd", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsBase/ProrioCmd' : " & vbCrLf & oCompany.GetLastErrorDescription)
+        If CheckFormatedSearch("MG2S_EDI", "ParamsBase/ProrioCmd", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("IXVINOR_EDI_PARAMBASE"), "3", "U_ProprioCmd", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamsBase/ProrioCmd' : " & vbCrLf & oCompany.GetLastErrorDescription)
 
         Req = "SELECT ""ExpnsCode"", ""ExpnsName"" FROM ""OEXD"""
-        If CheckFormatedSearch("MG2S_EDI", "ParamBase/FretSAPPort", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("MG2S_EDI_PARAMBASE"), "3", "U_FretPortSAP", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamBase/FretSAPPort' : " & vbCrLf & oCompany.GetLastErrorDescription)
+        If CheckFormatedSearch("MG2S_EDI", "ParamBase/FretSAPPort", Req, IXVINOR_SBOClass.SBOTools.GetUserTableFormID("IXVINOR_EDI_PARAMBASE"), "3", "U_FretPortSAP", , False) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'ParamBase/FretSAPPort' : " & vbCrLf & oCompany.GetLastErrorDescription)
     End Sub
 
 #Region "Mise à jour des bases"

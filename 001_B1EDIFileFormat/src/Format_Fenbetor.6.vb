@@ -37,8 +37,8 @@ Partial Public Class Format_Fenbetor
 
                     ' Only the first line's status decides success or error for the whole order.
                     If KSOStatus(0) = True Then
-                        oDocSource.UserFields.Fields.Item("U_MG2S_Dte_Recu").Value = Strings.Format(Now, "Le dd/MM/yyyy à HH:mm")
-                        oDocSource.UserFields.Fields.Item("U_MG2S_Info").Value = ""
+                        oDocSource.UserFields.Fields.Item("U_IXVINOR_Dte_Recu").Value = Strings.Format(Now, "Le dd/MM/yyyy à HH:mm")
+                        oDocSource.UserFields.Fields.Item("U_IXVINOR_Info").Value = ""
                     Else
                         Anomalies = New Hashtable
                         ' Seeding this key keeps an anomaly with this exact text out of the list.
@@ -51,7 +51,7 @@ Partial Public Class Format_Fenbetor
                             End If
                         Next
                         ' The text is cut to 250 characters before it is stored.
-                        oDocSource.UserFields.Fields.Item("U_MG2S_Info").Value = Left(KSOAnomalies, 250)
+                        oDocSource.UserFields.Fields.Item("U_IXVINOR_Info").Value = Left(KSOAnomalies, 250)
                     End If
 
 
@@ -74,7 +74,7 @@ Partial Public Class Format_Fenbetor
 
                             Dim SAPInvIntQte As Double
                             ' The file line number divided by 10 gives the document's
-                            ' U_MG2S_Fenbetor_Line value, e.g. 30 -> 3. CType rounds instead of
+                            ' U_IXVINOR_Fenbetor_Line value, e.g. 30 -> 3. CType rounds instead of
                             ' truncating, so 15 -> 2.
                             SAPInvIntQte = CType(((LineNoOrdre(LineNum) / 10)), Integer)
                             Dim SAPInvIntQteS As String
@@ -113,27 +113,27 @@ Partial Public Class Format_Fenbetor
                     ' The preparation date is written only when at least one line had a positive
                     ' quantity.
                     If SAPInvQtes.Count <> 0 Then
-                        oDocSource.UserFields.Fields.Item("U_MG2S_Dte_Prepare").Value = Strings.Format(DateLiv(0), "Le dd/MM/yyyy")
+                        oDocSource.UserFields.Fields.Item("U_IXVINOR_Dte_Prepare").Value = Strings.Format(DateLiv(0), "Le dd/MM/yyyy")
                         If oDocSource.Update <> 0 Then Throw New ExceptionSysteme("Erreur lors de la mise à jour du documents de base : " & ocomp.GetLastErrorDescription())
                     End If
 
                         For Each SAPInvNum As Integer In SAPInvQtes.Keys
 
-                            ' Only the first document line with a matching U_MG2S_Fenbetor_Line is
+                            ' Only the first document line with a matching U_IXVINOR_Fenbetor_Line is
                             ' processed. The SQL update below still hits every row of the document
                             ' with that value.
                             For i As Integer = 0 To oDocSource.Lines.Count - 1
                                 oDocSource.Lines.SetCurrentLine(i)
-                                If oDocSource.Lines.UserFields.Fields.Item("U_MG2S_Fenbetor_Line").Value.ToString = SAPInvNum.ToString Then
+                                If oDocSource.Lines.UserFields.Fields.Item("U_IXVINOR_Fenbetor_Line").Value.ToString = SAPInvNum.ToString Then
 
                                     ' Lines are written straight to the table after the document
                                     ' update. Only invoices and orders are handled, and any other
                                     ' object type gets no line values.
                                     Select Case oDocSource.DocObjectCode
                                         Case SAPbobsCOM.BoObjectTypes.oInvoices
-                                            orecordset.DoQuery("Update INV1 set U_MG2S_Fenbetor_Prep='" & StrClean(SAPInvQtes(SAPInvNum), False) & "' where DocEntry='" & oDocSource.DocEntry.ToString & "' and U_MG2S_Fenbetor_Line='" & SAPInvNum.ToString & "'")
+                                            orecordset.DoQuery("Update INV1 set U_IXVINOR_Fenbetor_Prep='" & StrClean(SAPInvQtes(SAPInvNum), False) & "' where DocEntry='" & oDocSource.DocEntry.ToString & "' and U_IXVINOR_Fenbetor_Line='" & SAPInvNum.ToString & "'")
                                         Case SAPbobsCOM.BoObjectTypes.oOrders
-                                            orecordset.DoQuery("Update RDR1 set U_MG2S_Fenbetor_Prep='" & StrClean(SAPInvQtes(SAPInvNum), False) & "' where DocEntry='" & oDocSource.DocEntry.ToString & "' and U_MG2S_Fenbetor_Line='" & SAPInvNum.ToString & "'")
+                                            orecordset.DoQuery("Update RDR1 set U_IXVINOR_Fenbetor_Prep='" & StrClean(SAPInvQtes(SAPInvNum), False) & "' where DocEntry='" & oDocSource.DocEntry.ToString & "' and U_IXVINOR_Fenbetor_Line='" & SAPInvNum.ToString & "'")
 
                                     End Select
 
@@ -146,9 +146,9 @@ Partial Public Class Format_Fenbetor
                                         If LotsText <> "" Then LotsText = LotsText.Substring(0, LotsText.LastIndexOf(";") - 1)
                                         Select Case oDocSource.DocObjectCode
                                             Case SAPbobsCOM.BoObjectTypes.oInvoices
-                                                orecordset.DoQuery("Update INV1 set U_MG2S_Fenbetor_Prep='" & StrClean(SAPInvQtes(SAPInvNum), False) & "', U_MG2S_Fenbetor_Lots='" & StrClean(LotsText, False) & "' where DocEntry='" & oDocSource.DocEntry.ToString & "' and U_MG2S_Fenbetor_Line='" & SAPInvNum.ToString & "'")
+                                                orecordset.DoQuery("Update INV1 set U_IXVINOR_Fenbetor_Prep='" & StrClean(SAPInvQtes(SAPInvNum), False) & "', U_IXVINOR_Fenbetor_Lots='" & StrClean(LotsText, False) & "' where DocEntry='" & oDocSource.DocEntry.ToString & "' and U_IXVINOR_Fenbetor_Line='" & SAPInvNum.ToString & "'")
                                             Case SAPbobsCOM.BoObjectTypes.oOrders
-                                                orecordset.DoQuery("Update RDR1 set U_MG2S_Fenbetor_Prep='" & StrClean(SAPInvQtes(SAPInvNum), False) & "', U_MG2S_Fenbetor_Lots='" & StrClean(LotsText, False) & "' where DocEntry='" & oDocSource.DocEntry.ToString & "' and U_MG2S_Fenbetor_Line='" & SAPInvNum.ToString & "'")
+                                                orecordset.DoQuery("Update RDR1 set U_IXVINOR_Fenbetor_Prep='" & StrClean(SAPInvQtes(SAPInvNum), False) & "', U_IXVINOR_Fenbetor_Lots='" & StrClean(LotsText, False) & "' where DocEntry='" & oDocSource.DocEntry.ToString & "' and U_IXVINOR_Fenbetor_Line='" & SAPInvNum.ToString & "'")
                                         End Select
 
                                     End If

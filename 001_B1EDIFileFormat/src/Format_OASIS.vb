@@ -70,17 +70,17 @@ Public Class Format_OASIS
         Dim oADOcn As ADODB.Connection = GetADOcnx()
         Dim strSQL As String
         strSQL = ""
-        ' Each parameter is a single value read from @IXVINOR_EDI_PARAMTX2, which is expected
+        ' Each parameter is a single value read from @MG2S_EDI_PARAMTX2, which is expected
         ' to hold one configuration row. The optional texts are coalesced to empty so an unset
         ' one simply drops its FTX segment.
-        Dim strDirect As String = SBOTools.GetSelect("SELECT ""U_OptionFormat"" FROM ""@IXVINOR_EDI_PARAMTX2""")
-        Dim strCardCodeClient As String = SBOTools.GetSelect("SELECT ""U_CardCodeClient"" FROM ""@IXVINOR_EDI_PARAMTX2""")
-        Dim strStatutSAV As String = SBOTools.GetSelect("SELECT COALESCE(""U_Statut"",'') FROM ""@IXVINOR_EDI_PARAMTX2""")
-        Dim strCapitalSAV As String = SBOTools.GetSelect("SELECT COALESCE(""U_Capital"",'') FROM ""@IXVINOR_EDI_PARAMTX2""")
-        Dim strIndemniteSAV As String = SBOTools.GetSelect("SELECT COALESCE(CAST(""U_Indemnite"" AS NVARCHAR(280)),'') FROM ""@IXVINOR_EDI_PARAMTX2""")
-        Dim strExonerationTVASAV As String = SBOTools.GetSelect("SELECT COALESCE(CAST(""U_ExonerationTVA"" AS NVARCHAR(280)),'') FROM ""@IXVINOR_EDI_PARAMTX2""")
-        Dim strPaiementSAV As String = SBOTools.GetSelect("SELECT COALESCE(CAST(""U_Paiement"" AS NVARCHAR(280)),'') FROM ""@IXVINOR_EDI_PARAMTX2""")
-        Dim strPenaliteSAV As String = SBOTools.GetSelect("SELECT COALESCE(CAST(""U_Penalite"" AS NVARCHAR(280)),'') FROM ""@IXVINOR_EDI_PARAMTX2""")
+        Dim strDirect As String = SBOTools.GetSelect("SELECT ""U_OptionFormat"" FROM ""@MG2S_EDI_PARAMTX2""")
+        Dim strCardCodeClient As String = SBOTools.GetSelect("SELECT ""U_CardCodeClient"" FROM ""@MG2S_EDI_PARAMTX2""")
+        Dim strStatutSAV As String = SBOTools.GetSelect("SELECT COALESCE(""U_Statut"",'') FROM ""@MG2S_EDI_PARAMTX2""")
+        Dim strCapitalSAV As String = SBOTools.GetSelect("SELECT COALESCE(""U_Capital"",'') FROM ""@MG2S_EDI_PARAMTX2""")
+        Dim strIndemniteSAV As String = SBOTools.GetSelect("SELECT COALESCE(CAST(""U_Indemnite"" AS NVARCHAR(280)),'') FROM ""@MG2S_EDI_PARAMTX2""")
+        Dim strExonerationTVASAV As String = SBOTools.GetSelect("SELECT COALESCE(CAST(""U_ExonerationTVA"" AS NVARCHAR(280)),'') FROM ""@MG2S_EDI_PARAMTX2""")
+        Dim strPaiementSAV As String = SBOTools.GetSelect("SELECT COALESCE(CAST(""U_Paiement"" AS NVARCHAR(280)),'') FROM ""@MG2S_EDI_PARAMTX2""")
+        Dim strPenaliteSAV As String = SBOTools.GetSelect("SELECT COALESCE(CAST(""U_Penalite"" AS NVARCHAR(280)),'') FROM ""@MG2S_EDI_PARAMTX2""")
         ' Récupération des infos de la sociétés 
         strSQL = "SELECT COALESCE(i.""FreeZoneNo"",'') AS ""FreeZoneNo"", COALESCE(i.""CompnyName"",'') AS ""CompnyName"", COALESCE(i.""RevOffice"",'') AS ""RevOffice"", COALESCE(i.""TaxIdNum"",'') AS ""TaxIdNum"", "
         strSQL += "COALESCE(i.""SirenNo"",'') AS ""SirenNo"", COALESCE(li.""GlblLocNum"",'') AS ""GlblLocNum"", "

@@ -47,13 +47,13 @@ Partial Public Class Format_Pelvalia
                     ' quantities to serve on exported orders and on exported invoices with
                     ' isIns='Y'. 'Qte affectée' takes the base document link for apply types
                     ' 15 and 13 and the applied document for 17.
-                    oGrid.DataTable.ExecuteQuery("Select  T0.DocEntry  , T0.LineNum, T0.ObjType ,  T0.ItemCode as 'Article', SubCatNum as 'Cat. Part', OITW.OnHand as 'En Magasin', -1 * OITW.IsCommited  as 'Confirmé',OITW.OnOrder   as 'Commandé',isnull(Prel.Qte,0) as 'Prélèvement en cours', Openqty as 'Qte En Cours', Isnull(T0.U_MG2S_Fenbetor_Qte,0) as 'Qte à Servir' ,ISNULL((SELECT Sum(T3.[AllocQty]) as qte 	FROM ITL1 T3 	INNER JOIN OITL T4 ON T3.LogEntry = T4.LogEntry 	where T4.[ApplyType] in ('15','17','13') 	and Case When T4.[ApplyType] in ('15','13')  then T4.BaseEntry else T4.[ApplyEntry] end =T0.DocEntry 	and Case When T4.[ApplyType] in ('15','13')  then T4.BaseLine else T4.ApplyLine end =T0.LineNum ),0) as 'Qte affectée'from RDR1 T0 Inner Join OITW on OITW.WhsCode=T0.WhsCode and OITW.ItemCode=T0.ItemCode Left Join (Select Itemcode , SUM(Qte) as Qte from ( select ItemCode , isnull(RDR1.U_MG2S_Fenbetor_Qte,0) as Qte from RDR1 inner join ORDR on RDR1.DocEntry = ORDR.DocEntry where U_MG2S_B1E_STEXP ='Export Effectué'union all  Select ItemCode , isnull(INV1.U_MG2S_Fenbetor_Qte,0) from INV1 inner join OINV on INV1.DocEntry = OINV.DocEntry where isIns  ='Y' and U_MG2S_B1E_STEXP ='Export Effectué' )V Group by ItemCode) Prel on Prel.ItemCode=T0.ItemCode Where T0.DocEntry=(Select DocEntry from ORDR where DocNum='" & Replace(DocNum, "'", "''") & "') ")
+                    oGrid.DataTable.ExecuteQuery("Select  T0.DocEntry  , T0.LineNum, T0.ObjType ,  T0.ItemCode as 'Article', SubCatNum as 'Cat. Part', OITW.OnHand as 'En Magasin', -1 * OITW.IsCommited  as 'Confirmé',OITW.OnOrder   as 'Commandé',isnull(Prel.Qte,0) as 'Prélèvement en cours', Openqty as 'Qte En Cours', Isnull(T0.U_IXVINOR_Fenbetor_Qte,0) as 'Qte à Servir' ,ISNULL((SELECT Sum(T3.[AllocQty]) as qte 	FROM ITL1 T3 	INNER JOIN OITL T4 ON T3.LogEntry = T4.LogEntry 	where T4.[ApplyType] in ('15','17','13') 	and Case When T4.[ApplyType] in ('15','13')  then T4.BaseEntry else T4.[ApplyEntry] end =T0.DocEntry 	and Case When T4.[ApplyType] in ('15','13')  then T4.BaseLine else T4.ApplyLine end =T0.LineNum ),0) as 'Qte affectée'from RDR1 T0 Inner Join OITW on OITW.WhsCode=T0.WhsCode and OITW.ItemCode=T0.ItemCode Left Join (Select Itemcode , SUM(Qte) as Qte from ( select ItemCode , isnull(RDR1.U_IXVINOR_Fenbetor_Qte,0) as Qte from RDR1 inner join ORDR on RDR1.DocEntry = ORDR.DocEntry where U_IXVINOR_B1E_STEXP ='Export Effectué'union all  Select ItemCode , isnull(INV1.U_IXVINOR_Fenbetor_Qte,0) from INV1 inner join OINV on INV1.DocEntry = OINV.DocEntry where isIns  ='Y' and U_IXVINOR_B1E_STEXP ='Export Effectué' )V Group by ItemCode) Prel on Prel.ItemCode=T0.ItemCode Where T0.DocEntry=(Select DocEntry from ORDR where DocNum='" & Replace(DocNum, "'", "''") & "') ")
 
                 Case "13"
                     qry.DoQuery("Select  OINV.* ,cast(U_" & LA_ZU_DATEEXPORT & " as nvarchar) EDIExpDate from OINV inner join INV1  on INV1.DocEntry=OINV.DocEntry Where OINV.DocNum='" & Replace(DocNum, "'", "''") & "' and OpenQty<>0 ")
                     ' On invoices, 'Qte à Servir' comes from OpenQty, not from the user field
                     ' as on orders.
-                    oGrid.DataTable.ExecuteQuery("Select   T0.DocEntry  , T0.LineNum, T0.ObjType ,  T0.ItemCode as 'Article', SubCatNum as 'Cat. Part', OITW.OnHand as 'En Magasin', -1 * OITW.IsCommited  as 'Confirmé',OITW.OnOrder   as 'Commandé',isnull(Prel.Qte,0) as 'Prélèvement en cours',Isnull(T0.Openqty,0) as 'Qte à Servir', ISNULL((SELECT Sum(T3.[AllocQty]) as qte 	FROM ITL1 T3 	INNER JOIN OITL T4 ON T3.LogEntry = T4.LogEntry 	where T4.[ApplyType] in ('15','13') 	and Case When T4.[ApplyType] in ('15')  then T4.BaseEntry else T4.[ApplyEntry] end =T0.DocEntry 	and Case When T4.[ApplyType] in ('15')  then T4.BaseLine else T4.ApplyLine end =T0.LineNum ),0) as 'Qte affectée' from INV1 T0 Inner Join OITW on OITW.WhsCode=T0.WhsCode and OITW.ItemCode=T0.ItemCode Left Join (Select Itemcode , SUM(Qte) as Qte from ( select ItemCode , isnull(RDR1.U_MG2S_Fenbetor_Qte,0) as Qte from RDR1 inner join ORDR on RDR1.DocEntry = ORDR.DocEntry where U_MG2S_B1E_STEXP ='Export Effectué'union all  Select ItemCode , isnull(INV1.U_MG2S_Fenbetor_Qte,0) from INV1 inner join OINV on INV1.DocEntry = OINV.DocEntry where isIns  ='Y' and U_MG2S_B1E_STEXP ='Export Effectué' )V Group by ItemCode) Prel on Prel.ItemCode=T0.ItemCode Where T0.DocEntry=(Select DocEntry from OINV where DocNum='" & Replace(DocNum, "'", "''") & "') ")
+                    oGrid.DataTable.ExecuteQuery("Select   T0.DocEntry  , T0.LineNum, T0.ObjType ,  T0.ItemCode as 'Article', SubCatNum as 'Cat. Part', OITW.OnHand as 'En Magasin', -1 * OITW.IsCommited  as 'Confirmé',OITW.OnOrder   as 'Commandé',isnull(Prel.Qte,0) as 'Prélèvement en cours',Isnull(T0.Openqty,0) as 'Qte à Servir', ISNULL((SELECT Sum(T3.[AllocQty]) as qte 	FROM ITL1 T3 	INNER JOIN OITL T4 ON T3.LogEntry = T4.LogEntry 	where T4.[ApplyType] in ('15','13') 	and Case When T4.[ApplyType] in ('15')  then T4.BaseEntry else T4.[ApplyEntry] end =T0.DocEntry 	and Case When T4.[ApplyType] in ('15')  then T4.BaseLine else T4.ApplyLine end =T0.LineNum ),0) as 'Qte affectée' from INV1 T0 Inner Join OITW on OITW.WhsCode=T0.WhsCode and OITW.ItemCode=T0.ItemCode Left Join (Select Itemcode , SUM(Qte) as Qte from ( select ItemCode , isnull(RDR1.U_IXVINOR_Fenbetor_Qte,0) as Qte from RDR1 inner join ORDR on RDR1.DocEntry = ORDR.DocEntry where U_IXVINOR_B1E_STEXP ='Export Effectué'union all  Select ItemCode , isnull(INV1.U_IXVINOR_Fenbetor_Qte,0) from INV1 inner join OINV on INV1.DocEntry = OINV.DocEntry where isIns  ='Y' and U_IXVINOR_B1E_STEXP ='Export Effectué' )V Group by ItemCode) Prel on Prel.ItemCode=T0.ItemCode Where T0.DocEntry=(Select DocEntry from OINV where DocNum='" & Replace(DocNum, "'", "''") & "') ")
             End Select
 
 
@@ -74,26 +74,26 @@ Partial Public Class Format_Pelvalia
                 oForm.Items.Item("tDateExp").Specific.value = "Non exporté"
             End If
 
-            If qry.Fields.Item("U_MG2S_Dte_Recu").Value <> "" Then
-                oForm.Items.Item("tDateRecu").Specific.value = qry.Fields.Item("U_MG2S_Dte_Recu").Value
+            If qry.Fields.Item("U_IXVINOR_Dte_Recu").Value <> "" Then
+                oForm.Items.Item("tDateRecu").Specific.value = qry.Fields.Item("U_IXVINOR_Dte_Recu").Value
             Else
                 oForm.Items.Item("tDateRecu").Specific.value = "Non définis"
             End If
 
-            If qry.Fields.Item("U_MG2S_Dte_Prepare").Value <> "" Then
-                oForm.Items.Item("tDatePrepa").Specific.value = qry.Fields.Item("U_MG2S_Dte_Prepare").Value
+            If qry.Fields.Item("U_IXVINOR_Dte_Prepare").Value <> "" Then
+                oForm.Items.Item("tDatePrepa").Specific.value = qry.Fields.Item("U_IXVINOR_Dte_Prepare").Value
             Else
                 oForm.Items.Item("tDatePrepa").Specific.value = "Non définis"
             End If
 
-            If qry.Fields.Item("U_MG2S_Dte_Expe").Value <> "" Then
-                oForm.Items.Item("tDateExpe").Specific.value = qry.Fields.Item("U_MG2S_Dte_Expe").Value
+            If qry.Fields.Item("U_IXVINOR_Dte_Expe").Value <> "" Then
+                oForm.Items.Item("tDateExpe").Specific.value = qry.Fields.Item("U_IXVINOR_Dte_Expe").Value
             Else
                 oForm.Items.Item("tDateExpe").Specific.value = "Non définis"
             End If
 
-            If qry.Fields.Item("U_MG2S_NoOrdre").Value <> "" Then
-                oForm.Title = oForm.Title + (" " + qry.Fields.Item("U_MG2S_NoOrdre").Value)
+            If qry.Fields.Item("U_IXVINOR_NoOrdre").Value <> "" Then
+                oForm.Title = oForm.Title + (" " + qry.Fields.Item("U_IXVINOR_NoOrdre").Value)
             End If
 
 
@@ -101,7 +101,7 @@ Partial Public Class Format_Pelvalia
 
                 ' Once the order number is filled, every column is read-only. Otherwise only
                 ' 'Qte à Servir' on sales orders stays editable.
-                If qry.Fields.Item("U_MG2S_NoOrdre").Value <> "" OrElse Not (col.UniqueID = "Qte à Servir" AndAlso docdef.ObjType <> "13") Then col.Editable = False
+                If qry.Fields.Item("U_IXVINOR_NoOrdre").Value <> "" OrElse Not (col.UniqueID = "Qte à Servir" AndAlso docdef.ObjType <> "13") Then col.Editable = False
                 ' These key columns are only hidden, not removed, because the save in
                 ' ItemEvents reads them from the DataTable.
                 If col.UniqueID = "LineNum" OrElse col.UniqueID = "ObjType" OrElse col.UniqueID = "DocEntry" Then col.Visible = False
@@ -150,7 +150,7 @@ Partial Public Class Format_Pelvalia
                                                 ' Str always uses a period as the decimal separator,
                                                 ' so the SQL value does not depend on regional
                                                 ' settings.
-                                                qry.DoQuery("Update RDR1 set U_MG2S_Fenbetor_Qte='" & Str(oGrid.DataTable.GetValue("Qte à Servir", i)) & "' where DocEntry='" & oGrid.DataTable.GetValue("DocEntry", i).ToString & "' and LineNum='" & oGrid.DataTable.GetValue("LineNum", i).ToString & "'")
+                                                qry.DoQuery("Update RDR1 set U_IXVINOR_Fenbetor_Qte='" & Str(oGrid.DataTable.GetValue("Qte à Servir", i)) & "' where DocEntry='" & oGrid.DataTable.GetValue("DocEntry", i).ToString & "' and LineNum='" & oGrid.DataTable.GetValue("LineNum", i).ToString & "'")
 
                                         End Select
 

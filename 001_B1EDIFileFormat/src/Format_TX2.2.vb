@@ -34,7 +34,7 @@ Partial Public Class Format_TX2
         sSQL = "SELECT ""U_NomLegal"" , ""U_OptionFormat"", ""U_CardCodeClient"", COALESCE(""U_Statut"", '') AS ""U_Statut"", COALESCE(""U_Capital"", '') AS ""U_Capital"", " + _
                "COALESCE(CAST(""U_Indemnite"" AS NVARCHAR(280)), '') AS ""U_Indemnite"", COALESCE(CAST(""U_ExonerationTVA"" AS NVARCHAR(280)), '') AS ""U_ExonerationTVA"", " + _
                "COALESCE(CAST(""U_Paiement"" AS NVARCHAR(280)), '') AS ""U_Paiement"", COALESCE(CAST(""U_Penalite"" AS NVARCHAR(280)), '') AS ""U_Penalite""" + _
-               "FROM ""@IXVINOR_EDI_PARAMTX2"""
+               "FROM ""@MG2S_EDI_PARAMTX2"""
         Dim oRowPrm As DataRow
         sCompnyName = String.Empty
         sRevOffice = String.Empty
@@ -50,7 +50,7 @@ Partial Public Class Format_TX2
         ' empty string.
         Using oDtParam As DataTable = ADOTools.QueryToDataTable(oCnx, sSQL, "PARAMTX2")
             If oDtParam.Rows.Count = 0 Then
-                Throw New Exception("Aucune information dans la table @IXVINOR_EDI_PARAMTX2")
+                Throw New Exception("Aucune information dans la table @MG2S_EDI_PARAMTX2")
             End If
             oRowPrm = oDtParam.Rows(0)
             sCompnyName = oRowPrm.Item("U_NomLegal").ToString()

@@ -30,7 +30,7 @@ Partial Public Class Format_TX2
             oRs = CType(ocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset), SAPbobsCOM.Recordset)
             ' Only the first row of the parameter table is used. With no row, DispatchMode
             ' stays empty and the STDKS step below is skipped.
-            oRs.DoQuery("SELECT ""U_OptionFormat"" FROM ""@IXVINOR_EDI_PARAMTX2""")
+            oRs.DoQuery("SELECT ""U_OptionFormat"" FROM ""@MG2S_EDI_PARAMTX2""")
             If oRs.EoF = False Then
                 DispatchMode = oRs.Fields.Item("U_OptionFormat").Value.ToString()
             End If
@@ -415,9 +415,9 @@ Partial Public Class Format_TX2
 
                         LineNum = 1
 
-                        ' A partner with U_IXVINOR_EDI_IgnDsc = 'Y' makes this False. The IMD
+                        ' A partner with U_MG2S_EDI_IgnDsc = 'Y' makes this False. The IMD
                         ' descriptions from the file are then not copied to the lines.
-                        lblnInserStatuB1 = Not (sboTools.GetSelect("SELECT 1 FROM OCRD WHERE ""CardCode"" = '" & Objets.StrClean(CardCode, False) & "' AND ""U_IXVINOR_EDI_IgnDsc"" = 'Y'") = "1")
+                        lblnInserStatuB1 = Not (sboTools.GetSelect("SELECT 1 FROM OCRD WHERE ""CardCode"" = '" & Objets.StrClean(CardCode, False) & "' AND ""U_MG2S_EDI_IgnDsc"" = 'Y'") = "1")
 
                         dblNetW = 0
 

@@ -91,13 +91,13 @@ Public Class clsControles
             Dim Entry As String = ""
 
             ' Each flag is on only when the parameter table holds "Y".
-            GereCntct = SBOTools.GetSelect("SELECT ""U_GereCntct"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y"
-            GereTrnsp = SBOTools.GetSelect("SELECT ""U_GereTrnsp"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y"
-            MethodAdress = SBOTools.GetSelect("SELECT ""U_MetAdrS"" FROM ""@MG2S_EDI_PARAMBASE""")
-            BillingMethodAdress = SBOTools.GetSelect("SELECT ""U_MetAdrB"" FROM ""@MG2S_EDI_PARAMBASE""")
-            UseFileCardName = SBOTools.GetSelect("SELECT ""U_UseFileCardName"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y"
+            GereCntct = SBOTools.GetSelect("SELECT ""U_GereCntct"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y"
+            GereTrnsp = SBOTools.GetSelect("SELECT ""U_GereTrnsp"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y"
+            MethodAdress = SBOTools.GetSelect("SELECT ""U_MetAdrS"" FROM ""@IXVINOR_EDI_PARAMBASE""")
+            BillingMethodAdress = SBOTools.GetSelect("SELECT ""U_MetAdrB"" FROM ""@IXVINOR_EDI_PARAMBASE""")
+            UseFileCardName = SBOTools.GetSelect("SELECT ""U_UseFileCardName"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y"
 
-            StdCheckPrice = SBOTools.GetSelect("SELECT ""U_StdCheckPrice"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y"
+            StdCheckPrice = SBOTools.GetSelect("SELECT ""U_StdCheckPrice"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y"
 
             Dim FindDocument As String
             ' Same eligibility filter as ControlImport_v2: no 'manuel' in the log and StatusB1EDI
@@ -147,7 +147,7 @@ Public Class clsControles
                 ' The EAN user field is tried only when the CardCode finds nothing. CardCode is
                 ' the OCRD key, so several rows come only from the EAN.
                 If sboRecordSet.EoF Then
-                    FindDocument = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" + StrClean(EanNum, False) + "'"
+                    FindDocument = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" + StrClean(EanNum, False) + "'"
                     sboRecordSet.DoQuery(FindDocument)
                 End If
                 If sboRecordSet.EoF Then
@@ -264,7 +264,7 @@ Public Class clsControles
                     If CardCode <> "" Then
                         sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" + StrClean(CardCode, False) + "' AND ""AdresType"" = 'S' AND ""Address"" = '" + StrClean(sboRecordSet2.Fields.Item("CodeAddressS").Value.ToString, False) + "'")
                         If sboRecordSet.EoF Then
-                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" + StrClean(CardCode, False) + "' AND ""AdresType"" = 'S' AND ""U_MG2S_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressS").Value.ToString, False) + "'")
+                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" + StrClean(CardCode, False) + "' AND ""AdresType"" = 'S' AND ""U_IXVINOR_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressS").Value.ToString, False) + "'")
                         End If
                         If sboRecordSet.EoF Then
                             Msg = Msg & "L'adresse de livraison du document n'existe pas" & vbCrLf
@@ -273,9 +273,9 @@ Public Class clsControles
                         End If
                     Else
                         'Si le client n'est pas présent, on teste sur l'adresse du client EAN
-                        sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'S' AND Address = '" + StrClean(sboRecordSet2.Fields.Item("CodeAddressS").Value.ToString, False) + "'")
+                        sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'S' AND Address = '" + StrClean(sboRecordSet2.Fields.Item("CodeAddressS").Value.ToString, False) + "'")
                         If sboRecordSet.EoF Then
-                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'S' AND ""U_MG2S_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressS").Value.ToString, False) + "'")
+                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'S' AND ""U_IXVINOR_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressS").Value.ToString, False) + "'")
                         End If
                         If sboRecordSet.EoF Then
                             Msg = Msg & "L'adresse de livraison du document n'existe pas" & vbCrLf
@@ -337,7 +337,7 @@ Public Class clsControles
                     If CardCode <> "" Then
                         sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" + StrClean(CardCode, False) + "' AND ""AdresType"" = 'B' AND ""Address"" = '" + StrClean(sboRecordSet2.Fields.Item("CodeAddressB").Value.ToString, False) + "'")
                         If sboRecordSet.EoF Then
-                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" + StrClean(CardCode, False) + "' AND ""AdresType"" = 'B' AND ""U_MG2S_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressB").Value.ToString, False) + "'")
+                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" + StrClean(CardCode, False) + "' AND ""AdresType"" = 'B' AND ""U_IXVINOR_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressB").Value.ToString, False) + "'")
                         End If
                         If sboRecordSet.EoF Then
                             Msg = Msg & "L'adresse de facturation du document n'existe pas" & vbCrLf
@@ -345,9 +345,9 @@ Public Class clsControles
                             errCodeAddr = True
                         End If
                     Else
-                        sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'B' AND ""Address"" = '" + StrClean(sboRecordSet2.Fields.Item("CodeAddressB").Value.ToString, False) + "'")
+                        sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'B' AND ""Address"" = '" + StrClean(sboRecordSet2.Fields.Item("CodeAddressB").Value.ToString, False) + "'")
                         If sboRecordSet.EoF Then
-                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'B' AND ""U_MG2S_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressB").Value.ToString, False) + "'")
+                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'B' AND ""U_IXVINOR_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressB").Value.ToString, False) + "'")
                         End If
                         If sboRecordSet.EoF Then
                             Msg = Msg & "L'adresse de facturation du document n'existe pas" & vbCrLf
@@ -567,7 +567,7 @@ Public Class clsControles
 
                         ' With U_UseStdPriceDet "N", the configured query must execute and return
                         ' at least two columns.
-                        If SBOTools.GetSelect("Select U_UseStdPriceDet from [@MG2S_EDI_PARAMBASE]") = "N" Then
+                        If SBOTools.GetSelect("Select U_UseStdPriceDet from [@IXVINOR_EDI_PARAMBASE]") = "N" Then
 
                             'Par la requête paramétrée ?
                             FindDocument = Format_BaseEDI.getRFToReq(Format_BaseEDI.getRFPrix(sboApp, sbocomp), rsprd, True, "Prix", sbocomp)
@@ -810,14 +810,14 @@ continue_Art:
 
             Dim Entry As String = ""
 
-            GereCntct = SBOTools.GetSelect("SELECT ""U_GereCntct"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y"
-            GereTrnsp = SBOTools.GetSelect("SELECT ""U_GereTrnsp"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y"
-            MethodAdress = SBOTools.GetSelect("SELECT ""U_MetAdrS"" FROM ""@MG2S_EDI_PARAMBASE""")
-            BillingMethodAdress = SBOTools.GetSelect("SELECT ""U_MetAdrB"" FROM ""@MG2S_EDI_PARAMBASE""")
-            UseFileCardName = SBOTools.GetSelect("SELECT ""U_UseFileCardName"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y"
+            GereCntct = SBOTools.GetSelect("SELECT ""U_GereCntct"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y"
+            GereTrnsp = SBOTools.GetSelect("SELECT ""U_GereTrnsp"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y"
+            MethodAdress = SBOTools.GetSelect("SELECT ""U_MetAdrS"" FROM ""@IXVINOR_EDI_PARAMBASE""")
+            BillingMethodAdress = SBOTools.GetSelect("SELECT ""U_MetAdrB"" FROM ""@IXVINOR_EDI_PARAMBASE""")
+            UseFileCardName = SBOTools.GetSelect("SELECT ""U_UseFileCardName"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y"
 
-            StdCheckPrice = SBOTools.GetSelect("SELECT ""U_StdCheckPrice"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y"
-            bGereSubstitute = SBOTools.GetSelect("SELECT ""U_GereSubstitute"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y"
+            StdCheckPrice = SBOTools.GetSelect("SELECT ""U_StdCheckPrice"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y"
+            bGereSubstitute = SBOTools.GetSelect("SELECT ""U_GereSubstitute"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y"
 
             Dim FindDocument As String
             ' Only headers whose log does not contain 'manuel' and whose StatusB1EDI is below 3
@@ -870,7 +870,7 @@ continue_Art:
                 FindDocument = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""CardCode"" = '" + StrClean(sboRecordSet2.Fields.Item(CTRL_DocCardCode).Value.ToString, False) + "'"
                 sboRecordSet.DoQuery(FindDocument)
                 If sboRecordSet.EoF Then
-                    FindDocument = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" + StrClean(EanNum, False) + "'"
+                    FindDocument = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" + StrClean(EanNum, False) + "'"
                     sboRecordSet.DoQuery(FindDocument)
                 End If
                 ' With no single match CardCode stays "". Later checks that need it then either
@@ -997,7 +997,7 @@ continue_Art:
                         ' The address is matched first by its code, then by its EAN user field.
                         sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" + StrClean(CardCode, False) + "' AND ""AdresType"" = 'S' AND ""Address"" = '" + StrClean(sboRecordSet2.Fields.Item("CodeAddressS").Value.ToString, False) + "'")
                         If sboRecordSet.EoF Then
-                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" + StrClean(CardCode, False) + "' AND ""AdresType"" = 'S' AND ""U_MG2S_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressS").Value.ToString, False) + "'")
+                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" + StrClean(CardCode, False) + "' AND ""AdresType"" = 'S' AND ""U_IXVINOR_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressS").Value.ToString, False) + "'")
                         End If
                         If sboRecordSet.EoF Then
                             Msg = Msg & "L'adresse de livraison du document n'existe pas" & vbCrLf
@@ -1006,9 +1006,9 @@ continue_Art:
                         End If
                     Else
                         'Si le client n'est pas présent, on teste sur l'adresse du client EAN
-                        sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'S' AND ""Address"" = '" + StrClean(sboRecordSet2.Fields.Item("CodeAddressS").Value.ToString, False) + "'")
+                        sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'S' AND ""Address"" = '" + StrClean(sboRecordSet2.Fields.Item("CodeAddressS").Value.ToString, False) + "'")
                         If sboRecordSet.EoF Then
-                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'S' AND ""U_MG2S_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressS").Value.ToString, False) + "'")
+                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'S' AND ""U_IXVINOR_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressS").Value.ToString, False) + "'")
                         End If
                         If sboRecordSet.EoF Then
                             Msg = Msg & "L'adresse de livraison du document n'existe pas" & vbCrLf
@@ -1074,7 +1074,7 @@ continue_Art:
                     If CardCode <> "" Then
                         sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" + StrClean(CardCode, False) + "' AND ""AdresType"" = 'B' AND ""Address"" = '" + StrClean(sboRecordSet2.Fields.Item("CodeAddressB").Value.ToString, False) + "'")
                         If sboRecordSet.EoF Then
-                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" + StrClean(CardCode, False) + "' AND ""AdresType"" = 'B' AND ""U_MG2S_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressB").Value.ToString, False) + "'")
+                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" + StrClean(CardCode, False) + "' AND ""AdresType"" = 'B' AND ""U_IXVINOR_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressB").Value.ToString, False) + "'")
                         End If
                         If sboRecordSet.EoF Then
                             Msg = Msg & "L'adresse de facturation du document n'existe pas" & vbCrLf
@@ -1082,9 +1082,9 @@ continue_Art:
                             errCodeAddr = True
                         End If
                     Else
-                        sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'B' AND ""Address"" = '" + StrClean(sboRecordSet2.Fields.Item("CodeAddressB").Value.ToString, False) + "'")
+                        sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'B' AND ""Address"" = '" + StrClean(sboRecordSet2.Fields.Item("CodeAddressB").Value.ToString, False) + "'")
                         If sboRecordSet.EoF Then
-                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'B' AND ""U_MG2S_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressB").Value.ToString, False) + "'")
+                            sboRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" + StrClean(EanNum, False) + "') AND ""AdresType"" = 'B' AND ""U_IXVINOR_EDI_EAN"" = '" + StrClean(sboRecordSet2.Fields.Item("EANCodeAddressB").Value.ToString, False) + "'")
                         End If
                         If sboRecordSet.EoF Then
                             Msg = Msg & "L'adresse de facturation du document n'existe pas" & vbCrLf
@@ -1301,7 +1301,7 @@ continue_Art:
                         ' With U_UseStdPriceDet "N", the configured price query is built from
                         ' rsprd and run. It must execute and return at least two columns, price
                         ' and discount.
-                        If SBOTools.GetSelect("SELECT ""U_UseStdPriceDet"" FROM ""@MG2S_EDI_PARAMBASE""") = "N" Then
+                        If SBOTools.GetSelect("SELECT ""U_UseStdPriceDet"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "N" Then
 
                             'Par la requête paramétrée ?
                             FindDocument = Format_BaseEDI.getRFToReq(Format_BaseEDI.getRFPrix(sboApp, sbocomp), rsprd, True, "Prix", sbocomp)

@@ -96,14 +96,14 @@ Public Class clsControles_Carton
         Try
             statutInsert = clsDocBaseEDI_Carton.en_statusB1EDI.Waiting
 
-            ' Each flag is read from @MG2S_EDI_PARAMBASE. Only the exact value 'Y' turns a check
+            ' Each flag is read from @IXVINOR_EDI_PARAMBASE. Only the exact value 'Y' turns a check
             ' on.
-            GereCntct = GetSelect("SELECT ""U_GereCntct"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y"
-            GereTrnsp = (GetSelect("SELECT ""U_GereTrnsp"" FROM ""@MG2S_EDI_PARAMBASE""")) = "Y"
-            metAdresseS = (GetSelect("SELECT ""U_MetAdrS"" FROM ""@MG2S_EDI_PARAMBASE"""))
-            metAdresseB = (GetSelect("SELECT ""U_MetAdrB"" FROM ""@MG2S_EDI_PARAMBASE"""))
-            useFileCardName = (GetSelect("SELECT ""U_UseFileCardName"" FROM ""@MG2S_EDI_PARAMBASE""")) = "Y"
-            checkStdPrice = (GetSelect("SELECT ""U_StdCheckPrice"" FROM ""@MG2S_EDI_PARAMBASE""")) = "Y"
+            GereCntct = GetSelect("SELECT ""U_GereCntct"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y"
+            GereTrnsp = (GetSelect("SELECT ""U_GereTrnsp"" FROM ""@IXVINOR_EDI_PARAMBASE""")) = "Y"
+            metAdresseS = (GetSelect("SELECT ""U_MetAdrS"" FROM ""@IXVINOR_EDI_PARAMBASE"""))
+            metAdresseB = (GetSelect("SELECT ""U_MetAdrB"" FROM ""@IXVINOR_EDI_PARAMBASE"""))
+            useFileCardName = (GetSelect("SELECT ""U_UseFileCardName"" FROM ""@IXVINOR_EDI_PARAMBASE""")) = "Y"
+            checkStdPrice = (GetSelect("SELECT ""U_StdCheckPrice"" FROM ""@IXVINOR_EDI_PARAMBASE""")) = "Y"
 
             ' Picks the header of entry pEntry only if its StatusB1EDI is below 3 and its log does
             ' not contain 'manuel'. When no row matches, no check runs, statutInsert stays Waiting
@@ -155,7 +155,7 @@ Public Class clsControles_Carton
                 oRecordSet.DoQuery(req)
 
                 If oRecordSet.EoF Then
-                    req = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "'"
+                    req = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "'"
                     oRecordSet.DoQuery(req)
                 End If
 
@@ -279,11 +279,11 @@ Public Class clsControles_Carton
                     If cardCode <> "" Then
 
                         ' The address is searched by its address code first, then by the EAN in
-                        ' U_MG2S_EDI_EAN.
+                        ' U_IXVINOR_EDI_EAN.
                         oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" & StrClean(cardCode, False) & "' AND ""AdresType"" = 'S' AND ""Address"" = '" & StrClean(oRecordSetD.Fields.Item("CodeAddressS").Value.ToString, False) & "'")
 
                         If oRecordSet.EoF Then
-                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" & StrClean(cardCode, False) & "' AND ""AdresType"" = 'S' AND ""U_MG2S_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressS").Value.ToString, False) & "'")
+                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" & StrClean(cardCode, False) & "' AND ""AdresType"" = 'S' AND ""U_IXVINOR_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressS").Value.ToString, False) & "'")
                         End If
 
                         If oRecordSet.EoF Then
@@ -296,10 +296,10 @@ Public Class clsControles_Carton
                         ' Without a resolved customer, the address is searched among all partners
                         ' carrying the document's customer EAN, so a missing address is still
                         ' reported.
-                        oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'S' AND Address = '" & StrClean(oRecordSetD.Fields.Item("CodeAddressS").Value.ToString, False) & "'")
+                        oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'S' AND Address = '" & StrClean(oRecordSetD.Fields.Item("CodeAddressS").Value.ToString, False) & "'")
 
                         If oRecordSet.EoF Then
-                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'S' AND ""U_MG2S_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressS").Value.ToString, False) & "'")
+                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'S' AND ""U_IXVINOR_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressS").Value.ToString, False) & "'")
                         End If
 
                         If oRecordSet.EoF Then
@@ -352,7 +352,7 @@ Public Class clsControles_Carton
                         oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" & StrClean(cardCode, False) & "' AND ""AdresType"" = 'B' AND ""Address"" = '" & StrClean(oRecordSetD.Fields.Item("CodeAddressB").Value.ToString, False) & "'")
 
                         If oRecordSet.EoF Then
-                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" & StrClean(cardCode, False) & "' AND ""AdresType"" = 'B' AND ""U_MG2S_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressB").Value.ToString, False) & "'")
+                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" & StrClean(cardCode, False) & "' AND ""AdresType"" = 'B' AND ""U_IXVINOR_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressB").Value.ToString, False) & "'")
                         End If
 
                         If oRecordSet.EoF Then
@@ -364,10 +364,10 @@ Public Class clsControles_Carton
 
                         ' Without a resolved customer, billing addresses are searched among all
                         ' partners with the document's customer EAN, first by code, then by EAN.
-                        oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'B' AND ""Address"" = '" & StrClean(oRecordSetD.Fields.Item("CodeAddressB").Value.ToString, False) & "'")
+                        oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'B' AND ""Address"" = '" & StrClean(oRecordSetD.Fields.Item("CodeAddressB").Value.ToString, False) & "'")
 
                         If oRecordSet.EoF Then
-                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'B' AND ""U_MG2S_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressB").Value.ToString, False) & "'")
+                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'B' AND ""U_IXVINOR_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressB").Value.ToString, False) & "'")
                         End If
 
                         If oRecordSet.EoF Then
@@ -574,7 +574,7 @@ not_exists:
                         ' search is built and run. Each of these flags the price cells: no set-up,
                         ' a query that fails, or a result with fewer than two columns (price and
                         ' discount).
-                        If GetSelect("Select U_UseStdPriceDet from [@MG2S_EDI_PARAMBASE]") = "N" Then
+                        If GetSelect("Select U_UseStdPriceDet from [@IXVINOR_EDI_PARAMBASE]") = "N" Then
                             req = Format_BaseEDI_Carton.getRFToReq(Format_BaseEDI_Carton.getRFPrix(sboApp, sbocomp), oRecordSetIL, True, "Prix", sbocomp)
 
                             If req = "" Then
@@ -800,13 +800,13 @@ zap1:
         Try
             statutInsert = clsDocBaseEDI_Carton.en_statusB1EDI.Waiting
 
-            GereCntct = GetSelect("SELECT ""U_GereCntct"" FROM ""@MG2S_EDI_PARAMBASE""") = "Y"
-            GereTrnsp = (GetSelect("SELECT ""U_GereTrnsp"" FROM ""@MG2S_EDI_PARAMBASE""")) = "Y"
-            metAdresseS = (GetSelect("SELECT ""U_MetAdrS"" FROM ""@MG2S_EDI_PARAMBASE"""))
-            metAdresseB = (GetSelect("SELECT ""U_MetAdrB"" FROM ""@MG2S_EDI_PARAMBASE"""))
-            useFileCardName = (GetSelect("SELECT ""U_UseFileCardName"" FROM ""@MG2S_EDI_PARAMBASE""")) = "Y"
-            checkStdPrice = (GetSelect("SELECT ""U_StdCheckPrice"" FROM ""@MG2S_EDI_PARAMBASE""")) = "Y"
-            gereSubstitute = (GetSelect("SELECT ""U_GereSubstitute"" FROM ""@MG2S_EDI_PARAMBASE""")) = "Y"
+            GereCntct = GetSelect("SELECT ""U_GereCntct"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "Y"
+            GereTrnsp = (GetSelect("SELECT ""U_GereTrnsp"" FROM ""@IXVINOR_EDI_PARAMBASE""")) = "Y"
+            metAdresseS = (GetSelect("SELECT ""U_MetAdrS"" FROM ""@IXVINOR_EDI_PARAMBASE"""))
+            metAdresseB = (GetSelect("SELECT ""U_MetAdrB"" FROM ""@IXVINOR_EDI_PARAMBASE"""))
+            useFileCardName = (GetSelect("SELECT ""U_UseFileCardName"" FROM ""@IXVINOR_EDI_PARAMBASE""")) = "Y"
+            checkStdPrice = (GetSelect("SELECT ""U_StdCheckPrice"" FROM ""@IXVINOR_EDI_PARAMBASE""")) = "Y"
+            gereSubstitute = (GetSelect("SELECT ""U_GereSubstitute"" FROM ""@IXVINOR_EDI_PARAMBASE""")) = "Y"
 
             ' Same selection as in ControlImport. With no matching header nothing is checked,
             ' nothing is written and True is returned.
@@ -848,7 +848,7 @@ zap1:
                 oRecordSet.DoQuery(req)
 
                 If oRecordSet.EoF Then
-                    req = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "'"
+                    req = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "'"
                     oRecordSet.DoQuery(req)
                 End If
 
@@ -966,7 +966,7 @@ zap1:
                         oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" & StrClean(cardCode, False) & "' AND ""AdresType"" = 'S' AND ""Address"" = '" & StrClean(oRecordSetD.Fields.Item("CodeAddressS").Value.ToString, False) & "'")
 
                         If oRecordSet.EoF Then
-                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" & StrClean(cardCode, False) & "' AND ""AdresType"" = 'S' AND ""U_MG2S_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressS").Value.ToString, False) & "'")
+                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" & StrClean(cardCode, False) & "' AND ""AdresType"" = 'S' AND ""U_IXVINOR_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressS").Value.ToString, False) & "'")
                         End If
 
                         If oRecordSet.EoF Then
@@ -976,10 +976,10 @@ zap1:
                         End If
                     Else
 
-                        oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'S' AND ""Address"" = '" & StrClean(oRecordSetD.Fields.Item("CodeAddressS").Value.ToString, False) & "'")
+                        oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'S' AND ""Address"" = '" & StrClean(oRecordSetD.Fields.Item("CodeAddressS").Value.ToString, False) & "'")
 
                         If oRecordSet.EoF Then
-                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'S' AND ""U_MG2S_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressS").Value.ToString, False) & "'")
+                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'S' AND ""U_IXVINOR_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressS").Value.ToString, False) & "'")
                         End If
 
                         If oRecordSet.EoF Then
@@ -1028,7 +1028,7 @@ zap1:
                         oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" & StrClean(cardCode, False) & "' AND ""AdresType"" = 'B' AND ""Address"" = '" & StrClean(oRecordSetD.Fields.Item("CodeAddressB").Value.ToString, False) & "'")
 
                         If oRecordSet.EoF Then
-                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" & StrClean(cardCode, False) & "' AND ""AdresType"" = 'B' AND ""U_MG2S_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressB").Value.ToString, False) & "'")
+                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" = '" & StrClean(cardCode, False) & "' AND ""AdresType"" = 'B' AND ""U_IXVINOR_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressB").Value.ToString, False) & "'")
                         End If
 
                         If oRecordSet.EoF Then
@@ -1038,10 +1038,10 @@ zap1:
                         End If
                     Else
 
-                        oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'B' AND ""Address"" = '" & StrClean(oRecordSetD.Fields.Item("CodeAddressB").Value.ToString, False) & "'")
+                        oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'B' AND ""Address"" = '" & StrClean(oRecordSetD.Fields.Item("CodeAddressB").Value.ToString, False) & "'")
 
                         If oRecordSet.EoF Then
-                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_MG2S_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'B' AND ""U_MG2S_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressB").Value.ToString, False) & "'")
+                            oRecordSet.DoQuery("SELECT 1 FROM CRD1 WHERE ""CardCode"" IN (SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "') AND ""AdresType"" = 'B' AND ""U_IXVINOR_EDI_EAN"" = '" & StrClean(oRecordSetD.Fields.Item("EANCodeAddressB").Value.ToString, False) & "'")
                         End If
 
                         If oRecordSet.EoF Then
@@ -1220,7 +1220,7 @@ not_exists:
                             End If
                             GoTo zap1
                         End Try
-                        If GetSelect("SELECT ""U_UseStdPriceDet"" FROM ""@MG2S_EDI_PARAMBASE""") = "N" Then
+                        If GetSelect("SELECT ""U_UseStdPriceDet"" FROM ""@IXVINOR_EDI_PARAMBASE""") = "N" Then
                             req = Format_BaseEDI_Carton.getRFToReq(Format_BaseEDI_Carton.getRFPrix(sboApp, sbocomp), oRecordSetIL, True, "Prix", sbocomp)
 
                             If req = "" Then

@@ -151,6 +151,10 @@ Public Class AddOnTests
         Assert.Equal("Commande EDI n°1", order.Title)
         Assert.Equal("CMD1", CType(order.Items.Item("tDocCliNum").Specific, SAPbouiCOM.EditText).Value)
         Assert.Equal(1, CType(order.Items.Item("gLignes").Specific, SAPbouiCOM.Grid).Rows.Count)
+        ' Its "Mise à jour des tarifs" sets the expected price by the price query of the installed settings table.
+        Co.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_ReqPrix) VALUES ('1', '1', 'select 12.5, 0');")
+        Assert.True(app.RaiseItemEvent(order.UniqueID, "bMAJTarifs", SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED, False, "", 0))
+        Assert.Equal("12.5", IXVINOR_SBOClass.SBOTools.GetSelect("SELECT ""Expected_UnitPrice"" FROM """ & clsFileFormatType.buildImportDBName(app.Company) & """.""Import_Ligne"""))
         app.Company.Disconnect()
     End Sub
 
