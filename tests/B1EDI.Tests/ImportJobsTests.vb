@@ -391,8 +391,6 @@ Public Class ImportJobsTests
         Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
         If Not File.Exists(Path.Combine(lAppDir, "Format_BaseEDI.o1umd")) Then File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd"), Path.Combine(lAppDir, "Format_BaseEDI.o1umd"))
         Dialogs.Answering(Sub() modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager", "BASEEDI"), DialogResult.Cancel)
-        ' The controls read their settings from "@MG2S_EDI_PARAMBASE", which no install here makes.
-        Company.Sql("CREATE TABLE ""@MG2S_EDI_PARAMBASE"" AS SELECT * FROM ""@IXVINOR_EDI_PARAMBASE"";")
         Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
 
         imp.Execute(True)
