@@ -295,7 +295,7 @@ Partial Public Class clsDocBaseEDI
                 ' The price comparison data is prepared only on HANA, inside the transaction.
                 If SBOTools.IsB1HVersion Then
                     'Exécute la procédure d'alimentation des données de comparaison
-                    sqlInsert = "CALL """ & ImportDBName & """.""SYMETIX_B1EDI_spPreCheckPrice_BaseEDI""(" & Me._EntryB1EDI.ToString & ")"
+                    sqlInsert = "CALL """ & ImportDBName & """.""OPT1_B1EDI_spPreCheckPrice_BaseEDI""(" & Me._EntryB1EDI.ToString & ")"
                     recDB.DoQuery(sqlInsert)
                 End If
 

@@ -267,7 +267,7 @@ Partial Public Class clsDocBaseEDI_Carton
                 If SBOTools.IsB1HVersion Then
                     ' The price pre-check runs only on HANA and inside the transaction, so it is
                     ' rolled back along with the insert.
-                    sSQL = "CALL ""{importDBName}"".""SYMETIX_B1EDI_spPreCheckPrice_BaseEDI""({Prm1})"
+                    sSQL = "CALL ""{importDBName}"".""OPT1_B1EDI_spPreCheckPrice_BaseEDI""({Prm1})"
                     sSQL = sSQL.Replace("{importDBName}", importDBName)
                     sSQL = sSQL.Replace("{Prm1}", Me._EntryB1EDI.ToString)
                     pRs.DoQuery(sSQL)
