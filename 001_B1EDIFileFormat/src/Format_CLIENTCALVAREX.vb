@@ -318,9 +318,9 @@ Public Class Format_CLIENTCALVAREX
                     End If
                     AddLog(AppName + "->" + FormatName + " : CommitExport : Requête = " + SQLstr, 6)
                     oRS.DoQuery(SQLstr)
-                    AddLog(AppName + "->" + FormatName + " : CommitExport : Vidage de la liste des fichiers à traiter", 5)
-                    File.Clear()
             End Select
+            AddLog(AppName + "->" + FormatName + " : CommitExport : Vidage de la liste des fichiers à traiter", 5)
+            File.Clear()
             modFileFormatTools.ReleaseComObject(oRS)
         Catch ex As Exception
             modFileFormatTools.ReleaseComObject(oRS)
@@ -350,10 +350,11 @@ Public Class Format_CLIENTCALVAREX
 
     Public Overrides Sub RollbackExport(ByRef oComp As SAPbobsCOM.Company, ByVal DocType As clsDocTypeDefinition, ByVal DocEntry As String, Optional ByVal errorString As String = "")
         ' Rollback resets the status and clears the export date and id, but leaves the to-export
-        ' flag alone. The document therefore stays selectable in getselect for the next run.
+        ' flag alone. The document therefore stays selectable in getselect for the next run. As in
+        ' CommitExport, a partner of the stock export (type -1) is not marked.
         Dim SQLstr As String = "update O" & DocType.TableName & " set U_" & LA_ZU_EXPORTER_CPL & "=" & IIf(errorString = "", "'N'", "'E'") & ", U_" & LA_ZU_ETATEXPORT_CPL & " =  " & IIf(errorString = "", "'Export annulé'", "'" & StrClean(errorString) & "'") & ", U_" & LA_ZU_DATEEXPORT & "=null " & ", U_" & LA_ZU_IDEXPORT & "=null  where DocEntry =" & DocEntry.ToString & ";"
         Dim oRS As SAPbobsCOM.Recordset = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-        oRS.DoQuery(SQLstr)
+        If DocType.ObjType = SAPbobsCOM.BoObjectTypes.oDeliveryNotes Then oRS.DoQuery(SQLstr)
         File.Clear()
     End Sub
 

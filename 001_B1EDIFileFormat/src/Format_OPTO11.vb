@@ -271,6 +271,13 @@ Public Class Format_OPTO11
     End Sub
 
     ''' <summary>
+    ''' A partner in error is not a document: its message goes to its log field (CommitExport).
+    ''' </summary>
+    Public Overrides Sub RollbackExport(ByRef oComp As SAPbobsCOM.Company, ByVal DocType As clsDocTypeDefinition, ByVal DocEntry As String, Optional ByVal errorString As String = "")
+        CommitExport(oComp, DocType, DocEntry, IIf(errorString = "", "Export annulé", errorString))
+    End Sub
+
+    ''' <summary>
     ''' A function with no body returns its type's default value, so the count is always 0.
     ''' </summary>
     Public Overrides Function DocCount() As Integer

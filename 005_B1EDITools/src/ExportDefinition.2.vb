@@ -35,8 +35,8 @@ Partial Public Class ExportDefinition
 
             Dim OR1 As SAPbobsCOM.Recordset = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Try
-                'N° de l'export : celui qui suit le plus grand déjà donné aux documents de ce type
-                OR1.DoQuery("Select coalesce(max(""U_" & FT.LA_ZU_IDEXPORT & """), 0) + 1 from ""O" & UDT.TableName & """")
+                'N° de l'export : celui qui suit le plus grand déjà donné aux documents de ce type (1 pour les partenaires du type -1, qui n'en portent pas)
+                OR1.DoQuery(If(UDT.ObjType = "-1", "Select 1 from ""OADM""", "Select coalesce(max(""U_" & FT.LA_ZU_IDEXPORT & """), 0) + 1 from ""O" & UDT.TableName & """"))
                 FT.NumeroExecution = CInt(OR1.Fields.Item(0).Value)
                 FT.NumeroDocument = 0
                 FT.DirectoryName = Export_Ouput_SaveFile_Dir & "\" & Format(Now, "yyyyMMdd_HHmmss") & "_" & FT.NumeroExecution.ToString

@@ -246,6 +246,46 @@ Public Class ExportJobsTests
         Assert.Equal("O|O|1|1", Company.Sql("SELECT group_concat(U_IXVINOR_B1E_ISEXP_CPL, '|') || '|' || (SELECT COUNT(*) FROM ""@IXVINOR_EDI_CPSUIVI"" WHERE U_EDIExpDate IS NOT NULL) || '|' || (SELECT COUNT(*) FROM ""@IXVINOR_EDI_SCSUIVI"" WHERE U_EDIExpDate IS NOT NULL) FROM ODLN;"))
     End Sub
 
+    ' J13 then J14 for OPTO11: the saved export of the partner catalogue (the document type of ObjType -1) has the
+    ' view and functions of its install; the run writes each listed customer's file from OPT1_fnEDI_OPTO11_FileContents
+    ' and notes the export on the partner; a customer without a catalogue is noted with the format's message.
+    <Fact>
+    Public Sub Opto11ExportWritesEachPartnersCatalogueFromItsFunction()
+        Dim def = Definition("Catalogue OPTO11", "OPTO11", "CP")
+        Save(def)
+        Company.Sql("UPDATE OCRD SET ListNum = 1, frozenFor = 'N'; INSERT INTO OCRD (CardCode, CardName, CardType, frozenFor) VALUES ('C002', 'Client 2', 'C', 'N');" &
+                    "INSERT INTO OITM (ItemCode, ItemName, CodeBars, SellItem) VALUES ('A1', 'Article 1', '3760000000011', 'Y'), ('A2', 'Article 2', NULL, 'Y');" &
+                    "INSERT INTO ITM1 (ItemCode, PriceList, Price) VALUES ('A1', 1, 5), ('A2', 1, 7.5);")
+
+        Assert.True(def.Execute(True), def.LastErrorDescription)
+
+        Assert.Equal(New String() {"C001"}, def.Exported.Keys.Cast(Of String).ToArray())
+        Assert.Equal(New String() {"A1;Article 1;3760000000011;5", "A2;Article 2;;7.5"},
+                     File.ReadAllLines(Directory.GetFiles(Path.Combine(Root, "out"), "*_C001.csv", SearchOption.AllDirectories).Single()))
+        Assert.Equal("C001|Export effectué" & vbLf & "C002|Il n'y a pas de catalogue OPTO11 pour le partenaire", Company.Sql("SELECT CardCode || '|' || U_OPT1_EDI_O11_LogEx FROM OCRD ORDER BY CardCode;"))
+    End Sub
+
+    ' J13 then J14 for CLIENTCALVAREX's stock export (the partner catalogue type): the run writes, for each partner
+    ' flagged for it, one file from MG2S_EDI_fnStocksCLIENTCALVAREX, a line per item it knows under its own code; a
+    ' partner that knows none is left in error.
+    <Fact>
+    Public Sub ClientCalvarexStockExportWritesAFilePerFlaggedPartner()
+        Dim def = Definition("Stock clients", "CLIENTCALVAREX", "CP")
+        Save(def, "Evenements_Chronopost.csv", "fnt_MG2S_EDI_StocksCLIENTCALVAREX.sql", "fnt_MG2S_EDI_SuiviBLCLIENTCALVAREX.sql", "fnt_MG2S_EDI_SuiviBLCLIENTCALVAREX_List.sql")
+        Company.Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C002', 'Client 2', 'C'), ('C003', 'Client 3', 'C'); UPDATE OCRD SET U_MG2S_EDI_CPLExSt = 'Y';" &
+                    "INSERT INTO OITM (ItemCode, U_MG2S_EDI_CPLSeuil) VALUES ('A1', 0), ('A2', 5);" &
+                    "INSERT INTO OITW (ItemCode, WhsCode, OnHand, IsCommited) VALUES ('A1', '01', 10, 2), ('A1', '02', 4, 0), ('A2', '01', 3, 0);" &
+                    "INSERT INTO OSCN (CardCode, ItemCode, Substitute) VALUES ('C001', 'A1', 'REF1'), ('C001', 'A2', 'REF2'), ('C002', 'A1', 'X1');")
+
+        Assert.True(def.Execute(True), def.LastErrorDescription)
+
+        Dim out As String = Path.Combine(Root, "out")
+        Assert.Equal(New String() {"REF1;A1;12", "REF2;A2;0"}, File.ReadAllLines(Directory.GetFiles(out, "STK_*_C001.csv", SearchOption.AllDirectories).Single()))
+        Assert.Equal(New String() {"X1;A1;12"}, File.ReadAllLines(Directory.GetFiles(out, "STK_*_C002.csv", SearchOption.AllDirectories).Single()))
+        Assert.DoesNotContain("C001", CStr(def.Exported("C002")))
+        Assert.Equal("Il n'y a pas de catalogue partenaire pour le partenaire", def.NotExported("C003"))
+    End Sub
+
     ' J13 then J14 for ASSRECEPTION: the saved export has the view and the function of its shipped scripts; the
     ' run turns each pending request for goods receipt into an SAP goods receipt based on its purchase order lines,
     ' writes the file that tells it and marks the request "OK".
