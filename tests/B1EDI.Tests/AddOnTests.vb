@@ -7,16 +7,17 @@ Public Class AddOnTests
 
     ' The stand-in company of the test (stubs/SAPbobsCOM/company.sql).
     Private ReadOnly Co As New StandInCompany("SBO_ADDON")
+    Private ReadOnly Files As New AppFolder
 
     ' The screens the formats open (the .srf files 001 ships), in the program's folder as the formats see it.
     Public Sub New()
-        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
         For Each f As String In Directory.GetFiles(StandInCompany.RepoPath("001_B1EDIFileFormat", "src"), "*.srf")
-            If Not File.Exists(Path.Combine(lAppDir, Path.GetFileName(f))) Then File.Copy(f, Path.Combine(lAppDir, Path.GetFileName(f)))
+            Files.Ship("001_B1EDIFileFormat", "src", Path.GetFileName(f))
         Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Files.Dispose()
         Co.Dispose()
     End Sub
 
@@ -121,8 +122,7 @@ Public Class AddOnTests
     ''' database and SQL code) and the EDI order CMD1 (one line) imported in error.
     ''' </summary>
     Private Function StartWithEdiOrder(ByVal pFormatID As String, ByVal pO1umd As String) As SAPbouiCOM.Application
-        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
-        If Not File.Exists(Path.Combine(lAppDir, pO1umd)) Then File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", pO1umd), Path.Combine(lAppDir, pO1umd))
+        Files.Ship("001_B1EDIFileFormat", "src", pO1umd)
         Dim comp As SAPbobsCOM.Company = Co.Connect()
         Dim app As New SAPbouiCOM.Application(comp)
         Dim addOn As New clsAddOn
@@ -168,8 +168,7 @@ Public Class AddOnTests
                "CREATE TABLE ""@IXVINOR_EDI_PARAMS"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), ""U_Name"" NVARCHAR(100), ""U_Type"" NVARCHAR(1), " &
                """U_ObjType"" NVARCHAR(10), ""U_FileType"" NVARCHAR(50));" & vbLf &
                "INSERT INTO ""@IXVINOR_EDI_PARAMS"" VALUES ('0', '0', 'Commandes Fenbetor', 'E', 'CC', 'Fenbetor');")
-        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
-        If Not File.Exists(Path.Combine(lAppDir, "DocType.txt")) Then File.Copy(StandInCompany.RepoPath("004_B1EDI", "src", "DocType.txt"), Path.Combine(lAppDir, "DocType.txt"))
+        Files.Ship("004_B1EDI", "src", "DocType.txt")
         Dim comp As New SAPbobsCOM.Company With {.Server = Co.ServerDir, .CompanyDB = Co.CompanyDB}
         Assert.Equal(0, comp.Connect())
         Dim app As New SAPbouiCOM.Application(comp) With {.MessageBoxResponder = Function(text, buttons) 1}

@@ -17,26 +17,20 @@ Public Class FormatInstallTests
     Private ReadOnly Settings As New SavedSettings(App, "ConfigCon\SQLServer", "ConfigCon\SQLUser", "ConfigCon\SQLPassword",
                                                    "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows")
     ' The program's folder as the formats see it, where they read their install files.
-    Private ReadOnly AppDir As String = Path.GetDirectoryName(If(Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
-    Private ReadOnly AppFiles As New List(Of String)
+    Private ReadOnly Files As New AppFolder
 
     Public Sub New()
         GlobalSaveSetting(App, "ConfigCon", "SQLServer", Company.ServerDir, Nothing)
         GlobalSaveSetting(App, "ConfigCon", "TypeServeur", "MSSQL2012", Nothing)
         GlobalSaveSetting(App, "ConfigCon", "SQLAuthModeWindows", False, Nothing)
         For Each f In {"Format_TLR.o1umd", "Format_BaseEDI.o1umd", "Format_BaseEDI_Carton.o1umd"}
-            If Not File.Exists(Path.Combine(AppDir, f)) Then
-                File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", f), Path.Combine(AppDir, f))
-                AppFiles.Add(Path.Combine(AppDir, f))
-            End If
+            Files.Ship("001_B1EDIFileFormat", "src", f)
         Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Settings.Dispose()
-        For Each f In AppFiles
-            File.Delete(f)
-        Next
+        Files.Dispose()
         Company.Dispose()
     End Sub
 

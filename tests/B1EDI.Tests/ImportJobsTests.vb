@@ -21,6 +21,7 @@ Public Class ImportJobsTests
     Private ReadOnly Root As String = Path.Combine(Company.ServerDir, "files")
     Private ReadOnly Settings As SavedSettings
     Private ReadOnly Smtp As New SmtpSink
+    Private ReadOnly Files As New AppFolder
 
     Public Sub New()
         Dim lKeys As New List(Of String) From {
@@ -51,8 +52,7 @@ Public Class ImportJobsTests
         GlobalSaveSetting(App, "ConfigCon", "ServeurSMTP", "127.0.0.1:" & Smtp.Port.ToString, Nothing)
 
         ' The document types of the installation (DocType.txt beside the program, as the formats see it).
-        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
-        If Not File.Exists(Path.Combine(lAppDir, "DocType.txt")) Then File.Copy(StandInCompany.RepoPath("004_B1EDI", "src", "DocType.txt"), Path.Combine(lAppDir, "DocType.txt"))
+        Files.Ship("004_B1EDI", "src", "DocType.txt")
         clsDocTypeDefinition.DocList = Nothing
         clsDocTypeDefinition.LoadDocDefinition()
 
@@ -61,6 +61,7 @@ Public Class ImportJobsTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Files.Dispose()
         Smtp.Dispose()
         Settings.Dispose()
         Company.Dispose()
@@ -341,8 +342,7 @@ Public Class ImportJobsTests
     <Fact>
     Public Sub BaseEdiImportTurnsTheEdiOrderNamedByTheFileIntoAnSapOrder()
         Assert.NotEqual("OK", CheckLicenses(True))
-        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
-        If Not File.Exists(Path.Combine(lAppDir, "Format_BaseEDI.o1umd")) Then File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd"), Path.Combine(lAppDir, "Format_BaseEDI.o1umd"))
+        Files.Ship("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd")
         Dim fmt = CType(clsFormatTypeDefinition.FileTypes("BASEEDI"), clsFileFormatType)
         Dialogs.Answering(Sub() fmt.CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager")))
         Dim edi As String = clsFileFormatType.buildImportDBName(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager"))
@@ -388,8 +388,7 @@ Public Class ImportJobsTests
             .Import_Name = "Cdes Tellefen", .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
             .Import_Input_EdiFileType = "TELLEFEN_Commandes", .Import_Input_EdiDocType = "CF", .Import_Actif = True,
             .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CF", .Import_Dir_Save_ImportFile = impDir}
-        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
-        If Not File.Exists(Path.Combine(lAppDir, "Format_BaseEDI.o1umd")) Then File.Copy(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd"), Path.Combine(lAppDir, "Format_BaseEDI.o1umd"))
+        Files.Ship("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd")
         Dialogs.Answering(Sub() modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager", "BASEEDI"), DialogResult.Cancel)
         Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
 

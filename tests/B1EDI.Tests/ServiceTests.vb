@@ -14,17 +14,12 @@ Public Class ServiceTests
     <Fact>
     Public Sub TheServiceCycleRunsTheActiveExportThenStops()
         Dim lDB As String = "SBO_SVC_" & Guid.NewGuid().ToString("N").Substring(0, 8)
-        Dim lAppDir As String = Path.GetDirectoryName(If(Reflection.Assembly.GetEntryAssembly(), GetType(clsFileFormatType).Assembly).Location)
-        Using comp As New StandInCompany(lDB), saved As New SavedSettings("B1-EDI", "ConfigCon\SQLServer", "ConfigCon\TypeServeur",
+        Using comp As New StandInCompany(lDB), files As New AppFolder, saved As New SavedSettings("B1-EDI", "ConfigCon\SQLServer", "ConfigCon\TypeServeur",
                 "ConfigCon\SQLAuthModeWindows", "ConfigCon\ServeurSMTP", "ConfigCon\MailSupport", "ConfigCon\CurrentProcess",
                 "ConfigCon\ActiveFrom", "ConfigExp\NbExports", "ConfigExp\Export0", "ConfigExp\Factures service")
-            ' The format's SQL templates, in the program's folder; the invoice document type.
-            Dim lTemplates As New Dictionary(Of String, String) From {
-                {"ReqSql_COL_Entete.sql", "SELECT 'E;' || ""DocNum"" || ';' || ""CardCode"" AS ""Document"" FROM ""OLaTable"" WHERE ""DocEntry"" = @DocEntry"},
-                {"ReqSql_COL_Lignes.sql", "SELECT 'L;' || ""ItemCode"" AS ""LigneDocument"" FROM ""LaTable1"" WHERE ""DocEntry"" = @DocEntry"}}
-            For Each t In lTemplates
-                File.WriteAllText(Path.Combine(lAppDir, t.Key), t.Value)
-            Next
+            ' The format's SQL queries shipped in the program's folder; the invoice document type.
+            files.Ship("001_B1EDIFileFormat", "src", "ReqSql_COL_Entete.sql")
+            files.Ship("001_B1EDIFileFormat", "src", "ReqSql_COL_Lignes.sql")
             If clsDocTypeDefinition.DocList Is Nothing Then clsDocTypeDefinition.DocList = New Hashtable
             If Not clsDocTypeDefinition.DocList.ContainsKey("FC") Then clsDocTypeDefinition.DocList.Add("FC", New clsDocTypeDefinition With {
                 .TypeLong = "Factures clients", .Domaine = "V", .ObjType = "13", .TableName = "INV", .TypeCourt = "FC", .Exportable = True, .IsDiDocuments = True})
@@ -58,14 +53,11 @@ Public Class ServiceTests
                 End While
             Finally
                 HostCall(svc, "OnStop")
-                For Each t In lTemplates
-                    File.Delete(Path.Combine(lAppDir, t.Key))
-                Next
             End Try
 
             Assert.Equal("B1-EDI", svc.ServiceName)
-            Assert.Equal(New String() {"E;1001;C001"}, File.ReadAllLines(Path.Combine(lCopy, "FC1-ENTETE.TXT")))
-            Assert.Equal(New String() {"L;A1"}, File.ReadAllLines(Path.Combine(lCopy, "FC1-LIGNE.TXT")))
+            Assert.Equal(New String() {"E;1001;C001;120"}, File.ReadAllLines(Path.Combine(lCopy, "FC1-ENTETE.TXT")))
+            Assert.Equal(New String() {"L;A1;2"}, File.ReadAllLines(Path.Combine(lCopy, "FC1-LIGNE.TXT")))
             Assert.Equal("O", comp.Sql("SELECT U_IXVINOR_B1E_ISEXP FROM OINV WHERE DocEntry = 1;"))
             ' The run is recorded on the definition, and the lock of the cycle is released.
             Assert.True(ExportDefinition.FromXML(GlobalGetSetting("B1-EDI", "ConfigExp", exp.Export_Name, "")).Export_ExecProperties.LastExecution > Now.AddMinutes(-1))
