@@ -28,7 +28,7 @@ Partial Public Class EnvoisRequeteDefinition
 
             ExecuteSQLParams(GetGSCnx(Cnx).ADOCnx, "Insert into ""@OPT1_EDI_CSVDATE"" (""Code"", ""Name"", ""U_CSVSendName"") " & _
                              " Select cast(coalesce(max(cast(""Code"" as integer)+1),'0')  as varchar(8)), cast(coalesce(max(cast(""Code"" as integer)+1),'0')  as varchar(8)), ? from ""@OPT1_EDI_CSVDATE"" " & _
-                             " where not exists (Select 1 from ""@OPT1_EDI_CSVDATE"" where ""U_CSVSendName""=?)", DatetimeSaveName, DatetimeSaveName)
+                             " having not exists (Select 1 from ""@OPT1_EDI_CSVDATE"" where ""U_CSVSendName""=?)", DatetimeSaveName, DatetimeSaveName)
             Return True
         Catch ex As Exception
             LastErrorSource = ex.Source

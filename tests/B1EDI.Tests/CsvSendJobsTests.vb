@@ -62,7 +62,8 @@ Public Class CsvSendJobsTests
     End Sub
 
     ' J27: a send is created on the form (a missing save name is refused first), given a schedule, saved with
-    ' its date table, shown again and updated with its connection, duplicated and the copy deleted.
+    ' its date table, shown again and saved again (its date row is kept alone), duplicated under another save
+    ' name (a second row) and the copy deleted.
     <Fact>
     Public Sub SendIsCreatedWithAScheduleDuplicatedAndTheCopyDeleted()
         Using f As New frmEnvoisRequetes, d As New Dialogs With {.OnWindow = Sub(w) Press(w, "Valider")}
@@ -91,11 +92,16 @@ Public Class CsvSendJobsTests
             Assert.Equal("Clients J27", Company.Sql("SELECT U_CSVSendName FROM ""@OPT1_EDI_CSVDATE"";"))
             Handler(f, "lbEnvois_SelectedIndexChanged")
             Assert.Equal(CnxName, Ctl(Of ComboBox)(f, "cbCnx").Text)
+            d.Texts.Clear()
             Handler(f, "bSave_Click")
+            Assert.Equal({"Paramètres sauvegardés"}, d.Texts.ToArray())
             Assert.Equal(CnxName, EnvoisRequeteDefinition.FromXML(GlobalGetSetting(App, "EnvoisReq", "Clients J27", "", Nothing)).Cnx)
 
             Handler(f, "bDuplication_Click")
+            Ctl(Of TextBox)(f, "tDatetimeSaveName").Text = "Clients J27 (bis)"
             Handler(f, "bSave_Click")
+            Assert.Equal("Paramètres sauvegardés", d.Texts.Last())
+            Assert.Equal("Clients J27" & vbLf & "Clients J27 (bis)", Company.Sql("SELECT U_CSVSendName FROM ""@OPT1_EDI_CSVDATE"" ORDER BY Code;"))
             Dim copy = EnvoisRequeteDefinition.FromXML(GlobalGetSetting(App, "EnvoisReq", "Clients J27 (bis)", "", Nothing))
             Assert.Equal(saved.Request, copy.Request)
             Assert.Equal(1, copy.Plannifs.Count)
