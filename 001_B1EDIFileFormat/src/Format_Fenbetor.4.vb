@@ -87,12 +87,13 @@ Partial Public Class Format_Fenbetor
 
     Public Overrides Function ItemEvents(ByVal pEvent As SAPbouiCOM.ItemEvent, ByRef pBubbleEvent As Boolean, ByRef sboapp As SAPbouiCOM.Application, ByRef sbocomp As SAPbobsCOM.Company) As Boolean
         Try
-            Dim oform As SAPbouiCOM.Form = sboapp.Forms.Item(pEvent.FormUID)
+            ' The screen is fetched only for its OK: after its closing (et_FORM_CLOSE) it is gone.
             If pEvent.BeforeAction Then
                 Select Case pEvent.FormTypeEx
                     Case "IXVINOR_Fenbetor_Params"
                         Select Case pEvent.ItemUID
                             Case "1"
+                                Dim oform As SAPbouiCOM.Form = sboapp.Forms.Item(pEvent.FormUID)
                                 Dim grid As SAPbouiCOM.Grid = oform.Items.Item("ZeGrid").Specific
                                 ' Quantities are written only when the user changed the grid, and
                                 ' before the after-action handler closes the form.
@@ -120,7 +121,7 @@ Partial Public Class Format_Fenbetor
                     Case "IXVINOR_Fenbetor_Params"
                         Select Case pEvent.ItemUID
                             Case "1"
-                                oform.Close()
+                                sboapp.Forms.Item(pEvent.FormUID).Close()
                         End Select
                 End Select
             End If

@@ -3,8 +3,8 @@ Imports IXVINOR_SBOClass
 ''' <summary>
 ''' Start of the formats inside the SAP Business One client (UI API). Start hands the client's
 ''' Application and company to SBOTools, lets each format of clsFormatTypeDefinition.FileTypes add
-''' its menus, then passes the client's events to the formats: a menu event to every format (until
-''' one has handled it), an item event to the formats owning the form's type (formType), and the
+''' its menus, then passes the client's events to the formats: a menu event to every format, an
+''' item event to the formats owning the form's type (formType), each until one has handled it, and the
 ''' save of a document (form data add / update) to ControlSaisies before it, DoAfterActions and
 ''' Controls after it, and its loading to ShowEDITools, both only to the formats of the definitions
 ''' of that document's type. A handler that sets BubbleEvent to False stops the event.
@@ -37,8 +37,7 @@ Public Class clsAddOn
     Private Sub SBOapp_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean) Handles SBOapp.ItemEvent
         Try
             For Each xFormat As clsFileFormatType In clsFormatTypeDefinition.FileTypes
-                If xFormat.formType.Contains(pVal.FormTypeEx) Then xFormat.ItemEvents(pVal, BubbleEvent, SBOapp, SBOcomp)
-                If Not BubbleEvent Then Exit For
+                If xFormat.formType.Contains(pVal.FormTypeEx) AndAlso xFormat.ItemEvents(pVal, BubbleEvent, SBOapp, SBOcomp) OrElse Not BubbleEvent Then Exit For
             Next
         Catch ex As Exception
             SBOapp.SetStatusBarMessage(AppName & " : Item Events : " & ex.Message)
@@ -93,7 +92,8 @@ Public Class clsAddOn
 
     ''' <summary>
     ''' The formats of the exports and imports defined ("@IXVINOR_EDI_PARAMS") for the document type
-    ''' whose client form is pFormTypeEx (DocType.txt), each once; that type in pDocDef.
+    ''' whose client form is pFormTypeEx (DocType.txt), each once (none in a company B1-EDI has not
+    ''' installed); that type in pDocDef.
     ''' </summary>
     Private Function FormatsOfDocForm(ByVal pFormTypeEx As String, ByRef pDocDef As clsDocTypeDefinition) As List(Of clsFileFormatType)
         Dim xFormats As New List(Of clsFileFormatType)
@@ -101,7 +101,7 @@ Public Class clsAddOn
         For Each xDoc As clsDocTypeDefinition In clsDocTypeDefinition.DocList.Values
             If xDoc.FormType = pFormTypeEx Then pDocDef = xDoc
         Next
-        If pDocDef Is Nothing Then Return xFormats
+        If pDocDef Is Nothing OrElse Not SBOTools.UDTExists("IXVINOR_EDI_PARAMS") Then Return xFormats
         Dim rs As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         rs.DoQuery("SELECT ""U_ObjType"", ""U_FileType"" FROM ""@IXVINOR_EDI_PARAMS""")
         While Not rs.EoF

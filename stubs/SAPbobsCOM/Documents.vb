@@ -66,6 +66,7 @@ Public Class Documents
             r("VisOrder") = n
             n += 1
             If Not r.ContainsKey("LineStatus") Then r("LineStatus") = "O"
+            If Not r.ContainsKey("ObjType") Then r("ObjType") = GetV("ObjType")
             ' with packs (Factor1 x Factor2) SAP computes the quantity
             Dim packs = {"Factor1", "Factor2"}.Where(Function(k) r.ContainsKey(k) AndAlso Not IsDBNull(r(k))).ToList()
             If packs.Count > 0 Then r("Quantity") = packs.Aggregate(1.0, Function(q, k) q * CDbl(r(k)))

@@ -192,4 +192,55 @@ Public Class AddOnTests
         comp.Disconnect()
     End Sub
 
+    ' J38: an order of a type exported in the Fenbetor format, loaded in its client form, opens Fenbetor's
+    ' "Outils EDI" screen listing its line (its batches read from OITL / ITL1). That screen's type is also
+    ' Pelvalia's: one OK is handled once, by the first format, which checks the order and closes the screen.
+    <Fact>
+    Public Sub ClientFenbetorScreenOkIsHandledOnce()
+        Files.Ship("004_B1EDI", "src", "DocType.txt")
+        Dim comp As SAPbobsCOM.Company = Co.Connect()
+        Dim fenbetor = CType(clsFormatTypeDefinition.FileTypes("Fenbetor"), clsFileFormatType)
+        Dialogs.Answering(Sub() fenbetor.CheckInstall(comp))
+        Co.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMS"" (""Code"", ""Name"", ""U_Name"", ""U_Type"", ""U_ObjType"", ""U_FileType"") VALUES ('0', '0', 'Commandes Fenbetor', 'E', 'CC', 'Fenbetor');" & vbLf &
+               "INSERT INTO ""OITM"" (""ItemCode"", ""ItemName"") VALUES ('ART1', 'Article 1');" & vbLf &
+               "INSERT INTO ""OITW"" (""ItemCode"", ""WhsCode"", ""OnHand"", ""IsCommited"", ""OnOrder"") VALUES ('ART1', '01', 5, 0, 0);")
+        Dim order As SAPbobsCOM.Documents = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oOrders)
+        order.CardCode = "C100"
+        order.Lines.ItemCode = "ART1"
+        order.Lines.Quantity = 2
+        order.Lines.WarehouseCode = "01"
+        order.UserFields.Fields.Item("U_" & fenbetor.LA_ZU_AEXPORTER).Value = "Y"
+        Assert.Equal(0, order.Add())
+        Dim app As New SAPbouiCOM.Application(comp) With {.MessageBoxResponder = Function(text, buttons) 1}
+        Dim addOn As New clsAddOn
+        addOn.Start(app, comp)
+        app.LoadBatchActions("<Application><forms><action type=""add""><form uid=""ORDR1"" FormType=""139"" title=""Commande client"">" &
+                             "<items><action type=""add""><item uid=""8"" type=""16""/></action></items></form></action></forms></Application>")
+        CType(app.Forms.Item("ORDR1").Items.Item("8").Specific, SAPbouiCOM.EditText).String = comp.GetNewObjectKey
+        app.RaiseFormDataEvent(New SAPbouiCOM.BusinessObjectInfo With {.FormUID = "ORDR1", .FormTypeEx = "139", .Type = "17",
+                               .EventType = SAPbouiCOM.BoEventTypes.et_FORM_DATA_LOAD, .ActionSuccess = True})
+        Dim frm As SAPbouiCOM.Form = app.Forms.Cast(Of SAPbouiCOM.Form).Single(Function(f) f.TypeEx = "IXVINOR_Fenbetor_Params")
+        Assert.True(1 = CType(frm.Items.Item("ZeGrid").Specific, SAPbouiCOM.Grid).Rows.Count, "grid: " & String.Join(" | ", app.StatusBarLog))
+
+        If app.RaiseItemEvent(frm.UniqueID, "1", SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED, True) Then app.RaiseItemEvent(frm.UniqueID, "1", SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED, False)
+        Assert.Single(app.MessageBoxLog, Function(m) m.StartsWith("Ce document ne pourra pas être exporté"))
+        Assert.Empty(app.StatusBarLog)
+        comp.Disconnect()
+    End Sub
+
+    ' J38: in a company where B1-EDI installed nothing (no "@IXVINOR_EDI_PARAMS"), no format is defined for
+    ' a document: its save goes on and the add-on says nothing.
+    <Fact>
+    Public Sub ClientDocumentSaveInACompanyWithoutDefinitionsSaysNothing()
+        Files.Ship("004_B1EDI", "src", "DocType.txt")
+        Dim comp As SAPbobsCOM.Company = Co.Connect()
+        Dim app As New SAPbouiCOM.Application(comp)
+        Dim addOn As New clsAddOn
+        addOn.Start(app, comp)
+        Assert.True(app.RaiseFormDataEvent(New SAPbouiCOM.BusinessObjectInfo With {.FormUID = "ORDR1", .FormTypeEx = "139", .Type = "17",
+                                           .EventType = SAPbouiCOM.BoEventTypes.et_FORM_DATA_ADD, .BeforeAction = True}))
+        Assert.Empty(app.StatusBarLog)
+        comp.Disconnect()
+    End Sub
+
 End Class
