@@ -39,6 +39,18 @@ Module Program
                              "<item uid=""8"" type=""16""/><item uid=""92"" type=""118""/></action></items></form></action></forms></Application>")
         CType(App.Forms.Item("ORDR").Items.Item("92").Specific, SAPbouiCOM.EditText).String = "12 rue des Lilas, résidence des Tilleuls" & vbCr & "75001 PARIS" & vbCr & "FRANCE"
         Clicks("save of a sales order", Sub() SaveOrder(comp))
+
+        ' The saved order shown in its form: Fenbetor's "Outils EDI" screen lists its lines; its OK checks the order and closes it.
+        CType(App.Forms.Item("ORDR").Items.Item("8").Specific, SAPbouiCOM.EditText).String = comp.GetNewObjectKey
+        Clicks("loading of the saved order", Sub() App.RaiseFormDataEvent(New SAPbouiCOM.BusinessObjectInfo With {.FormUID = "ORDR", .FormTypeEx = "139", .Type = "17", .EventType = et_FORM_DATA_LOAD, .ActionSuccess = True}))
+        Dim tools As SAPbouiCOM.Form = FormOf("IXVINOR_Fenbetor_Params")
+        If tools IsNot Nothing Then
+            Dim grid As SAPbouiCOM.Grid = tools.Items.Item("ZeGrid").Specific
+            For i As Integer = 0 To grid.Rows.Count - 1
+                Console.WriteLine("  line    " & grid.DataTable.GetValue("Article", i) & ", en cours " & grid.DataTable.GetValue("Qte En Cours", i))
+            Next
+            Clicks("OK of Outils EDI", Sub() Press(tools.UniqueID, "1", et_ITEM_PRESSED))
+        End If
         comp.Disconnect()
         Return 0
     End Function
@@ -52,6 +64,7 @@ Module Program
         order.DocDueDate = Today
         order.Lines.ItemCode = "ART1"
         order.Lines.Quantity = 1
+        order.Lines.WarehouseCode = "01"
         If order.Add() <> 0 Then Console.WriteLine("  (the client could not add the order: " & comp.GetLastErrorDescription & ")") : Return
         App.RaiseFormDataEvent(New SAPbouiCOM.BusinessObjectInfo With {.FormUID = "ORDR", .FormTypeEx = "139", .Type = "17", .EventType = et_FORM_DATA_ADD,
                                .ActionSuccess = True, .ObjectKey = "<DocumentParams><DocEntry>" & comp.GetNewObjectKey & "</DocEntry></DocumentParams>"})
