@@ -15,11 +15,11 @@
 '   TO_VARCHAR(d, 'YYYYMMDD')         -> strftime('%Y%m%d', d)
 '   LIKE 'U[_]%'                      -> LIKE 'U\_%' ESCAPE '\'
 '   REFERENCES "db"."t"               -> REFERENCES "t" (SQLite's foreign keys stay in their database)
-'   UPDATE t SET ... FROM t "T0" JOIN u ON c WHERE w -> UPDATE t AS "T0" SET ... FROM u WHERE c AND w
+'   UPDATE t SET ... FROM t "T0" JOIN u ON c WHERE w -> UPDATE t AS "T0" SET ... FROM u WHERE c AND w (SET t.x -> SET x)
 '   UPDATE t E SET (HANA)            -> UPDATE t AS E SET;   BEGIN / COMMIT / ROLLBACK TRAN -> BEGIN / COMMIT / ROLLBACK
 '   LEN(x)                            -> LENGTH(x)
 '   LEFT(s, n), RIGHT(s, n)           -> substr(s, 1, n), substr(s, -n)
-'   CHARINDEX(a, b)                   -> instr(b, a)
+'   CHARINDEX(a, b)                   -> instr(b, a);  ISNUMERIC(x) -> 1 / 0 (a number, digits with one sign and point)
 '   YEAR(d), MONTH(d), DAY(d), DAYOFMONTH(d) -> the number from d kept as 'yyyyMMdd' or 'yyyy-MM-dd ...'
 '   'lit' + x, x + 'lit'              -> 'lit' || x, x || 'lit'   (a + next to a string literal joins text)
 '   CONVERT(type, x [, style])        -> CAST(x AS type); to text with a date style 23/103/104/108/112/120/121:
@@ -35,7 +35,10 @@
 '   "SYS"."TABLES" (HANA)             -> every attached table as SCHEMA_NAME, TABLE_NAME
 '   CREATE COLUMN|ROW TABLE (HANA)    -> CREATE TABLE
 '   CREATE DATABASE x                 -> kept: Execute creates <folder>/x.db and attaches it
-' Execute runs statements split on ';' and GO lines; there the open database named by its own name is SQLite's main.
+' Execute runs statements split on ';', GO lines and before each INSERT / UPDATE / DELETE of a batch of them written
+' without ';'; there the open database named by its own name is SQLite's main, and:
+'   COALESCE(d, '19800101'), d = 'yyyy/MM/dd ...' of a date column d -> the literal as a date (the column read as Date)
+'   "seq".NEXTVAL (HANA)              -> the next value of the sequence kept as table "#SQ seq" (one per statement)
 '   IF [NOT] EXISTS (q) statement     -> the statement when q gives rows (or none);  (SELECT ...) alone -> the SELECT
 '   CREATE [OR REPLACE|OR ALTER] / ALTER / DROP FUNCTION|PROC|PROCEDURE|TRIGGER (whole batch) -> kept (see Keep)
 '   f(args) of a kept function whose body is one SELECT (inline table / scalar) -> (that SELECT with the arguments)
@@ -537,11 +540,15 @@ Public NotInheritable Class SQLiteStore
                                                                           If m.Groups(2).Success Then dates.Add(Unquote(m.Groups(2).Value))
                                                                           Return m.Groups(1).Value
                                                                       End Function, RegexOptions.IgnoreCase)
+        ' the comparisons (not the assignments of an UPDATE's SET list); the column's text, 'yyyyMMdd' too, as a date
+        Dim setList = Regex.Match(p, "^\s*UPDATE\b.*?\sSET\s(.*?)(?=\s(FROM|WHERE)\s|$)", RegexOptions.IgnoreCase Or RegexOptions.Singleline).Groups(1)
+        Dim inSet = Function(m As Match) setList.Success AndAlso m.Index >= setList.Index AndAlso m.Index < setList.Index + setList.Length
+        Dim asDate = Function(x As String) "datetime(CASE WHEN length(" & x & ") = 8 THEN substr(" & x & ", 1, 4) || '-' || substr(" & x & ", 5, 2) || '-' || substr(" & x & ", 7, 2) ELSE " & x & " END)"
         Const Op As String = "\s*(=|<>|!=|<=|>=|<|>)\s*"
-        p = Regex.Replace(p, RefPattern & Op & "(\x01\d+\x01)", Function(m) If(isDate(m.Groups(1).Value & m.Groups(2).Value) AndAlso DateLiteral(m.Groups(4).Value, lits) IsNot Nothing,
-                                                                            "datetime(" & m.Groups(1).Value & m.Groups(2).Value & ") " & m.Groups(3).Value & " " & DateLiteral(m.Groups(4).Value, lits), m.Value))
-        p = Regex.Replace(p, "(\x01\d+\x01)" & Op & RefPattern, Function(m) If(isDate(m.Groups(3).Value & m.Groups(4).Value) AndAlso DateLiteral(m.Groups(1).Value, lits) IsNot Nothing,
-                                                                            DateLiteral(m.Groups(1).Value, lits) & " " & m.Groups(2).Value & " datetime(" & m.Groups(3).Value & m.Groups(4).Value & ")", m.Value))
+        p = Regex.Replace(p, RefPattern & Op & "(\x01\d+\x01)", Function(m) If(Not inSet(m) AndAlso isDate(m.Groups(1).Value & m.Groups(2).Value) AndAlso DateLiteral(m.Groups(4).Value, lits) IsNot Nothing,
+                                                                            asDate(m.Groups(1).Value & m.Groups(2).Value) & " " & m.Groups(3).Value & " " & DateLiteral(m.Groups(4).Value, lits), m.Value))
+        p = Regex.Replace(p, "(\x01\d+\x01)" & Op & RefPattern, Function(m) If(Not inSet(m) AndAlso isDate(m.Groups(3).Value & m.Groups(4).Value) AndAlso DateLiteral(m.Groups(1).Value, lits) IsNot Nothing,
+                                                                            DateLiteral(m.Groups(1).Value, lits) & " " & m.Groups(2).Value & " " & asDate(m.Groups(3).Value & m.Groups(4).Value), m.Value))
         Return Restore(p, lits)
     End Function
 
