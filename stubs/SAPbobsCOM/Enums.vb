@@ -114,8 +114,3 @@ Public Enum CompanyServiceDataInterfaces
     csdiItemPriceParams
     csdiItemPriceReturnParams
 End Enum
-
-Public Enum BinActionTypeEnum
-    batFromWarehouse = 1
-    batToWarehouse = 2
-End Enum
