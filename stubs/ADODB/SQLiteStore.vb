@@ -2,7 +2,7 @@
 ' a server is a folder, a database is the SQLite file <folder>/<database>.db, the other .db files of the folder
 ' are ATTACHed under their own names so "OtherDb"."Table" works.
 '
-' Translate turns the SQL Server / HANA idioms SQLite lacks into SQLite's (outside string literals and -- comments);
+' Translate turns the SQL Server / HANA idioms SQLite lacks into SQLite's (outside string literals and comments);
 ' it is the one place where this is done:
 '   ISNULL(a, b)                      -> IFNULL(a, b)        (word bounded: a column ISNULL_x is left alone)
 '   db..table, db.dbo.table           -> db.table;  dbo.table -> table
@@ -15,11 +15,11 @@
 '   TO_VARCHAR(d, 'YYYYMMDD')         -> strftime('%Y%m%d', d)
 '   LIKE 'U[_]%'                      -> LIKE 'U\_%' ESCAPE '\'
 '   REFERENCES "db"."t"               -> REFERENCES "t" (SQLite's foreign keys stay in their database)
-'   UPDATE t SET ... FROM t "T0" JOIN u ON c WHERE w -> UPDATE t AS "T0" SET ... FROM u WHERE c AND w
+'   UPDATE t SET ... FROM t "T0" JOIN u ON c WHERE w -> UPDATE t AS "T0" SET ... FROM u WHERE c AND w (SET t.x -> SET x)
 '   UPDATE t E SET (HANA)            -> UPDATE t AS E SET;   BEGIN / COMMIT / ROLLBACK TRAN -> BEGIN / COMMIT / ROLLBACK
 '   LEN(x)                            -> LENGTH(x)
 '   LEFT(s, n), RIGHT(s, n)           -> substr(s, 1, n), substr(s, -n)
-'   CHARINDEX(a, b)                   -> instr(b, a)
+'   CHARINDEX(a, b)                   -> instr(b, a);  ISNUMERIC(x) -> 1 / 0 (a number, digits with one sign and point)
 '   YEAR(d), MONTH(d), DAY(d), DAYOFMONTH(d) -> the number from d kept as 'yyyyMMdd' or 'yyyy-MM-dd ...'
 '   'lit' + x, x + 'lit'              -> 'lit' || x, x || 'lit'   (a + next to a string literal joins text)
 '   CONVERT(type, x [, style])        -> CAST(x AS type); to text with a date style 23/103/104/108/112/120/121:
@@ -35,7 +35,10 @@
 '   "SYS"."TABLES" (HANA)             -> every attached table as SCHEMA_NAME, TABLE_NAME
 '   CREATE COLUMN|ROW TABLE (HANA)    -> CREATE TABLE
 '   CREATE DATABASE x                 -> kept: Execute creates <folder>/x.db and attaches it
-' Execute runs statements split on ';' and GO lines; there the open database named by its own name is SQLite's main.
+' Execute runs statements split on ';', GO lines and before each INSERT / UPDATE / DELETE of a batch of them written
+' without ';'; there the open database named by its own name is SQLite's main, and:
+'   COALESCE(d, '19800101'), d = 'yyyy/MM/dd ...' of a date column d -> the literal as a date (the column read as Date)
+'   "seq".NEXTVAL (HANA)              -> the next value of the sequence kept as table "#SQ seq" (one per statement)
 '   IF [NOT] EXISTS (q) statement     -> the statement when q gives rows (or none);  (SELECT ...) alone -> the SELECT
 '   CREATE [OR REPLACE|OR ALTER] / ALTER / DROP FUNCTION|PROC|PROCEDURE|TRIGGER (whole batch) -> kept (see Keep)
 '   f(args) of a kept function whose body is one SELECT (inline table / scalar) -> (that SELECT with the arguments)
@@ -181,6 +184,13 @@ Public NotInheritable Class SQLiteStore
         s = RewriteCalls(s, "LEFT", Function(a) If(a.Count = 2, "substr(" & a(0) & ", 1, " & a(1) & ")", Nothing))
         s = RewriteCalls(s, "RIGHT", Function(a) If(a.Count = 2, "substr(" & a(0) & ", -(" & a(1) & "))", Nothing))
         s = RewriteCalls(s, "CHARINDEX", Function(a) If(a.Count = 2, "instr(" & a(1) & ", " & a(0) & ")", Nothing))
+        ' ISNUMERIC(x): 1 for a number or a text of digits with one sign and one decimal point at most, else 0
+        s = RewriteCalls(s, "ISNUMERIC", Function(a)
+                                            If a.Count <> 1 Then Return Nothing
+                                            Dim x = "trim(" & a(0) & ")", d = "ltrim(" & x & ", '+-')"
+                                            Return "(CASE WHEN typeof(" & a(0) & ") IN ('integer', 'real') THEN 1 WHEN " & d & " GLOB '*[0-9]*' AND " & d & " NOT GLOB '*[^0-9.]*' AND " &
+                                                   d & " NOT GLOB '*.*.*' AND length(" & x & ") - length(" & d & ") <= 1 THEN 1 ELSE 0 END)"
+                                        End Function)
         ' A date kept as 'yyyyMMdd' or 'yyyy-MM-dd HH:mm:ss': its year, month and day as numbers.
         s = RewriteCalls(s, "YEAR", Function(a) If(a.Count = 1, "CAST(substr(replace(" & a(0) & ", '-', ''), 1, 4) AS INTEGER)", Nothing))
         s = RewriteCalls(s, "MONTH", Function(a) If(a.Count = 1, "CAST(substr(replace(" & a(0) & ", '-', ''), 5, 2) AS INTEGER)", Nothing))
@@ -249,18 +259,20 @@ Public NotInheritable Class SQLiteStore
                "1 - c.""notnull"" AS nullable, c.pk AS pk FROM " & src & " m, pragma_table_info(m.name, " & schema & ") c WHERE m.type = 'table' AND m.name NOT LIKE 'sqlite%' AND m.name NOT LIKE '#%'"
     End Function
 
-    ' UPDATE t [alias] SET ... FROM t "T0" [INNER] JOIN u ON c ... [WHERE w]: SQLite would join another copy of t, so
-    ' every row of t would change; t itself becomes "T0": UPDATE t AS "T0" SET ... FROM u ... WHERE c AND w.
+    ' UPDATE t [alias] SET ... FROM t ["T0"] [INNER] JOIN u ON c ... [WHERE w]: SQLite would join another copy of t, so
+    ' every row of t would change; t itself becomes "T0" (or stays t): UPDATE t AS "T0" SET ... FROM u ... WHERE c AND w.
+    ' SQLite takes no qualified column to set: SET t.x = ... becomes SET x = ...
     Private Shared Function UpdateFromJoin(s As String) As String
         Const O As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
-        Dim m = Regex.Match(s, "^\s*UPDATE\s+((?:(?:""[^""]+""|\w+)\s*\.\s*)*(""[^""]+""|\w+))(?:\s+(?!SET\b)(""[^""]+""|\w+))?\s+SET\s(.*?)\sFROM\s+((?:(?:""[^""]+""|\w+)\s*\.\s*)*(""[^""]+""|\w+))\s+(?:AS\s+)?(""[^""]+""|\w+)(.*)$", O)
+        Dim m = Regex.Match(s, "^\s*UPDATE\s+((?:(?:""[^""]+""|\w+)\s*\.\s*)*(""[^""]+""|\w+))(?:\s+(?!SET\b)(""[^""]+""|\w+))?\s+SET\s(.*?)\sFROM\s+((?:(?:""[^""]+""|\w+)\s*\.\s*)*(""[^""]+""|\w+))(?:\s+(?:AS\s+)?(?!(?:INNER|LEFT|RIGHT|FULL|CROSS|OUTER|JOIN|WHERE)\b)(""[^""]+""|\w+))?(.*)$", O)
         If Not m.Success OrElse m.Groups(4).Value.Count(Function(c) c = "("c) <> m.Groups(4).Value.Count(Function(c) c = ")"c) Then Return s
-        Dim target = m.Groups(1).Value, name = m.Groups(2).Value.Trim(""""c), al = m.Groups(7).Value
+        Dim target = m.Groups(1).Value, name = m.Groups(2).Value.Trim(""""c), al = If(m.Groups(7).Success, m.Groups(7).Value, m.Groups(6).Value)
         If String.Equals(name, al.Trim(""""c), StringComparison.OrdinalIgnoreCase) Then target = m.Groups(5).Value : name = m.Groups(6).Value.Trim(""""c)
         If Not String.Equals(name, m.Groups(6).Value.Trim(""""c), StringComparison.OrdinalIgnoreCase) Then Return s
         Dim j = Regex.Match(m.Groups(8).Value, "^\s*(?:INNER\s+)?JOIN\s+(.*?)\s+ON\s+(.*?)(?=\s(?:(?:INNER|LEFT|RIGHT|FULL|CROSS)\s+)?(?:OUTER\s+)?JOIN\s|\sWHERE\s|$)(.*?)(?:\sWHERE\s(.*))?$", O)
         Dim w = Regex.Match(m.Groups(8).Value, "^\s*(?:WHERE\s(.*))?$", O)
-        Dim head = "UPDATE " & target & " AS " & al & " SET " & m.Groups(4).Value
+        Dim sets = RewriteCalls("f(" & m.Groups(4).Value & ")", "f", Function(a) String.Join(",", a.Select(Function(x) Regex.Replace(x, "^(\s*)(?:""[^""]+""|\w+)\s*\.\s*(?=(?:""[^""]+""|\w+)\s*=)", "$1"))))
+        Dim head = "UPDATE " & target & If(m.Groups(7).Success, " AS " & al, "") & " SET " & sets
         If w.Success Then Return head & If(w.Groups(1).Success, " WHERE " & w.Groups(1).Value, "")
         If Not j.Success Then Return s
         Return head & " FROM " & j.Groups(1).Value & j.Groups(3).Value & " WHERE (" & j.Groups(2).Value & ")" & If(j.Groups(4).Success, " AND (" & j.Groups(4).Value & ")", "")
@@ -292,14 +304,24 @@ Public NotInheritable Class SQLiteStore
     ' A date given as text: a literal is turned into 'yyyy-MM-dd HH:mm:ss' (style 103/104: day first, else
     ' yyyyMMdd or ISO); any other expression is kept as it is.
     Private Shared Function DateValue(expr As String, style As String, lits As List(Of String)) As String
+        Return If(DateLiteral(expr, lits, style = "103" OrElse style = "104"), "(" & expr & ")")
+    End Function
+
+    ' A literal the server reads as a date (yyyyMMdd, yyyy-MM-dd, yyyy/MM/dd [time]; dayFirst: dd/MM/yyyy,
+    ' dd.MM.yyyy) as the literal 'yyyy-MM-dd HH:mm:ss'; Nothing for any other expression.
+    Private Shared Function DateLiteral(expr As String, lits As List(Of String), Optional dayFirst As Boolean = False) As String
         Dim txt = LiteralText(expr, lits)
-        If txt Is Nothing Then Return "(" & expr & ")"
-        Dim fmts = If(style = "103" OrElse style = "104",
+        Dim iso = If(txt Is Nothing, Nothing, DateText(txt, dayFirst))
+        Return If(iso Is Nothing, Nothing, AddLiteral(iso, lits))
+    End Function
+
+    Private Shared Function DateText(txt As String, Optional dayFirst As Boolean = False) As String
+        Dim fmts = If(dayFirst,
             {"dd/MM/yyyy", "dd/MM/yyyy HH:mm:ss", "dd/MM/yyyy HH:mm", "dd.MM.yyyy", "dd.MM.yyyy HH:mm:ss", "d/M/yyyy"},
-            {"yyyyMMdd", "yyyyMMdd HH:mm:ss", "yyyy-MM-dd", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-ddTHH:mm:ss", "yyyy-MM-dd HH:mm:ss.fff", "yyyy-MM-ddTHH:mm:ss.fff"})
+            {"yyyyMMdd", "yyyyMMdd HH:mm:ss", "yyyy-MM-dd", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-ddTHH:mm:ss", "yyyy-MM-dd HH:mm:ss.fff", "yyyy-MM-ddTHH:mm:ss.fff", "yyyy/MM/dd", "yyyy/MM/dd HH:mm:ss"})
         Dim d As Date
-        If Not Date.TryParseExact(txt.Trim(), fmts, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d) Then Return "(" & expr & ")"
-        Return AddLiteral(d.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture), lits)
+        If Not Date.TryParseExact(txt.Trim(), fmts, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d) Then Return Nothing
+        Return d.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
     End Function
 
     ' The text of a protected literal marker, or Nothing when expr is not a single literal.
@@ -344,7 +366,8 @@ Public NotInheritable Class SQLiteStore
         Return s
     End Function
 
-    ' Replaces string literals by markers #n# (chr 1) so the rewrites never touch them; N'..' loses its N.
+    ' Replaces string literals by markers #n# (chr 1) so the rewrites never touch them; N'..' loses its N; comments
+    ' (-- and /* */) become a space.
     Private Shared Function Protect(sql As String, lits As List(Of String)) As String
         Dim sb As New StringBuilder
         Dim i = 0
@@ -368,6 +391,9 @@ Public NotInheritable Class SQLiteStore
                 Dim j = sql.IndexOf(ChrW(10), i)
                 If j < 0 Then j = sql.Length
                 sb.Append(" "c) : i = j
+            ElseIf c = "/"c AndAlso i + 1 < sql.Length AndAlso sql(i + 1) = "*"c Then
+                Dim j = sql.IndexOf("*/", i + 2, StringComparison.Ordinal)
+                sb.Append(" "c) : i = If(j < 0, sql.Length, j + 2)
             Else
                 sb.Append(c) : i += 1
             End If
@@ -409,14 +435,23 @@ Public NotInheritable Class SQLiteStore
         Return s
     End Function
 
-    ' Splits on ';' and GO lines outside literals.
+    ' Splits on ';' and GO lines outside literals; a batch of INSERT / UPDATE / DELETE statements written one after
+    ' the other without ';' (as T-SQL takes them) is split before each next one, outside parentheses.
     Private Shared Function SplitStatements(sql As String) As List(Of String)
         Dim lits As New List(Of String)
         Dim s = Protect(sql, lits)
         Dim l As New List(Of String)
         For Each batch In Regex.Split(s, "^\s*GO\s*;?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Multiline)
             For Each st In batch.Split(";"c)
-                If st.Trim() <> "" Then l.Add(Restore(st, lits).Trim())
+                Dim start = 0
+                If Regex.IsMatch(st, "^\s*(INSERT|UPDATE|DELETE)\b", RegexOptions.IgnoreCase) Then
+                    For Each m As Match In Regex.Matches(st, "(?<!\b(ON|FOR|OF|THEN|OR|INSTEAD|BEFORE|AFTER)\s+)\b(INSERT|UPDATE|DELETE)\b", RegexOptions.IgnoreCase)
+                        Dim head = st.Substring(start, m.Index - start)
+                        If head.Trim() = "" OrElse head.Count(Function(c) c = "("c) <> head.Count(Function(c) c = ")"c) Then Continue For
+                        l.Add(Restore(head, lits).Trim()) : start = m.Index
+                    Next
+                End If
+                If st.Substring(start).Trim() <> "" Then l.Add(Restore(st.Substring(start), lits).Trim())
             Next
         Next
         Return l
@@ -460,11 +495,13 @@ Public NotInheritable Class SQLiteStore
                 t = Restore(Regex.Replace(Protect(t, lits), "(?<![\w$"".])(""" & Regex.Escape(main) & """|" & Regex.Escape(main) & "(?![\w$]))\s*\.(?=\s*[""\w])", "main.", RegexOptions.IgnoreCase), lits)
             End If
             If Not String.IsNullOrEmpty(server) AndAlso Directory.Exists(server) Then AttachAll(cn, server, t)
+            Dim dates As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            t = Sequences(cn, DateLiterals(cn, t, dates))
             Try
                 Using cmd = cn.CreateCommand()
                     cmd.CommandText = t
                     Using r = cmd.ExecuteReader()
-                        If r.FieldCount > 0 Then result = ReadTable(r)
+                        If r.FieldCount > 0 Then result = ReadTable(cn, r, t, dates)
                     End Using
                 End Using
             Catch ex As SqliteException
@@ -472,6 +509,72 @@ Public NotInheritable Class SQLiteStore
             End Try
         Next
         Return result
+    End Function
+
+    Private Const RefPattern As String = "(?<![\w$"".])((?:(?:""[^""]+""|\w+)\s*\.\s*)*)(""[^""]+""|\w+)"
+
+    ' A date literal beside a date column (declared date / time in a table of the open database) is a date, as the
+    ' server converts it: COALESCE(d, '19800101') and IFNULL give a date (the literal as the stand-in keeps dates;
+    ' the result column, named in dates, is read as Date); d = '2026/03/01 00:00:00' (<>, <, >, <=, >=) compares
+    ' the dates, both as 'yyyy-MM-dd HH:mm:ss'.
+    Private Shared Function DateLiterals(cn As SqliteConnection, t As String, dates As HashSet(Of String)) As String
+        Dim lits As New List(Of String)
+        Dim p = Protect(t, lits)
+        If Not lits.Any(Function(l) l.Length > 1 AndAlso DateText(l.Substring(1, l.Length - 2)) IsNot Nothing) Then Return t
+        Dim cols As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Using cmd = cn.CreateCommand()
+            cmd.CommandText = "SELECT DISTINCT c.name FROM sqlite_master m, pragma_table_info(m.name) c WHERE m.type = 'table' AND m.name NOT LIKE 'sqlite%' AND (upper(c.type) LIKE '%DATE%' OR upper(c.type) LIKE '%TIME%')"
+            Using r = cmd.ExecuteReader()
+                While r.Read() : cols.Add(r.GetString(0)) : End While
+            End Using
+        End Using
+        Dim isDate = Function(x As String)
+                         Dim m = Regex.Match(x.Trim(), "^" & RefPattern & "$")
+                         Return m.Success AndAlso cols.Contains(Unquote(m.Groups(2).Value))
+                     End Function
+        p = RewriteCalls(p, "(?:COALESCE|IFNULL)", Function(a)
+                                                      If Not a.Any(isDate) OrElse Not a.Any(Function(x) DateLiteral(x, lits) IsNot Nothing) Then Return Nothing
+                                                      Return "COALESCE(" & String.Join(",", a.Select(Function(x) If(DateLiteral(x, lits), x))) & ")" & ChrW(4)
+                                                  End Function)
+        p = Regex.Replace(p, ChrW(4) & "(\s*(?:AS\s+)?(""[^""]+""|\w+))?", Function(m)
+                                                                          If m.Groups(2).Success Then dates.Add(Unquote(m.Groups(2).Value))
+                                                                          Return m.Groups(1).Value
+                                                                      End Function, RegexOptions.IgnoreCase)
+        ' the comparisons (not the assignments of an UPDATE's SET list); the column's text, 'yyyyMMdd' too, as a date
+        Dim setList = Regex.Match(p, "^\s*UPDATE\b.*?\sSET\s(.*?)(?=\s(FROM|WHERE)\s|$)", RegexOptions.IgnoreCase Or RegexOptions.Singleline).Groups(1)
+        Dim inSet = Function(m As Match) setList.Success AndAlso m.Index >= setList.Index AndAlso m.Index < setList.Index + setList.Length
+        Dim asDate = Function(x As String) "datetime(CASE WHEN length(" & x & ") = 8 THEN substr(" & x & ", 1, 4) || '-' || substr(" & x & ", 5, 2) || '-' || substr(" & x & ", 7, 2) ELSE " & x & " END)"
+        Const Op As String = "\s*(=|<>|!=|<=|>=|<|>)\s*"
+        p = Regex.Replace(p, RefPattern & Op & "(\x01\d+\x01)", Function(m) If(Not inSet(m) AndAlso isDate(m.Groups(1).Value & m.Groups(2).Value) AndAlso DateLiteral(m.Groups(4).Value, lits) IsNot Nothing,
+                                                                            asDate(m.Groups(1).Value & m.Groups(2).Value) & " " & m.Groups(3).Value & " " & DateLiteral(m.Groups(4).Value, lits), m.Value))
+        p = Regex.Replace(p, "(\x01\d+\x01)" & Op & RefPattern, Function(m) If(Not inSet(m) AndAlso isDate(m.Groups(3).Value & m.Groups(4).Value) AndAlso DateLiteral(m.Groups(1).Value, lits) IsNot Nothing,
+                                                                            DateLiteral(m.Groups(1).Value, lits) & " " & m.Groups(2).Value & " " & asDate(m.Groups(3).Value & m.Groups(4).Value), m.Value))
+        Return Restore(p, lits)
+    End Function
+
+    ' "seq".NEXTVAL (HANA) of a sequence the stand-in keeps as the table "#SQ seq" (its one row: the next value,
+    ' NEXTVAL): that value, and the sequence moves on; every NEXTVAL of a sequence in one statement gives the same
+    ' value, as HANA's NEXTVAL in one row.
+    Private Shared Function Sequences(cn As SqliteConnection, t As String) As String
+        Dim lits As New List(Of String)
+        Dim p = Protect(t, lits)
+        If Not Regex.IsMatch(p, "\.\s*NEXTVAL\b", RegexOptions.IgnoreCase) Then Return t
+        Dim values As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+        p = Regex.Replace(p, "(?<![\w$"".])((?:(?:""[^""]+""|\w+)\s*\.\s*)?)(""[^""]+""|\w+)\s*\.\s*NEXTVAL\b", Function(m)
+                                 Dim seq = DbOf(cn, m.Groups(1).Value) & "." & Q("#SQ " & Unquote(m.Groups(2).Value))
+                                 If Not values.ContainsKey(seq) Then
+                                     Try
+                                         Using cmd = cn.CreateCommand()
+                                             cmd.CommandText = "UPDATE " & seq & " SET ""NEXTVAL"" = ""NEXTVAL"" + 1 RETURNING ""NEXTVAL"" - 1"
+                                             values(seq) = Convert.ToString(cmd.ExecuteScalar(), Globalization.CultureInfo.InvariantCulture)
+                                         End Using
+                                     Catch ex As SqliteException
+                                         Throw Fail("invalid sequence: " & Unquote(m.Groups(2).Value))
+                                     End Try
+                                 End If
+                                 Return values(seq)
+                             End Function, RegexOptions.IgnoreCase)
+        Return Restore(p, lits)
     End Function
 
     ' The index of the parenthesis closing the one at i (-1 when none).
@@ -727,14 +830,18 @@ Public NotInheritable Class SQLiteStore
         Return New Runtime.InteropServices.COMException(ex.Message.Replace(vbCr, "").Replace(vbLf, ": "), &H80040E14)
     End Function
 
-    ' Reads the rows; a column's type is the one its values share (Object when mixed); text in a column declared
-    ' date/datetime/timestamp is given back as Date. Declared type in ExtendedProperties("DeclType").
-    Private Shared Function ReadTable(r As SqliteDataReader) As DataTable
+    ' Reads the rows; a column's type is the one its values share (Object when mixed), else (no value) the one the
+    ' server gives its expression; text in a column declared date/datetime/timestamp or named in dates is given back
+    ' as Date. Declared type in ExtendedProperties("DeclType").
+    Private Shared Function ReadTable(cn As SqliteConnection, r As SqliteDataReader, sql As String, dates As HashSet(Of String)) As DataTable
         Dim n = r.FieldCount
         Dim decl(n - 1) As String
         Dim rows As New List(Of Object())
+        Dim exprs = SelectList(sql)
+        If exprs IsNot Nothing AndAlso exprs.Count <> n Then exprs = Nothing
         For i = 0 To n - 1
             decl(i) = If(r.GetDataTypeName(i), "")
+            If decl(i) = "" AndAlso dates.Contains(r.GetName(i)) Then decl(i) = "DATETIME"
         Next
         While r.Read()
             Dim v(n - 1) As Object
@@ -762,7 +869,7 @@ Public NotInheritable Class SQLiteStore
                     typ = GetType(Object) : Exit For
                 End If
             Next
-            If typ Is Nothing Then typ = DeclaredType(If(decl(i) = "", ExpressionType(r.GetName(i)), decl(i)))
+            If typ Is Nothing Then typ = DeclaredType(If(decl(i) = "", ExpressionType(cn, If(exprs Is Nothing, r.GetName(i), exprs(i))), decl(i)))
             Dim name = r.GetName(i)
             Dim uniq = name, k = 1
             While dt.Columns.Contains(uniq) : k += 1 : uniq = name & k : End While
@@ -778,12 +885,58 @@ Public NotInheritable Class SQLiteStore
         Return dt
     End Function
 
-    ''' <summary>The type a server gives an unnamed expression column (its name is its text): COUNT / SUM
-    ''' are numbers, and CAST(... AS t), alone or inside MAX / MIN / COALESCE, is of type t.</summary>
-    Private Shared Function ExpressionType(expr As String) As String
-        If Regex.IsMatch(expr, "^\s*(COUNT|SUM)\s*\(", RegexOptions.IgnoreCase) Then Return "INTEGER"
-        Dim m = Regex.Match(expr, "^\s*((MAX|MIN|COALESCE|IFNULL)\s*\(\s*)*CAST\s*\(.*\bAS\s+(\w+)", RegexOptions.IgnoreCase)
-        Return If(m.Success, m.Groups(3).Value, "")
+    ''' <summary>The type a server gives an expression column: COUNT / SUM are numbers, CAST(... AS t), alone or
+    ''' inside MAX / MIN / COALESCE, is of type t, MAX / MIN of a column the column's declared type (in a table of
+    ''' the open databases), COALESCE(x, 0) (alone or inside MAX / MIN) a number and arithmetic (x * y, x / y,
+    ''' x + 1) a decimal number.</summary>
+    Private Shared Function ExpressionType(cn As SqliteConnection, expr As String) As String
+        Const O As RegexOptions = RegexOptions.IgnoreCase Or RegexOptions.Singleline
+        If Regex.IsMatch(expr, "^\s*(COUNT|SUM)\s*\(", O) Then Return "INTEGER"
+        Dim m = Regex.Match(expr, "^\s*((MAX|MIN|COALESCE|IFNULL)\s*\(\s*)*CAST\s*\(.*\bAS\s+(\w+)", O)
+        If m.Success Then Return m.Groups(3).Value
+        m = Regex.Match(expr, "^\s*(?:MAX|MIN)\s*\(\s*" & RefPattern & "\s*\)\s*$", O)
+        If m.Success Then
+            Using cmd = cn.CreateCommand()
+                cmd.CommandText = "SELECT c.type FROM pragma_table_list t, pragma_table_info(t.name, t.schema) c WHERE t.type = 'table' AND c.name = @n COLLATE NOCASE AND c.type <> '' LIMIT 1"
+                cmd.Parameters.AddWithValue("@n", Unquote(m.Groups(2).Value))
+                Return If(TryCast(cmd.ExecuteScalar(), String), "")
+            End Using
+        End If
+        If Regex.IsMatch(expr, "^\s*((MAX|MIN)\s*\(\s*)*(COALESCE|IFNULL)\s*\(.*,\s*-?\d+\s*\)\s*\)*\s*$", O) Then Return "INTEGER"
+        If Not expr.Contains("'") AndAlso Regex.IsMatch(expr, "[\w"")\]]\s*[*/]\s*[\w""(\[]|[\w"")\]]\s*[-+]\s*\d|(?<![\w.])\d+(\.\d+)?\s*[-+]\s*[\w""(\[]") Then Return "REAL"
+        Return ""
+    End Function
+
+    ' The expressions of the select list of a query (its first SELECT outside parentheses), one per result column,
+    ' without their aliases; Nothing when there is none.
+    Private Shared Function SelectList(sql As String) As List(Of String)
+        Dim lits As New List(Of String)
+        Dim p = Protect(sql, lits)
+        Dim depth = 0, start = -1
+        Dim items As New List(Of String)
+        For Each m As Match In Regex.Matches(p, "[(),]|\b(SELECT|FROM|UNION|EXCEPT|INTERSECT|ORDER|LIMIT|INTO)\b", RegexOptions.IgnoreCase)
+            If m.Value = "(" Then
+                depth += 1
+            ElseIf m.Value = ")" Then
+                depth -= 1
+                If depth < 0 Then Exit For
+            ElseIf depth = 0 AndAlso start < 0 Then
+                If m.Value.Equals("SELECT", StringComparison.OrdinalIgnoreCase) Then start = m.Index + m.Length
+            ElseIf depth = 0 Then
+                items.Add(p.Substring(start, m.Index - start))
+                start = m.Index + 1
+                If m.Value <> "," Then start = -1 : Exit For
+            End If
+        Next
+        If start >= 0 Then items.Add(p.Substring(start))
+        If items.Count = 0 Then Return Nothing
+        items(0) = Regex.Replace(items(0), "^\s*(DISTINCT|ALL)\s", "", RegexOptions.IgnoreCase)
+        Return items.Select(Function(it)
+                                Dim a = Regex.Match(it, "^(.*?)\s+(?:AS\s+)?(""[^""]+""|\w+|\x01\d+\x01)\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                                If a.Success AndAlso Not Regex.IsMatch(a.Groups(2).Value, "^(END|AND|OR|NOT|NULL)$", RegexOptions.IgnoreCase) AndAlso
+                                   Regex.IsMatch(a.Groups(1).Value, "[\w"")\x01]$") Then it = a.Groups(1).Value
+                                Return Restore(it, lits).Trim()
+                            End Function).ToList()
     End Function
 
     Private Shared Function DeclaredType(decl As String) As Type

@@ -114,3 +114,8 @@ Public Enum CompanyServiceDataInterfaces
     csdiItemPriceParams
     csdiItemPriceReturnParams
 End Enum
+
+Public Enum BinActionTypeEnum
+    batFromWarehouse = 1
+    batToWarehouse = 2
+End Enum

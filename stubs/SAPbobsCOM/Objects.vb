@@ -321,8 +321,29 @@ Public Class ContactEmployees
     End Property
 End Class
 
+''' <summary>The DI API's interfaces of the stock transfer objects, whose properties the code sets by the names its
+''' SQL functions give their columns (GenTS): those properties.</summary>
+Public Interface IStockTransfer
+    Property CardCode As String
+    Property DocDate As Date
+    Property FromWarehouse As String
+End Interface
+
+Public Interface IStockTransfer_Lines
+    Property ItemCode As String
+    Property Quantity As Double
+    Property WarehouseCode As String
+End Interface
+
+Public Interface IStockTransferLinesBinAllocations
+    Property BinAbsEntry As Integer
+    Property BinActionType As BinActionTypeEnum
+    Property Quantity As Double
+End Interface
+
 Public Class StockTransfer
     Inherits DIDocument
+    Implements IStockTransfer
     Private ReadOnly mLines As StockTransfer_Lines
     Private mBrowser As DataBrowser
 
@@ -359,12 +380,30 @@ Public Class StockTransfer
         End Get
     End Property
 
-    Public Property FromWarehouse As String
+    Public Property FromWarehouse As String Implements IStockTransfer.FromWarehouse
         Get
             Return GetS("Filler")
         End Get
         Set(value As String)
             SetV("Filler", value)
+        End Set
+    End Property
+
+    Private Property CardCodeOf As String Implements IStockTransfer.CardCode
+        Get
+            Return CardCode
+        End Get
+        Set(value As String)
+            CardCode = value
+        End Set
+    End Property
+
+    Private Property DocDateOf As Date Implements IStockTransfer.DocDate
+        Get
+            Return DocDate
+        End Get
+        Set(value As Date)
+            DocDate = value
         End Set
     End Property
 
@@ -380,7 +419,35 @@ End Class
 
 Public Class StockTransfer_Lines
     Inherits DIDocumentLines
+    Implements IStockTransfer_Lines
     Private ReadOnly bins As New Dictionary(Of Dictionary(Of String, Object), StockTransferLinesBinAllocations)
+
+    Private Property ItemCodeOf As String Implements IStockTransfer_Lines.ItemCode
+        Get
+            Return ItemCode
+        End Get
+        Set(value As String)
+            ItemCode = value
+        End Set
+    End Property
+
+    Private Property QuantityOf As Double Implements IStockTransfer_Lines.Quantity
+        Get
+            Return Quantity
+        End Get
+        Set(value As Double)
+            Quantity = value
+        End Set
+    End Property
+
+    Private Property WarehouseCodeOf As String Implements IStockTransfer_Lines.WarehouseCode
+        Get
+            Return WarehouseCode
+        End Get
+        Set(value As String)
+            WarehouseCode = value
+        End Set
+    End Property
 
     Friend Sub New(company As Company)
         MyBase.New(company, "WTR1")
@@ -422,10 +489,38 @@ End Class
 
 Public Class StockTransferLinesBinAllocations
     Inherits DILines
+    Implements IStockTransferLinesBinAllocations
 
     Friend Sub New(company As Company)
         MyBase.New(company, "WTR19")
     End Sub
+
+    Public Property BinAbsEntry As Integer Implements IStockTransferLinesBinAllocations.BinAbsEntry
+        Get
+            Return GetI("BinAbsEntry")
+        End Get
+        Set(value As Integer)
+            SetV("BinAbsEntry", value)
+        End Set
+    End Property
+
+    Public Property BinActionType As BinActionTypeEnum Implements IStockTransferLinesBinAllocations.BinActionType
+        Get
+            Return CType(GetI("BinActionType"), BinActionTypeEnum)
+        End Get
+        Set(value As BinActionTypeEnum)
+            SetV("BinActionType", CInt(value))
+        End Set
+    End Property
+
+    Public Property Quantity As Double Implements IStockTransferLinesBinAllocations.Quantity
+        Get
+            Return GetD("Quantity")
+        End Get
+        Set(value As Double)
+            SetV("Quantity", value)
+        End Set
+    End Property
 End Class
 
 ''' <summary>An object's browser: Recordset gives the keys (first column), EoF / MoveFirst / MoveNext load them.</summary>
