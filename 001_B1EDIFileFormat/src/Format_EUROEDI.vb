@@ -272,6 +272,16 @@ Partial Public Class Format_EUROEDI
             modFileFormatTools.ReleaseComObject(UserField)
         End If
 
+        ' The species that invoice lines name by code (U_ESPECE): the lines' LPCALMP record carries its name.
+        If SBOTools.UDTExists("IXVINOR_ESPECES") = False Then
+            Dim UDT As SAPbobsCOM.UserTablesMD = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
+            UDT.TableName = "IXVINOR_ESPECES"
+            UDT.TableDescription = "B1-EDI : Espèces"
+            UDT.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
+            If UDT.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            modFileFormatTools.ReleaseComObject(UDT)
+        End If
+
         'Appel du CheckInstall du parent BASEEDI
         BaseEDI = New Format_BaseEDI
         BaseEDI.CheckInstall(oCompany)

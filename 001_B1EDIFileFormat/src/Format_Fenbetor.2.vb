@@ -80,6 +80,18 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
+        ' The order's carrier code, written in the 4 characters of the ASO order file and required by the save check.
+        If Not IXVINOR_SBOClass.SBOTools.UDFExists("ORDR", "IXVINOR_Type_Transp") Then
+            oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
+            oUserField.TableName = "ORDR"
+            oUserField.Name = "IXVINOR_Type_Transp"
+            oUserField.Description = "Code transporteur"
+            oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
+            oUserField.Size = 4
+            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            modFileFormatTools.ReleaseComObject(oUserField)
+        End If
+
         ' The order number is held as text of up to 10 characters.
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("ORDR", "IXVINOR_NoOrdre") Then
             oUserField = CType(oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)

@@ -20,12 +20,18 @@ Public Class Format_OASIS
         isConcatenable = False
         isMasterDataEnabled = False
     End Sub
+    ''' <summary>
+    ''' Its settings are TX2's (@MG2S_EDI_PARAMTX2) and its orders come through the Base EDI: TX2's install makes both.
+    ''' </summary>
     Public Overrides Sub CheckInstall(ByRef oCompany As SAPbobsCOM.Company)
         MyBase.CheckInstall(oCompany)
+        Dim oTX2 As New Format_TX2
+        oTX2.CheckInstall(oCompany)
     End Sub
     Public Overrides Sub CheckSQLInstall(ByRef cn As ADODB.Connection)
         MyBase.CheckSQLInstall(cn)
-        CheckSQLInstallDocsSAPEDIInitial(cn)
+        Dim oTX2 As New Format_TX2
+        oTX2.CheckSQLInstall(cn)
     End Sub
     Public Overrides ReadOnly Property withImportTaxes As Boolean
         Get

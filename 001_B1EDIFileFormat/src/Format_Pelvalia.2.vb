@@ -169,6 +169,18 @@ Partial Public Class Format_Pelvalia
         End If
 
 
+        ' The order's carrier code, written in the 4 characters of the ASO order file and required by the save check.
+        If Not UDFExists("ORDR", "IXVINOR_Type_Transp") Then
+            oField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+            oField.TableName = "ORDR"
+            oField.Name = "IXVINOR_Type_Transp"
+            oField.Description = "Code transporteur"
+            oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
+            oField.Size = 4
+            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            modFileFormatTools.ReleaseComObject(oField)
+        End If
+
         ' Point Relais
         If Not UDFExists("ORDR", "IXVINOR_AXE_PRELAIS") Then
             oField = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)

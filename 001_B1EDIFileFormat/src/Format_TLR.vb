@@ -87,8 +87,8 @@ Public Class Format_TLR
             ' / (TUStock.BaseQty × TUDoc.AltQty). Example: 2 open boxes of 12 (document BaseQty
             ' 12, AltQty 1) against a unit stock UoM give 24. A manual UoM (-1) sends OpenQty
             ' unchanged.
-            cn.Execute("CREATE VIEW ""OPT1_TLR_vwExp_AttRec"" as " & vbCrLf _
-                       & "SELECT T0.""DocEntry"", " & vbCrLf _
+            ' Its rows: the purchase orders' lines and the transfer requests' lines into a TLR warehouse (WhsCode).
+            Dim AttRec As String = "SELECT T0.""DocEntry"", T0.""ObjType"", " & vbCrLf _
                        & "'SAP' as ""ACT_CODE"", " & vbCrLf _
                        & "'001' as ""REA_TYPE"", " & vbCrLf _
                        & """DocNum"" as ""REA_RFCE"", " & vbCrLf _
@@ -105,7 +105,8 @@ Public Class Format_TLR
                        & "Left JOIN OUGP T3 on T2.""UgpEntry"" = T3.""UgpEntry""  " & vbCrLf _
                        & "Left JOIN UGP1 TUStock on T2.""UgpEntry"" = TUStock.""UgpEntry"" and TUStock.""UomEntry"" = T2.""IUoMEntry""  " & vbCrLf _
                        & "Left JOIN UGP1 TUDoc on T2.""UgpEntry"" = TUDoc.""UgpEntry"" and TUDoc.""UomEntry"" = T1.""UomEntry""   " & vbCrLf _
-                       & "Where T1.""OpenQty"" > 0  And T2.""U_OPT1_TLR_TOEXP""='Y' and T1.""WhsCode"" in (Select ""WhsCode"" from OWHS where ""U_OPT1_TLR_WHS""='Y')", , -1)
+                       & "Where T1.""OpenQty"" > 0  And T2.""U_OPT1_TLR_TOEXP""='Y' and T1.""WhsCode"" in (Select ""WhsCode"" from OWHS where ""U_OPT1_TLR_WHS""='Y')"
+            cn.Execute("CREATE VIEW ""OPT1_TLR_vwExp_AttRec"" as " & vbCrLf & AttRec & vbCrLf & "UNION ALL " & AttRec.Replace("POR", "WTQ"), , -1)
         End If
 
         'Creation de la vue proposant les commandes
@@ -115,8 +116,8 @@ Public Class Format_TLR
             ' that the phone falls back from the order field to the ship-to field, then the
             ' contact's Tel1, then the partner's Phone1. Strings are joined with || when
             ' IsB1HVersion is set and with + otherwise.
-            cn.Execute("CREATE VIEW ""OPT1_TLR_vwExp_CDE_ENT"" as " & vbCrLf _
-                        & "SELECT T0.""DocEntry"", " & vbCrLf _
+            ' Its rows: the orders and the transfer requests (their addresses in WTQ12).
+            Dim CdeEnt As String = "SELECT T0.""DocEntry"", T0.""ObjType"", " & vbCrLf _
                         & "'SAP' as ""ACT_CODE"", " & vbCrLf _
                         & """DocNum"" as ""OPE_REDO"", " & vbCrLf _
                         & "T0.""DocDate"" as ""OPE_DACO"", " & vbCrLf _
@@ -152,13 +153,14 @@ Public Class Format_TLR
                         & "LEFT JOIN OHEM T2 ON T0.""SlpCode""= T2.""salesPrson"" " & vbCrLf _
                         & "Left JOIN CRD1 T4 on T0.""CardCode""= T4.""CardCode"" and T0.""ShipToCode""=T4.""Address"" and T4.""AdresType""='S'  " & vbCrLf _
                         & "Left Join OCPR T5 on T0.""CardCode"" = T5.""CardCode"" and T0.""CntctCode"" =T5.""CntctCode"" " & vbCrLf _
-                        & "Left Join OSHP T6 on T0.""TrnspCode"" = T6.""TrnspCode""  ", , -1)
+                        & "Left Join OSHP T6 on T0.""TrnspCode"" = T6.""TrnspCode""  "
+            cn.Execute("CREATE VIEW ""OPT1_TLR_vwExp_CDE_ENT"" as " & vbCrLf & CdeEnt & vbCrLf & "UNION ALL " & CdeEnt.Replace("RDR", "WTQ"), , -1)
         End If
         'Creation de la vue proposant les lignes de commandes
         If Not SBOTools.ADO.ViewExists(SBOTools.SBOcomp.CompanyDB, "OPT1_TLR_vwExp_CDE_LIG") Then
             ' The line view leaves out BOM components (TreeType 'I').
-            cn.Execute("CREATE VIEW ""OPT1_TLR_vwExp_CDE_LIG"" as " & vbCrLf _
-                        & "SELECT T0.""DocEntry"", " & vbCrLf _
+            ' Its rows: the orders' lines and the transfer requests' lines out of a TLR warehouse (FromWhsCod).
+            Dim CdeLig As String = "SELECT T0.""DocEntry"", T0.""ObjType"", " & vbCrLf _
                         & "'SAP' as ""ACT_CODE"", " & vbCrLf _
                         & """DocNum"" as ""OPL_RCDO"", " & vbCrLf _
                         & "T1.""LineNum"" as ""OPL_RLDO"", " & vbCrLf _
@@ -173,7 +175,8 @@ Public Class Format_TLR
                         & "Left JOIN OUGP T3 on T2.""UgpEntry"" = T3.""UgpEntry""  " & vbCrLf _
                         & "Left JOIN UGP1 TUStock on T2.""UgpEntry"" = TUStock.""UgpEntry"" and TUStock.""UomEntry"" = T2.""IUoMEntry""  " & vbCrLf _
                         & "Left JOIN UGP1 TUDoc on T2.""UgpEntry"" = TUDoc.""UgpEntry"" and TUDoc.""UomEntry"" = T1.""UomEntry""   " & vbCrLf _
-                        & "Where T1.""OpenQty"" > 0 And T1.""TreeType""<>'I' And T2.""U_OPT1_TLR_TOEXP""='Y' and T1.""WhsCode"" in (Select ""WhsCode"" from OWHS where ""U_OPT1_TLR_WHS""='Y')", , -1)
+                        & "Where T1.""OpenQty"" > 0 And T1.""TreeType""<>'I' And T2.""U_OPT1_TLR_TOEXP""='Y' and T1.""WhsCode"" in (Select ""WhsCode"" from OWHS where ""U_OPT1_TLR_WHS""='Y')"
+            cn.Execute("CREATE VIEW ""OPT1_TLR_vwExp_CDE_LIG"" as " & vbCrLf & CdeLig & vbCrLf & "UNION ALL " & CdeLig.Replace("RDR", "WTQ").Replace("T1.""WhsCode"" in", "T1.""FromWhsCod"" in"), , -1)
         End If
 
         'Creation de la vue proposant les articles

@@ -271,7 +271,7 @@ Partial Public Class clsDocBaseEDI
         'Alimentation de l'emetteur dans une UDF dédiée
         AddLog(AppName & "->" & sFcName & " : CreateDocument n°" & _EntryB1EDI.ToString & " : Alimentation du code emetteur dans une UDF dédiée", 5)
         ' Always written, even when the sender code is empty.
-        clD.UserFields.SetField("U_OPT1_EDI_EmtCode", GetStr(EmetteurCode))
+        clD.UserFields.SetField("U_SYMETIX_EDI_EmtCode", GetStr(EmetteurCode))
 
         '#################################################################################################
         'Lignes

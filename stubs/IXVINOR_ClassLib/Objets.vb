@@ -335,15 +335,15 @@ Public Module Objets
         Return s
     End Function
 
-    ''' <summary>A date as a SQL date literal's text, in the form the stand-in databases store dates in
-    ''' (yyyy-MM-dd HH:mm:ss), so that = &lt; &gt; compare as dates: the day at midnight, or with its time when
-    ''' pWithTime (and its milliseconds, ".fff", when also pWithMilliseconds).</summary>
+    ''' <summary>A date as a SQL date literal's text in the servers' unambiguous form: yyyyMMdd (8 characters, which the
+    ''' callers also write in fixed-width files and file names), with its time (" HH:mm:ss") when pWithTime and
+    ''' its milliseconds (".fff") when also pWithMilliseconds.</summary>
     Public Function Date2SQL(ByVal pDate As Date, Optional ByVal pWithTime As Boolean = False, Optional ByVal pWithMilliseconds As Boolean = False) As String
         If pWithTime Then
-            If pWithMilliseconds Then Return pDate.ToString("yyyy-MM-dd HH:mm:ss.fff", CultureInfo.InvariantCulture)
-            Return pDate.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
+            If pWithMilliseconds Then Return pDate.ToString("yyyyMMdd HH:mm:ss.fff", CultureInfo.InvariantCulture)
+            Return pDate.ToString("yyyyMMdd HH:mm:ss", CultureInfo.InvariantCulture)
         End If
-        Return pDate.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture) & " 00:00:00"
+        Return pDate.ToString("yyyyMMdd", CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>A date written the French way (dd/MM/yyyy, optional time HH:mm[:ss]).</summary>

@@ -22,10 +22,11 @@ Public Class Documents
     End Function
 
     ''' <summary>The tables a user field of this table is a column of: as in SAP, a field of a marketing document's
-    ''' header (O&lt;xxx&gt;), lines (&lt;xxx&gt;1) or packages (&lt;xxx&gt;7) is one of every marketing document; another table's is its own.</summary>
+    ''' header (O&lt;xxx&gt;), lines (&lt;xxx&gt;1) or packages (&lt;xxx&gt;7) is one of every marketing document and of the stock
+    ''' transfers and their requests (OWTR, OWTQ); another table's is its own.</summary>
     Friend Shared Function FieldTables(table As String) As List(Of String)
         For Each level In {"O{0}", "{0}1", "{0}7"}
-            Dim tables = Roots.Values.Select(Function(r) String.Format(level, r)).ToList()
+            Dim tables = Roots.Values.Concat({"WTR", "WTQ"}).Select(Function(r) String.Format(level, r)).ToList()
             If tables.Contains(table, StringComparer.OrdinalIgnoreCase) Then Return tables
         Next
         Return New List(Of String) From {table}

@@ -319,8 +319,7 @@ Public Class ExportJobsTests
         Using New Dialogs(DialogResult.Cancel) ' the install asks how ecotaxes are kept: none
             Save(def, "Format_BaseEDI.o1umd")
         End Using
-        Company.Sql("ALTER TABLE ORDR ADD COLUMN U_SYMETIX_EDI_EmtCode NVARCHAR(50);" &
-                    "INSERT INTO OADM (CompnyName, FreeZoneNo) VALUES ('Fournisseur SA', '123');" &
+        Company.Sql("INSERT INTO OADM (CompnyName, FreeZoneNo) VALUES ('Fournisseur SA', '123');" &
                     "INSERT INTO OCPR (CntctCode, CardCode, Name) VALUES (1, 'C001', 'M. Martin');" &
                     "INSERT INTO ORDR (DocEntry, DocNum, ObjType, DocType, CardCode, CardName, NumAtCard, CntctCode, DocCur, DiscPrcnt, DocDate, DocDueDate, U_SYMETIX_EDI_EmtCode, " &
                     "U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (1, 4001, '17', 'I', 'C001', 'Client 1', 'CDE42', 1, 'EUR', 0, " &
