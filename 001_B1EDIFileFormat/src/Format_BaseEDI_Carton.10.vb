@@ -226,9 +226,9 @@ Partial Public Class Format_BaseEDI_Carton
                 ' edited data.
                 CurrentDoc.Save(sbocomp, False, False, False, True, False, True)
                 If IsB1HVersion Then
-                    oRecordSet.DoQuery("CALL """ & CompanyDBEDI & """.""SYMETIX_B1EDI_spTransactionNotification_Docs""(" & CInt(sEntry) & ")")
+                    oRecordSet.DoQuery("CALL """ & CompanyDBEDI & """.""OPT1_B1EDI_spTransactionNotification_Docs""(" & CInt(sEntry) & ")")
                 Else
-                    oRecordSet.DoQuery("EXEC [" & CompanyDBEDI & "].dbo.SYMETIX_B1EDI_spTransactionNotification_Docs " & CInt(sEntry))
+                    oRecordSet.DoQuery("EXEC [" & CompanyDBEDI & "].dbo.OPT1_B1EDI_spTransactionNotification_Docs " & CInt(sEntry))
                 End If
             End With
 

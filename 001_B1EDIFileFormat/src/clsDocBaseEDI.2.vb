@@ -345,9 +345,9 @@ Partial Public Class clsDocBaseEDI
             If ExecTransactionNotification = True Then
                 Dim sql As String = ""
                 If pComp.DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB Then
-                    sql = "CALL """ & ImportDBName & """.""SYMETIX_B1EDI_spTransactionNotification_Docs""(" & Me._EntryB1EDI.ToString() & ")"
+                    sql = "CALL """ & ImportDBName & """.""OPT1_B1EDI_spTransactionNotification_Docs""(" & Me._EntryB1EDI.ToString() & ")"
                 Else
-                    sql = "EXEC """ & ImportDBName & """.dbo.""SYMETIX_B1EDI_spTransactionNotification_Docs"" " & Me._EntryB1EDI.ToString()
+                    sql = "EXEC """ & ImportDBName & """.dbo.""OPT1_B1EDI_spTransactionNotification_Docs"" " & Me._EntryB1EDI.ToString()
                 End If
 
                 recDB.DoQuery(sql)

@@ -328,9 +328,9 @@ Partial Public Class clsDocBaseEDI_Carton
                 ' This choice goes by DbServerType: CALL on HANA, EXEC in the dbo schema
                 ' otherwise.
                 If pComp.DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB Then
-                    sSQL = "CALL ""{importDBName}"".""SYMETIX_B1EDI_spTransactionNotification_Docs""({Prm1})"
+                    sSQL = "CALL ""{importDBName}"".""OPT1_B1EDI_spTransactionNotification_Docs""({Prm1})"
                 Else
-                    sSQL = "EXEC ""{importDBName}"".dbo.""SYMETIX_B1EDI_spTransactionNotification_Docs"" {Prm1}"
+                    sSQL = "EXEC ""{importDBName}"".dbo.""OPT1_B1EDI_spTransactionNotification_Docs"" {Prm1}"
                 End If
                 sSQL = sSQL.Replace("{importDBName}", importDBName)
                 sSQL = sSQL.Replace("{Prm1}", Me._EntryB1EDI.ToString)
