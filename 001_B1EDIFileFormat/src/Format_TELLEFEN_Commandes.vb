@@ -9,6 +9,23 @@ Public Class Format_TELLEFEN_Commandes
 
 #Region "B1_EDI_FileFormat Only Procedures"
 
+    ' Its orders are saved as Base EDI documents: the Base EDI install makes their structures and EDI database.
+    Public Overrides Sub CheckInstall(ByRef oCompany As SAPbobsCOM.Company)
+        MyBase.CheckInstall(oCompany)
+        Dim oDef As New Format_BaseEDI
+        oDef.CheckInstall(oCompany)
+    End Sub
+
+    Public Overrides Sub CheckSQLInstall(ByRef cn As ADODB.Connection)
+        MyBase.CheckSQLInstall(cn)
+        Dim oFF As Format_BaseEDI = Nothing
+        Try
+            oFF = clsFormatTypeDefinition.FileTypes("BASEEDI")
+        Catch ex As Exception
+            Throw New Exception("L'interpréteur de formats BASEEDI n'est pas la liste des options de la licence")
+        End Try
+        oFF.CheckSQLInstall(cn)
+    End Sub
 
 #End Region
 

@@ -376,9 +376,10 @@ Public Class ImportJobsTests
         Assert.True(File.Exists(Path.Combine(impDir, "Imported", "CC_1.txt")))
     End Sub
 
-    ' J18 + J20, TELLEFEN orders into the EDI database that the BASEEDI install made (tables, procedures): the run
-    ' stores the file's order there and OPT1_B1EDI_spCheckData_BaseEDI's rows set its state: the order has no
-    ' customer, so it is flagged (AccuseB1EDI) with the procedure's message.
+    ' J18 + J20, TELLEFEN orders into the EDI database that saving the import made (its install runs Base EDI's:
+    ' tables, procedures): the run stores the file's order there; OPT1_B1EDI_spCheckData_BaseEDI's rows flag it
+    ' (AccuseB1EDI: it has no customer), then the notification procedure the install made logs why it waits, and
+    ' the file moves to "Imported".
     <Fact>
     Public Sub TellefenOrderIsStoredInTheEdiDatabaseAndCheckedByItsProcedure()
         Dim impDir As String = Path.Combine(Root, "imp")
@@ -389,14 +390,14 @@ Public Class ImportJobsTests
             .Import_Input_EdiFileType = "TELLEFEN_Commandes", .Import_Input_EdiDocType = "CF", .Import_Actif = True,
             .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CF", .Import_Dir_Save_ImportFile = impDir}
         Files.Ship("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd")
-        Dialogs.Answering(Sub() modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager", "BASEEDI"), DialogResult.Cancel)
         Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
 
         imp.Execute(True)
 
         Dim rs = modB1EDI.GetADOConnection(Company.CompanyDB & "_B1EDIImport").Execute("SELECT E.DocClientNum, E.AccuseB1EDI, E.LogsB1EDI, L.ItemCode, L.LineTotal FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI")
         Assert.Equal("REF1|True|ART1|20", String.Join("|", {0, 1, 3, 4}.Select(Function(i) rs.Fields(i).Value.ToString())))
-        Assert.EndsWith(vbLf & "Client absent du document", rs.Fields(2).Value.ToString().TrimEnd())
+        Assert.Equal("Client inconnu :", rs.Fields(2).Value.ToString().TrimEnd())
+        Assert.True(File.Exists(Path.Combine(impDir, "Imported", "CF_1.txt")))
     End Sub
 
 #Region "Outils"
