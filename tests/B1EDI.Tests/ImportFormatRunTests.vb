@@ -1,0 +1,93 @@
+Imports System.IO
+Imports Xunit
+Imports IXVINOR_ClassLib.Objets
+Imports B1_EDI_Tools
+Imports B1_EDI_FileFormat
+
+' One import run (J20) of the formats whose runs stopped before making their documents: the import is saved as
+' frmImports' save does (the format's install, through the connection), the company gets the data the user
+' keeps (partners, items, the format's settings rows), the files are written into the import's folder and the
+' run is started as the button starts it behind the licence check (which the stand-in refuses). Run with
+' MONO_IOMAP=all, as .ci/run does.
+<Collection("B1-EDI settings")>
+Public Class ImportFormatRunTests
+    Implements IDisposable
+
+    Private Const App As String = "B1-EDI"
+    Private ReadOnly Company As New StandInCompany("SBO_FMR_" & Guid.NewGuid().ToString("N").Substring(0, 8))
+    Private ReadOnly ImpDir As String = Path.Combine(Company.ServerDir, "imp")
+    Private ReadOnly Settings As New SavedSettings(App, "ConfigCon\SQLServer", "ConfigCon\SQLUser", "ConfigCon\SQLPassword",
+        "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows", "ConfigCon\CheckImport", "ConfigCon\RepLogImport", "ConfigCon\ServeurSMTP")
+    ' The program's folder as the formats see it, with the install files and data files shipped beside it.
+    Private ReadOnly Files As New AppFolder
+
+    Public Sub New()
+        GlobalSaveSetting(App, "ConfigCon", "SQLServer", Company.ServerDir, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "TypeServeur", "MSSQL2012", Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "SQLAuthModeWindows", False, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "CheckImport", False, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "RepLogImport", Path.Combine(Company.ServerDir, "logs"), Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "ServeurSMTP", "127.0.0.1:" & FtpServer.FreePort().ToString, Nothing)
+        For Each f In {"Format_BaseEDI.o1umd", "Format_BaseEDI_Carton.o1umd"}
+            Files.Ship("001_B1EDIFileFormat", "src", f)
+        Next
+        Files.Ship("004_B1EDI", "src", "DocType.txt")
+        clsDocTypeDefinition.DocList = Nothing
+        clsDocTypeDefinition.LoadDocDefinition()
+        Company.Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C100', 'Client Alpha', 'C'), ('C200', 'Client Beta', 'C');" &
+                    "INSERT INTO OITM (ItemCode, ItemName, CodeBars, SalPackUn, SellItem, PrchseItem, InvntItem) VALUES ('ART1', 'Article 1', '3760000000011', 1, 'Y', 'Y', 'Y'), ('ART2', 'Article 2', '3760000000028', 1, 'Y', 'Y', 'Y');")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Settings.Dispose()
+        Files.Dispose()
+        Company.Dispose()
+    End Sub
+
+    ' Base EDI Carton alone: its install makes the settings fields and the order's sender code field its documents
+    ' read and write; two EDI orders named by their files become SAP orders, both files move to "Imported".
+    <Fact>
+    Public Sub BaseEdiCartonAloneMakesTheOrdersOfTheEdiDatabase()
+        Dim imp = Save("BASEEDICarton", "CC")
+        Company.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP, U_ApplyFretFor0) VALUES ('1', '1', 'N', 'N', '01', 'N', 'N', 'N', 'N', 'N', '', 'N');")
+        Edi("INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocClientDueDate, DocCardCode) VALUES (1, 'CC', 3, 'CMD1', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C100'), (2, 'CC', 3, 'CMD2', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C200');" &
+            "INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES (1, 0, 'ART1', 2, 10), (1, 1, 'ART2', 3, 20), (2, 0, 'ART2', 4, 5);")
+
+        Assert.Equal("Imported: CC_1.txt, CC_2.txt; Error: ", Run(imp, "CC_1.txt", "1;" & Company.CompanyDB, "CC_2.txt", "2;" & Company.CompanyDB))
+        Assert.Equal("C100:ART1x2,ART2x3" & vbLf & "C200:ART2x4", Company.Sql("SELECT H.CardCode || ':' || group_concat(L.ItemCode || 'x' || CAST(L.Quantity AS INT)) FROM ORDR H JOIN RDR1 L ON L.DocEntry = H.DocEntry GROUP BY H.DocEntry ORDER BY H.CardCode"))
+    End Sub
+
+#Region "Outils"
+
+    ''' <summary>The import of pFormat (input and generated type pType, new documents) saved as frmImports' save
+    ''' button does: its install runs through the connection (the ecotax question answered "Annuler").</summary>
+    Private Function Save(ByVal pFormat As String, ByVal pType As String, Optional ByVal pGen As String = Nothing) As ImportDefinition
+        Dim imp As New ImportDefinition With {
+            .Import_Name = "Imp " & pFormat, .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
+            .Import_Input_EdiFileType = pFormat, .Import_Input_EdiDocType = pType, .Import_Actif = True,
+            .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = If(pGen, pType), .Import_Dir_Save_ImportFile = ImpDir}
+        Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
+        Return imp
+    End Function
+
+    ''' <summary>Writes the files (name, text, name, text ...) into the import's folder, runs the import as
+    ''' "Exécuter" does behind the licence and answers where the files went.</summary>
+    Private Function Run(ByVal imp As ImportDefinition, ByVal ParamArray pFiles As String()) As String
+        Assert.NotEqual("OK", modB1EDI.CheckLicenses(True))
+        Directory.CreateDirectory(ImpDir)
+        For i As Integer = 0 To pFiles.Length - 1 Step 2
+            File.WriteAllText(Path.Combine(ImpDir, pFiles(i)), pFiles(i + 1) & vbCrLf, Text.Encoding.GetEncoding(1252))
+        Next
+        Dialogs.Answering(Sub() Assert.True(imp.Execute(True), imp.LastErrorDescription), DialogResult.Cancel)
+        Dim moved = Function(d As String) If(Directory.Exists(Path.Combine(ImpDir, d)), String.Join(", ", Directory.GetFiles(Path.Combine(ImpDir, d)).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n)), "")
+        Return "Imported: " & moved("Imported") & "; Error: " & moved("Error")
+    End Function
+
+    ''' <summary>Runs SQL on the company's EDI database (made by the Base EDI install); answers what it prints.</summary>
+    Private Function Edi(ByVal pSql As String) As String
+        Return Company.Sql("ATTACH '" & Path.Combine(Company.ServerDir, Company.CompanyDB & "_B1EDIImport.db") & "' AS edi; " & pSql.Replace("Import_", "edi.Import_"))
+    End Function
+
+#End Region
+
+End Class
