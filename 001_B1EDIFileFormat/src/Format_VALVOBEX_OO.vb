@@ -849,7 +849,7 @@ Public Class Format_VALVOBEX_OO
 
             Dim iEntry As Integer = 0
 
-            Dim SQLString As String = "SELECT MAX(""EntryB1EDI"") FROM """ & tableName & """..""Import_Entete"""
+            Dim SQLString As String = "SELECT COALESCE(MAX(""EntryB1EDI""), 0) FROM """ & tableName & """..""Import_Entete"""
             ' The two dots address the default schema in SQL Server; on HANA the table is
             ' addressed with a single dot.
             If SBOTools.IsB1HVersion = True Then SQLString = SQLString.Replace("..", ".")

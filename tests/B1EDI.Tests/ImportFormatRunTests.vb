@@ -57,6 +57,21 @@ Public Class ImportFormatRunTests
         Assert.Equal("C100:ART1x2,ART2x3" & vbLf & "C200:ART2x4", Company.Sql("SELECT H.CardCode || ':' || group_concat(L.ItemCode || 'x' || CAST(L.Quantity AS INT)) FROM ORDR H JOIN RDR1 L ON L.DocEntry = H.DocEntry GROUP BY H.DocEntry ORDER BY H.CardCode"))
     End Sub
 
+    ' BASEGSF (VALVOBEX): the first purchase order of a customer (known by its SIRET) is numbered in the empty EDI
+    ' database and stored there.
+    <Fact>
+    Public Sub ValvobexStoresTheFirstOrderIntoTheEmptyEdiDatabase()
+        Files.Ship("001_B1EDIFileFormat", "src", "Format_VALVOBEX_OO.o1umd")
+        Dim imp = Save("BaseVALVOBEX", "CC")
+        Company.Sql("UPDATE OCRD SET AddID = '11111111100011' WHERE CardCode = 'C100'; UPDATE OITM SET U_BLOQUE = 'N';" &
+                    "INSERT INTO ""@MG2S_EDI_PARAMAGP"" (Code, Name, U_OptionFormat, U_CardCodeFrom, U_GereShipTo) VALUES ('1', '1', '', '', 'N');")
+        Dim po As String = "<?xml version=""1.0"" encoding=""utf-8""?><ROOT><G1_INT_508A_01><PO_ID>PO1</PO_ID><PO_DT>2026-12-14</PO_DT><G1_INT_508A_03><G1_SIRET>11111111100011</G1_SIRET></G1_INT_508A_03>" &
+            "<G1_INT_508A_06><LINE_NBR>1</LINE_NBR><ITM_ID_VNDR>ART1</ITM_ID_VNDR><G1_INT_508A_07><SCHED_NBR>1</SCHED_NBR><DUE_DT>2026-12-21</DUE_DT><QTY_PO>2</QTY_PO></G1_INT_508A_07></G1_INT_508A_06></G1_INT_508A_01></ROOT>"
+
+        Assert.Equal("Imported: PO1.xml; Error: ", Run(imp, "PO1.xml", po))
+        Assert.Equal("1|PO1|C100|ART1|2", Edi("SELECT E.EntryB1EDI || '|' || E.DocClientNum || '|' || E.DocCardCode || '|' || L.ItemCode || '|' || CAST(L.Quantity AS INT) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI"))
+    End Sub
+
 #Region "Outils"
 
     ''' <summary>The import of pFormat (input and generated type pType, new documents) saved as frmImports' save
