@@ -27,9 +27,9 @@ Partial Public Class Format_Fenbetor
             ' further and the document is left untouched.
             If oDocSource.DocNum.ToString <> GetBaseNum(ocomp) Then Return clsFileFormatType.en_ResultType.Ignore
 
-            ' The first three characters of the first line give the record type, which decides how
+            ' The first three characters of the file name give the record type, which decides how
             ' every line is parsed.
-            Select Case FileLine(0).Substring(0, 3)
+            Select Case Me(0).Substring(0, 3)
 
                 Case "KSO"
                     Dim KSOAnomalies As String = ""
@@ -193,9 +193,9 @@ Partial Public Class Format_Fenbetor
         Throw New System.Exception("La fonction GetQuantity n'est pas implémenté pour ce format")
     End Function
     Protected Overrides Sub OpenFile()
-        ' The file is read again only when the path built from Dir and the cached first line
+        ' The file is read again only when the path built from Dir and the file name
         ' differs from the one recorded after the last load.
-        If LoadedFile = (Dir & "\" & FileLine(0)) Then Exit Sub
+        If LoadedFile = (Dir & "\" & Me(0)) Then Exit Sub
         MyBase.OpenFile()
         ColLines.Clear()
         ' Lines are split on CR, LF is removed and blank lines are dropped. Keys are 0-based
@@ -203,7 +203,7 @@ Partial Public Class Format_Fenbetor
         For i = 0 To FileString.Split(Chr(13)).Length - 1
             If ((FileString.Split(Chr(13))(i).Replace(Chr(13), "").Replace(Chr(10), "").Trim) <> "") Then ColLines.Add(ColLines.Count, FileString.Split(Chr(13))(i).Replace(Chr(13), "").Replace(Chr(10), ""))
         Next
-        LoadedFile = (Dir & "\" & FileLine(0))
+        LoadedFile = (Dir & "\" & Me(0))
     End Sub
 
     ''' <summary>
@@ -265,7 +265,7 @@ Partial Public Class Format_Fenbetor
         Get
             ' ASO and KSO lines start with a one-character line type, so the order number is at
             ' column 1. In ASC and ASX lines it is at column 0.
-            Select Case FileLine(0).Substring(0, 3)
+            Select Case Me(0).Substring(0, 3)
                 Case "ASO"
                     Return ColLines(i).Substring(1, 10).Trim
 
@@ -281,7 +281,7 @@ Partial Public Class Format_Fenbetor
         Set(ByVal value As String)
             ' Only ASO lines can be written. The field is 10 wide on type 1 and 8 wide otherwise.
             ' A longer value is not cut and shifts every later field.
-            Select Case FileLine(0).Substring(0, 3)
+            Select Case Me(0).Substring(0, 3)
                 Case "ASO"
                     Dim tmpLine As String
                     Dim tmpLine2 As String
@@ -302,7 +302,7 @@ Partial Public Class Format_Fenbetor
 
     Private ReadOnly Property LineType(ByVal i As Integer) As String
         Get
-            Select Case FileLine(0).Substring(0, 3)
+            Select Case Me(0).Substring(0, 3)
                 Case "KSO", "ASO"
                     Return ColLines(i).Substring(0, 1).Trim
 
@@ -321,14 +321,14 @@ Partial Public Class Format_Fenbetor
     ''' </summary>
     Private Property CardCode(ByVal i As Integer) As String
         Get
-            If FileLine(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
+            If Me(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
                 Return ColLines(i).Substring(14, 11).Trim
             Else
                 Return ""
             End If
         End Get
         Set(ByVal value As String)
-            If FileLine(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
+            If Me(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
                 Dim tmpLine As String
                 tmpLine = ColLines(i)
                 tmpLine = tmpLine.Remove(14, 11)
@@ -344,14 +344,14 @@ Partial Public Class Format_Fenbetor
     ''' </summary>
     Private Property CardGroup(ByVal i As Integer) As String
         Get
-            If FileLine(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
+            If Me(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
                 Return ColLines(i).Substring(11, 3).Trim
             Else
                 Return ""
             End If
         End Get
         Set(ByVal value As String)
-            If FileLine(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
+            If Me(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
                 Dim tmpLine As String
                 tmpLine = ColLines(i)
                 tmpLine = tmpLine.Remove(11, 3)
@@ -367,14 +367,14 @@ Partial Public Class Format_Fenbetor
     ''' </summary>
     Private Property RefCommande(ByVal i As Integer) As String
         Get
-            If FileLine(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
+            If Me(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
                 Return ColLines(i).Substring(25, 30).Trim
             Else
                 Return ""
             End If
         End Get
         Set(ByVal value As String)
-            If FileLine(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
+            If Me(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
                 Dim tmpLine As String
                 tmpLine = ColLines(i)
                 tmpLine = tmpLine.Remove(25, 30)

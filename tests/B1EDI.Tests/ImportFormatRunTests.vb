@@ -72,15 +72,28 @@ Public Class ImportFormatRunTests
         Assert.Equal("1|PO1|C100|ART1|2", Edi("SELECT E.EntryB1EDI || '|' || E.DocClientNum || '|' || E.DocCardCode || '|' || L.ItemCode || '|' || CAST(L.Quantity AS INT) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI"))
     End Sub
 
+    ' Fenbetor: each warehouse preparation report (ASC file: order number, line, item, lot, quantity x100, date)
+    ' updates the lines of its own order sent to the warehouse.
+    <Fact>
+    Public Sub FenbetorPreparationReportsUpdateTheirOwnOrders()
+        Dim imp = Save("Fenbetor", "CC", "CC", ImportDefinition.enTypeAction.UpdateDoc)
+        Company.Sql("INSERT INTO ORDR (DocEntry, DocNum, ObjType, DocType, DocStatus, CANCELED, CardCode, U_IXVINOR_NoOrdre) VALUES (5, 501, '17', 'I', 'O', 'N', 'C100', 'OL00000501'), (6, 502, '17', 'I', 'O', 'N', 'C200', 'OL00000502');" &
+                    "INSERT INTO RDR1 (DocEntry, LineNum, ObjType, ItemCode, Quantity, OpenQty, Price, LineStatus, BaseType, U_IXVINOR_Fenbetor_Line) VALUES (5, 0, '17', 'ART1', 2, 2, 10, 'O', -1, '1'), (6, 0, '17', 'ART2', 4, 4, 10, 'O', -1, '1');")
+        Dim asc = Function(o As String, it As String, q As Integer) o.PadRight(10) & "00010" & it.PadRight(20) & "LOT1".PadRight(10) & (q * 100).ToString("D8") & "20261214"
+
+        Assert.Equal("Imported: ASC_501.txt, ASC_502.txt; Error: ", Run(imp, "ASC_501.txt", asc("OL00000501", "ART1", 2), "ASC_502.txt", asc("OL00000502", "ART2", 3)))
+        Assert.Equal("501:ART1x2" & vbLf & "502:ART2x3", Company.Sql("SELECT H.DocNum || ':' || L.ItemCode || 'x' || L.U_IXVINOR_Fenbetor_Prep FROM ORDR H JOIN RDR1 L ON L.DocEntry = H.DocEntry ORDER BY H.DocNum"))
+    End Sub
+
 #Region "Outils"
 
-    ''' <summary>The import of pFormat (input and generated type pType, new documents) saved as frmImports' save
+    ''' <summary>The import of pFormat (input type pType, generated pGen, new documents or pAction on pType) saved as frmImports' save
     ''' button does: its install runs through the connection (the ecotax question answered "Annuler").</summary>
-    Private Function Save(ByVal pFormat As String, ByVal pType As String, Optional ByVal pGen As String = Nothing) As ImportDefinition
+    Private Function Save(ByVal pFormat As String, ByVal pType As String, Optional ByVal pGen As String = Nothing, Optional ByVal pAction As ImportDefinition.enTypeAction = ImportDefinition.enTypeAction.NewDoc) As ImportDefinition
         Dim imp As New ImportDefinition With {
             .Import_Name = "Imp " & pFormat, .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
             .Import_Input_EdiFileType = pFormat, .Import_Input_EdiDocType = pType, .Import_Actif = True,
-            .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = If(pGen, pType), .Import_Dir_Save_ImportFile = ImpDir}
+            .Import_Action = pAction, .Import_SapGenere_DocType = If(pGen, pType), .Import_SapBased_DocType = If(pAction = ImportDefinition.enTypeAction.NewDoc, "", pType), .Import_Dir_Save_ImportFile = ImpDir}
         Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
         Return imp
     End Function
