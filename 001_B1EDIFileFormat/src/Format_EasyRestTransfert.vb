@@ -20,6 +20,14 @@ Public Class Format_EasyRestTransfert
         isMasterDataEnabled = False
     End Sub
 
+    ' Its shops' settings (@IXVINOR_EDI_MAGFSF, read by EasyRestTools.LoadDataBoutique) are made by the install
+    ' of the EasyRest cash tickets.
+    Public Overrides Sub CheckInstall(ByRef oCompany As SAPbobsCOM.Company)
+        MyBase.CheckInstall(oCompany)
+        Dim oDef As New Format_EasyRestTicketCaisse
+        oDef.CheckInstall(oCompany)
+    End Sub
+
     Public Overrides Function DocCount() As Integer
         Return 1
     End Function
