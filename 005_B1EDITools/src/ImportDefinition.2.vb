@@ -130,8 +130,9 @@ Partial Public Class ImportDefinition
                 If Res = clsFileFormatType.en_ResultType.Done Then Imported += 1
                 Return Res
             Case enTypeAction.NewDoc
-                Dim oDoc As SAPbobsCOM.Documents = oDocDest
-                If CheckImport Then oDoc.UserFields.Fields.Item("U_" & oformatDef.LA_ZU_IMPORT_FROM_FILE).Value = FileName
+                ' A stock transfer (TS) is made as a StockTransfer, no Documents: the formats that make one ignore oDoc.
+                Dim oDoc As SAPbobsCOM.Documents = TryCast(oDocDest, SAPbobsCOM.Documents)
+                If CheckImport Then oDocDest.UserFields.Fields.Item("U_" & oformatDef.LA_ZU_IMPORT_FROM_FILE).Value = FileName
                 Res = oformatDef.CreateDocument(ocomp, oDoc, Import_TaxesSubtract, ADOcn, Error_SBO_Adr)
             Case Else
                 If CheckImport Then CType(oDocDest, SAPbobsCOM.Documents).UserFields.Fields.Item("U_" & oformatDef.LA_ZU_IMPORT_FROM_FILE).Value = FileName

@@ -85,6 +85,21 @@ Public Class ImportFormatRunTests
         Assert.Equal("501:ART1x2" & vbLf & "502:ART2x3", Company.Sql("SELECT H.DocNum || ':' || L.ItemCode || 'x' || L.U_IXVINOR_Fenbetor_Prep FROM ORDR H JOIN RDR1 L ON L.DocEntry = H.DocEntry ORDER BY H.DocNum"))
     End Sub
 
+    ' EasyRest stock issues and transfers (generated as stock transfers, TS: no marketing document): saving the
+    ' import makes the shops' settings table; a shop's file makes its goods issue, or its transfer from the ceding
+    ' warehouse.
+    <Theory>
+    <InlineData("EasyRestStock", "SOR_1.0", "ART1x2@01", "SELECT L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || L.WhsCode FROM OIGE H JOIN IGE1 L ON L.DocEntry = H.DocEntry")>
+    <InlineData("EasyRestTransfert", "TRF_1.0", "02>ART1x2@01", "SELECT H.Filler || '>' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || L.WhsCode FROM OWTR H JOIN WTR1 L ON L.DocEntry = H.DocEntry")>
+    Public Sub EasyRestStockFileMakesItsMovementFromTheShopsSettings(ByVal pFormat As String, ByVal pFmt As String, ByVal pMade As String, ByVal pQuery As String)
+        Dim imp = Save(pFormat, "TS")
+        Company.Sql("INSERT INTO OWHS (WhsCode) VALUES ('01'), ('02');" &
+                    "INSERT INTO ""@IXVINOR_EDI_MAGFSF"" (Code, Name, U_NumBoutiqueSAP, U_NumBoutiqueER, U_ClientComptoire, U_MagasinCedant) VALUES ('1', '1', '01', 'B1', 'C100', '02');")
+
+        Assert.Equal("Imported: ER1.csv; Error: ", Run(imp, "ER1.csv", "FMT;" & pFmt & vbCrLf & "BTQ;B1" & vbCrLf & "LIG;ART1;2"))
+        Assert.Equal(pMade, Company.Sql(pQuery))
+    End Sub
+
 #Region "Outils"
 
     ''' <summary>The import of pFormat (input type pType, generated pGen, new documents or pAction on pType) saved as frmImports' save
