@@ -100,6 +100,20 @@ Public Class ImportFormatRunTests
         Assert.Equal(pMade, Company.Sql(pQuery))
     End Sub
 
+    ' LOGWIN: a sales workbook named in @OPT1_LOGWIN_FILES (its customer and discount) becomes the customer's
+    ' invoice, its columns found by their headers in Format_Logwin.ini, shipped beside the program.
+    <Fact>
+    Public Sub LogwinSalesWorkbookBecomesTheCustomersInvoice()
+        Files.Ship("001_B1EDIFileFormat", "src", "Format_Logwin.ini")
+        Dim imp = Save("LOGWIN", "FC")
+        Company.Sql("INSERT INTO OWHS (WhsCode) VALUES ('01'); INSERT INTO ""@OPT1_LOGWIN_FILES"" (Code, Name, U_FileName, U_Type, U_CardCode, U_Discount) VALUES ('1', '1', 'ventes1.xlsx', 'FC', 'C100', 10);")
+        Directory.CreateDirectory(ImpDir)
+        Xlsx(Path.Combine(ImpDir, "VENTES1.xlsx"), "Article;Quantite;Prix;Remise", "ART1;2;10;0", "ART2;3;20;0")
+
+        Assert.Equal("Imported: VENTES1.xlsx; Error: ", Run(imp))
+        Assert.Equal("C100:ART1x2@10-10%,ART2x3@20-10%", Company.Sql("SELECT H.CardCode || ':' || group_concat(L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || CAST(L.U_OPT1_LOG_PRICE AS INT) || '-' || CAST(L.DiscPrcnt AS INT) || '%') FROM OINV H JOIN INV1 L ON L.DocEntry = H.DocEntry"))
+    End Sub
+
 #Region "Outils"
 
     ''' <summary>The import of pFormat (input type pType, generated pGen, new documents or pAction on pType) saved as frmImports' save
@@ -130,6 +144,24 @@ Public Class ImportFormatRunTests
     Private Function Edi(ByVal pSql As String) As String
         Return Company.Sql("ATTACH '" & Path.Combine(Company.ServerDir, Company.CompanyDB & "_B1EDIImport.db") & "' AS edi; " & pSql.Replace("Import_", "edi.Import_"))
     End Function
+
+    ''' <summary>A one-sheet .xlsx workbook of these rows (cells separated by ";", the first row the headers),
+    ''' its cells inline strings.</summary>
+    Private Shared Sub Xlsx(ByVal pPath As String, ByVal ParamArray pRows As String())
+        Const Rel As String = "http://schemas.openxmlformats.org/officeDocument/2006/relationships"
+        Const Pkg As String = "<Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""" & Rel
+        Using z = IO.Compression.ZipFile.Open(pPath, IO.Compression.ZipArchiveMode.Create)
+            For Each part In {"[Content_Types].xml|<Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/xl/workbook.xml"" ContentType=""application/vnd.openxmlformats-officedocument.spreadsheetml.sheet.main+xml""/><Override PartName=""/xl/worksheets/sheet1.xml"" ContentType=""application/vnd.openxmlformats-officedocument.spreadsheetml.worksheet+xml""/></Types>",
+                              "_rels/.rels|" & Pkg & "/officeDocument"" Target=""xl/workbook.xml""/></Relationships>",
+                              "xl/_rels/workbook.xml.rels|" & Pkg & "/worksheet"" Target=""worksheets/sheet1.xml""/></Relationships>",
+                              "xl/workbook.xml|<workbook xmlns=""http://schemas.openxmlformats.org/spreadsheetml/2006/main"" xmlns:r=""" & Rel & """><sheets><sheet name=""F1"" sheetId=""1"" r:id=""rId1""/></sheets></workbook>",
+                              "xl/worksheets/sheet1.xml|<worksheet xmlns=""http://schemas.openxmlformats.org/spreadsheetml/2006/main""><sheetData>" & String.Concat(pRows.Select(Function(r) "<row>" & String.Concat(r.Split(";"c).Select(Function(c) "<c t=""inlineStr""><is><t>" & c & "</t></is></c>")) & "</row>")) & "</sheetData></worksheet>"}
+                Using w As New StreamWriter(z.CreateEntry(part.Split("|"c)(0)).Open())
+                    w.Write("<?xml version=""1.0"" encoding=""UTF-8""?>" & part.Substring(part.IndexOf("|"c) + 1))
+                End Using
+            Next
+        End Using
+    End Sub
 
 #End Region
 
