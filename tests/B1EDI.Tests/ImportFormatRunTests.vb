@@ -17,9 +17,11 @@ Public Class ImportFormatRunTests
     Private ReadOnly Company As New StandInCompany("SBO_FMR_" & Guid.NewGuid().ToString("N").Substring(0, 8))
     Private ReadOnly ImpDir As String = Path.Combine(Company.ServerDir, "imp")
     Private ReadOnly Settings As New SavedSettings(App, "ConfigCon\SQLServer", "ConfigCon\SQLUser", "ConfigCon\SQLPassword",
-        "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows", "ConfigCon\CheckImport", "ConfigCon\RepLogImport", "ConfigCon\ServeurSMTP")
+        "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows", "ConfigCon\CheckImport", "ConfigCon\RepLogImport", "ConfigCon\ServeurSMTP", "ConfigCon\DefaultExpMail")
     ' The program's folder as the formats see it, with the install files and data files shipped beside it.
     Private ReadOnly Files As New AppFolder
+    ' The error mails of the runs (the reason a file ends in "Error").
+    Private ReadOnly Smtp As New SmtpSink
 
     Public Sub New()
         GlobalSaveSetting(App, "ConfigCon", "SQLServer", Company.ServerDir, Nothing)
@@ -27,7 +29,8 @@ Public Class ImportFormatRunTests
         GlobalSaveSetting(App, "ConfigCon", "SQLAuthModeWindows", False, Nothing)
         GlobalSaveSetting(App, "ConfigCon", "CheckImport", False, Nothing)
         GlobalSaveSetting(App, "ConfigCon", "RepLogImport", Path.Combine(Company.ServerDir, "logs"), Nothing)
-        GlobalSaveSetting(App, "ConfigCon", "ServeurSMTP", "127.0.0.1:" & FtpServer.FreePort().ToString, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "ServeurSMTP", "127.0.0.1:" & Smtp.Port.ToString, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "DefaultExpMail", "edi@example.com", Nothing)
         For Each f In {"Format_BaseEDI.o1umd", "Format_BaseEDI_Carton.o1umd"}
             Files.Ship("001_B1EDIFileFormat", "src", f)
         Next
@@ -39,6 +42,7 @@ Public Class ImportFormatRunTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Smtp.Dispose()
         Settings.Dispose()
         Files.Dispose()
         Company.Dispose()
@@ -122,13 +126,15 @@ Public Class ImportFormatRunTests
         Dim imp As New ImportDefinition With {
             .Import_Name = "Imp " & pFormat, .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
             .Import_Input_EdiFileType = pFormat, .Import_Input_EdiDocType = pType, .Import_Actif = True,
-            .Import_Action = pAction, .Import_SapGenere_DocType = If(pGen, pType), .Import_SapBased_DocType = If(pAction = ImportDefinition.enTypeAction.NewDoc, "", pType), .Import_Dir_Save_ImportFile = ImpDir}
+            .Import_Action = pAction, .Import_SapGenere_DocType = If(pGen, pType), .Import_SapBased_DocType = If(pAction = ImportDefinition.enTypeAction.NewDoc, "", pType), .Import_Dir_Save_ImportFile = ImpDir,
+            .Error_SBO_Send = True, .Error_SBO_Adr = "sbo@example.com", .Error_Prestataire_Send = True, .Error_Prestataire_Adr = "prest@example.com",
+            .Error_Sys_Send = True, .Error_Sys_Adr = "sys@example.com"}
         Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
         Return imp
     End Function
 
     ''' <summary>Writes the files (name, text, name, text ...) into the import's folder, runs the import as
-    ''' "Exécuter" does behind the licence and answers where the files went.</summary>
+    ''' "Exécuter" does behind the licence and answers where the files went (then each error mailed, in brackets).</summary>
     Private Function Run(ByVal imp As ImportDefinition, ByVal ParamArray pFiles As String()) As String
         Assert.NotEqual("OK", modB1EDI.CheckLicenses(True))
         Directory.CreateDirectory(ImpDir)
@@ -137,7 +143,8 @@ Public Class ImportFormatRunTests
         Next
         Dialogs.Answering(Sub() Assert.True(imp.Execute(True), imp.LastErrorDescription), DialogResult.Cancel)
         Dim moved = Function(d As String) If(Directory.Exists(Path.Combine(ImpDir, d)), String.Join(", ", Directory.GetFiles(Path.Combine(ImpDir, d)).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n)), "")
-        Return "Imported: " & moved("Imported") & "; Error: " & moved("Error")
+        Dim errs = Smtp.Mails.Select(Function(m) Text.RegularExpressions.Regex.Match(SmtpSink.Decode(m), "a généré une erreur : ([^\r\n]*)").Groups(1).Value)
+        Return "Imported: " & moved("Imported") & "; Error: " & moved("Error") & String.Concat(errs.Select(Function(e) " [" & e & "]"))
     End Function
 
     ''' <summary>Runs SQL on the company's EDI database (made by the Base EDI install); answers what it prints.</summary>

@@ -97,15 +97,17 @@ End Class
 
 ''' <summary>The program's folder as the formats see it (My.Application.Info: the entry assembly's, else their own
 ''' assembly's, which the test runner may load from a shadow copy without the files shipped beside it). Ship copies
-''' there a file a part ships (its path in the repository) when it is missing; those copied are removed at the end.</summary>
+''' there a file a part ships (its path in the repository: part, "src", then its path beside the program) when it is
+''' missing; those copied are removed at the end.</summary>
 Public Class AppFolder
     Implements IDisposable
     Public ReadOnly Dir As String = Path.GetDirectoryName(If(Assembly.GetEntryAssembly(), GetType(B1_EDI_FileFormat.clsFileFormatType).Assembly).Location)
     Private ReadOnly Copied As New List(Of String)
 
     Public Sub Ship(ByVal ParamArray pRepoPath As String())
-        Dim f As String = Path.Combine(Dir, Path.GetFileName(pRepoPath(pRepoPath.Length - 1)))
+        Dim f As String = Path.Combine(Dir, Path.Combine(pRepoPath.Skip(2).ToArray()))
         If File.Exists(f) Then Return
+        Directory.CreateDirectory(Path.GetDirectoryName(f))
         File.Copy(StandInCompany.RepoPath(pRepoPath), f)
         Copied.Add(f)
     End Sub
