@@ -36,6 +36,7 @@ Public Class Format_AFP
     ''' -------------------------------------------------------------------------------
     Public Overrides Sub CheckInstall(ByRef oCompany As SAPbobsCOM.Company)
         MyBase.CheckInstall(oCompany)
+        SBOTools.CheckInstall(My.Application.Info.DirectoryPath & "\Format_AFP.o1umd")
         Dim oFF As New Format_BaseEDI
         ' Documents of this format are built on the base EDI structures, so the Format_BaseEDI
         ' installation checks run as well.

@@ -118,6 +118,22 @@ Public Class ImportFormatRunTests
         Assert.Equal("C100:ART1x2@10-10%,ART2x3@20-10%", Company.Sql("SELECT H.CardCode || ':' || group_concat(L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || CAST(L.U_OPT1_LOG_PRICE AS INT) || '-' || CAST(L.DiscPrcnt AS INT) || '%') FROM OINV H JOIN INV1 L ON L.DocEntry = H.DocEntry"))
     End Sub
 
+    ' AFP: a day's pick-up file of the platform (tab lines: date, delivery note, type, customer, reference, name,
+    ' quantity, item) is split into its delivery notes by a first run; the next stores each in the EDI database, the
+    ' pick-up's reference and delivery note in the header fields AFP's install made.
+    <Fact>
+    Public Sub AfpPickUpsAreStoredWithTheirReferenceAndDeliveryNote()
+        Files.Ship("001_B1EDIFileFormat", "src", "Format_AFP.o1umd")
+        Dim imp = Save("AFP", "LC")
+        Company.Sql("INSERT INTO OCRD (CardCode, CardName, CardType, BillToDef, ShipToDef) VALUES ('C003893', 'Plateforme AFP', 'C', 'FACT', 'LIV'), ('C000100', 'Client AFP', 'C', 'FACT', 'LIV');" &
+                    "INSERT INTO CRD1 (CardCode, Address, AdresType, Street, City) VALUES ('C003893', 'FACT', 'B', '1 rue P', 'Paris'), ('C000100', 'LIV', 'S', '2 rue A', 'Lyon');" &
+                    "INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP, U_ApplyFretFor0, U_ReqPrix) VALUES ('1', '1', 'N', 'N', '01', 'N', 'N', 'N', 'N', 'N', '', 'N', 'SELECT 10, 0');")
+        Run(imp, "AFP_20261214.txt", "Date" & vbTab & "BL" & vbCrLf & String.Join(vbTab, "20261214", "BL0001", "F", "100", "REF1", "Client AFP", "", "", "2", "ART1"))
+
+        Assert.Equal("Imported: AFP_20261214.txt, AFP_20261214_BL0001-SAV.txt; Error: ", Run(imp))
+        Assert.Equal("REF1|BL0001|C000100|ART1x2", Edi("SELECT E.U_REF_CDE_AFP || '|' || E.U_BL_AFP || '|' || E.DocCardCode || '|' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI"))
+    End Sub
+
 #Region "Outils"
 
     ''' <summary>The import of pFormat (input type pType, generated pGen, new documents or pAction on pType) saved as frmImports' save
