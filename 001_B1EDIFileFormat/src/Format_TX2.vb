@@ -34,6 +34,7 @@ Partial Public Class Format_TX2
     ''' </summary>
     Public Overrides Sub CheckInstall(ByRef oCompany As SAPbobsCOM.Company)
         MyBase.CheckInstall(oCompany)
+        SBOTools.CheckInstall(My.Application.Info.DirectoryPath & "\Format_TX2.o1umd")
 
         If Not SBOTools.UDFExists("OCRD", "MG2S_EDI_IgnDsc") Then
             Dim oUField As SAPbobsCOM.UserFieldsMD = oCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
