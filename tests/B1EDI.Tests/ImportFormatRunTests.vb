@@ -134,6 +134,17 @@ Public Class ImportFormatRunTests
         Assert.Equal("REF1|BL0001|C000100|ART1x2", Edi("SELECT E.U_REF_CDE_AFP || '|' || E.U_BL_AFP || '|' || E.DocCardCode || '|' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI"))
     End Sub
 
+    ' Agena3000: a fixed-width order of a buyer known by its EAN (the partner field of the Base EDI Carton install)
+    ' is stored in the EDI database, the notification procedure the install made runs, the file moves to "Imported".
+    <Fact>
+    Public Sub Agena3000OrderIsStoredInTheEdiDatabase()
+        Dim imp = Save("Agena3000", "CC")
+        Company.Sql("UPDATE OCRD SET U_IXVINOR_EDI_EAN = '3012345000011' WHERE CardCode = 'C100'; UPDATE OITM SET SWeight1 = 0;")
+
+        Assert.Equal("Imported: ORD1.txt; Error: ", Run(imp, "ORD1.txt", FixedOrder("AG001", "3012345000011", "ART1|3760000000011|2", "ART2|3760000000028|3")))
+        Assert.Equal("AG001|C100|ART1x2,ART2x3", Edi("SELECT E.DocClientNum || '|' || E.DocCardCode || '|' || group_concat(L.ItemCode || 'x' || CAST(L.Quantity AS INT)) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI GROUP BY E.EntryB1EDI"))
+    End Sub
+
 #Region "Outils"
 
     ''' <summary>The import of pFormat (input type pType, generated pGen, new documents or pAction on pType) saved as frmImports' save
@@ -185,6 +196,18 @@ Public Class ImportFormatRunTests
             Next
         End Using
     End Sub
+
+    ''' <summary>A fixed-width order of Agena3000 and TX2 (UNB, BGM, DTM, NAD of the buyer and the depot, then LIN, PIA, QTY
+    ''' a line): order pNum of the buyer of EAN pEan, lines "item|bar code|quantity".</summary>
+    Private Shared Function FixedOrder(ByVal pNum As String, ByVal pEan As String, ByVal ParamArray pLines As String()) As String
+        Dim nad = Function(q As String, code As String) "NAD01" & q.PadRight(3) & code.PadRight(35) & "9  " & "Client".PadRight(70) & "1 rue A".PadRight(70) & "Paris".PadRight(44) & "75001".PadRight(9) & "FR "
+        Dim s As String = "UNB01" & "SENDER01".PadRight(35) & vbCrLf & "BGM01220" & pNum.PadRight(35) & "9     " & vbCrLf & "DTM0113720261214" & vbCrLf & "DTM012  20261221" & vbCrLf & nad("BY", pEan) & vbCrLf & nad("DP", "DEP1") & vbCrLf
+        For i As Integer = 0 To pLines.Length - 1
+            Dim f = pLines(i).Split("|"c)
+            s &= "LIN01" & (i + 1).ToString.PadRight(6) & f(1).PadRight(35) & vbCrLf & "PIA01   " & f(0).PadRight(35) & "SA " & vbCrLf & "QTY0321 " & CInt(f(2)).ToString("D15") & vbCrLf
+        Next
+        Return s & "UNS01S"
+    End Function
 
 #End Region
 
