@@ -123,7 +123,6 @@ Public Class ImportFormatRunTests
     ' pick-up's reference and delivery note in the header fields AFP's install made.
     <Fact>
     Public Sub AfpPickUpsAreStoredWithTheirReferenceAndDeliveryNote()
-        Files.Ship("001_B1EDIFileFormat", "src", "Format_AFP.o1umd")
         Dim imp = Save("AFP", "LC")
         Company.Sql("INSERT INTO OCRD (CardCode, CardName, CardType, BillToDef, ShipToDef) VALUES ('C003893', 'Plateforme AFP', 'C', 'FACT', 'LIV'), ('C000100', 'Client AFP', 'C', 'FACT', 'LIV');" &
                     "INSERT INTO CRD1 (CardCode, Address, AdresType, Street, City) VALUES ('C003893', 'FACT', 'B', '1 rue P', 'Paris'), ('C000100', 'LIV', 'S', '2 rue A', 'Lyon');" &
@@ -134,21 +133,76 @@ Public Class ImportFormatRunTests
         Assert.Equal("REF1|BL0001|C000100|ART1x2", Edi("SELECT E.U_REF_CDE_AFP || '|' || E.U_BL_AFP || '|' || E.DocCardCode || '|' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI"))
     End Sub
 
-    ' Agena3000: a fixed-width order of a buyer known by its EAN (the partner field of the Base EDI Carton install)
-    ' is stored in the EDI database, the notification procedure the install made runs, the file moves to "Imported".
-    <Fact>
-    Public Sub Agena3000OrderIsStoredInTheEdiDatabase()
-        Dim imp = Save("Agena3000", "CC")
-        Company.Sql("UPDATE OCRD SET U_IXVINOR_EDI_EAN = '3012345000011' WHERE CardCode = 'C100'; UPDATE OITM SET SWeight1 = 0;")
+    ' Agena3000 and TX2: a fixed-width order of a buyer known by its EAN (the partner field of the Base EDI installs)
+    ' is stored in the EDI database with the fields the format's install made (TX2: the partner's hierarchy, read
+    ' through the customer's pallet type), the notification procedure the install made runs, the file moves to
+    ' "Imported".
+    <Theory>
+    <InlineData("Agena3000", "")>
+    <InlineData("TX2", "INSERT INTO ""@PMX_PLTY"" (Code, Name) VALUES ('P1', 'P1'); UPDATE OCRD SET U_PMX_PLTY = 'P1', U_IXVINOR_Grpmt = 'G1';")>
+    Public Sub FixedWidthOrderIsStoredInTheEdiDatabase(ByVal pFormat As String, ByVal pData As String)
+        Dim imp = Save(pFormat, "CC")
+        Company.Sql("UPDATE OCRD SET U_IXVINOR_EDI_EAN = '3012345000011' WHERE CardCode = 'C100'; UPDATE OITM SET SWeight1 = 0;" & pData)
 
         Assert.Equal("Imported: ORD1.txt; Error: ", Run(imp, "ORD1.txt", FixedOrder("AG001", "3012345000011", "ART1|3760000000011|2", "ART2|3760000000028|3")))
         Assert.Equal("AG001|C100|ART1x2,ART2x3", Edi("SELECT E.DocClientNum || '|' || E.DocCardCode || '|' || group_concat(L.ItemCode || 'x' || CAST(L.Quantity AS INT)) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI GROUP BY E.EntryB1EDI"))
     End Sub
 
+    ' EUROEDI: a fixed-width order (I interchange, E order, A partners, L lines) of a delivery place known by its
+    ' GLN is stored in the EDI database, each line at the file's price, found in the customer's price grid.
+    <Fact>
+    Public Sub EuroEdiOrderIsStoredInTheEdiDatabase()
+        Dim imp = Save("EUROEDI", "CC")
+        Company.Sql("UPDATE OCRD SET GlblLocNum = '3012345000011' WHERE CardCode = 'C100'; UPDATE OITM SET U_TARIF = 10;")
+        Dim order As String = "I3012345000004".PadRight(45) & "EU001".PadRight(14) & "ORDERS" & vbCrLf & "E" & "EU001".PadRight(45) & "2026121420261221" & vbCrLf &
+            "A".PadRight(40) & "DP 3012345000011".PadRight(23) & "Client".PadRight(187) & vbCrLf &
+            "L".PadRight(36) & "0001" & "3760000000011".PadRight(83) & "0000002000" & "".PadRight(13) & "0000000010000000"
+
+        Assert.Equal("Imported: ORD1.txt; Error: ", Run(imp, "ORD1.txt", order))
+        Assert.Equal("EU001|C100|ART1x2@10", Edi("SELECT E.DocClientNum || '|' || E.DocCardCode || '|' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || CAST(L.UnitPrice AS INT) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI"))
+    End Sub
+
+    ' CDE_CALLEVEL: an xCBL order (its input type DC, the sales quotation) of a customer known by its core name (the
+    ' field its install made) becomes a quotation of a service line priced at the order line's amount.
+    <Fact>
+    Public Sub CallevelOrderBecomesTheCustomersQuotation()
+        Dim imp = Save("CDE_CALLEVEL", "DC")
+        Company.Sql("INSERT INTO OITM (ItemCode, ItemName, SellItem, InvntItem) VALUES ('VE PREST', 'Prestation', 'Y', 'N'); UPDATE OCRD SET U_IXVINOR_B1E_EVLAREN_CN = 'ALPHA' WHERE CardCode = 'C100';")
+        Dim xcbl As String = "<?xml version=""1.0"" encoding=""utf-8""?><Order xmlns:core=""rrn:org.xcbl:schemas/xcbl/v4_0/core/core.xsd""><OrderHeader><OrderNumber><BuyerOrderNumber>CMD1</BuyerOrderNumber></OrderNumber><OrderIssueDate>14/12/2026</OrderIssueDate>" &
+            "<OrderDates><RequestedDeliverByDate>21/12/2026</RequestedDeliverByDate></OrderDates><OrderParty><BuyerParty><core:PrimaryContact><core:ContactName>Jean Martin</core:ContactName><core:ListOfContactNumber><core:ContactNumber><core:ContactNumberValue>jm@example.com</core:ContactNumberValue>" &
+            "<core:ContactNumberTypeCoded>EmailAddress</core:ContactNumberTypeCoded></core:ContactNumber></core:ListOfContactNumber></core:PrimaryContact></BuyerParty><BillToParty><core:NameAddress><core:Name1>ALPHA</core:Name1><core:ExternalAddressID>Client ALPHA</core:ExternalAddressID></core:NameAddress></BillToParty>" &
+            "<ShipToParty><core:NameAddress><core:ExternalAddressID>S1</core:ExternalAddressID><core:Name1>Site</core:Name1><core:Street>1 rue A</core:Street></core:NameAddress></ShipToParty></OrderParty></OrderHeader><OrderDetail><ListOfItemDetail><ItemDetail><BaseItemDetail><LineItemNum>" &
+            "<core:BuyerLineItemNum>1</core:BuyerLineItemNum><ItemIdentifiers><core:PartNumbers><core:SellerPartNumber><core:PartID>P1</core:PartID></core:SellerPartNumber></core:PartNumbers></ItemIdentifiers><core:ItemDescription>Pose</core:ItemDescription><TotalQuantity><core:QuantityValue>2</core:QuantityValue></TotalQuantity>" &
+            "</LineItemNum></BaseItemDetail><PricingDetail><core:ListOfPrice><core:Price><core:UnitPrice><core:UnitPriceValue>10</core:UnitPriceValue></core:UnitPrice></core:Price></core:ListOfPrice></PricingDetail><LineItemNote>Note</LineItemNote></ItemDetail></ListOfItemDetail></OrderDetail></Order>"
+
+        Assert.Equal("Imported: CDE1.xml; Error: ", Run(imp, "CDE1.xml", xcbl))
+        Assert.Equal("C100|CMD1|VE PRESTx1@20", Company.Sql("SELECT H.CardCode || '|' || H.NumAtCard || '|' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || CAST(L.Price AS INT) FROM OQUT H JOIN QUT1 L ON L.DocEntry = H.DocEntry"))
+    End Sub
+
+    ' HLF (input type SM, fuel goods issues): a day's fuel card file (date, plate, service, fuel, litres x100, price
+    ' x10000) becomes a goods issue of the fuel, its line costed on the vehicle's codes (an item of group 113 named
+    ' by the plate). The format reads its dates as the French Windows it runs on does.
+    <Fact>
+    Public Sub HlfFuelFileBecomesAGoodsIssueCostedOnTheVehicle()
+        Files.Ship("001_B1EDIFileFormat", "src", "HLF", "Format_HLF.o1umd")
+        Dim imp = Save("HLF", "SM")
+        Company.Sql("INSERT INTO OITM (ItemCode, ItemName, InvntItem) VALUES ('CARBURANT_GO', 'Gazole', 'Y');" &
+                    "INSERT INTO OITM (ItemCode, ItemName, FrgnName, ItmsGrpCod, U_OcrCode, U_OcrCode2) VALUES ('VEH1', 'Camion 1', 'AB-123-CD', 113, 'PL1', 'SEG');")
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        Try
+            Assert.Equal("Imported: HLF1.txt; Error: ", Run(imp, "HLF1.txt", "1;20261214;TAB;""AB-123-CD"";;;""TALRATIX"";;""Dupont"";;;;;;""GOI"";;;;;5000;15000;"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal("CARBURANT_GOx50@1.5/PL1/SEG|AB-123-CD", Company.Sql("SELECT L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || L.PriceBefDi || '/' || L.OcrCode || '/' || L.OcrCode2 || '|' || L.U_OPT1_B1E_HL_Immat FROM OIGE H JOIN IGE1 L ON L.DocEntry = H.DocEntry"))
+    End Sub
+
 #Region "Outils"
 
     ''' <summary>The import of pFormat (input type pType, generated pGen, new documents or pAction on pType) saved as frmImports' save
-    ''' button does: its install runs through the connection (the ecotax question answered "Annuler").</summary>
+    ''' button does: its install runs through the connection, with its install file Format_&lt;format&gt;.o1umd when it has
+    ''' one (the ecotax question answered "Annuler").</summary>
     Private Function Save(ByVal pFormat As String, ByVal pType As String, Optional ByVal pGen As String = Nothing, Optional ByVal pAction As ImportDefinition.enTypeAction = ImportDefinition.enTypeAction.NewDoc) As ImportDefinition
         Dim imp As New ImportDefinition With {
             .Import_Name = "Imp " & pFormat, .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
@@ -156,6 +210,7 @@ Public Class ImportFormatRunTests
             .Import_Action = pAction, .Import_SapGenere_DocType = If(pGen, pType), .Import_SapBased_DocType = If(pAction = ImportDefinition.enTypeAction.NewDoc, "", pType), .Import_Dir_Save_ImportFile = ImpDir,
             .Error_SBO_Send = True, .Error_SBO_Adr = "sbo@example.com", .Error_Prestataire_Send = True, .Error_Prestataire_Adr = "prest@example.com",
             .Error_Sys_Send = True, .Error_Sys_Adr = "sys@example.com"}
+        If File.Exists(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", "Format_" & pFormat & ".o1umd")) Then Files.Ship("001_B1EDIFileFormat", "src", "Format_" & pFormat & ".o1umd")
         Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
         Return imp
     End Function
