@@ -317,7 +317,7 @@ Public Class ExportJobsTests
     Public Sub Tx2ExportWritesTheResponseToAnOrder()
         Dim def = Definition("ORDRSP TX2", "TX2", "CC")
         Using New Dialogs(DialogResult.Cancel) ' the install asks how ecotaxes are kept: none
-            Save(def, "Format_BaseEDI.o1umd")
+            Save(def, "Format_BaseEDI.o1umd", "Format_TX2.o1umd")
         End Using
         Company.Sql("ALTER TABLE ORDR ADD COLUMN U_SYMETIX_EDI_EmtCode NVARCHAR(50);" &
                     "INSERT INTO OADM (CompnyName, FreeZoneNo) VALUES ('Fournisseur SA', '123');" &
