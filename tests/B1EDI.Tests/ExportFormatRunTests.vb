@@ -26,7 +26,7 @@ Public Class ExportFormatRunTests
             Files.Ship("004_B1EDI", "src", "DocType.txt")
             clsDocTypeDefinition.LoadDocDefinition()
         End If
-        For Each f In {"Format_BaseEDI.o1umd", "Format_BaseEDI_Carton.o1umd", "Format_TLR.o1umd", "Format_TLR.ini", "Format_NATIXIS.o1umd", "Format_WELTARIX.o1umd", "Reqsql_ConnecteurTNT.sql", "ReqSql_OPTO33_Plat.sql"}
+        For Each f In {"Format_BaseEDI.o1umd", "Format_BaseEDI_Carton.o1umd", "Format_TLR.o1umd", "Format_TLR.ini", "Format_NATIXIS.o1umd", "Format_WELTARIX.o1umd", "Format_TX2.o1umd", "Reqsql_ConnecteurTNT.sql", "ReqSql_OPTO33_Plat.sql"}
             Files.Ship("001_B1EDIFileFormat", "src", f)
         Next
         GlobalSaveSetting(App, "ConfigCon", "SQLServer", Root, Nothing)

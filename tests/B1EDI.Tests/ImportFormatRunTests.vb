@@ -1,0 +1,269 @@
+Imports System.IO
+Imports Xunit
+Imports IXVINOR_ClassLib.Objets
+Imports B1_EDI_Tools
+Imports B1_EDI_FileFormat
+
+' One import run (J20) of the formats whose runs stopped before making their documents: the import is saved as
+' frmImports' save does (the format's install, through the connection), the company gets the data the user
+' keeps (partners, items, the format's settings rows), the files are written into the import's folder and the
+' run is started as the button starts it behind the licence check (which the stand-in refuses). Run with
+' MONO_IOMAP=all, as .ci/run does.
+<Collection("B1-EDI settings")>
+Public Class ImportFormatRunTests
+    Implements IDisposable
+
+    Private Const App As String = "B1-EDI"
+    Private ReadOnly Company As New StandInCompany("SBO_FMR_" & Guid.NewGuid().ToString("N").Substring(0, 8))
+    Private ReadOnly ImpDir As String = Path.Combine(Company.ServerDir, "imp")
+    Private ReadOnly Settings As New SavedSettings(App, "ConfigCon\SQLServer", "ConfigCon\SQLUser", "ConfigCon\SQLPassword",
+        "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows", "ConfigCon\CheckImport", "ConfigCon\RepLogImport", "ConfigCon\ServeurSMTP", "ConfigCon\DefaultExpMail")
+    ' The program's folder as the formats see it, with the install files and data files shipped beside it.
+    Private ReadOnly Files As New AppFolder
+    ' The error mails of the runs (the reason a file ends in "Error").
+    Private ReadOnly Smtp As New SmtpSink
+
+    Public Sub New()
+        GlobalSaveSetting(App, "ConfigCon", "SQLServer", Company.ServerDir, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "TypeServeur", "MSSQL2012", Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "SQLAuthModeWindows", False, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "CheckImport", False, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "RepLogImport", Path.Combine(Company.ServerDir, "logs"), Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "ServeurSMTP", "127.0.0.1:" & Smtp.Port.ToString, Nothing)
+        GlobalSaveSetting(App, "ConfigCon", "DefaultExpMail", "edi@example.com", Nothing)
+        For Each f In {"Format_BaseEDI.o1umd", "Format_BaseEDI_Carton.o1umd"}
+            Files.Ship("001_B1EDIFileFormat", "src", f)
+        Next
+        Files.Ship("004_B1EDI", "src", "DocType.txt")
+        clsDocTypeDefinition.DocList = Nothing
+        clsDocTypeDefinition.LoadDocDefinition()
+        Company.Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C100', 'Client Alpha', 'C'), ('C200', 'Client Beta', 'C');" &
+                    "INSERT INTO OITM (ItemCode, ItemName, CodeBars, SalPackUn, SellItem, PrchseItem, InvntItem) VALUES ('ART1', 'Article 1', '3760000000011', 1, 'Y', 'Y', 'Y'), ('ART2', 'Article 2', '3760000000028', 1, 'Y', 'Y', 'Y');")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Smtp.Dispose()
+        Settings.Dispose()
+        Files.Dispose()
+        Company.Dispose()
+    End Sub
+
+    ' Base EDI Carton alone: its install makes the settings fields and the order's sender code field its documents
+    ' read and write; two EDI orders named by their files become SAP orders, both files move to "Imported".
+    <Fact>
+    Public Sub BaseEdiCartonAloneMakesTheOrdersOfTheEdiDatabase()
+        Dim imp = Save("BASEEDICarton", "CC")
+        Company.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP, U_ApplyFretFor0) VALUES ('1', '1', 'N', 'N', '01', 'N', 'N', 'N', 'N', 'N', '', 'N');")
+        Edi("INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocClientDueDate, DocCardCode) VALUES (1, 'CC', 3, 'CMD1', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C100'), (2, 'CC', 3, 'CMD2', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C200');" &
+            "INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES (1, 0, 'ART1', 2, 10), (1, 1, 'ART2', 3, 20), (2, 0, 'ART2', 4, 5);")
+
+        Assert.Equal("Imported: CC_1.txt, CC_2.txt; Error: ", Run(imp, "CC_1.txt", "1;" & Company.CompanyDB, "CC_2.txt", "2;" & Company.CompanyDB))
+        Assert.Equal("C100:ART1x2,ART2x3" & vbLf & "C200:ART2x4", Company.Sql("SELECT H.CardCode || ':' || group_concat(L.ItemCode || 'x' || CAST(L.Quantity AS INT)) FROM ORDR H JOIN RDR1 L ON L.DocEntry = H.DocEntry GROUP BY H.DocEntry ORDER BY H.CardCode"))
+    End Sub
+
+    ' BASEGSF (VALVOBEX): the first purchase order of a customer (known by its SIRET) is numbered in the empty EDI
+    ' database and stored there.
+    <Fact>
+    Public Sub ValvobexStoresTheFirstOrderIntoTheEmptyEdiDatabase()
+        Files.Ship("001_B1EDIFileFormat", "src", "Format_VALVOBEX_OO.o1umd")
+        Dim imp = Save("BaseVALVOBEX", "CC")
+        Company.Sql("UPDATE OCRD SET AddID = '11111111100011' WHERE CardCode = 'C100'; UPDATE OITM SET U_BLOQUE = 'N';" &
+                    "INSERT INTO ""@MG2S_EDI_PARAMAGP"" (Code, Name, U_OptionFormat, U_CardCodeFrom, U_GereShipTo) VALUES ('1', '1', '', '', 'N');")
+        Dim po As String = "<?xml version=""1.0"" encoding=""utf-8""?><ROOT><G1_INT_508A_01><PO_ID>PO1</PO_ID><PO_DT>2026-12-14</PO_DT><G1_INT_508A_03><G1_SIRET>11111111100011</G1_SIRET></G1_INT_508A_03>" &
+            "<G1_INT_508A_06><LINE_NBR>1</LINE_NBR><ITM_ID_VNDR>ART1</ITM_ID_VNDR><G1_INT_508A_07><SCHED_NBR>1</SCHED_NBR><DUE_DT>2026-12-21</DUE_DT><QTY_PO>2</QTY_PO></G1_INT_508A_07></G1_INT_508A_06></G1_INT_508A_01></ROOT>"
+
+        Assert.Equal("Imported: PO1.xml; Error: ", Run(imp, "PO1.xml", po))
+        Assert.Equal("1|PO1|C100|ART1|2", Edi("SELECT E.EntryB1EDI || '|' || E.DocClientNum || '|' || E.DocCardCode || '|' || L.ItemCode || '|' || CAST(L.Quantity AS INT) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI"))
+    End Sub
+
+    ' Fenbetor: each warehouse preparation report (ASC file: order number, line, item, lot, quantity x100, date)
+    ' updates the lines of its own order sent to the warehouse.
+    <Fact>
+    Public Sub FenbetorPreparationReportsUpdateTheirOwnOrders()
+        Dim imp = Save("Fenbetor", "CC", "CC", ImportDefinition.enTypeAction.UpdateDoc)
+        Company.Sql("INSERT INTO ORDR (DocEntry, DocNum, ObjType, DocType, DocStatus, CANCELED, CardCode, U_IXVINOR_NoOrdre) VALUES (5, 501, '17', 'I', 'O', 'N', 'C100', 'OL00000501'), (6, 502, '17', 'I', 'O', 'N', 'C200', 'OL00000502');" &
+                    "INSERT INTO RDR1 (DocEntry, LineNum, ObjType, ItemCode, Quantity, OpenQty, Price, LineStatus, BaseType, U_IXVINOR_Fenbetor_Line) VALUES (5, 0, '17', 'ART1', 2, 2, 10, 'O', -1, '1'), (6, 0, '17', 'ART2', 4, 4, 10, 'O', -1, '1');")
+        Dim asc = Function(o As String, it As String, q As Integer) o.PadRight(10) & "00010" & it.PadRight(20) & "LOT1".PadRight(10) & (q * 100).ToString("D8") & "20261214"
+
+        Assert.Equal("Imported: ASC_501.txt, ASC_502.txt; Error: ", Run(imp, "ASC_501.txt", asc("OL00000501", "ART1", 2), "ASC_502.txt", asc("OL00000502", "ART2", 3)))
+        Assert.Equal("501:ART1x2" & vbLf & "502:ART2x3", Company.Sql("SELECT H.DocNum || ':' || L.ItemCode || 'x' || L.U_IXVINOR_Fenbetor_Prep FROM ORDR H JOIN RDR1 L ON L.DocEntry = H.DocEntry ORDER BY H.DocNum"))
+    End Sub
+
+    ' EasyRest stock issues and transfers (generated as stock transfers, TS: no marketing document): saving the
+    ' import makes the shops' settings table; a shop's file makes its goods issue, or its transfer from the ceding
+    ' warehouse.
+    <Theory>
+    <InlineData("EasyRestStock", "SOR_1.0", "ART1x2@01", "SELECT L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || L.WhsCode FROM OIGE H JOIN IGE1 L ON L.DocEntry = H.DocEntry")>
+    <InlineData("EasyRestTransfert", "TRF_1.0", "02>ART1x2@01", "SELECT H.Filler || '>' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || L.WhsCode FROM OWTR H JOIN WTR1 L ON L.DocEntry = H.DocEntry")>
+    Public Sub EasyRestStockFileMakesItsMovementFromTheShopsSettings(ByVal pFormat As String, ByVal pFmt As String, ByVal pMade As String, ByVal pQuery As String)
+        Dim imp = Save(pFormat, "TS")
+        Company.Sql("INSERT INTO OWHS (WhsCode) VALUES ('01'), ('02');" &
+                    "INSERT INTO ""@IXVINOR_EDI_MAGFSF"" (Code, Name, U_NumBoutiqueSAP, U_NumBoutiqueER, U_ClientComptoire, U_MagasinCedant) VALUES ('1', '1', '01', 'B1', 'C100', '02');")
+
+        Assert.Equal("Imported: ER1.csv; Error: ", Run(imp, "ER1.csv", "FMT;" & pFmt & vbCrLf & "BTQ;B1" & vbCrLf & "LIG;ART1;2"))
+        Assert.Equal(pMade, Company.Sql(pQuery))
+    End Sub
+
+    ' LOGWIN: a sales workbook named in @OPT1_LOGWIN_FILES (its customer and discount) becomes the customer's
+    ' invoice, its columns found by their headers in Format_Logwin.ini, shipped beside the program.
+    <Fact>
+    Public Sub LogwinSalesWorkbookBecomesTheCustomersInvoice()
+        Files.Ship("001_B1EDIFileFormat", "src", "Format_Logwin.ini")
+        Dim imp = Save("LOGWIN", "FC")
+        Company.Sql("INSERT INTO OWHS (WhsCode) VALUES ('01'); INSERT INTO ""@OPT1_LOGWIN_FILES"" (Code, Name, U_FileName, U_Type, U_CardCode, U_Discount) VALUES ('1', '1', 'ventes1.xlsx', 'FC', 'C100', 10);")
+        Directory.CreateDirectory(ImpDir)
+        Xlsx(Path.Combine(ImpDir, "VENTES1.xlsx"), "Article;Quantite;Prix;Remise", "ART1;2;10;0", "ART2;3;20;0")
+
+        Assert.Equal("Imported: VENTES1.xlsx; Error: ", Run(imp))
+        Assert.Equal("C100:ART1x2@10-10%,ART2x3@20-10%", Company.Sql("SELECT H.CardCode || ':' || group_concat(L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || CAST(L.U_OPT1_LOG_PRICE AS INT) || '-' || CAST(L.DiscPrcnt AS INT) || '%') FROM OINV H JOIN INV1 L ON L.DocEntry = H.DocEntry"))
+    End Sub
+
+    ' AFP: a day's pick-up file of the platform (tab lines: date, delivery note, type, customer, reference, name,
+    ' quantity, item) is split into its delivery notes by a first run; the next stores each in the EDI database, the
+    ' pick-up's reference and delivery note in the header fields AFP's install made.
+    <Fact>
+    Public Sub AfpPickUpsAreStoredWithTheirReferenceAndDeliveryNote()
+        Dim imp = Save("AFP", "LC")
+        Company.Sql("INSERT INTO OCRD (CardCode, CardName, CardType, BillToDef, ShipToDef) VALUES ('C003893', 'Plateforme AFP', 'C', 'FACT', 'LIV'), ('C000100', 'Client AFP', 'C', 'FACT', 'LIV');" &
+                    "INSERT INTO CRD1 (CardCode, Address, AdresType, Street, City) VALUES ('C003893', 'FACT', 'B', '1 rue P', 'Paris'), ('C000100', 'LIV', 'S', '2 rue A', 'Lyon');" &
+                    "INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP, U_ApplyFretFor0, U_ReqPrix) VALUES ('1', '1', 'N', 'N', '01', 'N', 'N', 'N', 'N', 'N', '', 'N', 'SELECT 10, 0');")
+        Run(imp, "AFP_20261214.txt", "Date" & vbTab & "BL" & vbCrLf & String.Join(vbTab, "20261214", "BL0001", "F", "100", "REF1", "Client AFP", "", "", "2", "ART1"))
+
+        Assert.Equal("Imported: AFP_20261214.txt, AFP_20261214_BL0001-SAV.txt; Error: ", Run(imp))
+        Assert.Equal("REF1|BL0001|C000100|ART1x2", Edi("SELECT E.U_REF_CDE_AFP || '|' || E.U_BL_AFP || '|' || E.DocCardCode || '|' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI"))
+    End Sub
+
+    ' Agena3000 and TX2: a fixed-width order of a buyer known by its EAN (the partner field of the Base EDI installs)
+    ' is stored in the EDI database with the fields the format's install made (TX2: the partner's hierarchy, read
+    ' through the customer's pallet type), the notification procedure the install made runs, the file moves to
+    ' "Imported".
+    <Theory>
+    <InlineData("Agena3000", "")>
+    <InlineData("TX2", "INSERT INTO ""@PMX_PLTY"" (Code, Name) VALUES ('P1', 'P1'); UPDATE OCRD SET U_PMX_PLTY = 'P1', U_IXVINOR_Grpmt = 'G1';")>
+    Public Sub FixedWidthOrderIsStoredInTheEdiDatabase(ByVal pFormat As String, ByVal pData As String)
+        Dim imp = Save(pFormat, "CC")
+        Company.Sql("UPDATE OCRD SET U_IXVINOR_EDI_EAN = '3012345000011' WHERE CardCode = 'C100'; UPDATE OITM SET SWeight1 = 0;" & pData)
+
+        Assert.Equal("Imported: ORD1.txt; Error: ", Run(imp, "ORD1.txt", FixedOrder("AG001", "3012345000011", "ART1|3760000000011|2", "ART2|3760000000028|3")))
+        Assert.Equal("AG001|C100|ART1x2,ART2x3", Edi("SELECT E.DocClientNum || '|' || E.DocCardCode || '|' || group_concat(L.ItemCode || 'x' || CAST(L.Quantity AS INT)) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI GROUP BY E.EntryB1EDI"))
+    End Sub
+
+    ' EUROEDI: a fixed-width order (I interchange, E order, A partners, L lines) of a delivery place known by its
+    ' GLN is stored in the EDI database, each line at the file's price, found in the customer's price grid.
+    <Fact>
+    Public Sub EuroEdiOrderIsStoredInTheEdiDatabase()
+        Dim imp = Save("EUROEDI", "CC")
+        Company.Sql("UPDATE OCRD SET GlblLocNum = '3012345000011' WHERE CardCode = 'C100'; UPDATE OITM SET U_TARIF = 10;")
+        Dim order As String = "I3012345000004".PadRight(45) & "EU001".PadRight(14) & "ORDERS" & vbCrLf & "E" & "EU001".PadRight(45) & "2026121420261221" & vbCrLf &
+            "A".PadRight(40) & "DP 3012345000011".PadRight(23) & "Client".PadRight(187) & vbCrLf &
+            "L".PadRight(36) & "0001" & "3760000000011".PadRight(83) & "0000002000" & "".PadRight(13) & "0000000010000000"
+
+        Assert.Equal("Imported: ORD1.txt; Error: ", Run(imp, "ORD1.txt", order))
+        Assert.Equal("EU001|C100|ART1x2@10", Edi("SELECT E.DocClientNum || '|' || E.DocCardCode || '|' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || CAST(L.UnitPrice AS INT) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI"))
+    End Sub
+
+    ' CDE_CALLEVEL: an xCBL order (its input type DC, the sales quotation) of a customer known by its core name (the
+    ' field its install made) becomes a quotation of a service line priced at the order line's amount.
+    <Fact>
+    Public Sub CallevelOrderBecomesTheCustomersQuotation()
+        Dim imp = Save("CDE_CALLEVEL", "DC")
+        Company.Sql("INSERT INTO OITM (ItemCode, ItemName, SellItem, InvntItem) VALUES ('VE PREST', 'Prestation', 'Y', 'N'); UPDATE OCRD SET U_IXVINOR_B1E_EVLAREN_CN = 'ALPHA' WHERE CardCode = 'C100';")
+        Dim xcbl As String = "<?xml version=""1.0"" encoding=""utf-8""?><Order xmlns:core=""rrn:org.xcbl:schemas/xcbl/v4_0/core/core.xsd""><OrderHeader><OrderNumber><BuyerOrderNumber>CMD1</BuyerOrderNumber></OrderNumber><OrderIssueDate>14/12/2026</OrderIssueDate>" &
+            "<OrderDates><RequestedDeliverByDate>21/12/2026</RequestedDeliverByDate></OrderDates><OrderParty><BuyerParty><core:PrimaryContact><core:ContactName>Jean Martin</core:ContactName><core:ListOfContactNumber><core:ContactNumber><core:ContactNumberValue>jm@example.com</core:ContactNumberValue>" &
+            "<core:ContactNumberTypeCoded>EmailAddress</core:ContactNumberTypeCoded></core:ContactNumber></core:ListOfContactNumber></core:PrimaryContact></BuyerParty><BillToParty><core:NameAddress><core:Name1>ALPHA</core:Name1><core:ExternalAddressID>Client ALPHA</core:ExternalAddressID></core:NameAddress></BillToParty>" &
+            "<ShipToParty><core:NameAddress><core:ExternalAddressID>S1</core:ExternalAddressID><core:Name1>Site</core:Name1><core:Street>1 rue A</core:Street></core:NameAddress></ShipToParty></OrderParty></OrderHeader><OrderDetail><ListOfItemDetail><ItemDetail><BaseItemDetail><LineItemNum>" &
+            "<core:BuyerLineItemNum>1</core:BuyerLineItemNum><ItemIdentifiers><core:PartNumbers><core:SellerPartNumber><core:PartID>P1</core:PartID></core:SellerPartNumber></core:PartNumbers></ItemIdentifiers><core:ItemDescription>Pose</core:ItemDescription><TotalQuantity><core:QuantityValue>2</core:QuantityValue></TotalQuantity>" &
+            "</LineItemNum></BaseItemDetail><PricingDetail><core:ListOfPrice><core:Price><core:UnitPrice><core:UnitPriceValue>10</core:UnitPriceValue></core:UnitPrice></core:Price></core:ListOfPrice></PricingDetail><LineItemNote>Note</LineItemNote></ItemDetail></ListOfItemDetail></OrderDetail></Order>"
+
+        Assert.Equal("Imported: CDE1.xml; Error: ", Run(imp, "CDE1.xml", xcbl))
+        Assert.Equal("C100|CMD1|VE PRESTx1@20", Company.Sql("SELECT H.CardCode || '|' || H.NumAtCard || '|' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || CAST(L.Price AS INT) FROM OQUT H JOIN QUT1 L ON L.DocEntry = H.DocEntry"))
+    End Sub
+
+    ' HLF (input type SM, fuel goods issues): a day's fuel card file (date, plate, service, fuel, litres x100, price
+    ' x10000) becomes a goods issue of the fuel, its line costed on the vehicle's codes (an item of group 113 named
+    ' by the plate). The format reads its dates as the French Windows it runs on does.
+    <Fact>
+    Public Sub HlfFuelFileBecomesAGoodsIssueCostedOnTheVehicle()
+        Files.Ship("001_B1EDIFileFormat", "src", "HLF", "Format_HLF.o1umd")
+        Dim imp = Save("HLF", "SM")
+        Company.Sql("INSERT INTO OITM (ItemCode, ItemName, InvntItem) VALUES ('CARBURANT_GO', 'Gazole', 'Y');" &
+                    "INSERT INTO OITM (ItemCode, ItemName, FrgnName, ItmsGrpCod, U_OcrCode, U_OcrCode2) VALUES ('VEH1', 'Camion 1', 'AB-123-CD', 113, 'PL1', 'SEG');")
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        Try
+            Assert.Equal("Imported: HLF1.txt; Error: ", Run(imp, "HLF1.txt", "1;20261214;TAB;""AB-123-CD"";;;""TALRATIX"";;""Dupont"";;;;;;""GOI"";;;;;5000;15000;"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal("CARBURANT_GOx50@1.5/PL1/SEG|AB-123-CD", Company.Sql("SELECT L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || L.PriceBefDi || '/' || L.OcrCode || '/' || L.OcrCode2 || '|' || L.U_OPT1_B1E_HL_Immat FROM OIGE H JOIN IGE1 L ON L.DocEntry = H.DocEntry"))
+    End Sub
+
+#Region "Outils"
+
+    ''' <summary>The import of pFormat (input type pType, generated pGen, new documents or pAction on pType) saved as frmImports' save
+    ''' button does: its install runs through the connection, with its install file Format_&lt;format&gt;.o1umd when it has
+    ''' one (the ecotax question answered "Annuler").</summary>
+    Private Function Save(ByVal pFormat As String, ByVal pType As String, Optional ByVal pGen As String = Nothing, Optional ByVal pAction As ImportDefinition.enTypeAction = ImportDefinition.enTypeAction.NewDoc) As ImportDefinition
+        Dim imp As New ImportDefinition With {
+            .Import_Name = "Imp " & pFormat, .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
+            .Import_Input_EdiFileType = pFormat, .Import_Input_EdiDocType = pType, .Import_Actif = True,
+            .Import_Action = pAction, .Import_SapGenere_DocType = If(pGen, pType), .Import_SapBased_DocType = If(pAction = ImportDefinition.enTypeAction.NewDoc, "", pType), .Import_Dir_Save_ImportFile = ImpDir,
+            .Error_SBO_Send = True, .Error_SBO_Adr = "sbo@example.com", .Error_Prestataire_Send = True, .Error_Prestataire_Adr = "prest@example.com",
+            .Error_Sys_Send = True, .Error_Sys_Adr = "sys@example.com"}
+        If File.Exists(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", "Format_" & pFormat & ".o1umd")) Then Files.Ship("001_B1EDIFileFormat", "src", "Format_" & pFormat & ".o1umd")
+        Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
+        Return imp
+    End Function
+
+    ''' <summary>Writes the files (name, text, name, text ...) into the import's folder, runs the import as
+    ''' "Exécuter" does behind the licence and answers where the files went (then each error mailed, in brackets).</summary>
+    Private Function Run(ByVal imp As ImportDefinition, ByVal ParamArray pFiles As String()) As String
+        Assert.NotEqual("OK", modB1EDI.CheckLicenses(True))
+        Directory.CreateDirectory(ImpDir)
+        For i As Integer = 0 To pFiles.Length - 1 Step 2
+            File.WriteAllText(Path.Combine(ImpDir, pFiles(i)), pFiles(i + 1) & vbCrLf, Text.Encoding.GetEncoding(1252))
+        Next
+        Dialogs.Answering(Sub() Assert.True(imp.Execute(True), imp.LastErrorDescription), DialogResult.Cancel)
+        Dim moved = Function(d As String) If(Directory.Exists(Path.Combine(ImpDir, d)), String.Join(", ", Directory.GetFiles(Path.Combine(ImpDir, d)).Select(Function(p) Path.GetFileName(p)).OrderBy(Function(n) n)), "")
+        Dim errs = Smtp.Mails.Select(Function(m) Text.RegularExpressions.Regex.Match(SmtpSink.Decode(m), "a généré une erreur : ([^\r\n]*)").Groups(1).Value)
+        Return "Imported: " & moved("Imported") & "; Error: " & moved("Error") & String.Concat(errs.Select(Function(e) " [" & e & "]"))
+    End Function
+
+    ''' <summary>Runs SQL on the company's EDI database (made by the Base EDI install); answers what it prints.</summary>
+    Private Function Edi(ByVal pSql As String) As String
+        Return Company.Sql("ATTACH '" & Path.Combine(Company.ServerDir, Company.CompanyDB & "_B1EDIImport.db") & "' AS edi; " & pSql.Replace("Import_", "edi.Import_"))
+    End Function
+
+    ''' <summary>A one-sheet .xlsx workbook of these rows (cells separated by ";", the first row the headers),
+    ''' its cells inline strings.</summary>
+    Private Shared Sub Xlsx(ByVal pPath As String, ByVal ParamArray pRows As String())
+        Const Rel As String = "http://schemas.openxmlformats.org/officeDocument/2006/relationships"
+        Const Pkg As String = "<Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""" & Rel
+        Using z = IO.Compression.ZipFile.Open(pPath, IO.Compression.ZipArchiveMode.Create)
+            For Each part In {"[Content_Types].xml|<Types xmlns=""http://schemas.openxmlformats.org/package/2006/content-types""><Default Extension=""rels"" ContentType=""application/vnd.openxmlformats-package.relationships+xml""/><Default Extension=""xml"" ContentType=""application/xml""/><Override PartName=""/xl/workbook.xml"" ContentType=""application/vnd.openxmlformats-officedocument.spreadsheetml.sheet.main+xml""/><Override PartName=""/xl/worksheets/sheet1.xml"" ContentType=""application/vnd.openxmlformats-officedocument.spreadsheetml.worksheet+xml""/></Types>",
+                              "_rels/.rels|" & Pkg & "/officeDocument"" Target=""xl/workbook.xml""/></Relationships>",
+                              "xl/_rels/workbook.xml.rels|" & Pkg & "/worksheet"" Target=""worksheets/sheet1.xml""/></Relationships>",
+                              "xl/workbook.xml|<workbook xmlns=""http://schemas.openxmlformats.org/spreadsheetml/2006/main"" xmlns:r=""" & Rel & """><sheets><sheet name=""F1"" sheetId=""1"" r:id=""rId1""/></sheets></workbook>",
+                              "xl/worksheets/sheet1.xml|<worksheet xmlns=""http://schemas.openxmlformats.org/spreadsheetml/2006/main""><sheetData>" & String.Concat(pRows.Select(Function(r) "<row>" & String.Concat(r.Split(";"c).Select(Function(c) "<c t=""inlineStr""><is><t>" & c & "</t></is></c>")) & "</row>")) & "</sheetData></worksheet>"}
+                Using w As New StreamWriter(z.CreateEntry(part.Split("|"c)(0)).Open())
+                    w.Write("<?xml version=""1.0"" encoding=""UTF-8""?>" & part.Substring(part.IndexOf("|"c) + 1))
+                End Using
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>A fixed-width order of Agena3000 and TX2 (UNB, BGM, DTM, NAD of the buyer and the depot, then LIN, PIA, QTY
+    ''' a line): order pNum of the buyer of EAN pEan, lines "item|bar code|quantity".</summary>
+    Private Shared Function FixedOrder(ByVal pNum As String, ByVal pEan As String, ByVal ParamArray pLines As String()) As String
+        Dim nad = Function(q As String, code As String) "NAD01" & q.PadRight(3) & code.PadRight(35) & "9  " & "Client".PadRight(70) & "1 rue A".PadRight(70) & "Paris".PadRight(44) & "75001".PadRight(9) & "FR "
+        Dim s As String = "UNB01" & "SENDER01".PadRight(35) & vbCrLf & "BGM01220" & pNum.PadRight(35) & "9     " & vbCrLf & "DTM0113720261214" & vbCrLf & "DTM012  20261221" & vbCrLf & nad("BY", pEan) & vbCrLf & nad("DP", "DEP1") & vbCrLf
+        For i As Integer = 0 To pLines.Length - 1
+            Dim f = pLines(i).Split("|"c)
+            s &= "LIN01" & (i + 1).ToString.PadRight(6) & f(1).PadRight(35) & vbCrLf & "PIA01   " & f(0).PadRight(35) & "SA " & vbCrLf & "QTY0321 " & CInt(f(2)).ToString("D15") & vbCrLf
+        Next
+        Return s & "UNS01S"
+    End Function
+
+#End Region
+
+End Class
