@@ -41,7 +41,8 @@
 '   "seq".NEXTVAL (HANA)              -> the next value of the sequence kept as table "#SQ seq" (one per statement)
 '   IF [NOT] EXISTS (q) statement     -> the statement when q gives rows (or none);  (SELECT ...) alone -> the SELECT
 '   CREATE [OR REPLACE|OR ALTER] / ALTER / DROP FUNCTION|PROC|PROCEDURE|TRIGGER (whole batch) -> kept (see Keep)
-'   f(args) of a kept function whose body is one SELECT (inline table / scalar) -> (that SELECT with the arguments)
+'   f(args) of a kept function whose body is one SELECT (inline table / scalar) -> (that SELECT with the arguments);
+'                                        of another scalar one -> standin_fail('...'), failing where it is evaluated
 '   EXEC / CALL of a kept procedure   -> its plain statements run with the arguments (see CallProcedure)
 ' A statement SQLite still cannot run (procedural T-SQL / SQLScript: IF, SELECT @v =, dynamic SQL...) fails with a
 ' message naming the object, as a server would for a script it can't run.
@@ -54,6 +55,19 @@ Public NotInheritable Class SQLiteStore
 
     Private Sub New()
     End Sub
+
+    Shared Sub New()
+        SqliteFunction.RegisterFunction(GetType(FailCall))
+    End Sub
+
+    ' standin_fail(message): the error of a call the stand-in can't run, raised where SQLite evaluates it.
+    <SqliteFunction(Name:="standin_fail", Arguments:=1, FuncType:=FunctionType.Scalar)>
+    Private Class FailCall
+        Inherits SqliteFunction
+        Public Overrides Function Invoke(args() As Object) As Object
+            Return New Exception(CStr(args(0)))
+        End Function
+    End Class
 
     ''' <summary>Opens &lt;server&gt;/&lt;database&gt;.db ("" = in-memory) and attaches the folder's other .db files.</summary>
     Public Shared Function OpenDatabase(server As String, database As String) As SqliteConnection
@@ -729,7 +743,8 @@ Public NotInheritable Class SQLiteStore
     End Function
 
     ' Calls of kept functions whose body is one SELECT (inline table functions, scalar functions returning a SELECT)
-    ' f(args) -> (that SELECT with the arguments in place of the parameters); a call of others fails, naming it.
+    ' f(args) -> (that SELECT with the arguments in place of the parameters); a call of others fails where it is
+    ' evaluated, naming it (standin_fail: a CASE branch not taken runs, as on the server).
     Private Shared Function CallFunctions(cn As SqliteConnection, t As String) As String
         Dim code = KeptCode(cn).Where(Function(k) k(1) = "IF" OrElse k(1) = "FN" OrElse k(1) = "TF").ToList()
         For depth = 1 To 10
@@ -737,7 +752,11 @@ Public NotInheritable Class SQLiteStore
             For Each k In code
                 t = RewriteCalls(t, "(?:(?:""[^""]+""|\w+)\s*\.\s*)?""?" & Regex.Escape(k(2)) & """?", Function(a)
                     Dim pt = KeptText(cn, k)
-                    If Not Regex.IsMatch(pt(1), "^\s*(SELECT|WITH)\b", RegexOptions.IgnoreCase) OrElse Protect(pt(1), New List(Of String)).Contains(";") Then Throw Fail("The stand-in database keeps function '" & k(2) & "' but can't run it: its body is procedural code.")
+                    If Not Regex.IsMatch(pt(1), "^\s*(SELECT|WITH)\b", RegexOptions.IgnoreCase) OrElse Protect(pt(1), New List(Of String)).Contains(";") Then
+                        Dim e = Fail("The stand-in database keeps function '" & k(2) & "' but can't run it: its body is procedural code.")
+                        If k(1) = "TF" Then Throw e ' a table of the FROM list: always read
+                        Return "standin_fail('" & e.Message.Replace("'", "''") & "')"
+                    End If
                     Return "(" & WithArguments(pt(0), pt(1), a, True) & ")"
                 End Function)
             Next
@@ -827,7 +846,7 @@ Public NotInheritable Class SQLiteStore
     End Sub
 
     Private Shared Function Fail(ex As SqliteException) As Exception
-        Return New Runtime.InteropServices.COMException(ex.Message.Replace(vbCr, "").Replace(vbLf, ": "), &H80040E14)
+        Return New Runtime.InteropServices.COMException(Regex.Replace(ex.Message.Replace(vbCr, "").Replace(vbLf, ": "), "^SQLite error: (?=\[SQLite\] )", ""), &H80040E14)
     End Function
 
     ' Reads the rows; a column's type is the one its values share (Object when mixed), else (no value) the one the
