@@ -149,6 +149,23 @@ Public Class ExportFormatRunTests
         Assert.Equal("La référence client est un champ obligatoire.", fmt.LastErrorString)
     End Sub
 
+    ' Fenbetor and Pelvalia read an order's address from RDR12, calling their install's address functions only for
+    ' an empty field: orders with their addresses filled, lines to serve from a synchronised warehouse, one file each.
+    <Theory>
+    <InlineData("Fenbetor")>
+    <InlineData("Pelvalia")>
+    Public Sub FenbetorAndPelvaliaExportOrdersWithTheirAddresses(ByVal pFormat As String)
+        Dim def = Save(pFormat, "CC")
+        Documents("RDR", "17")
+        Company.Sql("UPDATE RDR12 SET BlockS = 'Bat ' || DocEntry, BlockB = 'Bat ' || DocEntry; UPDATE RDR1 SET U_IXVINOR_Fenbetor_Qte = Quantity;" &
+                    "INSERT INTO OWHS (WhsCode, U_IXVINOR_AXE_SYNC) VALUES ('01', 'Y');")
+
+        Run(def, "1|2")
+
+        Assert.Equal(2, FilesOut().Length)
+        Assert.Contains("2 rue Livraison", File.ReadAllText(Directory.GetFiles(Out, "*", SearchOption.AllDirectories).Max()))
+    End Sub
+
     ' The invoice formats (EDIFACT-like INVOIC files) on invoices of a delivery of an order: their install's
     ' settings row as the user fills it, the company's, the partner's and the addresses' identifiers.
     <Theory>
