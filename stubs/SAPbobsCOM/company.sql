@@ -267,3 +267,13 @@ ALTER TABLE "RDR1" ADD COLUMN "U_TAUX_R1" NUMERIC(19,6);
 ALTER TABLE "RDR1" ADD COLUMN "U_R6" NUMERIC(19,6);
 CREATE TABLE "@PRIXREMISE" ("Code" NVARCHAR(50) NOT NULL PRIMARY KEY, "Name" NVARCHAR(100));
 CREATE TABLE "@LPRIXREMISE" ("Code" NVARCHAR(50), "LineId" INTEGER, "U_ItemCode" NVARCHAR(254), "U_TARIF" NUMERIC(19,6), "U_PR1" NUMERIC(19,6), "U_PR2" NUMERIC(19,6), "U_PR3" NUMERIC(19,6), "U_PR4" NUMERIC(19,6), "U_PR5" NUMERIC(19,6), "U_R1" NUMERIC(19,6), "U_R2" NUMERIC(19,6), "U_R3" NUMERIC(19,6), "U_R4" NUMERIC(19,6), "U_R5" NUMERIC(19,6), "U_R1Q" NUMERIC(19,6), "U_R2Q" NUMERIC(19,6), "U_R3Q" NUMERIC(19,6), "U_R4Q" NUMERIC(19,6), "U_R5Q" NUMERIC(19,6));
+-- B1-Picking (another program installed in the company), which the B1P_OR import reads and writes: its reception
+-- orders "@IXVINOR_B1P_OREC" (the supplier, the notice's number and date), their lines "@IXVINOR_B1P_REC1" (the
+-- purchase order's line and the quantity awaited) and the lines' pallets "@IXVINOR_B1P_REC2" (SSCC, supplier's
+-- batch); and its view IXVINOR_vwB1P_ReceptionHA, a plain stand-in computed from the purchase orders' lines: a
+-- line is open ('O') while SAP holds it open and no reception order's line holds it, and a line held gives the
+-- reception order's number (OR_Num) beside its warehouse
+CREATE TABLE "@IXVINOR_B1P_OREC" ("Code" NVARCHAR(50) NOT NULL PRIMARY KEY, "Name" NVARCHAR(100), "U_CardCode" NVARCHAR(254), "U_ID" NVARCHAR(254), "U_Date" DATETIME);
+CREATE TABLE "@IXVINOR_B1P_REC1" ("Code" NVARCHAR(50) NOT NULL PRIMARY KEY, "Name" NVARCHAR(100), "U_OR" NVARCHAR(50), "U_BaseType" INTEGER, "U_BaseEntry" INTEGER, "U_BaseLine" INTEGER, "U_QteAttendue" NUMERIC(19,6));
+CREATE TABLE "@IXVINOR_B1P_REC2" ("Code" NVARCHAR(50) NOT NULL PRIMARY KEY, "Name" NVARCHAR(100), "U_Ligne_OR" NVARCHAR(50), "U_DistNumber" NVARCHAR(254), "U_MnfSerial" NVARCHAR(254), "U_LotNumber" NVARCHAR(254), "U_QteAttendue" NUMERIC(19,6));
+CREATE VIEW "IXVINOR_vwB1P_ReceptionHA" AS SELECT CASE WHEN L."LineStatus" = 'O' AND R."Code" IS NULL THEN 'O' ELSE 'C' END AS "DocStatus", L."DocEntry", H."ObjType", L."LineNum", L."WhsCode", R."U_OR" AS "OR_Num" FROM "OPOR" H JOIN "POR1" L ON L."DocEntry" = H."DocEntry" LEFT JOIN "@IXVINOR_B1P_REC1" R ON R."U_BaseType" = H."ObjType" AND R."U_BaseEntry" = L."DocEntry" AND R."U_BaseLine" = L."LineNum";

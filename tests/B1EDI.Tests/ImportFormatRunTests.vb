@@ -198,20 +198,53 @@ Public Class ImportFormatRunTests
         Assert.Equal("CARBURANT_GOx50@1.5/PL1/SEG|AB-123-CD", Company.Sql("SELECT L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || L.PriceBefDi || '/' || L.OcrCode || '/' || L.OcrCode2 || '|' || L.U_OPT1_B1E_HL_Immat FROM OIGE H JOIN IGE1 L ON L.DocEntry = H.DocEntry"))
     End Sub
 
+    ' B1P_OR (B1-Picking's reception orders): each supplier's delivery notice (order; date; item; supplier's item;
+    ' batch; SSCC; quantity, a line a pallet) of an open purchase order becomes a reception order of B1-Picking, its
+    ' lines (the order's lines and quantities awaited) and their pallets.
+    <Fact>
+    Public Sub B1PickingNoticesBecomeReceptionOrdersOfTheirPurchaseOrders()
+        Dim imp = PurchaseOrdersForB1Picking()
+
+        Assert.Equal("Imported: OR1.csv, OR2.csv; Error: ", Run(imp, "OR1.csv", "3001;20261214;ART1;;LF1;SSCC001;2" & vbCrLf & "3001;20261214;ART2;;LF2;SSCC002;3", "OR2.csv", "3002;20261214;ART2;;LF3;SSCC003;4"))
+        Assert.Equal("3001/F100:1.0#2[SSCC001/LF1],1.1#3[SSCC002/LF2]" & vbLf & "3002/F100:2.0#4[SSCC003/LF3]", Company.Sql("SELECT O.U_ID || '/' || O.U_CardCode || ':' || group_concat(R1.U_BaseEntry || '.' || R1.U_BaseLine || '#' || CAST(R1.U_QteAttendue AS INT) || '[' || R2.U_DistNumber || '/' || R2.U_MnfSerial || ']') FROM ""@IXVINOR_B1P_OREC"" O JOIN ""@IXVINOR_B1P_REC1"" R1 ON R1.U_OR = O.Code JOIN ""@IXVINOR_B1P_REC2"" R2 ON R2.U_Ligne_OR = R1.Code GROUP BY O.Code ORDER BY O.U_ID"))
+    End Sub
+
+    ' B1P_OR's checks of a notice: an item its order lacks, or one SSCC twice for an item, sends the file to "Error"
+    ' with the check's message and makes no reception order.
+    <Theory>
+    <InlineData("3002;20261214;ART1;;LF1;SSCC001;2", "L'article SAP ART1 ne peut pas être inclus dans un ordre de réception. Ceci est dû à une commande/ligne cloturé, un article livré différent de la commande ou à l'existence d'un ordre de réception sur la ligne.")>
+    <InlineData("3001;20261214;ART1;;LF1;SSCC001;1" & vbCrLf & "3001;20261214;ART1;;LF1;SSCC001;1", "Le numéro SSCC ""SSCC001"" n'est pas unique pour l'article ""ART1"" (Ligne 2)")>
+    Public Sub B1PickingNoticeInErrorMakesNoReceptionOrder(ByVal pNotice As String, ByVal pMessage As String)
+        Dim imp = PurchaseOrdersForB1Picking()
+
+        Assert.Equal("Imported: ; Error: OR1.csv [" & pMessage & "]", Run(imp, "OR1.csv", pNotice))
+        Assert.Equal("0", Company.Sql("SELECT COUNT(*) FROM ""@IXVINOR_B1P_OREC"""))
+    End Sub
+
 #Region "Outils"
 
-    ''' <summary>The import of pFormat (input type pType, generated pGen, new documents or pAction on pType) saved as frmImports' save
+    ''' <summary>The import of pFormat (input type pType, generated pGen, new documents or pAction on pBased, else pType) saved as frmImports' save
     ''' button does: its install runs through the connection, with its install file Format_&lt;format&gt;.o1umd when it has
     ''' one (the ecotax question answered "Annuler").</summary>
-    Private Function Save(ByVal pFormat As String, ByVal pType As String, Optional ByVal pGen As String = Nothing, Optional ByVal pAction As ImportDefinition.enTypeAction = ImportDefinition.enTypeAction.NewDoc) As ImportDefinition
+    Private Function Save(ByVal pFormat As String, ByVal pType As String, Optional ByVal pGen As String = Nothing, Optional ByVal pAction As ImportDefinition.enTypeAction = ImportDefinition.enTypeAction.NewDoc, Optional ByVal pBased As String = Nothing) As ImportDefinition
         Dim imp As New ImportDefinition With {
             .Import_Name = "Imp " & pFormat, .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
             .Import_Input_EdiFileType = pFormat, .Import_Input_EdiDocType = pType, .Import_Actif = True,
-            .Import_Action = pAction, .Import_SapGenere_DocType = If(pGen, pType), .Import_SapBased_DocType = If(pAction = ImportDefinition.enTypeAction.NewDoc, "", pType), .Import_Dir_Save_ImportFile = ImpDir,
+            .Import_Action = pAction, .Import_SapGenere_DocType = If(pGen, pType), .Import_SapBased_DocType = If(pAction = ImportDefinition.enTypeAction.NewDoc, "", If(pBased, pType)), .Import_Dir_Save_ImportFile = ImpDir,
             .Error_SBO_Send = True, .Error_SBO_Adr = "sbo@example.com", .Error_Prestataire_Send = True, .Error_Prestataire_Adr = "prest@example.com",
             .Error_Sys_Send = True, .Error_Sys_Adr = "sys@example.com"}
         If File.Exists(StandInCompany.RepoPath("001_B1EDIFileFormat", "src", "Format_" & pFormat & ".o1umd")) Then Files.Ship("001_B1EDIFileFormat", "src", "Format_" & pFormat & ".o1umd")
         Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
+        Return imp
+    End Function
+
+    ''' <summary>The B1P_OR import of supplier delivery notices (LF) saved on the purchase orders (CF) of supplier F100:
+    ''' order 3001 (ART1 5, ART2 3) and order 3002 (ART2 4), their lines open in warehouse 01.</summary>
+    Private Function PurchaseOrdersForB1Picking() As ImportDefinition
+        Dim imp = Save("B1P_OR", "LF", "LF", ImportDefinition.enTypeAction.UpdateDoc, "CF")
+        Company.Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('F100', 'Fournisseur Alpha', 'S');" &
+                    "INSERT INTO OPOR (DocEntry, DocNum, ObjType, DocType, DocStatus, CANCELED, CardCode, DocDate, DocDueDate) VALUES (1, 3001, '22', 'I', 'O', 'N', 'F100', '2026-12-10', '2026-12-14'), (2, 3002, '22', 'I', 'O', 'N', 'F100', '2026-12-10', '2026-12-14');" &
+                    "INSERT INTO POR1 (DocEntry, LineNum, ObjType, ItemCode, Quantity, OpenQty, Price, LineStatus, WhsCode) VALUES (1, 0, '22', 'ART1', 5, 5, 10, 'O', '01'), (1, 1, '22', 'ART2', 3, 3, 10, 'O', '01'), (2, 0, '22', 'ART2', 4, 4, 10, 'O', '01');")
         Return imp
     End Function
 
