@@ -30,6 +30,7 @@ Public Class EasyRestTools
                     montant -= Math.Round(l.totalTTC, 2, MidpointRounding.AwayFromZero)
                 Next
             End If
+            montant = Math.Round(montant, 2, MidpointRounding.AwayFromZero)
             If montant > 0 Or montant < 0 Then
                 Dim l As New Lig
                 l.codearticle = codearticleTP
