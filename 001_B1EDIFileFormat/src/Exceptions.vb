@@ -5,7 +5,7 @@ Module Exceptions
         Dim ms As MemoryStream = New MemoryStream()
         Dim sf = New SoapFormatter()
         sf.Serialize(ms, ex)
-        Return System.Text.Encoding.UTF8.GetString(ms.GetBuffer())
+        Return System.Text.Encoding.UTF8.GetString(ms.GetBuffer(), 0, CInt(ms.Length))
     End Function
     Public Function GetSerialisedException(ByVal sXML As String) As Exception
         Dim an_Exception As Exception
@@ -13,7 +13,7 @@ Module Exceptions
         Dim sf As SoapFormatter
         Dim ms As MemoryStream
         sf = New SoapFormatter()
-        bytes = New Byte(sXML.Length * 2) {}
+        bytes = New Byte(System.Text.Encoding.UTF8.GetByteCount(sXML) - 1) {}
         System.Text.Encoding.UTF8.GetBytes(sXML, 0, sXML.Length, bytes, 0)
         ms = New MemoryStream(bytes)
         sf.TypeFormat = System.Runtime.Serialization.Formatters.FormatterTypeStyle.XsdString
