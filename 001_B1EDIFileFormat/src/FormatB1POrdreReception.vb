@@ -36,7 +36,7 @@ Public Class FormatB1POrdreReception
         If Not ADOTools.FunctionExists(cn, SBOTools.SBOcomp.CompanyDB, "OPT1_EDIB1P_fnGetBaseInfo", SBOTools.SBOcomp.DbServerType) Then
             cn.Execute("CREATE FUNCTION OPT1_EDIB1P_fnGetBaseInfo(@BaseNum nvarchar(20))  " + vbCrLf +
 " RETURNS TABLE AS  " + vbCrLf +
-" RETURN SELECT '22' as ObjType, DocNum FROM OPOR where Cast(DocNum as nvarchar(20)) = @BaseNum OR @BaseNum Like ('%'+Cast(DocNum as nvarchar(20)))")
+" RETURN SELECT TOP 1 '22' as ObjType, DocNum FROM OPOR where Cast(DocNum as nvarchar(20)) = @BaseNum OR @BaseNum Like ('%'+Cast(DocNum as nvarchar(20))) ORDER BY LEN(Cast(DocNum as nvarchar(20))) DESC")
         End If
         If Not ADOTools.FunctionExists(cn, SBOTools.SBOcomp.CompanyDB, "OPT1_EDIB1P_fnGetItemCode", SBOTools.SBOcomp.DbServerType) Then
             cn.Execute("CREATE FUNCTION OPT1_EDIB1P_fnGetItemCode(@SapItemCode nvarchar(100), @SuppCatNum nvarchar(100), @CardCode nvarchar(100))  " + vbCrLf +
@@ -78,8 +78,8 @@ Public Class FormatB1POrdreReception
         If LoadedFile <> Dir + "\" + Me(0) Then
             MyBase.OpenFile()
             ColLines.Clear()
-            Dim dls = FileString.Split(vbCr)
-            For i = 0 To FileString.Split(vbCr).Length - 1
+            Dim dls = FileString.Split(New Char() {ControlChars.Cr, ControlChars.Lf})
+            For i = 0 To dls.Length - 1
                 If dls(i).Replace(vbCr, "").Replace(vbLf, "").Trim <> "" Then ColLines.Add(ColLines.Count, dls(i).Replace(vbCr, "").Replace(vbLf, ""))
             Next
             LoadedFile = Dir + "\" + Me(0)
