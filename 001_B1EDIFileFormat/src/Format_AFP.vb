@@ -187,9 +187,9 @@ Public Class Format_AFP
     ''' -------------------------------------------------------------------------------
     Overrides Function GetItemCode(ByVal FileLineNumber As Integer) As String
         OpenFile()
-        ' FileLineNumber takes no part here. The whole file is split on tabs, so field 9 comes
-        ' from the first record, as long as that record has at least ten fields.
-        Return FileString.Split(vbTab)(9)
+        ' The file is split on CR and FileLineNumber selects the record (0 is the first). Field 9
+        ' comes from that record, as long as it has at least ten fields.
+        Return FileString.Split(vbCr)(FileLineNumber).Split(vbTab)(9)
     End Function
 
     ''' -------------------------------------------------------------------------------
@@ -204,9 +204,9 @@ Public Class Format_AFP
     ''' -------------------------------------------------------------------------------
     Overrides Function GetQuantity(ByVal FileLineNumber As Integer) As Double
         OpenFile()
-        ' Like GetItemCode, this takes field 8 of the first record and converts it with xVal,
-        ' whatever FileLineNumber is.
-        Return Objets.xVal(FileString.Split(vbTab)(8))
+        ' Like GetItemCode, this takes field 8 of the record selected by FileLineNumber and
+        ' converts it with xVal.
+        Return Objets.xVal(FileString.Split(vbCr)(FileLineNumber).Split(vbTab)(8))
     End Function
 
 
@@ -619,6 +619,7 @@ Public Class Format_AFP
                             End If
 
                         Else
+                            ADOimportcompanydb.Close()
                             Return en_ResultType.Ignore
                         End If
 
@@ -635,7 +636,7 @@ Public Class Format_AFP
             Return en_ResultType.Done
 
         Catch ex As System.Exception
-            ADOimportcompanydb.Close()
+            If ADOimportcompanydb.State <> ADODB.ObjectStateEnum.adStateClosed Then ADOimportcompanydb.Close()
             LastErrorString = ex.Message
             Me.File.Clear()
             Throw New ExceptionSysteme(ex.Message & vbCr & vbLf & ex.StackTrace)
