@@ -84,7 +84,7 @@ Public Class Format_Agena3000
             oUDF.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
             Dim iErr As Integer = oUDF.Add
             ' A DI API error aborts the install with the company's last error message.
-            If iErr <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If iErr <> 0 Then modFileFormatTools.ReleaseComObject(oUDF) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             ' The DI API expects a metadata object to be released before the next one is created.
             modFileFormatTools.ReleaseComObject(oUDF)
         End If
@@ -298,12 +298,12 @@ Public Class Format_Agena3000
         FatherAddID = dtOCRD.Rows(0)("FatherAddID").ToString()
 
         'Personne à joindre 
-        Dim dtOCPR As DataTable = ADOTools.QueryToDataTable(adoCN, "SELECT ""Name"" FROM OCPR WHERE ""CardCode"" = '" & IXVINOR_ClassLib.Objets.StrClean(CardCode, False) & "' AND ""CntctCode"" = " & CntctCode, "OCPR")
-        ' The order's contact person must match exactly one OCPR row.
-        If dtOCPR.Rows.Count <> 1 Then Throw New System.Exception(AppName & " ne peut pas récupérer le contact SAP de la commande avec le DocEntry = " & pDocEntry)
+        Dim dtOCPR As DataTable = ADOTools.QueryToDataTable(adoCN, "SELECT ""Name"" FROM OCPR WHERE ""CardCode"" = '" & IXVINOR_ClassLib.Objets.StrClean(CardCode, False) & "' AND ""CntctCode"" = " & If(CntctCode = "", "NULL", CntctCode), "OCPR")
+        ' The order's contact person, when it has one, must match exactly one OCPR row.
+        If dtOCPR.Rows.Count <> 1 AndAlso CntctCode <> "" Then Throw New System.Exception(AppName & " ne peut pas récupérer le contact SAP de la commande avec le DocEntry = " & pDocEntry)
 
         Dim CntctName As String = ""
-        CntctName = dtOCPR.Rows(0)("Name").ToString()
+        If dtOCPR.Rows.Count = 1 Then CntctName = dtOCPR.Rows(0)("Name").ToString()
 
         'Récupère les lignes de la commandes
         Dim rdrColl As DataTable
@@ -460,9 +460,9 @@ Public Class Format_Agena3000
         ret.Append(StrToXCar(NumAtCard, 35, " "))                                               ' Document number
 
         Dim CodeTracabilite As String = "29" ' =>Enlèvement normal 
-        ' Code 4 is sent only when NbModif is 2 or more. With 0 or 1 the message stays at 29, and
+        ' Code 4 is sent as soon as NbModif is 1 or more. With 0 the message stays at 29, and
         ' every LIN01 then gets state 5.
-        If DocTypeNum > 1 Then
+        If DocTypeNum > 0 Then
             CodeTracabilite = "4"  ' => Confirmée avec modif quantité ou date 
         End If
         ret.AppendLine(StrToXCar(CodeTracabilite, 3, " "))                                      ' Message code
@@ -731,9 +731,8 @@ Public Class Format_Agena3000
             ret.AppendLine("102")
 
 
-            ' This block is gated by the header discount, but the value written is the line's own
-            ' DiscPrcnt.
-            If DiscPrcnt > 0 Then
+            ' This block is gated by the line's own DiscPrcnt, which is also the value written.
+            If LineDiscPrcnt > 0 Then
                 AddLog("Format TX2 GenereORDRSP : ORDRDiscPrcnt > 0", en_LogType.IntermediaryTrace)
                 ret.Append("ALC02")
                 ret.Append("A  ")
@@ -1782,13 +1781,13 @@ Public Class Format_Agena3000
                                     ' Ecotax deductions lower the unit price before LineTotal is
                                     ' computed. In PerProduct mode only ship-to country FR is
                                     ' affected: a price of 10.00 with DEEE 0.50 and SORECOP 0.20
-                                    ' gives 10.00 - (0.50 - 0.20) = 9.70.
+                                    ' gives 10.00 - (0.50 + 0.20) = 9.30.
                                     If pSubtractTaxes Then
                                         Select Case EcotaxeManagement
                                             Case clsEcotaxe.en_EcotaxeManagement.PerProduct
                                                 'Gestion de la DEEE 
                                                 If baseEDICartonDoc.CountryS = "FR" Then
-                                                    newPrice -= (SBOTools.ParamsStdO1.GetDEEEPriceForItm(strSelectItemCode) - SBOTools.ParamsStdO1.GetSORECOPPriceForItm(strSelectItemCode))
+                                                    newPrice -= (SBOTools.ParamsStdO1.GetDEEEPriceForItm(strSelectItemCode) + SBOTools.ParamsStdO1.GetSORECOPPriceForItm(strSelectItemCode))
                                                 End If
 
                                             Case clsEcotaxe.en_EcotaxeManagement.Dynamic
@@ -2100,6 +2099,7 @@ Public Class Format_Agena3000
                             ' U_Qte_Init.
                             oLine.UserFields("U_Qte_Init") = NewQte
 
+                            ItemCode = ""
                             ItemCode = SBOTools.GetSelect("SELECT ""ItemCode"" FROM ""OITM"" WHERE ""ItemCode"" = '" & IXVINOR_ClassLib.Objets.StrClean(ItemCode, False) & "' OR ""CodeBars"" = '" & IXVINOR_ClassLib.Objets.StrClean(strSubstituteEAN13_Commande, False) & "' UNION ALL SELECT ""ItemCode"" FROM ""OSCN"" WHERE ""CardCode"" = '" & IXVINOR_ClassLib.Objets.StrClean(Strclient_edi, False) & "' AND ""Substitute"" = '" & IXVINOR_ClassLib.Objets.StrClean(strCodeEAN13_Commande, False) & "'")
                             oLine.ItemCode = ItemCode
 
@@ -2109,7 +2109,7 @@ Public Class Format_Agena3000
                             If NumAtCardDevis = "" Then
                                 newPrice = CDbl(strLin.Substring(79, 8))
                             Else
-                                newPrice = CDbl(SBOTools.GetSelect("SELECT t1.""Price"" FROM ORDR t0 INNER JOIN RDR1 t1 on t1.""DocEntry"" = t0.""DocEntry"" WHERE t0.""DocNum"" = " & NumDevis.ToString))
+                                newPrice = CDbl(SBOTools.GetSelect("SELECT t1.""Price"" FROM OQUT t0 INNER JOIN QUT1 t1 on t1.""DocEntry"" = t0.""DocEntry"" WHERE t0.""DocNum"" = " & NumDevis.ToString))
                             End If
 
                             If pSubtractTaxes Then
@@ -2117,7 +2117,7 @@ Public Class Format_Agena3000
                                     Case clsEcotaxe.en_EcotaxeManagement.PerProduct
                                         'Gestion de la DEEE 
                                         If baseEDICartonDoc.CountryS = "FR" Then
-                                            newPrice -= (SBOTools.ParamsStdO1.GetDEEEPriceForItm(ItemCode) - SBOTools.ParamsStdO1.GetSORECOPPriceForItm(ItemCode))
+                                            newPrice -= (SBOTools.ParamsStdO1.GetDEEEPriceForItm(ItemCode) + SBOTools.ParamsStdO1.GetSORECOPPriceForItm(ItemCode))
                                         End If
 
                                     Case clsEcotaxe.en_EcotaxeManagement.Dynamic
@@ -2137,7 +2137,7 @@ Public Class Format_Agena3000
                             If NumAtCardDevis = "" Then
                                 DiscPrcnt = 1.0
                             Else
-                                DiscPrcnt = CDbl(SBOTools.GetSelect("SELECT t1.""DiscPrcnt"" FROM ORDR t0 INNER JOIN RDR1 t1 on t1.""DocEntry"" = t0.""DocEntry"" WHERE t0.""DocNum"" = " & NumDevis.ToString))
+                                DiscPrcnt = CDbl(SBOTools.GetSelect("SELECT t1.""DiscPrcnt"" FROM OQUT t0 INNER JOIN QUT1 t1 on t1.""DocEntry"" = t0.""DocEntry"" WHERE t0.""DocNum"" = " & NumDevis.ToString))
                             End If
 
                             oLine.UnitPrice = newPrice
