@@ -54,6 +54,7 @@ Partial Public Class Format_BaseEDI
             If GereCntct Then
                 If pForm.Items.Item("cContact").Specific.Selected Is Nothing Then
                     sboapp.MessageBox("Veuillez sélectionner un contact valide")
+                    modFileFormatTools.ReleaseComObject(oRS)
                     Return False
                 End If
                 ' The value "-2" leaves the loaded contact unchanged. Otherwise the description,
@@ -68,6 +69,7 @@ Partial Public Class Format_BaseEDI
             If Right(MtdAddrS, 1) = "F" Then
                 If pForm.Items.Item("cShipTo").Specific.Selected Is Nothing Then
                     sboapp.MessageBox("Veuillez sélectionner une addresse de livraison valide")
+                    modFileFormatTools.ReleaseComObject(oRS)
                     Return False
                 End If
                 If pForm.Items.Item("cShipTo").Specific.Selected.value <> "-2" Then
@@ -85,6 +87,7 @@ Partial Public Class Format_BaseEDI
             If Right(MtdAddrB, 1) = "F" Then
                 If pForm.Items.Item("cBillTo").Specific.Selected Is Nothing Then
                     sboapp.MessageBox("Veuillez sélectionner une addresse de facturation valide")
+                    modFileFormatTools.ReleaseComObject(oRS)
                     Return False
                 End If
                 If Not pForm.Items.Item("cBillTo").Specific.Selected.value = "-2" Then
@@ -101,6 +104,7 @@ Partial Public Class Format_BaseEDI
             If GereTrnsp Then
                 If pForm.Items.Item("cTrnspName").Specific.Selected Is Nothing Then
                     sboapp.MessageBox("Veuillez sélectionner un transporteur valide")
+                    modFileFormatTools.ReleaseComObject(oRS)
                     Return False
                 End If
                 If Not pForm.Items.Item("cTrnspName").Specific.Selected.value = "-2" Then
