@@ -75,6 +75,7 @@ Partial Public Class Format_BaseEDI
         Dim paramName As String
         Dim query As String
 
+        Try
         'Tentative de connexion à base de données
         Try
             ' Any connection failure is treated as "the EDI database does not exist". The tables
@@ -159,7 +160,7 @@ Partial Public Class Format_BaseEDI
                            "FROM [" + dbNameEDI + "].sys.columns c " + _
                            "INNER JOIN [" + dbNameEDI + "].sys.tables ta ON ta.object_id = c.object_id " + _
                            "INNER JOIN [" + dbNameEDI + "].sys.types ty ON ty.system_type_id = c.system_type_id AND ty.name = 'VARCHAR' " + _
-                           "LEFT JOIN [" + dbNameEDI + "].sys.key_constraints kc ON kc.parent_object_id = ta.object_id AND unique_index_id = c.column_id")
+                           "LEFT JOIN [" + dbNameEDI + "].sys.key_constraints kc ON kc.parent_object_id = ta.object_id AND EXISTS (SELECT 1 FROM [" + dbNameEDI + "].sys.index_columns ic WHERE ic.object_id = kc.parent_object_id AND ic.index_id = kc.unique_index_id AND ic.column_id = c.column_id)")
             While Not rs.EOF
                 ' A column in a key cannot be altered while the constraint exists. The constraint
                 ' is dropped first and recreated after the ALTER COLUMN.
@@ -216,6 +217,7 @@ Partial Public Class Format_BaseEDI
 
         'ici nous vérifions si les procedure existante sont à jour, on vérifiera que le champ LineNum est bien dans le retour de 
         'la procedure,  si ce n'est pas le cas, on lève une erreur invitant le client à mettre à jour la procedure
+        paramName = "OPT1_B1EDI_spCheckData_BaseEDI"
         Dim errorMessageUpdate As String = "La procédure stockée """ + paramName + """ n'est pas compatible avec la version actuelle de B1-EDI. " _
                             + "Voici ce qu'il faut effectuer pour la rendre compatible : " + vbNewLine + vbNewLine
         Dim messageError As String = ""
@@ -322,6 +324,11 @@ Partial Public Class Format_BaseEDI
             End If
 
         End If
+        Finally
+            If cnADO IsNot Nothing AndAlso cnADO.State = ADODB.ObjectStateEnum.adStateOpen Then
+                cnADO.Close()
+            End If
+        End Try
     End Sub
 
 
