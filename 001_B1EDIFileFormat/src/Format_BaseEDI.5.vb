@@ -6,7 +6,7 @@ Partial Public Class Format_BaseEDI
 
 #Region "Intégration vers SBO"
     Public Overrides Function CreateDocument(ByVal ocomp As SAPbobsCOM.Company, ByRef oDoc As SAPbobsCOM.Documents, ByVal pSubtractTaxes As Boolean, Optional ByRef ADOcn As ADODB.Connection = Nothing, Optional pEMAILADRERRSBO As String = "") As clsFileFormatType.en_ResultType
-        AddLog(modFileFormatTools.AppName & "->" & FormatName & " : Start CreateDocument(ocomp is " + IIf(ocomp.Connected, "", "not") + " connected, oDoc is " + IIf(oDoc Is Nothing, "", "not") + " nothing, ADOcn.ConnectionString = " + ADOcn.ConnectionString + ")", 4)
+        AddLog(modFileFormatTools.AppName & "->" & FormatName & " : Start CreateDocument(ocomp is " + IIf(ocomp.Connected, "", "not") + " connected, oDoc is " + IIf(oDoc Is Nothing, "", "not") + " nothing, ADOcn.ConnectionString = " + If(ADOcn Is Nothing, "", ADOcn.ConnectionString) + ")", 4)
 
         Dim rs As SAPbobsCOM.Recordset = ocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         Dim strSQL As String = ""
@@ -47,6 +47,7 @@ Partial Public Class Format_BaseEDI
             ' touching its EDI record.
             If strDBEDI.ToUpper <> ocomp.CompanyDB.ToUpper Then
                 AddLog(modFileFormatTools.AppName & "->" & FormatName & " : CreateDocument n°" & strDocEDINum & " : Import de fichier généré depuis la base " & strDBEDI & " dans la base " & ocomp.CompanyDB & "  => Ignore", 5)
+                modFileFormatTools.ReleaseComObject(rs)
                 Return en_ResultType.Ignore
             End If
 
@@ -56,6 +57,7 @@ Partial Public Class Format_BaseEDI
             ' Status 5 is what a successful run writes, so a file for an already integrated record
             ' is skipped.
             If docEDI.StatusB1EDI = 5 Then
+                modFileFormatTools.ReleaseComObject(rs)
                 Return en_ResultType.Ignore
             End If
 
@@ -159,7 +161,6 @@ Partial Public Class Format_BaseEDI
                 Else
                     strSQL = "UPDATE """ & DBNAME & """..""Import_Entete"" SET ""StatusB1EDI"" = 4, ""AccuseB1EDI"" = 1, ""LogsB1EDI"" = LEFT('Intégration SAP : " & IXVINOR_ClassLib.Objets.StrClean(ex.Message, False) & "', 200) WHERE ""EntryB1EDI"" = " & intDocEDINum.ToString
                 End If
-                If clsFileFormatType.IsB1HVersion Then strSQL = strSQL.Replace("..", ".")
                 AddLog(modFileFormatTools.AppName & "->" & FormatName & " : CreateDocument n°" & strDocEDINum & " : Requête = " & strSQL, 6)
                 rs.DoQuery(strSQL)
             End If
