@@ -40,6 +40,7 @@ Inherits clsFileFormatType
         ' One recordset is reused for every query below, so each DoQuery discards the previous
         ' result.
         orec = pComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        Try
 
 #Region "Demande de livraison partielle"
 
@@ -193,7 +194,7 @@ Inherits clsFileFormatType
 
                                 sCodeKeySS = orec.Fields.Item("SSCC").Value.ToString
                                 AddLog(AppName & "->" & FormatName & " : DoPostActions (" & odoc.DocNum.ToString & ") - " & oDocLine.ItemCode & " : Ajout du SSCC PMX " & sCodeKeySS, 5)
-                                If Not sCodeKeyS2 = "" Then
+                                If Not sCodeKeySD = "" Then
                                     sCodeKeyS2 &= "|"
                                 End If
                                 sCodeKeyS2 &= sCodeKeySS
@@ -311,6 +312,9 @@ Inherits clsFileFormatType
         End If
 
         Return True
+        Finally
+            modFileFormatTools.ReleaseComObject(orec)
+        End Try
     End Function
 
 
