@@ -23,6 +23,7 @@ Partial Public Class Format_BaseEDI
         ' A single recordset serves every query below. Each DoQuery discards the previous
         ' result, so any values needed later are copied into strings first.
         oRecSet = pComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        Try
         If odoc.DocObjectCode = SAPbobsCOM.BoObjectTypes.oOrders Then
             ' U_ReqPartLiv holds SQL text rather than a flag. Any "$[DocEntry]" in it is
             ' replaced by this document's entry before it runs.
@@ -157,7 +158,7 @@ Partial Public Class Format_BaseEDI
 
                                 sSSCC = oRecSet.Fields.Item("SSCC").Value.ToString
                                 AddLog(AppName & "->" & FormatName & " : DoPostActions (" & odoc.DocNum.ToString & ") - " & oDocLines.ItemCode & " : Ajout du SSCC PMX " & sSSCC, 5)
-                                If sPMX_SSCC <> "" Then
+                                If sQuantite <> "" Then
                                     sPMX_SSCC &= "|" 'séparateur
                                 End If
                                 sPMX_SSCC &= sSSCC
@@ -266,5 +267,8 @@ Partial Public Class Format_BaseEDI
         End If
         ' Nothing was changed, so the document is not saved.
         Return True
+        Finally
+            modFileFormatTools.ReleaseComObject(oRecSet)
+        End Try
     End Function
 End Class
