@@ -257,6 +257,7 @@ Partial Public Class Format_BaseEDI : Inherits clsFileFormatType
 
         Dim sErr As String = getRFToReq(getRFPrix(Nothing, pComp), oRec, True, "Prix", pComp)
 
+        If sErr = "" Then Return Nothing
         oRec.DoQuery(sErr)
 
         ' pCol picks a column of the custom query result. Nothing is returned when the result has
