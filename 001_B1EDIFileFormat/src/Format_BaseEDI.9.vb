@@ -99,6 +99,7 @@ Partial Public Class Format_BaseEDI
 
         clsChrono = Nothing
         xmlDoc = Nothing
+        modFileFormatTools.ReleaseComObject(oRs)
         oRs = Nothing
 
     End Sub
