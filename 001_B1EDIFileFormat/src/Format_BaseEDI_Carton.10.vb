@@ -49,7 +49,7 @@ Partial Public Class Format_BaseEDI_Carton
                 CurrentDoc.Commentaire = .Item("tComCli").Specific.Value.ToString
                 CurrentDoc.DocCardClientName = .Item("tCliName").Specific.Value.ToString
                 If bGereContact Then
-                    If .Item("cContact").Specific.Selected Is Nothing Then sboapp.MessageBox("Veuillez sélectionner un contact valide") : Return False
+                    If .Item("cContact").Specific.Selected Is Nothing Then sboapp.MessageBox("Veuillez sélectionner un contact valide") : modFileFormatTools.ReleaseComObject(oRecordSet) : Return False
                     ' "-2" means no choice, and the loaded contact is left unchanged.
                     If .Item("cContact").Specific.Selected.value <> "-2" Then
                         CurrentDoc.CntctName = DirectCast(.Item("cContact").Specific, SAPbouiCOM.ComboBox).Selected.Description
@@ -58,7 +58,7 @@ Partial Public Class Format_BaseEDI_Carton
                 ' The last character of the address parameter enables the address-code combo; the
                 ' first character enables the free-text address fields.
                 If Right(sMetAdrS, 1) = "F" Then
-                    If .Item("cShipTo").Specific.Selected Is Nothing Then sboapp.MessageBox("Veuillez sélectionner une addresse de livraison valide") : Return False
+                    If .Item("cShipTo").Specific.Selected Is Nothing Then sboapp.MessageBox("Veuillez sélectionner une addresse de livraison valide") : modFileFormatTools.ReleaseComObject(oRecordSet) : Return False
                     If .Item("cShipTo").Specific.Selected.value <> "-2" Then
                         CurrentDoc.CodeAddressS = DirectCast(.Item("cShipTo").Specific, SAPbouiCOM.ComboBox).Selected.Description
                     End If
@@ -72,7 +72,7 @@ Partial Public Class Format_BaseEDI_Carton
                 End If
 
                 If Right(sMetAdrB, 1) = "F" Then
-                    If .Item("cBillTo").Specific.Selected Is Nothing Then sboapp.MessageBox("Veuillez sélectionner une addresse de facturation valide") : Return False
+                    If .Item("cBillTo").Specific.Selected Is Nothing Then sboapp.MessageBox("Veuillez sélectionner une addresse de facturation valide") : modFileFormatTools.ReleaseComObject(oRecordSet) : Return False
                     If Not .Item("cBillTo").Specific.Selected.value = "-2" Then
                         CurrentDoc.CodeAddressB = DirectCast(.Item("cBillTo").Specific, SAPbouiCOM.ComboBox).Selected.Description
                     End If
@@ -85,7 +85,7 @@ Partial Public Class Format_BaseEDI_Carton
                     CurrentDoc.CountryB = .Item("cCountryB").Specific.Selected.Value
                 End If
                 If bGereTrnsp Then
-                    If .Item("cTrnspName").Specific.Selected Is Nothing Then sboapp.MessageBox("Veuillez sélectionner un transporteur valide") : Return False
+                    If .Item("cTrnspName").Specific.Selected Is Nothing Then sboapp.MessageBox("Veuillez sélectionner un transporteur valide") : modFileFormatTools.ReleaseComObject(oRecordSet) : Return False
                     If Not .Item("cTrnspName").Specific.Selected.value = "-2" Then
                         CurrentDoc.TrnspName = DirectCast(.Item("cTrnspName").Specific, SAPbouiCOM.ComboBox).Selected.Description
                     End If
