@@ -74,6 +74,8 @@ Partial Public Class Format_BaseEDI_Carton
                 Next
                 DocFields = Left(DocFields, DocFields.Length - 1)
                 DocFields = DocFields & ") "
+                ' Only the column list is rewritten for HANA, so ".." inside the copied values stays.
+                If IsB1HVersion Then DocFields = DocFields.Replace("..", ".")
 
                 sqlString = "SELECT * FROM """ & DBName & """..""Import_Entete"" WHERE ""EntryB1EDI"" IN (" & pDocEntryEDI & ")"
                 If IsB1HVersion Then sqlString = sqlString.Replace("..", ".")
@@ -118,7 +120,7 @@ Partial Public Class Format_BaseEDI_Carton
                     Else
                         If TypeOf rstEntete.Fields.Item(aPos).Value Is Double OrElse _
                           TypeOf rstEntete.Fields.Item(aPos).Value Is Decimal OrElse _
-                          TypeOf rstEntete.Fields.Item(0).Value Is Single Then
+                          TypeOf rstEntete.Fields.Item(aPos).Value Is Single Then
 
                             DocValues = DocValues & ValClean(rstEntete.Fields.Item(aPos).Value, False, True) & ", "
 
@@ -132,7 +134,6 @@ Partial Public Class Format_BaseEDI_Carton
                 DocValues = DocValues & ")"
 
                 sqlString = DocFields & " " & DocValues
-                If IsB1HVersion Then sqlString = sqlString.Replace("..", ".")
                 rstEntete.DoQuery(sqlString)
 
                 ' The merged header's key is read back as the highest EntryB1EDI. This relies on
@@ -154,6 +155,7 @@ Partial Public Class Format_BaseEDI_Carton
                 Next
                 DocFields = Left(DocFields, DocFields.Length - 1)
                 DocFields = DocFields & ") "
+                If IsB1HVersion Then DocFields = DocFields.Replace("..", ".")
 
                 sqlString = "SELECT * FROM """ & DBName & """..""Import_Ligne"" WHERE ""EntryB1EDI"" IN (" & pDocEntryEDI & ") "
                 sqlString = sqlString & "ORDER BY ""EntryB1EDI"", ""LineNum"""
@@ -177,7 +179,7 @@ Partial Public Class Format_BaseEDI_Carton
                         Else
                             If TypeOf rstEntete.Fields.Item(i).Value Is Double OrElse _
                               TypeOf rstEntete.Fields.Item(i).Value Is Decimal OrElse _
-                              TypeOf rstEntete.Fields.Item(0).Value Is Single Then
+                              TypeOf rstEntete.Fields.Item(i).Value Is Single Then
 
                                 DocValues = DocValues & ValClean(rstEntete.Fields.Item(i).Value, False, True) & ", "
 
@@ -191,7 +193,6 @@ Partial Public Class Format_BaseEDI_Carton
                     DocValues = DocValues & ")"
 
                     sqlString = DocFields & " " & DocValues
-                    If IsB1HVersion Then sqlString = sqlString.Replace("..", ".")
                     ' Uses a separate recordset for the INSERT because rstEntete is still being
                     ' walked; running DoQuery on it would replace the rows being read.
                     rstLigneCommandeMarched.DoQuery(sqlString)
@@ -263,7 +264,8 @@ Partial Public Class Format_BaseEDI_Carton
                     While Not rstLigneCommandeMarched.EoF
 
                         'Vérif prilimiraire de la cohérance du N°devis
-                        If rstLigneCommandeMarched.Fields.Item("U_NO_DEVIS").Value Is Nothing Then
+                        If rstLigneCommandeMarched.Fields.Item("U_NO_DEVIS").Value Is Nothing OrElse _
+                           rstLigneCommandeMarched.Fields.Item("U_NO_DEVIS").Value = 0 Then
 
                             ' A new DI Lines collection already holds one empty line, so Add is
                             ' called only from the second line onwards.
@@ -421,6 +423,13 @@ Partial Public Class Format_BaseEDI_Carton
 
                             End While
 
+                            aMsgError += "Impossible de commander l'article " + rstLigneCommandeMarched.Fields.Item("ItemCode").Value + " ligne " + rstLigneCommandeMarched.Fields.Item("LineNum").Value.ToString + "." + vbCrLf
+                            aMsgError = aMsgError & "L'article est absent de la commande marchée n° " & rstLigneCommandeMarched.Fields.Item("U_NO_DEVIS").Value.ToString & "."
+
+                            sboapp.MessageBox(aMsgError)
+
+                            GoTo NextEnteteEDI
+
 NextLigneCommandeMarchedNum:
 
                             ' The line total comes from a database function on the current order
@@ -428,7 +437,7 @@ NextLigneCommandeMarchedNum:
                             ' two decimals.
                             sqlString = "SELECT CAST(""dbo"".""IXVINOR_GetLinePrix""('" & Replace(.ItemCode, "'", "''") & "'," & _
                                         ValClean(.UserFields.Fields.Item("U_PRIX_UNITE").Value.ToString, False, True) & "," & _
-                                        .Quantity.ToString & ",'" & ValClean(.UserFields.Fields.Item("U_UNITE_PX").Value.ToString, False, True) & "','" & _
+                                        ValClean(.Quantity, False, True) & ",'" & ValClean(.UserFields.Fields.Item("U_UNITE_PX").Value.ToString, False, True) & "','" & _
                                         .Weight1.ToString & "'," & _
                                         "'" & .Lengh1.ToString & "','" & .Width1.ToString & "','" & .Height1.ToString & "') AS NUMERIC(19,2))"
 
@@ -591,6 +600,12 @@ NextEnteteEDI:
                 rstEntete.DoQuery(sqlString)
             End If
 
+            modFileFormatTools.ReleaseComObject(order)
+            modFileFormatTools.ReleaseComObject(grpOrder)
+            modFileFormatTools.ReleaseComObject(rstEntete)
+            modFileFormatTools.ReleaseComObject(rstLigne)
+            modFileFormatTools.ReleaseComObject(rstLigneCommandeMarched)
+
             Return -1
 
         Catch ex As Exception
@@ -624,7 +639,7 @@ NextEnteteEDI:
                             """LogsB1EDI"" = LEFT('Intégration SAP : " & StrClean(ex.Message, False) & "', 200) WHERE " & _
                             """EntryB1EDI"" IN (" & pDocEntryEDI & ")"
 
-                If IsB1HVersion Then sqlString = sqlString.Replace("..", ".")
+                If IsB1HVersion Then sqlString = sqlString.Replace("""" & DBName & """..""Import_", """" & DBName & """.""Import_")
                 AddLog(AppName & "->" & FormatName & " : CreateOrder via EDI n°" & aDocEDI.ToString & " : Requête = " & sqlString, 6)
                 rstEntete.DoQuery(sqlString)
             End If
