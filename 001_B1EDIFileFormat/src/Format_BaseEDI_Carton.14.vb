@@ -90,6 +90,8 @@ Partial Public Class Format_BaseEDI_Carton
                 Next
 
             End With
+
+            modFileFormatTools.ReleaseComObject(oRecordSet)
         Else
             Try
                 With pForm.Items
@@ -277,10 +279,10 @@ Partial Public Class Format_BaseEDI_Carton
         fLeft = (ScrW - fWidth) / 2
         fTop = (ScrH - fHeight) / 2
 
-        ' Saved X/Y are applied only when the stored state is maximized. Otherwise the form is
-        ' just restored and keeps its current position.
-        If LocalGetSetting(AppName, "FormsStates", FormUIDkey, BoFormStateEnum.fs_Maximized) <> BoFormStateEnum.fs_Maximized Then
-            oForm.State = BoFormStateEnum.fs_Restore
+        ' Saved X/Y are applied only when the stored state is not maximized; a form with no stored
+        ' state takes them too. Otherwise the form is just maximized.
+        If LocalGetSetting(AppName, "FormsStates", FormUIDkey, BoFormStateEnum.fs_Restore) = BoFormStateEnum.fs_Maximized Then
+            oForm.State = BoFormStateEnum.fs_Maximized
         Else
             oForm.Left = CType(LocalGetSetting(AppName, "FormsSettings", FormUIDkey & ".X", fLeft), Integer)
             oForm.Top = CType(LocalGetSetting(AppName, "FormsSettings", FormUIDkey & ".Y", fTop), Integer)
