@@ -92,7 +92,9 @@ Partial Public Class Format_BaseEDI_Carton
         sDBEDI = sDBSBO & suffixDB
 
         cnEDI = Nothing
+        rs = Nothing
 
+        Try
         Try
             ' Any failure to connect is treated as a missing database, so the catch block creates
             ' the database and its tables.
@@ -178,7 +180,7 @@ Partial Public Class Format_BaseEDI_Carton
                                "FROM [" & sDBEDI & "].sys.columns c" & _
                                " INNER JOIN [" & sDBEDI & "].sys.tables ta ON ta.object_id = c.object_id" & _
                                " INNER JOIN [" & sDBEDI & "].sys.types ty ON ty.system_type_id = c.system_type_id AND ty.name = 'VARCHAR'" & _
-                                " LEFT JOIN [" & sDBEDI & "].sys.key_constraints kc ON kc.parent_object_id = ta.object_id AND unique_index_id = c.column_id" & _
+                                " LEFT JOIN ([" & sDBEDI & "].sys.index_columns ic INNER JOIN [" & sDBEDI & "].sys.key_constraints kc ON kc.parent_object_id = ic.object_id AND kc.unique_index_id = ic.index_id) ON ic.object_id = c.object_id AND ic.column_id = c.column_id" & _
                                "")
             While Not rs.EOF
                 ' A column that belongs to a key constraint cannot be altered, so the constraint
@@ -263,6 +265,7 @@ Partial Public Class Format_BaseEDI_Carton
         Dim sMsgFin As String
         Dim sSQLConfigProcPrice As String
 
+        sProcName = "OPT1_B1EDI_spCheckData_BaseEDI"
         sMsg = "La procédure stockée """ & sProcName & """ n'est pas compatible avec la version actuelle de B1-EDI. Voici ce qu'il faut effectuer pour la rendre compatible : " & vbCrLf & vbCrLf
 
         'Récupération des paramètres de la procedure
@@ -378,6 +381,15 @@ Partial Public Class Format_BaseEDI_Carton
                 cnEDI.Execute(My.Resources.resBaseEDI_MSSQL.CreateTrigger_InsertDocLineEDI)
             End If
         End If
+
+        Finally
+            If rs IsNot Nothing AndAlso rs.State = ADODB.ObjectStateEnum.adStateOpen Then
+                rs.Close()
+            End If
+            If cnEDI IsNot Nothing AndAlso cnEDI.State = ADODB.ObjectStateEnum.adStateOpen Then
+                cnEDI.Close()
+            End If
+        End Try
 
     End Sub
 
