@@ -128,7 +128,9 @@ Partial Public Class Format_BaseEDI_Carton
                 ' type names of both SQL Server and HANA. Text and dates are quoted; numbers
                 ' go in bare.
                 Select Case sZUType.ToUpper
-                    Case "char".ToUpper, "datetime".ToUpper, "TIMESTAMP".ToUpper, "ntext".ToUpper, "NCLOB".ToUpper, "nvarchar".ToUpper
+                    Case "datetime".ToUpper, "TIMESTAMP".ToUpper
+                        sZUValue = "'" & Date2SQL(RS.Fields.Item(sZUName).Value, False, False) & "'"
+                    Case "char".ToUpper, "ntext".ToUpper, "NCLOB".ToUpper, "nvarchar".ToUpper
                         sZUValue = "'" & StrClean(sZUValue, False) & "'"
                     Case "int".ToUpper, "integer".ToUpper, "numeric".ToUpper, "smallint".ToUpper, "DOUBLE".ToUpper, "DECIMAL".ToUpper, "SMALLINT".ToUpper
                         sZUValue = ValClean(sZUValue, False, True)
