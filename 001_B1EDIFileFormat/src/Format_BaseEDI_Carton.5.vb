@@ -50,6 +50,7 @@ Partial Public Class Format_BaseEDI_Carton
             ' staging record. The comparison ignores case.
             If DBSource.ToUpper <> ocomp.CompanyDB.ToUpper Then
                 modFileFormatTools.AddLog(AppName & "->" & FormatName & " : CreateDocument n°" & idEDI & " : Import de fichier généré depuis la base " & DBSource & " dans la base " & ocomp.CompanyDB & "  => Ignore", 5)
+                modFileFormatTools.ReleaseComObject(oRset)
                 CreateDocument = en_ResultType.Ignore
                 Exit Function
             End If
@@ -57,6 +58,7 @@ Partial Public Class Format_BaseEDI_Carton
             ' Status 5 means the record was already integrated; importing it again would
             ' create a duplicate order.
             If oBaseEDI.StatusB1EDI = 5 Then
+                modFileFormatTools.ReleaseComObject(oRset)
                 CreateDocument = en_ResultType.Ignore
                 Exit Function
             End If
@@ -175,9 +177,6 @@ Partial Public Class Format_BaseEDI_Carton
                     szSql = "UPDATE " & Chr(&H22) & szDBEDI & Chr(&H22) & "." & Chr(&H22) & "Import_Entete" & Chr(&H22) & " SET " & Chr(&H22) & "StatusB1EDI" & Chr(&H22) & " = 4, " & Chr(&H22) & "AccuseB1EDI" & Chr(&H22) & " = TRUE, " & Chr(&H22) & "LogsB1EDI" & Chr(&H22) & " = LEFT('Intégration SAP : " & IXVINOR_ClassLib.Objets.StrClean(ex.Message, False) & "', 200) WHERE " & Chr(&H22) & "EntryB1EDI" & Chr(&H22) & " = " & idEDI
                 Else
                     szSql = "UPDATE " & Chr(&H22) & szDBEDI & Chr(&H22) & ".." & Chr(&H22) & "Import_Entete" & Chr(&H22) & " SET " & Chr(&H22) & "StatusB1EDI" & Chr(&H22) & " = 4, " & Chr(&H22) & "AccuseB1EDI" & Chr(&H22) & " = 1, " & Chr(&H22) & "LogsB1EDI" & Chr(&H22) & " = LEFT('Intégration SAP : " & IXVINOR_ClassLib.Objets.StrClean(ex.Message, False) & "', 200) WHERE " & Chr(&H22) & "EntryB1EDI" & Chr(&H22) & " = " & idEDI
-                End If
-                If IsB1HVersion = True Then
-                    szSql = szSql.Replace("..", ".")
                 End If
                 modFileFormatTools.AddLog(AppName & "->" & FormatName & " : CreateDocument n°" & idEDI & " : Requête = " & szSql, 6)
                 oRset.DoQuery(szSql)
