@@ -172,7 +172,7 @@ Partial Public Class Format_BaseEDI_Carton
 
                                 qSSCCs = loRs.Fields.Item(qSSCC).Value.ToString
                                 AddLog(AppName & "->" & FormatName & " : DoPostActions (" & odoc.DocNum.ToString & ") - " & oLines.ItemCode & " : Ajout du SSCC PMX " & qSSCCs, 5)
-                                If qSSCCFinal <> "" Then
+                                If qQty <> "" Then
                                     qSSCCFinal &= "|"
                                 End If
                                 qSSCCFinal &= qSSCCs
