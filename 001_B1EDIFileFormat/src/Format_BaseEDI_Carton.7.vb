@@ -114,6 +114,7 @@ Partial Public Class Format_BaseEDI_Carton
             AddLog(AppName & "->" & FormatName & " : DoPostActions (" & odoc.DocNum.ToString & ") : Le paramétrage des numéros de lots automatique n'a pas été fait", 1)
             ' An empty parameter table throws here, even for orders. Any partial-supply value
             ' set above is then never saved, because Update is never reached.
+            modFileFormatTools.ReleaseComObject(orecLot)
             Throw New System.Exception("Le paramétrage des numéros de lots automatique n'a pas été fait")
         End If
 
@@ -223,7 +224,7 @@ Partial Public Class Format_BaseEDI_Carton
                                 sSSCCLigne = orecLot.Fields.Item("SSCC").Value.ToString
                                 AddLog(AppName & "->" & FormatName & " : DoPostActions (" & odoc.DocNum.ToString & ") - " & oDetailInv.ItemCode & " : Ajout du SSCC PMX " & sSSCCLigne, 5)
 
-                                If sSSCC <> "" Then
+                                If sQuantitePMX <> "" Then
                                     sSSCC &= "|"
                                 End If
                                 sSSCC &= sSSCCLigne
@@ -338,6 +339,8 @@ Partial Public Class Format_BaseEDI_Carton
 
         End If
 
+
+        modFileFormatTools.ReleaseComObject(orecLot)
 
         If bModifDoc Then
             ' A non-zero result means the update failed; the error text comes from the company
