@@ -357,6 +357,7 @@ Partial Public Class Format_BaseEDI_Carton
         Dim sboapp As SAPbouiCOM.Application = Nothing
 
         strTmp = getRFToReq(getRFPrix(sboapp, pComp), rstTmp, True, "Prix", pComp)
+        If strTmp = "" Then Return Nothing
         rstTmp.DoQuery(strTmp)
         If Not rstTmp.EoF Then
             ' pCol is a zero-based column index into the configured price query's result.
