@@ -31,7 +31,6 @@ Partial Public Class Format_BaseEDI_Carton
             waiter.Show("Ouverture du document en cours..." & vbNewLine & _
                         "Merci de bien vouloir patienter...", "CC")
             Dim Document As XmlDocument = New XmlDocument
-            Dim oRs As SAPbobsCOM.Recordset = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
             Try
 
@@ -111,8 +110,11 @@ Partial Public Class Format_BaseEDI_Carton
                 ' Loading is done while the form is frozen so it is not redrawn line by line.
                 oform.Freeze(True)
 
-                LoadDocRegroup(sboapp, sbocomp, oform, EntryB1EDIList, waiter)
-                oform.Freeze(False)
+                Try
+                    LoadDocRegroup(sboapp, sbocomp, oform, EntryB1EDIList, waiter)
+                Finally
+                    oform.Freeze(False)
+                End Try
 
                 waiter.Close()
 
@@ -136,7 +138,6 @@ Partial Public Class Format_BaseEDI_Carton
             "Merci de bien vouloir patienter...", "CC")
 
             Dim Document As XmlDocument = New XmlDocument
-            Dim oRs As SAPbobsCOM.Recordset = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Try
                 isClosing = False
 
