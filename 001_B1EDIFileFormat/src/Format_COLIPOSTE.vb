@@ -55,7 +55,7 @@ Public Class Format_COLIPOSTE
             oUserTable.TableName = "IXVINOR_EDI_SCPOINT"
             oUserTable.TableDescription = "Point de retrait La Poste"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
-            If oUserTable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserTable.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserTable) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserTable)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "Name") Then
@@ -65,7 +65,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Nom du point de retrait"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 50
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "Building") Then
@@ -75,7 +75,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Immeuble/etage/Batiment"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 50
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "Street") Then
@@ -85,7 +85,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Rue"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 50
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "Adresse3") Then
@@ -95,7 +95,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Lieu dit / Service Distrib"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 50
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "ZipCode") Then
@@ -105,7 +105,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Code postal"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "City") Then
@@ -115,7 +115,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Ville"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 50
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "LotAch") Then
@@ -125,7 +125,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Lot acheminement"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "DistrSort") Then
@@ -135,7 +135,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Distribution Sort"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCPOINT", "TriVersion") Then
@@ -145,7 +145,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Version plan de tri"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPSCBord") Then
@@ -155,7 +155,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Numéro de bordereau"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oUserField.EditSize = 5
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPTyPart") Then
@@ -173,7 +173,7 @@ Public Class Format_COLIPOSTE
             oUserField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oUserField.DefaultValue = "PRO"
 
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPCtcDesC") Then
@@ -183,7 +183,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Civ. du client final"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 3
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPCtcDesN") Then
@@ -193,7 +193,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Nom du client final"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 35
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPCtcDesP") Then
@@ -203,7 +203,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Prénom du client final"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 35
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPTelDes") Then
@@ -213,7 +213,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Téléphone du client final"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 20
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPMelDes") Then
@@ -223,7 +223,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Email du client final"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 35
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPPorte") Then
@@ -233,7 +233,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Code porte client final"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 8
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPPorte2") Then
@@ -243,7 +243,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Code batiment client final"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 8
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPInter") Then
@@ -253,7 +253,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Id. Interphone client final"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 30
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("ORDR", "IXVINOR_EDI_CPPoint") Then
@@ -264,7 +264,7 @@ Public Class Format_COLIPOSTE
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 30
             oUserField.LinkedTable = "IXVINOR_EDI_SCPOINT"
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -307,7 +307,7 @@ Public Class Format_COLIPOSTE
             oUserField.ValidValues.Add()
             oUserField.ValidValues.Value = "6W"
             oUserField.ValidValues.Description = "Mon commerçant"
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("OSHP", "IXVINOR_SCPrefixe") Then
@@ -317,7 +317,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Prefixe coliposte"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("OSHP", "IXVINOR_SCNextNo") Then
@@ -327,7 +327,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Prochain numéro coliposte"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oUserField.EditSize = 10
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("OSHP", "IXVINOR_SCLimit") Then
@@ -337,7 +337,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Dernier numéro coliposte"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oUserField.EditSize = 10
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -348,7 +348,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Numéro de colis supp."
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 13
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -357,7 +357,7 @@ Public Class Format_COLIPOSTE
             oUserTable.TableName = "IXVINOR_EDI_SCSUIVI"
             oUserTable.TableDescription = "Suivi évenement La Poste"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
-            If oUserTable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserTable.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserTable) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserTable)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCSUIVI", "Produit") Then
@@ -367,7 +367,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Produit"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 2
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCSUIVI", "Colis") Then
@@ -377,7 +377,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Colis"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCSUIVI", "CodeEvt") Then
@@ -387,7 +387,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Code Evenement"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 6
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCSUIVI", "DateEvt") Then
@@ -396,7 +396,7 @@ Public Class Format_COLIPOSTE
             oUserField.Name = "DateEvt"
             oUserField.Description = "Date Evenement"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Date
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCSUIVI", "HeureEvt") Then
@@ -406,7 +406,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Heure Evenement"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Date
             oUserField.SubType = SAPbobsCOM.BoFldSubTypes.st_Time
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not SBOTools.UDFExists("IXVINOR_EDI_SCSUIVI", "Infos") Then
@@ -416,7 +416,7 @@ Public Class Format_COLIPOSTE
             oUserField.Description = "Infos"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 70
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -426,7 +426,7 @@ Public Class Format_COLIPOSTE
             oUserField.Name = "EDIExpDate"
             oUserField.Description = "Suivi BL : Date Envoi"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Date
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
     End Sub
@@ -438,17 +438,20 @@ Public Class Format_COLIPOSTE
         Dim OutFile As String = CodeClient & "." & Format(Now, "yyyyMMdd") & "." & Format(Now, "HHmm")
         Dim Control = "control.file"
         Dim OutWriter = New System.IO.StreamWriter(Dir & "\" & OutFile, False, System.Text.Encoding.GetEncoding("iso-8859-1"))
-        File.Clear()
-        OutWriter.Write(BorderauStr + vbCrLf)
-        For Each currentFile As String In Directory.GetFiles(Dir)
-            If currentFile.ToUpper.EndsWith(".TXT") Then
-                If String.Concat(Dir, OutFile).Replace("/", "\") = currentFile.Replace("/", "\") Then
-                    Continue For
+        Try
+            File.Clear()
+            OutWriter.Write(BorderauStr + vbCrLf)
+            For Each currentFile As String In Directory.GetFiles(Dir)
+                If currentFile.ToUpper.EndsWith(".TXT") Then
+                    If String.Concat(Dir, OutFile).Replace("/", "\") = currentFile.Replace("/", "\") Then
+                        Continue For
+                    End If
+                    OutWriter.Write(FileRead(currentFile, False, False, System.Text.Encoding.GetEncoding("iso-8859-1"), True))
                 End If
-                OutWriter.Write(FileRead(currentFile, False, False, System.Text.Encoding.GetEncoding("iso-8859-1"), True))
-            End If
-        Next currentFile
-        OutWriter.Close()
+            Next currentFile
+        Finally
+            OutWriter.Close()
+        End Try
         OutWriter = New System.IO.StreamWriter(Dir & "\" & Control, False, System.Text.Encoding.GetEncoding("iso-8859-1"))
         fi = New System.IO.FileInfo(Dir & "\" & OutFile)
         OutWriter.Write(OutFile & " " & fi.Length.ToString)
@@ -459,7 +462,7 @@ Public Class Format_COLIPOSTE
     Public Overrides Sub CheckSQLInstall(ByRef cn As ADODB.Connection)
         MyBase.CheckSQLInstall(cn)
 
-        If cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_CP_fnCheckSum_Colis_PCH]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')").EOF Then
+        If IsMissing(cn, "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_CP_fnCheckSum_Colis_PCH]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')") Then
             cn.Execute("CREATE function [dbo].[IXVINOR_CP_fnCheckSum_Colis_PCH](@val nvarchar(30), @len int) returns int " & vbCrLf &
                  "as  " & vbCrLf &
                  "--Fonction de calcul des checksum du numéro colis et prise en charge coliposte " & vbCrLf &
@@ -475,7 +478,7 @@ Public Class Format_COLIPOSTE
                  "end")
         End If
 
-        If cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_Code128_fnTableC_Resx]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')").EOF Then
+        If IsMissing(cn, "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_Code128_fnTableC_Resx]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')") Then
             cn.Execute("CREATE function [dbo].[IXVINOR_Code128_fnTableC_Resx] (@value int) returns nchar(1) as" & vbCrLf &
                   "begin" & vbCrLf &
                   "--fontion permettant de coder les nombre de 0 à 99 dans la table C de la norme Code 128 " & vbCrLf &
@@ -497,7 +500,7 @@ Public Class Format_COLIPOSTE
                   "end")
 
         End If
-        If cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_CP_fnCheckSum_Routage]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')").EOF Then
+        If IsMissing(cn, "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_CP_fnCheckSum_Routage]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')") Then
             cn.Execute("CREATE function [dbo].[IXVINOR_CP_fnCheckSum_Routage](@route as nvarchar(27)) returns char(1) " & vbCrLf &
                   "as " & vbCrLf &
                   "--fontion de calcul du checksum du code barre de routage coliposte " & vbCrLf &
@@ -521,7 +524,7 @@ Public Class Format_COLIPOSTE
                   "return case when @checksum>=10 then char(@checksum+55) else cast(@checksum as char(1)) end  " & vbCrLf &
                   "end")
         End If
-        If cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_CP_fnBuildStr128_PriseEnCharge]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')").EOF Then
+        If IsMissing(cn, "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_CP_fnBuildStr128_PriseEnCharge]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')") Then
             cn.Execute("CREATE FUNCTION [dbo].[IXVINOR_CP_fnBuildStr128_PriseEnCharge](@val char(24)) returns nvarchar(40)  " & vbCrLf &
                   "as   " & vbCrLf &
                   "--fontion de transcription du code barre de prise en charge coliposte pour la police code 128.ttf " & vbCrLf &
@@ -559,7 +562,7 @@ Public Class Format_COLIPOSTE
                   "return @ret  " & vbCrLf &
                   "end")
         End If
-        If cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_CP_fnBuildStr128_Routage]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')").EOF Then
+        If IsMissing(cn, "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_CP_fnBuildStr128_Routage]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')") Then
             cn.Execute("CREATE FUNCTION [dbo].[IXVINOR_CP_fnBuildStr128_Routage] (@val nvarchar(40)) returns nvarchar(40)  " & vbCrLf &
                   "as   " & vbCrLf &
                   "--fontion de transcription du code barre de routage coliposte pour la police code 128.ttf " & vbCrLf &
@@ -605,7 +608,7 @@ Public Class Format_COLIPOSTE
                   "return @ret  " & vbCrLf &
                   "end")
         End If
-        If cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_CP_fnBuildStr128_Colis]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')").EOF Then
+        If IsMissing(cn, "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_CP_fnBuildStr128_Colis]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')") Then
             cn.Execute("CREATE FUNCTION [dbo].[IXVINOR_CP_fnBuildStr128_Colis] (@val char(13)) returns nvarchar(20) " & vbCrLf &
                   "as  " & vbCrLf &
                   "--fontion de transcription du code barre de colis coliposte pour la police code 128.ttf " & vbCrLf &
@@ -644,7 +647,7 @@ Public Class Format_COLIPOSTE
                   "end ")
         End If
 
-        If cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_EDI_fnCOLIPOSTE]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')").EOF Then
+        If IsMissing(cn, "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_EDI_fnCOLIPOSTE]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')") Then
             cn.Execute("CREATE Function [dbo].[IXVINOR_EDI_fnCOLIPOSTE] (@docKey int) returns table " & vbCrLf &
                   "as  " & vbCrLf &
                   "return " & vbCrLf &
@@ -707,7 +710,7 @@ Public Class Format_COLIPOSTE
                   "left join [@IXVINOR_EDI_SCPOINT] T7 on T7.Code = T1.U_IXVINOR_EDI_CPPoint  " & vbCrLf &
                   "where isnull(T2.U_IXVINOR_SCPCode ,'')<>'' and T1.DocEntry = @docKey )V")
         End If
-        If cn.Execute("SELECT 1 FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_CP_spCalcNUMCOLIS ]') AND type in (N'P', N'PC')").EOF Then
+        If IsMissing(cn, "SELECT 1 FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_CP_spCalcNUMCOLIS ]') AND type in (N'P', N'PC')") Then
             cn.Execute("CREATE Procedure [dbo].[IXVINOR_CP_spCalcNUMCOLIS ] (@DocEntry int, @PackageNum int) " & vbCrLf &
                   "as " & vbCrLf &
                   "begin " & vbCrLf &

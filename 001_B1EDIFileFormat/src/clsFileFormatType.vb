@@ -547,6 +547,17 @@ Public MustInherit Class clsFileFormatType
 
     End Sub
 
+    ''' <summary>
+    ''' Runs an existence check (a query that returns a row when the SQL object is there) and closes
+    ''' its recordset: True when nothing was found.
+    ''' </summary>
+    Protected Shared Function IsMissing(ByRef cn As ADODB.Connection, ByVal sql As String) As Boolean
+        Dim rs As ADODB.Recordset = cn.Execute(sql)
+        Dim missing As Boolean = rs.EOF
+        rs.Close()
+        Return missing
+    End Function
+
     Public Overridable Sub CheckSQLInstall(ByRef cn As ADODB.Connection)
         Dim rs As ADODB.Recordset
 
