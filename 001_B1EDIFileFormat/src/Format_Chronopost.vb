@@ -55,6 +55,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 3
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             ' Each metadata object is released right after use, because the DI API refuses a
@@ -84,6 +85,7 @@ Public Class Format_Chronopost
             oUDF.ValidValues.Description = "Classic International"
             oUDF.Size = 10
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -106,6 +108,7 @@ Public Class Format_Chronopost
             oUDF.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oUDF.DefaultValue = "S"
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -128,6 +131,7 @@ Public Class Format_Chronopost
             oUDF.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oUDF.DefaultValue = "STD"
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -153,6 +157,7 @@ Public Class Format_Chronopost
             oUDF.ValidValues.Description = "Classic International"
             oUDF.Size = 10
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -167,6 +172,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 70
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -181,6 +187,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 20
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -195,6 +202,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 35
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -211,6 +219,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 13
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -225,6 +234,7 @@ Public Class Format_Chronopost
             oUDT.TableDescription = "Infos expéditions Chronopost"
             oUDT.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUDT.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDT)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDT)
@@ -239,6 +249,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 3
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -253,6 +264,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 13
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -267,6 +279,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 15
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -281,6 +294,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 6
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -295,6 +309,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 9
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -309,6 +324,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 9
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -323,6 +339,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 40
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -337,6 +354,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 40
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -351,6 +369,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 10
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -365,6 +384,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 10
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -379,6 +399,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 10
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -393,6 +414,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 10
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -406,6 +428,7 @@ Public Class Format_Chronopost
             oUDF.Description = "Date de saisie de l'envoi"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Date
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -420,6 +443,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Date
             oUDF.SubType = SAPbobsCOM.BoFldSubTypes.st_Time
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -434,6 +458,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 35
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -448,6 +473,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 35
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -462,6 +488,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 35
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -476,6 +503,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 35
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -490,6 +518,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 30
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -504,6 +533,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 20
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -518,6 +548,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 40
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -532,6 +563,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 8
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -546,6 +578,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 13
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -569,6 +602,7 @@ Public Class Format_Chronopost
             oUDF.ValidValues.Value = "6"
             oUDF.ValidValues.Description = "Samedi"
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -588,6 +622,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 2
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -633,6 +668,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 3
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -666,6 +702,7 @@ Public Class Format_Chronopost
             oUDT.TableDescription = "Événements Chronopost"
             oUDT.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUDT.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDT)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDT)
@@ -680,6 +717,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 100
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -694,6 +732,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 100
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -735,7 +774,7 @@ Public Class Format_Chronopost
                     Throw New ExceptionSysteme("Erreur lors de l'ajout dans la table 'IXVINOR_EDI_CPEVT' : " + oCompany.GetLastErrorDescription)
                 End If
                 line = reader.ReadLine
-                aLine = line.Split(";"c)
+                If line IsNot Nothing Then aLine = line.Split(";"c)
             End While
             modFileFormatTools.ReleaseComObject(oUDTEvents)
         End If
@@ -748,6 +787,7 @@ Public Class Format_Chronopost
             oUDT.TableDescription = "Infos suivis colis Chronopost"
             oUDT.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUDT.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDT)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDT)
@@ -762,6 +802,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 8
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -776,6 +817,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 3
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -790,6 +832,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 2
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -803,6 +846,7 @@ Public Class Format_Chronopost
             oUDF.Description = "Date d'éxpédition : Date"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Date
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -817,6 +861,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 35
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -831,6 +876,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 35
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -845,6 +891,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 13
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -859,6 +906,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 45
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -875,6 +923,7 @@ Public Class Format_Chronopost
             ' rows. Raison below is linked the same way.
             oUDF.LinkedTable = "IXVINOR_EDI_CPEVT"
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -889,6 +938,7 @@ Public Class Format_Chronopost
             oUDF.Size = 8
             oUDF.LinkedTable = "IXVINOR_EDI_CPEVT"
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -903,6 +953,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 2
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -916,6 +967,7 @@ Public Class Format_Chronopost
             oUDF.Description = "Date de l'événement : Date"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Date
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -930,6 +982,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Date
             oUDF.SubType = SAPbobsCOM.BoFldSubTypes.st_Time
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -944,6 +997,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 9
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -958,6 +1012,7 @@ Public Class Format_Chronopost
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 35
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -971,6 +1026,7 @@ Public Class Format_Chronopost
             oUDF.Description = "Suivi BL : Date Envoi"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Date
             If oUDF.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -982,10 +1038,12 @@ Public Class Format_Chronopost
         ' In sys.objects, type 'IF' is an inline table-valued function. The script runs only
         ' when the function is missing, so later edits to the .sql file do not reach a
         ' database that already has it.
-        If cn.Execute("SELECT 1 FROM sys.objects WHERE name = 'IXVINOR_EDI_fnChronopost' AND type = 'IF'").EOF Then
+        Dim rs As ADODB.Recordset = cn.Execute("SELECT 1 FROM sys.objects WHERE name = 'IXVINOR_EDI_fnChronopost' AND type = 'IF'")
+        If rs.EOF Then
             'Creation de la fonction de génération Chronopost
             cn.Execute(Objets.FileRead(My.Application.Info.DirectoryPath & "\fnt_IXVINOR_EDI_Chronopost.sql", False, True, Nothing, True))
         End If
+        rs.Close()
     End Sub
 
     ''' <summary>
@@ -1337,9 +1395,11 @@ Public Class Format_Chronopost
                             modFileFormatTools.ReleaseComObject(oUDT)
                     End Select
                 Case Else
+                    modFileFormatTools.ReleaseComObject(oRs)
                     Return clsFileFormatType.en_ResultType.Ignore
             End Select
             Result = clsFileFormatType.en_ResultType.Done
+            modFileFormatTools.ReleaseComObject(oRs)
         Catch ex As Exception
             ' On failure the recordset is released and the error goes to the caller after
             ' being stored in LastErrorString.
