@@ -93,7 +93,7 @@ Public Class Format_CommandeCALLEVEL
             oudf.Name = "IXVINOR_B1E_EVLAREN_AVT"
             oudf.Description = "B1-EDI : Avertissement"
             oudf.Type = SAPbobsCOM.BoFieldTypes.db_Memo
-            If oudf.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oudf.Add <> 0 Then modFileFormatTools.ReleaseComObject(oudf) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oudf)
         End If
 
@@ -104,7 +104,7 @@ Public Class Format_CommandeCALLEVEL
             oudf.Description = "B1-EDI : CoreName Callevel"
             oudf.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oudf.Size = 250
-            If oudf.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oudf.Add <> 0 Then modFileFormatTools.ReleaseComObject(oudf) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oudf)
         End If
 
@@ -182,91 +182,97 @@ Public Class Format_CommandeCALLEVEL
 
 
         Dim oRST As SAPbobsCOM.Recordset = ocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        Try
 
 
-        With oDoc
+            With oDoc
 
-            ' recherche client par son corename
-            oRST.DoQuery("Select CardCode from OCRD where U_IXVINOR_B1E_EVLAREN_CN ='" & Objets.StrClean(DocDetail.CardCode, False) & "' and CardType <>'S' ")
-            If oRST.EoF = False AndAlso oRST.RecordCount = 1 Then
-                .CardCode = oRST.Fields.Item(0).Value
-            ElseIf oRST.EoF = False Then
-                Throw New ExceptionSBO("Le corename '" & DocDetail.CardCode & "' existe pour plusieurs partenaires dans SAP.")
-            Else
-                Throw New ExceptionSBO("Le corename '" & DocDetail.CardCode & "' ne correspond a aucun partenaire dans SAP Business One")
-            End If
-
-            .CardName = DocDetail.CardName
-
-            .DocDueDate = SBOTools.GetSelect("Select convert(datetime,'" & Replace(DocDetail.DocDueDate, "'", "''") & "',103)")
-
-
-            .NumAtCard = DocDetail.Ref_Client
-            'recherche code adresse de livraison dans SAP
-            Dim ShipToSAP As String = SBOTools.GetSelect("Select Address from CRD1   where CardCode ='" & Objets.StrClean(.CardCode, False) & "'  and (Address like'%+" & Objets.StrClean(DocDetail.ShipToCode, False) & "%'  or '+" & Objets.StrClean(DocDetail.ShipToCode, False) & "' like '%'+Address+'%')  and AdresType='S'")
-            If ShipToSAP <> "" Then
-                .ShipToCode = ShipToSAP
-            Else
-                Avertissement = Avertissement & "Le code adresse de livraison '" & DocDetail.ShipToCode & "' n'existe pas dans SAP Business One." & vbCrLf
-                avt = True
-            End If
-            .Address2 = DocDetail.ShipAdresse
-
-
-            Dim strSQLContact As String = SBOTools.GetSelect("Select CntctCode from OCPR where CardCode ='" & Objets.StrClean(.CardCode, False) & "'and (Name like '%" & Objets.StrClean(DocDetail.Contact, False) & "%' or  '" & Objets.StrClean(DocDetail.Contact, False) & "' like '%'+firstName+'%'+LastName+'%' or  '" & Objets.StrClean(DocDetail.Contact, False) & "' like '%'+LastName+'%'+firstName+'%' ) ")
-            If strSQLContact = "" Then
-                Avertissement = Avertissement & "Le contact '" & DocDetail.Contact & "' n'existe pas dans SAP Business One. " & vbCrLf
-                avt = True
-            End If
-
-            With .UserFields.Fields
-
-                .Item("U_DATE_RECEPTION").Value = SBOTools.GetSelect("Select convert(datetime,'" & Replace(DocDetail.DocDate, "'", "''") & "',103)")
-
-                .Item("U_COMINT").Value = DocDetail.Commentaire
-                .Item("U_DTCREAT").Value = oDoc.DocDate
-                .Item("U_DelDate").Value = oDoc.DocDueDate
-                .Item("U_NCDE_JALNOZA").Value = DocDetail.Ref_Client
-                .Item("U_ADRLIV").Value = DocDetail.ShipAdresse
-                .Item("U_NOMCLV").Value = DocDetail.CardName
-                .Item("U_CODECLI").Value = oDoc.CardCode
-                .Item("U_ShipName").Value = DocDetail.Contact
-                .Item("U_ContactShip_1").Value = DocDetail.Tel
-                .Item("U_ContactShip_3").Value = DocDetail.Email
-                If avt = True Then
-                    .Item("U_IXVINOR_B1E_EVLAREN_AVT").Value = "ATTENTION : " & Avertissement.Trim
+                ' recherche client par son corename
+                oRST.DoQuery("Select CardCode from OCRD where U_IXVINOR_B1E_EVLAREN_CN ='" & Objets.StrClean(DocDetail.CardCode, False) & "' and CardType <>'S' ")
+                If oRST.EoF = False AndAlso oRST.RecordCount = 1 Then
+                    .CardCode = oRST.Fields.Item(0).Value
+                ElseIf oRST.EoF = False Then
+                    Throw New ExceptionSBO("Le corename '" & DocDetail.CardCode & "' existe pour plusieurs partenaires dans SAP.")
                 Else
-                    .Item("U_IXVINOR_B1E_EVLAREN_AVT").Value = "OK"
+                    Throw New ExceptionSBO("Le corename '" & DocDetail.CardCode & "' ne correspond a aucun partenaire dans SAP Business One")
                 End If
 
+                .CardName = DocDetail.CardName
+
+                .DocDueDate = SBOTools.GetSelect("Select convert(datetime,'" & Replace(DocDetail.DocDueDate, "'", "''") & "',103)")
+
+
+                .NumAtCard = DocDetail.Ref_Client
+                'recherche code adresse de livraison dans SAP
+                Dim ShipToSAP As String = SBOTools.GetSelect("Select Address from CRD1   where CardCode ='" & Objets.StrClean(.CardCode, False) & "'  and (Address like'%+" & Objets.StrClean(DocDetail.ShipToCode, False) & "%'  or '+" & Objets.StrClean(DocDetail.ShipToCode, False) & "' like '%'+Address+'%')  and AdresType='S'")
+                If ShipToSAP <> "" Then
+                    .ShipToCode = ShipToSAP
+                Else
+                    Avertissement = Avertissement & "Le code adresse de livraison '" & DocDetail.ShipToCode & "' n'existe pas dans SAP Business One." & vbCrLf
+                    avt = True
+                End If
+                .Address2 = DocDetail.ShipAdresse
+
+
+                Dim strSQLContact As String = SBOTools.GetSelect("Select CntctCode from OCPR where CardCode ='" & Objets.StrClean(.CardCode, False) & "'and (Name like '%" & Objets.StrClean(DocDetail.Contact, False) & "%' or  '" & Objets.StrClean(DocDetail.Contact, False) & "' like '%'+firstName+'%'+LastName+'%' or  '" & Objets.StrClean(DocDetail.Contact, False) & "' like '%'+LastName+'%'+firstName+'%' ) ")
+                If strSQLContact = "" Then
+                    Avertissement = Avertissement & "Le contact '" & DocDetail.Contact & "' n'existe pas dans SAP Business One. " & vbCrLf
+                    avt = True
+                Else
+                    .ContactPersonCode = CInt(strSQLContact)
+                End If
+
+                With .UserFields.Fields
+
+                    .Item("U_DATE_RECEPTION").Value = SBOTools.GetSelect("Select convert(datetime,'" & Replace(DocDetail.DocDate, "'", "''") & "',103)")
+
+                    .Item("U_COMINT").Value = DocDetail.Commentaire
+                    .Item("U_DTCREAT").Value = oDoc.DocDate
+                    .Item("U_DelDate").Value = oDoc.DocDueDate
+                    .Item("U_NCDE_JALNOZA").Value = DocDetail.Ref_Client
+                    .Item("U_ADRLIV").Value = DocDetail.ShipAdresse
+                    .Item("U_NOMCLV").Value = DocDetail.CardName
+                    .Item("U_CODECLI").Value = oDoc.CardCode
+                    .Item("U_ShipName").Value = DocDetail.Contact
+                    .Item("U_ContactShip_1").Value = DocDetail.Tel
+                    .Item("U_ContactShip_3").Value = DocDetail.Email
+                    If avt = True Then
+                        .Item("U_IXVINOR_B1E_EVLAREN_AVT").Value = "ATTENTION : " & Avertissement.Trim
+                    Else
+                        .Item("U_IXVINOR_B1E_EVLAREN_AVT").Value = "OK"
+                    End If
+
+                End With
+
+
+                With .Lines
+                    For i As Integer = 0 To DocDetail.LinesCollection.Count - 1
+                        Dim vLine As FileDetail.Lines = DocDetail.LinesCollection.Item(i)
+
+                        If i <> 0 Then .Add()
+
+                        .ItemCode = "VE PREST"
+
+                        .ItemDescription = Left(vLine.ItemDetail, 100)
+
+                        .Quantity = 1
+
+                        .Price = vLine.UnitPrice * vLine.Quantity
+
+                        .UserFields.Fields.Item("U_UNITE1").Value = "PCE"
+
+                    Next
+                End With
             End With
 
-
-            With .Lines
-                For i As Integer = 0 To DocDetail.LinesCollection.Count - 1
-                    Dim vLine As FileDetail.Lines = DocDetail.LinesCollection.Item(i)
-
-                    If i <> 0 Then .Add()
-
-                    .ItemCode = "VE PREST"
-
-                    .ItemDescription = Left(vLine.ItemDetail, 100)
-
-                    .Quantity = 1
-
-                    .Price = vLine.UnitPrice * vLine.Quantity
-
-                    .UserFields.Fields.Item("U_UNITE1").Value = "PCE"
-
-                Next
-            End With
-        End With
-
-        If oDoc.Add = 0 Then
-            Return en_ResultType.Done
-        Else
-            Throw New Exception("Erreur à la sauvegarde du devis : " & ocomp.GetLastErrorDescription)
-        End If
+            If oDoc.Add = 0 Then
+                Return en_ResultType.Done
+            Else
+                Throw New Exception("Erreur à la sauvegarde du devis : " & ocomp.GetLastErrorDescription)
+            End If
+        Finally
+            modFileFormatTools.ReleaseComObject(oRST)
+        End Try
 
     End Function
 
@@ -281,9 +287,9 @@ Public Class Format_CommandeCALLEVEL
 
             ''Problème d'encodage ??
             Dim txt As String = Objets.FileRead(Dir & "\" & FileName(0), True, True, Nothing, True)
-            txt = txt.Replace("&", "&amp;")
-            Objets.FileWrite(Environment.GetEnvironmentVariable("TEMP") & "tmp.xml", txt, False, False, Nothing)
-            doc.Load(Environment.GetEnvironmentVariable("TEMP") & "tmp.xml")
+            txt = System.Text.RegularExpressions.Regex.Replace(txt, "&(?!(?:amp|lt|gt|quot|apos|#[0-9]+|#x[0-9A-Fa-f]+);)", "&amp;")
+            Objets.FileWrite(IO.Path.Combine(IO.Path.GetTempPath(), "tmp.xml"), txt, False, False, Nothing)
+            doc.Load(IO.Path.Combine(IO.Path.GetTempPath(), "tmp.xml"))
 
         End Try
 
@@ -361,7 +367,6 @@ Public Class Format_CommandeCALLEVEL
         Else
             For Each n As Xml.XmlNode In element.ChildNodes
                 If n.ChildNodes.Count = 0 OrElse (n.ChildNodes.Count = 1 AndAlso n.ChildNodes(0).NodeType = Xml.XmlNodeType.Text) Then
-                    Objets.FileWrite("c:\test.txt", xpath & "/" & n.Name & " = " & n.InnerText & vbCrLf, True, False, Nothing)
                     FileContent.Add(xpath & "/" & n.Name, n.InnerText)
 
                 Else
