@@ -175,28 +175,30 @@ Public Class Format_ConnecteurTNT
         Dim sTmp As String
         Dim oRead As System.IO.StreamReader
 
-        For Each sTmp In System.IO.Directory.GetFiles(Me.Dir)
-            ' Only an upper-case .TXT suffix matches here, while PDFs are matched regardless of
-            ' case.
-            If sTmp.EndsWith(".TXT") Then
+        Try
+            For Each sTmp In System.IO.Directory.GetFiles(Me.Dir)
+                ' Only an upper-case .TXT suffix matches here, while PDFs are matched regardless of
+                ' case.
+                If sTmp.EndsWith(".TXT") Then
 
-                If (Me.Dir & FileName).Replace("/", "\") = sTmp.Replace("/", "\") Then
-                    'Rien à faire
-                Else
-                    oRead = New System.IO.StreamReader(CStr(sTmp))
-                    oWrite.Write(oRead.ReadToEnd)
-                    oRead.Close()
+                    If System.IO.Path.Combine(Me.Dir, FileName).Replace("/", "\") = sTmp.Replace("/", "\") Then
+                        'Rien à faire
+                    Else
+                        oRead = New System.IO.StreamReader(CStr(sTmp))
+                        oWrite.Write(oRead.ReadToEnd)
+                        oRead.Close()
+                    End If
+
+
+                ElseIf (sTmp.ToLower).EndsWith(".pdf") Then
+                    ' Using the current count as index appends at the next slot. PDFs are listed by
+                    ' bare file name.
+                    Me.Item(File.Count) = sTmp.Substring((sTmp.Replace("/", "\")).LastIndexOf("\") + 1)
                 End If
-
-
-            ElseIf (sTmp.ToLower).EndsWith(".pdf") Then
-                ' Using the current count as index appends at the next slot. PDFs are listed by
-                ' bare file name.
-                Me.Item(File.Count) = sTmp.Substring((sTmp.Replace("/", "\")).LastIndexOf("\") + 1)
-            End If
-        Next
-
-        oWrite.Close()
+            Next
+        Finally
+            oWrite.Close()
+        End Try
 
         ' The merged .TXT comes after all PDFs and before the .TEM, which is always last.
         Me.Item(Me.File.Count) = FileName
@@ -224,7 +226,7 @@ Public Class Format_ConnecteurTNT
             oUserField.Description = "TNT : Nombre de colis"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
 
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -247,7 +249,7 @@ Public Class Format_ConnecteurTNT
             ' The field is mandatory, so the default must be one of the valid values.
             oUserField.DefaultValue = "J"
             oUserField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -260,7 +262,7 @@ Public Class Format_ConnecteurTNT
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUserField.SubType = SAPbobsCOM.BoFldSubTypes.st_Sum
 
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -273,7 +275,7 @@ Public Class Format_ConnecteurTNT
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = "30"
 
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -287,7 +289,7 @@ Public Class Format_ConnecteurTNT
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = "30"
 
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -301,7 +303,7 @@ Public Class Format_ConnecteurTNT
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = "25"
 
-            If oUserField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -412,8 +414,8 @@ Public Class Format_ConnecteurTNT
 
                         CType(htFiles(CurCde), System.IO.StreamWriter).WriteLine(FileLine)
                     End If
-                    LineNum += 1
                 End If
+                LineNum += 1
 
                 FileLine = oRead.ReadLine
 
@@ -466,7 +468,7 @@ Public Class Format_ConnecteurTNT
         oFact = Nothing
         ' Every line of the file goes into one invoice. Number, date and account come from the
         ' first line only.
-        For i As Integer = 1 To FileContent.Count
+        For Each i As Integer In FileContent.Keys
             If oFact Is Nothing Then
                 oFact = New Facture("TNT", FileContent(i)(Col_NoFacture))
                 Try
