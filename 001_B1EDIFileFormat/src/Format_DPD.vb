@@ -30,6 +30,7 @@ Public Class Format_DPD
                 .EditSize = 10
 
                 If .Add <> 0 Then
+                    modFileFormatTools.ReleaseComObject(oUDF)
                     Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
                 End If
             End With
@@ -53,7 +54,7 @@ Public Class Format_DPD
 from OCRY T0 
 INNER JOIN (SELECT 'DE' SAP, 'D' DPD UNION ALL 
 SELECT 'AD' SAP, 'AND' DPD UNION ALL 
-SELECT 'AZ' SAP, 'A' DPD UNION ALL 
+SELECT 'AT' SAP, 'A' DPD UNION ALL 
 SELECT 'BE' SAP, 'B' DPD UNION ALL 
 SELECT 'BA' SAP, 'BA' DPD UNION ALL 
 SELECT 'BG' SAP, 'BG' DPD UNION ALL 
@@ -407,9 +408,9 @@ WHERE @ObjType='15' and T0.DocEntry =  @DocEntry ")
 
 
         Dim Facture As Facture = Nothing
-        ' This reads keys 1 to Count, which are contiguous only while the file has no empty line.
+        ' This reads the existing line keys, so empty lines that leave gaps are skipped.
         ' A row with fewer fields than a Col_ index raises KeyNotFoundException.
-        For i = 1 To FileContent.Count
+        For Each i As Integer In FileContent.Keys
             Dim Ligne As clsFormatsTransporteurs.Facture.Fact_Line
             ' The header comes from the first row only. Invoice number, date and accounts on later
             ' rows are not read.
@@ -509,9 +510,9 @@ WHERE @ObjType='15' and T0.DocEntry =  @DocEntry ")
                     End Select
                 End If
             Catch ex As StackOverflowException
-                MsgBox(ex.Message, ex.StackTrace)
+                MsgBox(ex.Message & vbNewLine & ex.StackTrace)
             Catch ex As Exception
-                MsgBox(ex.Message, ex.StackTrace)
+                MsgBox(ex.Message & vbNewLine & ex.StackTrace)
             End Try
         End Sub
 
