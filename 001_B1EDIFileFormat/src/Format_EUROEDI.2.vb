@@ -166,7 +166,7 @@ Partial Public Class Format_EUROEDI
         'Recherche d'articles du marché BIO
         vstrSQL = "SELECT DISTINCT g.""U_MARCHE"" FROM OITB g "
         vstrSQL += "INNER JOIN OITM a ON a.""ItmsGrpCod"" = g.""ItmsGrpCod"" "
-        vstrSQL += "WHERE a.""ItemCode"" IN (SELECT ""ItemCode"" FROM INV1 WHERE ""DocEntry"" = " & pDocEntry & ")"
+        vstrSQL += "WHERE a.""ItemCode"" IN (SELECT ""ItemCode"" FROM " & IIf(pDocTypeCourt = "FC", "INV1", "RIN1") & " WHERE ""DocEntry"" = " & pDocEntry & ")"
         Dim dtItmGrp As DataTable = ADOTools.QueryToDataTable(vOcnx, vstrSQL, "OITB")
         ' Set when any line's item group has U_MARCHE = BIO. Only then is the EC AAA record with
         ' the U_Bio text written.
@@ -381,13 +381,13 @@ Partial Public Class Format_EUROEDI
 
         If dtInvRowDet.Rows.Count = 0 Then Throw New Exception("Il n'y a pas de ligne de " & IIf(pDocTypeCourt = "FC", "la facture", "l'avoir") & " avec le DocEntry = " & pDocEntry)
 
-        Dim dblTotalTTC As Double = SBOTools.GetSelect("SELECT SUM(""LineTotal"") AS ""SumLineTotal"" FROM INV1 WHERE ""DocEntry""= " & pDocEntry)
+        Dim dblTotalTTC As Double = SBOTools.GetSelect("SELECT SUM(""LineTotal"") AS ""SumLineTotal"" FROM " & IIf(pDocTypeCourt = "FC", "INV1", "RIN1") & " WHERE ""DocEntry""= " & pDocEntry)
         Dim dblTauxTVAGen As Double
 
         ' Lines are grouped by rate and tax group. This table drives both the general rate at 366
         ' and the per-group tax blocks at 769.
         vstrSQL = "SELECT SUM(""LineTotal"") AS ""SumLineTotalVAT"", SUM(""VatSum"") AS ""SumVatSum"", ""VatPrcnt"", "
-        vstrSQL += """VatGroup"" FROM INV1 WHERE ""DocEntry""= " & pDocEntry & " GROUP BY ""VatPrcnt"", ""VatGroup"""
+        vstrSQL += """VatGroup"" FROM " & IIf(pDocTypeCourt = "FC", "INV1", "RIN1") & " WHERE ""DocEntry""= " & pDocEntry & " GROUP BY ""VatPrcnt"", ""VatGroup"""
         Dim dtInvLine As DataTable = ADOTools.QueryToDataTable(vOcnx, vstrSQL, "TVALigne")
 
         If dtInvLine.Rows.Count = 1 Then
@@ -473,8 +473,8 @@ Partial Public Class Format_EUROEDI
             If pDocTypeCourt <> "FC" Then
                 strLLCNUFA = .Item("OINVDocNum").ToString
                 ' OINVDocDate comes from a LEFT JOIN. A credit note with no base invoice yields
-                ' DBNull here, and assigning DBNull to a Date throws.
-                dtOINVDocDate = .Item("OINVDocDate")
+                ' DBNull here, which is skipped because assigning DBNull to a Date throws.
+                If Not IsDBNull(.Item("OINVDocDate")) Then dtOINVDocDate = .Item("OINVDocDate")
             End If
         End With
 
@@ -532,8 +532,8 @@ Partial Public Class Format_EUROEDI
         sbFichier.Append(StrToXCar("", 17, " ", True))
         sbFichier.Append(StrToXCar("", 35, " ", True))
 
-        ' Only these PeyMethod values write the 3-character payment field. Any other method
-        ' appends nothing at this position.
+        ' Only these PeyMethod values write a code in the 3-character payment field. Any other
+        ' method writes blanks at this position.
         Select Case strLFCMODP
             Case "VIR CLT"
                 sbFichier.Append(StrToXCar("42 ", 3, " ", True))
@@ -541,6 +541,8 @@ Partial Public Class Format_EUROEDI
                 sbFichier.Append(StrToXCar("20 ", 3, " ", True))
             Case "LCR CLT A", "LCR CLT E"
                 sbFichier.Append(StrToXCar("70 ", 3, " ", True))
+            Case Else
+                sbFichier.Append(StrToXCar("", 3, " ", True))
         End Select
 
         sbFichier.Append(StrToXCar("", 3, " ", True))
@@ -666,8 +668,7 @@ Partial Public Class Format_EUROEDI
 
 #Region "EC REG"
         modFileFormatTools.AddLog("Format EUROEDI GenereINVOIC : EC REG", 3)
-        ' No line break is written after REG, so the PMD record is appended to the same output
-        ' line.
+        ' A line break is written after REG, so the PMD record starts on its own output line.
         sbFichier.Append("EC")
         sbFichier.Append(StrToXCar(strLFCNUFA, 17, " ", True))
         sbFichier.Append("000")
@@ -678,7 +679,7 @@ Partial Public Class Format_EUROEDI
         sbFichier.Append(StrToXCar(strLibre1, 70, " ", True))
         sbFichier.Append(StrToXCar(strLibre2, 70, " ", True))
 
-        sbFichier.Append(StrToXCar("", 140, " ", True))
+        sbFichier.AppendLine(StrToXCar("", 140, " ", True))
 #End Region
 
 #Region "EC PMD"
@@ -783,15 +784,19 @@ Partial Public Class Format_EUROEDI
 
         sbFichier.Append(StrToXCar("+000000000", 10, " ", True))
         sbFichier.Append(StrToXCar("+00000000000000000", 18, " ", True))
-        ' U_Tx_Penalite must contain a "."; without one IndexOf returns -1 and Left throws. Worked
+        ' Without a "." in U_Tx_Penalite, the whole text is taken as the integer part. Worked
         ' example: "12.5" gives Right("+00000012", 7) = "0000012", then "50", so "000001250". The
         ' "+" is cut off whenever the integer part has any digits.
-        sbFichier.Append(Right("+000000" & Left(strLibre7.ToString, strLibre7.ToString.IndexOf(".")), 7) & Left(Right(strLibre7.ToString, strLibre7.ToString.Length - 1 - strLibre7.ToString.IndexOf(".")) & "00", 2))
+        If strLibre7.Contains(".") Then
+            sbFichier.Append(Right("+000000" & Left(strLibre7.ToString, strLibre7.ToString.IndexOf(".")), 7) & Left(Right(strLibre7.ToString, strLibre7.ToString.Length - 1 - strLibre7.ToString.IndexOf(".")) & "00", 2))
+        Else
+            sbFichier.Append(Right("+000000" & strLibre7, 7) & "00")
+        End If
         ' The rate text is switched to a comma before the implicit string-to-Double conversion,
         ' which follows the current culture. The penalty is that percentage of DocTotal: 12.5 on
         ' 1000 gives 125, written as "000000000000125" & "00". The "+" is dropped again by
         ' Right(…, 15).
-        Dim dblPenalite As Double = strLibre7.Replace(".", ",") * dblLFCTOTH / 100
+        Dim dblPenalite As Double = If(strLibre7 = "", 0, strLibre7.Replace(".", ",") * dblLFCTOTH / 100)
         Dim strLibre9 As String = dblPenalite.ToString
         If strLibre9.Contains(",") Then
             sbFichier.AppendLine(Right("+00000000000000" & Left(strLibre9, strLibre9.ToString.IndexOf(",")), 15) & Left(Right(strLibre9.ToString, strLibre9.ToString.Length - 1 - strLibre9.ToString.IndexOf(",")) & "00", 2))
@@ -856,7 +861,7 @@ Partial Public Class Format_EUROEDI
             End With
 
             ' Tax-group mapping: C0, C1 and E7 map to E, C3 to A, C4 to S, C5 to T, C6 to T1 and
-            ' C7 to B. Any other group writes nothing in this 3-character field.
+            ' C7 to B. Any other group writes blanks in this 3-character field.
             Select Case CODETVG
                 Case "C0", "C1", "E7"
                     sbFichier.Append(StrToXCar("E", 3, " ", True))
@@ -870,6 +875,8 @@ Partial Public Class Format_EUROEDI
                     sbFichier.Append(StrToXCar("T1", 3, " ", True))
                 Case "C7"
                     sbFichier.Append(StrToXCar("B", 3, " ", True))
+                Case Else
+                    sbFichier.Append(StrToXCar("", 3, " ", True))
             End Select
 
             ' The rate takes 2 integer digits and 2 decimals: 5,5 gives "0550" and 20 gives
@@ -966,8 +973,8 @@ Partial Public Class Format_EUROEDI
                 strLPCALMP = .Item("U_ESPECE").ToString
                 dblLLQFAC = .Item("Quantity")
                 dblLPNPUP = .Item("Price")
-                ' U_PxPublic must be non-null, because assigning DBNull to a Double throws.
-                dblLPMPUP = .Item("U_PxPublic")
+                ' A null U_PxPublic is read as 0, because assigning DBNull to a Double throws.
+                dblLPMPUP = If(IsDBNull(.Item("U_PxPublic")), 0, .Item("U_PxPublic"))
                 dblLPNPUN = .Item("PriceBefDi")
                 dblLPMLIG = .Item("LineTotal")
                 strLPNUBL = .Item("DocNumODLN")
@@ -1021,6 +1028,8 @@ Partial Public Class Format_EUROEDI
                         sbFichier.Append(StrToXCar("T1", 3, " ", True))
                     Case "C7"
                         sbFichier.Append(StrToXCar("B", 3, " ", True))
+                    Case Else
+                        sbFichier.Append(StrToXCar("", 3, " ", True))
                 End Select
 
 
@@ -1032,10 +1041,14 @@ Partial Public Class Format_EUROEDI
 
                 sbFichier.Append(StrToXCar("", 12, " ", True))
                 sbFichier.Append(StrToXCar("", 3, " ", True))
-                ' A zero price writes the quantity as a free quantity. This uses the raw quantity
-                ' string without splitting at the comma, so 2,5 gives "0000000002,5" & "000".
+                ' A zero price writes the quantity as a free quantity, with 12 integer digits and
+                ' 3 decimals, so 2,5 gives "000000000002" & "500".
                 If dblLPNPUP = 0 Then
-                    sbFichier.Append(Right("000000000000" & dblLLQFAC.ToString, 12) & "000")
+                    If dblLLQFAC.ToString.Contains(",") Then
+                        sbFichier.Append(Right("000000000000" & Left(dblLLQFAC.ToString, dblLLQFAC.ToString.IndexOf(",")), 12) & Left(Right(dblLLQFAC.ToString, dblLLQFAC.ToString.Length - 1 - dblLLQFAC.ToString.IndexOf(",")) & "000", 3))
+                    Else
+                        sbFichier.Append(Right("000000000000" & dblLLQFAC.ToString, 12) & "000")
+                    End If
                     sbFichier.Append(StrToXCar(strLLMUNQ, 3, " ", True))
                 Else
                     sbFichier.Append(StrToXCar("", 15, " ", True))
