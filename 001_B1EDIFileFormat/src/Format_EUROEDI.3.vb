@@ -277,7 +277,7 @@ Partial Public Class Format_EUROEDI
             rowsLigne = dtImportLigne.Select("ItemCode = '" & rowLigneIn.Item("ItemCode").ToString.Replace("'", "''") & "'")
 
             'Si produit non commandé ou produit envoyé 2 fois '
-            If (rowsLigne.Length = 0) Then
+            If (rowsLigne.Length <> 1) Then
                 bEnvoiModif = True
                 dtInit.Rows.Add(-1, rowLigneIn.Item("LineNum"), rowLigneIn.Item("ItemCode"), rowLigneIn.Item("CodeBars"), rowLigneIn.Item("Dscription"), 0, rowLigneIn.Item("Quantity"), rowLigneIn.Item("Price"), rowLigneIn.Item("SalUnitMsr"))
             ElseIf (rowsLigne.Length = 1) Then
@@ -506,20 +506,21 @@ Partial Public Class Format_EUROEDI
             r.Append(StrToXCar(iCpt.ToString, 6, " ", True))
             r.Append(StrToXCar(sCodeArticleGENCOD, 13, " ", True))
             r.Append(StrToXCar(sAig, 70, " ", True))
-            ' Quantity is written as 7 integer digits plus three zero decimals, so 12 gives
-            ' 0000012000. Right keeps the last 7 characters, so longer values lose their leading
+            ' Quantity is written as 7 integer digits plus three decimals, so 12 gives
+            ' 0000012000. Right keeps the last 10 characters, so longer values lose their leading
             ' digits.
-            r.Append(Right("0000000" & dQty.ToString, 7) & "000")
-            r.Append(Right("0000000" & dTextprice.ToString, 7) & "000")
+            r.Append(Right("0000000000" & CLng(Math.Round(dQty * 1000)).ToString, 10))
+            r.Append(Right("0000000000" & CLng(Math.Round(dTextprice * 1000)).ToString, 10))
             r.Append(sUnitMsr)
-            ' Double.ToString follows the current culture, and only a comma is treated as the
-            ' decimal separator here. The integer part is left-padded to 10 digits and the
-            ' decimals are right-padded or cut to 6. Example: 12,5 gives 0000000012500000 and 8
+            ' The price is formatted with the invariant culture, so the dot is the decimal
+            ' separator here. The integer part is left-padded to 10 digits and the
+            ' decimals are right-padded or cut to 6. Example: 12.5 gives 0000000012500000 and 8
             ' gives 0000000008000000.
-            If dPrixUnitaire.ToString.IndexOf(",") <> -1 Then
-                r.Append(Right("0000000000" & Left(dPrixUnitaire.ToString, dPrixUnitaire.ToString.IndexOf(",")), 10) & Left(Right(dPrixUnitaire.ToString, dPrixUnitaire.ToString.Length - 1 - dPrixUnitaire.ToString.IndexOf(",")) & "000000", 6))
+            Dim sPrix As String = dPrixUnitaire.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            If sPrix.IndexOf(".") <> -1 Then
+                r.Append(Right("0000000000" & Left(sPrix, sPrix.IndexOf(".")), 10) & Left(Right(sPrix, sPrix.Length - 1 - sPrix.IndexOf(".")) & "000000", 6))
             Else
-                r.Append(Right("0000000000" & dPrixUnitaire.ToString, 10) & "000000")
+                r.Append(Right("0000000000" & sPrix, 10) & "000000")
             End If
             r.Append(sUnitMsr)
             r.Append(StrToXCar(dDocDueDate.ToString("yyyyMMdd"), 8, " ", True))
