@@ -363,6 +363,8 @@ Partial Public Class Format_EUROEDI
         StrRet.Append(StrToXCar(cityS, 35, " ", True))
         StrRet.Append(StrToXCar(zipCodeS, 5, " ", True))
         StrRet.Append(StrToXCar(countryS, 3, " ", True))
+        StrRet.Append("   ")
+        StrRet.Append(StrToXCar("", 17, " ", True))
         StrRet.Append(StrToXCar("", 35, " ", True))
         StrRet.Append(StrToXCar("", 25, " ", True))
         StrRet.Append(StrToXCar("", 25, " ", True))
@@ -457,22 +459,23 @@ Partial Public Class Format_EUROEDI
             End If
 
             StrRet.Append(StrToXCar("", 16, " ", True))
-            ' The quantity text is padded to 12 characters and "000" is appended as decimals, so
-            ' 40 gives "000000000040000". The same quantity is written again in 9 digits below.
-            StrRet.Append(Microsoft.VisualBasic.Right("000000000000" & dblQEdi.ToString, 12) & "000") 'PrevQty : Quantité expédiée
+            ' The quantity is written as 12 integer digits and 3 decimals, so 40 gives
+            ' "000000000040000" and 2,5 gives "000000000002500". The same quantity is written
+            ' again in 9 digits below.
+            StrRet.Append(Microsoft.VisualBasic.Right("000000000000000" & CLng(Math.Round(dblQEdi * 1000)).ToString, 15)) 'PrevQty : Quantité expédiée
             StrRet.Append(StrToXCar(StrUnitMsr, 3, " ", True))
 
             StrRet.Append(Microsoft.VisualBasic.Right("000000000" & dblQEdi.ToString, 9)) '/PrevQty : Quantité expédiée
 
             ' The invoiced quantity comes from QuantityEDIInit, not from the delivery line.
-            StrRet.Append(Microsoft.VisualBasic.Right("000000000000" & dblQEdi2.ToString, 12) & "000") 'InvQty : Quantité facturée
+            StrRet.Append(Microsoft.VisualBasic.Right("000000000000000" & CLng(Math.Round(dblQEdi2 * 1000)).ToString, 15)) 'InvQty : Quantité facturée
             StrRet.Append(StrToXCar(StrUnitMsr, 3, " ", True)) '- /UOM : Unité de mesure
             StrRet.Append("KGM")
 
             ' Only zero-priced lines repeat the shipped quantity and unit here. Priced lines fill
             ' the same 18 positions with blanks.
             If dblPrice = 0 Then
-                StrRet.Append(Microsoft.VisualBasic.Right("000000000000" & dblQEdi.ToString, 12) & "000") 'InvQty : Quantité facturée
+                StrRet.Append(Microsoft.VisualBasic.Right("000000000000000" & CLng(Math.Round(dblQEdi * 1000)).ToString, 15)) 'InvQty : Quantité facturée
                 StrRet.Append(StrToXCar(StrUnitMsr, 3, " ", True)) '- /UOM : Unité de mesure
             Else
                 StrRet.Append(StrToXCar("", 15, " ", True)) 'InvQty : Quantité facturée - /UOM : Unité de mesure
