@@ -193,7 +193,7 @@ Partial Public Class Format_EUROEDI
                                     DocEDI.DocCardCode = cardCode
                                     DocEDI.DocCardName = cardName
                                     DocEDI.DocCardClientName = Trim(Ligne.Substring(63, 35))
-                                    If Trim(Ligne.Substring(99, 35)) <> "" Then
+                                    If Trim(Ligne.Substring(98, 35)) <> "" Then
                                         DocEDI.DocCardClientName &= " " & Trim(Ligne.Substring(98, 35))
                                     End If
                                     DocEDI.UserFields("U_GroupCode") = GroupCode
@@ -216,7 +216,7 @@ Partial Public Class Format_EUROEDI
                                         DocEDI.AddressS = Trim(Ligne.Substring(133, 35))
                                         DocEDI.Address2S = Trim(Ligne.Substring(168, 35))
                                         DocEDI.ZipCodeS = Trim(Ligne.Substring(203, 5))
-                                        DocEDI.CityS = Trim(Ligne.Substring(207, 35))
+                                        DocEDI.CityS = Trim(Ligne.Substring(208, 35))
                                         DocEDI.CountryS = Trim(Ligne.Substring(243, 3))
                                         If DocEDI.CountryS = "" Then
                                             DocEDI.CountryS = "FR"
@@ -267,7 +267,7 @@ Partial Public Class Format_EUROEDI
                                 DocEDI.AddressB = Trim(EnteteNonTrouvee.Substring(133, 35))
                                 DocEDI.Address2B = Trim(EnteteNonTrouvee.Substring(168, 35))
                                 DocEDI.ZipCodeB = Trim(EnteteNonTrouvee.Substring(203, 5))
-                                DocEDI.CityB = Trim(EnteteNonTrouvee.Substring(207, 35))
+                                DocEDI.CityB = Trim(EnteteNonTrouvee.Substring(208, 35))
                                 DocEDI.CountryB = Trim(EnteteNonTrouvee.Substring(243, 3))
                                 If DocEDI.CountryB = "" Then
                                     DocEDI.CountryB = "FR"
@@ -373,7 +373,7 @@ Partial Public Class Format_EUROEDI
                                     ' 150 units with SalPackUn 100 add 1.5 pallets. Lines whose
                                     ' EAN matched no item add no pallets, but their quantity still
                                     ' adds to poids.
-                                    sql = "SELECT " & Quantity.ToString & "/""SalPackUn"" as ""Pal"" FROM OITM WHERE ""ItemCode"" = '" & ItemCode & "' AND ""InvntItem"" = 'Y'"
+                                    sql = "SELECT " & Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture) & "/""SalPackUn"" as ""Pal"" FROM OITM WHERE ""ItemCode"" = '" & ItemCode & "' AND ""InvntItem"" = 'Y'"
                                     AddLog("Pal : " & sql, 6)
                                     oRs.DoQuery(sql)
                                     If Not oRs.EoF Then
@@ -382,7 +382,7 @@ Partial Public Class Format_EUROEDI
                                     AddLog("5b : " & numligne.ToString(), 6)
                                 End If
 
-                                If Ligne.Substring(146, 16) = "" OrElse Ligne.Substring(146, 16) = "0000000000000000" Then
+                                If Trim(Ligne.Substring(146, 16)) = "" OrElse Ligne.Substring(146, 16) = "0000000000000000" Then
                                     AddLog("ligne " & numligne.ToString() & " : UnitPrice non présent dans le fichier ", 6)
                                     PrixUnit = 0
                                 Else
@@ -616,6 +616,9 @@ Partial Public Class Format_EUROEDI
                 ' The stack trace is appended here, and again by the outer handler, so the final
                 ' message carries it twice.
                 Throw New ExceptionSysteme(ex.Message & vbCrLf & " (" & ex.StackTrace & ")")
+            Finally
+                modFileFormatTools.ReleaseComObject(oRs)
+                modFileFormatTools.ReleaseComObject(oRsB)
             End Try
 
         Catch ex As Exception
