@@ -94,6 +94,7 @@ Public Class Format_Exports_XML
             oTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
 
             If oTable.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oTable)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
 
@@ -109,6 +110,7 @@ Public Class Format_Exports_XML
             oUserFieldsMD.Description = "Balise Pricipale"
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             If oUserFieldsMD.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -122,6 +124,7 @@ Public Class Format_Exports_XML
             oUserFieldsMD.Description = "Requete de nommage fichier"
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             If oUserFieldsMD.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -135,6 +138,7 @@ Public Class Format_Exports_XML
             oUserFieldsMD.Description = "Requete de vérification"
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             If oUserFieldsMD.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -150,6 +154,7 @@ Public Class Format_Exports_XML
             oTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
 
             If oTable.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oTable)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
 
@@ -170,6 +175,7 @@ Public Class Format_Exports_XML
 
 
             If oUserFieldsMD.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -186,6 +192,7 @@ Public Class Format_Exports_XML
             oUserFieldsMD.EditSize = 5
 
             If oUserFieldsMD.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -202,6 +209,7 @@ Public Class Format_Exports_XML
             oUserFieldsMD.Size = 250
 
             If oUserFieldsMD.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -217,6 +225,7 @@ Public Class Format_Exports_XML
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Memo
 
             If oUserFieldsMD.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -236,6 +245,7 @@ Public Class Format_Exports_XML
             oUserFieldsMD.LinkedTable = "IXVINOR_EDI_XMLEXP"
 
             If oUserFieldsMD.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
