@@ -83,7 +83,9 @@ Partial Public Class Format_EUROEDI
             UserField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
 
             If UserField.Add() <> 0 Then
-                Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+                Dim ErrMsg As String = oCompany.GetLastErrorDescription
+                modFileFormatTools.ReleaseComObject(UserField)
+                Throw New ExceptionSysteme(ErrMsg)
             End If
 
             modFileFormatTools.ReleaseComObject(UserField)
@@ -101,6 +103,7 @@ Partial Public Class Format_EUROEDI
             UDT.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
 
             If UDT.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(UDT)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
@@ -117,6 +120,7 @@ Partial Public Class Format_EUROEDI
             UserField.Size = 20
 
             If UserField.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
@@ -142,6 +146,7 @@ Partial Public Class Format_EUROEDI
             UserField.ValidValues.Add()
 
             If UserField.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
@@ -158,6 +163,7 @@ Partial Public Class Format_EUROEDI
             UserField.Size = 70
 
             If UserField.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
@@ -174,6 +180,7 @@ Partial Public Class Format_EUROEDI
             UserField.Size = 70
 
             If UserField.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
@@ -189,6 +196,7 @@ Partial Public Class Format_EUROEDI
             UserField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
 
             If UserField.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
@@ -204,6 +212,7 @@ Partial Public Class Format_EUROEDI
             UserField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
 
             If UserField.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
@@ -218,6 +227,7 @@ Partial Public Class Format_EUROEDI
             UserField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
 
             If UserField.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
@@ -232,6 +242,7 @@ Partial Public Class Format_EUROEDI
             UserField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
 
             If UserField.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
@@ -252,6 +263,7 @@ Partial Public Class Format_EUROEDI
             UserField.EditSize = 10
 
             If UserField.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
@@ -266,6 +278,7 @@ Partial Public Class Format_EUROEDI
             UserField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
 
             If UserField.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
 
@@ -278,7 +291,7 @@ Partial Public Class Format_EUROEDI
             UDT.TableName = "IXVINOR_ESPECES"
             UDT.TableDescription = "B1-EDI : Espèces"
             UDT.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
-            If UDT.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If UDT.Add() <> 0 Then modFileFormatTools.ReleaseComObject(UDT) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(UDT)
         End If
 
