@@ -82,9 +82,12 @@ Public Class Format_EasyRestStock
                             'On crée une sortie de stock
 
                             SortieStockSOR_1_0(lignes, ocomp, oDoc)
+                        Case Else
+                            Throw New Exception("Version de format non gérée : " & fields(1).Trim)
                     End Select
+                    SBOTools.EndTransaction()
                 Else
-                    SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack)
+                    Throw New Exception("Fichier non géré par ce format")
                 End If
             End If
         Catch ex As Exception
@@ -128,8 +131,6 @@ Public Class Format_EasyRestStock
     End Function
 
     Private Sub SortieStockSOR_1_0(ByRef articles As Collection, ocomp As SAPbobsCOM.Company, ByRef oDoc As SAPbobsCOM.Documents)
-        SBOTools.StartTransaction()
-
         Try
             Dim NbLigne As Integer = 0
             Dim oInvoice As SAPbobsCOM.Documents
@@ -202,6 +203,7 @@ Public Class Format_EasyRestStock
                             End If
                             oRS2.MoveNext()
                         End While
+                        modFileFormatTools.ReleaseComObject(oRS2)
                     Else
                         'Pas de traitement par n° de lot
                         NbLigne += 1
@@ -227,10 +229,7 @@ Public Class Format_EasyRestStock
             End If
 
 
-            SBOTools.EndTransaction()
         Catch ex As Exception
-            SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack)
-
             Throw New ExceptionSysteme("Une erreur s'est produite durant la sortie de Stock : " & ex.Message)
         End Try
 
