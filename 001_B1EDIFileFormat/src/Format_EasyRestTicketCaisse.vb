@@ -34,7 +34,7 @@ Public Class Format_EasyRestTicketCaisse
     ''' </summary>
     Public StockArticles As New Hashtable()
     ''' <summary>
-    ''' True only during the nested re-import started at 674. A second add failure then throws with
+    ''' True only during the nested re-run started at 674. A second add failure then throws with
     ''' the ticket's source line instead of re-importing again.
     ''' </summary>
     Private UnDocParTicket As Boolean = False
@@ -80,6 +80,7 @@ Public Class Format_EasyRestTicketCaisse
             UserField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             If UserField.Add <> 0 Then
                 sErrDesc = oCompany.GetLastErrorDescription
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
             modFileFormatTools.ReleaseComObject(UserField)
@@ -94,6 +95,7 @@ Public Class Format_EasyRestTicketCaisse
             UserField.Size = 20
             If UserField.Add <> 0 Then
                 sErrDesc = oCompany.GetLastErrorDescription
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
             modFileFormatTools.ReleaseComObject(UserField)
@@ -109,6 +111,7 @@ Public Class Format_EasyRestTicketCaisse
             oTbl.TableDescription = modFileFormatTools.AppName & " : Paramètres boutiques"
             oTbl.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oTbl.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oTbl)
                 Throw (New ExceptionSysteme(oCompany.GetLastErrorDescription))
             End If
             modFileFormatTools.ReleaseComObject(oTbl)
@@ -124,6 +127,7 @@ Public Class Format_EasyRestTicketCaisse
             UserField.Size = 20
             If UserField.Add <> 0 Then
                 sErrDesc = oCompany.GetLastErrorDescription
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
             modFileFormatTools.ReleaseComObject(UserField)
@@ -138,6 +142,7 @@ Public Class Format_EasyRestTicketCaisse
             UserField.Size = 20
             If UserField.Add <> 0 Then
                 sErrDesc = oCompany.GetLastErrorDescription
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
             modFileFormatTools.ReleaseComObject(UserField)
@@ -152,6 +157,7 @@ Public Class Format_EasyRestTicketCaisse
             UserField.Size = 20
             If UserField.Add <> 0 Then
                 sErrDesc = oCompany.GetLastErrorDescription
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
             modFileFormatTools.ReleaseComObject(UserField)
@@ -166,6 +172,7 @@ Public Class Format_EasyRestTicketCaisse
             UserField.Size = 20
             If UserField.Add <> 0 Then
                 sErrDesc = oCompany.GetLastErrorDescription
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
             modFileFormatTools.ReleaseComObject(UserField)
@@ -180,6 +187,7 @@ Public Class Format_EasyRestTicketCaisse
             UserField.Size = 20
             If UserField.Add <> 0 Then
                 sErrDesc = oCompany.GetLastErrorDescription
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
             modFileFormatTools.ReleaseComObject(UserField)
@@ -194,6 +202,7 @@ Public Class Format_EasyRestTicketCaisse
             UserField.Size = 20
             If UserField.Add <> 0 Then
                 sErrDesc = oCompany.GetLastErrorDescription
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
             modFileFormatTools.ReleaseComObject(UserField)
@@ -208,6 +217,7 @@ Public Class Format_EasyRestTicketCaisse
             UserField.Size = 20
             If UserField.Add <> 0 Then
                 sErrDesc = oCompany.GetLastErrorDescription
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
             modFileFormatTools.ReleaseComObject(UserField)
@@ -221,6 +231,7 @@ Public Class Format_EasyRestTicketCaisse
             UserField.Size = 20
             If UserField.Add <> 0 Then
                 sErrDesc = oCompany.GetLastErrorDescription
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
             modFileFormatTools.ReleaseComObject(UserField)
@@ -235,6 +246,7 @@ Public Class Format_EasyRestTicketCaisse
             UserField.Size = 20
             If UserField.Add <> 0 Then
                 sErrDesc = oCompany.GetLastErrorDescription
+                modFileFormatTools.ReleaseComObject(UserField)
                 Throw (New ExceptionSysteme(sErrDesc))
             End If
             modFileFormatTools.ReleaseComObject(UserField)
@@ -324,7 +336,7 @@ Public Class Format_EasyRestTicketCaisse
                                     AddLog("Découpage OK", 1)
 
                                     AddLog("Dispatch par client", 1)
-                                    Me.DispatchTC_1_0(tickets, False)
+                                    Me.DispatchTC_1_0(tickets, UnDocParTicket)
                                     AddLog("Dispatch OK", 1)
 
                                     AddLog("Vérification de la présence des clients", 1)
@@ -352,13 +364,19 @@ Public Class Format_EasyRestTicketCaisse
                                         Throw New Exception(Me.afficheErreur())
                                     End If
 
-                                    SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
+                                    ' The per-ticket re-run (UnDocParTicket) only finds the failing
+                                    ' ticket: what it made is rolled back.
+                                    If UnDocParTicket Then
+                                        SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
+                                    Else
+                                        SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")
+                                    End If
 
                                 Case Else
-                                    ' An unknown version rolls back and the method still returns
-                                    ' Done.
-                                    SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
+                                    Throw New Exception("Version de format non gérée : " & FileStringSplit(1))
                             End Select
+                        Else
+                            Throw New Exception("Fichier non géré par ce format")
                         End If
 
                 End Select
@@ -676,7 +694,7 @@ Public Class Format_EasyRestTicketCaisse
                     If isBatchNumberItem(theLigne.codearticle) Then
                         qteDemande = Objets.xVal(theLigne.quantite)
 
-                        leStockArticle = Me.StockArticles.Item(theLigne.codearticle)
+                        leStockArticle = Me.StockArticles.Item(theLigne.codearticle.Trim)
 
                         qteStock = 0
                         clesStockDejaTraites = New Collection
@@ -755,21 +773,24 @@ Public Class Format_EasyRestTicketCaisse
                 theDoc.Lines.SetProp("TaxOnly", "Y", True, True)
 
             Next
-            Objets.FileWrite("C:\TESTInvoice.xml", theDoc.ToString, False, False, Nothing)
-            ' The first failed add rolls back the whole run and re-imports the file once with
-            ' UnDocParTicket set. A failure inside that re-run reports the source line of the
-            ' group's last ticket. This call throws in either case, so no invoice from this
-            ' attempt is kept.
+            ' The first failed add rolls back the whole run and re-runs the file once with
+            ' UnDocParTicket set, one invoice per ticket, only to find the failing ticket: the
+            ' re-run is rolled back too. A failure inside it reports the source line of that
+            ' ticket. This call throws in either case, so no invoice of the file is kept.
             lRet = theDoc.Add(False)
             If lRet <> 0 Then
                 If UnDocParTicket Then
                     Throw (New ExceptionSysteme("Echec d'import du ticket ligne #" & nologLigTicket.ToString & " : " & ocomp.GetLastErrorDescription))
                 Else
+                    Dim sErrAdd As String = ocomp.GetLastErrorDescription
                     SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
                     UnDocParTicket = True
-                    Me.CreateDocument(ocomp, oDoc, pSubtractTaxes, ADOcn, "")
-                    UnDocParTicket = False
-                    Throw (New ExceptionSysteme("theDoc.Add()->" & ocomp.GetLastErrorDescription))
+                    Try
+                        Me.CreateDocument(ocomp, oDoc, pSubtractTaxes, ADOcn, "")
+                    Finally
+                        UnDocParTicket = False
+                    End Try
+                    Throw (New ExceptionSysteme("theDoc.Add()->" & sErrAdd))
                 End If
 
 
@@ -827,11 +848,12 @@ Public Class Format_EasyRestTicketCaisse
                             If AjoutCheque Then
                                 cptPaymentCheque += 1
                                 'si supérieure à 1 --> Nouvelle ciritue
-                                If cptPaymentCheque > 1 Then
+                                If cptPaymentCheque + cptPaymentTR > 1 Then
                                     thePay.Checks.Add()
                                 End If
                                 thePay.Checks.CheckSum = Objets.xVal(thePayment.montant)
                                 thePay.CheckAccount = Me.currentBoutique.compteCheque
+                                thePay.Checks.CheckAccount = Me.currentBoutique.compteCheque
                             Else
                                 thePay.Invoices.SumApplied = thePay.Invoices.SumApplied - Objets.xVal(thePayment.montant)
                             End If
@@ -854,11 +876,12 @@ Public Class Format_EasyRestTicketCaisse
                         Case "TR"
                             cptPaymentTR += 1
                             'si supérieure à 1 --> Nouvelle ciritue
-                            If cptPaymentTR > 1 Then
+                            If cptPaymentCheque + cptPaymentTR > 1 Then
                                 thePay.Checks.Add()
                             End If
                             thePay.Checks.CheckSum = Objets.xVal(thePayment.montant)
                             thePay.CheckAccount = Me.currentBoutique.compteTR
+                            thePay.Checks.CheckAccount = Me.currentBoutique.compteTR
                             thePay.Checks.BankCode = ""
                             thePay.Checks.CountryCode = ""
 
@@ -872,7 +895,6 @@ Public Class Format_EasyRestTicketCaisse
                 thePay.CashAccount = Me.currentBoutique.compteEspece
                 thePay.CashSum = Objets.xVal(totalEspece)
             End If
-            Objets.FileWrite("C:\test.xml", thePay.GetAsXML, False, False, Nothing)
             ' A payment is added only when at least one cash, card, cheque or TR amount was
             ' recorded.
             If totalEspece > 0 Or cptPaymentCB > 0 Or cptPaymentTR > 0 Or cptPaymentCheque > 0 Then
@@ -1094,8 +1116,8 @@ Public Class Format_EasyRestTicketCaisse
             lignesFichiersSplit = ligneFichiers.Split(vbPv)
 
             If lignesFichiersSplit.Length > 1 Then
-                ' The key is the trimmed item code. Batch lookups at 597 use the code as stored on
-                ' the line.
+                ' The key is the trimmed item code. Batch lookups at 597 trim the code from the
+                ' line as well.
                 If lignesFichiersSplit(0).Trim = "LIG" And Not Me.StockArticles.ContainsKey(lignesFichiersSplit(1).Trim) Then
                     Me.StockArticles.Add(lignesFichiersSplit(1).Trim, New StockArticle(lignesFichiersSplit(1).Trim))
                 End If

@@ -764,6 +764,15 @@ Public Class Payments_Checks
             SetV("CountryCod", value)
         End Set
     End Property
+
+    Public Property CheckAccount As String
+        Get
+            Return GetS("CheckAct")
+        End Get
+        Set(value As String)
+            SetV("CheckAct", value)
+        End Set
+    End Property
 End Class
 
 Public Class Payments_CreditCards
