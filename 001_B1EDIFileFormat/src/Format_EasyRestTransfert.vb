@@ -73,9 +73,11 @@ Public Class Format_EasyRestTransfert
                             Dim ComplementsLignes As Collection = ExtractSOR_1_0(FileStringSplit)
 
                             SortieStockSOR_1_0(ComplementsLignes, ocomp, oDoc)
+                        Else
+                            Throw New Exception("Version de format non gérée : " & EntetesCourantes(1).Trim)
                         End If
                     Else
-                        SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
+                        Throw New Exception("Fichier non géré par ce format")
                     End If
                 End If
             End With
@@ -113,9 +115,11 @@ Public Class Format_EasyRestTransfert
     Private Sub SortieStockSOR_1_0(ByRef articles As Collection, ByVal ocomp As SAPbobsCOM.Company, ByRef oDoc As SAPbobsCOM.Documents)
         SBOTools.StartTransaction("")
 
+        Dim oDoc_StockTransfert As SAPbobsCOM.StockTransfer = Nothing
+
         Try
             Dim I As Integer = 0
-            Dim oDoc_StockTransfert As SAPbobsCOM.StockTransfer = ocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oStockTransfer)
+            oDoc_StockTransfert = ocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oStockTransfer)
 
             oDoc_StockTransfert.DocDate = Today
             ' Stock leaves the shop's ceding warehouse, and every line goes into the shop's own
@@ -151,6 +155,8 @@ Public Class Format_EasyRestTransfert
         Catch ex As Exception
             SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
             Throw New ExceptionSysteme("Une erreur s'est produite durant le transfert de Stock : " & ex.Message)
+        Finally
+            If oDoc_StockTransfert IsNot Nothing Then modFileFormatTools.ReleaseComObject(oDoc_StockTransfert)
         End Try
     End Sub
 
