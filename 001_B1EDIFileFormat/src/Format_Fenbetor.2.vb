@@ -26,7 +26,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
             ' Add returns 0 on success. Any other value aborts the whole install with the
             ' company's last error text.
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             ' The DI API allows only one live metadata object at a time, so each one is released
             ' before the next GetBusinessObject call. Without this, the following Add fails.
             modFileFormatTools.ReleaseComObject(oUserField)
@@ -39,7 +39,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Qte en cours de préparation"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUserField.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -52,7 +52,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Détails des lots préparés"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 254
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -64,7 +64,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Name = "IXVINOR_Fenbetor_Colis"
             oUserField.Description = "Détails des colis expédiés"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -76,7 +76,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "No Ligne ordre"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 5
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -88,7 +88,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Code transporteur"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 4
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -100,7 +100,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Numéro d'ordre"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         ' The received, prepared and shipped dates are text fields of 30 characters, not date
@@ -112,7 +112,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Recu le"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 30
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("ORDR", "IXVINOR_Dte_Prepare") Then
@@ -122,7 +122,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Préparée le"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 30
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("ORDR", "IXVINOR_Dte_Expe") Then
@@ -132,7 +132,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Expédiée le"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 30
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("ORDR", "IXVINOR_Info") Then
@@ -142,7 +142,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Informations"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 250
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("ORDR", "IXVINOR_LivInstruc") Then
@@ -152,7 +152,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Instructions de livraison"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 120
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         '''''''''Instructions de colisage stockées dans l'en-tête commande'''''''''
@@ -163,7 +163,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserTable.TableName = "IXVINOR_AXE_ICOL1"
             oUserTable.TableDescription = "Instructions de colisage n°1"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
-            If oUserTable.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserTable.Add() <> 0 Then Throw EchecAjout(oCompany, oUserTable)
             modFileFormatTools.ReleaseComObject(oUserTable)
         End If
         ' The field name is unprefixed here too. The ERP stores the table with an "@" prefix and
@@ -175,7 +175,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Code instruction"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 3
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -191,7 +191,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             ' Linking the field to the user table limits order-header entries to codes present in
             ' that table.
             oUserField.LinkedTable = "IXVINOR_AXE_ICOL1"
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -203,7 +203,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Date livraison (Factures)"
             ' Unlike the other order dates, this one is a real date field.
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Date
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -214,7 +214,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserTable.TableName = "IXVINOR_AXE_Nums"
             oUserTable.TableDescription = "Numérotation des fichiers"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
-            If oUserTable.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserTable.Add() <> 0 Then Throw EchecAjout(oCompany, oUserTable)
             modFileFormatTools.ReleaseComObject(oUserTable)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Nums", "TypeFichier") Then
@@ -232,7 +232,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             ' the field is created.
             oUserField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oUserField.DefaultValue = "L"
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Nums", "Prefixe") Then
@@ -242,7 +242,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Prefixe du numéro"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 4
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Nums", "Cpt") Then
@@ -254,7 +254,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             ' to round or convert it before building a file number.
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUserField.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Nums", "Suffixe") Then
@@ -264,7 +264,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Suffixe du numéro"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 4
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -288,7 +288,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             ' field is created.
             oUserField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oUserField.DefaultValue = "Y"
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         ''LOT''
@@ -301,7 +301,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Fenbetor : Numéro de lot"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 100
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("OITM", "IXVINOR_AXE_STATE") Then
@@ -311,7 +311,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Fenbetor : Status"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 250
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("OITM", "IXVINOR_AXE_DESC") Then
@@ -323,7 +323,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             ' The short description is limited to 20 characters, the same size as FR_SHORTDESC in
             ' the synchronisation table.
             oUserField.Size = 20
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("OITB", "IXVINOR_AXE_TYPE") Then
@@ -333,7 +333,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Fenbetor : Type article"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 25
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -354,7 +354,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.ValidValues.Description = "Non"
             oUserField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oUserField.DefaultValue = "Y"
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -365,7 +365,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserTable.TableName = "IXVINOR_AXE_Items"
             oUserTable.TableDescription = "Fenbetor : Synchronisations"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
-            If oUserTable.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserTable.Add() <> 0 Then Throw EchecAjout(oCompany, oUserTable)
             modFileFormatTools.ReleaseComObject(oUserTable)
         End If
 
@@ -377,7 +377,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             ' Item codes in this table and in the stock table are limited to 20 characters.
             oUserField.Size = 20
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "TYPE") Then
@@ -387,7 +387,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Type Article"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 25
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "GAMME") Then
@@ -397,7 +397,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Gamme Article"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 10
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "LIGNE") Then
@@ -407,7 +407,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Ligne Article"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 20
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "FR_DESC") Then
@@ -417,7 +417,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Désignation (FR)"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 50
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "EN_DESC") Then
@@ -427,7 +427,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Désignation (EN)"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 50
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "FR_SHORTDESC") Then
@@ -437,7 +437,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Désignation courte(FR)"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 20
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "EAN13") Then
@@ -448,7 +448,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             ' 13 characters fits an EAN-13 code exactly. A longer value is rejected.
             oUserField.Size = 13
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Items", "isLot") Then
@@ -467,7 +467,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             ' lot-managed.
             oUserField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oUserField.DefaultValue = "Y"
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
 
@@ -478,7 +478,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserTable.TableName = "IXVINOR_AXE_Stock"
             oUserTable.TableDescription = "Fenbetor : Stock articles"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
-            If oUserTable.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserTable.Add() <> 0 Then Throw EchecAjout(oCompany, oUserTable)
             modFileFormatTools.ReleaseComObject(oUserTable)
         End If
 
@@ -489,7 +489,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Code Article"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 20
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Stock", "Magasin") Then
@@ -515,7 +515,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.ValidValues.Value = "P"
             oUserField.ValidValues.Description = "Pilon"
             oUserField.Size = 1
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Stock", "LOT") Then
@@ -527,7 +527,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             ' Provider lot numbers in this table are limited to 10 characters, while the batch
             ' field allows 100.
             oUserField.Size = 10
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Stock", "Qte") Then
@@ -537,7 +537,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Description = "Quantité"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUserField.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         If Not IXVINOR_SBOClass.SBOTools.UDFExists("IXVINOR_AXE_Stock", "Date") Then
@@ -546,7 +546,7 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
             oUserField.Name = "Date"
             oUserField.Description = "Date de position"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Date
-            If oUserField.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUserField.Add() <> 0 Then Throw EchecAjout(oCompany, oUserField)
             modFileFormatTools.ReleaseComObject(oUserField)
         End If
         ' Saved query that compares ERP stock with provider stock per item and lot. The first part
@@ -586,5 +586,15 @@ Partial Public Class Format_Fenbetor : Inherits clsFileFormatType
                     , Nothing, Nothing, "-1", Nothing, False)
 
     End Sub
+
+    ''' <summary>
+    ''' Reads the company's last error text, releases the metadata object whose Add failed and
+    ''' returns the exception to throw.
+    ''' </summary>
+    Private Shared Function EchecAjout(ByVal oCompany As SAPbobsCOM.Company, ByVal oObjet As Object) As ExceptionSysteme
+        Dim sMessage As String = oCompany.GetLastErrorDescription()
+        modFileFormatTools.ReleaseComObject(oObjet)
+        Return New ExceptionSysteme(sMessage)
+    End Function
 
 End Class
