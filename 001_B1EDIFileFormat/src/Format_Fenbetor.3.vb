@@ -117,6 +117,8 @@ Partial Public Class Format_Fenbetor
             If oRs.RecordCount = 0 Then
                 LastErrorString = "Le document ne contient pas de ligne."
                 File.Clear()
+                modFileFormatTools.ReleaseComObject(oRs)
+                modFileFormatTools.ReleaseComObject(oRsArt)
                 Exit Sub
             End If
 
@@ -170,6 +172,8 @@ Partial Public Class Format_Fenbetor
                     If Not oRsArt.EoF Then
                         LastErrorString = "La somme des quantités de lots affectés doit être égale à la quantite à servir."
                         File.Clear()
+                        modFileFormatTools.ReleaseComObject(oRs)
+                        modFileFormatTools.ReleaseComObject(oRsArt)
                         Exit Sub
                     End If
                     AddFileLine("2")
@@ -258,24 +262,27 @@ Partial Public Class Format_Fenbetor
         ' 09:05 gives "ASO0320905.TXT". Two merges within the same minute give the same name, and
         ' the second overwrites the first.
         Dim NewFileName As String = "ASO" & Now.DayOfYear.ToString.PadLeft(3, "0") & Now.Hour.ToString.PadLeft(2, "0") & Now.Minute.ToString.PadLeft(2, "0") & ".TXT"
-        Dim oNewFile As New StreamWriter(Dir & "\" & NewFileName, False, System.Text.Encoding.ASCII)
-        For Each Fich As String In System.IO.Directory.GetFiles(Dir)
+        Dim oNewFile As New StreamWriter(Dir & "\" & NewFileName, False, System.Text.Encoding.GetEncoding("iso-8859-1"))
+        Try
+            For Each Fich As String In System.IO.Directory.GetFiles(Dir)
 
 
-            If Fich.ToUpper.EndsWith(".TXT") Then
-                ' The merged file is itself a .TXT in Dir and is open for writing, so it is
-                ' skipped by full path.
-                If System.IO.Path.Combine(Dir, NewFileName).Replace("/", "\") <> Fich.Replace("/", "\") Then
-                    Dim oFile As New StreamReader(Fich)
-                    oNewFile.Write(oFile.ReadToEnd)
-                    oFile.Close()
+                If Fich.ToUpper.EndsWith(".TXT") Then
+                    ' The merged file is itself a .TXT in Dir and is open for writing, so it is
+                    ' skipped by full path.
+                    If System.IO.Path.Combine(Dir, NewFileName).Replace("/", "\") <> Fich.Replace("/", "\") Then
+                        Dim oFile As New StreamReader(Fich, System.Text.Encoding.GetEncoding("iso-8859-1"))
+                        oNewFile.Write(oFile.ReadToEnd)
+                        oFile.Close()
+                    End If
+                ElseIf Fich.ToLower.EndsWith(".pdf") Then
+                    ' PDF names are recorded as files to send. The merged file is added after them.
+                    Me(FileCount) = Fich.Substring(Fich.Replace("/", "\").LastIndexOf("\") + 1)
                 End If
-            ElseIf Fich.ToLower.EndsWith(".pdf") Then
-                ' PDF names are recorded as files to send. The merged file is added after them.
-                Me(FileCount) = Fich.Substring(Fich.Replace("/", "\").LastIndexOf("\") + 1)
-            End If
-        Next
-        oNewFile.Close()
+            Next
+        Finally
+            oNewFile.Close()
+        End Try
         Me(FileCount) = NewFileName
     End Sub
 
