@@ -37,6 +37,9 @@ Partial Public Class Format_Fenbetor
                     LastErrorString = "Impossible d'acceder à la commande "
                     Return -1
                 End If
+                ' Batch quantity taken by the earlier lines of this order in this run, by item,
+                ' warehouse and batch: the free stock read below does not count it before the Update.
+                Dim Pris As New System.Collections.Generic.Dictionary(Of String, Double)
                 Do While Not ORec.EoF
                     Dim LineNum As Integer
                     Dim Entrepot As String = Nothing
@@ -70,26 +73,37 @@ Partial Public Class Format_Fenbetor
                     ' Stops once the need is covered or batches run out. A shortfall is not an
                     ' error here; the re-query after Update reports it.
                     Do While QteBesoin <> 0 AndAlso Not ILoop.EoF
+                        Dim Cle As String = LotItem & vbTab & Entrepot & vbTab & ILoop.Fields.Item("BatchNum").Value.ToString
+                        Dim Dispo As Double = ILoop.Fields.Item("StockSAP").Value
+                        If Pris.ContainsKey(Cle) Then
+                            Dispo -= Pris(Cle)
+                            If Dispo <= 0 Then
+                                ILoop.MoveNext()
+                                Continue Do
+                            End If
+                        End If
                         '----------- walidate line if none ajouted
                         For I As Integer = 0 To ODoc.Lines.BatchNumbers.Count - 1
                             ODoc.Lines.BatchNumbers.SetCurrentLine(I)
                             If ODoc.Lines.BatchNumbers.BatchNumber = ILoop.Fields.Item("BatchNum").Value Then Exit For
                         Next
                         ' After the search, a matching batch entry stays current and is
-                        ' overwritten; otherwise a new entry is added. Entries go to the order
+                        ' increased; otherwise a new entry is added. Entries go to the order
                         ' line selected above, which Exit For left current.
                         If ODoc.Lines.BatchNumbers.BatchNumber <> ILoop.Fields.Item("BatchNum").Value Then ODoc.Lines.BatchNumbers.Add()
 
                         ODoc.Lines.BatchNumbers.BatchNumber = ILoop.Fields.Item("BatchNum").Value
 
                         ' Takes only what is still needed from a larger batch. Otherwise it takes
-                        ' the whole batch: need 4 with batches of 3 and 5 gives 3, then 1.
-                        If ILoop.Fields.Item("StockSAP").Value > QteBesoin Then
-                            ODoc.Lines.BatchNumbers.Quantity = QteBesoin
+                        ' what the earlier lines left of the batch: need 4 with batches of 3 and 5
+                        ' gives 3, then 1.
+                        Pris(Cle) = If(Pris.ContainsKey(Cle), Pris(Cle), 0) + If(Dispo > QteBesoin, QteBesoin, Dispo)
+                        If Dispo > QteBesoin Then
+                            ODoc.Lines.BatchNumbers.Quantity += QteBesoin
                             QteBesoin = 0
                         Else
-                            ODoc.Lines.BatchNumbers.Quantity = ILoop.Fields.Item("StockSAP").Value
-                            QteBesoin -= ILoop.Fields.Item("StockSAP").Value
+                            ODoc.Lines.BatchNumbers.Quantity += Dispo
+                            QteBesoin -= Dispo
                         End If
                         ILoop.MoveNext()
                     Loop
