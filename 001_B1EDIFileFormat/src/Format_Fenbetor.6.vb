@@ -25,7 +25,10 @@ Partial Public Class Format_Fenbetor
 
             ' The file's base number must equal this document's DocNum. Otherwise nothing is read
             ' further and the document is left untouched.
-            If oDocSource.DocNum.ToString <> GetBaseNum(ocomp) Then Return clsFileFormatType.en_ResultType.Ignore
+            If oDocSource.DocNum.ToString <> GetBaseNum(ocomp) Then
+                modFileFormatTools.ReleaseComObject(orecordset)
+                Return clsFileFormatType.en_ResultType.Ignore
+            End If
 
             ' The first three characters of the file name give the record type, which decides how
             ' every line is parsed.
