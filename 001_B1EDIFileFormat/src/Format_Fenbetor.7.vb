@@ -232,15 +232,14 @@ Partial Public Class Format_Fenbetor
     Private Property Montant(ByVal i As Integer) As Double
         Get
             If Me(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
-                ' The amount is stored in hundredths and rounded to a whole unit with banker's
-                ' rounding, so "0000012345" gives 123.45, then 123. Val returns 0 for a blank
-                ' field.
-                Return System.Math.Round(Val(CType(ColLines.Item(i), String).Substring(355, 10)) / 100)
+                ' The amount is stored in hundredths, so "0000012345" gives 123.45. Val returns 0
+                ' for a blank field.
+                Return Val(CType(ColLines.Item(i), String).Substring(355, 10)) / 100
             ElseIf Me(0).Substring(0, 3) = "ASO" And LineType(i) = "2" Then
                 ' ASO type 2 lines hold the amount at offset 54.
-                Return System.Math.Round(Val(CType(ColLines.Item(i), String).Substring(54, 10)) / 100)
+                Return Val(CType(ColLines.Item(i), String).Substring(54, 10)) / 100
             ElseIf Me(0).Substring(0, 3) = "AAR" Then
-                Return System.Math.Round(Val(CType(ColLines.Item(i), String).Substring(208, 8)) / 100)
+                Return Val(CType(ColLines.Item(i), String).Substring(208, 8)) / 100
             Else
                 Return 0
             End If
@@ -327,8 +326,8 @@ Partial Public Class Format_Fenbetor
             If Me(0).Substring(0, 3) = "ASO" And LineType(i) = "2" Then
                 Dim tmp As String = CType(ColLines.Item(i), String)
                 tmp = tmp.Remove(11, 5)
-                ' The value is padded with zeros on the right, so "12" is stored as "12000".
-                tmp = tmp.Insert(11, Value.PadRight(5, "0"c))
+                ' The value is padded with zeros on the left, so "12" is stored as "00012".
+                tmp = tmp.Insert(11, Value.PadLeft(5, "0"c))
                 ColLines.Item(i) = tmp
             End If
         End Set
