@@ -148,6 +148,7 @@ Partial Public Class Format_Fenbetor
 
                 If Not oRs.EoF Then
                     CptOk += 1
+                    modFileFormatTools.ReleaseComObject(oRs)
                     Exit Sub
                 End If
 
