@@ -155,9 +155,9 @@ Partial Public Class Format_Fenbetor
                    "Select ItemCode, OITG.ItmsTypCod, OITG.ItmsGrpNam from OITM inner join OITG on OITG.ItmsTypCod =63 where QryGroup63='Y' union " & vbCrLf & _
                    "Select ItemCode, OITG.ItmsTypCod, OITG.ItmsGrpNam from OITM inner join OITG on OITG.ItmsTypCod =64 where QryGroup64='Y' ")
 
-        ' Execute returns a recordset, and EOF means the SELECT found no row, so the view is
-        ' missing.
-        If cn.Execute("  (Select 1 from sys.views where name='IXVINOR_vwFenbetor_Prepa')").EOF = True Then
+        ' IsMissing reads whether the SELECT found no row, so the view is missing, and closes
+        ' the recordset that Execute returns.
+        If IsMissing(cn, "  (Select 1 from sys.views where name='IXVINOR_vwFenbetor_Prepa')") Then
             ' The view sums, per item and batch, the quantities prepared on open order lines and
             ' on open reserve invoices (isIns 'Y'). Only inventory items are included, marked to
             ' export ('Y') and exported ('O') with a non-empty order number.
@@ -217,7 +217,7 @@ Partial Public Class Format_Fenbetor
         ' split into Logistique, Ecart, Retour and Pilon, while total sums every row, so any other
         ' code appears only in total. For example, D 100, E -2 and one other code with 5 give
         ' Logistique 100, Ecart -2 and total 103.
-        If cn.Execute("  (Select 1 from sys.views where name='IXVINOR_vwFenbetor_Stock')").EOF = True Then
+        If IsMissing(cn, "  (Select 1 from sys.views where name='IXVINOR_vwFenbetor_Stock')") Then
             cn.Execute(" Create view [dbo].[IXVINOR_vwFenbetor_Stock] as   " & vbCrLf & _
                 "Select U_ID ItemCode, U_Lot BatchNum,  " & vbCrLf & _
                 "Sum(Case When U_Magasin='D' then U_Qte else 0 end) as Logistique,  " & vbCrLf & _
@@ -231,7 +231,7 @@ Partial Public Class Format_Fenbetor
 
         ' This view reads IXVINOR_vwFenbetor_Prepa, so that view must be created first, and the
         ' order of these blocks matters.
-        If cn.Execute("  (Select 1 from sys.views where name='IXVINOR_vwSAP_Stock')").EOF = True Then
+        If IsMissing(cn, "  (Select 1 from sys.views where name='IXVINOR_vwSAP_Stock')") Then
             cn.Execute("  CREATE view [dbo].[IXVINOR_vwSAP_Stock] as   " & vbCrLf & _
                     "Select OITM.ItemCode,isnull(case when isnull(T2.U_IXVINOR_AXE_LOT,'')='' then T2.[DistNumber] else T2.U_IXVINOR_AXE_LOT end ,'') as BatchNum, " & vbCrLf & _
                     "case T2.Status    " & vbCrLf & _
@@ -251,7 +251,7 @@ Partial Public Class Format_Fenbetor
                     "union all   " & vbCrLf & _
                     "Select OITM.ItemCode,'',   " & vbCrLf & _
                     "'',   " & vbCrLf & _
-                    "SUM(isnull(OITW.OnHand,0)) as Stock,   " & vbCrLf & _
+                    "SUM(case when OWHS.WhsCode is not null then isnull(OITW.OnHand,0) else 0 end) as Stock,   " & vbCrLf & _
                     "isnull(V1.Preparations,0) as 'Préparations EDI'   " & vbCrLf & _
                     "from OITM    " & vbCrLf & _
                     "Left Join OITW on OITM.ItemCode =OITW.ItemCode    " & vbCrLf & _
