@@ -99,7 +99,7 @@ Public Class Format_GenerateurTS
 
             ' Commande de création (ajout dans SAP)
 
-            If oUserFieldsMD.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserFieldsMD.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserFieldsMD) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
 
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
 
@@ -124,7 +124,7 @@ Public Class Format_GenerateurTS
             oUserFieldsMD.Size = 10
 
 
-            If oUserFieldsMD.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserFieldsMD.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserFieldsMD) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
 
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
@@ -144,7 +144,7 @@ Public Class Format_GenerateurTS
             oUserFieldsMD.Size = 100
 
 
-            If oUserFieldsMD.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUserFieldsMD.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUserFieldsMD) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
 
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
         End If
@@ -240,7 +240,7 @@ Public Class Format_GenerateurTS
         If Not ADOTools.FunctionExists(cn, cn.DefaultDatabase, "SYMETIX_GenTS_fnLIGNES_BIN", ADOTools.en_DataServerTypes.SQLServer) Then
             ' Pallet count and pallet type fall back to the header values when the line value is
             ' null or 0, or null or empty. The bin is found by code, so warehouse 01 maps to bin
-            ' 01-PAL. BinActionType 2 marks the target side.
+            ' 01-PAL. BinActionType 1 marks the source side.
             cn.Execute("CREATE function [SYMETIX_GenTS_fnLIGNES_BIN](@ObjType int, @DocEntry int, @WhsCode nvarchar(50) , @LineNum int)  " & vbNewLine &
                        "returns table  " & vbNewLine &
                        "as   " & vbNewLine &
@@ -250,7 +250,7 @@ Public Class Format_GenerateurTS
                        "Note BinActionType est obligatoire : 1 = Emplacement(s) du magasin cédant, 2 = Emplacement(s) du magasin cible.*/ " & vbNewLine &
                        "return   " & vbNewLine &
                        "SELECT   " & vbNewLine &
-                       "2 BinActionType, T5.AbsEntry BinAbsEntry ,  " & vbNewLine &
+                       "1 BinActionType, T5.AbsEntry BinAbsEntry ,  " & vbNewLine &
                        "sum(CEILING (T1.Quantity/ (CASE WHEN COALESCE(T1.U_NBRE_ETUIS_PALETTE, 0) <> 0 THEN T1.U_NBRE_ETUIS_PALETTE ELSE T0.U_NBRE_ETUIS_PALETTE END))) as Quantity " & vbNewLine &
                        "FROM ODLN T0  " & vbNewLine &
                        "INNER JOIN DLN1 T1 on T0.DocEntry = T1.DocEntry   " & vbNewLine &
@@ -404,6 +404,7 @@ Public Class Format_GenerateurTS
                     End If
 
                     OWTRs.MoveNext()
+                    oTransfert = BOM.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oStockTransfer)
                 End While
 
 
@@ -483,6 +484,11 @@ Public Class Format_GenerateurTS
                         pRetour = 0
                         Continue For
                     End Try
+                    If oProp Is Nothing Then
+                        addinfo("Récupération de la propriété " & strprop & " : Echec : propriété introuvable")
+                        pRetour = 0
+                        Continue For
+                    End If
 
                     'si la valeur traité est une enum associée comme une valid value c'est ici que l'on traduit si besoin la valeur traitée V (selon élaboration XML toujours en anglais)
                     'à la valeur dans la locale de notre base en valeur technique 
