@@ -117,134 +117,139 @@ Public Class Format_HLF
 
                 Recordset01 = ocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                 Recordset02 = ocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+                Try
 
-                false_alert = True
-                isNewDoctoCreate = False
+                    false_alert = True
+                    isNewDoctoCreate = False
 
-                AnneeDateLigne = String.Empty
-                MoisDateLigne = String.Empty
-                JourDateLigne = String.Empty
-                sqlCode2 = String.Empty
-                Immat = String.Empty
+                    AnneeDateLigne = String.Empty
+                    MoisDateLigne = String.Empty
+                    JourDateLigne = String.Empty
+                    sqlCode2 = String.Empty
+                    Immat = String.Empty
 
-                ' Both dates come only from the first file line; later lines never change them.
-                oDoc.DocDueDate = Sep2.dataFichier(tmpArray(1))
-                oDoc.DocDate = Sep2.dataFichier(tmpArray(1))
-                oDoc.Comments = "Import EDI carburant journée du : " & oDoc.DocDueDate
+                    ' Both dates come only from the first file line; later lines never change them.
+                    oDoc.DocDueDate = Sep2.dataFichier(tmpArray(1))
+                    oDoc.DocDate = Sep2.dataFichier(tmpArray(1))
+                    oDoc.Comments = "Import EDI carburant journée du : " & oDoc.DocDueDate
 
-                ' A midnight time is appended so that the text compared with DocDueDate in the
-                ' query names the start of that day.
-                DateString = Format(oDoc.DocDueDate, "yyyy/MM/dd 00:00:00")
+                    ' A midnight time is appended so that the text compared with DocDueDate in the
+                    ' query names the start of that day.
+                    DateString = Format(oDoc.DocDueDate, "yyyy/MM/dd 00:00:00")
 
-                While Not linene Is Nothing
+                    While Not linene Is Nothing
 
-                    varImmat = Sep2.Immatriculation(tmpArray(3))
+                        varImmat = Sep2.Immatriculation(tmpArray(3))
 
-                    Recordset01.DoQuery(Me.ListeDesBL(varImmat, DateString))
+                        Recordset01.DoQuery(Me.ListeDesBL(varImmat, DateString))
 
-                    If (Not Recordset01 Is Nothing) AndAlso Recordset01.RecordCount > 0 Then
-                        While Recordset01.EoF = False
+                        If (Not Recordset01 Is Nothing) AndAlso Recordset01.RecordCount > 0 Then
+                            While Recordset01.EoF = False
 
-                            If Sep2.IsCorrectService(tmpArray(6)) Then
-                                If Sep2.isQuantiteOk(tmpArray(19)) Then
+                                If Sep2.IsCorrectService(tmpArray(6)) Then
+                                    If Sep2.isQuantiteOk(tmpArray(19)) Then
 
-                                    ' The due date is cut by position (day at 0-1, month at 3-4,
-                                    ' year at 6-9), so this assumes its text form is dd/MM/yyyy.
-                                    ' Any other culture format gives wrong parts or makes
-                                    ' Substring throw.
-                                    AnneeDateLigne = Recordset01.Fields.Item("DocDueDate").Value.ToString().Substring(6, 4)
-                                    MoisDateLigne = Recordset01.Fields.Item("DocDueDate").Value.ToString().Substring(3, 2)
-                                    JourDateLigne = Recordset01.Fields.Item("DocDueDate").Value.ToString().Substring(0, 2)
+                                        ' The due date is cut by position (day at 0-1, month at 3-4,
+                                        ' year at 6-9), so this assumes its text form is dd/MM/yyyy.
+                                        ' Any other culture format gives wrong parts or makes
+                                        ' Substring throw.
+                                        AnneeDateLigne = Recordset01.Fields.Item("DocDueDate").Value.ToString().Substring(6, 4)
+                                        MoisDateLigne = Recordset01.Fields.Item("DocDueDate").Value.ToString().Substring(3, 2)
+                                        JourDateLigne = Recordset01.Fields.Item("DocDueDate").Value.ToString().Substring(0, 2)
 
 
-                                    If True = Sep2.isDateLigneCorrespond(AnneeDateLigne, MoisDateLigne, JourDateLigne, tmpArray(1)) Then
-                                        ' Every matched order line carries this same plate, and
-                                        ' Immat is cleared after each file row. So one file row
-                                        ' gives at most one document line, however many order
-                                        ' lines match.
-                                        If Immat <> Recordset01.Fields.Item("Immatriculation").Value.ToString() Then
+                                        If True = Sep2.isDateLigneCorrespond(AnneeDateLigne, MoisDateLigne, JourDateLigne, tmpArray(1)) Then
+                                            ' Every matched order line carries this same plate, and
+                                            ' Immat is cleared after each file row. So one file row
+                                            ' gives at most one document line, however many order
+                                            ' lines match.
+                                            If Immat <> Recordset01.Fields.Item("Immatriculation").Value.ToString() Then
 
-                                            ' false_alert stays True until the first line is
-                                            ' filled, so that line uses the document's initial
-                                            ' line. Lines.Add is only called before each later
-                                            ' line.
-                                            If Not false_alert Then
-                                                oDoc.Lines.Add()
+                                                ' false_alert stays True until the first line is
+                                                ' filled, so that line uses the document's initial
+                                                ' line. Lines.Add is only called before each later
+                                                ' line.
+                                                If Not false_alert Then
+                                                    oDoc.Lines.Add()
+                                                End If
+
+                                                isNewDoctoCreate = True
+
+
+                                                oDoc.Lines.UserFields.Fields.Item("U_OPT1_B1E_HL_DocNumCmd").Value = Recordset01.Fields.Item("DocNum").Value.ToString()
+                                                oDoc.Lines.UserFields.Fields.Item("U_OPT1_B1E_HL_Immat").Value = varImmat
+                                                '##########################affection du chauffeur
+                                                oDoc.Lines.UserFields.Fields.Item("U_PL_NOM_CHAUFFEUR").Value = Sep2.Chauffeur(tmpArray(8))
+
+                                                oDoc.Lines.ItemCode = Sep2.Prod(tmpArray(14))
+                                                oDoc.Lines.Quantity = Sep2.Quantité(tmpArray(19))
+
+                                                oDoc.Lines.UnitPrice = Sep2.PrixUnitaire(tmpArray(20))
+
+                                                oDoc.Lines.CostingCode = Recordset01.Fields.Item("P&L").Value.ToString()
+                                                oDoc.Lines.CostingCode2 = Recordset01.Fields.Item("Segment").Value.ToString()
+
+                                                oDoc.Lines.UserFields.Fields.Item("U_MG2S_Dossier").Value = Recordset01.Fields.Item("Code dossier").Value.ToString()
+
+                                                false_alert = False
+                                                Immat = Recordset01.Fields.Item("Immatriculation").Value.ToString()
+
                                             End If
-
-                                            isNewDoctoCreate = True
-
-
-                                            oDoc.Lines.UserFields.Fields.Item("U_OPT1_B1E_HL_DocNumCmd").Value = Recordset01.Fields.Item("DocNum").Value.ToString()
-                                            oDoc.Lines.UserFields.Fields.Item("U_OPT1_B1E_HL_Immat").Value = varImmat
-                                            '##########################affection du chauffeur
-                                            oDoc.Lines.UserFields.Fields.Item("U_PL_NOM_CHAUFFEUR").Value = Sep2.Chauffeur(tmpArray(8))
-
-                                            oDoc.Lines.ItemCode = Sep2.Prod(tmpArray(14))
-                                            oDoc.Lines.Quantity = Sep2.Quantité(tmpArray(19))
-
-                                            oDoc.Lines.UnitPrice = Sep2.PrixUnitaire(tmpArray(20))
-
-                                            oDoc.Lines.CostingCode = Recordset01.Fields.Item("P&L").Value.ToString()
-                                            oDoc.Lines.CostingCode2 = Recordset01.Fields.Item("Segment").Value.ToString()
-
-                                            oDoc.Lines.UserFields.Fields.Item("U_MG2S_Dossier").Value = Recordset01.Fields.Item("Code dossier").Value.ToString()
-
-                                            false_alert = False
-                                            Immat = Recordset01.Fields.Item("Immatriculation").Value.ToString()
-
                                         End If
                                     End If
                                 End If
+                                Recordset01.MoveNext()
+                            End While
+                            Recordset01.MoveFirst()
+
+                        ElseIf Sep2.IsCorrectService(tmpArray(6)) AndAlso Sep2.isQuantiteOk(tmpArray(19)) Then
+                            If Immat <> varImmat Then
+                                If Not false_alert Then
+                                    oDoc.Lines.Add()
+                                End If
+
+                                isNewDoctoCreate = True
+
+                                oDoc.Lines.UserFields.Fields.Item("U_OPT1_B1E_HL_Immat").Value = varImmat
+                                '##########################affection du chauffeur
+
+                                oDoc.Lines.UserFields.Fields.Item("U_PL_NOM_CHAUFFEUR").Value = Sep2.Chauffeur(tmpArray(8))
+
+                                oDoc.Lines.ItemCode = Sep2.Prod(tmpArray(14))
+                                oDoc.Lines.Quantity = Sep2.Quantité(tmpArray(19))
+                                oDoc.Lines.UnitPrice = Sep2.PrixUnitaire(tmpArray(20))
+
+                                'recup code Pl et segment quand EDI B
+                                sqlCode2 = "SELECT ""U_OcrCode"", ""U_OcrCode2"" FROM OITM WHERE FrgnName ='" & Replace(varImmat, "'", "''") & "' AND ""ItmsGrpCod"" = 113 "
+                                Recordset02.DoQuery(sqlCode2)
+
+                                ' If no such item exists, the costing codes are not set on this line.
+                                If (Not Recordset02 Is Nothing) AndAlso Recordset02.RecordCount > 0 Then
+                                    oDoc.Lines.CostingCode = Recordset02.Fields.Item("U_OcrCode").Value.ToString()
+                                    oDoc.Lines.CostingCode2 = Recordset02.Fields.Item("U_OcrCode2").Value.ToString()
+
+                                End If
+
+                                false_alert = False
+                                Immat = varImmat
+
                             End If
-                            Recordset01.MoveNext()
-                        End While
-                        Recordset01.MoveFirst()
-
-                    ElseIf Sep2.IsCorrectService(tmpArray(6)) AndAlso Sep2.isQuantiteOk(tmpArray(19)) Then
-                        If Immat <> varImmat Then
-                            If Not false_alert Then
-                                oDoc.Lines.Add()
-                            End If
-
-                            isNewDoctoCreate = True
-
-                            oDoc.Lines.UserFields.Fields.Item("U_OPT1_B1E_HL_Immat").Value = varImmat
-                            '##########################affection du chauffeur
-
-                            oDoc.Lines.UserFields.Fields.Item("U_PL_NOM_CHAUFFEUR").Value = Sep2.Chauffeur(tmpArray(8))
-
-                            oDoc.Lines.ItemCode = Sep2.Prod(tmpArray(14))
-                            oDoc.Lines.Quantity = Sep2.Quantité(tmpArray(19))
-                            oDoc.Lines.UnitPrice = Sep2.PrixUnitaire(tmpArray(20))
-
-                            'recup code Pl et segment quand EDI B
-                            sqlCode2 = "SELECT ""U_OcrCode"", ""U_OcrCode2"" FROM OITM WHERE FrgnName ='" & Replace(varImmat, "'", "''") & "' AND ""ItmsGrpCod"" = 113 "
-                            Recordset02.DoQuery(sqlCode2)
-
-                            ' If no such item exists, the costing codes are not set on this line.
-                            If (Not Recordset02 Is Nothing) AndAlso Recordset02.RecordCount > 0 Then
-                                oDoc.Lines.CostingCode = Recordset02.Fields.Item("U_OcrCode").Value.ToString()
-                                oDoc.Lines.CostingCode2 = Recordset02.Fields.Item("U_OcrCode2").Value.ToString()
-
-                            End If
-
-                            false_alert = False
-                            Immat = varImmat
 
                         End If
 
-                    End If
+                        linene = objReader.ReadLine()
+                        If Not linene Is Nothing Then
+                            tmpArray = linene.Split(";")
+                        End If
+                        Immat = String.Empty
+                    End While
 
-                    linene = objReader.ReadLine()
-                    If Not linene Is Nothing Then
-                        tmpArray = linene.Split(";")
-                    End If
-                    Immat = String.Empty
-                End While
-
-                Recordset01 = Nothing
-                Recordset02 = Nothing
+                Finally
+                    modFileFormatTools.ReleaseComObject(Recordset01)
+                    modFileFormatTools.ReleaseComObject(Recordset02)
+                    Recordset01 = Nothing
+                    Recordset02 = Nothing
+                End Try
 
                 objReader.Close()
 
