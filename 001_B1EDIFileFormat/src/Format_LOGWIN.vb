@@ -49,7 +49,7 @@ Public Class Format_Logwin
             oUdtTable.TableDescription = "B1-EDI : Def. Fic. LOGWIN"
             oUdtTable.TableType = BoUTBTableType.bott_NoObject
 
-            If oUdtTable.Add() <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUdtTable.Add() <> 0 Then modFileFormatTools.ReleaseComObject(oUdtTable) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             modFileFormatTools.ReleaseComObject(oUdtTable)
         End If
         If Not SBOTools.UDFExists("OPT1_LOGWIN_FILES", "FileName") Then
@@ -59,7 +59,7 @@ Public Class Format_Logwin
             oUdf.Description = "Nom du fichier"
             oUdf.Type = BoFieldTypes.db_Alpha
             oUdf.Size = 250
-            If oUdf.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUdf.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUdf) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             modFileFormatTools.ReleaseComObject(oUdf)
         End If
         If Not SBOTools.UDFExists("OPT1_LOGWIN_FILES", "Type") Then
@@ -78,7 +78,7 @@ Public Class Format_Logwin
             oUdf.ValidValues.Description = "Ventes"
             oUdf.Mandatory = BoYesNoEnum.tYES
             oUdf.DefaultValue = "FC"
-            If oUdf.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUdf.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUdf) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             modFileFormatTools.ReleaseComObject(oUdf)
         End If
         If Not SBOTools.UDFExists("OPT1_LOGWIN_FILES", "CardCode") Then
@@ -88,7 +88,7 @@ Public Class Format_Logwin
             oUdf.Description = "Code client"
             oUdf.Type = BoFieldTypes.db_Alpha
             oUdf.Size = 250
-            If oUdf.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUdf.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUdf) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             modFileFormatTools.ReleaseComObject(oUdf)
         End If
         If Not SBOTools.UDFExists("OPT1_LOGWIN_FILES", "Discount") Then
@@ -98,7 +98,7 @@ Public Class Format_Logwin
             oUdf.Description = "Remise"
             oUdf.Type = BoFieldTypes.db_Float
             oUdf.SubType = BoFldSubTypes.st_Percentage
-            If oUdf.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUdf.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUdf) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             modFileFormatTools.ReleaseComObject(oUdf)
         End If
         ' The field is created on INV1. The check query reads it from draft lines (DRF1).
@@ -109,7 +109,7 @@ Public Class Format_Logwin
             oUdf.Description = "Logwin : Prix"
             oUdf.Type = BoFieldTypes.db_Float
             oUdf.SubType = BoFldSubTypes.st_Price
-            If oUdf.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
+            If oUdf.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUdf) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription())
             modFileFormatTools.ReleaseComObject(oUdf)
         End If
         ' Check query on open drafts imported by B1-EDI. [%0] is a date and [%1] a DocEntry; an
@@ -140,7 +140,7 @@ vbTab & "Where  T0.""ObjType"" in (13,14) and T1.""U_IXVINOR_B1E_STEXP"" ='Impor
 vbTab & "Group by ""ItemCode"", ""WhsCode"")V on T0.""ItemCode"" = V.""ItemCode""  And T0.""WhsCode""= V.""WhsCode"" " & vbCrLf & _
 "where T0.""ObjType"" in (13,14) and T3.""U_IXVINOR_B1E_STEXP"" ='Importé par B1-EDI' and T3.""DocStatus"" ='O' " & vbCrLf & _
 "and (T0.""DocDate"" = [%0] or [%0]<'19800101' or '[%0]' = '' ) and (T0.""DocEntry""=[%1] or [%1]=0 or '[%1]' ='') " & vbCrLf & _
-"and ( (T2.""InvntItem"" ='Y' and coalesce(T1.""OnHand"",0) +V.""Quantity"" < 0 ) or  T0.""Price"" <> T0.""U_OPT1_LOG_PRICE"" )) ", Nothing, Nothing, "-1", Nothing, False)
+"and ( (T2.""InvntItem"" ='Y' and coalesce(T1.""OnHand"",0) +V.""Quantity"" < 0 ) or  T0.""Price"" <> T0.""U_OPT1_LOG_PRICE"" ) ", Nothing, Nothing, "-1", Nothing, False)
 
     End Sub
     ''' <summary>
@@ -220,23 +220,30 @@ vbTab & "Group by ""ItemCode"", ""WhsCode"")V on T0.""ItemCode"" = V.""ItemCode"
         Dim currDic As Dictionary(Of String, String)
         Dim s As New IO.StreamReader(My.Application.Info.DirectoryPath() & "\Format_Logwin.ini", System.Text.Encoding.UTF8)
         Dim l As String
-        l = s.ReadLine
-        MappVentes = New Dictionary(Of String, String)
-        MappRetours = New Dictionary(Of String, String)
-        While l IsNot Nothing
-            If l.StartsWith("--") Then
-                ' A "--VENTES" header selects the sales mapping; any other "--" header selects the
-                ' returns mapping.
-                currDic = IIf(l.Replace("--", "").ToUpper = "VENTES", MappVentes, MappRetours)
-            Else
-                ' Every other line must read KEY=VALUE. A line with no "=" fails, and a key
-                ' repeated within one section throws on Add.
-                Dim t() As String = l.Split("=")
-                currDic.Add(t(0).ToUpper.Trim, t(1).ToUpper.Trim)
-            End If
+        Try
             l = s.ReadLine
-        End While
-        s.Close()
+            MappVentes = New Dictionary(Of String, String)
+            MappRetours = New Dictionary(Of String, String)
+            While l IsNot Nothing
+                If l.StartsWith("--") Then
+                    ' A "--VENTES" header selects the sales mapping; any other "--" header selects the
+                    ' returns mapping.
+                    currDic = IIf(l.Replace("--", "").ToUpper = "VENTES", MappVentes, MappRetours)
+                Else
+                    ' Every other line must read KEY=VALUE. A line with no "=" fails, and a key
+                    ' repeated within one section throws on Add.
+                    Dim t() As String = l.Split("=")
+                    currDic.Add(t(0).ToUpper.Trim, t(1).ToUpper.Trim)
+                End If
+                l = s.ReadLine
+            End While
+        Catch
+            MappVentes = Nothing
+            MappRetours = Nothing
+            Throw
+        Finally
+            s.Close()
+        End Try
     End Sub
     ''' <summary>
     ''' Fonction permettant de créer un document à partir du fichier.
