@@ -195,8 +195,12 @@ Public Class Format_MIRELOR
 
         ' The period is the current year and month followed by "01" when docCourt is "FC" and "02"
         ' for any other type, so a run in March on "FC" gives the year followed by "0301".
-        Return "Fournisseur : " & oRset.Fields.Item("U_CodeFourCli").Value.ToString() & vbCrLf _
+        Dim oMessage As Object = "Fournisseur : " & oRset.Fields.Item("U_CodeFourCli").Value.ToString() & vbCrLf _
         & "Relevé : " & Format(Now, "yyyyMM") + IIf(docCourt = "FC", "01", "02")
+
+        modFileFormatTools.ReleaseComObject(oRset)
+
+        Return oMessage
 
     End Function
 
@@ -214,6 +218,8 @@ Public Class Format_MIRELOR
         Dim fileWriterE As New IO.StreamWriter(Dir & "\" & fileNameE, False, System.Text.Encoding.GetEncoding("iso-8859-15"))
         Dim fileWriterL As New IO.StreamWriter(Dir & "\" & fileNameL, False, System.Text.Encoding.GetEncoding("iso-8859-15"))
 
+        Try
+
         ' The per-document names are dropped so that only the two merged files are listed
         ' afterwards.
         File.Clear()
@@ -226,7 +232,7 @@ Public Class Format_MIRELOR
 
                 ' Slashes are normalised on both sides so the comparison does not depend on the
                 ' separator style of the path.
-                If (Dir & fileNameE).Replace("/", "\") <> Fichier.Replace("/", "\") Then
+                If IO.Path.Combine(Dir, fileNameE).Replace("/", "\") <> Fichier.Replace("/", "\") Then
                     Dim fileReader As New System.IO.StreamReader(Fichier, System.Text.Encoding.GetEncoding("iso-8859-15"))
                     fileWriterE.Write(fileReader.ReadToEnd)
                     fileReader.Close()
@@ -234,7 +240,7 @@ Public Class Format_MIRELOR
 
             ElseIf Fichier.Contains("LIGNE") Then
 
-                If (Dir & fileNameL).Replace("/", "\") <> Fichier.Replace("/", "\") Then
+                If IO.Path.Combine(Dir, fileNameL).Replace("/", "\") <> Fichier.Replace("/", "\") Then
 
                     Dim fileReader As New System.IO.StreamReader(Fichier, System.Text.Encoding.GetEncoding("iso-8859-15"))
                     fileWriterL.Write(fileReader.ReadToEnd)
@@ -245,8 +251,10 @@ Public Class Format_MIRELOR
 
         Next
 
-        fileWriterE.Close()
-        fileWriterL.Close()
+        Finally
+            fileWriterE.Close()
+            fileWriterL.Close()
+        End Try
 
         ' After the clear, Count is 0 and then 1, so the header file ends at index 0 and the lines
         ' file at index 1.
