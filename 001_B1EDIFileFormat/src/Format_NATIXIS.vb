@@ -240,7 +240,7 @@ Public Class Format_NATIXIS
                     ' only the rightmost 7 characters are kept: "1234567" with suffix "A" becomes
                     ' "234567A". At most nine rows can share one number, since suffix has nine
                     ' entries and i goes past the array on the tenth.
-                    srs2.DoQuery("UPDATE ""@MG2S_EDI_NAT1"" SET ""U_PieceNF"" = RIGHT(LTRIM(RTRIM(""U_PieceNF"")) + '" & suffix(i) & "', 7) WHERE ""Code"" = '" & srs.Fields.Item(0).Value.ToString & "'")
+                    srs2.DoQuery("UPDATE ""@MG2S_EDI_NAT1"" SET ""U_PieceNF"" = RIGHT(LTRIM(RTRIM(""U_PieceNF"")) " & IIf(IsB1HVersion, "||", "+") & " '" & suffix(i) & "', 7) WHERE ""Code"" = '" & srs.Fields.Item(0).Value.ToString & "'")
                     i += 1
                     srs.MoveNext()
                 End While
@@ -689,7 +689,6 @@ Public Class Format_NATIXIS
         Sboform.ActiveItem = "tDateExp"
         ' Focus is moved to tDateExp first, so tExpNum is not the active item when it is disabled.
         Sboform.Items.Item("tExpNum").Enabled = False
-        Sboform.ActiveItem = "tExpNum"
 
         Dim rs As SAPbobsCOM.Recordset = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
