@@ -360,9 +360,7 @@ Public Class Format_OASIS
         Ret.Append(StrToXCar(strGlblLocNumCRD, 35, " ", True))
         Ret.Append("14  ")
         Ret.Append("              ")
-        ' The 12-character yyyyMMddHHmm stamp is cut to 10 characters, so the minutes are
-        ' dropped.
-        Ret.AppendLine(StrToXCar(Now.ToString("yyyyMMddHHmm"), 10, " ", True))
+        Ret.AppendLine(StrToXCar(Now.ToString("yyMMddHHmm"), 10, " ", True))
         ' Entête 
         ' UNH : ignoré 
         ' BGM : N° facture 
@@ -820,7 +818,7 @@ Public Class Format_OASIS
             AddLog("Format TX2 GenereINVOIC : ALC01/TAX02 C", EDILogType.logDetailed)
             Ret.Append("TAX02")
             Ret.Append("7  ")
-            Ret.Append("TVA")
+            Ret.Append("VAT")
             Ret.Append(StrToXCar("", 3, " ", True))
             Ret.Append(StrToXCar("", 3, " ", True))
             Ret.Append(StrToXCar("", 35, " ", True))
@@ -898,7 +896,7 @@ Public Class Format_OASIS
             Ret.Append(StrToXCar("", 12, " ", True))
             Ret.Append(StrToXCar("", 3, " ", True))
             Ret.Append(StrToXCar("", 3, " ", True))
-            Ret.AppendLine("E  ")
+            If dblTVALigne = 0 Then Ret.AppendLine("E  ") Else Ret.AppendLine(StrToXCar("", 3, " ", True))
             AddLog("Format TX2 GenereINVOIC : Fin ALC01/TAX02 A", EDILogType.logDetailed)
         End If
         ' With neither freight nor a header discount, the four allowance tags are still
@@ -1251,14 +1249,16 @@ Public Class Format_OASIS
         End With
         ''''''''''''''''''''''''''''''''''''''''''
         'Récupération du contact 
-        Dim DTContact As System.Data.DataTable = IXVINOR_ClassLib.ADOTools.QueryToDataTable(oADOcn, "SELECT ""Name"" FROM OCPR WHERE ""CardCode"" = '" & StrClean(pCardCode) & "' AND ""CntctCode"" = " & strCntctCode, "OCPR")
-        If DTContact.Rows.Count <> 1 Then
+        Dim DTContact As System.Data.DataTable = IXVINOR_ClassLib.ADOTools.QueryToDataTable(oADOcn, "SELECT ""Name"" FROM OCPR WHERE ""CardCode"" = '" & StrClean(pCardCode) & "' AND ""CntctCode"" = " & If(strCntctCode = "", "NULL", strCntctCode), "OCPR")
+        If DTContact.Rows.Count <> 1 AndAlso strCntctCode <> "" Then
             Throw New Exception(AppName & " ne peut pas récupérer le contact SAP de la commande avec le DocEntry = " & pDocEntry)
         End If
         Dim strName As String = ""
-        With DTContact.Rows(0)
-            strName = .Item("Name").ToString()
-        End With
+        If DTContact.Rows.Count = 1 Then
+            With DTContact.Rows(0)
+                strName = .Item("Name").ToString()
+            End With
+        End If
         ''''''''''''''''''''''''''''''''''''''''''''''''''
         ' Récupération des lignes du document 
         Dim DTLigneCMD As System.Data.DataTable = IXVINOR_ClassLib.ADOTools.QueryToDataTable(oADOcn, "SELECT * FROM ""SYMETIX_EDI_fnDocsSAPEDIInitial""(" & pDocEntry & ") ORDER BY ""VisOrderFinal""", "RDR1")
@@ -1320,9 +1320,8 @@ Public Class Format_OASIS
         Ret.Append(StrToXCar(pNumAtCard, 35, " ", True))
         'Changement de format (4-True-29-source)
         strRet = "29"
-        ' The message stays "29" unless more than one line is counted, so a single counted
-        ' line still sends "29".
-        If intNbModif > 1 Then
+        ' The message stays "29" unless at least one line is counted.
+        If intNbModif > 0 Then
             strRet = "4" 'EDI_CHANGEMENTS_REF_REC_CMD_ORDRSP
         End If
         Ret.AppendLine(StrToXCar(strRet, 3, " ", True))
@@ -1920,6 +1919,7 @@ Public Class Format_OASIS
                     Dim dvFatherPal As DataView = New DataView(DTLigneDoc, "[TreeType] = 'I' AND [SSCCPal] IS NOT NULL AND [SSCCCol] IS NULL", "", DataViewRowState.CurrentRows)
                     Dim strItemPalLn As String, intVisOrderPalLn As Integer
                     For Each DTRowLigneDoc As System.Data.DataRow In DTLigneDoc.Rows
+                        aListPal.Clear()
                         If DTRowLigneDoc("TreeType") = "S" Then
                             For Each oRowBis As DataRow In dvFatherPal.ToTable.Rows
                                 If DTRowLigneDoc("ItemCode") = oRowBis("Father") AndAlso _
@@ -2100,6 +2100,7 @@ Public Class Format_OASIS
                     Dim dvFatherCol As DataView = New DataView(DTLigneDoc, "[TreeType] = 'I' AND [SSCCCol] IS NOT NULL AND [SSCCPal] IS NULL", "", DataViewRowState.CurrentRows)
                     Dim strItemColLn As String, intVisOrderColLn As Integer
                     For Each DTRowLigneDoc As System.Data.DataRow In DTLigneDoc.Rows
+                        aListCol.Clear()
                         If DTRowLigneDoc("TreeType") = "S" Then
                             For Each oRowBis As DataRow In dvFatherCol.ToTable.Rows
                                 If DTRowLigneDoc("ItemCode") = oRowBis("Father") AndAlso _
@@ -2217,7 +2218,7 @@ Public Class Format_OASIS
                             strItemColLn = DTRowLigneDoc("ItemCode").ToString()
                             intVisOrderColLn = DTRowLigneDoc("VisOrder")
                             For Each oRowBis As DataRow In dvFatherApres.ToTable.Rows
-                                If Not oRowBis("Father") = strItemColLn Or Not oRowBis("VisOrderFather") = intVisOrderColLn Or Not olIetm.Liste.Contains(oRowBis("SSCCPal")) Then Continue For
+                                If Not oRowBis("Father") = strItemColLn Or Not oRowBis("VisOrderFather") = intVisOrderColLn Or Not olIetm.Liste.Contains(oRowBis("SSCCCol")) Then Continue For
                                 DESADVCreateLIN(Ret, DTRowLigneDoc, iLigN)
                                 Exit For
                             Next
@@ -2230,7 +2231,7 @@ Public Class Format_OASIS
                         Next
                     Next
                     ' Créer les lignes de colis restantes
-                    Dim dvTotColPalApres As DataView = New DataView(DTCol, "[SSCCPal] NOT IN " & strItemStructColCode, "", DataViewRowState.CurrentRows)
+                    Dim dvTotColPalApres As DataView = New DataView(DTCol, "[SSCCCol] NOT IN " & strItemStructColCode, "", DataViewRowState.CurrentRows)
                     If dvTotColPalApres.Count > 0 Then
                         For Each oPalRApres As DataRow In dvTotColPalApres.ToTable().Rows
                             Dim strSSCColPal As String = oPalRApres("SSCCCol").ToString
@@ -2595,7 +2596,7 @@ Public Class Format_OASIS
                 ' which must exist. Every inserted line is flagged U_Imported = 'Y'.
                 strSQLSel += "VALUES (""@SYMETIX_CDES_OASIS_S"".NEXTVAL,  ""@SYMETIX_CDES_OASIS_S"".NEXTVAL, "
                 strSQLSel = strSQLSel & oRowView("U_DocNumOASIS").ToString() & ", " & oRowView("U_LineNumOASIS").ToString() & ", '" & StrClean(oRowView("U_ItemCodeOASIS")) & "', " & _
-                oRowView("U_QtyOASIS").ToString() & ", '" & StrClean(oRowView("U_WhsCode")) & "', '" & strU_Action & "')"
+                CDbl(oRowView("U_QtyOASIS")).ToString(System.Globalization.CultureInfo.InvariantCulture) & ", '" & StrClean(oRowView("U_WhsCode")) & "', '" & strU_Action & "')"
                 AddLog(AppName & "->" & FormatName & " : Ajout ligne n° " & oRowView("U_LineNumOASIS").ToString() & " dans la table @SYMETIX_CDES_OASIS : " & strSQLSel, EDILogType.logDebug)
                 oRs.DoQuery(strSQLSel)
             Next
@@ -2626,9 +2627,9 @@ Public Class Format_OASIS
         FileString = FileRead(Dir & "\" & Me(0), False, True, Nothing, True)
         Dim Source As String
         ' Only the decoded content in FileString is used by CreateDocument. It is also written
-        ' to tmp.xml under the TEMP path.
+        ' to tmp.xml in the temp folder.
         Source = FileRead(Dir & "\" & Me(0), True, True, Nothing, True)
-        FileWrite(System.Environment.GetEnvironmentVariable("TEMP") & "tmp.xml", FileString, False, False, Nothing)
+        FileWrite(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "tmp.xml"), FileString, False, False, Nothing)
     End Sub
     Public Overrides Sub GenereMasterData(ByRef oComp As SAPbobsCOM.Company, ByRef CptOk As System.Int32, ByRef cptErr As System.Int32, ByRef pAdoCn As ADODB.Connection)
     End Sub
