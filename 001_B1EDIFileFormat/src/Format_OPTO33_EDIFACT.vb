@@ -21,7 +21,7 @@ Public Class Format_OPTO33_EDIFACT
     Public Sub New()
         MyBase.New()
 
-        isExportable = False
+        isExportable = True
         isImportable = False
 
 
