@@ -38,6 +38,7 @@ Public Class Format_OpenTrans
             UDTV.TableDescription = "Paramètres EDI OpenTrans"
             UDTV.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If UDTV.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(UDTV)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             ' Each metadata object is released before the next one is requested, because the
@@ -54,6 +55,7 @@ Public Class Format_OpenTrans
             obj.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             obj.Size = 100
             If obj.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(obj)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(obj)
@@ -69,6 +71,7 @@ Public Class Format_OpenTrans
             obj.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             obj.Size = 100
             If obj.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(obj)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(obj)
@@ -84,6 +87,7 @@ Public Class Format_OpenTrans
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 10
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -96,6 +100,7 @@ Public Class Format_OpenTrans
             oUDF.Description = "B1-EDI : Remarques"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -149,14 +154,14 @@ Public Class Format_OpenTrans
         Try
             XmlDoc.Load(Me.Dir & "\" & Me.Item(0))
         Catch ex As Exception
-            ' The first Load failed, so the file is read as plain text, every "&" is escaped,
-            ' and the result is loaded from a copy under TEMP. Entities that were already
-            ' escaped become doubled; for example "&amp;" turns into "&amp;amp;". An error
-            ' from this second Load is not caught here.
+            ' The first Load failed, so the file is read as plain text, every "&" that does not
+            ' start a character or predefined entity reference is escaped, and the result is
+            ' loaded from a copy in the temp folder. An error from this second Load is not
+            ' caught here.
             Dim text As String = FileRead(Me.Dir & "\" & Me.Item(0), True, True, Nothing, True)
-            text = text.Replace("&", "&amp;")
-            FileWrite(System.Environment.GetEnvironmentVariable("TEMP") & "tmp.xml", text, False, False, Nothing)
-            XmlDoc.Load(System.Environment.GetEnvironmentVariable("TEMP") & "tmp.xml")
+            text = System.Text.RegularExpressions.Regex.Replace(text, "&(?!(?:amp|lt|gt|quot|apos|#[0-9]+|#x[0-9A-Fa-f]+);)", "&amp;")
+            FileWrite(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "tmp.xml"), text, False, False, Nothing)
+            XmlDoc.Load(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "tmp.xml"))
         End Try
     End Sub
 
@@ -288,6 +293,7 @@ Public Class Format_OpenTrans
             Ligne.Quantity = xVal(xx("Quantity"))
             Ligne.UnitPrice = xVal(xx("UnitPrice"))
             Ligne.PriceBase = xVal(xx("QuantityPerUnitPrice"))
+            If Ligne.PriceBase = 0 Then Ligne.PriceBase = 1
             ' The file's price applies to PRICE_QUANTITY units, so it is brought down to one
             ' unit before the total. For example, 120.5 per 10 gives 12.05, and 1000 units
             ' then give a line total of 12050.
@@ -413,11 +419,10 @@ Public Class Format_OpenTrans
                         lookup += ("/" & myStack(i))
                     Next
                     Console.WriteLine(lookup & "->" & xmlElement.Value)
-                    ' Hashtable.Add throws ArgumentException if the same path already holds
-                    ' text. Two sibling elements with the same name and text under one parent
-                    ' therefore stop the import. Only Text nodes are stored; CDATA sections
-                    ' produce a different node type and are skipped.
-                    myHashTable.Add(lookup, xmlElement.Value)
+                    ' Only the first text found under a path is kept. Later sibling elements
+                    ' with the same name under one parent are ignored. Only Text nodes are
+                    ' stored; CDATA sections produce a different node type and are skipped.
+                    If Not myHashTable.ContainsKey(lookup) Then myHashTable.Add(lookup, xmlElement.Value)
 
                 Case Xml.XmlNodeType.EndElement
                     lookup = "/"
@@ -674,7 +679,9 @@ Public Class Format_OpenTrans
             If objBOM IsNot Nothing Then objBOM.Dispose()
         End Try
 
+        Dim rootContent As String = xmlD.DocumentElement.InnerXml
         xmlD.DocumentElement.SetAttribute("xmlns", "http://www.opentrans.org/XMLSchema/2.1")
+        xmlD.DocumentElement.InnerXml = rootContent
 
         ' The name is made of DocEntry and a timestamp to the second. Two exports of the same
         ' document within one second write to the same file.
