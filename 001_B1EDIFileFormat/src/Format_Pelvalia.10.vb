@@ -257,6 +257,7 @@ Partial Public Class Format_Pelvalia
                 oRecordSet.DoQuery("Select 1 from [@IXVINOR_AXE_STOCK] where U_Date>'" & Format(DateCommande(0), "yyyyMMdd") & "'")
                 If Not oRecordSet.EoF Then
                     CptOk += 1
+                    modFileFormatTools.ReleaseComObject(oRecordSet)
                     Exit Sub
                 End If
                 ' The table holds one snapshot only, so it is emptied before loading. This
