@@ -31,7 +31,11 @@ Partial Public Class Format_Pelvalia
             oField.SubType = BoFldSubTypes.st_Quantity
             ' Add returns 0 on success. Any other value raises the DI API's last error text, so
             ' the caller sees why the field was refused.
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then
+                Dim sErreur As String = oCompany.GetLastErrorDescription
+                modFileFormatTools.ReleaseComObject(oField)
+                Throw New ExceptionSysteme(sErreur)
+            End If
             ' The DI API does not allow a new metadata object while another is still referenced.
             ' The object is released before oField is reused for the next field.
             modFileFormatTools.ReleaseComObject(oField)
@@ -44,7 +48,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Qte en cours de préparation"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oField.SubType = BoFldSubTypes.st_Quantity
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -58,7 +62,7 @@ Partial Public Class Format_Pelvalia
             ' 254 is the largest size an alphanumeric field accepts. Longer lot details would need
             ' a memo field like the parcel field below.
             oField.Size = 254
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -71,7 +75,7 @@ Partial Public Class Format_Pelvalia
             ' Memo has no fixed size, so the parcel details are not cut at 254 characters like the
             ' lot details above.
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -83,7 +87,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = BoFieldTypes.db_Alpha
             ' Five characters, so a line number longer than five digits will not fit.
             oField.Size = 5
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -100,7 +104,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Numéro d'ordre"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 10
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -114,7 +118,7 @@ Partial Public Class Format_Pelvalia
             ' Stored as text, not as a date. The database neither checks the value nor sorts it as
             ' a date. Only the delivery date further down is a real date field.
             oField.Size = 30
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -126,7 +130,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Préparée le"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 30
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -138,7 +142,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Expédiée le"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 30
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -151,7 +155,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Informations"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 250
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -164,7 +168,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Instructions de livraison"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 120
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -177,7 +181,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Code transporteur"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 4
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -189,7 +193,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Référence point relais"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 20
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -203,7 +207,7 @@ Partial Public Class Format_Pelvalia
             oField.Type = BoFieldTypes.db_Numeric
             ' Numeric with EditSize 7 holds at most 7 digits, so up to 9,999,999 lines.
             oField.EditSize = 7
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -217,7 +221,7 @@ Partial Public Class Format_Pelvalia
             ' Same 7-digit limit. The quantity is a whole number, unlike the float quantity fields
             ' on the lines.
             oField.EditSize = 7
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -230,7 +234,7 @@ Partial Public Class Format_Pelvalia
             otable.TableName = "IXVINOR_AXE_ICOL1"
             otable.TableDescription = "Instructions de colisage n°1"
             otable.TableType = BoUTBTableType.bott_NoObject
-            If otable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If otable.Add <> 0 Then modFileFormatTools.ReleaseComObject(otable) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(otable)
         End If
 
@@ -243,7 +247,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Code instruction"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 3
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -259,7 +263,7 @@ Partial Public Class Format_Pelvalia
             ' The field then offers the rows of the linked table as its choices, and stores the
             ' chosen row's code.
             oField.LinkedTable = "IXVINOR_AXE_ICOL1"
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -272,7 +276,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Date livraison (Factures)"
             ' Unlike the other dates on this header, this one is a real date field.
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Date
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -284,7 +288,7 @@ Partial Public Class Format_Pelvalia
             otable.TableName = "IXVINOR_AXE_Nums"
             otable.TableDescription = "Numérotation des fichiers"
             otable.TableType = BoUTBTableType.bott_NoObject
-            If otable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If otable.Add <> 0 Then modFileFormatTools.ReleaseComObject(otable) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(otable)
         End If
 
@@ -306,7 +310,7 @@ Partial Public Class Format_Pelvalia
             oField.DefaultValue = "L"
 
 
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -318,7 +322,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Prefixe du numéro"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 4
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -334,7 +338,7 @@ Partial Public Class Format_Pelvalia
 
 
             oField.SubType = BoFldSubTypes.st_Quantity
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -345,7 +349,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Suffixe du numéro"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 4
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -371,7 +375,7 @@ Partial Public Class Format_Pelvalia
             ' New and existing items default to "Y", which puts every item in scope unless it is
             ' set to "N".
             oField.DefaultValue = "Y"
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -384,7 +388,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Fenbetor : Numéro de lot"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 100
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -396,7 +400,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Fenbetor : Status"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 250
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -408,7 +412,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Fenbetor : Désignation courte"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 20
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -420,7 +424,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Fenbetor : Type article"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 25
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -439,7 +443,7 @@ Partial Public Class Format_Pelvalia
             oField.ValidValues.Description = "Non"
             oField.Mandatory = BoYesNoEnum.tYES
             oField.DefaultValue = "Y"
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -453,7 +457,7 @@ Partial Public Class Format_Pelvalia
             otable.TableName = "IXVINOR_AXE_Items"
             otable.TableDescription = "Fenbetor : Synchronisations"
             otable.TableType = BoUTBTableType.bott_NoObject
-            If otable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If otable.Add <> 0 Then modFileFormatTools.ReleaseComObject(otable) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(otable)
         End If
 
@@ -464,7 +468,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Code Article"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 20
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -475,7 +479,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Type Article"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 25
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -486,7 +490,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Gamme Article"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 10
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -497,7 +501,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Ligne Article"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 20
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -508,7 +512,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Désignation (FR)"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 50
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -519,7 +523,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Désignation (EN)"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 50
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -530,7 +534,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Désignation courte(FR)"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 20
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -543,7 +547,7 @@ Partial Public Class Format_Pelvalia
             ' Text rather than a number, so leading zeros of the 13-digit code are kept. Size 13
             ' rejects longer codes.
             oField.Size = 13
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -562,7 +566,7 @@ Partial Public Class Format_Pelvalia
             oField.ValidValues.Description = "Non"
             oField.Mandatory = BoYesNoEnum.tYES
             oField.DefaultValue = "Y"
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -576,7 +580,7 @@ Partial Public Class Format_Pelvalia
             ' Measurement floats follow the company's measurement decimal settings. The matching
             ' *Unit field next to each one is a plain 5-digit number.
             oField.SubType = BoFldSubTypes.st_Measurement
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -587,7 +591,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Poids - Unité"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oField.EditSize = 5
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -599,7 +603,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Largeur"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oField.SubType = BoFldSubTypes.st_Measurement
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -610,7 +614,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Largeur - Unité"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oField.EditSize = 5
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -621,7 +625,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Longeur"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oField.SubType = BoFldSubTypes.st_Measurement
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -632,7 +636,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Longeur - Unité"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oField.EditSize = 5
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -644,7 +648,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Hauteur"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oField.SubType = BoFldSubTypes.st_Measurement
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -656,7 +660,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Hauteur - Unité"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oField.EditSize = 5
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -668,7 +672,7 @@ Partial Public Class Format_Pelvalia
             otable.TableName = "IXVINOR_AXE_Stock"
             otable.TableDescription = "Fenbetor : Stock articles"
             otable.TableType = BoUTBTableType.bott_NoObject
-            If otable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If otable.Add <> 0 Then modFileFormatTools.ReleaseComObject(otable) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(otable)
         End If
 
@@ -679,7 +683,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Code Article"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 20
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -706,7 +710,7 @@ Partial Public Class Format_Pelvalia
             ' single-letter codes. This field is not mandatory, so rows may leave it empty.
             oField.Size = 1
 
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -718,7 +722,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "N° Lot"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 10
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -730,7 +734,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Quantité"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oField.SubType = BoFldSubTypes.st_Quantity
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -741,7 +745,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Date de position"
             ' A real date field, unlike the text dates on the order header.
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Date
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -752,7 +756,7 @@ Partial Public Class Format_Pelvalia
             otable.TableName = "IXVINOR_AXE_TRACKING"
             otable.TableDescription = "Fenbetor : Suivi Tracking"
             otable.TableType = BoUTBTableType.bott_NoObject
-            If otable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If otable.Add <> 0 Then modFileFormatTools.ReleaseComObject(otable) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(otable)
         End If
 
@@ -763,7 +767,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Numéro OL"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 20
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -775,7 +779,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Numéro Colis"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 30
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -787,7 +791,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Code Status"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 30
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -798,7 +802,7 @@ Partial Public Class Format_Pelvalia
             oField.Name = "Date"
             oField.Description = "Date Status"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Date
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
@@ -811,7 +815,7 @@ Partial Public Class Format_Pelvalia
             oField.Description = "Date intégration"
             oField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oField.Size = 30
-            If oField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oField)
         End If
 
