@@ -60,6 +60,7 @@ Partial Public Class Format_Pelvalia
             If qry.EoF Then
                 oForm.Close()
                 SboApp.MessageBox("Aucune quantité à servir dans le document")
+                modFileFormatTools.ReleaseComObject(qry)
                 Return True
             End If
 
@@ -110,6 +111,7 @@ Partial Public Class Format_Pelvalia
                 If col.UniqueID = "Article" Then DirectCast(col, SAPbouiCOM.EditTextColumn).LinkedObjectType = "4"
 
             Next
+            modFileFormatTools.ReleaseComObject(qry)
 
 
         Catch ex As Exception
@@ -155,6 +157,7 @@ Partial Public Class Format_Pelvalia
                                         End Select
 
                                     Next
+                                    modFileFormatTools.ReleaseComObject(qry)
 
                                 End If
 
