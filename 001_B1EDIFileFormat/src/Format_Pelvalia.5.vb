@@ -43,6 +43,9 @@ Partial Public Class Format_Pelvalia
                         LastErrorString = "Impossible d'acceder à la commande "
                         Return (-1)
                     End If
+                    ' Batch quantity already taken by earlier lines of this order in this run,
+                    ' keyed by item, warehouse and batch.
+                    Dim pris As New System.Collections.Generic.Dictionary(Of String, Double)
                     Do Until rs.EoF
                         Dim doclineNum As Integer = rs.Fields.Item("LineNum").Value
                         Dim whscode As String = Nothing
@@ -83,6 +86,16 @@ Partial Public Class Format_Pelvalia
                         ' run out. A shortfall is not reported here; the check after Update
                         ' catches it.
                         Do Until qte = 0 OrElse rs2.EoF
+                            Dim cle As String = itemcode & vbTab & whscode & vbTab & rs2.Fields.Item("BatchNum").Value.ToString
+                            Dim dispo As Double = rs2.Fields.Item("StockSAP").Value
+                            If pris.ContainsKey(cle) Then
+                                dispo -= pris(cle)
+                                If dispo <= 0 Then
+                                    rs2.MoveNext()
+                                    Continue Do
+                                End If
+                            End If
+                            Dim existant As Double = 0
                             For k As Integer = 0 To doc.Lines.BatchNumbers.Count - 1
                                 doc.Lines.BatchNumbers.SetCurrentLine(k)
                                 If doc.Lines.BatchNumbers.BatchNumber = rs2.Fields.Item("BatchNum").Value Then
@@ -94,17 +107,20 @@ Partial Public Class Format_Pelvalia
                             ' this batch number.
                             If doc.Lines.BatchNumbers.BatchNumber <> rs2.Fields.Item("BatchNum").Value Then
                                 doc.Lines.BatchNumbers.Add()
+                            Else
+                                existant = doc.Lines.BatchNumbers.Quantity
                             End If
                             doc.Lines.BatchNumbers.BatchNumber = rs2.Fields.Item("BatchNum").Value
                             ' Takes at most what is still needed from each batch. For example,
                             ' needing 6 with batch A at 4 and batch B at 10 gives A = 4 (remainder
                             ' 2), then B = 2 (remainder 0).
-                            If rs2.Fields.Item("StockSAP").Value > qte Then
-                                doc.Lines.BatchNumbers.Quantity = qte
+                            pris(cle) = If(pris.ContainsKey(cle), pris(cle), 0) + If(dispo > qte, qte, dispo)
+                            If dispo > qte Then
+                                doc.Lines.BatchNumbers.Quantity = existant + qte
                                 qte = 0
                             Else
-                                doc.Lines.BatchNumbers.Quantity = rs2.Fields.Item("StockSAP").Value
-                                qte -= rs2.Fields.Item("StockSAP").Value
+                                doc.Lines.BatchNumbers.Quantity = existant + dispo
+                                qte -= dispo
                             End If
                             rs2.MoveNext()
                         Loop
@@ -161,9 +177,10 @@ Partial Public Class Format_Pelvalia
     End Function
 
     Public Overrides Function Controls(ByRef sbocomp As SAPbobsCOM.Company, ByVal Objtype As SAPbobsCOM.BoObjectTypes, ByVal DocKey As String, Optional ByVal complementSQL As String = Nothing) As Boolean
+        Dim rs As SAPbobsCOM.Recordset = Nothing
         Try
             LastErrorString = Nothing
-            Dim rs As SAPbobsCOM.Recordset = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+            rs = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             If Not complementSQL Is Nothing AndAlso complementSQL <> "" Then
                 For Each iDocTypeDef As clsDocTypeDefinition In clsDocTypeDefinition.DocList.Values
                     If iDocTypeDef.ObjType = Objtype Then
@@ -250,6 +267,8 @@ Partial Public Class Format_Pelvalia
         Catch ex As Exception
             LastErrorString = ex.Message
             Return (False)
+        Finally
+            modFileFormatTools.ReleaseComObject(rs)
         End Try
         Return (True)
 
