@@ -22,7 +22,10 @@ Partial Public Class Format_Pelvalia
 
             ' A file is applied only to the document whose number matches the one it carries. Any
             ' other document is left untouched.
-            If oDocSource.DocNum.ToString <> GetBaseNum(ocomp) Then Return en_ResultType.Ignore
+            If oDocSource.DocNum.ToString <> GetBaseNum(ocomp) Then
+                ReleaseComObject(Rec)
+                Return en_ResultType.Ignore
+            End If
 
             Select Case Me(0).Substring(0, 3)
                 Case "IOR"
