@@ -278,8 +278,8 @@ Partial Public Class Format_Pelvalia
             If Me(0).Substring(0, 3) = "ASO" And Me.LineType(i) = "2" Then
                 Dim l As String = ColLines(i)
                 l = l.Remove(11, 5)
-                ' Padding is on the right with zeros, so "12" is written as "12000".
-                l = l.Insert(11, value.PadRight(5, "0"))
+                ' Padding is on the left with zeros, so "12" is written as "00012".
+                l = l.Insert(11, value.PadLeft(5, "0"))
                 ColLines(i) = l
             End If
         End Set
