@@ -84,6 +84,7 @@ Partial Public Class Format_Pelvalia
                     "     End " & vbCrLf & _
                     "IF (@object_type in ('15') AND (@transaction_type='A'))" & vbCrLf & _
                     "     BEGIN " & vbCrLf & _
+                    vbTab & vbTab & "SELECT @docentry=CAST(@list_of_cols_val_tab_del AS INT) " & vbCrLf & _
                     "     UPDATE RDR1 SET U_IXVINOR_Fenbetor_Line=null ,U_IXVINOR_Fenbetor_Colis=null ,U_IXVINOR_Fenbetor_Lots=null , U_IXVINOR_Fenbetor_Prep =0,U_IXVINOR_Fenbetor_Qte =0 Where DocEntry in (Select BaseEntry from DLN1 where DocEntry=@docentry and BaseType='17') " & vbCrLf & _
                     "     UPDATE INV1 SET U_IXVINOR_Fenbetor_Line=null ,U_IXVINOR_Fenbetor_Colis=null ,U_IXVINOR_Fenbetor_Lots=null , U_IXVINOR_Fenbetor_Prep =0,U_IXVINOR_Fenbetor_Qte =0 Where DocEntry in (Select BaseEntry from DLN1 where DocEntry=@docentry and BaseType='13') " & vbCrLf & _
                     "     UPDATE ORDR SET U_IXVINOR_B1E_DAEXP =null,U_IXVINOR_Dte_Expe ='',U_IXVINOR_Dte_Prepare ='',U_IXVINOR_Dte_Recu ='',U_IXVINOR_Info  ='',U_IXVINOR_NoOrdre  ='' Where DocEntry in (Select BaseEntry from DLN1 where DocEntry=@docentry and BaseType='17') " & vbCrLf & _
@@ -171,7 +172,7 @@ Partial Public Class Format_Pelvalia
         ' It totals pending preparation quantities per item and lot from two sources. The first is
         ' open order lines. The second is open reserve invoices (isIns='Y', InvntSttus='O'). Both
         ' must be marked to export ('Y'), exported ('O') and have a non-empty order number.
-        If (cn.Execute("  (Select 1 from sys.views where name='IXVINOR_vwFenbetor_Prepa')").EOF) Then
+        If (IsMissing(cn, "  (Select 1 from sys.views where name='IXVINOR_vwFenbetor_Prepa')")) Then
             cn.Execute(" Create View IXVINOR_vwFenbetor_Prepa as " & vbCrLf & _
                        "Select ItemCode,DistNumber , SUM(Prepa) as Preparations from ( " & vbCrLf & _
                        "SELECT T1.ItemCode ,V.DistNumber , " & vbCrLf & _
@@ -227,7 +228,7 @@ Partial Public Class Format_Pelvalia
         ' Pivots the warehouse stock table by item and lot into one column per U_Magasin code: D,
         ' E, R and P. Total sums every row, so quantities under any other code appear only in
         ' Total.
-        If (cn.Execute("  (Select 1 from sys.views where name='IXVINOR_vwFenbetor_Stock')").EOF) Then
+        If (IsMissing(cn, "  (Select 1 from sys.views where name='IXVINOR_vwFenbetor_Stock')")) Then
             cn.Execute(" Create view [dbo].[IXVINOR_vwFenbetor_Stock] as   " & vbCrLf & _
                 "Select U_ID ItemCode, U_Lot BatchNum,  " & vbCrLf & _
                 "Sum(Case When U_Magasin='D' then U_Qte else 0 end) as Logistique,  " & vbCrLf & _
@@ -243,7 +244,7 @@ Partial Public Class Format_Pelvalia
         ' transaction log, limited to warehouses and items flagged U_IXVINOR_AXE_SYNC, with the
         ' same lot key as the preparation view. Non-batch items take OnHand from OITW under an
         ' empty lot and status.
-        If (cn.Execute("  (Select 1 from sys.views where name='IXVINOR_vwSAP_Stock')").EOF) Then
+        If (IsMissing(cn, "  (Select 1 from sys.views where name='IXVINOR_vwSAP_Stock')")) Then
             cn.Execute("  CREATE view [dbo].[IXVINOR_vwSAP_Stock] as   " & vbCrLf & _
                 "Select OITM.ItemCode,isnull(case when isnull(T2.U_IXVINOR_AXE_LOT,'')='' then T2.[DistNumber] else T2.U_IXVINOR_AXE_LOT end ,'') as BatchNum, " & vbCrLf & _
                 "case T2.Status    " & vbCrLf & _
@@ -263,7 +264,7 @@ Partial Public Class Format_Pelvalia
                 "union all   " & vbCrLf & _
                 "Select OITM.ItemCode,'',   " & vbCrLf & _
                 "'',   " & vbCrLf & _
-                "SUM(isnull(OITW.OnHand,0)) as Stock,   " & vbCrLf & _
+                "SUM(case when OWHS.WhsCode is not null then isnull(OITW.OnHand,0) else 0 end) as Stock,   " & vbCrLf & _
                 "isnull(V1.Preparations,0) as 'Préparations EDI'   " & vbCrLf & _
                 "from OITM    " & vbCrLf & _
                 "Left Join OITW on OITM.ItemCode =OITW.ItemCode    " & vbCrLf & _
@@ -276,7 +277,7 @@ Partial Public Class Format_Pelvalia
 
         ' Type 'IF' is an inline table-valued function, so the check looks only for that kind of
         ' object with this name.
-        If (cn.Execute("select * from sys.objects where name = 'IXVINOR_AXE_fnGetTracking' and Type = 'IF'").EOF) Then
+        If (IsMissing(cn, "select * from sys.objects where name = 'IXVINOR_AXE_fnGetTracking' and Type = 'IF'")) Then
             ' Rows are numbered across the whole tracking table by U_Date, then U_DateIntegr.
             ' Style 126 formats that date in ISO 8601, so the text order is chronological. LastRow
             ' is the highest number within each (NoOL, NoTracking) pair. For example, one parcel
