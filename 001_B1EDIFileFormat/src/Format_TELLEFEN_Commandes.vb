@@ -55,7 +55,7 @@ Public Class Format_TELLEFEN_Commandes
 
                         readerFile = New StringReader(FileString)
                         ligneLue = readerFile.ReadLine
-                        ChampsLigne = ligneLue.Split(";")
+                        If ligneLue IsNot Nothing Then ChampsLigne = ligneLue.Split(";")
 
                         While Not ligneLue Is Nothing
                             ' Lines without a semicolon, such as blank lines, are never read as
@@ -183,8 +183,8 @@ Public Class Format_TELLEFEN_Commandes
                                     End While
 
 
-                                    ' Stamps the import time on the document.
-                                    curDoc.DocClientDate = Now
+                                    ' Stamps the customer's send date on the document.
+                                    curDoc.DocClientDate = DateEnvoi
 
                                     ' One save per header block, so each order becomes its own
                                     ' document. Orders saved before a later block throws stay
