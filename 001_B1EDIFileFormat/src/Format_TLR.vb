@@ -224,25 +224,30 @@ Public Class Format_TLR
         If MandatoryFields.Count > 0 Then Exit Sub
         MandatoryFields.Clear()
         Dim File As New StreamReader(My.Application.Info.DirectoryPath & "\Format_TLR.ini", Encoding.UTF8)
-        Dim ligne As String = File.ReadLine
-        Dim FieldsList As New Dictionary(Of String, String)
-        Dim TableName As String = ""
-        Dim tmpTable As String()
+        Try
+            Dim ligne As String = File.ReadLine
+            Dim FieldsList As New Dictionary(Of String, String)
+            Dim TableName As String = ""
+            Dim tmpTable As String()
 
-        Do Until ligne Is Nothing
-            If ligne.StartsWith("--") Then
-                If TableName <> "" Then MandatoryFields.Add(TableName, FieldsList)
-                TableName = ligne.Replace("--", "").Trim.ToUpper
-                FieldsList = New Dictionary(Of String, String)
-            Else
-                tmpTable = ligne.Split(";")
-                FieldsList.Add(tmpTable(0).Trim(), tmpTable(1).Trim())
-            End If
-            ligne = File.ReadLine
-        Loop
-        If TableName <> "" Then MandatoryFields.Add(TableName, FieldsList)
-
-        File.Close()
+            Do Until ligne Is Nothing
+                If ligne.StartsWith("--") Then
+                    If TableName <> "" Then MandatoryFields.Add(TableName, FieldsList)
+                    TableName = ligne.Replace("--", "").Trim.ToUpper
+                    FieldsList = New Dictionary(Of String, String)
+                Else
+                    tmpTable = ligne.Split(";")
+                    FieldsList.Add(tmpTable(0).Trim(), tmpTable(1).Trim())
+                End If
+                ligne = File.ReadLine
+            Loop
+            If TableName <> "" Then MandatoryFields.Add(TableName, FieldsList)
+        Catch
+            MandatoryFields.Clear()
+            Throw
+        Finally
+            File.Close()
+        End Try
     End Sub
     ''' <summary>
     ''' Exports one sales order (CC), purchase order (CF) or transfer request (DTS). Errors are not
@@ -1002,7 +1007,7 @@ ReCheck:
                     ' For transfer requests only the tolerance is checked here. The line quantity
                     ' is left as it is, and CopieDocTransfert copies the full line quantity.
                     If Me.GetTypeBaseNum(ocomp) = "DTS" Then
-                        If Totalqty <= IngrQtyDelivered Then
+                        If Totalqty < IngrQtyDelivered Then
                             Throw New ExceptionSBO("La quantité du fichier dépasse la quantité tolérée (Ligne " & oDocSource.Lines.LineNum.ToString & " : " & oDocSource.Lines.ItemCode & " ; En cours : " & oDocSource.Lines.RemainingOpenQuantity.ToString & "; Toléré : " & Totalqty.ToString & " ; Fichier : " & IngrQtyDelivered.ToString & "(" & CurrIncr.ToString & "))")
                         End If
                     Else
@@ -1288,10 +1293,10 @@ ReCheck:
             Dim drMyRow As DataRow, ItemCode As String, MinChildQty As Integer
             Using DtTest As New DataTable("Ingrediant")
 
-                ' Both columns are Integer, so ratios are rounded: 8 / 3 is stored as 3. With
-                ' exact numbers: parent 2 and component 8 give ratio 4, and 4 delivered makes the
+                ' The ratio column is Double, so ratios are not rounded: 8 / 3 stays 2.67 and 1 / 3
+                ' stays 0.33. Parent 2 and component 8 give ratio 4, and 4 delivered makes the
                 ' parent 1.
-                DtTest.Columns.Add("QtyInNomenclature", GetType(Integer))
+                DtTest.Columns.Add("QtyInNomenclature", GetType(Double))
                 DtTest.Columns.Add("QtyDelivered", GetType(Integer))
 
                 For lineCount = 0 To oDocSource.Lines.Count - 1
@@ -1311,6 +1316,7 @@ ReCheck:
 
                         MinChildQty = 0
                         DoCopyIngredientLines = False
+                        DtTest.Rows.Clear()
 
                         'Get the items into the bom
                         Do While incr <= oDocSource.Lines.Count - 1

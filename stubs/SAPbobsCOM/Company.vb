@@ -156,6 +156,7 @@ Public Class Company
             Case BoObjectTypes.oItems : Return New Items(Me)
             Case BoObjectTypes.oBusinessPartners : Return New BusinessPartners(Me)
             Case BoObjectTypes.oStockTransfer : Return New StockTransfer(Me)
+            Case BoObjectTypes.oInventoryTransferRequest : Return New StockTransfer(Me, "OWTQ", "WTQ1", BoObjectTypes.oInventoryTransferRequest)
             Case BoObjectTypes.oPickLists : Return New PickLists(Me)
             Case BoObjectTypes.oIncomingPayments : Return New Payments(Me, CInt(objectType))
             Case BoObjectTypes.oQueryCategories : Return New QueryCategories(Me)

@@ -24,6 +24,7 @@ Public Enum BoObjectTypes
     oUserQueries = 160
     oFormattedSearches = 170
     oMultiLanguageTranslations = 171
+    oInventoryTransferRequest = 1250000001
     BoRecordset = 300
     oRecordSet = 300
     BoBridge = 305

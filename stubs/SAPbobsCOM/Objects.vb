@@ -348,9 +348,14 @@ Public Class StockTransfer
     Private mBrowser As DataBrowser
 
     Friend Sub New(company As Company)
-        MyBase.New(company, "OWTR", BoObjectTypes.oStockTransfer)
-        mLines = Child(New StockTransfer_Lines(company), "DocEntry", "LineNum")
-        SetV("ObjType", CInt(BoObjectTypes.oStockTransfer).ToString())
+        Me.New(company, "OWTR", "WTR1", BoObjectTypes.oStockTransfer)
+    End Sub
+
+    ''' <summary>A transfer request (OWTQ / WTQ1) is a StockTransfer too, as in the DI API.</summary>
+    Friend Sub New(company As Company, table As String, linesTable As String, objectType As BoObjectTypes)
+        MyBase.New(company, table, objectType)
+        mLines = Child(New StockTransfer_Lines(company, linesTable), "DocEntry", "LineNum")
+        SetV("ObjType", CInt(objectType).ToString())
     End Sub
 
     Friend Overrides Sub BeforeAdd()
@@ -415,6 +420,30 @@ Public Class StockTransfer
             SetV("ToWhsCode", value)
         End Set
     End Property
+
+    Public ReadOnly Property DocNum As Integer
+        Get
+            Return GetI("DocNum")
+        End Get
+    End Property
+
+    Public Property DueDate As Date
+        Get
+            Return GetT("DocDueDate")
+        End Get
+        Set(value As Date)
+            SetV("DocDueDate", value)
+        End Set
+    End Property
+
+    Public Property TaxDate As Date
+        Get
+            Return GetT("TaxDate")
+        End Get
+        Set(value As Date)
+            SetV("TaxDate", value)
+        End Set
+    End Property
 End Class
 
 Public Class StockTransfer_Lines
@@ -449,9 +478,15 @@ Public Class StockTransfer_Lines
         End Set
     End Property
 
-    Friend Sub New(company As Company)
-        MyBase.New(company, "WTR1")
+    Friend Sub New(company As Company, table As String)
+        MyBase.New(company, table)
     End Sub
+
+    Public ReadOnly Property RemainingOpenQuantity As Double
+        Get
+            Return GetD("OpenQty")
+        End Get
+    End Property
 
     ''' <summary>The bin allocations of the current line (rows of WTR19 for this line).</summary>
     Public ReadOnly Property BinAllocations As StockTransferLinesBinAllocations
