@@ -451,7 +451,7 @@ Partial Public Class Format_TX2
         sbTX2.Append(StrToXCar(sGLNSBP, 35, " ", True))
         sbTX2.Append("14  ")
         sbTX2.Append("              ")
-        sbTX2.AppendLine(StrToXCar(Now.ToString("yyyyMMddHHmm"), 10, " ", True))
+        sbTX2.AppendLine(StrToXCar(Now.ToString("yyMMddHHmm"), 10, " ", True))
 
         modFileFormatTools.AddLog("Format TX2 GenereINVOIC : BGM01", 3)
         sbTX2.Append("BGM01")
@@ -1042,7 +1042,7 @@ Partial Public Class Format_TX2
             modFileFormatTools.AddLog("Format TX2 GenereINVOIC : ALC01/TAX02 C", 3)
             sbTX2.Append("TAX02")
             sbTX2.Append("7  ")
-            sbTX2.Append("TVA")
+            sbTX2.Append("VAT")
             sbTX2.Append(StrToXCar("", 3, " ", True))
             sbTX2.Append(StrToXCar("", 3, " ", True))
             sbTX2.Append(StrToXCar("", 35, " ", True))
@@ -1123,7 +1123,11 @@ Partial Public Class Format_TX2
             sbTX2.Append(StrToXCar("", 12, " ", True))
             sbTX2.Append(StrToXCar("", 3, " ", True))
             sbTX2.Append(StrToXCar("", 3, " ", True))
-            sbTX2.AppendLine("E  ")
+            If (dTaxRate = 0) Then
+                sbTX2.AppendLine("E  ")
+            Else
+                sbTX2.AppendLine(StrToXCar("", 3, " ", True))
+            End If
             modFileFormatTools.AddLog("Format TX2 GenereINVOIC : Fin ALC01/TAX02 A", 3)
         End If
 
