@@ -181,20 +181,22 @@ Partial Public Class Format_TX2
         Dim lOCPR As Data.DataTable = QueryToDataTable(lSBOcnxADO,
                                                        "SELECT ""Name"" " & _
                                                        "FROM OCPR WHERE ""CardCode"" = '" & StrClean(lCardCode, False) & "'" & _
-                                                       " AND ""CntctCode"" = " & lCntctCode,
+                                                       " AND ""CntctCode"" = " & If(lCntctCode = "", "NULL", lCntctCode),
                                                        "OCPR")
 
         'Si on n'a pas la bonne ligne ou plusieurs
-        If lOCPR.Rows.Count <> 1 Then
+        If lOCPR.Rows.Count <> 1 AndAlso lCntctCode <> "" Then
             Throw New Exception(AppName & " ne peut pas récupérer le contact SAP de la commande avec le DocEntry = " & pDocEntry)
         End If
 
         Dim lOCRD_CntctName As String = ""
 
-        With lOCPR.Rows(0)
-            lOCRD_CntctName = .Item("Name").ToString
+        If lOCPR.Rows.Count = 1 Then
+            With lOCPR.Rows(0)
+                lOCRD_CntctName = .Item("Name").ToString
 
-        End With
+            End With
+        End If
 
         'On récupère les lignes de la commande remontées par SAP dans l'ordre d'affichage, qui n'ont pas été annulées
         Dim lRDR1 As Data.DataTable = QueryToDataTable(lSBOcnxADO,
@@ -280,9 +282,8 @@ Partial Public Class Format_TX2
 
         Dim lMessageFunction1225 As String = "29"
 
-        ' More than one modified line switches the message function from "29" to "4". A single
-        ' added or removed line still leaves "29".
-        If lNbModif > 1 Then
+        ' One modified line or more switches the message function from "29" to "4".
+        If lNbModif > 0 Then
             lMessageFunction1225 = "4"
         End If
         lStr.AppendLine(StrToXCar(lMessageFunction1225, 3, " ", True))
