@@ -521,7 +521,7 @@ Partial Public Class Format_TX2
                                 'si cela est le premier ssl-l-CPS
                                 If String.IsNullOrEmpty(oCurrRow("SSCCPal").ToString) Then
                                     For Each oCurrRowC As DataRow In oTableDLN1C.ToTable.Rows
-                                        If (artCode = oCurrRowC("Father") AndAlso oCurrRow("VisOrder") = oCurrRowC("VisOrderFather")) And PalList.Contains(CStr(oCurrRowC("SSCCPal"))) AndAlso Not String.IsNullOrEmpty(oCurrRowC("SSCCPal").ToString) Then
+                                        If (artCode = oCurrRowC("Father") AndAlso oCurrRow("VisOrder") = oCurrRowC("VisOrderFather")) And PalList.Contains(oCurrRowC("SSCCPal").ToString) AndAlso Not String.IsNullOrEmpty(oCurrRowC("SSCCPal").ToString) Then
                                             oColUsedForPal.Add(oCurrRowC("SSCCPal").ToString)
                                         End If
                                     Next
@@ -625,7 +625,7 @@ Partial Public Class Format_TX2
                                 artCode = oCurrRow("ItemCode").ToString
                                 artOrder = CInt(oCurrRow("VisOrder"))
                                 For Each oCurrRowB As DataRow In oTableDLN1C.ToTable.Rows
-                                    If (oCurrRowB("Father") = artCode AndAlso oCurrRowB("VisOrderFather") = artOrder) And oLot.Liste.Contains(CStr(oCurrRowB("SSCCPal"))) Then
+                                    If (oCurrRowB("Father") = artCode AndAlso oCurrRowB("VisOrderFather") = artOrder) And oLot.Liste.Contains(oCurrRowB("SSCCPal").ToString) Then
                                         DESADVCreateLIN(funcBuffer, oCurrRow, lineNum)
                                         Exit For
                                     End If
@@ -748,7 +748,7 @@ Partial Public Class Format_TX2
                                 'si cela est le premier ssl-l-CPS
                                 If String.IsNullOrEmpty(oCurrRow("SSCCPal").ToString) Then
                                     For Each oCurrRowC As DataRow In oTableDLN1C.ToTable.Rows
-                                        If (artCode = oCurrRowC("Father") AndAlso oCurrRow("VisOrder") = oCurrRowC("VisOrderFather")) And ColList.Contains(CStr(oCurrRowC("SSCCCol"))) AndAlso Not String.IsNullOrEmpty(oCurrRowC("SSCCCol").ToString) Then
+                                        If (artCode = oCurrRowC("Father") AndAlso oCurrRow("VisOrder") = oCurrRowC("VisOrderFather")) And ColList.Contains(oCurrRowC("SSCCCol").ToString) AndAlso Not String.IsNullOrEmpty(oCurrRowC("SSCCCol").ToString) Then
                                             oColUsedForPal.Add(oCurrRowC("SSCCCol").ToString)
                                         End If
                                     Next
@@ -832,7 +832,7 @@ Partial Public Class Format_TX2
                                 artCode = oCurrRow("ItemCode").ToString
                                 artOrder = CInt(oCurrRow("VisOrder"))
                                 For Each oCurrRowB As DataRow In oTableDLN1C.ToTable.Rows
-                                    If (oCurrRowB("Father") = artCode AndAlso oCurrRowB("VisOrderFather") = artOrder) And oLot.Liste.Contains(CStr(oCurrRowB("SSCCPal"))) Then
+                                    If (oCurrRowB("Father") = artCode AndAlso oCurrRowB("VisOrderFather") = artOrder) And oLot.Liste.Contains(oCurrRowB("SSCCCol").ToString) Then
                                         DESADVCreateLIN(funcBuffer, oCurrRow, lineNum)
                                         Exit For
                                     End If
@@ -852,7 +852,7 @@ Partial Public Class Format_TX2
 
                         'on passe les lignes colis non utilisés sur palette
                         Dim oTableDLNCOLx As DataView
-                        oTableDLNCOLx = New DataView(oTable2, "[SSCCPal] NOT IN " & colListLotString, "", DataViewRowState.CurrentRows)
+                        oTableDLNCOLx = New DataView(oTable2, "[SSCCCol] NOT IN " & colListLotString, "", DataViewRowState.CurrentRows)
 
                         If oTableDLNCOLx.Count > 0 Then
                             For Each oCurrRowC As DataRow In oTableDLNCOLx.ToTable.Rows
