@@ -328,6 +328,7 @@ Partial Public Class Format_TX2
                                             ' is a CTA01, the flag goes back to True so the
                                             ' CTA01 is skipped.
                                             fileLine = fileReader.ReadLine()
+                                            lblnNeedToIgnore = False
                                             If Left(fileLine, 5) = "RFF02" Or Left(fileLine, 5) = "CTA01" Then
                                                 fileLine = fileReader.ReadLine()
                                                 lblnNeedToIgnore = False
@@ -536,7 +537,7 @@ Partial Public Class Format_TX2
                                                     ' country is FR, which is why the address must be
                                                     ' settled before the lines.
                                                     If objDoc.CountryS = "FR" Then
-                                                        strItemPrice -= sboTools.ParamsStdO1.GetDEEEPriceForItm(sEcoItemCode) - sboTools.ParamsStdO1.GetSORECOPPriceForItm(sEcoItemCode)
+                                                        strItemPrice -= sboTools.ParamsStdO1.GetDEEEPriceForItm(sEcoItemCode) + sboTools.ParamsStdO1.GetSORECOPPriceForItm(sEcoItemCode)
                                                     End If
                                                 Case EDI.en_EcotaxeManagement.Advanced
                                                     ' Up to three ecotax slots (1 to 3) are checked.
