@@ -57,6 +57,7 @@ Public Class Format_UPS
             oUserTable.TableDescription = "Préparateurs"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUserTable.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserTable)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             ' Released before the next metadata object of the same kind is requested.
@@ -73,6 +74,7 @@ Public Class Format_UPS
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 10
             If oUserFieldsMD.Add() <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -87,6 +89,7 @@ Public Class Format_UPS
             oUserFieldsMD.LinkedTable = "SYMETIX_PREPARATEUR"
             oUserFieldsMD.Size = 30
             If oUserFieldsMD.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -98,6 +101,7 @@ Public Class Format_UPS
             oUserTable.TableDescription = "Type de service UPS"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUserTable.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserTable)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserTable)
@@ -112,6 +116,7 @@ Public Class Format_UPS
             oUserFieldsMD.LinkedTable = "SYMETIX_UPS_SRVTYPE"
             oUserFieldsMD.Size = 30
             If oUserFieldsMD.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -123,6 +128,7 @@ Public Class Format_UPS
             oUserTable.TableDescription = "Type d'emballages UPS"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUserTable.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserTable)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserTable)
@@ -137,6 +143,7 @@ Public Class Format_UPS
             oUserFieldsMD.LinkedTable = "SYMETIX_UPS_PACKTYPE"
             oUserFieldsMD.Size = 30
             If oUserFieldsMD.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -150,6 +157,7 @@ Public Class Format_UPS
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.SubType = SAPbobsCOM.BoFldSubTypes.st_Phone
             If oUserFieldsMD.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -163,6 +171,7 @@ Public Class Format_UPS
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.SubType = SAPbobsCOM.BoFldSubTypes.st_Phone
             If oUserFieldsMD.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -176,6 +185,7 @@ Public Class Format_UPS
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.SubType = SAPbobsCOM.BoFldSubTypes.st_Phone
             If oUserFieldsMD.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -189,6 +199,7 @@ Public Class Format_UPS
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.SubType = SAPbobsCOM.BoFldSubTypes.st_Phone
             If oUserFieldsMD.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -204,6 +215,7 @@ Public Class Format_UPS
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUserFieldsMD.SubType = SAPbobsCOM.BoFldSubTypes.st_Measurement
             If oUserFieldsMD.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -219,6 +231,7 @@ Public Class Format_UPS
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 100
             If oUserFieldsMD.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -235,6 +248,7 @@ Public Class Format_UPS
             oUserFieldsMD.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserFieldsMD.Size = 250
             If oUserFieldsMD.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserFieldsMD)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserFieldsMD)
@@ -260,7 +274,7 @@ Public Class Format_UPS
     Public Overrides Sub CheckSQLInstall(ByRef cn As ADODB.Connection)
         'Procedure stockées
         If IsB1HVersion = False Then
-            If cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'SYMETIX_fnUPSGetShipDef') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')").EOF = True Then
+            If IsMissing(cn, "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'SYMETIX_fnUPSGetShipDef') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')") Then
                 ' Returns one row whose column aliases take the form "Group.Element"; ExtractVals
                 ' turns each group into an XML element, so renaming an alias changes the file
                 ' layout. Recipient name falls back from GlbLocNumS to CardName. Attention falls
@@ -298,11 +312,11 @@ Public Class Format_UPS
                            "Left JOIN CRD1 T4 on T0.CardCode= T4.CardCode and T0.ShipToCode=T4.Address and T4.AdresType='S' " & vbCrLf &
                            "Left Join OCPR T2 on T0.CardCode = T2.CardCode and T0.CntctCode =T2.CntctCode " & vbCrLf &
                            "Left Join ""@SYMETIX_PREPARATEUR"" T6 on T6.Code = T0.U_SYMETIX_PREPARATEUR " & vbCrLf &
-                           "Left Join OHEM T7 on T7.EmpID = coalesce(T6.U_UPS_EMPID, T6.Code) " & vbCrLf &
+                           "Left Join OHEM T7 on cast(T7.EmpID as nvarchar(30)) = coalesce(T6.U_UPS_EMPID, T6.Code) " & vbCrLf &
                            "Where T0.DocEntry =@DocEntry")
             End If
 
-            If cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'SYMETIX_fnUPSGetPackages') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')").EOF = True Then
+            If IsMissing(cn, "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'SYMETIX_fnUPSGetPackages') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')") Then
                 ' One row per DLN7 package of the delivery. Reference1 joins DocNum and
                 ' PackageNum, so package 2 of delivery 1052 becomes "1052-2". Weight is the manual
                 ' U_SYMETIX_UPS_Wght when it is non-zero, otherwise the computed Poids, the sum of
@@ -331,7 +345,7 @@ Public Class Format_UPS
 
             ' With PrefixExport "X" the name is IXVINOR_EDI_spCheckZU_X. An empty prefix adds no
             ' underscore.
-            If cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_EDI_spCheckZU" & IIf(PrefixExport <> "", "_" & PrefixExport, "") & "]') AND type in (N'P', N'PC')").EOF = True Then
+            If IsMissing(cn, "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_EDI_spCheckZU" & IIf(PrefixExport <> "", "_" & PrefixExport, "") & "]') AND type in (N'P', N'PC')") Then
 
                 ' Acts only on adds and updates of object type 15. The UPDATE statements filter
                 ' only on the flag columns, not on @docentry, so they touch every delivery that
@@ -366,7 +380,7 @@ Public Class Format_UPS
 
         Else
             ' HANA branch; objects are looked up in the current schema only.
-            If cn.Execute("SELECT * FROM objects WHERE SCHEMA_NAME = CURRENT_SCHEMA and OBJECT_NAME='IXVINOR_EDI_spCheckZU" & IIf(PrefixExport <> "", "_" & PrefixExport, "") & "' and OBJECT_TYPE='PROCEDURE'").EOF = True Then
+            If IsMissing(cn, "SELECT * FROM objects WHERE SCHEMA_NAME = CURRENT_SCHEMA and OBJECT_NAME='IXVINOR_EDI_spCheckZU" & IIf(PrefixExport <> "", "_" & PrefixExport, "") & "' and OBJECT_TYPE='PROCEDURE'") Then
                 cn.Execute("CREATE procedure ""IXVINOR_EDI_spCheckZU" & IIf(PrefixExport <> "", "_" & PrefixExport, "") & """ ( " & vbCrLf &
                             "object_type nvarchar(20), 				-- SBO Object Type  " & vbCrLf &
                             "transaction_type nchar(1),			-- [A]dd, [U]pdate, [D]elete, [C]ancel, C[L]ose  " & vbCrLf &
@@ -401,7 +415,7 @@ Public Class Format_UPS
             ' addresses, 2 for country, 9 for postal code, 30 for city and telephone, 25 for
             ' service type) cap what the function returns. A column added to the select must also
             ' be added here, or creation fails.
-            If cn.Execute("SELECT * FROM sys.objects WHERE SCHEMA_NAME = CURRENT_SCHEMA and OBJECT_NAME='SYMETIX_fnUPSGetShipDef' and OBJECT_TYPE='FUNCTION'").EOF = True Then
+            If IsMissing(cn, "SELECT * FROM sys.objects WHERE SCHEMA_NAME = CURRENT_SCHEMA and OBJECT_NAME='SYMETIX_fnUPSGetShipDef' and OBJECT_TYPE='FUNCTION'") Then
                 cn.Execute("Create Function ""SYMETIX_fnUPSGetShipDef""(DocEntry int) " & vbCrLf &
                            "returns table (" & vbCrLf &
                            """ShipTo.CompanyOrName""Nvarchar(35)," & vbCrLf &
@@ -457,7 +471,7 @@ Public Class Format_UPS
                            "END")
             End If
             ' Weight stays a string in the select, as in the SQL Server version.
-            If cn.Execute("SELECT * FROM sys.objects WHERE SCHEMA_NAME = CURRENT_SCHEMA and OBJECT_NAME='SYMETIX_fnUPSGetPackages' and OBJECT_TYPE='FUNCTION'").EOF = True Then
+            If IsMissing(cn, "SELECT * FROM sys.objects WHERE SCHEMA_NAME = CURRENT_SCHEMA and OBJECT_NAME='SYMETIX_fnUPSGetPackages' and OBJECT_TYPE='FUNCTION'") Then
                 cn.Execute("Create Function ""SYMETIX_fnUPSGetPackages""(DocEntry int) " & vbCrLf &
                            "returns table (""Package.PackageType"" nvarchar(10), ""Package.Reference1""  nvarchar(30), ""Package.Weight"" Numeric (19,6)) " & vbCrLf &
                            "LANGUAGE SQLSCRIPT  " & vbCrLf &
@@ -660,10 +674,10 @@ Public Class Format_UPS
             Catch ex As Exception
                 ' cas particulier du caractère esper de s & et du caractère esperluette & utilisé dans les téléphones qui fait planter la lecture du fichier xml.
                 Dim xmlContenu As String = FileRead(Me.Dir & "\" & Me(0), True, True, Nothing, True)
-                ' This also escapes the & of entities that were already valid.
-                xmlContenu = xmlContenu.Replace("&", "&amp;")
-                FileWrite(Environment.GetEnvironmentVariable("TEMP") & "tmp.xml", xmlContenu, False, False, Nothing)
-                XmlDoc.Load(Environment.GetEnvironmentVariable("TEMP") & "tmp.xml")
+                ' Only an & that does not start a character or predefined entity reference is escaped.
+                xmlContenu = System.Text.RegularExpressions.Regex.Replace(xmlContenu, "&(?!(?:amp|lt|gt|quot|apos|#[0-9]+|#x[0-9A-Fa-f]+);)", "&amp;")
+                FileWrite(Path.Combine(Path.GetTempPath(), "tmp.xml"), xmlContenu, False, False, Nothing)
+                XmlDoc.Load(Path.Combine(Path.GetTempPath(), "tmp.xml"))
             End Try
             LastFullName = Me.Dir & "\" & Me(0)
         End If
@@ -682,9 +696,9 @@ Public Class Format_UPS
     ''' </summary>
     Public Overrides Sub Extract(DirDest As String, docNum As Integer, Optional pEncoding As System.Text.Encoding = Nothing)
         Dim FileName As String = DirDest & Me(0).Substring(0, Me(0).LastIndexOf(".")) & ".xml"
-        If IO.File.Exists(FileName) Then IO.File.Delete(FileName)
+        If IO.File.Exists(FileName) AndAlso String.Compare(FileName, DirDest & Me(0), True) <> 0 Then IO.File.Delete(FileName)
         If pEncoding Is Nothing Then
-            IO.File.Copy(DirDest & Me(0), FileName)
+            If String.Compare(FileName, DirDest & Me(0), True) <> 0 Then IO.File.Copy(DirDest & Me(0), FileName)
         Else
             FileWrite(FileName, FileRead(DirDest & Me(0), False, True, pEncoding, False), False, False, System.Text.Encoding.Unicode)
         End If
