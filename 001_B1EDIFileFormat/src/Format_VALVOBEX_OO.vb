@@ -242,10 +242,11 @@ Public Class Format_VALVOBEX_OO
 
     ''' <summary>
     ''' Each G1_INT_508A_01 segment with PO_ID is staged as its own EDI document; other segments are
-    ''' logged and skipped. The result of each save is not passed on: Done is returned unless an
-    ''' exception escapes.
+    ''' logged and skipped. A save that does not return Done has its result passed on; otherwise
+    ''' Done is returned unless an exception escapes.
     ''' </summary>
     Public Overrides Function CreateDocument(ocomp As SAPbobsCOM.Company, ByRef oDoc As SAPbobsCOM.Documents, pSubtractTaxes As Boolean, Optional ByRef ADOcn As ADODB.Connection = Nothing, Optional pEMAILADRERRSBO As String = "") As en_ResultType
+        Dim Result As en_ResultType = en_ResultType.Done
 
         AddLog(AppName & "->" & FormatName & " : Start CreateDocument(ocomp is " & IIf(ocomp.Connected, "", "not") & " connected, oDoc is " & IIf(oDoc Is Nothing, "", "not") & " nothing, ADOcn is " & IIf(ADOcn Is Nothing, "", "not") & " nothing)", 4)
         Try
@@ -278,7 +279,8 @@ Public Class Format_VALVOBEX_OO
 
                         AddLog(AppName & "->" & FormatName & " : CreateDocument : Récupération du contenu du fichier", 5)
 
-                        Add_DocVALVOBEX_ORDERS_InDBEDI(oCC, xmlSegment, ocomp, pSubtractTaxes)
+                        Dim SegResult As en_ResultType = Add_DocVALVOBEX_ORDERS_InDBEDI(oCC, xmlSegment, ocomp, pSubtractTaxes)
+                        If SegResult <> en_ResultType.Done Then Result = SegResult
 
                     End With
                     oCC = Nothing
@@ -291,7 +293,7 @@ Public Class Format_VALVOBEX_OO
             ' The stack trace is kept in the message text.
             Throw New ExceptionSysteme(ex.Message & vbCrLf & ex.StackTrace)
         End Try
-        Return en_ResultType.Done
+        Return Result
     End Function
 
     Private Sub File_ATGP_ORDERS_ToDataSet(ByRef pDsATGP As System.Data.DataSet, FileString As String)
@@ -665,9 +667,11 @@ Public Class Format_VALVOBEX_OO
                                 End If
                             End If
                         Catch ex As Exception
-                            ' A failed query is only logged. The line continues with the item
-                            ' fields as they stood before the failure.
+                            ' A failed query is logged and the line is rejected.
                             AddLog("La requête de sélection des articles a échoué", 5)
+                            Throw
+                        Finally
+                            modFileFormatTools.ReleaseComObject(oRequest)
                         End Try
                     End If
 
@@ -688,7 +692,7 @@ Public Class Format_VALVOBEX_OO
                             DocText = ItemCodeText & " - " & xLigne.SelectSingleNode("DESCR254_MIXED").InnerText & IIf(IMMO <> "", " - IMMO " & IMMO, "")
                             ' The text is cut to 100 characters in this branch only.
                             DocText = Left(DocText, 100)
-                        ElseIf ItemCodeClient = "PR9/EDI_NON_CONF" AndAlso (xLigne.SelectSingleNode("DESCR254_MIXED") Is Nothing OrElse xLigne.SelectSingleNode("DESCR254_MIXED").InnerText <> "") AndAlso xLigne.SelectSingleNode("DESCR60") Is Nothing = False AndAlso xLigne.SelectSingleNode("DESCR60").InnerText <> "" Then
+                        ElseIf ItemCodeClient = "PR9/EDI_NON_CONF" AndAlso (xLigne.SelectSingleNode("DESCR254_MIXED") Is Nothing OrElse xLigne.SelectSingleNode("DESCR254_MIXED").InnerText = "") AndAlso xLigne.SelectSingleNode("DESCR60") Is Nothing = False AndAlso xLigne.SelectSingleNode("DESCR60").InnerText <> "" Then
                             DocText = ItemCodeText & " - " & xLigne.SelectSingleNode("DESCR60").InnerText & IIf(IMMO <> "", " - IMMO " & IMMO, "")
                         ElseIf ItemCodeClient <> "PR9/EDI_NON_CONF" Then
                             DocText = ItemNameSAP & IIf(IMMO <> "", " - IMMO " & IMMO, "")
@@ -775,9 +779,9 @@ Public Class Format_VALVOBEX_OO
 
                         ' The unit price is the quantity-weighted average over all schedules. For
                         ' example, 4 units totalling 400 and 6 units totalling 540 give 940 / 10 =
-                        ' 94. With a total quantity of 0, the Double division gives NaN or
-                        ' infinity rather than an exception.
-                        UnitPrice = mntTotalLigne / qtyTotalLigne
+                        ' 94. With a total quantity of 0, the last schedule's unit price is
+                        ' kept.
+                        If qtyTotalLigne <> 0 Then UnitPrice = mntTotalLigne / qtyTotalLigne
 
 
                         ' This adds one row per order line, aggregating all of its schedules.
@@ -1649,9 +1653,10 @@ Public Class Format_VALVOBEX_OO
                 ' source file is left unchanged.
                 Dim FileContent As String = FileRead(Dir & "\" & Me(0), True, True, Nothing, True)
 
-                ' Every ampersand is escaped before reloading, so a bare "&" in a text node no
-                ' longer stops the parser.
-                FileContent = FileContent.Replace("&", "&amp;")
+                ' Every ampersand that does not start a character or predefined entity reference
+                ' is escaped before reloading, so a bare "&" in a text node no longer stops the
+                ' parser.
+                FileContent = System.Text.RegularExpressions.Regex.Replace(FileContent, "&(?!(?:amp|lt|gt|quot|apos|#[0-9]+|#x[0-9A-Fa-f]+);)", "&amp;")
                 FileContent = FileContent.Replace("€", "EUR")
                 ' This sequence contains "â", so it must be replaced before the single-letter "â"
                 ' rule further down. That rule would otherwise alter it and it would no longer
@@ -1675,10 +1680,12 @@ Public Class Format_VALVOBEX_OO
                 FileContent = FileContent.Replace("Â", "A")
                 FileContent = FileContent.Replace("â", "a")
 
-                ' Every fallback load uses the same temporary file name, built from the TEMP
-                ' variable.
-                FileWrite(Environment.GetEnvironmentVariable("TEMP") & "tmp.xml", FileContent, False, False, Nothing)
-                XmlDoc.Load(Environment.GetEnvironmentVariable("TEMP") & "tmp.xml")
+                ' Each fallback load uses its own temporary file in the temp folder, removed once
+                ' loaded.
+                Dim TmpFile As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xml")
+                FileWrite(TmpFile, FileContent, False, False, Nothing)
+                XmlDoc.Load(TmpFile)
+                IO.File.Delete(TmpFile)
             End Try
         End If
     End Sub
