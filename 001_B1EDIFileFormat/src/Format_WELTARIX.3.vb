@@ -175,17 +175,16 @@ Partial Public Class Format_WELTARIX
         'OCPR
         '*******
 
-        dtOcpr = ADOTools.QueryToDataTable(oCnx, "SELECT ""Name"" FROM OCPR WHERE ""CardCode"" = '" & StrClean(OrdrCardCode, False) & "' AND ""CntctCode"" = " & OrdrCntctCode, "OCPR")
+        dtOcpr = ADOTools.QueryToDataTable(oCnx, "SELECT ""Name"" FROM OCPR WHERE ""CardCode"" = '" & StrClean(OrdrCardCode, False) & "' AND ""CntctCode"" = " & If(OrdrCntctCode = "", "NULL", OrdrCntctCode), "OCPR")
 
-        ' Contact is looked up by partner and contact code together, so one row is required.
-        If dtOcpr.Rows.Count <> 1 Then
+        ' Contact is looked up by partner and contact code together, so one row is required
+        ' when the order has a contact.
+        If dtOcpr.Rows.Count <> 1 AndAlso OrdrCntctCode <> "" Then
             Throw New Exception(modFileFormatTools.AppName & " ne peut pas récupérer le contact SAP de la commande avec le DocEntry = " & pDocEntry)
         End If
 
-        Dim drOcpr As DataRow
-        drOcpr = dtOcpr.Rows(0)
         Dim OcprName As String = "" 'Nom du contact SAP
-        OcprName = drOcpr("Name").ToString
+        If dtOcpr.Rows.Count = 1 Then OcprName = dtOcpr.Rows(0)("Name").ToString
 
         '**************
         'RDR1 (lignes)
@@ -280,9 +279,9 @@ Partial Public Class Format_WELTARIX
         ResultString.Append(StrToXCar(OrdrNumAtCard, 35, " ", True))
 
         Dim StFctMsg As String = "29"
-        ' A single differing line still leaves the message as "29". It takes a NbModif of 2 or
-        ' more to send "4".
-        If Rdr1StatNbModif > 1 Then
+        ' A single differing line is enough to turn the message from "29" into "4". It takes a
+        ' NbModif of 1 or more to send "4".
+        If Rdr1StatNbModif > 0 Then
             StFctMsg = "4" ' remplacement
         End If
 
