@@ -50,6 +50,8 @@ Partial Public Class Format_WELTARIX
 
             If (oDocSource.Lines.ItemCode = row("ItemCode")) Then
                 Call IXVINOR_SBOClass.SBOTools.DI.UserFieldsCopy(oDocSource.Lines, oDraft.Lines, False)
+                i = i + 1
+                Exit While
             End If
 
             i = i + 1
@@ -76,13 +78,11 @@ Partial Public Class Format_WELTARIX
     Protected Overrides Sub OpenFile()
         Me.FileString = FileRead(Me.Dir & "\" & Me(0), False, True, Nothing, True)
         Dim EnteteString As String = FileRead(Me.Dir & "\" & Me(0), True, True, Nothing, True)
-        FileWrite("c:\avant.txt", FileString, False, False, Nothing)
         ' Each quote becomes a line break, and colons become plus signs, so both separators split
         ' on the same character.
         Me.FileString = Me.FileString.Replace("'", vbCrLf)
         Me.FileString = Me.FileString.Replace(":", "+")
-        FileWrite("c:\apres.txt", FileString, False, False, Nothing)
-        FileWrite(System.Environment.GetEnvironmentVariable("TEMP") & "tmp.xml", FileString, False, False, Nothing)
+        FileWrite(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "tmp.xml"), FileString, False, False, Nothing)
 
     End Sub
 #End Region
