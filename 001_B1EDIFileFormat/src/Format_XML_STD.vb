@@ -237,6 +237,7 @@ Public Class Format_XML_STD
                                 'Trouver la ligne dans le fichier d'export
                                 Dim sknum As String = .ItemCode
                                 Dim skdesc As String = .ItemDescription
+                                Dim skcat As String = .SupplierCatNum
                                 quant = .Quantity
 
                                 ' Lines that are not open are never exported, even when they
@@ -382,10 +383,10 @@ Public Class Format_XML_STD
 
                                                 Dim CodeArticle As XmlElement = doc.CreateElement("ItemCode")
                                                 Ligne.AppendChild(CodeArticle)
-                                                CodeArticle.InnerText = .ItemCode
+                                                CodeArticle.InnerText = sknum
 
                                                 Dim RefCat As XmlElement = Ligne.AppendChild(doc.CreateElement("RefCatalogue"))
-                                                RefCat.InnerText = .SupplierCatNum
+                                                RefCat.InnerText = skcat
 
                                                 Dim NomArticle As XmlElement = doc.CreateElement("ItemName")
                                                 Ligne.AppendChild(NomArticle)
@@ -433,6 +434,7 @@ Public Class Format_XML_STD
 
 
                                         'Si article composé
+                                        Dim sParentLine As String = .LineNum.ToString
                                         l = cpt + 1
                                         poid = -1
                                         With odoc.Lines
@@ -443,7 +445,7 @@ Public Class Format_XML_STD
                                                 Else
                                                     For Each s As String In arr
                                                         If CDbl(s.Split("/"c)(0)) = .LineNum Then
-                                                            Req3.DoQuery("UPDATE " & DocType.TableName & "1 SET U_" & LA_ZU_EXPORTER & " = 'O', U_" & LA_ZU_DATEEXPORT & " = '" & Date2SQL(Now, False, False) & "', U_" & LA_ZU_ETATEXPORT & " = 'Export effectué' WHERE DocEntry = " & DocEntry.ToString & " AND LineNum = " & lignes.LineNum.ToString)
+                                                            Req3.DoQuery("UPDATE " & DocType.TableName & "1 SET U_" & LA_ZU_EXPORTER & " = 'O', U_" & LA_ZU_DATEEXPORT & " = '" & Date2SQL(Now, False, False) & "', U_" & LA_ZU_ETATEXPORT & " = 'Export effectué' WHERE DocEntry = " & DocEntry.ToString & " AND LineNum = " & sParentLine)
                                                             Req3.DoQuery("UPDATE " & DocType.TableName & "1 SET U_" & LA_ZU_EXPORTER & " = 'O', U_" & LA_ZU_DATEEXPORT & " = '" & Date2SQL(Now, False, False) & "', U_" & LA_ZU_ETATEXPORT & " = 'Export effectué' WHERE DocEntry = " & DocEntry.ToString & " AND LineNum = " & .LineNum.ToString)
                                                             Exit For
                                                         End If
@@ -466,6 +468,7 @@ Public Class Format_XML_STD
                         modFileFormatTools.ReleaseComObject(Req3)
                         MyBase.LastErrorString = "Impossible d'accéder à la liste de prélèvement"
                         MyBase.File.Clear()
+                        Exit Sub
                     End If
                 Loop
             Else
@@ -633,6 +636,8 @@ Public Class Format_XML_STD
             'ici, on gère l'erreur
             MyBase.LastErrorString = ex.Message
             MyBase.File.Clear()
+        Finally
+            If req IsNot Nothing Then modFileFormatTools.ReleaseComObject(req)
         End Try
     End Sub
 
@@ -703,7 +708,7 @@ Public Class Format_XML_STD
         End If
     End Function
     ''' <summary>
-    ''' Returns the integer parsed from the first five characters of the postcode line, e.g. "75001
+    ''' Returns the first five characters of the postcode line, e.g. "75001
     ''' Paris" gives "75001". Returns an empty string when no postcode line is found.
     ''' </summary>
     Private Function GetAdrCp(ByVal LineExtension As String, ByVal AdrBlock As String) As String
@@ -714,7 +719,7 @@ Public Class Format_XML_STD
                 currentLn = AdrBlock.Split(CChar(vbCrLf))(i) & "     "
                 If currentLn.Trim <> "" Then
                     If Not nl = 1 AndAlso (Int32.TryParse(currentLn.Substring(0, 5), iTmp)) Then ' Si on arrive dans la partie ville
-                        Return iTmp.ToString
+                        Return currentLn.Substring(0, 5).Trim
                     End If
                     nl += 1
                 End If
@@ -745,6 +750,11 @@ Public Class Format_XML_STD
         End With
         Return -1
     End Function
+    Private Function ReadQte(ByVal txt As String) As Double
+        Dim d As Double
+        If Double.TryParse(txt, System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.CurrentCulture, d) Then Return d
+        Return Val(txt)
+    End Function
     ''' <summary>
     ''' QteSource is the quantity this program exported. Returns 0 when out of range.
     ''' </summary>
@@ -755,7 +765,7 @@ Public Class Format_XML_STD
             For Each node As XmlNode In .ChildNodes
                 If node.Name = "Ligne" Then
                     If cpt = FileLineNumber Then
-                        Return Val(node.SelectSingleNode("QteSource").InnerText)
+                        Return ReadQte(node.SelectSingleNode("QteSource").InnerText)
                     End If
                     cpt += 1
                 End If
@@ -892,7 +902,7 @@ Public Class Format_XML_STD
             For Each node As XmlNode In .ChildNodes
                 If node.Name = "Ligne" Then
                     If cpt = FileLineNumber Then
-                        Return Val(node.SelectSingleNode("QteExterne").InnerText)
+                        Return ReadQte(node.SelectSingleNode("QteExterne").InnerText)
                     End If
                     cpt += 1
                 End If
@@ -953,10 +963,12 @@ Public Class Format_XML_STD
 
             If isInSeries Then
                 If oDocDest.DocObjectCode = SAPbobsCOM.BoObjectTypes.oInvoices Then
+                    modFileFormatTools.ReleaseComObject(Req)
                     Return en_ResultType.Ignore
                 End If
             Else
                 If oDocDest.DocObjectCode = SAPbobsCOM.BoObjectTypes.oDeliveryNotes Then
+                    modFileFormatTools.ReleaseComObject(Req)
                     Return en_ResultType.Ignore
                 End If
             End If
@@ -1071,13 +1083,14 @@ Suivant:
             Try
                 XmlDoc.Load(MyBase.Dir & "\" & FileName(0))
             Catch ex As Exception
-                ' An unescaped "&" makes XML not well-formed. When the load fails, every "&" is
-                ' escaped as "&amp;" and a temporary copy under TEMP is loaded instead.
+                ' An unescaped "&" makes XML not well-formed. When the load fails, every "&" that
+                ' does not start a character or predefined entity reference is escaped as "&amp;"
+                ' and a temporary copy in the temp folder is loaded instead.
                 Dim content As String = FileRead(MyBase.Dir & "\" & FileName(0), True, True, Nothing, True)
                 ' Remplace les &
-                content = content.Replace("&", "&amp;")
-                FileWrite(System.Environment.GetEnvironmentVariable("TEMP") & "tmp.xml", content, False, False, Nothing)
-                XmlDoc.Load(System.Environment.GetEnvironmentVariable("TEMP") & "tmp.xml")
+                content = System.Text.RegularExpressions.Regex.Replace(content, "&(?!(?:amp|lt|gt|quot|apos|#[0-9]+|#x[0-9A-Fa-f]+);)", "&amp;")
+                FileWrite(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "tmp.xml"), content, False, False, Nothing)
+                XmlDoc.Load(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "tmp.xml"))
             End Try
         End If
     End Sub
@@ -1133,7 +1146,7 @@ Suivant:
             cstmTable.TableName = "IXVINOR_EDI_SERIECMD"
             cstmTable.TableDescription = "B1-EDI : Numérotation Commande"
             cstmTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
-            If cstmTable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If cstmTable.Add <> 0 Then modFileFormatTools.ReleaseComObject(cstmTable) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(cstmTable)
         End If
 
@@ -1147,7 +1160,7 @@ Suivant:
             oUDF.Description = "Numérotation Commande"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oUDF.EditSize = 3
-            If oUDF.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUDF.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUDF) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
@@ -1172,7 +1185,7 @@ Suivant:
             oUDF.ValidValues.Add()
             oUDF.ValidValues.Value = "O"
             oUDF.ValidValues.Description = "Succés"
-            If oUDF.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUDF.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUDF) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
@@ -1183,7 +1196,7 @@ Suivant:
             oUDF.Name = LA_ZU_DATEEXPORT
             oUDF.Description = "B1-EDI : Date Export"
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Date
-            If oUDF.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUDF.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUDF) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
@@ -1196,7 +1209,7 @@ Suivant:
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             ' 250 characters hold the status text written by GenereDoc, including error messages.
             oUDF.Size = 250
-            If oUDF.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUDF.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUDF) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
@@ -1217,7 +1230,7 @@ Suivant:
             oUDF.ValidValues.Add()
             oUDF.ValidValues.Value = "Y"
             oUDF.ValidValues.Description = "Oui"
-            If oUDF.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUDF.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUDF) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUDF)
         End If
 
@@ -1230,7 +1243,8 @@ Suivant:
 
         ' The procedure is created only when it is absent, so edits to the text below do not reach
         ' databases where it already exists.
-        If cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_fnEDIXMLSTD_CheckZU]') AND type in (N'P', N'PC')").EOF = True Then
+        Dim rs As ADODB.Recordset = cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_fnEDIXMLSTD_CheckZU]') AND type in (N'P', N'PC')")
+        If rs.EOF = True Then
             ' Takes the transaction-notification parameters and acts only on updates of object
             ' 156, reading the key as the pick-list AbsEntry. When the pick list's TOEXP flag
             ' differs from the latest APKL history row, the export flags of the linked orders or
@@ -1260,13 +1274,13 @@ Suivant:
                       "   " & vbTab & "DECLARE C CURSOR FOR SELECT DISTINCT OrderEntry, BaseObject, OrderLine FROM PKL1 WHERE AbsEntry = @docentry; " & vbCrLf & _
                       "   " & vbTab & "OPEN C; " & vbCrLf & _
                       "       --Remise à zéro des valeur si on ne souhaite pas exporté le document " & vbCrLf & _
-                      "   " & vbTab & "UPDATE RDR1 SET U_IXVINOR_B1E_ISEXP='N',U_IXVINOR_B1E_DAEXP=NULL,U_IXVINOR_B1E_STEXP='' WHERE ((SELECT U_IXVINOR_B1E_TOEXP FROM OPKL WHERE AbsEntry = @docentry) = 'N' OR U_IXVINOR_B1E_ISEXP='N') " & vbCrLf & _
+                      "   " & vbTab & "UPDATE RDR1 SET U_IXVINOR_B1E_ISEXP='N',U_IXVINOR_B1E_DAEXP=NULL,U_IXVINOR_B1E_STEXP='' WHERE ((SELECT U_IXVINOR_B1E_TOEXP FROM OPKL WHERE AbsEntry = @docentry) = 'N' OR U_IXVINOR_B1E_ISEXP='N') AND EXISTS (SELECT 1 FROM PKL1 P WHERE P.AbsEntry = @docentry AND P.BaseObject = 17 AND P.OrderEntry = RDR1.DocEntry AND P.OrderLine = RDR1.LineNum) " & vbCrLf & _
                       "   " & vbTab & "FETCH NEXT FROM C INTO @docentryDoc, @docTypeDoc, @doclineDoc; " & vbCrLf & _
                       "   " & vbTab & "WHILE @@FETCH_STATUS = 0 " & vbCrLf & _
                       "   " & vbTab & vbTab & "BEGIN " & vbCrLf & _
                       "           IF (@docTypeDoc = 17) " & vbCrLf & _
                       "       " & vbTab & vbTab & "BEGIN " & vbCrLf & _
-                      "               UPDATE ORDR SET U_IXVINOR_B1E_ISEXP='N' WHERE DocNum = @docentryDoc AND (SELECT CASE WHEN (v1.U_IXVINOR_B1E_TOEXP <> v2.U_IXVINOR_B1E_TOEXP) THEN 'Y' ELSE 'N' END FROM (SELECT AbsEntry, U_IXVINOR_B1E_TOEXP FROM OPKL WHERE AbsEntry = @docentry) v1 INNER JOIN (SELECT TOP 1 AbsEntry, U_IXVINOR_B1E_TOEXP FROM APKL WHERE AbsEntry = @docentry ORDER BY LogInstac DESC) v2 ON v2.AbsEntry = v1.AbsEntry) = 'Y'" & vbCrLf & _
+                      "               UPDATE ORDR SET U_IXVINOR_B1E_ISEXP='N' WHERE DocEntry = @docentryDoc AND (SELECT CASE WHEN (v1.U_IXVINOR_B1E_TOEXP <> v2.U_IXVINOR_B1E_TOEXP) THEN 'Y' ELSE 'N' END FROM (SELECT AbsEntry, U_IXVINOR_B1E_TOEXP FROM OPKL WHERE AbsEntry = @docentry) v1 INNER JOIN (SELECT TOP 1 AbsEntry, U_IXVINOR_B1E_TOEXP FROM APKL WHERE AbsEntry = @docentry ORDER BY LogInstac DESC) v2 ON v2.AbsEntry = v1.AbsEntry) = 'Y'" & vbCrLf & _
                       "               --Mise à jour du document liée à la liste de prélèvement quand on veut exporter la liste de prélèvement " & vbCrLf & _
                       "               UPDATE ORDR SET U_IXVINOR_B1E_TOEXP='Y', U_IXVINOR_B1E_ISEXP='N' WHERE DocEntry = @docentryDoc AND (SELECT CASE WHEN (v1.U_IXVINOR_B1E_TOEXP <> v2.U_IXVINOR_B1E_TOEXP) THEN 'Y' ELSE 'N' END FROM (SELECT AbsEntry, U_IXVINOR_B1E_TOEXP FROM OPKL WHERE AbsEntry = @docentry) v1 INNER JOIN (SELECT TOP 1 AbsEntry, U_IXVINOR_B1E_TOEXP FROM APKL WHERE AbsEntry = @docentry ORDER BY LogInstac DESC) v2 ON v2.AbsEntry = v1.AbsEntry) = 'Y'" & vbCrLf & _
                       "               UPDATE RDR1 SET U_IXVINOR_B1E_ISEXP = 'N' WHERE DocEntry = @docentryDoc AND LineNum = @doclineDoc AND (SELECT CASE WHEN (v1.U_IXVINOR_B1E_TOEXP <> v2.U_IXVINOR_B1E_TOEXP) THEN 'Y' ELSE 'N' END FROM (SELECT AbsEntry, U_IXVINOR_B1E_TOEXP FROM OPKL WHERE AbsEntry = @docentry) v1 INNER JOIN (SELECT TOP 1 AbsEntry, U_IXVINOR_B1E_TOEXP FROM APKL WHERE AbsEntry = @docentry ORDER BY LogInstac DESC) v2 ON v2.AbsEntry = v1.AbsEntry) = 'Y'" & vbCrLf & _
@@ -1285,6 +1299,7 @@ Suivant:
                       "    END " & vbCrLf & _
                       "END ")
         End If
+        rs.Close()
 
     End Sub
 #End Region
