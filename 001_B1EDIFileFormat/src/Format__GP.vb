@@ -59,6 +59,7 @@ Public Class Format__GP
             oTable.TableDescription = "B1-EDI : Paramètre @GP"
             oTable.TableType = BoUTBTableType.bott_NoObject
             If oTable.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oTable)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             ' The DI API allows only one metadata object to be alive at a time, so each one is
@@ -76,6 +77,7 @@ Public Class Format__GP
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 20
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -100,6 +102,7 @@ Public Class Format__GP
             oUDF.ValidValues.Description = "Standard et Spec. BELRILOR"
             oUDF.ValidValues.Add()
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -151,6 +154,7 @@ Public Class Format__GP
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 20
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -167,6 +171,7 @@ Public Class Format__GP
                 oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
                 oUDF.Size = 50
                 If oUDF.Add <> 0 Then
+                    modFileFormatTools.ReleaseComObject(oUDF)
                     Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
                 End If
                 modFileFormatTools.ReleaseComObject(oUDF)
@@ -183,6 +188,7 @@ Public Class Format__GP
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 50
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -198,6 +204,7 @@ Public Class Format__GP
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 50
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -424,7 +431,7 @@ Public Class Format__GP
                         oDoc.UserFields.Fields.Item("U_IXVINOR_NoAGP").Value = T_Line(8)
                         oDoc.UserFields.Fields.Item("U_IXVINOR_DateAGP").Value = T_Line(9).Replace("/", "")
                     Else
-                        Return en_ResultType.Done
+                        Throw New ExceptionSysteme("L'entête du fichier n'est pas au format @GP attendu.")
                     End If
 
                     ligne = sr.ReadLine()
@@ -455,7 +462,7 @@ Public Class Format__GP
                             End If
                         End If
                     Else
-                        Return en_ResultType.Done
+                        Throw New ExceptionSysteme("Le segment ENT attendu en ligne 2 est absent du fichier.")
                     End If
 
                     ligne = sr.ReadLine()
@@ -589,9 +596,11 @@ Public Class Format__GP
                     End If
 
                 Case Else
+                    modFileFormatTools.ReleaseComObject(oRset)
                     Return en_ResultType.Ignore                     ' Autres types de documents non gérés
             End Select
 
+            modFileFormatTools.ReleaseComObject(oRset)
             Return en_ResultType.Done
 
         Catch ex As System.Exception
