@@ -406,8 +406,8 @@ Public Class Format__GP_OO
             ' Delivery at a date applies only when the file has exactly one SF party and the
             ' first TOD row has code 4. In that case the DTM 200 date replaces the ENT due
             ' date, and the SF address replaces the DP address. A file with exactly one SF
-            ' party and no TOD line makes Rows(0) throw.
-            Dim pIsDeliveryAtDate As Boolean = pIsExistsDateSF AndAlso dsDocATGP.Tables("TOD").Rows(0).Item("2") = "4"
+            ' party and no TOD line is not delivered at a date.
+            Dim pIsDeliveryAtDate As Boolean = pIsExistsDateSF AndAlso dsDocATGP.Tables("TOD").Rows.Count > 0 AndAlso dsDocATGP.Tables("TOD").Rows(0).Item("2") = "4"
             AddLog(AppName & "->" & FormatName & " : CreateDocument : Passsage dans la partie DTM", 5)
             If pIsDeliveryAtDate Then
                 If dsDocATGP.Tables.Contains("DTM") = False Then Throw New Exception("Manque la partie DTM dans le fichier")
@@ -790,7 +790,7 @@ Public Class Format__GP_OO
                                         ' The DEEE/SORECOP adjustment applies only when the
                                         ' ship-to country is FR. CountryS is already set here
                                         ' because the PAR rows are processed before the lines.
-                                        If pDocBaseEDI.CountryS = "FR" Then dPrice -= ParamsStdO1.GetDEEEPriceForItm(pItemCodeToControl) - ParamsStdO1.GetSORECOPPriceForItm(pItemCodeToControl)
+                                        If pDocBaseEDI.CountryS = "FR" Then dPrice -= ParamsStdO1.GetDEEEPriceForItm(pItemCodeToControl) + ParamsStdO1.GetSORECOPPriceForItm(pItemCodeToControl)
                                     Case clsEcotaxe.en_EcotaxeManagement.MG
                                         Dim pEcoTaxeCode As Integer
                                         ' Checks the three eco-tax slots 1 to 3 and subtracts
@@ -879,8 +879,8 @@ Public Class Format__GP_OO
                             pDocLineEDI.UnitPrice = dPrice
                             pDocLineEDI.PriceBase = 1
                             pDocLineEDI.DiscPrcnt = dDisc
-                            ' Uses file field 24 in the total, unlike the non-CALVAREX branch.
-                            pDocLineEDI.LineTotal = value_quantite * (dPrice - dPrice * dDisc / 100 * xVal(pDrLIG.Item("24")))
+                            ' The total is recomputed from the B1 price and discount.
+                            pDocLineEDI.LineTotal = value_quantite * (dPrice - dPrice * dDisc / 100)
                             pDocLineEDI.Expected_UnitPrice = dPrice
                             pDocLineEDI.Expected_DiscPrcnt = dDisc
                         Else
@@ -908,7 +908,7 @@ Public Class Format__GP_OO
                             If pSubtractTaxes Then
                                 Select Case pEcotaxeMgm
                                     Case clsEcotaxe.en_EcotaxeManagement.IXVINOR
-                                        If pDocBaseEDI.CountryS = "FR" Then dPrice -= ParamsStdO1.GetDEEEPriceForItm(pItemCodeToControl) - ParamsStdO1.GetSORECOPPriceForItm(pItemCodeToControl)
+                                        If pDocBaseEDI.CountryS = "FR" Then dPrice -= ParamsStdO1.GetDEEEPriceForItm(pItemCodeToControl) + ParamsStdO1.GetSORECOPPriceForItm(pItemCodeToControl)
                                     Case clsEcotaxe.en_EcotaxeManagement.MG
                                         Dim pEcoTaxeCode As Integer
                                         For i As Integer = 0 To 2
@@ -979,6 +979,7 @@ Public Class Format__GP_OO
                         End Try
 
                         Dim isAddedGratuit As Boolean = False
+                        Try
                         While (Not oRSGRT.EoF)
                             isAddedGratuit = True
                             AddLog("Ajout de la gratuité", 5)
@@ -997,7 +998,7 @@ Public Class Format__GP_OO
                             If pSubtractTaxes Then
                                 Select Case pEcotaxeMgm
                                     Case clsEcotaxe.en_EcotaxeManagement.IXVINOR
-                                        If pDocBaseEDI.CountryS = "FR" Then dGrtPrice -= ParamsStdO1.GetDEEEPriceForItm(pNewLine.ItemCode) - ParamsStdO1.GetSORECOPPriceForItm(pNewLine.ItemCode)
+                                        If pDocBaseEDI.CountryS = "FR" Then dGrtPrice -= ParamsStdO1.GetDEEEPriceForItm(pNewLine.ItemCode) + ParamsStdO1.GetSORECOPPriceForItm(pNewLine.ItemCode)
                                     Case clsEcotaxe.en_EcotaxeManagement.MG
                                         Dim pEcoTaxeCode As Integer
                                         For i As Integer = 0 To 2
@@ -1021,6 +1022,11 @@ Public Class Format__GP_OO
 
                             oRSGRT.MoveNext()
                         End While
+                        Catch ex As Exception
+                            modFileFormatTools.ReleaseComObject(oRSGRT)
+                            oRSGRT = Nothing
+                            Throw
+                        End Try
                         If isAddedGratuit Then indexGratuit += 1
 NoGratuit:
                         modFileFormatTools.ReleaseComObject(oRSGRT)
