@@ -15,7 +15,7 @@ Public Class clsCorrespondance
 
     Public Function isQuantiteOk(ByVal quantite As String) As Boolean
         Dim returnValue As Double = 0.0
-        returnValue = xVal(quantite.Replace("""", "")) / 100
+        If Not quantite Is Nothing Then returnValue = xVal(quantite.Replace("""", "")) / 100
         If Not quantite Is Nothing AndAlso returnValue > 0 Then
             Return True
         End If
