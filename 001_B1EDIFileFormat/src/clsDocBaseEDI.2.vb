@@ -32,7 +32,7 @@ Partial Public Class clsDocBaseEDI
         If AutoDetecteCardCode = True Then
             If Me.DocCardCode Is Nothing OrElse Me.DocCardCode = "" Then
                 ' alimentation document
-                If Not Me.EANDocCardCode Is Nothing Then
+                If Not Me.EANDocCardCode Is Nothing AndAlso Me.EANDocCardCode <> "" Then
                     Me.DocCardCode = SBOTools.GetSelect("SELECT ""CardCode""" _
                                                         & " FROM ""OCRD""" _
                                                         & " WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(Me.EANDocCardCode, False) & "'")
@@ -221,6 +221,7 @@ Partial Public Class clsDocBaseEDI
         Dim vbTransaction As Boolean = pComp.InTransaction
 
         Dim recDB As SAPbobsCOM.Recordset = pComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        Try
         Dim ImportDBName As String = clsFileFormatType.buildImportDBName(pComp)
         ' A nonzero entry means the header is already stored, so its statements are rewritten
         ' instead. This path runs without a transaction, controls or notification.
@@ -354,6 +355,9 @@ Partial Public Class clsDocBaseEDI
             End If
 
         End If
+        Finally
+            modFileFormatTools.ReleaseComObject(recDB)
+        End Try
 
         ' Done is returned whether the document was inserted or updated, and whether or not the
         ' controls passed.
