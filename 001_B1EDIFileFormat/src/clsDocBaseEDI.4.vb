@@ -257,7 +257,7 @@ Partial Public Class clsDocBaseEDI
         Next
 
         'Replace HANA
-        If pForHANA Then Retour = Retour.Replace("..", ".")
+        If pForHANA Then Retour = Retour.Replace("""" & DbName & """..""", """" & DbName & """.""")
 
         Return Retour
     End Function
