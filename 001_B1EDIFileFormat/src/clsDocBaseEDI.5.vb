@@ -216,7 +216,7 @@ Partial Public Class clsDocBaseEDI
             ' The raw column value is stored without conversion, so its type is whatever the data
             ' table gives back.
             Retour.Add("OptPrixSAP", dRow.Item("U_OptPrixSAP"))
-            Retour.Add("ApplyFretFor0", dRow.Item("U_ApplyFretFor0") = "Y")
+            Retour.Add("ApplyFretFor0", dRow.Item("U_ApplyFretFor0").ToString = "Y")
             Retour.Add("FretSAPForShippingCosts", dRow.Item("U_FretPortSAP").ToString)
         Else
             AddLog(AppName & "->" & _InfosCreateWProc & " : CreateDocument n°" & _EntryB1EDI.ToString & " : Le paramétrage des numéros de lots automatique n'a pas été fait", 1)
