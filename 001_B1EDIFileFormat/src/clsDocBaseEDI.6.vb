@@ -191,7 +191,7 @@ Partial Public Class clsDocBaseEDI
 
         'Récupération des commentaires
         AddLog(AppName & "->" & FuncName & " : CreateDocument n°" & _EntryB1EDI.ToString & " : " & "Récupération des commentaires", tLogType.LOG_TYPE_DEBUG)
-        oDoc.Comments = oDoc.Comments & Left(oDoc.Comments & Commentaire & vbCrLf, 254)
+        oDoc.Comments = Left(oDoc.Comments & Commentaire & vbCrLf, 254)
 
         'Récupération du client par EAN
         AddLog(AppName & "->" & FuncName & " : CreateDocument n°" & _EntryB1EDI.ToString & " : " & "Récupération du client via EAN", tLogType.LOG_TYPE_DEBUG)
@@ -686,7 +686,7 @@ Partial Public Class clsDocBaseEDI
 
                                 sSSCC = rsetADM.Fields.Item("SSCC").Value.ToString()
                                 AddLog(AppName & "->" & FuncName & " : CreateDocument n°" & _EntryB1EDI.ToString & " - " & oDocLn.ItemCode & " : " & "Ajout du SSCC PMX " & sSSCC, tLogType.LOG_TYPE_DEBUG)
-                                If spmx_SSCC <> "" Then
+                                If spmx_PQty <> "" Then
                                     spmx_SSCC &= "|"
                                 End If
                                 spmx_SSCC &= sSSCC
