@@ -93,9 +93,10 @@ Partial Public Class clsDocBaseEDI
         'Si on ne connait pas déja le code client, on va le chercher via EAN
         If DocCardCode Is Nothing OrElse DocCardCode = "" Then
 
+            ' The extra condition keeps an empty EAN from matching partners whose EAN is empty.
             sSQL = "SELECT ""CardCode"" " & _
               "FROM OCRD" & _
-              " WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(EANDocCardCode) & "'"
+              " WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(EANDocCardCode) & "' AND '" & StrClean(EANDocCardCode) & "' <> ''"
 
             AddLog(AppName & "->" & sFcName & " : CreateDocument n°" & _EntryB1EDI.ToString & " : Requête = " & sSQL, 6)
 
@@ -434,7 +435,7 @@ Partial Public Class clsDocBaseEDI
                 'Si l'article n'est pas une nomenclature de ventes alors on gère les ecotaxes
                 If treeType <> "S" Then
                     'Ajout du param ApplyFretFor0 : Applicaiton des ecotaxes même si le prix est à zero
-                    If (oParamsEDI("ApplyFretFor0") OrElse (Not oParamsEDI("ApplyFretFor0") AndAlso xVal(clD.Lines.GetProp("UnitPrice")) - xVal(clD.Lines.GetProp("UnitPrice")) * (xVal(clD.Lines.GetProp("DiscountPercent")) / 100) > 0)) Then
+                    If (oParamsEDI("ApplyFretFor0") OrElse (Not oParamsEDI("ApplyFretFor0") AndAlso .UnitPrice - .UnitPrice * (.DiscPrcnt / 100) > 0)) Then
                         Select Case oEcoMgt
                             Case clsEcotaxe.en_EcotaxeManagement.EcotaxeUDT
                                 'Mode DEEE et SORECOP
@@ -477,7 +478,7 @@ Partial Public Class clsDocBaseEDI
                                 End If
                             Case clsEcotaxe.en_EcotaxeManagement.EcotaxeUDO
                                 'Création des deux modes de gestion d'ecotaxe UDT, UDO (Ajout pour EcoSystem)
-                                Dim b_IsExclude As Boolean = clsEcotaxe.CardCodeIsExclude(DocCardCode)
+                                Dim b_IsExclude As Boolean = clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode"))
                                 clD.UserFields.SetField("U_OPT1_EcoExclu", IIf(b_IsExclude, "Y", "N"))
 
                                 Dim ecotaxeCode As Integer
@@ -496,7 +497,7 @@ Partial Public Class clsDocBaseEDI
                                             .SetProp("GroupCode", CStr(ecoTaxeNumber))
                                             .ExpenseCode = ecotaxeCode
                                             AddLog(AppName & "->" & sFcName & " : CreateDocument n°" & _EntryB1EDI.ToString & " - " & oLine.ItemCode & " : Application de l'Ecotaxe" & (ecoTaxeNumber + 1).ToString & " : Calcul du montant", 6)
-                                            .LineTotal = clsEcotaxe.GetAmount(oLine.ItemCode, ecoTaxeNumber + 1, DStr2Date(clD.GetProp("TaxDate")), CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(DocCardCode), oLine.Quantity, CType(oDoc.DocObjectCodeEx, Integer))
+                                            .LineTotal = clsEcotaxe.GetAmount(oLine.ItemCode, ecoTaxeNumber + 1, DStr2Date(clD.GetProp("TaxDate")), CountryS, CountryB, b_IsExclude, oLine.Quantity, CType(oDoc.DocObjectCodeEx, Integer))
                                             AddLog("Montant ecotaxe: " & clD.Lines.Expenses.LineTotal.ToString, 6)
                                             .SetProp("VatGroup", clsEcotaxe.GetVatCode(clD.GetProp("CardCode"), oLine.ItemCode, ecoTaxeNumber + 1, CountryS, CountryB, oDoc.DocObjectCodeEx))
                                         End With
@@ -607,7 +608,7 @@ Partial Public Class clsDocBaseEDI
 
                             ssscc = oRs.Fields.Item("SSCC").Value.ToString
                             AddLog(AppName & "->" & sFcName & " : CreateDocument n°" & _EntryB1EDI.ToString & " - " & .ItemCode & " : Ajout du SSCC PMX " & ssscc, 5)
-                            If Not pmxUDFStatusList = "" Then pmxUDFStatusList &= "|"
+                            If Not sStockQty = "" Then pmxUDFStatusList &= "|"
                             pmxUDFStatusList &= ssscc
 
                             sluid = oRs.Fields.Item("LUID").Value.ToString
@@ -857,9 +858,9 @@ Partial Public Class clsDocBaseEDI
                                     For index As Integer = 0 To 2
                                         ' Additionne la somme des lignes composantes pour la même écotaxe
                                         If index = 0 Then
-                                            sumLineFaterAmount1 += clsEcotaxe.GetAmount(clD.Lines.GetProp("ItemCode"), index + 1, DStr2Date(clD.GetProp("TaxDate")), clD.TaxExtension.GetProp("CountryS"), clD.TaxExtension.GetProp("CountryB"), clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), _TempQuantity, oDoc.DocObjectCodeEx)
+                                            sumLineFaterAmount1 += clsEcotaxe.GetAmount(clD.Lines.GetProp("ItemCode"), index + 1, DStr2Date(clD.GetProp("TaxDate")), CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), _TempQuantity, oDoc.DocObjectCodeEx)
 
-                                            If oFretCode1 = -1 Then oFretCode1 = clsEcotaxe.GetFretCode(clD.Lines.GetProp("ItemCode"), index + 1, clD.TaxExtension.GetProp("CountryS"), clD.TaxExtension.GetProp("CountryB"), clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), oDoc.DocObjectCodeEx)
+                                            If oFretCode1 = -1 Then oFretCode1 = clsEcotaxe.GetFretCode(clD.Lines.GetProp("ItemCode"), index + 1, CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), oDoc.DocObjectCodeEx)
 
                                             If sumLineFaterVatCode1 = "" Then
                                                 sumLineFaterVatCode1 = clsEcotaxe.GetVatCode(clD.GetProp("CardCode"), .ItemCode, index + 1, CountryS, CountryB, oDoc.DocObjectCodeEx)
@@ -867,9 +868,9 @@ Partial Public Class clsDocBaseEDI
                                         End If
 
                                         If index = 1 Then
-                                            sumLineFaterAmount2 += clsEcotaxe.GetAmount(clD.Lines.GetProp("ItemCode"), index + 1, DStr2Date(clD.GetProp("TaxDate")), clD.TaxExtension.GetProp("CountryS"), clD.TaxExtension.GetProp("CountryB"), clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), _TempQuantity, oDoc.DocObjectCodeEx)
+                                            sumLineFaterAmount2 += clsEcotaxe.GetAmount(clD.Lines.GetProp("ItemCode"), index + 1, DStr2Date(clD.GetProp("TaxDate")), CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), _TempQuantity, oDoc.DocObjectCodeEx)
 
-                                            If oFretCode2 = -1 Then oFretCode2 = clsEcotaxe.GetFretCode(clD.Lines.GetProp("ItemCode"), index + 1, clD.TaxExtension.GetProp("CountryS"), clD.TaxExtension.GetProp("CountryB"), clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), oDoc.DocObjectCodeEx)
+                                            If oFretCode2 = -1 Then oFretCode2 = clsEcotaxe.GetFretCode(clD.Lines.GetProp("ItemCode"), index + 1, CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), oDoc.DocObjectCodeEx)
 
                                             If sumLineFaterVatCode2 = "" Then
                                                 sumLineFaterVatCode2 = clsEcotaxe.GetVatCode(clD.GetProp("CardCode"), .ItemCode, index + 1, CountryS, CountryB, oDoc.DocObjectCodeEx)
@@ -877,9 +878,9 @@ Partial Public Class clsDocBaseEDI
                                         End If
 
                                         If index = 2 Then
-                                            sumLineFaterAmount3 += clsEcotaxe.GetAmount(clD.Lines.GetProp("ItemCode"), index + 1, DStr2Date(clD.GetProp("TaxDate")), clD.TaxExtension.GetProp("CountryS"), clD.TaxExtension.GetProp("CountryB"), clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), _TempQuantity, oDoc.DocObjectCodeEx)
+                                            sumLineFaterAmount3 += clsEcotaxe.GetAmount(clD.Lines.GetProp("ItemCode"), index + 1, DStr2Date(clD.GetProp("TaxDate")), CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), _TempQuantity, oDoc.DocObjectCodeEx)
 
-                                            If oFretCode3 = -1 Then oFretCode3 = clsEcotaxe.GetFretCode(clD.Lines.GetProp("ItemCode"), index + 1, clD.TaxExtension.GetProp("CountryS"), clD.TaxExtension.GetProp("CountryB"), clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), oDoc.DocObjectCodeEx)
+                                            If oFretCode3 = -1 Then oFretCode3 = clsEcotaxe.GetFretCode(clD.Lines.GetProp("ItemCode"), index + 1, CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), oDoc.DocObjectCodeEx)
 
                                             If sumLineFaterVatCode3 = "" Then
                                                 sumLineFaterVatCode3 = clsEcotaxe.GetVatCode(clD.GetProp("CardCode"), .ItemCode, index + 1, CountryS, CountryB, oDoc.DocObjectCodeEx)
@@ -895,7 +896,7 @@ Partial Public Class clsDocBaseEDI
                                     ' component item and its multiplied quantity.
                                     For index As Integer = 0 To 2
                                         AddLog(AppName & "->" & sFcName & " : CreateDocument n°" & _EntryB1EDI.ToString & " - " & .ItemCode & " - " & dr("Code").ToString & " : GetFretCode " & index.ToString, 5)
-                                        Dim _fretcode As Integer = clsEcotaxe.GetFretCode(clD.Lines.GetProp("ItemCode"), index + 1, clD.TaxExtension.GetProp("CountryS"), clD.TaxExtension.GetProp("CountryB"), clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), oDoc.DocObjectCodeEx)
+                                        Dim _fretcode As Integer = clsEcotaxe.GetFretCode(clD.Lines.GetProp("ItemCode"), index + 1, CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), oDoc.DocObjectCodeEx)
                                         Dim _amount As Double = 0
                                         Dim _LineVatCode As String = String.Empty
                                         If _fretcode > 0 Then
@@ -905,7 +906,7 @@ Partial Public Class clsDocBaseEDI
                                                 .SetProp("LineNumber", GetStr(j))
                                                 .SetProp("GroupCode", index)
                                                 .ExpenseCode = _fretcode
-                                                _amount = clsEcotaxe.GetAmount(clD.Lines.GetProp("ItemCode"), index + 1, DStr2Date(clD.GetProp("TaxDate")), clD.TaxExtension.GetProp("CountryS"), clD.TaxExtension.GetProp("CountryB"), clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), _TempQuantity, oDoc.DocObjectCodeEx)
+                                                _amount = clsEcotaxe.GetAmount(clD.Lines.GetProp("ItemCode"), index + 1, DStr2Date(clD.GetProp("TaxDate")), CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), _TempQuantity, oDoc.DocObjectCodeEx)
                                                 AddLog(AppName & "->" & sFcName & " : CreateDocument n°" & _EntryB1EDI.ToString & " - " & oLine.ItemCode & " - " & dr("Code").ToString & " : LineTotal " & _amount.ToString, 5)
                                                 .LineTotal = _amount
                                                 AddLog(AppName & "->" & sFcName & " : CreateDocument n°" & _EntryB1EDI.ToString & " - " & oLine.ItemCode & " : GetVatCode", 5)
