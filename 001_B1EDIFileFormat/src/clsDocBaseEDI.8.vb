@@ -272,13 +272,16 @@ Partial Public Class clsDocBaseEDI
             Dim strReq As String = ""
 
             strReq += "UPDATE """ & DbName & """..""Import_Ligne"" SET "
+            ' On SQL Server, db..table uses the default schema. HANA needs schema.table, so ".."
+            ' becomes ".". The replace runs on the header only, before any value is appended.
+            If (pForHANA) Then strReq = strReq.Replace("..", ".")
 
             ' A string property left at Nothing is not part of the SET list, so the stored value
             ' is kept. Setting a property to Nothing never clears a column.
             If Me.ItemEAN IsNot Nothing Then strReq += " ""ItemEAN"" = '" & StrClean(Me.ItemEAN, False) & "', "
             If Me.ItemClientCode IsNot Nothing Then strReq += " ""ItemClientCode"" = '" & StrClean(Me.ItemClientCode, False) & "', "
             If Me.ItemCode IsNot Nothing Then strReq += " ""ItemCode"" = '" & StrClean(Me.ItemCode, False) & "', "
-            If Me.ItemDescription IsNot Nothing Then strReq += " ""ItemDescription"" = '" & StrClean(Me.ItemDescription, False) & "', "
+            If Me.ItemDescription IsNot Nothing Then strReq += " ""ItemDescription"" = LEFT('" & StrClean(Me.ItemDescription, False) & "',100), "
 
             strReq += " ""Quantity"" = '" & ValClean(Me.Quantity, False, True) & "', "
             strReq += " ""UnitPrice"" = '" & ValClean(Me.UnitPrice, False, True) & "', "
@@ -332,9 +335,6 @@ Partial Public Class clsDocBaseEDI
             strReq += " ""LineNumSAP"" = '" & StrClean(Me.LineNumSAP.ToString(), False) & "' "
 
             strReq += " WHERE ""EntryB1EDI"" = " & Me.EntryB1EDI.ToString() & " AND ""LineNum"" = " & Me.LineNum.ToString()
-            ' On SQL Server, db..table uses the default schema. HANA needs schema.table, so ".."
-            ' becomes ".". The replace runs over the whole statement, values included.
-            If (pForHANA) Then strReq = strReq.Replace("..", ".")
             Return strReq
         End Function
 
@@ -364,7 +364,7 @@ Partial Public Class clsDocBaseEDI
 
             If Me.ItemDescription IsNot Nothing Then
                 strReq &= " ""ItemDescription"","
-                ' The update path writes ItemDescription without LEFT.
+                ' The update path writes ItemDescription with the same LEFT.
                 strReq2 &= " LEFT('" & StrClean(Me.ItemDescription, False) & "',100), " 'LEFT('X',100) : attention le champs est limité à 100 caractères
             End If
 
@@ -501,6 +501,7 @@ Partial Public Class clsDocBaseEDI
             AddLog("clsDocBaseEDI_Lines.Load : après récupération de la ligne", 6)
             'on vérifie les résultats
             If oRs.EoF Then
+                ReleaseComObject(oRs)
                 Throw New Exception("Aucune données trouvées")
             End If
 
@@ -559,6 +560,7 @@ Partial Public Class clsDocBaseEDI
             cChronoNoDB.Stop()
             cChrono = Nothing
             cChronoNoDB = Nothing
+            ReleaseComObject(oRs)
             oRs = Nothing
             Return oLine
         End Function
