@@ -26,7 +26,7 @@ Partial Public Class clsDocBaseEDI_Carton
 
         If AutoDetecteCardCode Then
             If Me.DocCardCode Is Nothing OrElse Me.DocCardCode = "" Then
-                If Not Me.EANDocCardCode Is Nothing Then
+                If Not Me.EANDocCardCode Is Nothing AndAlso Me.EANDocCardCode <> "" Then
                     Me.DocCardCode = SBOTools.GetSelect("SELECT ""CardCode"" FROM ""OCRD"" WHERE ""U_IXVINOR_EDI_EAN"" = '" & IXVINOR_ClassLib.Objets.StrClean(Me.EANDocCardCode, False) & "'")
                 End If
             End If
@@ -195,6 +195,7 @@ Partial Public Class clsDocBaseEDI_Carton
         inTrans = pComp.InTransaction
 
         pRs = pComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        Try
         importDBName = clsFileFormatType.buildImportDBName(pComp)
 
         ' The update path opens no transaction and runs neither the checks nor the notification.
@@ -339,6 +340,10 @@ Partial Public Class clsDocBaseEDI_Carton
 
 
         End If
+
+        Finally
+            modFileFormatTools.ReleaseComObject(pRs)
+        End Try
 
         Return clsFileFormatType.en_ResultType.Done
     End Function
