@@ -12,6 +12,7 @@ Partial Public Class clsDocBaseEDI_Carton
 		AddLog("clsDocBaseEDI_Carton.Load : Création du docEDI : " & oChrono.ValueSeconds.ToString(), 3)
 		Dim sSQL As String
 		Dim oRecordset As SAPbobsCOM.Recordset = pCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+		Try
 		' EntryB1EDI is an Integer, so it goes into the SQL text as bare digits without quotes.
 		sSQL = "SELECT * FROM """ & clsFileFormatType.buildImportDBName(pCompany) & """..""Import_Entete"" WHERE ""EntryB1EDI"" = " & EntryB1EDI.ToString()
 		' On the HANA version the database and table are joined by one dot, so the SQL Server
@@ -194,6 +195,9 @@ Partial Public Class clsDocBaseEDI_Carton
 		End While
 
 		Return oDocBaseEDI
+		Finally
+			modFileFormatTools.ReleaseComObject(oRecordset)
+		End Try
 
 	End Function
 
