@@ -120,8 +120,8 @@ Partial Public Class clsDocBaseEDI_Carton
 
         Dim strRes As String = ""
 
-        ' Written in the SQL Server form "db"..table. For HANA, the replace at the end turns every
-        ' ".." into ".".
+        ' Written in the SQL Server form "db"..table. For HANA, the replace at the end turns each
+        ' "db".."Import_ qualifier into "db"."Import_.
         strRes &= "UPDATE """ & DbName & """..""Import_Entete"" SET "
 
         If Me.DocTypeB1EDI IsNot Nothing Then strRes &= " ""DocTypeB1EDI"" = '" & IXVINOR_ClassLib.Objets.StrClean(Me.DocTypeB1EDI, False) & "', "
@@ -235,8 +235,8 @@ Partial Public Class clsDocBaseEDI_Carton
             strRes &= Me._Lines(iLine).ToUpdateStrReq(DbName, Me.EntryB1EDI, pForHANA) & ";ENDREQ" & vbCrLf
         Next
 
-        ' This must run after the line statements are appended so their names are rewritten too.
-        If pForHANA Then strRes = strRes.Replace("..", ".")
+        ' Each line statement rewrites its own table name, so only the header's is left for this one.
+        If pForHANA Then strRes = strRes.Replace("""" & DbName & """..""Import_", """" & DbName & """.""Import_")
 
         Return strRes
 
