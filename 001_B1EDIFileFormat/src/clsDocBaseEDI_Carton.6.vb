@@ -374,7 +374,7 @@ Partial Public Class clsDocBaseEDI_Carton
 
             ' The raw column value is stored without conversion.
             oParams.Add("OptPrixSAP", drParam.Item("U_OptPrixSAP"))
-            oParams.Add("ApplyFretFor0", (drParam.Item("U_ApplyFretFor0") = "Y"))
+            oParams.Add("ApplyFretFor0", (drParam.Item("U_ApplyFretFor0").ToString = "Y"))
             oParams.Add("FretSAPForShippingCosts", drParam.Item("U_FretPortSAP").ToString)
         Else
             AddLog(AppName & "->" & DefaultLanguage & " : CreateDocument n°" & (_EntryB1EDI).ToString & " : Le paramétrage des numéros de lots automatique n'a pas été fait", 1)
