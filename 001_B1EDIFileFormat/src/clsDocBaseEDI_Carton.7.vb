@@ -216,7 +216,7 @@ Partial Public Class clsDocBaseEDI_Carton
         '=========================================================================================================
 
         AddLog(AppName & "->" & sFuncTitle & " : CreateDocument n°" & _EntryB1EDI.ToString & " : " & "Récupération des commentaires", 5)
-        oDoc.Comments &= Left(oDoc.Comments & Commentaire & vbCrLf, 254)
+        oDoc.Comments = Left(oDoc.Comments & Commentaire & vbCrLf, 254)
 
         '=========================================================================================================
         'GESTION DES CLIENTS VIA EAN :
@@ -228,7 +228,7 @@ Partial Public Class clsDocBaseEDI_Carton
         ' every lookup here.
         If DocCardCode Is Nothing OrElse DocCardCode = "" Then
 
-            sQuery = "SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(EANDocCardCode, False) & "'"
+            sQuery = "SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(EANDocCardCode, False) & "' AND '" & StrClean(EANDocCardCode, False) & "' <> ''"
 
 
             AddLog(AppName & "->" & sFuncTitle & " : CreateDocument n°" & _EntryB1EDI.ToString & " : " & "Requête = " & sQuery, 6)
