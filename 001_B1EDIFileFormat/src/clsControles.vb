@@ -147,7 +147,7 @@ Public Class clsControles
                 ' The EAN user field is tried only when the CardCode finds nothing. CardCode is
                 ' the OCRD key, so several rows come only from the EAN.
                 If sboRecordSet.EoF Then
-                    FindDocument = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" + StrClean(EanNum, False) + "'"
+                    FindDocument = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" + StrClean(EanNum, False) + "' AND '" + StrClean(EanNum, False) + "' <> ''"
                     sboRecordSet.DoQuery(FindDocument)
                 End If
                 If sboRecordSet.EoF Then
@@ -870,7 +870,7 @@ continue_Art:
                 FindDocument = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""CardCode"" = '" + StrClean(sboRecordSet2.Fields.Item(CTRL_DocCardCode).Value.ToString, False) + "'"
                 sboRecordSet.DoQuery(FindDocument)
                 If sboRecordSet.EoF Then
-                    FindDocument = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" + StrClean(EanNum, False) + "'"
+                    FindDocument = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" + StrClean(EanNum, False) + "' AND '" + StrClean(EanNum, False) + "' <> ''"
                     sboRecordSet.DoQuery(FindDocument)
                 End If
                 ' With no single match CardCode stays "". Later checks that need it then either
@@ -1513,9 +1513,9 @@ continue_Art:
                         End If
 
                 End Select
-                ' Both UPDATE texts use db..table, so HANA needs the same ".." to "." replacement
-                ' as the queries above.
-                If ServerType Then FindDocument = FindDocument.Replace("..", ".")
+                ' Both UPDATE texts use db..table, so HANA needs it turned into db.table. Only that
+                ' qualifier is rewritten, so the log text keeps its dots.
+                If ServerType Then FindDocument = FindDocument.Replace("""" & importDBName & """..""Import_", """" & importDBName & """.""Import_")
                 ' Reuses sboRecordSet3, which the line loop has finished with.
                 sboRecordSet3.DoQuery(FindDocument)
 
