@@ -82,7 +82,7 @@ Partial Public Class clsDocBaseEDI_Carton
         ' partner is found the whole document stops. When several partners match, the first row is
         ' used.
         If DocCardCode Is Nothing OrElse DocCardCode = "" Then
-            sReq = "SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(EANDocCardCode) & "'"
+            sReq = "SELECT ""CardCode"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(EANDocCardCode) & "' AND '" & StrClean(EANDocCardCode) & "' <> ''"
             AddLog(AppName & "->" & sActualHead & " : CreateDocument n°" & _EntryB1EDI.ToString _
                                 & " : Requête = " & sReq, 6)
 
@@ -469,7 +469,7 @@ Partial Public Class clsDocBaseEDI_Carton
                 ' When ApplyFretFor0 is off, the eco-tax is applied only if the net unit price is
                 ' above zero, where net = UnitPrice × (1 − DiscountPercent / 100). Example: 10.00
                 ' with a 100% discount nets 0, so no eco-tax is added.
-                If BaseEDIParam("ApplyFretFor0") OrElse (Not BaseEDIParam("ApplyFretFor0") AndAlso (xVal(oDocDI.Lines.GetProp("UnitPrice")) - xVal(oDocDI.Lines.GetProp("UnitPrice")) * (xVal(oDocDI.Lines.GetProp("DiscountPercent")) / 100)) > 0) Then 'Si le prix est différent de 0 => Sinon on ne fait pas la gestion
+                If BaseEDIParam("ApplyFretFor0") OrElse (Not BaseEDIParam("ApplyFretFor0") AndAlso (oLig.UnitPrice - oLig.UnitPrice * (oLig.DiscPrcnt / 100)) > 0) Then 'Si le prix est différent de 0 => Sinon on ne fait pas la gestion
                     Select Case nModeleGestionEcotaxe
                         Case 1 'Gestion via DEEE et SORECOP
                             AddLog(AppName & "->" & sActualHead & " : CreateDocument n°" & _EntryB1EDI.ToString _
@@ -515,7 +515,7 @@ Partial Public Class clsDocBaseEDI_Carton
 
 
                         Case 2 'Gestion via UDO Ecotaxes
-                            Dim bCardExclude As Boolean = IXVINOR_SBOClass.clsEcotaxe.CardCodeIsExclude(DocCardCode)
+                            Dim bCardExclude As Boolean = IXVINOR_SBOClass.clsEcotaxe.CardCodeIsExclude(oDocDI.GetProp("CardCode", True))
 
                             ' The exclusion flag is stored on the header as "Y" or "N" and is also
                             ' passed to each fret code and amount lookup.
@@ -705,7 +705,7 @@ Partial Public Class clsDocBaseEDI_Carton
                         AddLog(AppName & "->" & sActualHead & " : CreateDocument n°" & _EntryB1EDI.ToString _
                                & " - " & oLig.ItemCode & " : Ajout du SSCC PMX " & sPMXSSCC, 5)
 
-                        If sPMXBBDT <> "" Then
+                        If sPMXQuan <> "" Then
                             sPMXBBDT &= "|"
                         End If
                         sPMXBBDT &= sPMXSSCC
@@ -1026,45 +1026,45 @@ Partial Public Class clsDocBaseEDI_Carton
                                         Case 0
                                             dAmount1 += IXVINOR_SBOClass.clsEcotaxe.GetAmount(oDocDI.Lines.GetProp("ItemCode"), ind + 1, _
                                                                                            DStr2Date(oDocDI.GetProp("TaxDate", True)), _
-                                                                                           oDocDI.TaxExtension.GetProp("CountryS"), _
-                                                                                           oDocDI.TaxExtension.GetProp("CountryB"), _
+                                                                                           CountryS, _
+                                                                                           CountryB, _
                                                                                            IXVINOR_SBOClass.clsEcotaxe.CardCodeIsExclude(oDocDI.GetProp("CardCode", True)), _
                                                                                            dQtyLine, oDoc.DocObjectCodeEx)
                                             If nFretCode1 = -1 Then
                                                 nFretCode1 = IXVINOR_SBOClass.clsEcotaxe.GetFretCode(oDocDI.Lines.GetProp("ItemCode"), ind + 1, _
-                                                oDocDI.TaxExtension.GetProp("CountryS"), _
-                                                oDocDI.TaxExtension.GetProp("CountryB"), _
+                                                CountryS, _
+                                                CountryB, _
                                                 IXVINOR_SBOClass.clsEcotaxe.CardCodeIsExclude(oDocDI.GetProp("CardCode", True)), oDoc.DocObjectCodeEx)
                                             End If
 
                                         Case 1
                                             dAmount2 += IXVINOR_SBOClass.clsEcotaxe.GetAmount(oDocDI.Lines.GetProp("ItemCode"), ind + 1, _
                                                                                            DStr2Date(oDocDI.GetProp("TaxDate", True)), _
-                                                                                           oDocDI.TaxExtension.GetProp("CountryS"), _
-                                                                                           oDocDI.TaxExtension.GetProp("CountryB"), _
+                                                                                           CountryS, _
+                                                                                           CountryB, _
                                                                                            IXVINOR_SBOClass.clsEcotaxe.CardCodeIsExclude(oDocDI.GetProp("CardCode", True)), _
                                                                                            dQtyLine, oDoc.DocObjectCodeEx)
 
 
                                             If nFretCode2 = -1 Then
                                                 nFretCode2 = IXVINOR_SBOClass.clsEcotaxe.GetFretCode(oDocDI.Lines.GetProp("ItemCode"), ind + 1, _
-                                                oDocDI.TaxExtension.GetProp("CountryS"), _
-                                                oDocDI.TaxExtension.GetProp("CountryB"), _
+                                                CountryS, _
+                                                CountryB, _
                                                 IXVINOR_SBOClass.clsEcotaxe.CardCodeIsExclude(oDocDI.GetProp("CardCode", True)), oDoc.DocObjectCodeEx)
                                             End If
                                         Case 2
                                             dAmount3 += IXVINOR_SBOClass.clsEcotaxe.GetAmount(oDocDI.Lines.GetProp("ItemCode"), ind + 1, _
                                                                                            DStr2Date(oDocDI.GetProp("TaxDate", True)), _
-                                                                                           oDocDI.TaxExtension.GetProp("CountryS"), _
-                                                                                           oDocDI.TaxExtension.GetProp("CountryB"), _
+                                                                                           CountryS, _
+                                                                                           CountryB, _
                                                                                            IXVINOR_SBOClass.clsEcotaxe.CardCodeIsExclude(oDocDI.GetProp("CardCode", True)), _
                                                                                            dQtyLine, oDoc.DocObjectCodeEx)
 
 
                                             If nFretCode3 = -1 Then
                                                 nFretCode3 = IXVINOR_SBOClass.clsEcotaxe.GetFretCode(oDocDI.Lines.GetProp("ItemCode"), ind + 1, _
-                                                oDocDI.TaxExtension.GetProp("CountryS"), _
-                                                oDocDI.TaxExtension.GetProp("CountryB"), _
+                                                CountryS, _
+                                                CountryB, _
                                                 IXVINOR_SBOClass.clsEcotaxe.CardCodeIsExclude(oDocDI.GetProp("CardCode", True)), oDoc.DocObjectCodeEx)
                                             End If
 
@@ -1085,8 +1085,8 @@ Partial Public Class clsDocBaseEDI_Carton
                                     AddLog(AppName & "->" & sActualHead & " : CreateDocument n°" & _EntryB1EDI.ToString _
                           & " - " & oLig.ItemCode & " - " & curLig("Code").ToString & " : GetFretCode " & ind.ToString, 5)
                                     Dim fretCode As Integer = IXVINOR_SBOClass.clsEcotaxe.GetFretCode(oDocDI.Lines.GetProp("ItemCode"), ind + 1, _
-                                                          oDocDI.TaxExtension.GetProp("CountryS"), _
-                                                          oDocDI.TaxExtension.GetProp("CountryB"), _
+                                                          CountryS, _
+                                                          CountryB, _
                                                           IXVINOR_SBOClass.clsEcotaxe.CardCodeIsExclude(oDocDI.GetProp("CardCode", True)), oDoc.DocObjectCodeEx)
                                     Dim sLineTotal As Double = 0
                                     Dim sGroupCode As String = String.Empty
@@ -1103,8 +1103,8 @@ Partial Public Class clsDocBaseEDI_Carton
 
                                             sLineTotal = IXVINOR_SBOClass.clsEcotaxe.GetAmount(oDocDI.Lines.GetProp("ItemCode"), ind + 1, _
                                                                                           DStr2Date(oDocDI.GetProp("TaxDate", True)), _
-                                                                                          oDocDI.TaxExtension.GetProp("CountryS"), _
-                                                                                          oDocDI.TaxExtension.GetProp("CountryB"), _
+                                                                                          CountryS, _
+                                                                                          CountryB, _
                                                                                           IXVINOR_SBOClass.clsEcotaxe.CardCodeIsExclude(oDocDI.GetProp("CardCode", True)), _
                                                                                           dQtyLine, oDoc.DocObjectCodeEx)
                                             AddLog(AppName & "->" & sActualHead & " : CreateDocument n°" & _EntryB1EDI.ToString _
