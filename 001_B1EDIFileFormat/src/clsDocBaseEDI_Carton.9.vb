@@ -75,12 +75,15 @@ Partial Public Class clsDocBaseEDI_Carton
 
             Dim sRet As String = ""
             sRet += "UPDATE """ & DbName & """..""Import_Ligne"" SET "
+            ' Turns the SQL Server form Db..Import_Ligne into Db.Import_Ligne for HANA. Only the
+            ' statement's start is rewritten, so ".." inside the values is left as it is.
+            If pForHANA Then sRet = sRet.Replace("..", ".")
             ' A Nothing string leaves the column out of the SET, so the stored value stays. An
             ' empty string is written as ''.
             If Me.ItemEAN IsNot Nothing Then sRet += " ""ItemEAN"" = '" & Objets.StrClean(Me.ItemEAN, False) & "', "
             If Me.ItemClientCode IsNot Nothing Then sRet += " ""ItemClientCode"" = '" & Objets.StrClean(Me.ItemClientCode, False) & "', "
             If Me.ItemCode IsNot Nothing Then sRet += " ""ItemCode"" = '" & Objets.StrClean(Me.ItemCode, False) & "', "
-            If Me.ItemDescription IsNot Nothing Then sRet += " ""ItemDescription"" = '" & Objets.StrClean(Me.ItemDescription, False) & "', "
+            If Me.ItemDescription IsNot Nothing Then sRet += " ""ItemDescription"" = LEFT('" & Objets.StrClean(Me.ItemDescription, False) & "',100), "
             sRet += " ""Quantity"" = '" & Objets.ValClean(Me.Quantity, False, True) & "', "
             sRet += " ""UnitPrice"" = '" & Objets.ValClean(Me.UnitPrice, False, True) & "', "
             sRet += " ""PriceBase"" = '" & Objets.ValClean(Me.PriceBase, False, True) & "', "
@@ -124,8 +127,6 @@ Partial Public Class clsDocBaseEDI_Carton
             ' trailing comma, and every assignment before it ends with one.
             sRet += " ""LineNumSAP"" = '" & Objets.StrClean(Me.LineNumSAP.ToString, False) & "' "
             sRet += " WHERE ""EntryB1EDI"" = " & Me.EntryB1EDI.ToString & " AND ""LineNum"" = " & Me.LineNum.ToString
-            ' Turns the SQL Server form Db..Import_Ligne into Db.Import_Ligne for HANA.
-            If pForHANA Then sRet = sRet.Replace("..", ".")
 
             Return sRet
         End Function
@@ -138,8 +139,7 @@ Partial Public Class clsDocBaseEDI_Carton
             If Me.ItemEAN IsNot Nothing Then sRet += " ""ItemEAN""," : sVal += "  '" & Objets.StrClean(Me.ItemEAN, False) & "', "
             If Me.ItemClientCode IsNot Nothing Then sRet += " ""ItemClientCode""," : sVal += "  '" & Objets.StrClean(Me.ItemClientCode, False) & "', "
             If Me.ItemCode IsNot Nothing Then sRet += " ""ItemCode""," : sVal += " '" & Objets.StrClean(Me.ItemCode, False) & "', "
-            ' Only the insert cuts the description to 100 characters, and it does so in SQL. The
-            ' update writes the full text.
+            ' The description is cut to 100 characters in SQL, as in the update.
             If Me.ItemDescription IsNot Nothing Then sRet += " ""ItemDescription""," : sVal += " LEFT('" & Objets.StrClean(Me.ItemDescription, False) & "',100), "
             sRet += " ""Quantity""," : sVal += " '" & Objets.ValClean(Me.Quantity, False, True) & "', "
             sRet += " ""UnitPrice""," : sVal += " '" & Objets.ValClean(Me.UnitPrice, False, True) & "', "
@@ -225,6 +225,7 @@ Partial Public Class clsDocBaseEDI_Carton
             AddLog("clsDocBaseEDI_Lines_Carton.Load : après récupération de la ligne", 6)
             ' Exactly one matching row is expected, and an empty result is an error.
             If oRS.EoF = True Then
+                modFileFormatTools.ReleaseComObject(oRS)
                 Throw New Exception("Aucune données trouvées")
             End If
             ' The backing fields are set directly because the LineNum setter throws once
@@ -277,6 +278,7 @@ Partial Public Class clsDocBaseEDI_Carton
             vchrono1.Stop()
             vchrono = Nothing
             vchrono1 = Nothing
+            modFileFormatTools.ReleaseComObject(oRS)
             oRS = Nothing
             Return aRet
         End Function
