@@ -161,6 +161,9 @@ Public Class Format_EasyRestClient
 
                             ' CptOk counts imported files, not clients.
                             CptOk += 1
+                        Case Else
+                            cptErr += 1
+                            SBOTools.EndTransaction(BoWfTransOpt.wf_RollBack)
                     End Select
 
                 Else
