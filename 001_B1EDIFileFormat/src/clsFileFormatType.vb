@@ -299,7 +299,7 @@ Public MustInherit Class clsFileFormatType
             oUdt.TableName = "IXVINOR_EDI_PARAMS"
             oUdt.TableDescription = "B1-EDI : Paramétres"
             oUdt.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
-            If oUdt.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUdt.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUdt) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUdt)
         End If
 
@@ -311,7 +311,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Description = "Nom de la fonction"
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oFld.Size = 100
-            If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oFld)
         End If
 
@@ -329,7 +329,7 @@ Public MustInherit Class clsFileFormatType
             oFld.ValidValues.Add()
             oFld.ValidValues.Value = "I"
             oFld.ValidValues.Description = "Import"
-            If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oFld)
         End If
 
@@ -340,7 +340,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Description = "Type d'objet SAP traité"
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oFld.Size = 3
-            If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oFld)
         End If
 
@@ -351,7 +351,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Description = "Type de fichier traité"
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oFld.Size = 20
-            If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oFld)
         End If
 
@@ -361,7 +361,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Name = "SQLComp"
             oFld.Description = "Complément de sélection"
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Memo
-            If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oFld)
         End If
 
@@ -371,7 +371,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Name = "ErrDir"
             oFld.Description = "Répertoire des erreurs"
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Memo
-            If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oFld)
         End If
 
@@ -385,7 +385,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Description = "B1-EDI : Type d'objet"
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oFld.Size = 20
-            If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oFld)
         End If
         If Not UDFExists("ORDR", LA_ZU_SYSTEM_ENTRY) Then
@@ -395,7 +395,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Description = "B1-EDI : clé objet"
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oFld.Size = 20
-            If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oFld)
         End If
 
@@ -416,7 +416,7 @@ Public MustInherit Class clsFileFormatType
             oFld.ValidValues.Add()
             oFld.ValidValues.Value = "Y"
             oFld.ValidValues.Description = "Oui"
-            If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oFld)
 
         End If
@@ -446,7 +446,7 @@ Public MustInherit Class clsFileFormatType
             oFld.ValidValues.Add()
             oFld.ValidValues.Value = "O"
             oFld.ValidValues.Description = "Succès"
-            If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oFld)
         End If
 
@@ -463,7 +463,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Description = "B1-EDI " & IIf(PrefixExport <> "", PrefixExport & " ", "") & ": N° Export"
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oFld.EditSize = 10
-            If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oFld)
         End If
 
@@ -473,7 +473,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Name = LA_ZU_DATEEXPORT
             oFld.Description = "B1-EDI " & IIf(PrefixExport <> "", PrefixExport & " ", "") & ": Date Export"
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Date
-            If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oFld)
         End If
 
@@ -484,7 +484,7 @@ Public MustInherit Class clsFileFormatType
             oFld.Description = "B1-EDI " & IIf(PrefixExport <> "", PrefixExport & " ", "") & ": Etat de l'export"
             oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oFld.Size = 250
-            If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oFld)
         End If
 
@@ -505,7 +505,7 @@ Public MustInherit Class clsFileFormatType
             oFld.ValidValues.Description = "En Erreur"
             oFld.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oFld.DefaultValue = "Z"
-            If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oFld)
         End If
 
@@ -526,7 +526,7 @@ Public MustInherit Class clsFileFormatType
             oFld.ValidValues.Description = "En Erreur"
             oFld.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oFld.DefaultValue = "Z"
-            If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oFld)
         End If
 
@@ -540,7 +540,7 @@ Public MustInherit Class clsFileFormatType
                 oFld.Description = Left("B1-EDI " & IIf(PrefixExport <> "", PrefixExport & " ", "") & ": Fichier Source", 30)
                 oFld.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
                 oFld.Size = 254
-                If oFld.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+                If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
                 modFileFormatTools.ReleaseComObject(oFld)
             End If
         End If
@@ -954,22 +954,25 @@ Public MustInherit Class clsFileFormatType
             writer = New IO.StreamWriter(Dir & "\" & nFile, False, System.Text.Encoding.GetEncoding(28591))
             File.Clear()
             Item(0) = nFile
-            For Each subFile In System.IO.Directory.GetFiles(Dir)
-                ' The new .edi file is already in Dir, so it is skipped by name to avoid reading
-                ' it into itself.
-                If Not subFile.Replace("/", "\").EndsWith(nFile) Then
-                    If Not subFile.ToLower.EndsWith(".pdf") Then
-                        subreader = New StreamReader(subFile, System.Text.Encoding.GetEncoding(28591))
-                        writer.Write(subreader.ReadToEnd())
-                        subreader.Close()
-                    Else
-                        ' PDF files are not appended. They stay in the list after the .edi file at
-                        ' index 0.
-                        Item(File.Count) = subFile.Substring(subFile.Replace("/", "\").LastIndexOf("\") + 1)
+            Try
+                For Each subFile In System.IO.Directory.GetFiles(Dir)
+                    ' The new .edi file is already in Dir, so it is skipped by name to avoid reading
+                    ' it into itself.
+                    If Not subFile.Replace("/", "\").EndsWith(nFile) Then
+                        If Not subFile.ToLower.EndsWith(".pdf") Then
+                            subreader = New StreamReader(subFile, System.Text.Encoding.GetEncoding(28591))
+                            writer.Write(subreader.ReadToEnd())
+                            subreader.Close()
+                        Else
+                            ' PDF files are not appended. They stay in the list after the .edi file at
+                            ' index 0.
+                            Item(File.Count) = subFile.Substring(subFile.Replace("/", "\").LastIndexOf("\") + 1)
+                        End If
                     End If
-                End If
-            Next
-            writer.Close()
+                Next
+            Finally
+                writer.Close()
+            End Try
         End If
 
     End Sub
