@@ -54,7 +54,7 @@ Partial Public Class Format_TX2
             ' Mandatory together with the "N" default, so existing business partners get "N"
             ' rather than an empty value.
             oUField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
-            If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             ' Released before the next metadata object is created, because the DI API refuses
             ' a metadata Add while another metadata object is still held.
             modFileFormatTools.ReleaseComObject(oUField)
@@ -68,7 +68,7 @@ Partial Public Class Format_TX2
             ' A plain table with no registered object, holding only Code/Name rows plus the
             ' fields below.
             oUTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
-            If oUTable.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUTable.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUTable) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUTable)
         End If
 
@@ -79,7 +79,7 @@ Partial Public Class Format_TX2
             oUField.Description = "Code Fournisseur chez client"
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUField.Size = 20
-            If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUField)
         End If
 
@@ -99,7 +99,7 @@ Partial Public Class Format_TX2
             oUField.ValidValues.Value = "STDKS"
             oUField.ValidValues.Description = "Standard et Spec. BELRILOR"
             oUField.ValidValues.Add()
-            If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUField)
         End If
 
@@ -110,7 +110,7 @@ Partial Public Class Format_TX2
             oUField.Description = "Statut juridique"
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUField.Size = 70
-            If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUField)
         End If
 
@@ -121,7 +121,7 @@ Partial Public Class Format_TX2
             oUField.Description = "Capital social"
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUField.Size = 70
-            If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUField)
         End If
 
@@ -132,7 +132,7 @@ Partial Public Class Format_TX2
             oUField.Description = "Indeminté forfaitaire"
             ' A memo field takes no Size, which leaves room for long legal text.
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
-            If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUField)
         End If
 
@@ -142,7 +142,7 @@ Partial Public Class Format_TX2
             oUField.Name = "ExonerationTVA"
             oUField.Description = "Texte exonération TVA"
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
-            If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUField)
         End If
 
@@ -152,7 +152,7 @@ Partial Public Class Format_TX2
             oUField.Name = "Paiement"
             oUField.Description = "Condition de paiement"
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
-            If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUField)
         End If
 
@@ -162,7 +162,7 @@ Partial Public Class Format_TX2
             oUField.Name = "Penalite"
             oUField.Description = "Texte de pénalités de retard"
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
-            If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUField)
         End If
 
@@ -173,7 +173,7 @@ Partial Public Class Format_TX2
             oUField.Description = "Dénomination légale"
             oUField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUField.Size = 50
-            If oUField.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUField.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUField) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUField)
         End If
 
