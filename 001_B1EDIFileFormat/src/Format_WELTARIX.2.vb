@@ -460,7 +460,7 @@ Partial Public Class Format_WELTARIX
         StrBuild.Append("              ")
         ' The interchange goes from the company GLN to the partner-level GLN, not to the ship-to
         ' or bill-to GLN.
-        StrBuild.AppendLine(StrToXCar(Now.ToString("yyyyMMddHHmm"), 10, " ", True))
+        StrBuild.AppendLine(StrToXCar(Now.ToString("yyMMddHHmm"), 10, " ", True))
 
         'Entête facture
         modFileFormatTools.AddLog("Format TX2 GenereINVOIC : BGM01", TraceLevel.Info)
@@ -944,7 +944,7 @@ Partial Public Class Format_WELTARIX
 
             StrBuild.Append("TAX02")
             StrBuild.Append("7  ")
-            StrBuild.Append("TVA")
+            StrBuild.Append("VAT")
             StrBuild.Append(StrToXCar("", 3, " ", True))    '3an : Code de fonction de la taxe ou TVA (not used)
             StrBuild.Append(StrToXCar("", 3, " ", True))    '3an : Code qualifiant l'identifiant de la taxe (not used)
             StrBuild.Append(StrToXCar("", 35, " ", True))   '35an : Identifiant de la taxe (not used)
@@ -1035,7 +1035,11 @@ Partial Public Class Format_WELTARIX
             StrBuild.Append(StrToXCar("", 12, " ", True))   '12an : Montant de la TVA en Codevise locale(not used)
             StrBuild.Append(StrToXCar("", 3, " ", True))    '3an : Nombre total licences NUNL (not used)
             StrBuild.Append(StrToXCar("", 3, " ", True))    '3an : Qualifier, code qualification ligne de TVA (not used)
-            StrBuild.AppendLine("E  ")
+            If dVatPrcntTVADoc_Sum = 0 Then
+                StrBuild.AppendLine("E  ")
+            Else
+                StrBuild.AppendLine(StrToXCar("", 3, " ", True))
+            End If
 
             modFileFormatTools.AddLog("Format TX2 GenereINVOIC : Fin ALC01/TAX02 A", TraceLevel.Info)
         End If
