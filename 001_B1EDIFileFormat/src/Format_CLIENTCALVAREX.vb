@@ -65,6 +65,7 @@ Public Class Format_CLIENTCALVAREX
             oUserField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
             oUserField.DefaultValue = "N"
             If oUserField.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserField)
@@ -79,6 +80,7 @@ Public Class Format_CLIENTCALVAREX
             oUserField.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
             oUserField.DefaultValue = 0
             If oUserField.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserField)
@@ -91,6 +93,7 @@ Public Class Format_CLIENTCALVAREX
             oUserField.Description = "Code client final"
             oUserField.Size = 100
             If oUserField.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserField)
@@ -112,6 +115,7 @@ Public Class Format_CLIENTCALVAREX
             oUserField.ValidValues.Value = "Y"
             oUserField.ValidValues.Description = "Oui"
             If oUserField.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserField)
@@ -134,6 +138,7 @@ Public Class Format_CLIENTCALVAREX
             oUserField.ValidValues.Value = "O"
             oUserField.ValidValues.Description = "Succés"
             If oUserField.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserField)
@@ -146,6 +151,7 @@ Public Class Format_CLIENTCALVAREX
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.Size = 250
             If oUserField.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUserField)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUserField)
@@ -164,11 +170,17 @@ Public Class Format_CLIENTCALVAREX
         ' Each inline table-valued function ('IF') is created only when missing and an existing
         ' one is never replaced. A changed .sql file only takes effect once the old function has
         ' been dropped.
-        If cn.Execute("SELECT 1 FROM sys.objects WHERE name = 'MG2S_EDI_fnStocksCLIENTCALVAREX' AND type = 'IF'").EOF Then cn.Execute(FileRead(My.Application.Info.DirectoryPath + "\fnt_MG2S_EDI_StocksCLIENTCALVAREX.sql", False, True, Nothing, True))
+        Dim rs As ADODB.Recordset = cn.Execute("SELECT 1 FROM sys.objects WHERE name = 'MG2S_EDI_fnStocksCLIENTCALVAREX' AND type = 'IF'")
+        If rs.EOF Then cn.Execute(FileRead(My.Application.Info.DirectoryPath + "\fnt_MG2S_EDI_StocksCLIENTCALVAREX.sql", False, True, Nothing, True))
+        rs.Close()
         ' The script's placeholder column name is swapped for the configured export-date field
         ' before it runs.
-        If cn.Execute("SELECT 1 FROM sys.objects WHERE name = 'MG2S_EDI_fnSuiviBLCLIENTCALVAREX' AND type = 'IF'").EOF Then cn.Execute(FileRead(My.Application.Info.DirectoryPath + "\fnt_MG2S_EDI_SuiviBLCLIENTCALVAREX.sql", False, True, Nothing, True).Replace("U_MG2S_B1E_DAEXP", "U_" & LA_ZU_DATEEXPORT))
-        If cn.Execute("SELECT 1 FROM sys.objects WHERE name = 'MG2S_EDI_fnSuiviBLCLIENTCALVAREX_List' AND type = 'IF'").EOF Then cn.Execute(FileRead(My.Application.Info.DirectoryPath + "\fnt_MG2S_EDI_SuiviBLCLIENTCALVAREX_List.sql", False, True, Nothing, True))
+        rs = cn.Execute("SELECT 1 FROM sys.objects WHERE name = 'MG2S_EDI_fnSuiviBLCLIENTCALVAREX' AND type = 'IF'")
+        If rs.EOF Then cn.Execute(FileRead(My.Application.Info.DirectoryPath + "\fnt_MG2S_EDI_SuiviBLCLIENTCALVAREX.sql", False, True, Nothing, True).Replace("U_MG2S_B1E_DAEXP", "U_" & LA_ZU_DATEEXPORT))
+        rs.Close()
+        rs = cn.Execute("SELECT 1 FROM sys.objects WHERE name = 'MG2S_EDI_fnSuiviBLCLIENTCALVAREX_List' AND type = 'IF'")
+        If rs.EOF Then cn.Execute(FileRead(My.Application.Info.DirectoryPath + "\fnt_MG2S_EDI_SuiviBLCLIENTCALVAREX_List.sql", False, True, Nothing, True))
+        rs.Close()
     End Sub
 #End Region
 
@@ -337,14 +349,17 @@ Public Class Format_CLIENTCALVAREX
         Dim fich As New System.IO.StreamWriter(Dir & "\" & NomFichier, False, System.Text.Encoding.GetEncoding("iso-8859-15"))
         File.Clear()
         Dim fn2 As String
-        For Each fn2 In System.IO.Directory.GetFiles(Dir)
-            If Not (Dir & NomFichier).Replace("/", "\") = fn2.Replace("/", "\") Then
-                Dim v As New System.IO.StreamReader(fn2, System.Text.Encoding.GetEncoding("iso-8859-15"))
-                fich.Write(v.ReadToEnd)
-                v.Close()
-            End If
-        Next
-        fich.Close()
+        Try
+            For Each fn2 In System.IO.Directory.GetFiles(Dir)
+                If Not System.IO.Path.Combine(Dir, NomFichier).Replace("/", "\") = fn2.Replace("/", "\") Then
+                    Dim v As New System.IO.StreamReader(fn2, System.Text.Encoding.GetEncoding("iso-8859-15"))
+                    fich.Write(v.ReadToEnd)
+                    v.Close()
+                End If
+            Next
+        Finally
+            fich.Close()
+        End Try
         File.Add(File.Count, NomFichier)
     End Sub
 
