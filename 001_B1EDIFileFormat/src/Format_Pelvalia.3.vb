@@ -146,6 +146,8 @@ T0.U_BtoC, T0.U_mail_logistique , T0.U_tel_Logistique
             If oRs.RecordCount = 0 Then
                 LastErrorString = "Le document ne contient pas de ligne."
                 File.Clear()
+                modFileFormatTools.ReleaseComObject(oRs)
+                modFileFormatTools.ReleaseComObject(oRsTemp)
                 Exit Sub
             End If
 
@@ -164,6 +166,8 @@ T0.U_BtoC, T0.U_mail_logistique , T0.U_tel_Logistique
                     If oRs.Fields.Item("U_IXVINOR_Fenbetor_Qte").Value > oRs.Fields.Item("Openqty").Value Then
                         LastErrorString = "La quantité a servir ne peut pas excéder la quantité en cours."
                         File.Clear()
+                        modFileFormatTools.ReleaseComObject(oRs)
+                        modFileFormatTools.ReleaseComObject(oRsTemp)
                         Exit Sub
                     End If
 
@@ -208,6 +212,8 @@ having Sum(T0.[AllocQty])<>0")
                     If Not oRsTemp.EoF Then
                         LastErrorString = "La somme des quantités de lots affectés doit être égale à la quantite à servir."
                         File.Clear()
+                        modFileFormatTools.ReleaseComObject(oRs)
+                        modFileFormatTools.ReleaseComObject(oRsTemp)
                         Exit Sub
                     End If
                     AddFileLine("2")
@@ -257,12 +263,16 @@ having Sum(T0.[AllocQty])<>0")
                     If SommeAttribution > QteACompleter Then
                         LastErrorString = "La somme des quantités de lots affectés est supérieure à la quantité à servir."
                         File.Clear()
+                        modFileFormatTools.ReleaseComObject(oRs)
+                        modFileFormatTools.ReleaseComObject(oRsTemp)
                         Exit Sub
                     End If
 
                     If SommeAttribution < QteACompleter Then
                         LastErrorString = "La somme des quantités de lots affectés doit être égale à la quantite à servir."
                         File.Clear()
+                        modFileFormatTools.ReleaseComObject(oRs)
+                        modFileFormatTools.ReleaseComObject(oRsTemp)
                         Exit Sub
                     End If
 
@@ -317,23 +327,26 @@ having Sum(T0.[AllocQty])<>0")
         ' is "ASO0320905.TXT", and a second run in the same minute overwrites it.
         Dim MasterFile As String = "ASO" & Now.DayOfYear.ToString.PadLeft(3, "0") & Now.Hour.ToString.PadLeft(2, "0") & Now.Minute.ToString.PadLeft(2, "0") & ".TXT"
 
-        Dim sMasterFile As New StreamWriter(Dir & "\" & MasterFile, False, Text.Encoding.ASCII)
+        Dim sMasterFile As New StreamWriter(Dir & "\" & MasterFile, False, Text.Encoding.GetEncoding("iso-8859-1"))
         Dim oFile As String
-        For Each oFile In Directory.GetFiles(Dir)
-            If oFile.ToUpper.EndsWith(".TXT") Then
-                If (Dir & MasterFile).Replace("/", "\") = oFile.Replace("/", "\") Then
+        Try
+            For Each oFile In Directory.GetFiles(Dir)
+                If oFile.ToUpper.EndsWith(".TXT") Then
+                    If Path.Combine(Dir, MasterFile).Replace("/", "\") = oFile.Replace("/", "\") Then
 
-                Else
-                    Dim sFile As New StreamReader(oFile)
-                    sMasterFile.Write(sFile.ReadToEnd)
-                    sFile.Close()
+                    Else
+                        Dim sFile As New StreamReader(oFile, Text.Encoding.GetEncoding("iso-8859-1"))
+                        sMasterFile.Write(sFile.ReadToEnd)
+                        sFile.Close()
+                    End If
+                ElseIf oFile.ToLower.EndsWith(".pdf") Then
+                    ' The bare name of each PDF is recorded, then the master file name last.
+                    Me(FileCount) = oFile.Substring(oFile.Replace("/", "\").LastIndexOf("\") + 1)
                 End If
-            ElseIf oFile.ToLower.EndsWith(".pdf") Then
-                ' The bare name of each PDF is recorded, then the master file name last.
-                Me(FileCount) = oFile.Substring(oFile.Replace("/", "\").LastIndexOf("\") + 1)
-            End If
-        Next
-        sMasterFile.Close()
+            Next
+        Finally
+            sMasterFile.Close()
+        End Try
         Me(FileCount) = MasterFile
     End Sub
 
