@@ -138,16 +138,19 @@ Public Class Format_ExportSQL
             Dim sr As IO.StreamReader
             Dim currentFile As String
 
-            For Each currentFile In IO.Directory.GetFiles(DirectoryName)
-                If currentFile.EndsWith("." & currId) Then
-                    ' Parts are read with the writer's encoding, so the text is decoded with the
-                    ' same code page it was written in.
-                    sr = New System.IO.StreamReader(currentFile, sw.Encoding)
-                    sw.Write(sr.ReadToEnd())
-                    sr.Close()
-                End If
-            Next
-            sw.Close()
+            Try
+                For Each currentFile In IO.Directory.GetFiles(DirectoryName)
+                    If currentFile.EndsWith("." & currId) Then
+                        ' Parts are read with the writer's encoding, so the text is decoded with the
+                        ' same code page it was written in.
+                        sr = New System.IO.StreamReader(currentFile, sw.Encoding)
+                        sw.Write(sr.ReadToEnd())
+                        sr.Close()
+                    End If
+                Next
+            Finally
+                sw.Close()
+            End Try
             File.Add(File.Count, currFileDescr(0))
         Next
     End Sub
