@@ -23,7 +23,7 @@ Partial Public Class Format_BaseEDI
                                   IIf(status = 1, """AccuseB1EDI"" = " & IIf(IsB1HVersion, True.ToString.ToUpper, "1") & ", ", "") & _
                                   """LogsB1EDI"" = LEFT('" & Objets.StrClean(IIf(status = 1, "Refus manuel : " & pLogs, ""), False) & "', 200)" & _
                                   " WHERE ""EntryB1EDI"" = " & entryB1EDI.ToString
-            If IsB1HVersion = True Then Query = Query.Replace("..", ".")
+            If IsB1HVersion = True Then Query = Query.Replace("""" & B1EDIDBName & """..""Import_", """" & B1EDIDBName & """.""Import_")
             AddLog("ChangeStatusImport : " & Query, 5)
             oRs.DoQuery(Query)
 
@@ -246,7 +246,7 @@ Partial Public Class Format_BaseEDI
                 ' requires, so it can be picked up again. The message is prefixed with
                 ' "Intégration SAP : " and cut to 200 characters.
                 Query = "UPDATE """ & B1EDIDBName & """..""Import_Entete"" SET ""StatusB1EDI"" = 4, ""LogsB1EDI"" = LEFT('Intégration SAP : " & Objets.StrClean(ex.Message, False) & "', 200) WHERE ""EntryB1EDI"" = " & pDocEntryEDI
-                If IsB1HVersion Then Query = Query.Replace("..", ".")
+                If IsB1HVersion Then Query = Query.Replace("""" & B1EDIDBName & """..""Import_", """" & B1EDIDBName & """.""Import_")
                 AddLog(AppName & "->" & FormatName & " : CreateDraft via EDI n°" & pDocEntryEDI & " : Requête = " & Query, 6)
                 oRs.DoQuery(Query)
             End If
