@@ -201,7 +201,10 @@ Partial Public Class Format_BaseEDI
                 ' and date types are quoted, numeric types are inserted bare.
                 Select Case _TypeLine.ToUpper
 
-                    Case "char".ToUpper, "datetime".ToUpper, "TIMESTAMP".ToUpper, "ntext".ToUpper, "NCLOB".ToUpper, "nvarchar".ToUpper
+                    Case "datetime".ToUpper, "TIMESTAMP".ToUpper
+                        _CodeLineValue = "'" & Objets.Date2SQL(RS.Fields.Item(_CodeLine).Value, False, False) & "'"
+
+                    Case "char".ToUpper, "ntext".ToUpper, "NCLOB".ToUpper, "nvarchar".ToUpper
                         _CodeLineValue = "'" & Objets.StrClean(_CodeLineValue, False) & "'"
 
                     Case "int".ToUpper, "integer".ToUpper, "numeric".ToUpper, "smallint".ToUpper, "DOUBLE".ToUpper, "DECIMAL".ToUpper, "SMALLINT".ToUpper
