@@ -48,6 +48,7 @@ Partial Public Class Format_BaseEDI
                     oRecordSet.DoQuery(StrReq)
                 Next
             End With
+            modFileFormatTools.ReleaseComObject(oRecordSet)
         Else
             Try
                 With pForm.Items
