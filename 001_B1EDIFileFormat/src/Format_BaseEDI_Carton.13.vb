@@ -208,7 +208,7 @@ Partial Public Class Format_BaseEDI_Carton
                 AddLog(AppName & "->" & FormatName & " : CreateDraft via EDI n°" & pDocEntryEDI & " : Changement du statut de la commande => En erreur", 5)
                 Dim sUpdate As String = "UPDATE """ & sImportDB & """..""Import_Entete"" SET ""StatusB1EDI"" = 4, ""LogsB1EDI"" = LEFT('Intégration SAP : " & StrClean(ex.Message, False) & "', 200) WHERE ""EntryB1EDI"" = " & pDocEntryEDI
                 If IsB1HVersion Then
-                    sUpdate = sUpdate.Replace("..", ".")
+                    sUpdate = sUpdate.Replace("""" & sImportDB & """..""Import_", """" & sImportDB & """.""Import_")
                 End If
 
                 AddLog(AppName & "->" & FormatName & " : CreateDraft via EDI n°" & pDocEntryEDI & " : Requête = " & sUpdate, 6)
