@@ -253,7 +253,7 @@ Partial Public Class Format_BaseEDI_Carton
                               "WHERE ""EntryB1EDI"" = " & DocEntry.ToString() & ";"
 
                 If IsB1HVersion Then
-                    Requete = Requete.Replace("..", ".")
+                    Requete = Requete.Replace("""" & Import_DBName & """..""Import_", """" & Import_DBName & """.""Import_")
                 End If
                 AddLog(AppName & "->" & FormatName & " : CommitExport : Requête = " & Requete, ec_Tracelevel.tlTimeStampSubSubSub)
                 oRS.DoQuery(Requete)
