@@ -219,7 +219,7 @@ Partial Public Class Format_BaseEDI
                 Dim Requete As String = "UPDATE """ & edibase & """..""Import_Entete"" SET ""StatusB1EDI"" = " + IIf(errorString = "", "3", "4") + ", ""LogsB1EDI"" = LEFT('" + StrClean(errorString, False) + "', 200) WHERE ""EntryB1EDI"" = " + DocEntry.ToString() + ";"
 
                 If IsB1HVersion Then
-                    Requete = Requete.Replace("..", ".")
+                    Requete = Requete.Replace("""" & edibase & """..""Import_", """" & edibase & """.""Import_")
                 End If
                 AddLog(AppName & "->" & Me.FormatName & " : CommitExport : Requête = " & Requete, 6)
 
