@@ -155,7 +155,7 @@ Public Class clsControles_Carton
                 oRecordSet.DoQuery(req)
 
                 If oRecordSet.EoF Then
-                    req = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "'"
+                    req = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "' AND '" & StrClean(DocCardCode, False) & "' <> ''"
                     oRecordSet.DoQuery(req)
                 End If
 
@@ -848,7 +848,7 @@ zap1:
                 oRecordSet.DoQuery(req)
 
                 If oRecordSet.EoF Then
-                    req = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "'"
+                    req = "SELECT ""CardCode"", ""frozenFor"" FROM OCRD WHERE ""U_IXVINOR_EDI_EAN"" = '" & StrClean(DocCardCode, False) & "' AND '" & StrClean(DocCardCode, False) & "' <> ''"
                     oRecordSet.DoQuery(req)
                 End If
 
@@ -1403,7 +1403,7 @@ zap1:
                 End Select
 
                 If isHANA Then
-                    req = req.Replace("..", ".")
+                    req = req.Replace("""" & importDBName & """..""Import_", """" & importDBName & """.""Import_")
                 End If
 
                 oRecordSetB.DoQuery(req)
