@@ -374,6 +374,7 @@ Public Class Format_CALVAREX
             oUDTP.TableDescription = "Paramètres EDI (PL)"
             oUDTP.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUDTP.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDTP)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             ' Each metadata object is released before the next one is requested.
@@ -387,6 +388,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 10
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -399,6 +401,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 10
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -411,6 +414,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 10
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -423,6 +427,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 15
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -435,6 +440,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 15
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -447,6 +453,7 @@ Public Class Format_CALVAREX
             oUDTP.TableDescription = "Liens documents EDI"
             oUDTP.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUDTP.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDTP)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDTP)
@@ -473,6 +480,7 @@ Public Class Format_CALVAREX
             oUDF.ValidValues.Value = "0"
             oUDF.ValidValues.Description = "Non définis"
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -507,6 +515,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 3
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -522,6 +531,7 @@ Public Class Format_CALVAREX
             ' affects only fields created after the change.
             oUDF.Size = PositionLgItemCode
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -534,6 +544,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oUDF.EditSize = 5
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -547,6 +558,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.EditSize = 3
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -560,6 +572,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = PositionLgItemCode
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -572,6 +585,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oUDF.EditSize = 5
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -588,6 +602,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 50
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -600,6 +615,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 250
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -613,6 +629,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oUDF.EditSize = 10
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -624,6 +641,7 @@ Public Class Format_CALVAREX
             oUDTP.TableDescription = "Réceptions flux vide"
             oUDTP.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUDTP.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDTP)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDTP)
@@ -637,6 +655,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = PositionLgItemCode
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -649,6 +668,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oUDF.EditSize = 5
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -662,6 +682,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.EditSize = 200
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -675,6 +696,7 @@ Public Class Format_CALVAREX
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUDF.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
