@@ -65,6 +65,7 @@ Public Class Format_MIVAZA
             oUDT.TableType = BoUTBTableType.bott_NoObject
 
             If oUDT.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDT)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             ' Each metadata object is released as soon as its Add is done, before the next one is
@@ -83,6 +84,7 @@ Public Class Format_MIVAZA
             oUDF.Size = 50
 
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -99,6 +101,7 @@ Public Class Format_MIVAZA
             oUDF.Size = 50
 
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -117,6 +120,7 @@ Public Class Format_MIVAZA
             oUDF.SubType = BoFldSubTypes.st_Sum
 
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -151,6 +155,7 @@ Public Class Format_MIVAZA
             modFileFormatTools.ReleaseComObject(oRs)
 
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -167,6 +172,7 @@ Public Class Format_MIVAZA
             oUDF.Size = 33
 
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -183,6 +189,7 @@ Public Class Format_MIVAZA
             oUDF.Size = 20
 
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -202,6 +209,7 @@ Public Class Format_MIVAZA
             oUDF.DefaultValue = "PAS D''ESCOMPTE POUR PAIEMENT ANTICIPE"
 
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -220,6 +228,7 @@ Public Class Format_MIVAZA
             oUDF.DefaultValue = "LE NON PAIEMENT A L''ECHEANCE ENTRAINERA UNE PENALITE AU MOINS EQUIVALENTE A 3 FOIS LE TAUX DE L''INTERET LEGAL"
 
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -236,6 +245,7 @@ Public Class Format_MIVAZA
             oUDF.Size = 10
 
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -252,6 +262,7 @@ Public Class Format_MIVAZA
             oUDF.Size = 10
 
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
