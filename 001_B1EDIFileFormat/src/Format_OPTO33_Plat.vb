@@ -56,6 +56,7 @@ Public Class Format_OPTO33_Plat
             oUDT.TableDescription = "B1-EDI : Log d'export OPTO 33"
             oUDT.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             If oUDT.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDT)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDT)
@@ -71,6 +72,7 @@ Public Class Format_OPTO33_Plat
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             oUDF.EditSize = 10
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -87,6 +89,7 @@ Public Class Format_OPTO33_Plat
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Float
             oUDF.SubType = SAPbobsCOM.BoFldSubTypes.st_Sum
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
@@ -105,6 +108,7 @@ Public Class Format_OPTO33_Plat
             oUDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUDF.Size = 50
             If oUDF.Add <> 0 Then
+                modFileFormatTools.ReleaseComObject(oUDF)
                 Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             End If
             modFileFormatTools.ReleaseComObject(oUDF)
