@@ -59,7 +59,7 @@ Partial Public Class Format_WELTARIX
             ' partners receive "N".
             oUDF.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
 
-            If oUDF.Add <> 0 Then Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
+            If oUDF.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUDF) : Throw New ExceptionSysteme(oCompany.GetLastErrorDescription)
             modFileFormatTools.ReleaseComObject(oUDF)
 
         End If
