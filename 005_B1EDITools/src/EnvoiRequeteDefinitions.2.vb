@@ -20,7 +20,7 @@ Partial Public Class EnvoisRequeteDefinition
                 oUdt.TableName = "OPT1_EDI_CSVDATE"
                 oUdt.TableDescription = "B1-EDI : Date envoi CSV"
                 oUdt.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
-                If oUdt.Add <> 0 Then Throw New Exception(oComp.GetLastErrorDescription)
+                If oUdt.Add <> 0 Then modFileFormatTools.ReleaseComObject(oUdt) : Throw New Exception(oComp.GetLastErrorDescription)
                 modFileFormatTools.ReleaseComObject(oUdt)
             End If
             AddField(oComp, "CSVSendName", "Nom de l'envoi CSV", SAPbobsCOM.BoFieldTypes.db_Alpha, 100)
@@ -54,7 +54,7 @@ Partial Public Class EnvoisRequeteDefinition
         oFld.Description = pDescription
         oFld.Type = pType
         If pSize > 0 Then oFld.Size = pSize
-        If oFld.Add <> 0 Then Throw New Exception(oComp.GetLastErrorDescription)
+        If oFld.Add <> 0 Then modFileFormatTools.ReleaseComObject(oFld) : Throw New Exception(oComp.GetLastErrorDescription)
         modFileFormatTools.ReleaseComObject(oFld)
     End Sub
 
