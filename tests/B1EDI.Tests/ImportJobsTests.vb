@@ -376,6 +376,42 @@ Public Class ImportJobsTests
         Assert.True(File.Exists(Path.Combine(impDir, "Imported", "CC_1.txt")))
     End Sub
 
+    ' J20, Base EDI on a company whose eco-fees are the DEEE amounts of its items (the install's answer "Oui") and
+    ' whose settings take SAP's standard prices: a line priced as SAP prices it is left for SAP to price, and its
+    ' DEEE is still charged, from the line's price (10) and not from the unset price of the SAP line.
+    <Fact>
+    Public Sub BaseEdiImportChargesTheDeeeOfALinePricedAsSapPricesIt()
+        Files.Ship("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd")
+        Dim fmt = CType(clsFormatTypeDefinition.FileTypes("BASEEDI"), clsFileFormatType)
+        Dialogs.Answering(Sub() fmt.CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager")))
+        Dim edi As String = clsFileFormatType.buildImportDBName(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager"))
+        modB1EDI.GetADOConnection(Company.CompanyDB).Execute("CREATE DATABASE [" & edi & "]")
+        Dim script As String = New Resources.ResourceManager("B1_EDI_FileFormat.resBaseEDI_MSSQL", GetType(clsFileFormatType).Assembly).GetString("CreateTables")
+        Dim cnEdi = modB1EDI.GetADOConnection(edi)
+        cnEdi.Execute(script.Replace("[$DataBaseEDI]", "[" & edi & "]"))
+        cnEdi.Execute("INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocClientDueDate, DocCardCode) VALUES (1, 'CC', 3, 'CMD1', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C100')")
+        cnEdi.Execute("INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES (1, 0, 'ART1', 2, 10)")
+        Company.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP, U_ApplyFretFor0) VALUES ('1', '1', 'N', 'N', '01', 'N', 'N', 'N', 'N', 'Y', '', 'N');" &
+                    "INSERT INTO OEXD (ExpnsCode, ExpnsName) VALUES (1, 'DEEE');" &
+                    "INSERT INTO ITM1 (ItemCode, PriceList, Price) VALUES ('ART1', 1, 10);" &
+                    "UPDATE OITM SET U_OPT1_DEEE = 0.5 WHERE ItemCode = 'ART1';")
+        Dim impDir As String = Path.Combine(Root, "imp")
+        Directory.CreateDirectory(impDir)
+        File.WriteAllText(Path.Combine(impDir, "CC_1.txt"), "1;" & Company.CompanyDB & vbCrLf)
+        Dim imp As New ImportDefinition With {
+            .Import_Name = "Cdes BaseEDI", .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
+            .Import_Input_EdiFileType = "BASEEDI", .Import_Input_EdiDocType = "CC", .Import_Actif = True,
+            .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CC",
+            .Import_Dir_Save_ImportFile = impDir,
+            .Error_SBO_Send = True, .Error_SBO_Adr = "sbo@example.com", .Error_Prestataire_Send = True, .Error_Prestataire_Adr = "prest@example.com",
+            .Error_Sys_Send = True, .Error_Sys_Adr = "sys@example.com"}
+
+        Assert.True(imp.Execute(True), imp.LastErrorDescription)
+
+        Assert.Equal(1, imp.Imported)
+        Assert.Equal("1|1", Company.Sql("SELECT ExpnsCode || '|' || CAST(LineTotal AS INTEGER) FROM RDR2"))
+    End Sub
+
     ' J18 + J20, TELLEFEN orders into the EDI database that saving the import made (its install runs Base EDI's:
     ' tables, procedures): the run stores the file's order there; OPT1_B1EDI_spCheckData_BaseEDI's rows flag it
     ' (AccuseB1EDI: it has no customer), then the notification procedure the install made logs why it waits, and
