@@ -61,6 +61,19 @@ Public Class ImportFormatRunTests
         Assert.Equal("C100:ART1x2,ART2x3" & vbLf & "C200:ART2x4", Company.Sql("SELECT H.CardCode || ':' || group_concat(L.ItemCode || 'x' || CAST(L.Quantity AS INT)) FROM ORDR H JOIN RDR1 L ON L.DocEntry = H.DocEntry GROUP BY H.DocEntry ORDER BY H.CardCode"))
     End Sub
 
+    ' Base EDI Carton on a settings row whose option "Frais de port pour un total nul" was never filled (NULL): the
+    ' settings are read all the same, and the EDI order becomes its SAP order.
+    <Fact>
+    Public Sub BaseEdiCartonReadsSettingsWhoseFreightOptionIsEmpty()
+        Dim imp = Save("BASEEDICarton", "CC")
+        Company.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP) VALUES ('1', '1', 'N', 'N', '01', 'N', 'N', 'N', 'N', 'N', '');")
+        Edi("INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocClientDueDate, DocCardCode) VALUES (1, 'CC', 3, 'CMD1', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C100');" &
+            "INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES (1, 0, 'ART1', 2, 10);")
+
+        Assert.Equal("Imported: CC_1.txt; Error: ", Run(imp, "CC_1.txt", "1;" & Company.CompanyDB))
+        Assert.Equal("C100:ART1x2", Company.Sql("SELECT H.CardCode || ':' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) FROM ORDR H JOIN RDR1 L ON L.DocEntry = H.DocEntry"))
+    End Sub
+
     ' BASEGSF (VALVOBEX): the first purchase order of a customer (known by its SIRET) is numbered in the empty EDI
     ' database and stored there.
     <Fact>
