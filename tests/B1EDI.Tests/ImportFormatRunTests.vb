@@ -222,6 +222,17 @@ Public Class ImportFormatRunTests
         Assert.Equal("3001/F100:1.0#2[SSCC001/LF1],1.1#3[SSCC002/LF2]" & vbLf & "3002/F100:2.0#4[SSCC003/LF3]", Company.Sql("SELECT O.U_ID || '/' || O.U_CardCode || ':' || group_concat(R1.U_BaseEntry || '.' || R1.U_BaseLine || '#' || CAST(R1.U_QteAttendue AS INT) || '[' || R2.U_DistNumber || '/' || R2.U_MnfSerial || ']') FROM ""@IXVINOR_B1P_OREC"" O JOIN ""@IXVINOR_B1P_REC1"" R1 ON R1.U_OR = O.Code JOIN ""@IXVINOR_B1P_REC2"" R2 ON R2.U_Ligne_OR = R1.Code GROUP BY O.Code ORDER BY O.U_ID"))
     End Sub
 
+    ' B1P_OR: a notice goes to its own purchase order when another order's number is the end of its number (order 2
+    ' beside order 3002).
+    <Fact>
+    Public Sub B1PickingNoticeGoesToItsOrderBesideAnOrderNumberedByItsLastDigits()
+        Dim imp = PurchaseOrdersForB1Picking()
+        Company.Sql("INSERT INTO OPOR (DocEntry, DocNum, ObjType, DocType, DocStatus, CANCELED, CardCode, DocDate, DocDueDate) VALUES (3, 2, '22', 'I', 'O', 'N', 'F100', '2026-12-10', '2026-12-14');")
+
+        Assert.Equal("Imported: OR2.csv; Error: ", Run(imp, "OR2.csv", "3002;20261214;ART2;;LF3;SSCC003;4"))
+        Assert.Equal("3002/F100:2.0#4[SSCC003/LF3]", Company.Sql("SELECT O.U_ID || '/' || O.U_CardCode || ':' || group_concat(R1.U_BaseEntry || '.' || R1.U_BaseLine || '#' || CAST(R1.U_QteAttendue AS INT) || '[' || R2.U_DistNumber || '/' || R2.U_MnfSerial || ']') FROM ""@IXVINOR_B1P_OREC"" O JOIN ""@IXVINOR_B1P_REC1"" R1 ON R1.U_OR = O.Code JOIN ""@IXVINOR_B1P_REC2"" R2 ON R2.U_Ligne_OR = R1.Code GROUP BY O.Code"))
+    End Sub
+
     ' B1P_OR's checks of a notice: an item its order lacks, or one SSCC twice for an item, sends the file to "Error"
     ' with the check's message and makes no reception order.
     <Theory>
