@@ -60,4 +60,18 @@ Public Class StandInFormatRunTests
         Assert.Equal("3|3|1|ART3|4|01|Y", Company.Sql("SELECT Code || '|' || Name || '|' || U_LineNumOASIS || '|' || U_ItemCodeOASIS || '|' || U_QtyOASIS || '|' || U_WhsCode || '|' || U_Imported FROM ""@SYMETIX_CDES_OASIS"""))
     End Sub
 
+    ' An OASIS file's fractional quantity, read as the French Windows it runs on reads it, is staged as that quantity.
+    <Fact>
+    Public Sub OasisImportStagesAFractionalQuantityReadOnAFrenchWindows()
+        Dim f As New Format_OASIS
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("fr-FR")
+        Try
+            Assert.Equal(clsFileFormatType.en_ResultType.Done, Reading(f, "RES1.txt", "1;XX1;ART1;2,5;01" & vbCrLf).CreateDocument(Comp, Nothing, False))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal("1|ART1|2.5|01", Company.Sql("SELECT U_LineNumOASIS || '|' || U_ItemCodeOASIS || '|' || U_QtyOASIS || '|' || U_WhsCode FROM ""@SYMETIX_CDES_OASIS"""))
+    End Sub
+
 End Class
