@@ -192,6 +192,34 @@ Public Class ExportFormatRunTests
         Assert.Equal("O|O", Company.Sql("SELECT group_concat(U_IXVINOR_B1E_ISEXP, '|') FROM OINV;"))
     End Sub
 
+    ' EUROEDI on invoices of settings without a penalty rate, their lines without a public price: each invoice is
+    ' written, one record a line (the payment terms PMD on the line after the company's REG).
+    <Fact>
+    Public Sub EuroEdiWritesEachRecordOfAnInvoiceOnItsOwnLine()
+        Dim def = Save("EUROEDI", "FC")
+        Documents("INV", "13")
+        Company.Sql(EuroEdiSettings & "UPDATE OINV SET ShipToCode = 'Livraison', PayToCode = 'Facturation'; UPDATE INV1 SET VatGroup = 'C4';")
+
+        Run(def, "1|2")
+
+        Dim lines = File.ReadAllLines(Directory.GetFiles(Out, "FC1.txt", SearchOption.AllDirectories).Single())
+        Assert.Equal({"REG", "PMD", "PMT"}, lines.Where(Function(l) l.StartsWith("EC")).Select(Function(l) l.Substring(22, 3)).ToArray())
+    End Sub
+
+    ' EUROEDI on credit notes entered on their own, of no invoice: each is written, its totals (EM: amount, VAT,
+    ' rate, VAT, lines' total) those of the credit note and of its own lines.
+    <Fact>
+    Public Sub EuroEdiWritesACreditNoteOfNoInvoiceFromItsOwnLines()
+        Dim def = Save("EUROEDI", "AC")
+        Documents("RIN", "14")
+        Company.Sql(EuroEdiSettings & "UPDATE ORIN SET ShipToCode = 'Livraison', PayToCode = 'Facturation'; UPDATE RIN1 SET VatGroup = 'C4';")
+
+        Run(def, "1|2")
+
+        Dim em = File.ReadAllLines(Directory.GetFiles(Out, "AC2.txt", SearchOption.AllDirectories).Single()).Single(Function(l) l.StartsWith("EM"))
+        Assert.Equal("-00000024000-00000004000-00000002000" & Space(12) & "-00000004000-00000003000", em.Substring(22, 72))
+    End Sub
+
     ' FLUX_CALVAREX sends the supplier deliveries of an intercompany flow back to the sender: the deliveries copied from
     ' the purchase orders that its import made, whose lines are linked to the sender's order lines (@IXVINOR_EDI_FLUX).
     <Fact>
@@ -231,6 +259,11 @@ Public Class ExportFormatRunTests
     End Sub
 
 #Region "Helpers"
+
+    ''' <summary>EUROEDI's settings row as its install makes it and the user fills it (no penalty rate), the
+    ''' partners' ship-to addresses.</summary>
+    Private Const EuroEdiSettings As String = "INSERT INTO ""@IXVINOR_EDI_PARAMEURO"" (Code, Name, U_CardCodeClient, U_OptionFormat, U_Statut, U_Capital, U_Penalite) VALUES ('1', '1', 'EUR01', 'FSS01', 'SAS', '10000 EUR', '3 fois le taux legal');" &
+        "INSERT INTO CRD1 (CardCode, Address, AdresType, Street, City, ZipCode, Country) VALUES ('C001', 'Livraison', 'S', '1 rue Livraison', 'Paris', '75001', 'FR'), ('C002', 'Livraison', 'S', '2 rue Livraison', 'Lyon', '69002', 'FR');"
 
     ''' <summary>An export of pFormat on pDocType to Root/out, saved as frmExports' save does (isvalid, Install).</summary>
     Private Function Save(ByVal pFormat As String, ByVal pDocType As String) As ExportDefinition
