@@ -161,6 +161,19 @@ Public Class ImportFormatRunTests
         Assert.Equal("AG001|C100|ART1x2,ART2x3", Edi("SELECT E.DocClientNum || '|' || E.DocCardCode || '|' || group_concat(L.ItemCode || 'x' || CAST(L.Quantity AS INT)) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI GROUP BY E.EntryB1EDI"))
     End Sub
 
+    ' TX2: an order naming its supplier (NAD SU, not kept) just before its depot (NAD DP): the depot is read all the
+    ' same and stored as the order's delivery place.
+    <Fact>
+    Public Sub Tx2OrderKeepsTheDepotNamedAfterItsSupplier()
+        Dim imp = Save("TX2", "CC")
+        Company.Sql("UPDATE OCRD SET U_IXVINOR_EDI_EAN = '3012345000011' WHERE CardCode = 'C100'; UPDATE OITM SET SWeight1 = 0;" &
+                    "INSERT INTO ""@PMX_PLTY"" (Code, Name) VALUES ('P1', 'P1'); UPDATE OCRD SET U_PMX_PLTY = 'P1', U_IXVINOR_Grpmt = 'G1';")
+        Dim order As String = FixedOrder("TX001", "3012345000011", "ART1|3760000000011|2").Replace(vbCrLf & "NAD01DP ", vbCrLf & "NAD01SU 3000000000009" & vbCrLf & "NAD01DP ")
+
+        Assert.Equal("Imported: ORD1.txt; Error: ", Run(imp, "ORD1.txt", order))
+        Assert.Equal("TX001|DEP1", Edi("SELECT DocClientNum || '|' || DocCardClientCode FROM Import_Entete"))
+    End Sub
+
     ' EUROEDI: a fixed-width order (I interchange, E order, A partners, L lines) of a delivery place known by its
     ' GLN is stored in the EDI database, each line at the file's price, found in the customer's price grid.
     <Fact>
