@@ -174,6 +174,23 @@ Public Class ImportFormatRunTests
         Assert.Equal("TX001|DEP1", Edi("SELECT DocClientNum || '|' || DocCardClientCode FROM Import_Entete"))
     End Sub
 
+    ' OpenTrans: an order of a buyer known by its GLN (the first of its party ids) and by the EANs of its addresses
+    ' is stored in the EDI database, a line without PRICE_QUANTITY at its price for one unit.
+    <Fact>
+    Public Sub OpenTransOrderIsStoredInTheEdiDatabase()
+        Dim imp = Save("OpenTrans", "CC")
+        Company.Sql("UPDATE OCRD SET U_IXVINOR_EDI_EAN = '3012345000011' WHERE CardCode = 'C100'; UPDATE OITM SET SuppCatNum = 'CLI0000001' WHERE ItemCode = 'ART1';" &
+                    "INSERT INTO CRD1 (CardCode, Address, AdresType, Street, ZipCode, City, Country, U_IXVINOR_EDI_EAN) VALUES ('C100', 'LIV', 'S', '1 rue A', '75001', 'Paris', 'FR', '3012345000111'), ('C100', 'FACT', 'B', '1 rue A', '75001', 'Paris', 'FR', '3012345000112');")
+        Dim party = Function(role As String, ids As String) "<PARTY>" & ids & "<PARTY_ROLE>" & role & "</PARTY_ROLE><ADDRESS><NAME>Client</NAME><STREET>1 rue A</STREET><ZIP>75001</ZIP><CITY>Paris</CITY><COUNTRY>FR</COUNTRY></ADDRESS></PARTY>"
+        Dim order As String = "<?xml version=""1.0"" encoding=""utf-8""?><ORDER><ORDER_HEADER><ORDER_INFO><ORDER_ID>OT001</ORDER_ID><ORDER_DATE>2026-12-14</ORDER_DATE><PARTIES>" &
+            party("buyer", "<PARTY_ID type=""iln"">3012345000011</PARTY_ID><PARTY_ID type=""buyer_specific"">K100</PARTY_ID>") & party("invoice_recipient", "<PARTY_ID>3012345000112</PARTY_ID>") & party("delivery", "<PARTY_ID>3012345000111</PARTY_ID>") &
+            "</PARTIES></ORDER_INFO></ORDER_HEADER><ORDER_ITEM_LIST><ORDER_ITEM><LINE_ITEM_ID>1</LINE_ITEM_ID><PRODUCT_ID><BUYER_PID>CLI0000001</BUYER_PID></PRODUCT_ID><QUANTITY>2</QUANTITY>" &
+            "<PRODUCT_PRICE_FIX><PRICE_AMOUNT>10</PRICE_AMOUNT></PRODUCT_PRICE_FIX><DELIVERY_DATE><DELIVERY_START_DATE>2026-12-21</DELIVERY_START_DATE></DELIVERY_DATE></ORDER_ITEM></ORDER_ITEM_LIST></ORDER>"
+
+        Assert.Equal("Imported: OT1.xml; Error: ", Run(imp, "OT1.xml", order))
+        Assert.Equal("OT001|C100|ART1x2@10=20", Edi("SELECT E.DocClientNum || '|' || E.DocCardCode || '|' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || CAST(L.UnitPrice AS INT) || '=' || CAST(L.LineTotal AS INT) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI"))
+    End Sub
+
     ' EUROEDI: a fixed-width order (I interchange, E order, A partners, L lines) of a delivery place known by its
     ' GLN is stored in the EDI database, each line at the file's price, found in the customer's price grid.
     <Fact>
