@@ -26,7 +26,7 @@ Public Class ExportFormatRunTests
             Files.Ship("004_B1EDI", "src", "DocType.txt")
             clsDocTypeDefinition.LoadDocDefinition()
         End If
-        For Each f In {"Format_BaseEDI.o1umd", "Format_BaseEDI_Carton.o1umd", "Format_TLR.o1umd", "Format_TLR.ini", "Format_NATIXIS.o1umd", "Format_WELTARIX.o1umd", "Format_TX2.o1umd", "Reqsql_ConnecteurTNT.sql", "ReqSql_OPTO33_Plat.sql"}
+        For Each f In {"Format_BaseEDI.o1umd", "Format_BaseEDI_Carton.o1umd", "Format_TLR.o1umd", "Format_TLR.ini", "Format_NATIXIS.o1umd", "Format_WELTARIX.o1umd", "Format_TX2.o1umd", "Reqsql_ConnecteurTNT.sql", "ReqSql_OPTO33_Plat.sql", "ReqSql_OPTO33_EDIFACT.sql"}
             Files.Ship("001_B1EDIFileFormat", "src", f)
         Next
         GlobalSaveSetting(App, "ConfigCon", "SQLServer", Root, Nothing)
@@ -88,9 +88,9 @@ Public Class ExportFormatRunTests
         Assert.Contains("CLIENT DEUX", File.ReadAllText(Directory.GetFiles(Out, "102.txt", SearchOption.AllDirectories).Single()))
     End Sub
 
-    ' TNT and OPTO33_Plat write each document from the query shipped beside the program: TNT a COM file (and its
-    ' .TEM) per delivery; OPTO33_Plat a flat invoice file, then its commit calls its install's procedure, which
-    ' the stand-in keeps but can't run (README: procedural procedures).
+    ' TNT and the OPTO33 formats write each document from the query shipped beside the program: TNT a COM file (and
+    ' its .TEM) per delivery; OPTO33_Plat a flat invoice file, then its commit calls its install's procedure, which
+    ' the stand-in keeps but can't run (README: procedural procedures); OPTO33_EFACT an EDIFACT invoice.
     <Fact>
     Public Sub TntAndOpto33WriteTheirFilesFromTheShippedQueries()
         Dim tnt = Save("TNT", "LC")
@@ -108,6 +108,13 @@ Public Class ExportFormatRunTests
         Assert.Equal(3, flat.Length)
         Assert.Matches("^ENT;\d+;2;102;20260302;C002;240", flat(0))
         Assert.Matches("^LIG;A2;2;10", flat(2))
+
+        Directory.Delete(Out, True)
+        Dim edi = Save("OPTO33_EFACT", "FC")
+        edi.Export_AllowExportErrDocs = True ' the invoices OPTO33_Plat's commit left in error
+        Run(edi, "1|2")
+        Dim edifact = File.ReadAllLines(Directory.GetFiles(Out, "*00000002.edi", SearchOption.AllDirectories).Single())
+        Assert.Equal("BGM+380+102+9'|NAD+BY+C002'|LIN+2++A2'|UNT+12+2'", String.Join("|", edifact(1), edifact(3), edifact(7), edifact(11)))
     End Sub
 
     ' TLR sends a transfer request into its warehouse as a RECAT file and an order out of it as CDEN + CDLG files,
