@@ -131,6 +131,21 @@ Public Class ImportFormatRunTests
         Assert.Equal("C100:ART1x2@10-10%,ART2x3@20-10%", Company.Sql("SELECT H.CardCode || ':' || group_concat(L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || CAST(L.U_OPT1_LOG_PRICE AS INT) || '-' || CAST(L.DiscPrcnt AS INT) || '%') FROM OINV H JOIN INV1 L ON L.DocEntry = H.DocEntry"))
     End Sub
 
+    ' TLR: the warehouse's delivery report (CDE file) of a transfer request sent to it, its line delivered as asked
+    ' (no tolerance set), becomes the stock transfer of the request; the file moves to "Imported".
+    <Fact>
+    Public Sub TlrExactDeliveryOfATransferRequestBecomesItsStockTransfer()
+        Dim imp = Save("TLR", "LC", "TS", ImportDefinition.enTypeAction.TransformeDoc, "DTS")
+        Company.Sql("INSERT INTO OWHS (WhsCode) VALUES ('01'), ('TLR');" &
+                    "INSERT INTO OWTQ (DocEntry, DocNum, ObjType, DocType, DocStatus, CANCELED, CardCode, Filler, ToWhsCode, U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP) VALUES (5, 501, '1250000001', 'I', 'O', 'N', 'C100', '01', 'TLR', 'Y', 'O');" &
+                    "INSERT INTO WTQ1 (DocEntry, LineNum, ObjType, ItemCode, Quantity, OpenQty, WhsCode, FromWhsCod, LineStatus, UomEntry) VALUES (5, 0, '1250000001', 'ART1', 2, 2, 'TLR', '01', 'O', -1);")
+        Dim cde As String = "<?xml version=""1.0"" encoding=""utf-8""?><WINDEV_TABLE><Resultat><NumCommande>501</NumCommande><NumeroLigne>0</NumeroLigne>" &
+            "<QuantiteLivree>2</QuantiteLivree><DateValidation>20261214</DateValidation></Resultat></WINDEV_TABLE>"
+
+        Assert.Equal("Imported: CDE_501.xml; Error: ", Run(imp, "CDE_501.xml", cde))
+        Assert.Equal("01>TLR:ART1x2", Company.Sql("SELECT H.Filler || '>' || H.ToWhsCode || ':' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) FROM OWTR H JOIN WTR1 L ON L.DocEntry = H.DocEntry"))
+    End Sub
+
     ' AFP: a day's pick-up file of the platform (tab lines: date, delivery note, type, customer, reference, name,
     ' quantity, item) is split into its delivery notes by a first run; the next stores each in the EDI database, the
     ' pick-up's reference and delivery note in the header fields AFP's install made.
