@@ -173,6 +173,22 @@ Public Class ExportFormatRunTests
         Assert.Contains("2 rue Livraison", File.ReadAllText(Directory.GetFiles(Out, "*", SearchOption.AllDirectories).Max()))
     End Sub
 
+    ' Fenbetor's concatenated export merges the orders' files (ISO-8859-1) into one ASO file, after its minute's
+    ' wait: an accented city of an order is in the merged file as it is in the order's own file.
+    <Fact>
+    Public Sub FenbetorConcatenatedExportKeepsTheAccentsOfItsOrders()
+        Dim def = Save("Fenbetor", "CC")
+        def.ExportConcat = True
+        Documents("RDR", "17")
+        Company.Sql("UPDATE RDR12 SET BlockS = 'Bat ' || DocEntry, BlockB = 'Bat ' || DocEntry, CityS = 'Orléans'; UPDATE RDR1 SET U_IXVINOR_Fenbetor_Qte = Quantity;" &
+                    "INSERT INTO OWHS (WhsCode, U_IXVINOR_AXE_SYNC) VALUES ('01', 'Y');")
+
+        Run(def, "1|2")
+
+        Dim merged = Directory.GetFiles(Out, "ASO*.TXT", SearchOption.AllDirectories).Single()
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(File.ReadAllText(merged, Text.Encoding.GetEncoding("iso-8859-1")), "Orléans").Count)
+    End Sub
+
     ' The invoice formats (EDIFACT-like INVOIC files) on invoices of a delivery of an order: their install's
     ' settings row as the user fills it, the company's, the partner's and the addresses' identifiers.
     <Theory>
