@@ -263,6 +263,48 @@ Public Class AddOnTests
         comp.Disconnect()
     End Sub
 
+    ' J38: the save of an order exported in the Fenbetor format allocates its lines' batches (DoAfterActions),
+    ' oldest first, from the free stock of the line's warehouse. Its first line of 6 holds 2 of LOT1 (of 10
+    ' received) and takes the 4 it still needs from LOT1; its second line of 6 shares what is left: the 4 of
+    ' LOT1, then 2 of LOT2.
+    <Fact>
+    Public Sub ClientFenbetorOrderSaveAllocatesWhatEachLineStillNeedsOnce()
+        Files.Ship("004_B1EDI", "src", "DocType.txt")
+        Dim comp As SAPbobsCOM.Company = Co.Connect()
+        Dim fenbetor = CType(clsFormatTypeDefinition.FileTypes("Fenbetor"), clsFileFormatType)
+        Dialogs.Answering(Sub() fenbetor.CheckInstall(comp))
+        Co.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMS"" (""Code"", ""Name"", ""U_Name"", ""U_Type"", ""U_ObjType"", ""U_FileType"") VALUES ('0', '0', 'Commandes Fenbetor', 'E', 'CC', 'Fenbetor');" & vbLf &
+               "INSERT INTO ""OITM"" (""ItemCode"", ""ItemName"", ""ManBtchNum"", ""U_IXVINOR_AXE_SYNC"") VALUES ('ART1', 'Article 1', 'Y', 'Y');" & vbLf &
+               "INSERT INTO ""OBTN"" (""ItemCode"", ""SysNumber"", ""DistNumber"", ""MnfDate"") VALUES ('ART1', 1, 'LOT1', '2026-01-05 00:00:00'), ('ART1', 2, 'LOT2', '2026-02-05 00:00:00');")
+        Dim order As SAPbobsCOM.Documents = comp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oOrders)
+        order.CardCode = "C100"
+        For i As Integer = 0 To 1
+            If i > 0 Then order.Lines.Add()
+            order.Lines.ItemCode = "ART1"
+            order.Lines.Quantity = 6
+            order.Lines.WarehouseCode = "01"
+        Next
+        order.Lines.SetCurrentLine(0)
+        order.Lines.BatchNumbers.BatchNumber = "LOT1"
+        order.Lines.BatchNumbers.Quantity = 2
+        Assert.Equal(0, order.Add())
+        Dim docEntry As String = comp.GetNewObjectKey
+        ' LOT1 and LOT2: 10 each received in warehouse 01; 2 of LOT1 allocated to the order's first line.
+        Co.Sql("INSERT INTO ""OITL"" (""LogEntry"", ""ItemCode"", ""LocCode"", ""DocType"", ""DocEntry"", ""DocLine"") VALUES " &
+               "(1, 'ART1', '01', '20', 1, 0), (2, 'ART1', '01', '20', 1, 1), (3, 'ART1', '01', '17', " & docEntry & ", 0);" & vbLf &
+               "INSERT INTO ""ITL1"" (""LogEntry"", ""ItemCode"", ""SysNumber"", ""Quantity"", ""AllocQty"") VALUES (1, 'ART1', 1, 10, 0), (2, 'ART1', 2, 10, 0), (3, 'ART1', 1, 0, 2);")
+        Dim app As New SAPbouiCOM.Application(comp) With {.MessageBoxResponder = Function(text, buttons) 1}
+        Dim addOn As New clsAddOn
+        addOn.Start(app, comp)
+
+        app.RaiseFormDataEvent(New SAPbouiCOM.BusinessObjectInfo With {.FormUID = "ORDR1", .FormTypeEx = "139", .Type = "17", .ActionSuccess = True,
+                               .EventType = SAPbouiCOM.BoEventTypes.et_FORM_DATA_UPDATE, .ObjectKey = "<DocumentParams><DocEntry>" & docEntry & "</DocEntry></DocumentParams>"})
+
+        Assert.Equal("0|LOT1|6" & vbLf & "1|LOT1|4" & vbLf & "1|LOT2|2",
+                     Co.Sql("SELECT ""BaseLinNum"" || '|' || ""BatchNum"" || '|' || CAST(""Quantity"" AS INTEGER) FROM ""IBT1"" ORDER BY ""BaseLinNum"", ""BatchNum"";"))
+        comp.Disconnect()
+    End Sub
+
     ' J38: in a company where B1-EDI installed nothing (no "@IXVINOR_EDI_PARAMS"), no format is defined for
     ' a document: its save goes on and the add-on says nothing.
     <Fact>
