@@ -74,6 +74,25 @@ Public Class ImportFormatRunTests
         Assert.Equal("C100:ART1x2", Company.Sql("SELECT H.CardCode || ':' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) FROM ORDR H JOIN RDR1 L ON L.DocEntry = H.DocEntry"))
     End Sub
 
+    ' Base EDI Carton on a company whose eco-fees are the DEEE amounts of its items (the install's answer "Oui") and
+    ' whose settings take SAP's standard prices: a line priced as SAP prices it is left for SAP to price, and its
+    ' DEEE is still charged, from the line's price (10) and not from the unset price of the SAP line.
+    <Fact>
+    Public Sub BaseEdiCartonChargesTheDeeeOfALinePricedAsSapPricesIt()
+        Dim fmt = CType(clsFormatTypeDefinition.FileTypes("BASEEDICarton"), clsFileFormatType)
+        Dialogs.Answering(Sub() fmt.CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager")))
+        Dim imp = Save("BASEEDICarton", "CC")
+        Company.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP, U_ApplyFretFor0) VALUES ('1', '1', 'N', 'N', '01', 'N', 'N', 'N', 'N', 'Y', '', 'N');" &
+                    "INSERT INTO OEXD (ExpnsCode, ExpnsName) VALUES (1, 'DEEE');" &
+                    "INSERT INTO ITM1 (ItemCode, PriceList, Price) VALUES ('ART1', 1, 10);" &
+                    "UPDATE OITM SET U_OPT1_DEEE = 0.5 WHERE ItemCode = 'ART1';")
+        Edi("INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocClientDueDate, DocCardCode) VALUES (1, 'CC', 3, 'CMD1', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C100');" &
+            "INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES (1, 0, 'ART1', 2, 10);")
+
+        Assert.Equal("Imported: CC_1.txt; Error: ", Run(imp, "CC_1.txt", "1;" & Company.CompanyDB))
+        Assert.Equal("1|1", Company.Sql("SELECT ExpnsCode || '|' || CAST(LineTotal AS INTEGER) FROM RDR2"))
+    End Sub
+
     ' BASEGSF (VALVOBEX): the first purchase order of a customer (known by its SIRET) is numbered in the empty EDI
     ' database and stored there.
     <Fact>
