@@ -370,6 +370,33 @@ Public Class ExportJobsTests
         Assert.Equal(New String() {"5  ", "3  "}, lines.Where(Function(l) l.StartsWith("LIN01")).Select(Function(l) l.Substring(11, 3)).ToArray())
     End Sub
 
+    ' J14 for WELTARIX: the response to an order that names no contact person is written all the same, its
+    ' contact line (CTA01) left blank.
+    <Fact>
+    Public Sub WeltarixExportWritesTheResponseToAnOrderWithoutAContact()
+        Dim def = Definition("ORDRSP WELTARIX", "WELTARIX", "CC")
+        Using New Dialogs(DialogResult.Cancel) ' the install asks how ecotaxes are kept: none
+            Save(Definition("Commandes BASEEDI", "BASEEDI", "CC"), "Format_BaseEDI.o1umd") ' the EDI base the orders came in by
+            Save(def, "Format_WELTARIX.o1umd")
+        End Using
+        Company.Sql("INSERT INTO OADM (CompnyName, FreeZoneNo) VALUES ('Fournisseur SA', '123');" &
+                    "INSERT INTO ORDR (DocEntry, DocNum, ObjType, DocType, CardCode, CardName, NumAtCard, CntctCode, DocCur, DiscPrcnt, DocDate, DocDueDate, U_SYMETIX_EDI_EmtCode, " &
+                    "U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (1, 4001, '17', 'I', 'C001', 'Client 1', 'CDE42', NULL, 'EUR', 0, " &
+                    "'2026-12-14 00:00:00', '2026-12-21 00:00:00', '3000000000001', 'Y', 'N', '17', '1');" &
+                    "INSERT INTO RDR12 (DocEntry, StreetS, ZipCodeS, CityS, CountryS) VALUES (1, '1 rue de la Paix', '75001', 'Paris', 'FR');" &
+                    "INSERT INTO RDR1 (DocEntry, LineNum, VisOrder, ItemCode, Dscription, Quantity, Price, PriceBefDi, DiscPrcnt) VALUES (1, 0, 0, 'A1', 'Article 1', 5, 2, 2, 0);" &
+                    "ATTACH DATABASE '" & Path.Combine(Root, Company.CompanyDB & "_B1EDIImport.db") & "' AS edi;" &
+                    "INSERT INTO edi.Import_Entete (EntryB1EDI, DocEntrySAP, DocClientDate, DocClientDueDate) VALUES (1, 1, '2026-12-13 00:00:00', '2026-12-20 00:00:00');" &
+                    "INSERT INTO edi.Import_Entete_INITIAL (EntryB1EDI, DocEntrySAP, DocClientDate, DocClientDueDate) VALUES (1, 1, '2026-12-13 00:00:00', '2026-12-20 00:00:00');" &
+                    "INSERT INTO edi.Import_Ligne (EntryB1EDI, LineNum, LineNumSAP, ItemCode, Quantity) VALUES (1, 1, 0, 'A1', 5);" &
+                    "INSERT INTO edi.Import_Ligne_INITIAL (EntryB1EDI, LineNum, LineNumSAP, ItemCode, Quantity) VALUES (1, 1, 0, 'A1', 5);")
+
+        Assert.True(def.Execute(True), def.LastErrorDescription)
+
+        Dim lines As String() = File.ReadAllLines(Directory.GetFiles(Path.Combine(Root, "out"), "CC1.txt", SearchOption.AllDirectories).Single())
+        Assert.Equal("CTA01IC " & New String(" "c, 17 + 35), lines.Single(Function(l) l.StartsWith("CTA01")))
+    End Sub
+
     ' J16, the hidden UPS test button: once the UPS export is saved (its fields and SQL functions installed),
     ' DoExtractXML gives delivery 4's shipment from SYMETIX_fnUPSGetShipDef and its package from
     ' SYMETIX_fnUPSGetPackages.
