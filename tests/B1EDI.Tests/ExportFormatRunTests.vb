@@ -26,7 +26,7 @@ Public Class ExportFormatRunTests
             Files.Ship("004_B1EDI", "src", "DocType.txt")
             clsDocTypeDefinition.LoadDocDefinition()
         End If
-        For Each f In {"Format_BaseEDI.o1umd", "Format_BaseEDI_Carton.o1umd", "Format_TLR.o1umd", "Format_TLR.ini", "Format_NATIXIS.o1umd", "Format_WELTARIX.o1umd", "Format_TX2.o1umd", "Reqsql_ConnecteurTNT.sql", "ReqSql_OPTO33_Plat.sql"}
+        For Each f In {"Format_BaseEDI.o1umd", "Format_BaseEDI_Carton.o1umd", "Format_TLR.o1umd", "Format_TLR.ini", "Format_NATIXIS.o1umd", "Format_WELTARIX.o1umd", "Format_TX2.o1umd", "Reqsql_ConnecteurTNT.sql", "ReqSql_OPTO33_Plat.sql", "ReqSql_OPTO33_EDIFACT.sql"}
             Files.Ship("001_B1EDIFileFormat", "src", f)
         Next
         GlobalSaveSetting(App, "ConfigCon", "SQLServer", Root, Nothing)
@@ -88,9 +88,9 @@ Public Class ExportFormatRunTests
         Assert.Contains("CLIENT DEUX", File.ReadAllText(Directory.GetFiles(Out, "102.txt", SearchOption.AllDirectories).Single()))
     End Sub
 
-    ' TNT and OPTO33_Plat write each document from the query shipped beside the program: TNT a COM file (and its
-    ' .TEM) per delivery; OPTO33_Plat a flat invoice file, then its commit calls its install's procedure, which
-    ' the stand-in keeps but can't run (README: procedural procedures).
+    ' TNT and the OPTO33 formats write each document from the query shipped beside the program: TNT a COM file (and
+    ' its .TEM) per delivery; OPTO33_Plat a flat invoice file, then its commit calls its install's procedure, which
+    ' the stand-in keeps but can't run (README: procedural procedures); OPTO33_EFACT an EDIFACT invoice.
     <Fact>
     Public Sub TntAndOpto33WriteTheirFilesFromTheShippedQueries()
         Dim tnt = Save("TNT", "LC")
@@ -108,6 +108,13 @@ Public Class ExportFormatRunTests
         Assert.Equal(3, flat.Length)
         Assert.Matches("^ENT;\d+;2;102;20260302;C002;240", flat(0))
         Assert.Matches("^LIG;A2;2;10", flat(2))
+
+        Directory.Delete(Out, True)
+        Dim edi = Save("OPTO33_EFACT", "FC")
+        edi.Export_AllowExportErrDocs = True ' the invoices OPTO33_Plat's commit left in error
+        Run(edi, "1|2")
+        Dim edifact = File.ReadAllLines(Directory.GetFiles(Out, "*00000002.edi", SearchOption.AllDirectories).Single())
+        Assert.Equal("BGM+380+102+9'|NAD+BY+C002'|LIN+2++A2'|UNT+12+2'", String.Join("|", edifact(1), edifact(3), edifact(7), edifact(11)))
     End Sub
 
     ' TLR sends a transfer request into its warehouse as a RECAT file and an order out of it as CDEN + CDLG files,
@@ -166,6 +173,22 @@ Public Class ExportFormatRunTests
         Assert.Contains("2 rue Livraison", File.ReadAllText(Directory.GetFiles(Out, "*", SearchOption.AllDirectories).Max()))
     End Sub
 
+    ' Fenbetor's concatenated export merges the orders' files (ISO-8859-1) into one ASO file, after its minute's
+    ' wait: an accented city of an order is in the merged file as it is in the order's own file.
+    <Fact>
+    Public Sub FenbetorConcatenatedExportKeepsTheAccentsOfItsOrders()
+        Dim def = Save("Fenbetor", "CC")
+        def.ExportConcat = True
+        Documents("RDR", "17")
+        Company.Sql("UPDATE RDR12 SET BlockS = 'Bat ' || DocEntry, BlockB = 'Bat ' || DocEntry, CityS = 'Orléans'; UPDATE RDR1 SET U_IXVINOR_Fenbetor_Qte = Quantity;" &
+                    "INSERT INTO OWHS (WhsCode, U_IXVINOR_AXE_SYNC) VALUES ('01', 'Y');")
+
+        Run(def, "1|2")
+
+        Dim merged = Directory.GetFiles(Out, "ASO*.TXT", SearchOption.AllDirectories).Single()
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(File.ReadAllText(merged, Text.Encoding.GetEncoding("iso-8859-1")), "Orléans").Count)
+    End Sub
+
     ' The invoice formats (EDIFACT-like INVOIC files) on invoices of a delivery of an order: their install's
     ' settings row as the user fills it, the company's, the partner's and the addresses' identifiers.
     <Theory>
@@ -190,6 +213,34 @@ Public Class ExportFormatRunTests
 
         Assert.Equal(2, FilesOut().Length)
         Assert.Equal("O|O", Company.Sql("SELECT group_concat(U_IXVINOR_B1E_ISEXP, '|') FROM OINV;"))
+    End Sub
+
+    ' EUROEDI on invoices of settings without a penalty rate, their lines without a public price: each invoice is
+    ' written, one record a line (the payment terms PMD on the line after the company's REG).
+    <Fact>
+    Public Sub EuroEdiWritesEachRecordOfAnInvoiceOnItsOwnLine()
+        Dim def = Save("EUROEDI", "FC")
+        Documents("INV", "13")
+        Company.Sql(EuroEdiSettings & "UPDATE OINV SET ShipToCode = 'Livraison', PayToCode = 'Facturation'; UPDATE INV1 SET VatGroup = 'C4';")
+
+        Run(def, "1|2")
+
+        Dim lines = File.ReadAllLines(Directory.GetFiles(Out, "FC1.txt", SearchOption.AllDirectories).Single())
+        Assert.Equal({"REG", "PMD", "PMT"}, lines.Where(Function(l) l.StartsWith("EC")).Select(Function(l) l.Substring(22, 3)).ToArray())
+    End Sub
+
+    ' EUROEDI on credit notes entered on their own, of no invoice: each is written, its totals (EM: amount, VAT,
+    ' rate, VAT, lines' total) those of the credit note and of its own lines.
+    <Fact>
+    Public Sub EuroEdiWritesACreditNoteOfNoInvoiceFromItsOwnLines()
+        Dim def = Save("EUROEDI", "AC")
+        Documents("RIN", "14")
+        Company.Sql(EuroEdiSettings & "UPDATE ORIN SET ShipToCode = 'Livraison', PayToCode = 'Facturation'; UPDATE RIN1 SET VatGroup = 'C4';")
+
+        Run(def, "1|2")
+
+        Dim em = File.ReadAllLines(Directory.GetFiles(Out, "AC2.txt", SearchOption.AllDirectories).Single()).Single(Function(l) l.StartsWith("EM"))
+        Assert.Equal("-00000024000-00000004000-00000002000" & Space(12) & "-00000004000-00000003000", em.Substring(22, 72))
     End Sub
 
     ' FLUX_CALVAREX sends the supplier deliveries of an intercompany flow back to the sender: the deliveries copied from
@@ -231,6 +282,11 @@ Public Class ExportFormatRunTests
     End Sub
 
 #Region "Helpers"
+
+    ''' <summary>EUROEDI's settings row as its install makes it and the user fills it (no penalty rate), the
+    ''' partners' ship-to addresses.</summary>
+    Private Const EuroEdiSettings As String = "INSERT INTO ""@IXVINOR_EDI_PARAMEURO"" (Code, Name, U_CardCodeClient, U_OptionFormat, U_Statut, U_Capital, U_Penalite) VALUES ('1', '1', 'EUR01', 'FSS01', 'SAS', '10000 EUR', '3 fois le taux legal');" &
+        "INSERT INTO CRD1 (CardCode, Address, AdresType, Street, City, ZipCode, Country) VALUES ('C001', 'Livraison', 'S', '1 rue Livraison', 'Paris', '75001', 'FR'), ('C002', 'Livraison', 'S', '2 rue Livraison', 'Lyon', '69002', 'FR');"
 
     ''' <summary>An export of pFormat on pDocType to Root/out, saved as frmExports' save does (isvalid, Install).</summary>
     Private Function Save(ByVal pFormat As String, ByVal pDocType As String) As ExportDefinition

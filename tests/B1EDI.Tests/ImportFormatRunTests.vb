@@ -61,6 +61,38 @@ Public Class ImportFormatRunTests
         Assert.Equal("C100:ART1x2,ART2x3" & vbLf & "C200:ART2x4", Company.Sql("SELECT H.CardCode || ':' || group_concat(L.ItemCode || 'x' || CAST(L.Quantity AS INT)) FROM ORDR H JOIN RDR1 L ON L.DocEntry = H.DocEntry GROUP BY H.DocEntry ORDER BY H.CardCode"))
     End Sub
 
+    ' Base EDI Carton on a settings row whose option "Frais de port pour un total nul" was never filled (NULL): the
+    ' settings are read all the same, and the EDI order becomes its SAP order.
+    <Fact>
+    Public Sub BaseEdiCartonReadsSettingsWhoseFreightOptionIsEmpty()
+        Dim imp = Save("BASEEDICarton", "CC")
+        Company.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP) VALUES ('1', '1', 'N', 'N', '01', 'N', 'N', 'N', 'N', 'N', '');")
+        Edi("INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocClientDueDate, DocCardCode) VALUES (1, 'CC', 3, 'CMD1', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C100');" &
+            "INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES (1, 0, 'ART1', 2, 10);")
+
+        Assert.Equal("Imported: CC_1.txt; Error: ", Run(imp, "CC_1.txt", "1;" & Company.CompanyDB))
+        Assert.Equal("C100:ART1x2", Company.Sql("SELECT H.CardCode || ':' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) FROM ORDR H JOIN RDR1 L ON L.DocEntry = H.DocEntry"))
+    End Sub
+
+    ' Base EDI Carton on a company whose eco-fees are the DEEE amounts of its items (the install's answer "Oui") and
+    ' whose settings take SAP's standard prices: a line priced as SAP prices it is left for SAP to price, and its
+    ' DEEE is still charged, from the line's price (10) and not from the unset price of the SAP line.
+    <Fact>
+    Public Sub BaseEdiCartonChargesTheDeeeOfALinePricedAsSapPricesIt()
+        Dim fmt = CType(clsFormatTypeDefinition.FileTypes("BASEEDICarton"), clsFileFormatType)
+        Dialogs.Answering(Sub() fmt.CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager")))
+        Dim imp = Save("BASEEDICarton", "CC")
+        Company.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP, U_ApplyFretFor0) VALUES ('1', '1', 'N', 'N', '01', 'N', 'N', 'N', 'N', 'Y', '', 'N');" &
+                    "INSERT INTO OEXD (ExpnsCode, ExpnsName) VALUES (1, 'DEEE');" &
+                    "INSERT INTO ITM1 (ItemCode, PriceList, Price) VALUES ('ART1', 1, 10);" &
+                    "UPDATE OITM SET U_OPT1_DEEE = 0.5 WHERE ItemCode = 'ART1';")
+        Edi("INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocClientDueDate, DocCardCode) VALUES (1, 'CC', 3, 'CMD1', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C100');" &
+            "INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES (1, 0, 'ART1', 2, 10);")
+
+        Assert.Equal("Imported: CC_1.txt; Error: ", Run(imp, "CC_1.txt", "1;" & Company.CompanyDB))
+        Assert.Equal("1|1", Company.Sql("SELECT ExpnsCode || '|' || CAST(LineTotal AS INTEGER) FROM RDR2"))
+    End Sub
+
     ' BASEGSF (VALVOBEX): the first purchase order of a customer (known by its SIRET) is numbered in the empty EDI
     ' database and stored there.
     <Fact>
@@ -118,6 +150,21 @@ Public Class ImportFormatRunTests
         Assert.Equal("C100:ART1x2@10-10%,ART2x3@20-10%", Company.Sql("SELECT H.CardCode || ':' || group_concat(L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || CAST(L.U_OPT1_LOG_PRICE AS INT) || '-' || CAST(L.DiscPrcnt AS INT) || '%') FROM OINV H JOIN INV1 L ON L.DocEntry = H.DocEntry"))
     End Sub
 
+    ' TLR: the warehouse's delivery report (CDE file) of a transfer request sent to it, its line delivered as asked
+    ' (no tolerance set), becomes the stock transfer of the request; the file moves to "Imported".
+    <Fact>
+    Public Sub TlrExactDeliveryOfATransferRequestBecomesItsStockTransfer()
+        Dim imp = Save("TLR", "LC", "TS", ImportDefinition.enTypeAction.TransformeDoc, "DTS")
+        Company.Sql("INSERT INTO OWHS (WhsCode) VALUES ('01'), ('TLR');" &
+                    "INSERT INTO OWTQ (DocEntry, DocNum, ObjType, DocType, DocStatus, CANCELED, CardCode, Filler, ToWhsCode, U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP) VALUES (5, 501, '1250000001', 'I', 'O', 'N', 'C100', '01', 'TLR', 'Y', 'O');" &
+                    "INSERT INTO WTQ1 (DocEntry, LineNum, ObjType, ItemCode, Quantity, OpenQty, WhsCode, FromWhsCod, LineStatus, UomEntry) VALUES (5, 0, '1250000001', 'ART1', 2, 2, 'TLR', '01', 'O', -1);")
+        Dim cde As String = "<?xml version=""1.0"" encoding=""utf-8""?><WINDEV_TABLE><Resultat><NumCommande>501</NumCommande><NumeroLigne>0</NumeroLigne>" &
+            "<QuantiteLivree>2</QuantiteLivree><DateValidation>20261214</DateValidation></Resultat></WINDEV_TABLE>"
+
+        Assert.Equal("Imported: CDE_501.xml; Error: ", Run(imp, "CDE_501.xml", cde))
+        Assert.Equal("01>TLR:ART1x2", Company.Sql("SELECT H.Filler || '>' || H.ToWhsCode || ':' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) FROM OWTR H JOIN WTR1 L ON L.DocEntry = H.DocEntry"))
+    End Sub
+
     ' AFP: a day's pick-up file of the platform (tab lines: date, delivery note, type, customer, reference, name,
     ' quantity, item) is split into its delivery notes by a first run; the next stores each in the EDI database, the
     ' pick-up's reference and delivery note in the header fields AFP's install made.
@@ -146,6 +193,36 @@ Public Class ImportFormatRunTests
 
         Assert.Equal("Imported: ORD1.txt; Error: ", Run(imp, "ORD1.txt", FixedOrder("AG001", "3012345000011", "ART1|3760000000011|2", "ART2|3760000000028|3")))
         Assert.Equal("AG001|C100|ART1x2,ART2x3", Edi("SELECT E.DocClientNum || '|' || E.DocCardCode || '|' || group_concat(L.ItemCode || 'x' || CAST(L.Quantity AS INT)) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI GROUP BY E.EntryB1EDI"))
+    End Sub
+
+    ' TX2: an order naming its supplier (NAD SU, not kept) just before its depot (NAD DP): the depot is read all the
+    ' same and stored as the order's delivery place.
+    <Fact>
+    Public Sub Tx2OrderKeepsTheDepotNamedAfterItsSupplier()
+        Dim imp = Save("TX2", "CC")
+        Company.Sql("UPDATE OCRD SET U_IXVINOR_EDI_EAN = '3012345000011' WHERE CardCode = 'C100'; UPDATE OITM SET SWeight1 = 0;" &
+                    "INSERT INTO ""@PMX_PLTY"" (Code, Name) VALUES ('P1', 'P1'); UPDATE OCRD SET U_PMX_PLTY = 'P1', U_IXVINOR_Grpmt = 'G1';")
+        Dim order As String = FixedOrder("TX001", "3012345000011", "ART1|3760000000011|2").Replace(vbCrLf & "NAD01DP ", vbCrLf & "NAD01SU 3000000000009" & vbCrLf & "NAD01DP ")
+
+        Assert.Equal("Imported: ORD1.txt; Error: ", Run(imp, "ORD1.txt", order))
+        Assert.Equal("TX001|DEP1", Edi("SELECT DocClientNum || '|' || DocCardClientCode FROM Import_Entete"))
+    End Sub
+
+    ' OpenTrans: an order of a buyer known by its GLN (the first of its party ids) and by the EANs of its addresses
+    ' is stored in the EDI database, a line without PRICE_QUANTITY at its price for one unit.
+    <Fact>
+    Public Sub OpenTransOrderIsStoredInTheEdiDatabase()
+        Dim imp = Save("OpenTrans", "CC")
+        Company.Sql("UPDATE OCRD SET U_IXVINOR_EDI_EAN = '3012345000011' WHERE CardCode = 'C100'; UPDATE OITM SET SuppCatNum = 'CLI0000001' WHERE ItemCode = 'ART1';" &
+                    "INSERT INTO CRD1 (CardCode, Address, AdresType, Street, ZipCode, City, Country, U_IXVINOR_EDI_EAN) VALUES ('C100', 'LIV', 'S', '1 rue A', '75001', 'Paris', 'FR', '3012345000111'), ('C100', 'FACT', 'B', '1 rue A', '75001', 'Paris', 'FR', '3012345000112');")
+        Dim party = Function(role As String, ids As String) "<PARTY>" & ids & "<PARTY_ROLE>" & role & "</PARTY_ROLE><ADDRESS><NAME>Client</NAME><STREET>1 rue A</STREET><ZIP>75001</ZIP><CITY>Paris</CITY><COUNTRY>FR</COUNTRY></ADDRESS></PARTY>"
+        Dim order As String = "<?xml version=""1.0"" encoding=""utf-8""?><ORDER><ORDER_HEADER><ORDER_INFO><ORDER_ID>OT001</ORDER_ID><ORDER_DATE>2026-12-14</ORDER_DATE><PARTIES>" &
+            party("buyer", "<PARTY_ID type=""iln"">3012345000011</PARTY_ID><PARTY_ID type=""buyer_specific"">K100</PARTY_ID>") & party("invoice_recipient", "<PARTY_ID>3012345000112</PARTY_ID>") & party("delivery", "<PARTY_ID>3012345000111</PARTY_ID>") &
+            "</PARTIES></ORDER_INFO></ORDER_HEADER><ORDER_ITEM_LIST><ORDER_ITEM><LINE_ITEM_ID>1</LINE_ITEM_ID><PRODUCT_ID><BUYER_PID>CLI0000001</BUYER_PID></PRODUCT_ID><QUANTITY>2</QUANTITY>" &
+            "<PRODUCT_PRICE_FIX><PRICE_AMOUNT>10</PRICE_AMOUNT></PRODUCT_PRICE_FIX><DELIVERY_DATE><DELIVERY_START_DATE>2026-12-21</DELIVERY_START_DATE></DELIVERY_DATE></ORDER_ITEM></ORDER_ITEM_LIST></ORDER>"
+
+        Assert.Equal("Imported: OT1.xml; Error: ", Run(imp, "OT1.xml", order))
+        Assert.Equal("OT001|C100|ART1x2@10=20", Edi("SELECT E.DocClientNum || '|' || E.DocCardCode || '|' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || CAST(L.UnitPrice AS INT) || '=' || CAST(L.LineTotal AS INT) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI"))
     End Sub
 
     ' EUROEDI: a fixed-width order (I interchange, E order, A partners, L lines) of a delivery place known by its
@@ -207,6 +284,17 @@ Public Class ImportFormatRunTests
 
         Assert.Equal("Imported: OR1.csv, OR2.csv; Error: ", Run(imp, "OR1.csv", "3001;20261214;ART1;;LF1;SSCC001;2" & vbCrLf & "3001;20261214;ART2;;LF2;SSCC002;3", "OR2.csv", "3002;20261214;ART2;;LF3;SSCC003;4"))
         Assert.Equal("3001/F100:1.0#2[SSCC001/LF1],1.1#3[SSCC002/LF2]" & vbLf & "3002/F100:2.0#4[SSCC003/LF3]", Company.Sql("SELECT O.U_ID || '/' || O.U_CardCode || ':' || group_concat(R1.U_BaseEntry || '.' || R1.U_BaseLine || '#' || CAST(R1.U_QteAttendue AS INT) || '[' || R2.U_DistNumber || '/' || R2.U_MnfSerial || ']') FROM ""@IXVINOR_B1P_OREC"" O JOIN ""@IXVINOR_B1P_REC1"" R1 ON R1.U_OR = O.Code JOIN ""@IXVINOR_B1P_REC2"" R2 ON R2.U_Ligne_OR = R1.Code GROUP BY O.Code ORDER BY O.U_ID"))
+    End Sub
+
+    ' B1P_OR: a notice goes to its own purchase order when another order's number is the end of its number (order 2
+    ' beside order 3002).
+    <Fact>
+    Public Sub B1PickingNoticeGoesToItsOrderBesideAnOrderNumberedByItsLastDigits()
+        Dim imp = PurchaseOrdersForB1Picking()
+        Company.Sql("INSERT INTO OPOR (DocEntry, DocNum, ObjType, DocType, DocStatus, CANCELED, CardCode, DocDate, DocDueDate) VALUES (3, 2, '22', 'I', 'O', 'N', 'F100', '2026-12-10', '2026-12-14');")
+
+        Assert.Equal("Imported: OR2.csv; Error: ", Run(imp, "OR2.csv", "3002;20261214;ART2;;LF3;SSCC003;4"))
+        Assert.Equal("3002/F100:2.0#4[SSCC003/LF3]", Company.Sql("SELECT O.U_ID || '/' || O.U_CardCode || ':' || group_concat(R1.U_BaseEntry || '.' || R1.U_BaseLine || '#' || CAST(R1.U_QteAttendue AS INT) || '[' || R2.U_DistNumber || '/' || R2.U_MnfSerial || ']') FROM ""@IXVINOR_B1P_OREC"" O JOIN ""@IXVINOR_B1P_REC1"" R1 ON R1.U_OR = O.Code JOIN ""@IXVINOR_B1P_REC2"" R2 ON R2.U_Ligne_OR = R1.Code GROUP BY O.Code"))
     End Sub
 
     ' B1P_OR's checks of a notice: an item its order lacks, or one SSCC twice for an item, sends the file to "Error"
