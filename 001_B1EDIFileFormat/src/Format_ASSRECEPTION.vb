@@ -55,13 +55,9 @@ Public Class Format_ASSRECEPTION
 
         ' Each database object is created only when it is missing; an existing one is never
         ' replaced.
-        Dim rs As ADODB.Recordset = cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[OPT1_EDI_vw_EDICRM_DemandesReceptionsAchatsList]') AND type = N'V'")
-        If rs.EOF Then cn.Execute(FileRead(My.Application.Info.DirectoryPath & "\OPT1_EDI_vw_EDICRM_DemandesReceptionsAchatsList.sql", False, True, Nothing, True))
-        rs.Close()
+        If IsMissing(cn, "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[OPT1_EDI_vw_EDICRM_DemandesReceptionsAchatsList]') AND type = N'V'") Then cn.Execute(FileRead(My.Application.Info.DirectoryPath & "\OPT1_EDI_vw_EDICRM_DemandesReceptionsAchatsList.sql", False, True, Nothing, True))
 
-        rs = cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[OPT1_EDI_fn_EDICRM_GenereReceptionsAchats]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')")
-        If rs.EOF Then cn.Execute(FileRead(My.Application.Info.DirectoryPath & "\OPT1_EDI_fn_EDICRM_GenereReceptionsAchats.sql", False, True, Nothing, True))
-        rs.Close()
+        If IsMissing(cn, "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[OPT1_EDI_fn_EDICRM_GenereReceptionsAchats]') AND type in (N'FN', N'IF', N'TF', N'FS', N'FT')") Then cn.Execute(FileRead(My.Application.Info.DirectoryPath & "\OPT1_EDI_fn_EDICRM_GenereReceptionsAchats.sql", False, True, Nothing, True))
 
     End Sub
 

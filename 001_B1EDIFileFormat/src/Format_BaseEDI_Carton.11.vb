@@ -22,7 +22,7 @@ Partial Public Class Format_BaseEDI_Carton
                 IIf(IsB1HVersion, True.ToString.ToUpper, "1") + ", ", "") + _
                 """LogsB1EDI"" = LEFT('" + Objets.StrClean(IIf(status = 1, "Refus manuel : " & pLogs, ""), False) + "', 200) WHERE ""EntryB1EDI"" = " + entryB1EDI.ToString
             ' With IsB1HVersion, the database..table form becomes database.table.
-            If IsB1HVersion Then sSql = "UPDATE """ & dbname & """." & sSql.Substring(("UPDATE """ & dbname & """..").Length)
+            If IsB1HVersion Then sSql = sSql.Replace("""" & dbname & """..""Import_", """" & dbname & """.""Import_")
             AddLog("ChangeStatusImport : " & sSql, 5)
             oRs.DoQuery(sSql)
             modFileFormatTools.ReleaseComObject(oRs)

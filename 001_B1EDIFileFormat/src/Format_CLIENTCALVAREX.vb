@@ -170,17 +170,11 @@ Public Class Format_CLIENTCALVAREX
         ' Each inline table-valued function ('IF') is created only when missing and an existing
         ' one is never replaced. A changed .sql file only takes effect once the old function has
         ' been dropped.
-        Dim rs As ADODB.Recordset = cn.Execute("SELECT 1 FROM sys.objects WHERE name = 'MG2S_EDI_fnStocksCLIENTCALVAREX' AND type = 'IF'")
-        If rs.EOF Then cn.Execute(FileRead(My.Application.Info.DirectoryPath + "\fnt_MG2S_EDI_StocksCLIENTCALVAREX.sql", False, True, Nothing, True))
-        rs.Close()
+        If IsMissing(cn, "SELECT 1 FROM sys.objects WHERE name = 'MG2S_EDI_fnStocksCLIENTCALVAREX' AND type = 'IF'") Then cn.Execute(FileRead(My.Application.Info.DirectoryPath + "\fnt_MG2S_EDI_StocksCLIENTCALVAREX.sql", False, True, Nothing, True))
         ' The script's placeholder column name is swapped for the configured export-date field
         ' before it runs.
-        rs = cn.Execute("SELECT 1 FROM sys.objects WHERE name = 'MG2S_EDI_fnSuiviBLCLIENTCALVAREX' AND type = 'IF'")
-        If rs.EOF Then cn.Execute(FileRead(My.Application.Info.DirectoryPath + "\fnt_MG2S_EDI_SuiviBLCLIENTCALVAREX.sql", False, True, Nothing, True).Replace("U_MG2S_B1E_DAEXP", "U_" & LA_ZU_DATEEXPORT))
-        rs.Close()
-        rs = cn.Execute("SELECT 1 FROM sys.objects WHERE name = 'MG2S_EDI_fnSuiviBLCLIENTCALVAREX_List' AND type = 'IF'")
-        If rs.EOF Then cn.Execute(FileRead(My.Application.Info.DirectoryPath + "\fnt_MG2S_EDI_SuiviBLCLIENTCALVAREX_List.sql", False, True, Nothing, True))
-        rs.Close()
+        If IsMissing(cn, "SELECT 1 FROM sys.objects WHERE name = 'MG2S_EDI_fnSuiviBLCLIENTCALVAREX' AND type = 'IF'") Then cn.Execute(FileRead(My.Application.Info.DirectoryPath + "\fnt_MG2S_EDI_SuiviBLCLIENTCALVAREX.sql", False, True, Nothing, True).Replace("U_MG2S_B1E_DAEXP", "U_" & LA_ZU_DATEEXPORT))
+        If IsMissing(cn, "SELECT 1 FROM sys.objects WHERE name = 'MG2S_EDI_fnSuiviBLCLIENTCALVAREX_List' AND type = 'IF'") Then cn.Execute(FileRead(My.Application.Info.DirectoryPath + "\fnt_MG2S_EDI_SuiviBLCLIENTCALVAREX_List.sql", False, True, Nothing, True))
     End Sub
 #End Region
 

@@ -1038,12 +1038,10 @@ Public Class Format_Chronopost
         ' In sys.objects, type 'IF' is an inline table-valued function. The script runs only
         ' when the function is missing, so later edits to the .sql file do not reach a
         ' database that already has it.
-        Dim rs As ADODB.Recordset = cn.Execute("SELECT 1 FROM sys.objects WHERE name = 'IXVINOR_EDI_fnChronopost' AND type = 'IF'")
-        If rs.EOF Then
+        If IsMissing(cn, "SELECT 1 FROM sys.objects WHERE name = 'IXVINOR_EDI_fnChronopost' AND type = 'IF'") Then
             'Creation de la fonction de génération Chronopost
             cn.Execute(Objets.FileRead(My.Application.Info.DirectoryPath & "\fnt_IXVINOR_EDI_Chronopost.sql", False, True, Nothing, True))
         End If
-        rs.Close()
     End Sub
 
     ''' <summary>

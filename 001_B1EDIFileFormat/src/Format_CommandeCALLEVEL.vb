@@ -287,7 +287,7 @@ Public Class Format_CommandeCALLEVEL
 
             ''Problème d'encodage ??
             Dim txt As String = Objets.FileRead(Dir & "\" & FileName(0), True, True, Nothing, True)
-            txt = System.Text.RegularExpressions.Regex.Replace(txt, "&(?!(?:amp|lt|gt|quot|apos|#[0-9]+|#x[0-9A-Fa-f]+);)", "&amp;")
+            txt = modFileFormatTools.EscapeAmpersands(txt)
             Objets.FileWrite(IO.Path.Combine(IO.Path.GetTempPath(), "tmp.xml"), txt, False, False, Nothing)
             doc.Load(IO.Path.Combine(IO.Path.GetTempPath(), "tmp.xml"))
 

@@ -159,7 +159,7 @@ Public Class Format_OpenTrans
             ' loaded from a copy in the temp folder. An error from this second Load is not
             ' caught here.
             Dim text As String = FileRead(Me.Dir & "\" & Me.Item(0), True, True, Nothing, True)
-            text = System.Text.RegularExpressions.Regex.Replace(text, "&(?!(?:amp|lt|gt|quot|apos|#[0-9]+|#x[0-9A-Fa-f]+);)", "&amp;")
+            text = modFileFormatTools.EscapeAmpersands(text)
             FileWrite(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "tmp.xml"), text, False, False, Nothing)
             XmlDoc.Load(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "tmp.xml"))
         End Try

@@ -675,7 +675,7 @@ Public Class Format_UPS
                 ' cas particulier du caractère esper de s & et du caractère esperluette & utilisé dans les téléphones qui fait planter la lecture du fichier xml.
                 Dim xmlContenu As String = FileRead(Me.Dir & "\" & Me(0), True, True, Nothing, True)
                 ' Only an & that does not start a character or predefined entity reference is escaped.
-                xmlContenu = System.Text.RegularExpressions.Regex.Replace(xmlContenu, "&(?!(?:amp|lt|gt|quot|apos|#[0-9]+|#x[0-9A-Fa-f]+);)", "&amp;")
+                xmlContenu = modFileFormatTools.EscapeAmpersands(xmlContenu)
                 FileWrite(Path.Combine(Path.GetTempPath(), "tmp.xml"), xmlContenu, False, False, Nothing)
                 XmlDoc.Load(Path.Combine(Path.GetTempPath(), "tmp.xml"))
             End Try

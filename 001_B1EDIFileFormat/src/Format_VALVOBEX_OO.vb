@@ -1656,7 +1656,7 @@ Public Class Format_VALVOBEX_OO
                 ' Every ampersand that does not start a character or predefined entity reference
                 ' is escaped before reloading, so a bare "&" in a text node no longer stops the
                 ' parser.
-                FileContent = System.Text.RegularExpressions.Regex.Replace(FileContent, "&(?!(?:amp|lt|gt|quot|apos|#[0-9]+|#x[0-9A-Fa-f]+);)", "&amp;")
+                FileContent = modFileFormatTools.EscapeAmpersands(FileContent)
                 FileContent = FileContent.Replace("€", "EUR")
                 ' This sequence contains "â", so it must be replaced before the single-letter "â"
                 ' rule further down. That rule would otherwise alter it and it would no longer

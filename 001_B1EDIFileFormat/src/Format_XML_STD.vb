@@ -1088,7 +1088,7 @@ Suivant:
                 ' and a temporary copy in the temp folder is loaded instead.
                 Dim content As String = FileRead(MyBase.Dir & "\" & FileName(0), True, True, Nothing, True)
                 ' Remplace les &
-                content = System.Text.RegularExpressions.Regex.Replace(content, "&(?!(?:amp|lt|gt|quot|apos|#[0-9]+|#x[0-9A-Fa-f]+);)", "&amp;")
+                content = modFileFormatTools.EscapeAmpersands(content)
                 FileWrite(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "tmp.xml"), content, False, False, Nothing)
                 XmlDoc.Load(System.IO.Path.Combine(System.IO.Path.GetTempPath(), "tmp.xml"))
             End Try
@@ -1243,8 +1243,7 @@ Suivant:
 
         ' The procedure is created only when it is absent, so edits to the text below do not reach
         ' databases where it already exists.
-        Dim rs As ADODB.Recordset = cn.Execute("SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_fnEDIXMLSTD_CheckZU]') AND type in (N'P', N'PC')")
-        If rs.EOF = True Then
+        If IsMissing(cn, "SELECT * FROM sys.objects WHERE object_id = OBJECT_ID(N'[dbo].[IXVINOR_fnEDIXMLSTD_CheckZU]') AND type in (N'P', N'PC')") Then
             ' Takes the transaction-notification parameters and acts only on updates of object
             ' 156, reading the key as the pick-list AbsEntry. When the pick list's TOEXP flag
             ' differs from the latest APKL history row, the export flags of the linked orders or
@@ -1299,7 +1298,6 @@ Suivant:
                       "    END " & vbCrLf & _
                       "END ")
         End If
-        rs.Close()
 
     End Sub
 #End Region

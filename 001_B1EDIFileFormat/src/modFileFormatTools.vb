@@ -113,6 +113,11 @@ Public Module modFileFormatTools
         Return 0
     End Function
 
+    'Échappe chaque & qui n'ouvre pas une référence de caractère ou d'entité prédéfinie (un XML qui n'a pas pu être chargé est rechargé ainsi)
+    Public Function EscapeAmpersands(ByVal pText As String) As String
+        Return System.Text.RegularExpressions.Regex.Replace(pText, "&(?!(?:amp|lt|gt|quot|apos|#[0-9]+|#x[0-9A-Fa-f]+);)", "&amp;")
+    End Function
+
     Public Function GetPasswordSQL() As String
         ' Reads SQLPassword from the stored ConfigCon settings, with an empty default, and
         ' decrypts it with Key.
