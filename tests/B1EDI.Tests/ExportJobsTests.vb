@@ -319,18 +319,7 @@ Public Class ExportJobsTests
         Using New Dialogs(DialogResult.Cancel) ' the install asks how ecotaxes are kept: none
             Save(def, "Format_BaseEDI.o1umd", "Format_TX2.o1umd")
         End Using
-        Company.Sql("INSERT INTO OADM (CompnyName, FreeZoneNo) VALUES ('Fournisseur SA', '123');" &
-                    "INSERT INTO OCPR (CntctCode, CardCode, Name) VALUES (1, 'C001', 'M. Martin');" &
-                    "INSERT INTO ORDR (DocEntry, DocNum, ObjType, DocType, CardCode, CardName, NumAtCard, CntctCode, DocCur, DiscPrcnt, DocDate, DocDueDate, U_SYMETIX_EDI_EmtCode, " &
-                    "U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (1, 4001, '17', 'I', 'C001', 'Client 1', 'CDE42', 1, 'EUR', 0, " &
-                    "'2026-12-14 00:00:00', '2026-12-21 00:00:00', '3000000000001', 'Y', 'N', '17', '1');" &
-                    "INSERT INTO RDR12 (DocEntry, StreetS, ZipCodeS, CityS, CountryS) VALUES (1, '1 rue de la Paix', '75001', 'Paris', 'FR');" &
-                    "INSERT INTO RDR1 (DocEntry, LineNum, VisOrder, ItemCode, Dscription, Quantity, Price, PriceBefDi, DiscPrcnt) VALUES (1, 0, 0, 'A1', 'Article 1', 5, 2, 2, 0), (1, 1, 1, 'A2', 'Article 2', 1, 3, 3, 0);" &
-                    "ATTACH DATABASE '" & Path.Combine(Root, Company.CompanyDB & "_B1EDIImport.db") & "' AS edi;" &
-                    "INSERT INTO edi.Import_Entete (EntryB1EDI, DocEntrySAP, DocClientDate, DocClientDueDate) VALUES (1, 1, '2026-12-13 00:00:00', '2026-12-20 00:00:00');" &
-                    "INSERT INTO edi.Import_Entete_INITIAL (EntryB1EDI, DocEntrySAP, DocClientDate, DocClientDueDate) VALUES (1, 1, '2026-12-13 00:00:00', '2026-12-20 00:00:00');" &
-                    "INSERT INTO edi.Import_Ligne (EntryB1EDI, LineNum, LineNumSAP, ItemCode, Quantity) VALUES (1, 1, 0, 'A1', 5);" &
-                    "INSERT INTO edi.Import_Ligne_INITIAL (EntryB1EDI, LineNum, LineNumSAP, ItemCode, Quantity) VALUES (1, 1, 0, 'A1', 5);")
+        OrderImportedByEdi(True, True)
 
         Assert.True(def.Execute(True), def.LastErrorDescription)
 
@@ -350,18 +339,7 @@ Public Class ExportJobsTests
             Save(Definition("Commandes BASEEDI", "BASEEDI", "CC"), "Format_BaseEDI.o1umd") ' the EDI base the orders came in by
             Save(def, "Format_WELTARIX.o1umd")
         End Using
-        Company.Sql("INSERT INTO OADM (CompnyName, FreeZoneNo) VALUES ('Fournisseur SA', '123');" &
-                    "INSERT INTO OCPR (CntctCode, CardCode, Name) VALUES (1, 'C001', 'M. Martin');" &
-                    "INSERT INTO ORDR (DocEntry, DocNum, ObjType, DocType, CardCode, CardName, NumAtCard, CntctCode, DocCur, DiscPrcnt, DocDate, DocDueDate, U_SYMETIX_EDI_EmtCode, " &
-                    "U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (1, 4001, '17', 'I', 'C001', 'Client 1', 'CDE42', 1, 'EUR', 0, " &
-                    "'2026-12-14 00:00:00', '2026-12-21 00:00:00', '3000000000001', 'Y', 'N', '17', '1');" &
-                    "INSERT INTO RDR12 (DocEntry, StreetS, ZipCodeS, CityS, CountryS) VALUES (1, '1 rue de la Paix', '75001', 'Paris', 'FR');" &
-                    "INSERT INTO RDR1 (DocEntry, LineNum, VisOrder, ItemCode, Dscription, Quantity, Price, PriceBefDi, DiscPrcnt) VALUES (1, 0, 0, 'A1', 'Article 1', 5, 2, 2, 0), (1, 1, 1, 'A2', 'Article 2', 1, 3, 3, 0);" &
-                    "ATTACH DATABASE '" & Path.Combine(Root, Company.CompanyDB & "_B1EDIImport.db") & "' AS edi;" &
-                    "INSERT INTO edi.Import_Entete (EntryB1EDI, DocEntrySAP, DocClientDate, DocClientDueDate) VALUES (1, 1, '2026-12-13 00:00:00', '2026-12-20 00:00:00');" &
-                    "INSERT INTO edi.Import_Entete_INITIAL (EntryB1EDI, DocEntrySAP, DocClientDate, DocClientDueDate) VALUES (1, 1, '2026-12-13 00:00:00', '2026-12-20 00:00:00');" &
-                    "INSERT INTO edi.Import_Ligne (EntryB1EDI, LineNum, LineNumSAP, ItemCode, Quantity) VALUES (1, 1, 0, 'A1', 5);" &
-                    "INSERT INTO edi.Import_Ligne_INITIAL (EntryB1EDI, LineNum, LineNumSAP, ItemCode, Quantity) VALUES (1, 1, 0, 'A1', 5);")
+        OrderImportedByEdi(True, True)
 
         Assert.True(def.Execute(True), def.LastErrorDescription)
 
@@ -379,17 +357,7 @@ Public Class ExportJobsTests
             Save(Definition("Commandes BASEEDI", "BASEEDI", "CC"), "Format_BaseEDI.o1umd") ' the EDI base the orders came in by
             Save(def, "Format_WELTARIX.o1umd")
         End Using
-        Company.Sql("INSERT INTO OADM (CompnyName, FreeZoneNo) VALUES ('Fournisseur SA', '123');" &
-                    "INSERT INTO ORDR (DocEntry, DocNum, ObjType, DocType, CardCode, CardName, NumAtCard, CntctCode, DocCur, DiscPrcnt, DocDate, DocDueDate, U_SYMETIX_EDI_EmtCode, " &
-                    "U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (1, 4001, '17', 'I', 'C001', 'Client 1', 'CDE42', NULL, 'EUR', 0, " &
-                    "'2026-12-14 00:00:00', '2026-12-21 00:00:00', '3000000000001', 'Y', 'N', '17', '1');" &
-                    "INSERT INTO RDR12 (DocEntry, StreetS, ZipCodeS, CityS, CountryS) VALUES (1, '1 rue de la Paix', '75001', 'Paris', 'FR');" &
-                    "INSERT INTO RDR1 (DocEntry, LineNum, VisOrder, ItemCode, Dscription, Quantity, Price, PriceBefDi, DiscPrcnt) VALUES (1, 0, 0, 'A1', 'Article 1', 5, 2, 2, 0);" &
-                    "ATTACH DATABASE '" & Path.Combine(Root, Company.CompanyDB & "_B1EDIImport.db") & "' AS edi;" &
-                    "INSERT INTO edi.Import_Entete (EntryB1EDI, DocEntrySAP, DocClientDate, DocClientDueDate) VALUES (1, 1, '2026-12-13 00:00:00', '2026-12-20 00:00:00');" &
-                    "INSERT INTO edi.Import_Entete_INITIAL (EntryB1EDI, DocEntrySAP, DocClientDate, DocClientDueDate) VALUES (1, 1, '2026-12-13 00:00:00', '2026-12-20 00:00:00');" &
-                    "INSERT INTO edi.Import_Ligne (EntryB1EDI, LineNum, LineNumSAP, ItemCode, Quantity) VALUES (1, 1, 0, 'A1', 5);" &
-                    "INSERT INTO edi.Import_Ligne_INITIAL (EntryB1EDI, LineNum, LineNumSAP, ItemCode, Quantity) VALUES (1, 1, 0, 'A1', 5);")
+        OrderImportedByEdi(False, False)
 
         Assert.True(def.Execute(True), def.LastErrorDescription)
 
@@ -538,6 +506,25 @@ Public Class ExportJobsTests
                     "INSERT INTO OPKL (AbsEntry, Status, U_IXVINOR_B1E_TOEXP) VALUES (11, 'R', 'Y');" &
                     "INSERT INTO PKL1 (AbsEntry, PickEntry, BaseObject, OrderEntry, OrderLine, RelQtty) VALUES (10, 0, 13, 1, 0, 2);" &
                     "INSERT INTO PKL1 (AbsEntry, PickEntry, BaseObject, OrderEntry, OrderLine, RelQtty) VALUES (11, 0, 13, 2, 0, 2);")
+    End Sub
+
+    ''' <summary>Order 1 (DocNum 4001, NumAtCard CDE42) of C001, imported by EDI: its line A1 x5 as received, in the EDI base
+    ''' and its initial copy. pContact: the order names its contact person M. Martin (else none); pAddedLine: a line A2 x1
+    ''' added in SAP.</summary>
+    Private Sub OrderImportedByEdi(ByVal pContact As Boolean, ByVal pAddedLine As Boolean)
+        Company.Sql("INSERT INTO OADM (CompnyName, FreeZoneNo) VALUES ('Fournisseur SA', '123');" &
+                    If(pContact, "INSERT INTO OCPR (CntctCode, CardCode, Name) VALUES (1, 'C001', 'M. Martin');", "") &
+                    "INSERT INTO ORDR (DocEntry, DocNum, ObjType, DocType, CardCode, CardName, NumAtCard, CntctCode, DocCur, DiscPrcnt, DocDate, DocDueDate, U_SYMETIX_EDI_EmtCode, " &
+                    "U_IXVINOR_B1E_TOEXP, U_IXVINOR_B1E_ISEXP, U_IXVINOR_B1E_TYPE, U_IXVINOR_B1E_ENTRY) VALUES (1, 4001, '17', 'I', 'C001', 'Client 1', 'CDE42', " & If(pContact, "1", "NULL") & ", 'EUR', 0, " &
+                    "'2026-12-14 00:00:00', '2026-12-21 00:00:00', '3000000000001', 'Y', 'N', '17', '1');" &
+                    "INSERT INTO RDR12 (DocEntry, StreetS, ZipCodeS, CityS, CountryS) VALUES (1, '1 rue de la Paix', '75001', 'Paris', 'FR');" &
+                    "INSERT INTO RDR1 (DocEntry, LineNum, VisOrder, ItemCode, Dscription, Quantity, Price, PriceBefDi, DiscPrcnt) VALUES (1, 0, 0, 'A1', 'Article 1', 5, 2, 2, 0)" &
+                    If(pAddedLine, ", (1, 1, 1, 'A2', 'Article 2', 1, 3, 3, 0)", "") & ";" &
+                    "ATTACH DATABASE '" & Path.Combine(Root, Company.CompanyDB & "_B1EDIImport.db") & "' AS edi;" &
+                    "INSERT INTO edi.Import_Entete (EntryB1EDI, DocEntrySAP, DocClientDate, DocClientDueDate) VALUES (1, 1, '2026-12-13 00:00:00', '2026-12-20 00:00:00');" &
+                    "INSERT INTO edi.Import_Entete_INITIAL (EntryB1EDI, DocEntrySAP, DocClientDate, DocClientDueDate) VALUES (1, 1, '2026-12-13 00:00:00', '2026-12-20 00:00:00');" &
+                    "INSERT INTO edi.Import_Ligne (EntryB1EDI, LineNum, LineNumSAP, ItemCode, Quantity) VALUES (1, 1, 0, 'A1', 5);" &
+                    "INSERT INTO edi.Import_Ligne_INITIAL (EntryB1EDI, LineNum, LineNumSAP, ItemCode, Quantity) VALUES (1, 1, 0, 'A1', 5);")
     End Sub
 
     ''' <summary>An active export of the customer invoices of the stand-in company to &lt;Root&gt;/out.</summary>

@@ -342,27 +342,9 @@ Public Class ImportJobsTests
     <Fact>
     Public Sub BaseEdiImportTurnsTheEdiOrderNamedByTheFileIntoAnSapOrder()
         Assert.NotEqual("OK", CheckLicenses(True))
-        Files.Ship("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd")
-        Dim fmt = CType(clsFormatTypeDefinition.FileTypes("BASEEDI"), clsFileFormatType)
-        Dialogs.Answering(Sub() fmt.CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager")))
-        Dim edi As String = clsFileFormatType.buildImportDBName(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager"))
-        modB1EDI.GetADOConnection(Company.CompanyDB).Execute("CREATE DATABASE [" & edi & "]")
-        Dim script As String = New Resources.ResourceManager("B1_EDI_FileFormat.resBaseEDI_MSSQL", GetType(clsFileFormatType).Assembly).GetString("CreateTables")
-        Dim cnEdi = modB1EDI.GetADOConnection(edi)
-        cnEdi.Execute(script.Replace("[$DataBaseEDI]", "[" & edi & "]"))
-        cnEdi.Execute("INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocClientDueDate, DocCardCode) VALUES (1, 'CC', 3, 'CMD1', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C100')")
-        cnEdi.Execute("INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES (1, 0, 'ART1', 2, 10), (1, 1, 'ART2', 3, 20)")
-        Company.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP, U_ApplyFretFor0) VALUES ('1', '1', 'N', 'N', '01', 'N', 'N', 'N', 'N', 'N', '', 'N');")
-        Dim impDir As String = Path.Combine(Root, "imp")
-        Directory.CreateDirectory(impDir)
-        File.WriteAllText(Path.Combine(impDir, "CC_1.txt"), "1;" & Company.CompanyDB & vbCrLf)
-        Dim imp As New ImportDefinition With {
-            .Import_Name = "Cdes BaseEDI", .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
-            .Import_Input_EdiFileType = "BASEEDI", .Import_Input_EdiDocType = "CC", .Import_Actif = True,
-            .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CC",
-            .Import_Dir_Save_ImportFile = impDir,
-            .Error_SBO_Send = True, .Error_SBO_Adr = "sbo@example.com", .Error_Prestataire_Send = True, .Error_Prestataire_Adr = "prest@example.com",
-            .Error_Sys_Send = True, .Error_Sys_Adr = "sys@example.com"}
+        Dim cnEdi As ADODB.Connection = Nothing
+        Dim imp = BaseEdiOrder("(1, 0, 'ART1', 2, 10), (1, 1, 'ART2', 3, 20)", "N", cnEdi)
+        Dim impDir As String = imp.Import_Dir_Save_ImportFile
 
         Assert.True(imp.Execute(True), imp.LastErrorDescription)
 
@@ -381,30 +363,10 @@ Public Class ImportJobsTests
     ' DEEE is still charged, from the line's price (10) and not from the unset price of the SAP line.
     <Fact>
     Public Sub BaseEdiImportChargesTheDeeeOfALinePricedAsSapPricesIt()
-        Files.Ship("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd")
-        Dim fmt = CType(clsFormatTypeDefinition.FileTypes("BASEEDI"), clsFileFormatType)
-        Dialogs.Answering(Sub() fmt.CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager")))
-        Dim edi As String = clsFileFormatType.buildImportDBName(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager"))
-        modB1EDI.GetADOConnection(Company.CompanyDB).Execute("CREATE DATABASE [" & edi & "]")
-        Dim script As String = New Resources.ResourceManager("B1_EDI_FileFormat.resBaseEDI_MSSQL", GetType(clsFileFormatType).Assembly).GetString("CreateTables")
-        Dim cnEdi = modB1EDI.GetADOConnection(edi)
-        cnEdi.Execute(script.Replace("[$DataBaseEDI]", "[" & edi & "]"))
-        cnEdi.Execute("INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocClientDueDate, DocCardCode) VALUES (1, 'CC', 3, 'CMD1', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C100')")
-        cnEdi.Execute("INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES (1, 0, 'ART1', 2, 10)")
-        Company.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP, U_ApplyFretFor0) VALUES ('1', '1', 'N', 'N', '01', 'N', 'N', 'N', 'N', 'Y', '', 'N');" &
-                    "INSERT INTO OEXD (ExpnsCode, ExpnsName) VALUES (1, 'DEEE');" &
+        Dim imp = BaseEdiOrder("(1, 0, 'ART1', 2, 10)", "Y", Nothing)
+        Company.Sql("INSERT INTO OEXD (ExpnsCode, ExpnsName) VALUES (1, 'DEEE');" &
                     "INSERT INTO ITM1 (ItemCode, PriceList, Price) VALUES ('ART1', 1, 10);" &
                     "UPDATE OITM SET U_OPT1_DEEE = 0.5 WHERE ItemCode = 'ART1';")
-        Dim impDir As String = Path.Combine(Root, "imp")
-        Directory.CreateDirectory(impDir)
-        File.WriteAllText(Path.Combine(impDir, "CC_1.txt"), "1;" & Company.CompanyDB & vbCrLf)
-        Dim imp As New ImportDefinition With {
-            .Import_Name = "Cdes BaseEDI", .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
-            .Import_Input_EdiFileType = "BASEEDI", .Import_Input_EdiDocType = "CC", .Import_Actif = True,
-            .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CC",
-            .Import_Dir_Save_ImportFile = impDir,
-            .Error_SBO_Send = True, .Error_SBO_Adr = "sbo@example.com", .Error_Prestataire_Send = True, .Error_Prestataire_Adr = "prest@example.com",
-            .Error_Sys_Send = True, .Error_Sys_Adr = "sys@example.com"}
 
         Assert.True(imp.Execute(True), imp.LastErrorDescription)
 
@@ -437,6 +399,33 @@ Public Class ImportJobsTests
     End Sub
 
 #Region "Outils"
+
+    ''' <summary>Base EDI installed and its EDI database made, holding order 1 (CMD1 of C100) with the Import_Ligne rows
+    ''' pLines (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice); its settings take SAP's standard prices when
+    ''' pStdPrice is "Y"; the file CC_1.txt names the order. Answers the import that takes it, and in cnEdi the EDI database.</summary>
+    Private Function BaseEdiOrder(ByVal pLines As String, ByVal pStdPrice As String, ByRef cnEdi As ADODB.Connection) As ImportDefinition
+        Files.Ship("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd")
+        Dim fmt = CType(clsFormatTypeDefinition.FileTypes("BASEEDI"), clsFileFormatType)
+        Dialogs.Answering(Sub() fmt.CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager")))
+        Dim edi As String = clsFileFormatType.buildImportDBName(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager"))
+        modB1EDI.GetADOConnection(Company.CompanyDB).Execute("CREATE DATABASE [" & edi & "]")
+        Dim script As String = New Resources.ResourceManager("B1_EDI_FileFormat.resBaseEDI_MSSQL", GetType(clsFileFormatType).Assembly).GetString("CreateTables")
+        cnEdi = modB1EDI.GetADOConnection(edi)
+        cnEdi.Execute(script.Replace("[$DataBaseEDI]", "[" & edi & "]"))
+        cnEdi.Execute("INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocClientDueDate, DocCardCode) VALUES (1, 'CC', 3, 'CMD1', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C100')")
+        cnEdi.Execute("INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES " & pLines)
+        Company.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP, U_ApplyFretFor0) VALUES ('1', '1', 'N', 'N', '01', 'N', 'N', 'N', 'N', '" & pStdPrice & "', '', 'N');")
+        Dim impDir As String = Path.Combine(Root, "imp")
+        Directory.CreateDirectory(impDir)
+        File.WriteAllText(Path.Combine(impDir, "CC_1.txt"), "1;" & Company.CompanyDB & vbCrLf)
+        Return New ImportDefinition With {
+            .Import_Name = "Cdes BaseEDI", .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
+            .Import_Input_EdiFileType = "BASEEDI", .Import_Input_EdiDocType = "CC", .Import_Actif = True,
+            .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CC",
+            .Import_Dir_Save_ImportFile = impDir,
+            .Error_SBO_Send = True, .Error_SBO_Adr = "sbo@example.com", .Error_Prestataire_Send = True, .Error_Prestataire_Adr = "prest@example.com",
+            .Error_Sys_Send = True, .Error_Sys_Adr = "sys@example.com"}
+    End Function
 
     ''' <summary>Fills frmImports with an XML_STD import named pName: deliveries made from the customer orders.</summary>
     Private Sub FillXmlImport(ByVal f As frmImports, ByVal pName As String)
