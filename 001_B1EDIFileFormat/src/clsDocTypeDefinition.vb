@@ -23,12 +23,13 @@ Public Class clsDocTypeDefinition
         Dim sLi() As String
         Dim doc As clsDocTypeDefinition
 
-        ' DocList is created before the file is read. If reading fails partway, DocList is already
-        ' set and later calls will not reload it.
+        ' The definitions are read into a new table, and DocList is set only once the whole file
+        ' has been read. If reading fails partway, DocList stays unset and a later call reloads it.
         If DocList Is Nothing Then
-            DocList = New Hashtable
+            Dim newList As New Hashtable
 
             oStreamRead = New StreamReader(My.Application.Info.DirectoryPath & "\DocType.txt", Encoding:=Encoding.UTF8)
+            Try
 
             line = oStreamRead.ReadLine
 
@@ -52,10 +53,14 @@ Public Class clsDocTypeDefinition
                     doc.IsDiDocuments = sLi(10) = "1"
 
                     ' Entries are keyed by TypeCourt, and Hashtable.Add throws on a duplicate key.
-                    DocList.Add(doc.TypeCourt, doc)
+                    newList.Add(doc.TypeCourt, doc)
                 End If
                 line = oStreamRead.ReadLine
             End While
+            Finally
+                oStreamRead.Close()
+            End Try
+            DocList = newList
         End If
 
     End Sub
