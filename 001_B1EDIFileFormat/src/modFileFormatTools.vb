@@ -19,7 +19,7 @@ Public Module modFileFormatTools
 #End Region
 
     Public Sub AddLog(ByVal pStr As String, Optional ByVal TypeLog As System.Diagnostics.EventLogEntryType = EventLogEntryType.Information)
-        Dim oLogs As EventLog = New EventLog()
+        Using oLogs As EventLog = New EventLog()
 
         'Defining the name of the application Event Log
         If oLogs.Source = "" Then
@@ -35,6 +35,7 @@ Public Module modFileFormatTools
 
         'Writing down to the Application folder
         oLogs.WriteEntry(pStr, TypeLog)
+        End Using
     End Sub
 
 
@@ -80,7 +81,8 @@ Public Module modFileFormatTools
                 End If
             Next
         End If
-        ' Retries with no limit, so the call returns only once a write succeeds.
+        ' Tries the write once: the file is this process's own (its id is in the name) and one thread
+        ' logs at a time, so a failed write (disk full, no rights) is ignored and the call returns.
         Do Until fichierCree
             Try
                 'Creating repertory if does not exists already
@@ -92,6 +94,7 @@ Public Module modFileFormatTools
                 Objets.FileWrite(My.Computer.FileSystem.SpecialDirectories.Temp & "\logsB1-EDI\" & Format(Now, "yyyyMMdd") & "\" & tmpFichier, pLevel.ToString & " - " & Format(Now, "dd/MM/yyyy HH:mm:ss") & " - " & pStr & vbNewLine)
                 fichierCree = True
             Catch ex As Exception
+                Exit Do
             End Try
         Loop
 
