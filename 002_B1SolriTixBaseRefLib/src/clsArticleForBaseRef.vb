@@ -453,6 +453,7 @@ ConvertEnumOITM:
     Public Overrides Function TranscoddedLoad(ByRef pContainer As Object, Optional ByVal pWithProceedInfo As Boolean = False) As Boolean
         Dim sSQL As New StringBuilder("")
         Dim Transaction As Boolean = True
+        Dim TableCreated As Boolean = False
         Dim SBOBob As SAPbobsCOM.SBObob = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
 
         Dim tmpTbls As ADODB.Recordset
@@ -551,6 +552,7 @@ ConvertEnumOITM:
 
             'Création de la table
             AdocnSBO.Execute(sSQL.ToString & ")")
+            TableCreated = True
 
             Dim InsStmtB1H As ADOTools.Statement = Nothing
             If isB1HVersion Then
@@ -718,7 +720,7 @@ ConvertEnumOITM:
             TranscoddedLoad = False
 
         Finally
-            If Transaction Then
+            If Transaction AndAlso TableCreated Then
                 AdocnSBO.Execute("DROP TABLE " & NAME_OF_TEMP_TABLE)
             End If
         End Try
@@ -1340,7 +1342,7 @@ ResolveItemCode:
             'Pour permettre la création de certains articles "INVALID ITEM"
             If currentArtObj.Valid = SAPbobsCOM.BoYesNoEnum.tNO Then currentArtObj.Frozen = SAPbobsCOM.BoYesNoEnum.tYES
             If Not ExistInBase Then
-                currentArtObj.UserFields.Fields.Item("U_SYMETIX_DVT_ItemCode").Value = currentArtObj.ItemCode
+                currentArtObj.UserFields.Fields.Item("U_SYMETIX_DVT_ItemCode").Value = CodeArtSAP
                 If IsTransaction Then sbocomp.StartTransaction()
                 Try
                     ErrCode = currentArtObj.Add
@@ -1369,23 +1371,23 @@ ResolveItemCode:
                                             'Revenir sur la base B1
                                             AdocnSBO.Execute("SET SCHEMA """ & dbDVTCName & """")
                                             'Mise à jour de la dernière entrée traitée pour pouvoir reprendre si problème (positionner la date)
-                                            AdocnSBO.Execute("Update RDR1 SET ""ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""ItemCode"")='" & Objets.StrClean(CodeArtSAP) & "'")
-                                            AdocnSBO.Execute("Update QUT1 SET ""ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""ItemCode"")='" & Objets.StrClean(CodeArtSAP) & "'")
+                                            AdocnSBO.Execute("Update RDR1 SET ""ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""ItemCode"")=UPPER('" & Objets.StrClean(CodeArtSAP) & "')")
+                                            AdocnSBO.Execute("Update QUT1 SET ""ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""ItemCode"")=UPPER('" & Objets.StrClean(CodeArtSAP) & "')")
                                             Try
-                                                AdocnSBO.Execute("Update ""@IXVINOR_DVTC_LACHL"" SET ""U_ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""U_ItemCode"")='" & Objets.StrClean(CodeArtSAP) & "'")
+                                                AdocnSBO.Execute("Update ""@IXVINOR_DVTC_LACHL"" SET ""U_ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""U_ItemCode"")=UPPER('" & Objets.StrClean(CodeArtSAP) & "')")
                                             Catch ex As Exception
                                             End Try
                                             AdocnSBO.Execute("SET SCHEMA """ & dbB1Name & """")
                                             'Mise à jour de la dernière entrée traitée pour pouvoir reprendre si problème (positionner la date)
-                                            AdocnSBO.Execute("Update ""@IXVINOR_DVTC_LACHL"" SET ""U_ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""U_ItemCode"")='" & Objets.StrClean(CodeArtSAP) & "'")
+                                            AdocnSBO.Execute("Update ""@IXVINOR_DVTC_LACHL"" SET ""U_ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""U_ItemCode"")=UPPER('" & Objets.StrClean(CodeArtSAP) & "')")
                                         Else
-                                            AdocnSBO.Execute("Update """ & dbDVTCName & """..RDR1 SET ""ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""ItemCode"")='" & Objets.StrClean(CodeArtSAP) & "'")
-                                            AdocnSBO.Execute("Update """ & dbDVTCName & """..QUT1 SET ""ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""ItemCode"")='" & Objets.StrClean(CodeArtSAP) & "'")
+                                            AdocnSBO.Execute("Update """ & dbDVTCName & """..RDR1 SET ""ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""ItemCode"")=UPPER('" & Objets.StrClean(CodeArtSAP) & "')")
+                                            AdocnSBO.Execute("Update """ & dbDVTCName & """..QUT1 SET ""ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""ItemCode"")=UPPER('" & Objets.StrClean(CodeArtSAP) & "')")
                                             Try
-                                                AdocnSBO.Execute("Update """ & dbDVTCName & """..""@IXVINOR_DVTC_LACHL"" SET ""U_ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""U_ItemCode"")='" & Objets.StrClean(CodeArtSAP) & "'")
+                                                AdocnSBO.Execute("Update """ & dbDVTCName & """..""@IXVINOR_DVTC_LACHL"" SET ""U_ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""U_ItemCode"")=UPPER('" & Objets.StrClean(CodeArtSAP) & "')")
                                             Catch ex As Exception
                                             End Try
-                                            AdocnSBO.Execute("Update """ & dbB1Name & """..""@IXVINOR_DVTC_LACHL"" SET ""U_ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""U_ItemCode"")='" & Objets.StrClean(CodeArtSAP) & "'")
+                                            AdocnSBO.Execute("Update """ & dbB1Name & """..""@IXVINOR_DVTC_LACHL"" SET ""U_ItemCode""='" & Objets.StrClean(ItemCode) & "' Where UPPER(""U_ItemCode"")=UPPER('" & Objets.StrClean(CodeArtSAP) & "')")
 
                                         End If
                                     End If
@@ -1512,7 +1514,7 @@ ResolveItemCode:
 
             StopWatch2 = Now
 
-            If CrtRowReadStatut.ContainerReadValue("Statut Import", FileRowIndex) <> "OK" Then
+            If CrtRowReadStatut.ContainerReadValue("Statut Import", FileRowIndex) <> "OK" AndAlso CrtRowReadStatut.ContainerReadValue("Créer dans SAP", FileRowIndex) <> "R" Then
                 If NotifyAvancement IsNot Nothing Then NotifyAvancement((FileRowIndex + 1), FileRowMaxIdx, "Article " & CrtRowReadStatut.ContainerReadValue("ItemCode", FileRowIndex))
                 Dim CrtCreation As Boolean = CrtRowReadStatut.ContainerReadValue("Créer dans SAP", FileRowIndex) = "Y"
 
