@@ -505,9 +505,9 @@ Partial Public MustInherit Class clsObjectForBaseRef
                 Return "Le fichier ne semble pas utiliser le séparateur défini en paramètre."
             End If
 
-            currentlignum += 1
+            If pHasColName Then currentlignum += 1
             Dim vals() As String
-            currentline = strReader.ReadLine()
+            If pHasColName Then currentline = strReader.ReadLine()
             ReadTimeouse = 0
             SplitTimeouse = 0
             SetValueTimeouse = 0
@@ -797,6 +797,7 @@ Partial Public MustInherit Class clsObjectForBaseRef
         Dim TmpTable As String = "OPT1_DVTC_BASEREF_TMP_TRNSTD_" & Format(Now, "yyyyMMddHHmmss")
         Dim d As Date = Now
         Dim bulkCopy As Data.SqlClient.SqlBulkCopy
+        Dim TmpTableCreated As Boolean = False
         Dim dt As New DataTable
         Try
 
@@ -868,6 +869,7 @@ Partial Public MustInherit Class clsObjectForBaseRef
             Next
             sqlInsert.Append(")")
             AdocnSBO.Execute(sql.ToString & ")")
+            TmpTableCreated = True
 
             sql.Clear()
 
@@ -946,7 +948,7 @@ Partial Public MustInherit Class clsObjectForBaseRef
                                     Else
                                         'Et Union ejoute les valeur sdan sl eplan d execution donc l utilise de bind variable peut être rentable au dela de 1000 lignes. On le mettra à la prochaine version si audela de 1000 lignes en recod....
                                         SQLINS.Replace("[""" & col & """]", "'" & StrClean(EnumValue.ToString, False) & "'")
-                                        objInsertRecordSet.SetParams(FieldListCollum(col), Row.Item(col))
+                                        objInsertRecordSet.SetParams(FieldListCollum(col), EnumValue.ToString)
                                     End If
 
                                 Catch ex As Exception
@@ -1016,7 +1018,7 @@ Partial Public MustInherit Class clsObjectForBaseRef
             LastImportErrors = ex.Message
             Return False
         Finally
-            If FoundMapp Then
+            If FoundMapp AndAlso TmpTableCreated Then
                 AdocnSBO.Execute("DROP TABLE " & TmpTable)
             End If
         End Try
@@ -1297,7 +1299,7 @@ Partial Public MustInherit Class clsObjectForBaseRef
         For j As Integer = 0 To ListOfFileRow.Count - 1
             ' Each call evaluates the expression on every loaded row, filling the recoding and SQL
             ' caches. Distinct values come back sorted by the default string comparer.
-            Dim ValFile As String = GetValue(SourceField, SourceValue, ListOfFileRow.Item(j))
+            Dim ValFile As String = If(GetValue(SourceField, SourceValue, ListOfFileRow.Item(j)), "")
             If Not ll.ContainsKey(ValFile) Then ll.Add(ValFile, ValFile)
         Next
         Return ll
