@@ -166,6 +166,7 @@ Public Class frmExports
                         Exit For
                     End If
                 Next
+                If Not matched Then exp = New ExportDefinition
             End If
 
             'Parametres generaux d'un export
