@@ -71,6 +71,7 @@ Public Class frmFilesTransferts
 
         lPlanifTools = New clsPlanifTools(Nothing, False)
         If lPlanifTools.ShowParamsWindows = True Then
+            If LoadedFilesTransfert Is Nothing Then LoadedFilesTransfert = New clsFilesTransfert
             ' The first column holds the key returned by AddPlannif, which is the same key later
             ' passed to Plannifs.Item and Remove.
             lListItem = lstPlanifs.Items.Add(LoadedFilesTransfert.AddPlannif(lPlanifTools.GetObjectData).ToString)
@@ -194,13 +195,13 @@ Public Class frmFilesTransferts
 
     End Sub
     ''' <summary>
-    ''' Each validation of the name box replaces LoadedFilesTransfert with a new object that holds
-    ''' only the name. Schedules and other fields of the previous object are not carried over. bSave
+    ''' Each validation of the name box creates LoadedFilesTransfert if none exists, then sets its
+    ''' name. Schedules of an existing object are kept. bSave
     ''' rebuilds every other field from the controls.
     ''' </summary>
     Private Sub tNom_Validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles tbName.Validated
 
-        LoadedFilesTransfert = New clsFilesTransfert
+        If LoadedFilesTransfert Is Nothing Then LoadedFilesTransfert = New clsFilesTransfert
 
         LoadedFilesTransfert.Name = tbName.Text
 
@@ -374,6 +375,7 @@ Public Class frmFilesTransferts
 
         Dim lThread As Threading.Thread
         Dim iExeState As execState
+        Dim lTransfert As clsFilesTransfert
 
         Try
 
@@ -404,6 +406,7 @@ Public Class frmFilesTransferts
                     ' The transfer is reloaded from storage, so the run uses the last saved
                     ' definition, not unsaved edits in the form.
                     LoadedFilesTransfert = LoadTransfert(lbFilesTransferts.SelectedItem.ToString)
+                    lTransfert = LoadedFilesTransfert
 
                     TabControl1.SelectTab(TabPage5.Name)
                     Me.Refresh()
@@ -414,7 +417,7 @@ Public Class frmFilesTransferts
 
                     ' The worker writes iExeState through the lambda. The Select below reads it
                     ' only after IsAlive turns false, so the value is final by then.
-                    lThread = New Threading.Thread(Sub() iExeState = LoadedFilesTransfert.Execute(True))
+                    lThread = New Threading.Thread(Sub() iExeState = lTransfert.Execute(True))
                     lThread.Start()
 
                     ' This pumps messages so the form keeps repainting while the worker runs, and
@@ -429,10 +432,10 @@ Public Class frmFilesTransferts
                             MsgBox("Execution du transfert de fichiers effectuée.", MsgBoxStyle.Information, Me.Text)
 
                         Case B1_EDI_Tools.modB1EDI.execState.InError
-                            MsgBox("Erreur lors de l'exécution du transfert de fichiers : " & LoadedFilesTransfert.LastErrorDescription, MsgBoxStyle.Exclamation, Me.Text)
+                            MsgBox("Erreur lors de l'exécution du transfert de fichiers : " & lTransfert.LastErrorDescription, MsgBoxStyle.Exclamation, Me.Text)
 
                         Case B1_EDI_Tools.modB1EDI.execState.NotExecute
-                            MsgBox("Exécution du transfert de fichiers non effectuée avec le message suivant : " & vbCrLf & LoadedFilesTransfert.LastErrorDescription, MsgBoxStyle.Information, Me.Text)
+                            MsgBox("Exécution du transfert de fichiers non effectuée avec le message suivant : " & vbCrLf & lTransfert.LastErrorDescription, MsgBoxStyle.Information, Me.Text)
 
                         Case Else
                             MsgBox("Erreur lors de l'exécution du transfert de fichiers : Le renvoi " & iExeState.ToString & " n'est pas géré !", MsgBoxStyle.Critical, Me.Text)
@@ -446,6 +449,7 @@ Public Class frmFilesTransferts
             modB1EDI.SetActionStatus(False)
 
         Catch ex As Exception
+            modB1EDI.SetActionStatus(False)
             MsgBox("ExeTransfert : " & ex.Message, MsgBoxStyle.Critical)
         End Try
 
@@ -490,7 +494,7 @@ Public Class frmFilesTransferts
 
         LoadTransferts()
         FrmClear()
-        ' After "Nouveau", no transfer object exists until the name box is validated.
+        ' After "Nouveau", no transfer object exists until the name box is validated or a schedule is added.
         LoadedFilesTransfert = Nothing
 
     End Sub
