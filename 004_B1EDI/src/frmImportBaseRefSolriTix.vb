@@ -86,6 +86,7 @@ Public Class frmImportBaseRefSolriTix
 
             ' AddPlannif returns the key of the new schedule, and that key becomes the "#" column
             ' text.
+            If LoadedImportBaseRefSolriTix Is Nothing Then LoadedImportBaseRefSolriTix = New clsImportBaseRefSolriTix()
             Dim lvitem As ListViewItem = lstPlanifs.Items.Add(LoadedImportBaseRefSolriTix.AddPlannif(Planif.GetObjectData()).ToString)
             lvitem.SubItems.Add(Planif.GetObjectData().ToString)
 
@@ -250,9 +251,9 @@ Public Class frmImportBaseRefSolriTix
 
     Private Sub tNom_Validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles tNom.Validated
 
-        ' Each validated edit of the name starts a new import object holding only that name. The
-        ' remaining settings are taken from the form when saving.
-        LoadedImportBaseRefSolriTix = New clsImportBaseRefSolriTix()
+        ' A validated edit of the name starts a new import object only when none is loaded, then
+        ' sets its name. The remaining settings are taken from the form when saving.
+        If LoadedImportBaseRefSolriTix Is Nothing Then LoadedImportBaseRefSolriTix = New clsImportBaseRefSolriTix()
         LoadedImportBaseRefSolriTix.Name = tNom.Text
 
     End Sub
@@ -536,6 +537,7 @@ Public Class frmImportBaseRefSolriTix
             SetActionStatus(False)
 
         Catch ex As Exception
+            SetActionStatus(False)
             MsgBox("ExeImportBaseRefSolriTix : " & ex.Message, MsgBoxStyle.Critical)
         End Try
 
@@ -588,7 +590,7 @@ Public Class frmImportBaseRefSolriTix
 
     Private Sub bNew_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles bNew.Click
         ' Reloads the list and clears the form. The import object stays Nothing until the name
-        ' field is validated.
+        ' field is validated or a schedule is added.
         LoadImportsBaseRef()
         FrmClear()
         LoadedImportBaseRefSolriTix = Nothing
