@@ -160,12 +160,16 @@ Partial Public Class frmImports
                 MsgBox(retour, MsgBoxStyle.Critical, Me.Text)
             Else
 
+                modB1EDI.LastStatus = ""
                 Dim impName As String = cImportList.Text
                 Dim listIMPx As ImportDefinition
                 listIMPx = ImportDefinition.FromXML(Objets.GlobalGetSetting("B1-EDI", "ConfigImp", impName, Nothing, Nothing))
 
                 ' List All Sources in Import
-                Dim lKeys As String() = Registry.LocalMachine.OpenSubKey("Software").OpenSubKey("IXVINOR").OpenSubKey("B1-EDI").OpenSubKey("ConfigImp").GetValueNames()
+                Dim lKeys As String()
+                Using rkConfigImp As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\IXVINOR\B1-EDI\ConfigImp")
+                    lKeys = rkConfigImp.GetValueNames()
+                End Using
                 For Each sKey As String In lKeys
                     If sKey.StartsWith("Source") Then ' Is a Source
                         Dim suffixe As String = sKey.Replace("Source", "")
@@ -206,6 +210,7 @@ Partial Public Class frmImports
                         End If
                     End If
                 Next
+                If modB1EDI.LastStatus <> "" Then MsgBox(modB1EDI.LastStatus, MsgBoxStyle.Exclamation, Me.Text)
 
                 If listIMPx.Execute(True) Then
                     ' Both counts at zero means there was nothing to import. Otherwise the failed
