@@ -45,6 +45,7 @@ Partial Public Class frmImports
                         Exit For
                     End If
                 Next
+                If Not IsNewIMport Then NewImportdef = New ImportDefinition
             End If
 
 
@@ -460,7 +461,10 @@ Partial Public Class frmImports
         ' A missing key makes OpenSubKey return Nothing, and the next call throws. Any such error
         ' returns whatever was collected so far, possibly an empty list.
         Try
-            Dim configNames() As String = Registry.LocalMachine.OpenSubKey("Software").OpenSubKey("IXVINOR").OpenSubKey("B1-EDI").OpenSubKey("ConfigImp").GetValueNames()
+            Dim configNames() As String = Nothing
+            Using configKey As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\IXVINOR\B1-EDI\ConfigImp")
+                configNames = configKey.GetValueNames()
+            End Using
             For i As Integer = 0 To configNames.Length - 1
                 Dim configName As String = configNames(i)
                 ' For format ID "F1", the value "SourceF1_Depot" gives "Depot". A bare "SourceF1"
