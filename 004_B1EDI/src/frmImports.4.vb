@@ -553,6 +553,8 @@ Partial Public Class frmImports
                     Catch ex As Exception
                         Throw New Exception("Erreur lors de la suppression du fichier de test, vérifier que vous avez l'autorisation de supprimer un fichier sur le serveur FTP." & vbCrLf & ex.Message)
                     End Try
+                Else
+                    Throw New Exception("Le serveur FTP n'a pas accepté le fichier de test.")
                 End If
             Catch ex As Exception
                 Throw New Exception("Échec lors de l'envoi du fichier de test, vérifier que vous avez l'autorisation d'écrire sur le serveur FTP." & vbCrLf & ex.Message)
