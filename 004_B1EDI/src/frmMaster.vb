@@ -204,6 +204,8 @@ FinErreur:
             End Select
         Catch ex As Exception
             StatutService.Image = ImageList1.Images(3)
+        Finally
+            scService.Dispose()
         End Try
     End Sub
 
@@ -367,9 +369,13 @@ FinErreur:
                     Throw New Exception("Erreur lors de la création de la connexion : " & ex.Message, ex)
                 End Try
 
-                Dim fmt As New B1_EDI_FileFormat.Format_BaseEDI
-                fmt.CheckInstall(SBOTools.SBOcomp)
-                fmt.CheckSQLInstall(CnxAdo)
+                Try
+                    Dim fmt As New B1_EDI_FileFormat.Format_BaseEDI
+                    fmt.CheckInstall(SBOTools.SBOcomp)
+                    fmt.CheckSQLInstall(CnxAdo)
+                Finally
+                    If CnxAdo IsNot Nothing AndAlso (CnxAdo.State And ADODB.ObjectStateEnum.adStateOpen) <> 0 Then CnxAdo.Close()
+                End Try
                 MsgBox("Ok", MsgBoxStyle.Information)
             End If
         Catch ex As Exception
@@ -438,8 +444,6 @@ FinErreur:
         End If
         If Fbd.ShowDialog() = DialogResult.OK Then
             tRepLogImport.Text = Fbd.SelectedPath
-        Else
-            tRepLogImport.Text = ""
         End If
     End Sub
 
