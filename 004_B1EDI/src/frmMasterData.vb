@@ -128,7 +128,7 @@ Public Class frmMasterData
                             ' runs UpdateExportExec through SelectedIndexChanged, and that refills
                             ' the day list and resets it to "1" or "Lundi". A day set first would
                             ' be overwritten.
-                            Me.cExportPlanifName.Text = "chaque mois"
+                            Me.cExportPlanifName.Text = "chaque mois "
                             Me.cExportPlanifLe.Text = MasterData_Export_ExecProperties.ExecPlanifDay.ToString
                         Case ExecutionProperties.Planif_Type.Chaque_semaine
                             Me.cExportPlanifName.Text = "chaque semaine"
@@ -156,10 +156,10 @@ Public Class frmMasterData
     Private Sub UpdateImportExec(Optional ByVal MasterData_Import_ExecProperties As ExecutionProperties = Nothing)
         If MasterData_Import_ExecProperties Is Nothing Then
             If Me.crExecImportPlanif.Checked Then
-                Me.tImportPlanifHeure.Enabled = True
-                Me.cImportPlanifLe.Enabled = True
-                Me.cImportPlanifName.Enabled = True
-                Me.cImportPlanifUneFois_Date.Enabled = True
+                Me.tImportPlanifHeure.Enabled = Me.cImportActive.Checked
+                Me.cImportPlanifLe.Enabled = Me.cImportActive.Checked
+                Me.cImportPlanifName.Enabled = Me.cImportActive.Checked
+                Me.cImportPlanifUneFois_Date.Enabled = Me.cImportActive.Checked
                 Me.tImportFreqScan.Enabled = False
                 Me.cImportInterval.Enabled = False
             Else
@@ -167,8 +167,8 @@ Public Class frmMasterData
                 Me.cImportPlanifLe.Enabled = False
                 Me.cImportPlanifName.Enabled = False
                 Me.cImportPlanifUneFois_Date.Enabled = False
-                Me.tImportFreqScan.Enabled = True
-                Me.cImportInterval.Enabled = True
+                Me.tImportFreqScan.Enabled = Me.cImportActive.Checked
+                Me.cImportInterval.Enabled = Me.cImportActive.Checked
             End If
             Dim num As Integer
             Select Case Me.cImportPlanifName.Text.Trim
@@ -677,8 +677,9 @@ foundmdef:
                     Exit Sub
                 End If
             End If
-            ' Flags a manual run in progress. Every normal exit below resets it.
+            ' Flags a manual run in progress. Every exit below resets it.
             modB1EDI.SetActionStatus(True)
+            Try
             Dim NbData As Integer = CType(IXVINOR_ClassLib.Objets.GlobalGetSetting("B1-EDI", "ConfigData", "NbData", -1, Nothing), Integer)
             Dim idata As Integer
             Dim ft As B1_EDI_FileFormat.clsFileFormatType
@@ -727,7 +728,6 @@ foundmdef:
                                     ' storage.
                                     IXVINOR_ClassLib.Objets.GlobalSaveSetting("B1-EDI", "ConfigData", "DATA" + idata.ToString, mdef.ToXML, Nothing)
                                     LoadMasterData()
-                                    modB1EDI.SetActionStatus(False)
                                     Exit Sub
                                 End If
                             Next
@@ -736,7 +736,9 @@ foundmdef:
                     mdef = Nothing
                 End If
             Next
-            modB1EDI.SetActionStatus(False)
+            Finally
+                modB1EDI.SetActionStatus(False)
+            End Try
         End If
     End Sub
 
