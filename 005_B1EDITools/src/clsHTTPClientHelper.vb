@@ -15,7 +15,11 @@ Public Class clsHTTPClientHelper
 
     Public Sub Download(Optional ByVal pDirectoryTo As String = "", Optional ByVal pNewFileName As String = "", Optional ByRef pPB As System.Windows.Forms.ProgressBar = Nothing)
         If pDirectoryTo = "" Then pDirectoryTo = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal).ToString
-        If pNewFileName = "" Then pNewFileName = URL.Split("/")(URL.Split("/").Length - 1)
+        If pNewFileName = "" Then
+            Dim uriSegments As String() = New Uri(URL).Segments
+            pNewFileName = uriSegments(uriSegments.Length - 1).TrimEnd("/"c)
+            If pNewFileName = "" Then pNewFileName = New Uri(URL).Host
+        End If
         DownloadFileHTTP(URL, pDirectoryTo & "\" & pNewFileName, pPB)
     End Sub
 
