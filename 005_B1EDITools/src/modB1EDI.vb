@@ -468,6 +468,8 @@ Partial Public Module modB1EDI
                         Throw New Exception(mimeMail.LastErrorString)
                     End If
                 End If
+                mimeMail.Release()
+                Return False
             Catch ex As Exception
                 LastMailError = ex.Message
                 mimeMail.Release()
@@ -819,6 +821,9 @@ Partial Public Module modB1EDI
                         MsgBox("Erreur lors de la suppression du fichier de test, vérifier que vous avez l'autorisation de supprimer un fichier sur le serveur FTP." & vbCrLf & ex.Message, MsgBoxStyle.Critical)
                         Return
                     End Try
+                Else
+                    MsgBox("Échec lors de l'envoi du fichier de test, vérifier que vous avez l'autorisation d'écrire sur le serveur FTP.", MsgBoxStyle.Critical)
+                    Return
                 End If
             Catch ex As Exception
                 MsgBox("Échec lors de l'envoi du fichier de test, vérifier que vous avez l'autorisation d'écrire sur le serveur FTP." & vbCrLf & ex.Message, MsgBoxStyle.Critical)
@@ -1099,7 +1104,8 @@ Partial Public Module modB1EDI
         Try
             ' Reads the registry key directly under HKLM\Software\IXVINOR\<AppName>\ConfigImp. Any
             ' missing key or access error is caught and yields an empty list.
-            For Each ltmp In Registry.LocalMachine.OpenSubKey("Software").OpenSubKey("IXVINOR").OpenSubKey(AppName).OpenSubKey(RegEntryImports).GetValueNames
+            Using lKeySoft As RegistryKey = Registry.LocalMachine.OpenSubKey("Software"), lKeyIx As RegistryKey = lKeySoft.OpenSubKey("IXVINOR"), lKeyApp As RegistryKey = lKeyIx.OpenSubKey(AppName), lKeyImp As RegistryKey = lKeyApp.OpenSubKey(RegEntryImports)
+            For Each ltmp In lKeyImp.GetValueNames
                 lSubString = ltmp.Replace("Source", "")
                 ' "SourceABC_FTP1" with format ABC yields "FTP1". The bare "SourceABC" is skipped.
                 ' A longer format ID sharing the prefix, such as "SourceABCD_1", is added
@@ -1108,6 +1114,7 @@ Partial Public Module modB1EDI
                     lStrCol.Add(ltmp.Replace("Source" & lFileFormat & "_", ""))
                 End If
             Next
+            End Using
         Catch ex As Exception
 
         End Try
