@@ -1018,8 +1018,8 @@ Partial Public Class clsDocBaseEDI_Carton
                             ' the components. They are summed per slot and posted once on the kit
                             ' parent after the loop. Example: slot 1 amounts of 0.50 and 1.20 on
                             ' two components give one parent expense of 1.70. The fret code for
-                            ' each slot is looked up only on the first component, while -1 still
-                            ' means "not looked up"; later components only add to the amount.
+                            ' each slot is looked up on the components until one gives a code above
+                            ' zero (0 means no eco-tax); the components only add to the amount.
                             If sOptEcoNomencl = "Y" Then
                                 For ind As Integer = 0 To 2
                                     Select Case ind
@@ -1030,7 +1030,7 @@ Partial Public Class clsDocBaseEDI_Carton
                                                                                            CountryB, _
                                                                                            IXVINOR_SBOClass.clsEcotaxe.CardCodeIsExclude(oDocDI.GetProp("CardCode", True)), _
                                                                                            dQtyLine, oDoc.DocObjectCodeEx)
-                                            If nFretCode1 = -1 Then
+                                            If nFretCode1 <= 0 Then
                                                 nFretCode1 = IXVINOR_SBOClass.clsEcotaxe.GetFretCode(oDocDI.Lines.GetProp("ItemCode"), ind + 1, _
                                                 CountryS, _
                                                 CountryB, _
@@ -1046,7 +1046,7 @@ Partial Public Class clsDocBaseEDI_Carton
                                                                                            dQtyLine, oDoc.DocObjectCodeEx)
 
 
-                                            If nFretCode2 = -1 Then
+                                            If nFretCode2 <= 0 Then
                                                 nFretCode2 = IXVINOR_SBOClass.clsEcotaxe.GetFretCode(oDocDI.Lines.GetProp("ItemCode"), ind + 1, _
                                                 CountryS, _
                                                 CountryB, _
@@ -1061,7 +1061,7 @@ Partial Public Class clsDocBaseEDI_Carton
                                                                                            dQtyLine, oDoc.DocObjectCodeEx)
 
 
-                                            If nFretCode3 = -1 Then
+                                            If nFretCode3 <= 0 Then
                                                 nFretCode3 = IXVINOR_SBOClass.clsEcotaxe.GetFretCode(oDocDI.Lines.GetProp("ItemCode"), ind + 1, _
                                                 CountryS, _
                                                 CountryB, _
@@ -1124,13 +1124,13 @@ Partial Public Class clsDocBaseEDI_Carton
                 Next
                 ' This posts the totals gathered in the component loop onto the parent line
                 ' (iLigKit). It uses GroupCode 0 to 2 for slots 1 to 3, the same order as the
-                ' per-line eco-tax. A slot is skipped only when its fret code was never looked up.
+                ' per-line eco-tax. A slot is skipped when its fret code is not above zero.
                 If sOptEcoNomencl = "Y" Then
                     ' The Lines cursor sits on the last component after the loop, so it is moved
                     ' back to the kit parent before the summed eco-taxes are attached there.
                     oDocDI.Lines.SetCurrentLine(iLigKit)
                     With oDocDI.Lines.Expenses
-                        If nFretCode1 <> -1 Then
+                        If nFretCode1 > 0 Then
                             .Add()
                             .SetProp("LineNumber", Objets.GetStr(iLigKit), True, True)
                             .SetProp("GroupCode", 0, True, True)
@@ -1138,7 +1138,7 @@ Partial Public Class clsDocBaseEDI_Carton
                             .LineTotal = dAmount1
                             .SetProp("VatGroup", sVteTaxCode, True, True)
                         End If
-                        If nFretCode2 <> -1 Then
+                        If nFretCode2 > 0 Then
                             .Add()
                             .SetProp("LineNumber", Objets.GetStr(iLigKit), True, True)
                             .SetProp("GroupCode", 1, True, True)
@@ -1146,7 +1146,7 @@ Partial Public Class clsDocBaseEDI_Carton
                             .LineTotal = dAmount2
                             .SetProp("VatGroup", sVteTaxCode, True, True)
                         End If
-                        If nFretCode3 <> -1 Then
+                        If nFretCode3 > 0 Then
                             .Add()
                             .SetProp("LineNumber", Objets.GetStr(iLigKit), True, True)
                             .SetProp("GroupCode", 2, True, True)
