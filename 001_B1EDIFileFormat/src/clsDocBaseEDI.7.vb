@@ -860,7 +860,7 @@ Partial Public Class clsDocBaseEDI
                                         If index = 0 Then
                                             sumLineFaterAmount1 += clsEcotaxe.GetAmount(clD.Lines.GetProp("ItemCode"), index + 1, DStr2Date(clD.GetProp("TaxDate")), CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), _TempQuantity, oDoc.DocObjectCodeEx)
 
-                                            If oFretCode1 = -1 Then oFretCode1 = clsEcotaxe.GetFretCode(clD.Lines.GetProp("ItemCode"), index + 1, CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), oDoc.DocObjectCodeEx)
+                                            If oFretCode1 <= 0 Then oFretCode1 = clsEcotaxe.GetFretCode(clD.Lines.GetProp("ItemCode"), index + 1, CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), oDoc.DocObjectCodeEx)
 
                                             If sumLineFaterVatCode1 = "" Then
                                                 sumLineFaterVatCode1 = clsEcotaxe.GetVatCode(clD.GetProp("CardCode"), .ItemCode, index + 1, CountryS, CountryB, oDoc.DocObjectCodeEx)
@@ -870,7 +870,7 @@ Partial Public Class clsDocBaseEDI
                                         If index = 1 Then
                                             sumLineFaterAmount2 += clsEcotaxe.GetAmount(clD.Lines.GetProp("ItemCode"), index + 1, DStr2Date(clD.GetProp("TaxDate")), CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), _TempQuantity, oDoc.DocObjectCodeEx)
 
-                                            If oFretCode2 = -1 Then oFretCode2 = clsEcotaxe.GetFretCode(clD.Lines.GetProp("ItemCode"), index + 1, CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), oDoc.DocObjectCodeEx)
+                                            If oFretCode2 <= 0 Then oFretCode2 = clsEcotaxe.GetFretCode(clD.Lines.GetProp("ItemCode"), index + 1, CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), oDoc.DocObjectCodeEx)
 
                                             If sumLineFaterVatCode2 = "" Then
                                                 sumLineFaterVatCode2 = clsEcotaxe.GetVatCode(clD.GetProp("CardCode"), .ItemCode, index + 1, CountryS, CountryB, oDoc.DocObjectCodeEx)
@@ -880,7 +880,7 @@ Partial Public Class clsDocBaseEDI
                                         If index = 2 Then
                                             sumLineFaterAmount3 += clsEcotaxe.GetAmount(clD.Lines.GetProp("ItemCode"), index + 1, DStr2Date(clD.GetProp("TaxDate")), CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), _TempQuantity, oDoc.DocObjectCodeEx)
 
-                                            If oFretCode3 = -1 Then oFretCode3 = clsEcotaxe.GetFretCode(clD.Lines.GetProp("ItemCode"), index + 1, CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), oDoc.DocObjectCodeEx)
+                                            If oFretCode3 <= 0 Then oFretCode3 = clsEcotaxe.GetFretCode(clD.Lines.GetProp("ItemCode"), index + 1, CountryS, CountryB, clsEcotaxe.CardCodeIsExclude(clD.GetProp("CardCode")), oDoc.DocObjectCodeEx)
 
                                             If sumLineFaterVatCode3 = "" Then
                                                 sumLineFaterVatCode3 = clsEcotaxe.GetVatCode(clD.GetProp("CardCode"), .ItemCode, index + 1, CountryS, CountryB, oDoc.DocObjectCodeEx)
@@ -928,9 +928,9 @@ Partial Public Class clsDocBaseEDI
                         clD.Lines.SetCurrentLine(nFatherLine)
 
                         With clD.Lines.Expenses
-                            ' -1 remains when no component went through the UDO branch, for
-                            ' example in UDT mode, and then nothing is added for that slot.
-                            If oFretCode1 <> -1 Then
+                            ' A slot gets nothing unless its fret code is above zero: -1 when no component
+                            ' went through the UDO branch (UDT mode), 0 when none has that eco-tax.
+                            If oFretCode1 > 0 Then
                                 .Add()
                                 .SetProp("LineNumber", GetStr(nFatherLine))
                                 .SetProp("GroupCode", CStr(0))
@@ -939,7 +939,7 @@ Partial Public Class clsDocBaseEDI
                                 .SetProp("VatGroup", sumLineFaterVatCode1)
                             End If
 
-                            If oFretCode2 <> -1 Then
+                            If oFretCode2 > 0 Then
                                 .Add()
                                 .SetProp("LineNumber", GetStr(nFatherLine))
                                 .SetProp("GroupCode", CStr(1))
@@ -948,7 +948,7 @@ Partial Public Class clsDocBaseEDI
                                 .SetProp("VatGroup", sumLineFaterVatCode2)
                             End If
 
-                            If oFretCode3 <> -1 Then
+                            If oFretCode3 > 0 Then
                                 .Add()
                                 .SetProp("LineNumber", GetStr(nFatherLine))
                                 .SetProp("GroupCode", CStr(2))
