@@ -961,8 +961,11 @@ Public MustInherit Class clsFileFormatType
                     If Not subFile.Replace("/", "\").EndsWith(nFile) Then
                         If Not subFile.ToLower.EndsWith(".pdf") Then
                             subreader = New StreamReader(subFile, System.Text.Encoding.GetEncoding(28591))
-                            writer.Write(subreader.ReadToEnd())
-                            subreader.Close()
+                            Try
+                                writer.Write(subreader.ReadToEnd())
+                            Finally
+                                subreader.Close()
+                            End Try
                         Else
                             ' PDF files are not appended. They stay in the list after the .edi file at
                             ' index 0.
@@ -1408,6 +1411,7 @@ Public MustInherit Class clsFileFormatType
                 oDocSource.Lines.SetCurrentLine(LineNum)
                 If oDocSource.Lines.Quantity <> 0 Then Return True
                 LineNum += 1
+                If LineNum <= oDocSource.Lines.Count - 1 Then oDocSource.Lines.SetCurrentLine(LineNum)
             End While
         End If
 
