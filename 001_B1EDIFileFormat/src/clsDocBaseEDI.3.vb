@@ -21,6 +21,7 @@ Partial Public Class clsDocBaseEDI
 
         Dim oImportRst As SAPbobsCOM.Recordset
         oImportRst = pCompany.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        Try
         Dim strSQL As String = String.Concat("SELECT * FROM """, clsFileFormatType.buildImportDBName(pCompany), """..""Import_Entete"" WHERE ""EntryB1EDI"" = ", EntryB1EDI.ToString)
         ' Staging tables are addressed as Database..Table, which takes the default schema. On HANA
         ' the schema is named directly, so the separator becomes a single dot. The replace cannot
@@ -135,6 +136,9 @@ Partial Public Class clsDocBaseEDI
         Loop
 
         Return DocEDI
+        Finally
+            modFileFormatTools.ReleaseComObject(oImportRst)
+        End Try
 
     End Function
 
