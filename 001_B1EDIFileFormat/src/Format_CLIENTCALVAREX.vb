@@ -346,9 +346,9 @@ Public Class Format_CLIENTCALVAREX
         Try
             For Each fn2 In System.IO.Directory.GetFiles(Dir)
                 If Not System.IO.Path.Combine(Dir, NomFichier).Replace("/", "\") = fn2.Replace("/", "\") Then
-                    Dim v As New System.IO.StreamReader(fn2, System.Text.Encoding.GetEncoding("iso-8859-15"))
-                    fich.Write(v.ReadToEnd)
-                    v.Close()
+                    Using v As New System.IO.StreamReader(fn2, System.Text.Encoding.GetEncoding("iso-8859-15"))
+                        fich.Write(v.ReadToEnd)
+                    End Using
                 End If
             Next
         Finally
