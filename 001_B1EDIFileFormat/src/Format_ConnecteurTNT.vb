@@ -185,8 +185,11 @@ Public Class Format_ConnecteurTNT
                         'Rien à faire
                     Else
                         oRead = New System.IO.StreamReader(CStr(sTmp))
-                        oWrite.Write(oRead.ReadToEnd)
-                        oRead.Close()
+                        Try
+                            oWrite.Write(oRead.ReadToEnd)
+                        Finally
+                            oRead.Close()
+                        End Try
                     End If
 
 
