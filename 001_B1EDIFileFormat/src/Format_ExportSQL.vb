@@ -144,8 +144,11 @@ Public Class Format_ExportSQL
                         ' Parts are read with the writer's encoding, so the text is decoded with the
                         ' same code page it was written in.
                         sr = New System.IO.StreamReader(currentFile, sw.Encoding)
-                        sw.Write(sr.ReadToEnd())
-                        sr.Close()
+                        Try
+                            sw.Write(sr.ReadToEnd())
+                        Finally
+                            sr.Close()
+                        End Try
                     End If
                 Next
             Finally
