@@ -271,9 +271,9 @@ Partial Public Class Format_Fenbetor
                     ' The merged file is itself a .TXT in Dir and is open for writing, so it is
                     ' skipped by full path.
                     If System.IO.Path.Combine(Dir, NewFileName).Replace("/", "\") <> Fich.Replace("/", "\") Then
-                        Dim oFile As New StreamReader(Fich, System.Text.Encoding.GetEncoding("iso-8859-1"))
-                        oNewFile.Write(oFile.ReadToEnd)
-                        oFile.Close()
+                        Using oFile As New StreamReader(Fich, System.Text.Encoding.GetEncoding("iso-8859-1"))
+                            oNewFile.Write(oFile.ReadToEnd)
+                        End Using
                     End If
                 ElseIf Fich.ToLower.EndsWith(".pdf") Then
                     ' PDF names are recorded as files to send. The merged file is added after them.
