@@ -233,18 +233,18 @@ Public Class Format_MIRELOR
                 ' Slashes are normalised on both sides so the comparison does not depend on the
                 ' separator style of the path.
                 If IO.Path.Combine(Dir, fileNameE).Replace("/", "\") <> Fichier.Replace("/", "\") Then
-                    Dim fileReader As New System.IO.StreamReader(Fichier, System.Text.Encoding.GetEncoding("iso-8859-15"))
-                    fileWriterE.Write(fileReader.ReadToEnd)
-                    fileReader.Close()
+                    Using fileReader As New System.IO.StreamReader(Fichier, System.Text.Encoding.GetEncoding("iso-8859-15"))
+                        fileWriterE.Write(fileReader.ReadToEnd)
+                    End Using
                 End If
 
             ElseIf Fichier.Contains("LIGNE") Then
 
                 If IO.Path.Combine(Dir, fileNameL).Replace("/", "\") <> Fichier.Replace("/", "\") Then
 
-                    Dim fileReader As New System.IO.StreamReader(Fichier, System.Text.Encoding.GetEncoding("iso-8859-15"))
-                    fileWriterL.Write(fileReader.ReadToEnd)
-                    fileReader.Close()
+                    Using fileReader As New System.IO.StreamReader(Fichier, System.Text.Encoding.GetEncoding("iso-8859-15"))
+                        fileWriterL.Write(fileReader.ReadToEnd)
+                    End Using
                 End If
 
             End If
