@@ -335,9 +335,9 @@ having Sum(T0.[AllocQty])<>0")
                     If Path.Combine(Dir, MasterFile).Replace("/", "\") = oFile.Replace("/", "\") Then
 
                     Else
-                        Dim sFile As New StreamReader(oFile, Text.Encoding.GetEncoding("iso-8859-1"))
-                        sMasterFile.Write(sFile.ReadToEnd)
-                        sFile.Close()
+                        Using sFile As New StreamReader(oFile, Text.Encoding.GetEncoding("iso-8859-1"))
+                            sMasterFile.Write(sFile.ReadToEnd)
+                        End Using
                     End If
                 ElseIf oFile.ToLower.EndsWith(".pdf") Then
                     ' The bare name of each PDF is recorded, then the master file name last.
