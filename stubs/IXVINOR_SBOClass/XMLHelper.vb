@@ -545,8 +545,11 @@ Public NotInheritable Class XMLHelper
                 End Get
             End Property
 
-            ''' <summary>Adds a line after the others and makes it the current one.</summary>
+            ''' <summary>Adds a line after the others and makes it the current one. The first line exists from the start: an
+            ''' Add while it is still empty makes it the current one, so a document built by an Add before each line numbers its
+            ''' lines from 0, as SetCurrentLine(LineNum) reads them.</summary>
             Public Sub Add()
+                If Count = 1 AndAlso Not CType(_Table.SelectNodes("row")(0), XmlElement).HasChildNodes Then _Index = 0 : Return
                 _Table.AppendChild(_Table.OwnerDocument.CreateElement("row"))
                 _Index = Count - 1
             End Sub
