@@ -229,7 +229,7 @@ Public Class frmMasterData
                         Case ExecutionProperties.Planif_Type.Chaque_mois
                             ' Set the name before the day, for the same reason as on the export
                             ' side: a name change refills cImportPlanifLe and resets its value.
-                            Me.cImportPlanifName.Text = "chaque mois"
+                            Me.cImportPlanifName.Text = "chaque mois "
                             Me.cImportPlanifLe.Text = MasterData_Import_ExecProperties.ExecPlanifDay.ToString
                         Case ExecutionProperties.Planif_Type.Chaque_semaine
                             Me.cImportPlanifName.Text = "chaque semaine"
@@ -576,51 +576,42 @@ foundmdef:
     End Sub
 
     Private Sub bExportSearchSaveDir_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bExportSearchSaveDir.Click
-        ' Browsing is rooted at My Computer. Cancel clears the field rather than keeping the old
-        ' path.
+        ' Browsing is rooted at My Computer. Cancel keeps the old path.
         Dim fb As New FolderBrowserDialog
         fb.RootFolder = Environment.SpecialFolder.MyComputer
         fb.SelectedPath = tExportSaveDir.Text
         If fb.ShowDialog = Windows.Forms.DialogResult.OK Then
             tExportSaveDir.Text = fb.SelectedPath
-        Else
-            tExportSaveDir.Text = ""
         End If
     End Sub
 
     Private Sub bImportSearchSaveDir_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bImportSearchSaveDir.Click
-        ' Cancel clears the field, as in the other browse buttons.
+        ' Cancel keeps the old path, as in the other browse buttons.
         Dim fb As New FolderBrowserDialog
         fb.RootFolder = Environment.SpecialFolder.MyComputer
         fb.SelectedPath = tImportSaveDir.Text
         If fb.ShowDialog = Windows.Forms.DialogResult.OK Then
             tImportSaveDir.Text = fb.SelectedPath
-        Else
-            tImportSaveDir.Text = ""
         End If
     End Sub
 
     Private Sub bExportSearchRep_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bExportSearchRep.Click
-        ' Only enabled in local mode. Cancel clears the folder.
+        ' Only enabled in local mode.
         Dim fb As New FolderBrowserDialog
         fb.RootFolder = Environment.SpecialFolder.MyComputer
         fb.SelectedPath = tExportLocalRep.Text
         If fb.ShowDialog = Windows.Forms.DialogResult.OK Then
             tExportLocalRep.Text = fb.SelectedPath
-        Else
-            tExportLocalRep.Text = ""
         End If
     End Sub
 
     Private Sub bImportSearchRep_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bImportSearchRep.Click
-        ' Only enabled in local mode. Cancel clears the folder.
+        ' Only enabled in local mode.
         Dim fb As New FolderBrowserDialog
         fb.RootFolder = Environment.SpecialFolder.MyComputer
         fb.SelectedPath = tImportLocalRep.Text
         If fb.ShowDialog = Windows.Forms.DialogResult.OK Then
             tImportLocalRep.Text = fb.SelectedPath
-        Else
-            tImportLocalRep.Text = ""
         End If
     End Sub
 
