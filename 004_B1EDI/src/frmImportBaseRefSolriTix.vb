@@ -498,6 +498,7 @@ Public Class frmImportBaseRefSolriTix
                     ' The import is read again from the settings, so the saved version runs rather
                     ' than unsaved edits in the form.
                     LoadedImportBaseRefSolriTix = clsImportBaseRefSolriTix.FromXML(GlobalGetSetting("B1-EDI", "ImportBaseRefSolriTix", lbImportBaseRefDevTec.SelectedItem.ToString, Nothing, Nothing))
+                    Dim lImport As clsImportBaseRefSolriTix = LoadedImportBaseRefSolriTix
                     TabControl1.SelectTab(TabPage5.Name)
                     Me.Refresh()
                     ' The progress bar, grid and time label are handed to the import so it can
@@ -508,7 +509,7 @@ Public Class frmImportBaseRefSolriTix
 
                     ' Result is written by the worker thread and read only after the wait loop
                     ' sees the thread finish.
-                    Dim th As New System.Threading.Thread(Sub() Result = LoadedImportBaseRefSolriTix.Execute(True))
+                    Dim th As New System.Threading.Thread(Sub() Result = lImport.Execute(True))
                     th.Start()
 
                     ' Pumping messages while waiting keeps the window painting, so the grid and
@@ -523,9 +524,9 @@ Public Class frmImportBaseRefSolriTix
                         Case execState.OK
                             MsgBox("Execution de l'import base référence SolriTix effectuée.", MsgBoxStyle.Information, Me.Text)
                         Case execState.InError
-                            MsgBox("Erreur lors de l'exécution de l'import base référence SolriTix : " & LoadedImportBaseRefSolriTix.LastErrorDescription, MsgBoxStyle.Exclamation, Me.Text)
+                            MsgBox("Erreur lors de l'exécution de l'import base référence SolriTix : " & lImport.LastErrorDescription, MsgBoxStyle.Exclamation, Me.Text)
                         Case execState.NotExecute
-                            MsgBox("Exécution de 'import base référence SolriTix non effectuée avec le message suivant : " & vbNewLine & LoadedImportBaseRefSolriTix.LastErrorDescription, MsgBoxStyle.Information, Me.Text)
+                            MsgBox("Exécution de 'import base référence SolriTix non effectuée avec le message suivant : " & vbNewLine & lImport.LastErrorDescription, MsgBoxStyle.Information, Me.Text)
                         Case Else
                             MsgBox("Erreur lors de l'exécution de l'import base référence SolriTix : Le renvoi " & Result.ToString & " n'est pas géré !", MsgBoxStyle.Critical, Me.Text)
                     End Select
