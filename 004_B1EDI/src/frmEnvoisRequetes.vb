@@ -47,6 +47,7 @@ Public Class frmEnvoisRequetes
         Dim Plannify As New clsPlanifTools(Nothing, False)
 
         If Plannify.ShowParamsWindows = True Then
+            If LoadedEnvois Is Nothing Then LoadedEnvois = New EnvoisRequeteDefinition
             ' The number returned by AddPlannif becomes the first column, which the update and
             ' delete handlers rely on.
             Dim Elem As ListViewItem = lstPlanifs.Items.Add(LoadedEnvois.AddPlannif(Plannify.GetObjectData()).ToString())
@@ -158,11 +159,11 @@ Public Class frmEnvoisRequetes
     End Sub
 
     ''' <summary>
-    ''' This replaces the in-memory export with a new object each time the name box is validated.
-    ''' Values held only in LoadedEnvois, such as schedules, are not carried over.
+    ''' This creates the in-memory export when none is loaded, then sets its name. Values held
+    ''' only in LoadedEnvois, such as schedules, are kept.
     ''' </summary>
     Private Sub tNom_Validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles tNom.Validated
-        LoadedEnvois = New EnvoisRequeteDefinition
+        If LoadedEnvois Is Nothing Then LoadedEnvois = New EnvoisRequeteDefinition
         LoadedEnvois.Name = tNom.Text
     End Sub
 
@@ -377,6 +378,7 @@ Public Class frmEnvoisRequetes
             End If
             modB1EDI.SetActionStatus(False)
         Catch ex As Exception
+            modB1EDI.SetActionStatus(False)
             MsgBox("ExeEnvoi : " & ex.Message, MsgBoxStyle.Critical)
         End Try
     End Sub
@@ -387,10 +389,6 @@ Public Class frmEnvoisRequetes
         FolderSearch.SelectedPath = tRepFiles.Text
         If FolderSearch.ShowDialog() = Windows.Forms.DialogResult.OK Then
             tRepFiles.Text = FolderSearch.SelectedPath
-        Else
-            ' Cancelling the dialog empties the working folder. The box is read-only, so this
-            ' dialog is the only way to set it.
-            tRepFiles.Text = ""
         End If
     End Sub
 
@@ -407,9 +405,6 @@ Public Class frmEnvoisRequetes
 
         If FolderSearch.ShowDialog() = Windows.Forms.DialogResult.OK Then
             tCopieRep.Text = FolderSearch.SelectedPath
-        Else
-            ' Cancelling the dialog empties the copy folder.
-            tCopieRep.Text = ""
         End If
     End Sub
 
@@ -420,7 +415,7 @@ Public Class frmEnvoisRequetes
     Private Sub bNew_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bNew.Click
         LoadEnvoisList()
         Call FrmClear()
-        ' LoadedEnvois stays Nothing until the name box is validated.
+        ' LoadedEnvois stays Nothing until the name box is validated or a schedule is added.
         LoadedEnvois = Nothing
     End Sub
 
