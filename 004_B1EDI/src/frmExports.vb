@@ -491,10 +491,6 @@ Public Class frmExports
         fb.SelectedPath = tRepFiles.Text
         If fb.ShowDialog = Windows.Forms.DialogResult.OK Then
             tRepFiles.Text = fb.SelectedPath
-        Else
-            ' Cancelling the dialog empties the field rather than keeping the previous path, and
-            ' the other browse buttons behave the same way.
-            tRepFiles.Text = ""
         End If
     End Sub
 
@@ -509,6 +505,7 @@ Public Class frmExports
                       MsgBoxStyle.OkCancel Or MsgBoxStyle.DefaultButton2) = MsgBoxResult.Cancel Then Exit Sub
         End If
         SetActionStatus(True)
+        Try
         ' CheckLicenses returns "OK" or the message to display.
         Dim LicStatus As String = B1_EDI_Tools.CheckLicenses(True)
         If LicStatus <> "OK" Then
@@ -530,7 +527,9 @@ Public Class frmExports
                 End If
             End If
         End If
-        SetActionStatus(False)
+        Finally
+            SetActionStatus(False)
+        End Try
     End Sub
 
     Private Sub bExportAll_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bExportAll.Click
@@ -656,8 +655,6 @@ Public Class frmExports
 
         If fb.ShowDialog = Windows.Forms.DialogResult.OK Then
             tCopieRep.Text = fb.SelectedPath
-        Else
-            tCopieRep.Text = ""
         End If
     End Sub
 
