@@ -153,6 +153,7 @@ Partial Public Class frmImports
                 Exit Sub
             End If
             SetActionStatus(True)
+            Try
 
             Dim retour As String = CheckLicenses(True)
 
@@ -231,7 +232,9 @@ Partial Public Class frmImports
 
             End If
 
-            SetActionStatus(False)
+            Finally
+                SetActionStatus(False)
+            End Try
 
         End If
     End Sub
@@ -272,9 +275,6 @@ Partial Public Class frmImports
         dirBrowse.SelectedPath = tRepSauvFiles.Text
         If dirBrowse.ShowDialog = Windows.Forms.DialogResult.OK Then
             tRepSauvFiles.Text = dirBrowse.SelectedPath
-        Else
-            ' Cancelling the dialog clears the path instead of keeping the previous one.
-            tRepSauvFiles.Text = ""
         End If
 
 
