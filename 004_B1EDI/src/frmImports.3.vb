@@ -486,11 +486,8 @@ Partial Public Class frmImports
         browserFolder.RootFolder = Environment.SpecialFolder.MyComputer
         browserFolder.SelectedPath = Me.tRepReport.Text
 
-        ' Cancelling the dialog clears the report folder instead of keeping the previous one.
         If browserFolder.ShowDialog() = Windows.Forms.DialogResult.OK Then
             Me.tRepReport.Text = browserFolder.SelectedPath
-        Else
-            Me.tRepReport.Text = ""
         End If
     End Sub
 
