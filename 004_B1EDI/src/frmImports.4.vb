@@ -211,11 +211,8 @@ Partial Public Class frmImports
             ' With no folder set, browsing starts from this machine's network share root.
             lFileDialog.SelectedPath = "\\" & My.Computer.Name
         End If
-        ' Cancelling the dialog empties the path instead of keeping the previous one.
         If lFileDialog.ShowDialog = Windows.Forms.DialogResult.OK Then
             Me.tRepLocal.Text = lFileDialog.SelectedPath
-        Else
-            Me.tRepLocal.Text = ""
         End If
     End Sub
 
@@ -251,11 +248,8 @@ Partial Public Class frmImports
         Else
             lFileDialog.SelectedPath = "\\" & My.Computer.Name
         End If
-        ' Cancelling the dialog empties the temporary folder path.
         If lFileDialog.ShowDialog = Windows.Forms.DialogResult.OK Then
             tTempDir.Text = lFileDialog.SelectedPath
-        Else
-            tTempDir.Text = ""
         End If
     End Sub
 
