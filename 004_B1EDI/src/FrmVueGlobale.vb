@@ -84,6 +84,7 @@ Public Class FrmVueGlobale
             End If
         End If
         SetActionStatus(True)
+        Try
 
         Dim CurProc As String = ""
         ' With no selection CurProc stays empty and no branch below matches, but the license check
@@ -188,7 +189,9 @@ Public Class FrmVueGlobale
 
         End If
 
-        SetActionStatus(False)
+        Finally
+            SetActionStatus(False)
+        End Try
 
 
     End Sub
