@@ -730,6 +730,10 @@ Public Class frmExports
                                ex.Message, MsgBoxStyle.Critical)
                         Exit Sub
                     End Try
+                Else
+                    MsgBox("Échec lors de l'envoi du fichier de test, vérifier que " & _
+                           "vous avez l'autorisation d'écrire sur le serveur FTP.", MsgBoxStyle.Critical)
+                    Exit Sub
                 End If
             Catch ex As Exception
                 MsgBox("Échec lors de l'envoi du fichier de test, vérifier que " & _
