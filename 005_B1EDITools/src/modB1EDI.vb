@@ -326,9 +326,11 @@ Partial Public Module modB1EDI
         Try
             Dim lFileName As String = pFileName
             If lFileName = "" Then
-                ' Without a name, the last URL segment is used, so ".../dir/c.xml" saves as
-                ' "c.xml". A URL ending in "/" gives an empty name.
-                lFileName = pURL.Split("/")(pURL.Split("/").Length - 1)
+                ' Without a name, the last segment of the URL's path is used, so ".../dir/c.xml?v=1"
+                ' saves as "c.xml" and ".../dir/" as "dir"; a URL without a path takes its host.
+                Dim uriSegments As String() = New Uri(pURL).Segments
+                lFileName = uriSegments(uriSegments.Length - 1).TrimEnd("/"c)
+                If lFileName = "" Then lFileName = New Uri(pURL).Host
             End If
 
             Dim client As clsHTTPClientHelper = New clsHTTPClientHelper(pURL)
