@@ -387,4 +387,28 @@ Public Class ImportFormatRunTests
 
 #End Region
 
+    ' Base EDI Carton on a company whose eco-fees are the tables of eco-taxes (the install's answer "Non") and whose
+    ' settings sum a kit's eco-taxes on the kit: its first component has no eco-tax, its second one has; the kit's
+    ' line is charged the second one's eco-tax under its expense code, and no expense of code 0.
+    <Fact>
+    Public Sub BaseEdiCartonChargesAKitTheEcoTaxOfItsComponents()
+        Dim fmt = CType(clsFormatTypeDefinition.FileTypes("BASEEDICarton"), clsFileFormatType)
+        Dialogs.Answering(Sub() fmt.CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager")), DialogResult.No)
+        Dim imp = Save("BASEEDICarton", "CC")
+        Company.Sql("ALTER TABLE ""@IXVINOR_EDI_PARAMBASE"" ADD COLUMN U_OptEcotaxNomencl NVARCHAR(1);" &
+                    "INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_AutoLots, U_AutoLotsPMX, U_Magasin, U_GereCntct, U_GereTrnsp, U_GereSubstitute, U_UseFileCardName, U_UseStdPriceDet, U_OptPrixSAP, U_ApplyFretFor0, U_OptEcotaxNomencl) VALUES ('1', '1', 'N', 'N', '01', 'N', 'N', 'N', 'N', 'N', '', 'N', 'Y');" &
+                    "UPDATE OADM SET TreePricOn = 'Y';" &
+                    "INSERT INTO OITM (ItemCode, ItemName, SalPackUn, SellItem, PrchseItem, InvntItem) VALUES ('KIT1', 'Kit 1', 1, 'Y', 'N', 'N');" &
+                    "INSERT INTO OITT (Code, TreeType, HideComp) VALUES ('KIT1', 'S', 'Y');" &
+                    "INSERT INTO ITT1 (Father, ChildNum, Code, Quantity) VALUES ('KIT1', 0, 'ART1', 1), ('KIT1', 1, 'ART2', 1);" &
+                    "INSERT INTO OEXD (ExpnsCode, ExpnsName) VALUES (5, 'Eco-participation');" &
+                    "INSERT INTO ""@OPT1_ECOTAXE"" (Code, Name, U_ExpnsCode, U_Amount) VALUES ('ECO1', 'Eco 1', 5, 0.5);" &
+                    "UPDATE OITM SET U_OPT1_Eco1 = 'ECO1' WHERE ItemCode = 'ART2';")
+        Edi("INSERT INTO Import_Entete (EntryB1EDI, DocTypeB1EDI, StatusB1EDI, DocClientNum, DocClientDate, DocClientDueDate, DocCardCode) VALUES (1, 'CC', 3, 'CMD1', '2026-12-14 00:00:00', '2026-12-21 00:00:00', 'C100');" &
+            "INSERT INTO Import_Ligne (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice) VALUES (1, 0, 'KIT1', 2, 10);")
+
+        Assert.Equal("Imported: CC_1.txt; Error: ", Run(imp, "CC_1.txt", "1;" & Company.CompanyDB))
+        Assert.Equal("0|5|1", Company.Sql("SELECT LineNum || '|' || ExpnsCode || '|' || CAST(LineTotal AS INTEGER) FROM RDR2"))
+    End Sub
+
 End Class
