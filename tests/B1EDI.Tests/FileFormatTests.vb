@@ -41,4 +41,21 @@ Public Class FileFormatTests
         Next
     End Sub
 
+    ' The formats' log of levels when its file can't be written (a folder stands where the file goes, as a file without
+    ' rights or on a full disk would fail): the call returns instead of trying the write again and again.
+    <Fact>
+    Public Sub LevelLogReturnsWhenItsFileCannotBeWritten()
+        modFileFormatTools.AddLog("Premier message", 6)
+        Dim day As String = IO.Path.Combine(IO.Path.GetTempPath(), "logsB1-EDI", Format(Now, "yyyyMMdd"))
+        Dim logFile As String = IO.Directory.GetFiles(day, "*_" & Process.GetCurrentProcess().Id.ToString & ".log").OrderBy(Function(f) IO.File.GetLastWriteTime(f)).Last()
+        IO.File.Delete(logFile)
+        IO.Directory.CreateDirectory(logFile)
+        Try
+            Dim logging As Task = Task.Run(Sub() modFileFormatTools.AddLog("Second message", 6))
+            Assert.True(logging.Wait(10000), "AddLog ne rend pas la main")
+        Finally
+            IO.Directory.Delete(logFile)
+        End Try
+    End Sub
+
 End Class
