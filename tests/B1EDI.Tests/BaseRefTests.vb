@@ -82,4 +82,42 @@ Public Class BaseRefTests
         comp.Disconnect()
     End Sub
 
+    ' The item import of a HANA company with the zones of ItemCode and ItemName and a mapping whose
+    ' columns (a name, or a number for a file without header line) give the code, the name and
+    ' "Créer dans SAP": the file goes through LoadFile, the mapping, TranscoddedLoad and ImportToSAP.
+    Private Function ImportItems(ByVal comp As SAPbobsCOM.Company, ByVal pText As String, ByVal pHasColName As Boolean,
+                                 ByVal pCode As String, ByVal pName As String, ByVal pCreate As String) As DataTable
+        InstallBaseRef(comp)
+        Co.Sql("INSERT INTO ""@IXVINOR_DVT_OITM_P"" (""Code"", ""Name"", ""U_UDT_Prop"", ""U_UDT_ZU"") VALUES ('1', '1', 'ItemCode', 1), ('2', '2', 'ItemName', 2);" & vbLf &
+               "INSERT INTO ""@IXVINOR_DVT_MAPP"" (""Code"", ""Name"", ""U_Config"", ""U_ObjType"", ""U_TableName"", ""U_LineNum"", ""U_TargetZU"", ""U_TargetField"", ""U_SrcField"", ""U_SrcValue"", ""U_SrcDevise"") VALUES " &
+               "('1', '1', 'ARTICLES', 0, '', 1, 'Field1', 'ItemCode', '" & pCode & "', '', '')," &
+               "('2', '2', 'ARTICLES', 0, '', 2, 'Field2', 'ItemName', '" & pName & "', '', '')," &
+               "('3', '3', 'ARTICLES', 0, '', 3, 'Create@SAP', 'Créer', '" & pCreate & "', '', '');" & vbLf)
+        Dim cn As ADODB.Connection = IXVINOR_ClassLib.ADOTools.CreateADOCnx(Co.ServerDir, comp.DbServerType, "", "", True, Co.CompanyDB)
+        Dim fileName As String = Path.Combine(Co.ServerDir, "articles.csv")
+        File.WriteAllText(fileName, pText, Text.Encoding.GetEncoding("iso-8859-1"))
+        Dim import As New clsArticleForBaseRef("BaseRefTests", comp, cn, Sub(m, isErr) Return)
+        Dim format As New clsObjectForBaseRef.str_FileFormat With {.format = clsObjectForBaseRef.Ref_Format.Separateur, .Separateur = ";", .HasColName = pHasColName}
+        Assert.Equal("OK", import.LoadFile(fileName, format))
+        import.MappageDefinition().Load("ARTICLES")
+        import.MappageDefinition().Apply()
+        Dim data As New DataTable
+        Assert.True(import.TranscoddedLoad(data, True), import.LastImportErrors)
+        import.ImportToSAP_ImportMode = clsObjectForBaseRef.enImportMode.Add_Update
+        Assert.True(import.ImportToSAP(data))
+        cn.Close()
+        Return data
+    End Function
+
+    ' A separator file declared without header line: its first line is data like the others.
+    <Fact>
+    Public Sub HeaderlessBaseRefFileImportsItsFirstLine()
+        Dim comp As New SAPbobsCOM.Company With {.Server = Co.ServerDir, .CompanyDB = Co.CompanyDB, .DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB}
+        Assert.Equal(0, comp.Connect())
+        Dim data As DataTable = ImportItems(comp, "ART001;Premier article;Y" & vbCrLf & "ART002;Second article;Y" & vbCrLf, False, "0", "1", "2")
+        Assert.Equal(2, data.Rows.Count)
+        Assert.Equal("ART001|Premier article" & vbLf & "ART002|Second article", Co.Sql("SELECT ItemCode || '|' || ItemName FROM OITM ORDER BY ItemCode;"))
+        comp.Disconnect()
+    End Sub
+
 End Class
