@@ -120,4 +120,18 @@ Public Class BaseRefTests
         comp.Disconnect()
     End Sub
 
+    ' "Créer dans SAP" = R asks neither a creation nor an update: the row stays untreated, and neither
+    ' SAP nor the base reference receives it.
+    <Fact>
+    Public Sub BaseRefRowMarkedRIsNeitherCreatedNorUpdated()
+        Dim comp As New SAPbobsCOM.Company With {.Server = Co.ServerDir, .CompanyDB = Co.CompanyDB, .DbServerType = SAPbobsCOM.BoDataServerTypes.dst_HANADB}
+        Assert.Equal(0, comp.Connect())
+        Dim data As DataTable = ImportItems(comp, "Code;Libelle;Creer" & vbCrLf & "ART001;Article cree;Y" & vbCrLf & "ART002;Article retenu;R" & vbCrLf, True, "Code", "Libelle", "Creer")
+        Assert.Equal("OK", data.Rows(0)("Statut Import"))
+        Assert.Equal("Non Traité", data.Rows(1)("Statut Import"))
+        Assert.Equal("ART001", Co.Sql("SELECT ItemCode FROM OITM;"))
+        Assert.Equal("ART001", Co.Sql("SELECT U_Field1 FROM ""@IXVINOR_DVT_OITM"";"))
+        comp.Disconnect()
+    End Sub
+
 End Class
