@@ -284,4 +284,15 @@ Public Class ControllerJobsTests
         End Using
     End Sub
 
+    ' The folder browser of the import check's log folder, cancelled, leaves the folder as it was.
+    <Fact>
+    Public Sub CancellingTheLogFolderBrowserKeepsTheFolder()
+        Using frm As B1_EDI.frmMaster = OpenController()
+            Ctl(Of TextBox)(frm, "tRepLogImport").Text = "/srv/j46/logs"
+            Click(frm, "bRepLogImport")
+            Assert.Contains("DialogForm", Answers.Windows)
+            Assert.Equal("/srv/j46/logs", Ctl(Of TextBox)(frm, "tRepLogImport").Text)
+        End Using
+    End Sub
+
 End Class
