@@ -295,4 +295,35 @@ Public Class ControllerJobsTests
         End Using
     End Sub
 
+    ' A file transfer saved from its window keeps its schedules: the one added after "Nouveau" before the name is
+    ' typed, and the stored ones when the name box is validated again before saving.
+    <Fact>
+    Public Sub FileTransferWindowKeepsTheSchedulesOfTheTransferItSaves()
+        Const Name As String = "Lot J46"
+        Using lSaved As New SavedSettings("B1-EDI", "Cnx\XML", "FilesTransferts\" & Name), frm As New B1_EDI.frmFilesTransferts
+            GlobalSaveSetting("B1-EDI", "Cnx", "XML", New XElement("GeneralSettings", New XElement("DataBases", New XElement("DataBase",
+                New XAttribute("Name", "CNX_J46"), New XAttribute("Server", Company.ServerDir), New XAttribute("ServerType", CInt(IXVINOR_SBOClass.SBOTools.Str2ServerType("MSSQL2012"))),
+                New XAttribute("Database", Company.CompanyDB), New XAttribute("WinAuth", "false"), New XAttribute("SapUser", "manager"),
+                New XAttribute("SapPassword", "manager")))).ToString(), Nothing)
+            Answers.OnWindow = Sub(f) Press(f, "Valider")
+            frm.Show()
+            Handler(frm, "bNew_Click")
+            Click(frm, "bNewPlannif")
+            Ctl(Of TextBox)(frm, "tbName").Text = Name
+            Handler(frm, "tNom_Validated")
+            Handler(frm, "cbCnx_DropDown")
+            Ctl(Of ComboBox)(frm, "cbCnx").SelectedItem = "CNX_J46"
+            Ctl(Of RadioButton)(frm, "rbSrcNetwork").Checked = True
+            Ctl(Of TextBox)(frm, "tbFilesPathInSrc").Text = "/srv/j46/lot.zip"
+            Ctl(Of TextBox)(frm, "tbSrcWorkPath").Text = "/srv/j46/work"
+            Handler(frm, "bSave_Click")
+            Assert.Equal(1, B1_EDI_Tools.clsFilesTransfert.FromXML(GlobalGetSetting("B1-EDI", "FilesTransferts", Name, "", Nothing)).Plannifs.Count)
+
+            Handler(frm, "tNom_Validated")
+            Handler(frm, "bSave_Click")
+            Assert.Equal(1, B1_EDI_Tools.clsFilesTransfert.FromXML(GlobalGetSetting("B1-EDI", "FilesTransferts", Name, "", Nothing)).Plannifs.Count)
+            Assert.Equal({"[clsPlanifTools] Planification"}, Answers.Seen.ToArray())
+        End Using
+    End Sub
+
 End Class
