@@ -326,4 +326,35 @@ Public Class ControllerJobsTests
         End Using
     End Sub
 
+    ' A base-reference import saved from its window keeps its stored schedules when the name box is validated again
+    ' before saving; a schedule added after "Nouveau" before the name is typed is kept too.
+    <Fact>
+    Public Sub BaseRefImportWindowKeepsTheSchedulesOfTheImportItSaves()
+        Const Name As String = "Trad J46"
+        Company.Sql("CREATE TABLE ""@IXVINOR_DVT_MAPP"" (""Code"" TEXT, ""Name"" TEXT, ""U_Config"" TEXT, ""U_ObjType"" INTEGER, ""U_TableName"" TEXT, ""U_LineNum"" INTEGER," &
+                    " ""U_TargetZU"" TEXT, ""U_TargetField"" TEXT, ""U_SrcField"" TEXT, ""U_SrcValue"" TEXT, ""U_SrcDevise"" TEXT); CREATE TABLE ""@IXVINOR_DVT_XMLXPATH"" (""Code"" TEXT);")
+        Using lSaved As New SavedSettings("B1-EDI", "Cnx\XML", "ImportBaseRefSolriTix\" & Name), frm As New B1_EDI.frmImportBaseRefSolriTix
+            GlobalSaveSetting("B1-EDI", "Cnx", "XML", New XElement("GeneralSettings", New XElement("DataBases", New XElement("DataBase",
+                New XAttribute("Name", "CNX_J46"), New XAttribute("Server", Company.ServerDir), New XAttribute("ServerType", CInt(IXVINOR_SBOClass.SBOTools.Str2ServerType("MSSQL2012"))),
+                New XAttribute("Database", Company.CompanyDB), New XAttribute("WinAuth", "false"), New XAttribute("SapUser", "manager"),
+                New XAttribute("SapPassword", "manager")))).ToString(), Nothing)
+            Dim lImport As New B1_EDI_Tools.clsImportBaseRefSolriTix With {.Name = Name, .Cnx = "CNX_J46", .Type = B1_EDI_Tools.clsImportBaseRefSolriTix.en_Types.Traductions,
+                .Format = B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format.Separateur, .Separator = B1_EDI_Tools.clsImportBaseRefSolriTix.en_Separator.PointVirgule,
+                .NetworkFile = "/srv/j46/trad.csv", .WorkDirectory = "/srv/j46/work"}
+            lImport.AddPlannif(New B1_EDI_Tools.ExecutionProperties With {.FreqScan = 15})
+            GlobalSaveSetting("B1-EDI", "ImportBaseRefSolriTix", Name, lImport.ToXML(), Nothing)
+            Answers.OnWindow = Sub(f) Press(f, "Valider")
+            frm.Show()
+            Ctl(Of ListBox)(frm, "lbImportBaseRefDevTec").SelectedItem = Name
+            Handler(frm, "tNom_Validated")
+            Handler(frm, "bSave_Click")
+            Assert.Equal(1, B1_EDI_Tools.clsImportBaseRefSolriTix.FromXML(GlobalGetSetting("B1-EDI", "ImportBaseRefSolriTix", Name, "", Nothing)).Plannifs.Count)
+
+            Handler(frm, "bNew_Click")
+            Click(frm, "bNewPlannif")
+            Assert.Equal(1, frm.LoadedImportBaseRefSolriTix.Plannifs.Count)
+            Assert.Equal({"[clsPlanifTools] Planification"}, Answers.Seen.ToArray())
+        End Using
+    End Sub
+
 End Class
