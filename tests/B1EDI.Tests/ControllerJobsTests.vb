@@ -357,4 +357,27 @@ Public Class ControllerJobsTests
         End Using
     End Sub
 
+    ' A query send saved from its window keeps its stored schedules when the name box is validated again before
+    ' saving; a schedule added after "Nouveau" before the name is typed is kept too.
+    <Fact>
+    Public Sub QuerySendWindowKeepsTheSchedulesOfTheSendItSaves()
+        Const Name As String = "Envoi J46"
+        Using lSaved As New SavedSettings("B1-EDI", "EnvoisReq\" & Name), frm As New B1_EDI.frmEnvoisRequetes
+            Dim lSend As New B1_EDI_Tools.EnvoisRequeteDefinition With {.Name = Name, .Request = "SELECT 1", .WorkDirectory = "/srv/j46/work", .FileName = "j46.csv"}
+            lSend.AddPlannif(New B1_EDI_Tools.ExecutionProperties With {.FreqScan = 15})
+            GlobalSaveSetting("B1-EDI", "EnvoisReq", Name, lSend.ToXML(), Nothing)
+            Answers.OnWindow = Sub(f) Press(f, "Valider")
+            frm.Show()
+            Ctl(Of ListBox)(frm, "lbEnvois").SelectedItem = Name
+            Handler(frm, "tNom_Validated")
+            Handler(frm, "bSave_Click")
+            Assert.Equal(1, B1_EDI_Tools.EnvoisRequeteDefinition.FromXML(GlobalGetSetting("B1-EDI", "EnvoisReq", Name, "", Nothing)).Plannifs.Count)
+
+            Handler(frm, "bNew_Click")
+            Click(frm, "bNewPlannif")
+            Assert.Equal(1, frm.LoadedEnvois.Plannifs.Count)
+            Assert.Equal({"Paramètres sauvegardés", "[clsPlanifTools] Planification"}, Answers.Seen.ToArray())
+        End Using
+    End Sub
+
 End Class
