@@ -546,4 +546,32 @@ Public Class ExportJobsTests
 
 #End Region
 
+    ' J13, a new export saved in frmExports while another export is stored, one that has just run: the new
+    ' one is a definition of its own, shown as not yet run, and its schedule (every 10 minutes) is due at once.
+    <Fact>
+    Public Sub NewExportSavedAfterAnotherRanIsNotYetRunAndDueAtOnce()
+        Dim ran = Definition("Factures XML", "XML_STD")
+        ran.Export_ExecProperties.LastExecution = Now
+        Store(ran)
+
+        Using frm As New B1_EDI.frmExports
+            frm.Show()
+            Ctl(Of Control)(frm, "tExportName").Text = "Factures XML 2"
+            Ctl(Of Control)(frm, "cSociete").Text = Company.CompanyDB
+            Ctl(Of Control)(frm, "tSapUser").Text = "manager"
+            Ctl(Of Control)(frm, "tSapPass").Text = "manager"
+            Ctl(Of Control)(frm, "cTypeDoc").Text = "Factures clients"
+            Ctl(Of Control)(frm, "cTypeFichier").Text = "Standard XML"
+            Ctl(Of Control)(frm, "tRepFiles").Text = Path.Combine(Root, "out2")
+            Using boxes As New Dialogs
+                Click(frm, "bSaveExport")
+                Assert.Equal(New String() {"Sauvegarde de l'export effectuée"}, boxes.Texts.ToArray())
+            End Using
+            Assert.Equal("Factures XML 2", Ctl(Of Control)(frm, "tExportName").Text)
+            Assert.Equal("Pas encore exécuté", Ctl(Of Control)(frm, "tLastExec").Text)
+        End Using
+        Dim saved = ExportDefinition.FromXML(GlobalGetSetting(App, "ConfigExp", "Factures XML 2", Nothing, Nothing))
+        Assert.True(saved.Export_ExecProperties.isExecutable())
+    End Sub
+
 End Class
