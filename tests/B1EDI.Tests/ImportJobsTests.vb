@@ -488,4 +488,20 @@ Public Class ImportJobsTests
 
 #End Region
 
+    ' J18, a new import saved in frmImports while another import is stored, one that has just run: the new
+    ' one is a definition of its own, not yet run, and its schedule (every 10 minutes) is due at once.
+    <Fact>
+    Public Sub NewImportSavedAfterAnotherRanIsDueAtOnce()
+        SaveXmlImport(Sub(d) d.Import_ExecProperties.LastExecution = Now)
+
+        Using f As New frmImports
+            f.Show()
+            Ctl(Of ComboBox)(f, "cTypeFichier").Text = "Standard XML"
+            FillXmlImport(f, "Cdes XML bis")
+            Assert.Equal({"Sauvegarde de l'import effectuée"}, Dialogs.Answering(Sub() Handler(f, "bSaveImport_Click")))
+        End Using
+        Dim saved = ImportDefinition.FromXML(GlobalGetSetting(App, "ConfigImp", "Cdes XML bis", "", Nothing))
+        Assert.True(saved.Import_ExecProperties.isExecutable())
+    End Sub
+
 End Class
