@@ -80,4 +80,33 @@ Public Class ToolsSettingsTests
         Assert.DoesNotContain(vbCrLf, first)
         Assert.StartsWith(first, all)
     End Sub
+
+    ' J30, an FTP server that lists the folder but refuses the test file (a folder of that name is in the
+    ' way): the FTP test of modB1EDI (sends, transfers, base reference) and those of the exports and the
+    ' imports say that the upload failed, not that the connection works.
+    <Fact>
+    Public Sub FtpTestsReportAnUploadTheServerRefuses()
+        Dim cwd As String = Environment.CurrentDirectory
+        Using ftp As New FtpServer(), d As New Dialogs(), exps As New B1_EDI.frmExports, imps As New B1_EDI.frmImports
+            Directory.CreateDirectory(Path.Combine(ftp.Dir, "testFTP.txt"))
+            Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
+            Try
+                Const Refused As String = "Échec lors de l'envoi du fichier de test, vérifier que vous avez l'autorisation d'écrire sur le serveur FTP."
+                modB1EDI.FTPTest("127.0.0.1:" & ftp.Port, "edi", "secret", False, "/")
+                Assert.Equal(Refused, d.Texts.Last())
+                For Each f As Form In {CType(exps, Form), imps}
+                    Ctl(Of TextBox)(f, "tServFtp").Text = "127.0.0.1:" & ftp.Port
+                    Ctl(Of TextBox)(f, "tLogFtp").Text = "edi"
+                    Ctl(Of TextBox)(f, "tPassFtp").Text = "secret"
+                    Ctl(Of TextBox)(f, "tRepFtp").Text = "/"
+                    Handler(f, "bTestFTP_Click")
+                    Assert.StartsWith(Refused, d.Texts.Last())
+                Next
+                Assert.Equal(3, d.Texts.Count)
+            Finally
+                Environment.CurrentDirectory = cwd
+            End Try
+        End Using
+    End Sub
+
 End Class
