@@ -109,4 +109,22 @@ Public Class ToolsSettingsTests
         End Using
     End Sub
 
+    ' J35's HTTP download without a name given, from an address with a query string: the file is saved
+    ' and named after the last segment of the address's path.
+    <Fact>
+    Public Sub HttpDownloadOfAnAddressWithAQueryIsNamedAfterItsFile()
+        Dim port As Integer = FtpServer.FreePort()
+        Using http As New Net.HttpListener
+            http.Prefixes.Add("http://127.0.0.1:" & port & "/")
+            http.Start()
+            Dim serve = Threading.Tasks.Task.Run(Sub()
+                                                     Dim ctx = http.GetContext()
+                                                     Dim b As Byte() = Text.Encoding.ASCII.GetBytes("ART1;12")
+                                                     ctx.Response.OutputStream.Write(b, 0, b.Length)
+                                                     ctx.Response.Close()
+                                                 End Sub)
+            Assert.Equal("stock.csv", CStr(modB1EDI.GetAFileFromHttp("http://127.0.0.1:" & port & "/stock.csv?jour=1", ServerDir)))
+            Assert.Equal("ART1;12", File.ReadAllText(Path.Combine(ServerDir, "stock.csv")))
+        End Using
+    End Sub
 End Class
