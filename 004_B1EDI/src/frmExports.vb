@@ -166,6 +166,7 @@ Public Class frmExports
                         Exit For
                     End If
                 Next
+                If Not matched Then exp = New ExportDefinition
             End If
 
             'Parametres generaux d'un export
@@ -490,10 +491,6 @@ Public Class frmExports
         fb.SelectedPath = tRepFiles.Text
         If fb.ShowDialog = Windows.Forms.DialogResult.OK Then
             tRepFiles.Text = fb.SelectedPath
-        Else
-            ' Cancelling the dialog empties the field rather than keeping the previous path, and
-            ' the other browse buttons behave the same way.
-            tRepFiles.Text = ""
         End If
     End Sub
 
@@ -508,6 +505,7 @@ Public Class frmExports
                       MsgBoxStyle.OkCancel Or MsgBoxStyle.DefaultButton2) = MsgBoxResult.Cancel Then Exit Sub
         End If
         SetActionStatus(True)
+        Try
         ' CheckLicenses returns "OK" or the message to display.
         Dim LicStatus As String = B1_EDI_Tools.CheckLicenses(True)
         If LicStatus <> "OK" Then
@@ -529,7 +527,9 @@ Public Class frmExports
                 End If
             End If
         End If
-        SetActionStatus(False)
+        Finally
+            SetActionStatus(False)
+        End Try
     End Sub
 
     Private Sub bExportAll_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bExportAll.Click
@@ -655,8 +655,6 @@ Public Class frmExports
 
         If fb.ShowDialog = Windows.Forms.DialogResult.OK Then
             tCopieRep.Text = fb.SelectedPath
-        Else
-            tCopieRep.Text = ""
         End If
     End Sub
 
@@ -732,6 +730,10 @@ Public Class frmExports
                                ex.Message, MsgBoxStyle.Critical)
                         Exit Sub
                     End Try
+                Else
+                    MsgBox("Échec lors de l'envoi du fichier de test, vérifier que " & _
+                           "vous avez l'autorisation d'écrire sur le serveur FTP.", MsgBoxStyle.Critical)
+                    Exit Sub
                 End If
             Catch ex As Exception
                 MsgBox("Échec lors de l'envoi du fichier de test, vérifier que " & _

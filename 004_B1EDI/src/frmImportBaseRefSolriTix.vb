@@ -86,6 +86,7 @@ Public Class frmImportBaseRefSolriTix
 
             ' AddPlannif returns the key of the new schedule, and that key becomes the "#" column
             ' text.
+            If LoadedImportBaseRefSolriTix Is Nothing Then LoadedImportBaseRefSolriTix = New clsImportBaseRefSolriTix()
             Dim lvitem As ListViewItem = lstPlanifs.Items.Add(LoadedImportBaseRefSolriTix.AddPlannif(Planif.GetObjectData()).ToString)
             lvitem.SubItems.Add(Planif.GetObjectData().ToString)
 
@@ -250,9 +251,9 @@ Public Class frmImportBaseRefSolriTix
 
     Private Sub tNom_Validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles tNom.Validated
 
-        ' Each validated edit of the name starts a new import object holding only that name. The
-        ' remaining settings are taken from the form when saving.
-        LoadedImportBaseRefSolriTix = New clsImportBaseRefSolriTix()
+        ' A validated edit of the name starts a new import object only when none is loaded, then
+        ' sets its name. The remaining settings are taken from the form when saving.
+        If LoadedImportBaseRefSolriTix Is Nothing Then LoadedImportBaseRefSolriTix = New clsImportBaseRefSolriTix()
         LoadedImportBaseRefSolriTix.Name = tNom.Text
 
     End Sub
@@ -497,6 +498,7 @@ Public Class frmImportBaseRefSolriTix
                     ' The import is read again from the settings, so the saved version runs rather
                     ' than unsaved edits in the form.
                     LoadedImportBaseRefSolriTix = clsImportBaseRefSolriTix.FromXML(GlobalGetSetting("B1-EDI", "ImportBaseRefSolriTix", lbImportBaseRefDevTec.SelectedItem.ToString, Nothing, Nothing))
+                    Dim lImport As clsImportBaseRefSolriTix = LoadedImportBaseRefSolriTix
                     TabControl1.SelectTab(TabPage5.Name)
                     Me.Refresh()
                     ' The progress bar, grid and time label are handed to the import so it can
@@ -507,7 +509,7 @@ Public Class frmImportBaseRefSolriTix
 
                     ' Result is written by the worker thread and read only after the wait loop
                     ' sees the thread finish.
-                    Dim th As New System.Threading.Thread(Sub() Result = LoadedImportBaseRefSolriTix.Execute(True))
+                    Dim th As New System.Threading.Thread(Sub() Result = lImport.Execute(True))
                     th.Start()
 
                     ' Pumping messages while waiting keeps the window painting, so the grid and
@@ -522,9 +524,9 @@ Public Class frmImportBaseRefSolriTix
                         Case execState.OK
                             MsgBox("Execution de l'import base référence SolriTix effectuée.", MsgBoxStyle.Information, Me.Text)
                         Case execState.InError
-                            MsgBox("Erreur lors de l'exécution de l'import base référence SolriTix : " & LoadedImportBaseRefSolriTix.LastErrorDescription, MsgBoxStyle.Exclamation, Me.Text)
+                            MsgBox("Erreur lors de l'exécution de l'import base référence SolriTix : " & lImport.LastErrorDescription, MsgBoxStyle.Exclamation, Me.Text)
                         Case execState.NotExecute
-                            MsgBox("Exécution de 'import base référence SolriTix non effectuée avec le message suivant : " & vbNewLine & LoadedImportBaseRefSolriTix.LastErrorDescription, MsgBoxStyle.Information, Me.Text)
+                            MsgBox("Exécution de 'import base référence SolriTix non effectuée avec le message suivant : " & vbNewLine & lImport.LastErrorDescription, MsgBoxStyle.Information, Me.Text)
                         Case Else
                             MsgBox("Erreur lors de l'exécution de l'import base référence SolriTix : Le renvoi " & Result.ToString & " n'est pas géré !", MsgBoxStyle.Critical, Me.Text)
                     End Select
@@ -536,6 +538,7 @@ Public Class frmImportBaseRefSolriTix
             SetActionStatus(False)
 
         Catch ex As Exception
+            SetActionStatus(False)
             MsgBox("ExeImportBaseRefSolriTix : " & ex.Message, MsgBoxStyle.Critical)
         End Try
 
@@ -588,7 +591,7 @@ Public Class frmImportBaseRefSolriTix
 
     Private Sub bNew_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles bNew.Click
         ' Reloads the list and clears the form. The import object stays Nothing until the name
-        ' field is validated.
+        ' field is validated or a schedule is added.
         LoadImportsBaseRef()
         FrmClear()
         LoadedImportBaseRefSolriTix = Nothing

@@ -211,11 +211,8 @@ Partial Public Class frmImports
             ' With no folder set, browsing starts from this machine's network share root.
             lFileDialog.SelectedPath = "\\" & My.Computer.Name
         End If
-        ' Cancelling the dialog empties the path instead of keeping the previous one.
         If lFileDialog.ShowDialog = Windows.Forms.DialogResult.OK Then
             Me.tRepLocal.Text = lFileDialog.SelectedPath
-        Else
-            Me.tRepLocal.Text = ""
         End If
     End Sub
 
@@ -251,11 +248,8 @@ Partial Public Class frmImports
         Else
             lFileDialog.SelectedPath = "\\" & My.Computer.Name
         End If
-        ' Cancelling the dialog empties the temporary folder path.
         If lFileDialog.ShowDialog = Windows.Forms.DialogResult.OK Then
             tTempDir.Text = lFileDialog.SelectedPath
-        Else
-            tTempDir.Text = ""
         End If
     End Sub
 
@@ -553,6 +547,8 @@ Partial Public Class frmImports
                     Catch ex As Exception
                         Throw New Exception("Erreur lors de la suppression du fichier de test, vérifier que vous avez l'autorisation de supprimer un fichier sur le serveur FTP." & vbCrLf & ex.Message)
                     End Try
+                Else
+                    Throw New Exception("Le serveur FTP n'a pas accepté le fichier de test.")
                 End If
             Catch ex As Exception
                 Throw New Exception("Échec lors de l'envoi du fichier de test, vérifier que vous avez l'autorisation d'écrire sur le serveur FTP." & vbCrLf & ex.Message)

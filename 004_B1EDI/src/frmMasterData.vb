@@ -128,7 +128,7 @@ Public Class frmMasterData
                             ' runs UpdateExportExec through SelectedIndexChanged, and that refills
                             ' the day list and resets it to "1" or "Lundi". A day set first would
                             ' be overwritten.
-                            Me.cExportPlanifName.Text = "chaque mois"
+                            Me.cExportPlanifName.Text = "chaque mois "
                             Me.cExportPlanifLe.Text = MasterData_Export_ExecProperties.ExecPlanifDay.ToString
                         Case ExecutionProperties.Planif_Type.Chaque_semaine
                             Me.cExportPlanifName.Text = "chaque semaine"
@@ -156,10 +156,10 @@ Public Class frmMasterData
     Private Sub UpdateImportExec(Optional ByVal MasterData_Import_ExecProperties As ExecutionProperties = Nothing)
         If MasterData_Import_ExecProperties Is Nothing Then
             If Me.crExecImportPlanif.Checked Then
-                Me.tImportPlanifHeure.Enabled = True
-                Me.cImportPlanifLe.Enabled = True
-                Me.cImportPlanifName.Enabled = True
-                Me.cImportPlanifUneFois_Date.Enabled = True
+                Me.tImportPlanifHeure.Enabled = Me.cImportActive.Checked
+                Me.cImportPlanifLe.Enabled = Me.cImportActive.Checked
+                Me.cImportPlanifName.Enabled = Me.cImportActive.Checked
+                Me.cImportPlanifUneFois_Date.Enabled = Me.cImportActive.Checked
                 Me.tImportFreqScan.Enabled = False
                 Me.cImportInterval.Enabled = False
             Else
@@ -167,8 +167,8 @@ Public Class frmMasterData
                 Me.cImportPlanifLe.Enabled = False
                 Me.cImportPlanifName.Enabled = False
                 Me.cImportPlanifUneFois_Date.Enabled = False
-                Me.tImportFreqScan.Enabled = True
-                Me.cImportInterval.Enabled = True
+                Me.tImportFreqScan.Enabled = Me.cImportActive.Checked
+                Me.cImportInterval.Enabled = Me.cImportActive.Checked
             End If
             Dim num As Integer
             Select Case Me.cImportPlanifName.Text.Trim
@@ -229,7 +229,7 @@ Public Class frmMasterData
                         Case ExecutionProperties.Planif_Type.Chaque_mois
                             ' Set the name before the day, for the same reason as on the export
                             ' side: a name change refills cImportPlanifLe and resets its value.
-                            Me.cImportPlanifName.Text = "chaque mois"
+                            Me.cImportPlanifName.Text = "chaque mois "
                             Me.cImportPlanifLe.Text = MasterData_Import_ExecProperties.ExecPlanifDay.ToString
                         Case ExecutionProperties.Planif_Type.Chaque_semaine
                             Me.cImportPlanifName.Text = "chaque semaine"
@@ -576,51 +576,42 @@ foundmdef:
     End Sub
 
     Private Sub bExportSearchSaveDir_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bExportSearchSaveDir.Click
-        ' Browsing is rooted at My Computer. Cancel clears the field rather than keeping the old
-        ' path.
+        ' Browsing is rooted at My Computer. Cancel keeps the old path.
         Dim fb As New FolderBrowserDialog
         fb.RootFolder = Environment.SpecialFolder.MyComputer
         fb.SelectedPath = tExportSaveDir.Text
         If fb.ShowDialog = Windows.Forms.DialogResult.OK Then
             tExportSaveDir.Text = fb.SelectedPath
-        Else
-            tExportSaveDir.Text = ""
         End If
     End Sub
 
     Private Sub bImportSearchSaveDir_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bImportSearchSaveDir.Click
-        ' Cancel clears the field, as in the other browse buttons.
+        ' Cancel keeps the old path, as in the other browse buttons.
         Dim fb As New FolderBrowserDialog
         fb.RootFolder = Environment.SpecialFolder.MyComputer
         fb.SelectedPath = tImportSaveDir.Text
         If fb.ShowDialog = Windows.Forms.DialogResult.OK Then
             tImportSaveDir.Text = fb.SelectedPath
-        Else
-            tImportSaveDir.Text = ""
         End If
     End Sub
 
     Private Sub bExportSearchRep_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bExportSearchRep.Click
-        ' Only enabled in local mode. Cancel clears the folder.
+        ' Only enabled in local mode.
         Dim fb As New FolderBrowserDialog
         fb.RootFolder = Environment.SpecialFolder.MyComputer
         fb.SelectedPath = tExportLocalRep.Text
         If fb.ShowDialog = Windows.Forms.DialogResult.OK Then
             tExportLocalRep.Text = fb.SelectedPath
-        Else
-            tExportLocalRep.Text = ""
         End If
     End Sub
 
     Private Sub bImportSearchRep_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bImportSearchRep.Click
-        ' Only enabled in local mode. Cancel clears the folder.
+        ' Only enabled in local mode.
         Dim fb As New FolderBrowserDialog
         fb.RootFolder = Environment.SpecialFolder.MyComputer
         fb.SelectedPath = tImportLocalRep.Text
         If fb.ShowDialog = Windows.Forms.DialogResult.OK Then
             tImportLocalRep.Text = fb.SelectedPath
-        Else
-            tImportLocalRep.Text = ""
         End If
     End Sub
 
@@ -677,8 +668,9 @@ foundmdef:
                     Exit Sub
                 End If
             End If
-            ' Flags a manual run in progress. Every normal exit below resets it.
+            ' Flags a manual run in progress. Every exit below resets it.
             modB1EDI.SetActionStatus(True)
+            Try
             Dim NbData As Integer = CType(IXVINOR_ClassLib.Objets.GlobalGetSetting("B1-EDI", "ConfigData", "NbData", -1, Nothing), Integer)
             Dim idata As Integer
             Dim ft As B1_EDI_FileFormat.clsFileFormatType
@@ -727,7 +719,6 @@ foundmdef:
                                     ' storage.
                                     IXVINOR_ClassLib.Objets.GlobalSaveSetting("B1-EDI", "ConfigData", "DATA" + idata.ToString, mdef.ToXML, Nothing)
                                     LoadMasterData()
-                                    modB1EDI.SetActionStatus(False)
                                     Exit Sub
                                 End If
                             Next
@@ -736,7 +727,9 @@ foundmdef:
                     mdef = Nothing
                 End If
             Next
-            modB1EDI.SetActionStatus(False)
+            Finally
+                modB1EDI.SetActionStatus(False)
+            End Try
         End If
     End Sub
 

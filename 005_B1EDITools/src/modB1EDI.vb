@@ -326,9 +326,11 @@ Partial Public Module modB1EDI
         Try
             Dim lFileName As String = pFileName
             If lFileName = "" Then
-                ' Without a name, the last URL segment is used, so ".../dir/c.xml" saves as
-                ' "c.xml". A URL ending in "/" gives an empty name.
-                lFileName = pURL.Split("/")(pURL.Split("/").Length - 1)
+                ' Without a name, the last segment of the URL's path is used, so ".../dir/c.xml?v=1"
+                ' saves as "c.xml" and ".../dir/" as "dir"; a URL without a path takes its host.
+                Dim uriSegments As String() = New Uri(pURL).Segments
+                lFileName = uriSegments(uriSegments.Length - 1).TrimEnd("/"c)
+                If lFileName = "" Then lFileName = New Uri(pURL).Host
             End If
 
             Dim client As clsHTTPClientHelper = New clsHTTPClientHelper(pURL)
@@ -468,6 +470,8 @@ Partial Public Module modB1EDI
                         Throw New Exception(mimeMail.LastErrorString)
                     End If
                 End If
+                mimeMail.Release()
+                Return False
             Catch ex As Exception
                 LastMailError = ex.Message
                 mimeMail.Release()
@@ -819,6 +823,9 @@ Partial Public Module modB1EDI
                         MsgBox("Erreur lors de la suppression du fichier de test, vérifier que vous avez l'autorisation de supprimer un fichier sur le serveur FTP." & vbCrLf & ex.Message, MsgBoxStyle.Critical)
                         Return
                     End Try
+                Else
+                    MsgBox("Échec lors de l'envoi du fichier de test, vérifier que vous avez l'autorisation d'écrire sur le serveur FTP.", MsgBoxStyle.Critical)
+                    Return
                 End If
             Catch ex As Exception
                 MsgBox("Échec lors de l'envoi du fichier de test, vérifier que vous avez l'autorisation d'écrire sur le serveur FTP." & vbCrLf & ex.Message, MsgBoxStyle.Critical)
@@ -1099,7 +1106,8 @@ Partial Public Module modB1EDI
         Try
             ' Reads the registry key directly under HKLM\Software\IXVINOR\<AppName>\ConfigImp. Any
             ' missing key or access error is caught and yields an empty list.
-            For Each ltmp In Registry.LocalMachine.OpenSubKey("Software").OpenSubKey("IXVINOR").OpenSubKey(AppName).OpenSubKey(RegEntryImports).GetValueNames
+            Using lKeySoft As RegistryKey = Registry.LocalMachine.OpenSubKey("Software"), lKeyIx As RegistryKey = lKeySoft.OpenSubKey("IXVINOR"), lKeyApp As RegistryKey = lKeyIx.OpenSubKey(AppName), lKeyImp As RegistryKey = lKeyApp.OpenSubKey(RegEntryImports)
+            For Each ltmp In lKeyImp.GetValueNames
                 lSubString = ltmp.Replace("Source", "")
                 ' "SourceABC_FTP1" with format ABC yields "FTP1". The bare "SourceABC" is skipped.
                 ' A longer format ID sharing the prefix, such as "SourceABCD_1", is added
@@ -1108,6 +1116,7 @@ Partial Public Module modB1EDI
                     lStrCol.Add(ltmp.Replace("Source" & lFileFormat & "_", ""))
                 End If
             Next
+            End Using
         Catch ex As Exception
 
         End Try

@@ -284,4 +284,100 @@ Public Class ControllerJobsTests
         End Using
     End Sub
 
+    ' The folder browser of the import check's log folder, cancelled, leaves the folder as it was.
+    <Fact>
+    Public Sub CancellingTheLogFolderBrowserKeepsTheFolder()
+        Using frm As B1_EDI.frmMaster = OpenController()
+            Ctl(Of TextBox)(frm, "tRepLogImport").Text = "/srv/j46/logs"
+            Click(frm, "bRepLogImport")
+            Assert.Contains("DialogForm", Answers.Windows)
+            Assert.Equal("/srv/j46/logs", Ctl(Of TextBox)(frm, "tRepLogImport").Text)
+        End Using
+    End Sub
+
+    ' A file transfer saved from its window keeps its schedules: the one added after "Nouveau" before the name is
+    ' typed, and the stored ones when the name box is validated again before saving.
+    <Fact>
+    Public Sub FileTransferWindowKeepsTheSchedulesOfTheTransferItSaves()
+        Const Name As String = "Lot J46"
+        Using lSaved As New SavedSettings("B1-EDI", "Cnx\XML", "FilesTransferts\" & Name), frm As New B1_EDI.frmFilesTransferts
+            GlobalSaveSetting("B1-EDI", "Cnx", "XML", New XElement("GeneralSettings", New XElement("DataBases", New XElement("DataBase",
+                New XAttribute("Name", "CNX_J46"), New XAttribute("Server", Company.ServerDir), New XAttribute("ServerType", CInt(IXVINOR_SBOClass.SBOTools.Str2ServerType("MSSQL2012"))),
+                New XAttribute("Database", Company.CompanyDB), New XAttribute("WinAuth", "false"), New XAttribute("SapUser", "manager"),
+                New XAttribute("SapPassword", "manager")))).ToString(), Nothing)
+            Answers.OnWindow = Sub(f) Press(f, "Valider")
+            frm.Show()
+            Handler(frm, "bNew_Click")
+            Click(frm, "bNewPlannif")
+            Ctl(Of TextBox)(frm, "tbName").Text = Name
+            Handler(frm, "tNom_Validated")
+            Handler(frm, "cbCnx_DropDown")
+            Ctl(Of ComboBox)(frm, "cbCnx").SelectedItem = "CNX_J46"
+            Ctl(Of RadioButton)(frm, "rbSrcNetwork").Checked = True
+            Ctl(Of TextBox)(frm, "tbFilesPathInSrc").Text = "/srv/j46/lot.zip"
+            Ctl(Of TextBox)(frm, "tbSrcWorkPath").Text = "/srv/j46/work"
+            Handler(frm, "bSave_Click")
+            Assert.Equal(1, B1_EDI_Tools.clsFilesTransfert.FromXML(GlobalGetSetting("B1-EDI", "FilesTransferts", Name, "", Nothing)).Plannifs.Count)
+
+            Handler(frm, "tNom_Validated")
+            Handler(frm, "bSave_Click")
+            Assert.Equal(1, B1_EDI_Tools.clsFilesTransfert.FromXML(GlobalGetSetting("B1-EDI", "FilesTransferts", Name, "", Nothing)).Plannifs.Count)
+            Assert.Equal({"[clsPlanifTools] Planification"}, Answers.Seen.ToArray())
+        End Using
+    End Sub
+
+    ' A base-reference import saved from its window keeps its stored schedules when the name box is validated again
+    ' before saving; a schedule added after "Nouveau" before the name is typed is kept too.
+    <Fact>
+    Public Sub BaseRefImportWindowKeepsTheSchedulesOfTheImportItSaves()
+        Const Name As String = "Trad J46"
+        Company.Sql("CREATE TABLE ""@IXVINOR_DVT_MAPP"" (""Code"" TEXT, ""Name"" TEXT, ""U_Config"" TEXT, ""U_ObjType"" INTEGER, ""U_TableName"" TEXT, ""U_LineNum"" INTEGER," &
+                    " ""U_TargetZU"" TEXT, ""U_TargetField"" TEXT, ""U_SrcField"" TEXT, ""U_SrcValue"" TEXT, ""U_SrcDevise"" TEXT); CREATE TABLE ""@IXVINOR_DVT_XMLXPATH"" (""Code"" TEXT);")
+        Using lSaved As New SavedSettings("B1-EDI", "Cnx\XML", "ImportBaseRefSolriTix\" & Name), frm As New B1_EDI.frmImportBaseRefSolriTix
+            GlobalSaveSetting("B1-EDI", "Cnx", "XML", New XElement("GeneralSettings", New XElement("DataBases", New XElement("DataBase",
+                New XAttribute("Name", "CNX_J46"), New XAttribute("Server", Company.ServerDir), New XAttribute("ServerType", CInt(IXVINOR_SBOClass.SBOTools.Str2ServerType("MSSQL2012"))),
+                New XAttribute("Database", Company.CompanyDB), New XAttribute("WinAuth", "false"), New XAttribute("SapUser", "manager"),
+                New XAttribute("SapPassword", "manager")))).ToString(), Nothing)
+            Dim lImport As New B1_EDI_Tools.clsImportBaseRefSolriTix With {.Name = Name, .Cnx = "CNX_J46", .Type = B1_EDI_Tools.clsImportBaseRefSolriTix.en_Types.Traductions,
+                .Format = B1_SolriTix_BaseRefLib.clsObjectForBaseRef.Ref_Format.Separateur, .Separator = B1_EDI_Tools.clsImportBaseRefSolriTix.en_Separator.PointVirgule,
+                .NetworkFile = "/srv/j46/trad.csv", .WorkDirectory = "/srv/j46/work"}
+            lImport.AddPlannif(New B1_EDI_Tools.ExecutionProperties With {.FreqScan = 15})
+            GlobalSaveSetting("B1-EDI", "ImportBaseRefSolriTix", Name, lImport.ToXML(), Nothing)
+            Answers.OnWindow = Sub(f) Press(f, "Valider")
+            frm.Show()
+            Ctl(Of ListBox)(frm, "lbImportBaseRefDevTec").SelectedItem = Name
+            Handler(frm, "tNom_Validated")
+            Handler(frm, "bSave_Click")
+            Assert.Equal(1, B1_EDI_Tools.clsImportBaseRefSolriTix.FromXML(GlobalGetSetting("B1-EDI", "ImportBaseRefSolriTix", Name, "", Nothing)).Plannifs.Count)
+
+            Handler(frm, "bNew_Click")
+            Click(frm, "bNewPlannif")
+            Assert.Equal(1, frm.LoadedImportBaseRefSolriTix.Plannifs.Count)
+            Assert.Equal({"[clsPlanifTools] Planification"}, Answers.Seen.ToArray())
+        End Using
+    End Sub
+
+    ' A query send saved from its window keeps its stored schedules when the name box is validated again before
+    ' saving; a schedule added after "Nouveau" before the name is typed is kept too.
+    <Fact>
+    Public Sub QuerySendWindowKeepsTheSchedulesOfTheSendItSaves()
+        Const Name As String = "Envoi J46"
+        Using lSaved As New SavedSettings("B1-EDI", "EnvoisReq\" & Name), frm As New B1_EDI.frmEnvoisRequetes
+            Dim lSend As New B1_EDI_Tools.EnvoisRequeteDefinition With {.Name = Name, .Request = "SELECT 1", .WorkDirectory = "/srv/j46/work", .FileName = "j46.csv"}
+            lSend.AddPlannif(New B1_EDI_Tools.ExecutionProperties With {.FreqScan = 15})
+            GlobalSaveSetting("B1-EDI", "EnvoisReq", Name, lSend.ToXML(), Nothing)
+            Answers.OnWindow = Sub(f) Press(f, "Valider")
+            frm.Show()
+            Ctl(Of ListBox)(frm, "lbEnvois").SelectedItem = Name
+            Handler(frm, "tNom_Validated")
+            Handler(frm, "bSave_Click")
+            Assert.Equal(1, B1_EDI_Tools.EnvoisRequeteDefinition.FromXML(GlobalGetSetting("B1-EDI", "EnvoisReq", Name, "", Nothing)).Plannifs.Count)
+
+            Handler(frm, "bNew_Click")
+            Click(frm, "bNewPlannif")
+            Assert.Equal(1, frm.LoadedEnvois.Plannifs.Count)
+            Assert.Equal({"Paramètres sauvegardés", "[clsPlanifTools] Planification"}, Answers.Seen.ToArray())
+        End Using
+    End Sub
+
 End Class
