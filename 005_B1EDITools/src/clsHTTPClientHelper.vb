@@ -15,13 +15,20 @@ Public Class clsHTTPClientHelper
 
     Public Sub Download(Optional ByVal pDirectoryTo As String = "", Optional ByVal pNewFileName As String = "", Optional ByRef pPB As System.Windows.Forms.ProgressBar = Nothing)
         If pDirectoryTo = "" Then pDirectoryTo = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal).ToString
-        If pNewFileName = "" Then
-            Dim uriSegments As String() = New Uri(URL).Segments
-            pNewFileName = uriSegments(uriSegments.Length - 1).TrimEnd("/"c)
-            If pNewFileName = "" Then pNewFileName = New Uri(URL).Host
-        End If
+        If pNewFileName = "" Then pNewFileName = FileNameFromURL(URL)
         DownloadFileHTTP(URL, pDirectoryTo & "\" & pNewFileName, pPB)
     End Sub
+
+    ''' <summary>
+    ''' The last segment of the URL's path, so ".../dir/c.xml?v=1" gives "c.xml" and ".../dir/" gives "dir"; a URL
+    ''' without a path gives its host.
+    ''' </summary>
+    Public Shared Function FileNameFromURL(ByVal pURL As String) As String
+        Dim lUri As New Uri(pURL)
+        Dim lFileName As String = lUri.Segments(lUri.Segments.Length - 1).TrimEnd("/"c)
+        If lFileName = "" Then lFileName = lUri.Host
+        Return lFileName
+    End Function
 
     Private Sub DownloadFileHTTP(ByVal pURL As String, ByVal pPathLocalToCopy As String, Optional ByVal pPB As System.Windows.Forms.ProgressBar = Nothing)
         Dim WClient As New System.Net.WebClient

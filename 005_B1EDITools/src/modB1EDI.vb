@@ -325,13 +325,8 @@ Partial Public Module modB1EDI
     Function GetAFileFromHttp(ByVal pURL As String, ByVal pRepLocal As String, Optional ByVal pFileName As String = "", Optional ByRef pPB As ProgressBar = Nothing)
         Try
             Dim lFileName As String = pFileName
-            If lFileName = "" Then
-                ' Without a name, the last segment of the URL's path is used, so ".../dir/c.xml?v=1"
-                ' saves as "c.xml" and ".../dir/" as "dir"; a URL without a path takes its host.
-                Dim uriSegments As String() = New Uri(pURL).Segments
-                lFileName = uriSegments(uriSegments.Length - 1).TrimEnd("/"c)
-                If lFileName = "" Then lFileName = New Uri(pURL).Host
-            End If
+            ' Without a name, the last segment of the URL's path is used.
+            If lFileName = "" Then lFileName = clsHTTPClientHelper.FileNameFromURL(pURL)
 
             Dim client As clsHTTPClientHelper = New clsHTTPClientHelper(pURL)
             client.Download(pRepLocal, lFileName, pPB)
