@@ -1101,7 +1101,7 @@ Partial Public Module modB1EDI
         Try
             ' Reads the registry key directly under HKLM\Software\IXVINOR\<AppName>\ConfigImp. Any
             ' missing key or access error is caught and yields an empty list.
-            Using lKeySoft As RegistryKey = Registry.LocalMachine.OpenSubKey("Software"), lKeyIx As RegistryKey = lKeySoft.OpenSubKey("IXVINOR"), lKeyApp As RegistryKey = lKeyIx.OpenSubKey(AppName), lKeyImp As RegistryKey = lKeyApp.OpenSubKey(RegEntryImports)
+            Using lKeyImp As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\IXVINOR\" & AppName & "\" & RegEntryImports)
             For Each ltmp In lKeyImp.GetValueNames
                 lSubString = ltmp.Replace("Source", "")
                 ' "SourceABC_FTP1" with format ABC yields "FTP1". The bare "SourceABC" is skipped.
