@@ -40,7 +40,6 @@ Public Module modFileFormatTools
 
 
     Public Sub AddLog(ByVal pStr As String, ByVal pLevel As Integer)
-        Dim fichierCree As Boolean = False
         ' The file name is fixed by the first call in each process. After midnight, the same name
         ' is written into the new day's folder.
         Static tmpFichier As String = Nothing
@@ -83,20 +82,16 @@ Public Module modFileFormatTools
         End If
         ' Tries the write once: the file is this process's own (its id is in the name) and one thread
         ' logs at a time, so a failed write (disk full, no rights) is ignored and the call returns.
-        Do Until fichierCree
-            Try
-                'Creating repertory if does not exists already
-                If Not Directory.Exists(My.Computer.FileSystem.SpecialDirectories.Temp & "\logsB1-EDI\" & Format(Now, "yyyyMMdd")) Then
-                    System.IO.Directory.CreateDirectory(My.Computer.FileSystem.SpecialDirectories.Temp & "\logsB1-EDI\" & Format(Now, "yyyyMMdd"))
-                End If
+        Try
+            'Creating repertory if does not exists already
+            If Not Directory.Exists(My.Computer.FileSystem.SpecialDirectories.Temp & "\logsB1-EDI\" & Format(Now, "yyyyMMdd")) Then
+                System.IO.Directory.CreateDirectory(My.Computer.FileSystem.SpecialDirectories.Temp & "\logsB1-EDI\" & Format(Now, "yyyyMMdd"))
+            End If
 
-                'Writing down in a text file
-                Objets.FileWrite(My.Computer.FileSystem.SpecialDirectories.Temp & "\logsB1-EDI\" & Format(Now, "yyyyMMdd") & "\" & tmpFichier, pLevel.ToString & " - " & Format(Now, "dd/MM/yyyy HH:mm:ss") & " - " & pStr & vbNewLine)
-                fichierCree = True
-            Catch ex As Exception
-                Exit Do
-            End Try
-        Loop
+            'Writing down in a text file
+            Objets.FileWrite(My.Computer.FileSystem.SpecialDirectories.Temp & "\logsB1-EDI\" & Format(Now, "yyyyMMdd") & "\" & tmpFichier, pLevel.ToString & " - " & Format(Now, "dd/MM/yyyy HH:mm:ss") & " - " & pStr & vbNewLine)
+        Catch ex As Exception
+        End Try
 
 
         '###########################
