@@ -334,16 +334,7 @@ Public Class ExportJobsTests
     ' one added in SAP, is a replacement ("4"): the line as received is "5" (confirmed), the added one "3".
     <Fact>
     Public Sub WeltarixExportWritesTheResponseToAnOrderWithAnAddedLine()
-        Dim def = Definition("ORDRSP WELTARIX", "WELTARIX", "CC")
-        Using New Dialogs(DialogResult.Cancel) ' the install asks how ecotaxes are kept: none
-            Save(Definition("Commandes BASEEDI", "BASEEDI", "CC"), "Format_BaseEDI.o1umd") ' the EDI base the orders came in by
-            Save(def, "Format_WELTARIX.o1umd")
-        End Using
-        OrderImportedByEdi(True, True)
-
-        Assert.True(def.Execute(True), def.LastErrorDescription)
-
-        Dim lines As String() = File.ReadAllLines(Directory.GetFiles(Path.Combine(Root, "out"), "CC1.txt", SearchOption.AllDirectories).Single())
+        Dim lines As String() = WeltarixResponseTo(True, True)
         Assert.Equal("BGM01231" & "CDE42".PadRight(35) & "4  ", lines.Single(Function(l) l.StartsWith("BGM01")))
         Assert.Equal(New String() {"5  ", "3  "}, lines.Where(Function(l) l.StartsWith("LIN01")).Select(Function(l) l.Substring(11, 3)).ToArray())
     End Sub
@@ -352,16 +343,7 @@ Public Class ExportJobsTests
     ' contact line (CTA01) left blank.
     <Fact>
     Public Sub WeltarixExportWritesTheResponseToAnOrderWithoutAContact()
-        Dim def = Definition("ORDRSP WELTARIX", "WELTARIX", "CC")
-        Using New Dialogs(DialogResult.Cancel) ' the install asks how ecotaxes are kept: none
-            Save(Definition("Commandes BASEEDI", "BASEEDI", "CC"), "Format_BaseEDI.o1umd") ' the EDI base the orders came in by
-            Save(def, "Format_WELTARIX.o1umd")
-        End Using
-        OrderImportedByEdi(False, False)
-
-        Assert.True(def.Execute(True), def.LastErrorDescription)
-
-        Dim lines As String() = File.ReadAllLines(Directory.GetFiles(Path.Combine(Root, "out"), "CC1.txt", SearchOption.AllDirectories).Single())
+        Dim lines As String() = WeltarixResponseTo(False, False)
         Assert.Equal("CTA01IC " & New String(" "c, 17 + 35), lines.Single(Function(l) l.StartsWith("CTA01")))
     End Sub
 
@@ -511,6 +493,21 @@ Public Class ExportJobsTests
     ''' <summary>Order 1 (DocNum 4001, NumAtCard CDE42) of C001, imported by EDI: its line A1 x5 as received, in the EDI base
     ''' and its initial copy. pContact: the order names its contact person M. Martin (else none); pAddedLine: a line A2 x1
     ''' added in SAP.</summary>
+    ' The lines of WELTARIX's order response (its export saved beside the EDI base's import) to the order of
+    ' OrderImportedByEdi.
+    Private Function WeltarixResponseTo(ByVal pContact As Boolean, ByVal pAddedLine As Boolean) As String()
+        Dim def = Definition("ORDRSP WELTARIX", "WELTARIX", "CC")
+        Using New Dialogs(DialogResult.Cancel) ' the install asks how ecotaxes are kept: none
+            Save(Definition("Commandes BASEEDI", "BASEEDI", "CC"), "Format_BaseEDI.o1umd") ' the EDI base the orders came in by
+            Save(def, "Format_WELTARIX.o1umd")
+        End Using
+        OrderImportedByEdi(pContact, pAddedLine)
+
+        Assert.True(def.Execute(True), def.LastErrorDescription)
+
+        Return File.ReadAllLines(Directory.GetFiles(Path.Combine(Root, "out"), "CC1.txt", SearchOption.AllDirectories).Single())
+    End Function
+
     Private Sub OrderImportedByEdi(ByVal pContact As Boolean, ByVal pAddedLine As Boolean)
         Company.Sql("INSERT INTO OADM (CompnyName, FreeZoneNo) VALUES ('Fournisseur SA', '123');" &
                     If(pContact, "INSERT INTO OCPR (CntctCode, CardCode, Name) VALUES (1, 'C001', 'M. Martin');", "") &
