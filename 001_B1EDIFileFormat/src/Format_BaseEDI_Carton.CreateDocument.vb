@@ -146,10 +146,10 @@ Partial Public Class Format_BaseEDI_Carton
             End Try
 
             If Not bGenerateBL Is Nothing AndAlso bGenerateBL = "1" Then
-                ' The same document is added again as a delivery (object 15). It is inside the
+                ' The same document is added again as a delivery note. It is inside the
                 ' same transaction, so the order and the delivery are committed or rolled back
                 ' together.
-                oXMLDoc.DocObjectCode = 15
+                oXMLDoc.DocObjectCode = SAPbobsCOM.BoObjectTypes.oDeliveryNotes
                 lRetCode = oXMLDoc.Add(False)
                 If lRetCode <> 0 Then
                     Throw New ExceptionSysteme("La création du BL lié à la commande a échoué : " + ocomp.GetLastErrorDescription)
