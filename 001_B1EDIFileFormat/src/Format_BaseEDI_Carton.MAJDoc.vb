@@ -28,7 +28,7 @@ Partial Public Class Format_BaseEDI_Carton
             With pForm.Items
                 Dim sEntry As String = .Item("sEntry").Specific.Caption.ToString
                 Dim CurrentDoc As clsDocBaseEDI_Carton = clsDocBaseEDI_Carton.Load(SBOTools.GetADOcnx, CInt(sEntry))
-                Dim Series As String = DirectCast(DirectCast(.Item("cbSeries").Specific, SAPbouiCOM.ComboBox).Selected, SAPbouiCOM.IValidValue).Value
+                Dim Series As String = DirectCast(.Item("cbSeries").Specific, SAPbouiCOM.ComboBox).Selected.Value
                 ' A non-numeric series selection keeps the series already on the document.
                 If IsNumeric(Series) Then CurrentDoc.Series = CInt(Series)
                 CurrentDoc.DocClientNum = .Item("tDocCliNum").Specific.Value.ToString
@@ -123,7 +123,7 @@ Partial Public Class Format_BaseEDI_Carton
                         Case "nvarchar".ToUpper, "char".ToUpper
                             zuValue = .Item(zuFieldName).Specific.Value.ToString
                         Case "int".ToUpper, "numeric".ToUpper, "DOUBLE".ToUpper, "DECIMAL".ToUpper, "SMALLINT".ToUpper
-                            zuValue = SBOTools.SBOVal(CStr(.Item(zuFieldName).Specific.Value.ToString))
+                            zuValue = SBOTools.SBOVal(.Item(zuFieldName).Specific.Value.ToString)
                         Case "datetime".ToUpper, "TIMESTAMP".ToUpper
                             zuValue = SBOTools.DStr2Date(.Item(zuFieldName).Specific.Value.ToString)
                     End Select
