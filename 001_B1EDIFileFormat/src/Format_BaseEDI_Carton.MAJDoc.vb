@@ -95,14 +95,14 @@ Partial Public Class Format_BaseEDI_Carton
                 CurrentDoc.DiscPrcnt = SBOTools.SBOVal(.Item("tDiscPrcnt").Specific.Value.ToString)
                 CurrentDoc.ShippingCosts = SBOTools.SBOVal(.Item("tPortFile").Specific.Value.ToString)
 
-                Dim zuHANARestriction As String = ""
+                Dim zuListSQL As String = ""
                 If IsB1HVersion Then
-                    zuHANARestriction = My.Resources.resBaseEDI_HANA.Req_MAJDoc_ZUList
+                    zuListSQL = My.Resources.resBaseEDI_HANA.Req_MAJDoc_ZUList
                 Else
-                    zuHANARestriction = My.Resources.resBaseEDI_MSSQL.Req_MAJDoc_ZUList
+                    zuListSQL = My.Resources.resBaseEDI_MSSQL.Req_MAJDoc_ZUList
                 End If
-                zuHANARestriction = zuHANARestriction.Replace("$[DBEDI]", buildImportDBName(sbocomp)).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI]", "Import_Entete")
-                oRecordSet.DoQuery(zuHANARestriction)
+                zuListSQL = zuListSQL.Replace("$[DBEDI]", buildImportDBName(sbocomp)).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI]", "Import_Entete")
+                oRecordSet.DoQuery(zuListSQL)
 
                 Dim zuName As String = ""
                 Dim zuFieldName As String = ""
@@ -140,16 +140,16 @@ Partial Public Class Format_BaseEDI_Carton
 
 
                 If IsB1HVersion Then
-                    zuHANARestriction = My.Resources.resBaseEDI_HANA.Req_MAJDoc_ZUList
+                    zuListSQL = My.Resources.resBaseEDI_HANA.Req_MAJDoc_ZUList
                 Else
-                    zuHANARestriction = My.Resources.resBaseEDI_MSSQL.Req_MAJDoc_ZUList
+                    zuListSQL = My.Resources.resBaseEDI_MSSQL.Req_MAJDoc_ZUList
                 End If
 
 
                 ' The same query template is reused for the line table, with ZUDOC replaced by
                 ' ZULDOC. This recordset stays open and is re-read for every grid row.
-                zuHANARestriction = zuHANARestriction.Replace("$[DBEDI]", buildImportDBName(sbocomp)).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI]", "Import_Ligne").Replace("ZUDOC", "ZULDOC")
-                oRecordSet.DoQuery(zuHANARestriction)
+                zuListSQL = zuListSQL.Replace("$[DBEDI]", buildImportDBName(sbocomp)).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI]", "Import_Ligne").Replace("ZUDOC", "ZULDOC")
+                oRecordSet.DoQuery(zuListSQL)
 
                 Dim grid As SAPbouiCOM.Grid = .Item("gLignes").Specific
 
