@@ -222,13 +222,13 @@ Partial Public Class Format_BaseEDI_Carton
                                      ByVal pType As String, _
                                      Optional ByVal pWithInitial As Boolean = False) As Boolean
         Dim _return As Boolean = False
-        If Not ADOTools.ColumnExists(pADOcn, pDBName, pTableName, pColumnName, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) Then
-            ADOTools.AddColumn(pADOcn, pDBName, pTableName, pColumnName, pType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+        If Not ADOTools.ColumnExists(pADOcn, pDBName, pTableName, pColumnName, IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType) Then
+            ADOTools.AddColumn(pADOcn, pDBName, pTableName, pColumnName, pType, IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType)
             _return = True
         End If
         If pWithInitial Then
-            If Not ADOTools.ColumnExists(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) Then
-                ADOTools.AddColumn(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, pType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+            If Not ADOTools.ColumnExists(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType) Then
+                ADOTools.AddColumn(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, pType, IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType)
                 _return = True
             End If
         End If
@@ -253,13 +253,13 @@ Partial Public Class Format_BaseEDI_Carton
                                             ByVal pNewSize As Integer, _
                                             Optional ByVal pWithInitial As Boolean = False)
         Dim _return As Boolean = False
-        If ADOTools.ColumnSize(pADOcn, pDBName, pTableName, pColumnName, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) <> pNewSize Then
-            ADOTools.ModifyColumn(pADOcn, pDBName, pTableName, pColumnName, "NVARCHAR(" & pNewSize.ToString & ")", CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+        If ADOTools.ColumnSize(pADOcn, pDBName, pTableName, pColumnName, IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType) <> pNewSize Then
+            ADOTools.ModifyColumn(pADOcn, pDBName, pTableName, pColumnName, "NVARCHAR(" & pNewSize.ToString & ")", IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType)
             _return = True
         End If
         If pWithInitial Then
-            If ADOTools.ColumnSize(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) <> pNewSize Then
-                ADOTools.ModifyColumn(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, "NVARCHAR(" & pNewSize.ToString & ")", CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+            If ADOTools.ColumnSize(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType) <> pNewSize Then
+                ADOTools.ModifyColumn(pADOcn, pDBName, pTableName & "_INITIAL", pColumnName, "NVARCHAR(" & pNewSize.ToString & ")", IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType)
                 _return = True
             End If
         End If
@@ -284,7 +284,7 @@ Partial Public Class Format_BaseEDI_Carton
         Dim _TableName As String = My.Resources.resBaseEDI.TableEntete
 
         'Vérifie si table "Historique" a été créée ou alimentée par l'application utilisateur.
-        _WithInitial = ADOTools.TableExists(pADOcn, pDBName, _TableName & "_INITIAL", CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+        _WithInitial = ADOTools.TableExists(pADOcn, pDBName, _TableName & "_INITIAL", IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType)
 
         _columnName = "PickRmrk"
         _columnType = "NVARCHAR(254)"
@@ -297,25 +297,25 @@ Partial Public Class Format_BaseEDI_Carton
         _columnType = "NVARCHAR(20)"
         ' Unlike MAJDB_ResizeTextColumn, this only widens the column: a column already 20 or
         ' larger is left alone.
-        If ADOTools.ColumnSize(pADOcn, pDBName, _TableName, _columnName, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) < 20 Then
-            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName, _columnName, _columnType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
-            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName & "_INITIAL", _columnName, _columnType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+        If ADOTools.ColumnSize(pADOcn, pDBName, _TableName, _columnName, IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType) < 20 Then
+            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName, _columnName, _columnType, IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType)
+            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName & "_INITIAL", _columnName, _columnType, IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType)
             _Updated = True
         End If
 
         _columnName = "DocCardClientName"
         _columnType = "NVARCHAR(100)"
-        If ADOTools.ColumnSize(pADOcn, pDBName, _TableName, _columnName, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) < 100 Then
-            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName, _columnName, _columnType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
-            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName & "_INITIAL", _columnName, _columnType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+        If ADOTools.ColumnSize(pADOcn, pDBName, _TableName, _columnName, IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType) < 100 Then
+            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName, _columnName, _columnType, IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType)
+            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName & "_INITIAL", _columnName, _columnType, IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType)
             _Updated = True
         End If
 
         _columnName = "DocClientNum"
         _columnType = "NVARCHAR(100)"
-        If ADOTools.ColumnSize(pADOcn, pDBName, _TableName, _columnName, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) < 100 Then
-            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName, _columnName, _columnType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
-            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName & "_INITIAL", _columnName, _columnType, CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+        If ADOTools.ColumnSize(pADOcn, pDBName, _TableName, _columnName, IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType) < 100 Then
+            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName, _columnName, _columnType, IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType)
+            ADOTools.ModifyColumn(pADOcn, pDBName, _TableName & "_INITIAL", _columnName, _columnType, IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType)
             _Updated = True
         End If
 
@@ -390,7 +390,7 @@ Partial Public Class Format_BaseEDI_Carton
         Dim _TableName As String = My.Resources.resBaseEDI.TableLigne
 
         'Vérifie si table "Historique" a été créée ou alimentée par l'application utilisateur.
-        _WithInitial = ADOTools.TableExists(pADOcn, pDBName, _TableName & "_INITIAL", CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType)
+        _WithInitial = ADOTools.TableExists(pADOcn, pDBName, _TableName & "_INITIAL", IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType)
 
         _columnName = "DiscPrcnt"
         _columnType = "FLOAT"
@@ -495,7 +495,7 @@ Partial Public Class Format_BaseEDI_Carton
     ''' have it.
     ''' </summary>
     Private Sub SQLCreateProcedureTNBaseEDI(ByRef pADOCn As ADODB.Connection, ByVal pDBEDI As String, ByVal pDBSBO As String)
-        If Not ADOTools.ProcedureExists(pADOCn, pDBEDI, "OPT1_B1EDI_spTransactionNotification_BaseEDI", CType(IXVINOR_SBOClass.SBOTools.SBOcomp, SAPbobsCOM.ICompany).DbServerType) Then
+        If Not ADOTools.ProcedureExists(pADOCn, pDBEDI, "OPT1_B1EDI_spTransactionNotification_BaseEDI", IXVINOR_SBOClass.SBOTools.SBOcomp.DbServerType) Then
             Dim sQuery As String = ""
             If IsB1HVersion Then
                 sQuery = My.Resources.resBaseEDI_HANA.CreateProcedure_TNBaseEDI
