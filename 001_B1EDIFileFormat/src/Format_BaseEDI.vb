@@ -1,6 +1,5 @@
 #Region "Imports"
 Imports System.Runtime.InteropServices
-Imports sapbobsco = SAPbobsCOM
 Imports IXVINOR_ClassLib
 Imports IXVINOR_SBOClass
 Imports System
@@ -67,7 +66,7 @@ Partial Public Class Format_BaseEDI
     ''' Ecotax setup comes first, then user fields and data migration, then the formatted
     ''' searches, each of which throws on failure.
     ''' </summary>
-    Public Overrides Sub CheckInstall(ByRef oCompany As sapbobsco.Company)
+    Public Overrides Sub CheckInstall(ByRef oCompany As SAPbobsCOM.Company)
         MyBase.CheckInstall(oCompany)
 
         Dim writeEcotaxeDoc As clsEcotaxe.en_EcotaxeManagement = clsEcotaxe.GetEcotaxeManagementInCompany(oCompany)
@@ -123,10 +122,10 @@ Partial Public Class Format_BaseEDI
 
         With oCompany
             Dim SQLrequest As String
-            Dim oRecordset As sapbobsco.Recordset
+            Dim oRecordset As SAPbobsCOM.Recordset
 
             SQLrequest = "SELECT ""U_ReqPrix"" FROM ""@IXVINOR_EDI_PARAMBASE"""
-            oRecordset = .GetBusinessObject(sapbobsco.BoObjectTypes.BoRecordset)
+            oRecordset = .GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Try
                 oRecordset.DoQuery(SQLrequest)
                 ' The price and discount searches are installed only when the parameter table
@@ -177,7 +176,7 @@ Partial Public Class Format_BaseEDI
 
             'Recherche Formatée ReqExtraction/PortEntete --------------------------------------
             SQLrequest = "SELECT ""U_ReqPort"" FROM ""@IXVINOR_EDI_PARAMBASE"""
-            oRecordset = .GetBusinessObject(sapbobsco.BoObjectTypes.BoRecordset)
+            oRecordset = .GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
             Try
                 oRecordset.DoQuery(SQLrequest)
                 ' The request is cleared before the checks, so an empty U_ReqPort or an empty
