@@ -104,8 +104,7 @@ Partial Public Class Format_BaseEDI_Carton
                 Throw New ExceptionSysteme("Impossible d'accéder au document créé")
             End If
 
-            Dim _ret As Boolean = DoPostActions(oDoc, ocomp)
-            If _ret = False Then
+            If Not DoPostActions(oDoc, ocomp) Then
                 modFileFormatTools.AddLog(AppName & "->" & FormatName & " : CreateDocument n°" & idEDI & " : Vérification que le document récupéré soit le bon via les données (CardCode : " & Chr(&H22) & cardCode & "=" & oDoc.CardCode & Chr(&H22) & " & DocTotal : " & Chr(&H22) & docTotal & "=" & oDoc.DocTotal.ToString & Chr(&H22) & ")", 2)
                 Throw New Exception("ERREUR lors du DoPostAction : " + ocomp.GetLastErrorDescription)
             End If
