@@ -260,8 +260,7 @@ Partial Public Class Format_BaseEDI_Carton
     Private Sub FormBCLoadSettings(ByVal pFormUID As String)
         Dim oForm As SAPbouiCOM.Form = SBOTools.SBOapp.Forms.Item(pFormUID)
 
-        Dim sFormTypeEx As String = oForm.TypeEx
-        Dim FormUIDkey As String = sFormTypeEx
+        Dim FormUIDkey As String = oForm.TypeEx
 
         Dim fTop As Integer
         Dim fLeft As Integer
