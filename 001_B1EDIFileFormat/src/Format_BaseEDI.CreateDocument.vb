@@ -56,7 +56,7 @@ Partial Public Class Format_BaseEDI
 
             ' Status 5 is what a successful run writes, so a file for an already integrated record
             ' is skipped.
-            If docEDI.StatusB1EDI = 5 Then
+            If docEDI.StatusB1EDI = clsDocBaseEDI.en_statusB1EDI.InSAP Then
                 modFileFormatTools.ReleaseComObject(rs)
                 Return en_ResultType.Ignore
             End If
