@@ -57,7 +57,7 @@ Partial Public Class Format_BaseEDI_Carton
             Dim oBaseEDI As clsDocBaseEDI_Carton = clsDocBaseEDI_Carton.Load(ocomp, CInt(idEDI))
             ' Status 5 means the record was already integrated; importing it again would
             ' create a duplicate order.
-            If oBaseEDI.StatusB1EDI = 5 Then
+            If oBaseEDI.StatusB1EDI = clsDocBaseEDI_Carton.en_statusB1EDI.InSAP Then
                 modFileFormatTools.ReleaseComObject(oRset)
                 CreateDocument = en_ResultType.Ignore
                 Exit Function
