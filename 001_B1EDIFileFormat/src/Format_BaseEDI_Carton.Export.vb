@@ -29,7 +29,7 @@ Partial Public Class Format_BaseEDI_Carton
 
             Select Case DocType.ObjType
 
-                Case 17, 15
+                Case SAPbobsCOM.BoObjectTypes.oOrders, SAPbobsCOM.BoObjectTypes.oDeliveryNotes
                     '-----------------------------------------------------------
                     '---------- Requête pour exporter les documents ------------
                     '-----------------------------------------------------------
@@ -185,7 +185,7 @@ Partial Public Class Format_BaseEDI_Carton
         If complement <> "" Then complement = "AND " & complement
 
         Select Case DocDef.ObjType
-            Case 17, 15
+            Case SAPbobsCOM.BoObjectTypes.oOrders, SAPbobsCOM.BoObjectTypes.oDeliveryNotes
                 AddLog(AppName & "->" & FormatName & " : getselect : " &
                                    "Documents : Création de la liste des documents à exporter",
                                    ec_Tracelevel.tlTimeStampSubSub)
@@ -242,7 +242,7 @@ Partial Public Class Format_BaseEDI_Carton
         Dim Import_DBName As String = buildImportDBName(oComp)
 
         Select Case DocType.ObjType
-            Case 17, 15
+            Case SAPbobsCOM.BoObjectTypes.oOrders, SAPbobsCOM.BoObjectTypes.oDeliveryNotes
 
                 AddLog(AppName & "->" & FormatName & " : CommitExport : Mise à jour du status et des logs du document EDI n° " & DocEntry, ec_Tracelevel.tlTimeStampSubSub)
                 Dim Requete As String
