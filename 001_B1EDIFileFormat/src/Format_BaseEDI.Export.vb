@@ -92,7 +92,7 @@ Partial Public Class Format_BaseEDI
 
             AddLog(AppName & "->" & Me.FormatName & " : GenereDoc n°" & DocEntry & " : Création du fichier """ & Me.DirectoryName & "\" & nomFichier & "", 5)
             ' False means an existing file with the same name is overwritten.
-            Dim temp As New IO.StreamWriter(Me.DirectoryName & "\" & nomFichier, False, System.Text.Encoding.UTF8)
+            Dim sw As New IO.StreamWriter(Me.DirectoryName & "\" & nomFichier, False, System.Text.Encoding.UTF8)
             Dim LigneVal As String = ""
 
             AddLog(AppName & "->" & Me.FormatName & " : GenereDoc n°" & DocEntry & " : Exécution de la requête de contenu de fichier", 5)
@@ -107,20 +107,20 @@ Partial Public Class Format_BaseEDI
                 ' directory.
                 If LigneVal = "" Then
                     AddLog(AppName & "->" & Me.FormatName & " : GenereDoc n°" & DocEntry & " : Enregistrement vide", 1)
-                    temp.Close()
-                    temp = Nothing
+                    sw.Close()
+                    sw = Nothing
                     IO.File.Delete(Me.DirectoryName & "\" & nomFichier)
                     Throw New ExceptionSysteme("Export BaseEDI : Il y a une valeur NULL dans le document")
                 End If
 
                 AddLog(AppName & "->" & Me.FormatName & " : GenereDoc n°" & DocEntry & " : Enregistrement ajouté avec le contenu = " & LigneVal, 5)
 
-                temp.WriteLine(oRs.Fields.Item("txt").Value.ToString())
+                sw.WriteLine(oRs.Fields.Item("txt").Value.ToString())
                 oRs.MoveNext()
             End While
 
             AddLog(AppName & "->" & Me.FormatName & " : GenereDoc n°" & DocEntry & " : Enregistrement du fichier " & Me.DirectoryName & "\" & nomFichier, 5)
-            temp.Close()
+            sw.Close()
 
             AddLog(AppName & "->" & Me.FormatName & " : GenereDoc n°" & DocEntry & " : Ajout du fichier dans la liste EDI à traiter pour les envois", 5)
             ' Slot 0 holds the generated file name. Extract copies that file, and GetDocType reads
