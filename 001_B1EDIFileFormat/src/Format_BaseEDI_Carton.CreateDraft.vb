@@ -21,7 +21,7 @@ Partial Public Class Format_BaseEDI_Carton
 
         Dim _Result As Integer
         Dim oRSet As SAPbobsCOM.Recordset = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-        Dim o As SAPbobsCOM.Recordset = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        Dim oUpdRs As SAPbobsCOM.Recordset = sbocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         Dim sImportDB As String = buildImportDBName(sbocomp)
         Dim imported As Integer = -1
         Dim nEntryEDI As Integer
@@ -132,7 +132,7 @@ Partial Public Class Format_BaseEDI_Carton
                     End If
 
                     AddLog(AppName & "->" & FormatName & " : CreateDraft via EDI n°" & pDocEntryEDI & " Requête = " & sUpdate, 6)
-                    o.DoQuery(sUpdate)
+                    oUpdRs.DoQuery(sUpdate)
 
                     ' Mise à jour des LineNumSAP dans la base EDI
                     For Each sCurrentRapatriementLineNumSAP As String In DraftEDI.RequeteUpdateLineNum
@@ -140,7 +140,7 @@ Partial Public Class Format_BaseEDI_Carton
                         ' replaced by the staging entry number.
                         Dim sCurrentRapatriementLineNumSAPReplaced As String = sCurrentRapatriementLineNumSAP.Replace("$[EntryB1EDI]", pDocEntryEDI)
                         AddLog(AppName & "->" & FormatName & " : CreateDraft via EDI n°" & pDocEntryEDI & " : Rapatriement du LineNumSAP dans la base EDI", 4)
-                        o.DoQuery(sCurrentRapatriementLineNumSAPReplaced)
+                        oUpdRs.DoQuery(sCurrentRapatriementLineNumSAPReplaced)
                     Next
                     imported = doc.DocEntry
 
@@ -176,13 +176,13 @@ Partial Public Class Format_BaseEDI_Carton
                 End If
 
                 AddLog(AppName & "->" & FormatName & " : CreateDraft via EDI n°" & pDocEntryEDI & " : Requête = " & sUpdate, 6)
-                o.DoQuery(sUpdate)
+                oUpdRs.DoQuery(sUpdate)
 
                 ' Mise à jour des LineNumSAP dans la base EDI
                 For Each sCurrentRapatriementLineNumSAP As String In DraftEDI.RequeteUpdateLineNum
                     AddLog(AppName & "->" & FormatName & " : CreateDraft via EDI n°" & pDocEntryEDI & " : Rapatriement du LineNumSAP dans la base EDI", 4)
                     Dim sCurrentRapatriementLineNumSAPReplaced As String = sCurrentRapatriementLineNumSAP.Replace("$[EntryB1EDI]", pDocEntryEDI)
-                    o.DoQuery(sCurrentRapatriementLineNumSAPReplaced)
+                    oUpdRs.DoQuery(sCurrentRapatriementLineNumSAPReplaced)
                 Next
                 imported = doc.DocEntry
             End If
@@ -193,7 +193,7 @@ Partial Public Class Format_BaseEDI_Carton
 
             modFileFormatTools.ReleaseComObject(doc)
             modFileFormatTools.ReleaseComObject(oRSet)
-            modFileFormatTools.ReleaseComObject(o)
+            modFileFormatTools.ReleaseComObject(oUpdRs)
 
             _Result = imported
         Catch ex As Exception
@@ -212,10 +212,10 @@ Partial Public Class Format_BaseEDI_Carton
                 End If
 
                 AddLog(AppName & "->" & FormatName & " : CreateDraft via EDI n°" & pDocEntryEDI & " : Requête = " & sUpdate, 6)
-                o.DoQuery(sUpdate)
+                oUpdRs.DoQuery(sUpdate)
             End If
             modFileFormatTools.ReleaseComObject(oRSet)
-            modFileFormatTools.ReleaseComObject(o)
+            modFileFormatTools.ReleaseComObject(oUpdRs)
             sboapp.SetStatusBarMessage(AppName & " Base : CreateDraft : " & ex.Message, SAPbouiCOM.BoMessageTime.bmt_Short, True)
         End Try
 
