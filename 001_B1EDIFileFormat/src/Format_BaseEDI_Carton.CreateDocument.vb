@@ -135,16 +135,16 @@ Partial Public Class Format_BaseEDI_Carton
             Next
 
             'Cas de génération d'un BL
-            Dim bGenerateBL As String = Nothing
+            Dim TypeDepot As String = Nothing
             Try
                 ' A company without this user field throws here; the exception is swallowed,
                 ' so no delivery is created.
-                bGenerateBL = oXMLDoc.UserFields.GetField("U_IXVINOR_B1M_TYPEDEPOT")
+                TypeDepot = oXMLDoc.UserFields.GetField("U_IXVINOR_B1M_TYPEDEPOT")
             Catch ex As Exception
                 ' ex = Exception sur l'Userfield non trouvé 
             End Try
 
-            If Not bGenerateBL Is Nothing AndAlso bGenerateBL = "1" Then
+            If Not TypeDepot Is Nothing AndAlso TypeDepot = "1" Then
                 ' The same document is added again as a delivery note. It is inside the
                 ' same transaction, so the order and the delivery are committed or rolled back
                 ' together.
