@@ -650,7 +650,7 @@ Partial Public Class clsDocBaseEDI
                                 ' The batch collection starts with one blank entry, so the first
                                 ' row fills that entry. A new entry is added only once the current
                                 ' one holds a batch number.
-                                If CType(oDocLn.BatchNumbers.BatchNumber, String) <> "" Then
+                                If oDocLn.BatchNumbers.BatchNumber <> "" Then
                                     oDocLn.BatchNumbers.Add()
                                 End If
 
@@ -771,7 +771,7 @@ Partial Public Class clsDocBaseEDI
                             While Not rsetADM.EoF
                                 ' As for PMX rows, the first batch fills the initial blank entry
                                 ' and later batches get a new one.
-                                If CType(oDocLn.BatchNumbers.BatchNumber, String) <> "" Then
+                                If oDocLn.BatchNumbers.BatchNumber <> "" Then
                                     oDocLn.BatchNumbers.Add()
                                 End If
 
