@@ -322,7 +322,7 @@ Partial Public Class clsDocBaseEDI
             FrmCtrl.setPersoFields()
             If FrmCtrl.ControlImport() Then
                 Me.LogsB1EDI = ""
-                Me.StatusB1EDI = 2
+                Me.StatusB1EDI = en_statusB1EDI.OKForAdding
                 Dim sql As String = "UPDATE """ + ImportDBName + """..""Import_Entete"" SET ""StatusB1EDI"" = 2, ""LogsB1EDI"" = '' WHERE ""EntryB1EDI"" = " + Me._EntryB1EDI.ToString()
                 If SBOTools.IsB1HVersion Then
                     sql = sql.Replace("..", ".")
