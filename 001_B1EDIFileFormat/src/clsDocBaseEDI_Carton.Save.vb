@@ -305,7 +305,7 @@ Partial Public Class clsDocBaseEDI_Carton
             ' only AccuseB1EDI is set and the status stays as it was.
             If f.ControlImport() = True Then
                 Me.LogsB1EDI = ""
-                Me.StatusB1EDI = 2
+                Me.StatusB1EDI = en_statusB1EDI.OKForAdding
                 sSQL = "UPDATE ""{importDBName}""..""Import_Entete"" SET ""StatusB1EDI"" = 2, ""LogsB1EDI"" = '' WHERE ""EntryB1EDI"" = " & Me._EntryB1EDI.ToString
                 sSQL = sSQL.Replace("{importDBName}", importDBName)
                 If SBOTools.IsB1HVersion Then
