@@ -1337,7 +1337,7 @@ Public MustInherit Class clsFileFormatType
             If Not (strLines.Count = 1 And _
                     strLines.AfterLineNumber = 0 And _
                     strLines.LineText = "" And _
-                    strLines.LineType = 0) Then
+                    strLines.LineType = SAPbobsCOM.BoDocSpecialLineType.dslt_Text) Then
                 For LineNum = 0 To strLines.Count - 1
                     strLines.SetCurrentLine(LineNum)
                     ' Entries with AfterLineNumber -1 sit before the first line and are always
@@ -1346,8 +1346,8 @@ Public MustInherit Class clsFileFormatType
                     If strLines.AfterLineNumber <> -1 Then
                         If Not dict.ContainsKey(strLines.AfterLineNumber.ToString) Then Continue For
                     End If
-                    If (pDoCopyAltTextLines AndAlso strLines.LineType = 0) OrElse
-                     (pDoCopyAltSubTotalLines And strLines.LineType = 1) Then
+                    If (pDoCopyAltTextLines AndAlso strLines.LineType = SAPbobsCOM.BoDocSpecialLineType.dslt_Text) OrElse
+                     (pDoCopyAltSubTotalLines And strLines.LineType = SAPbobsCOM.BoDocSpecialLineType.dslt_Subtotal) Then
                         If add Then oDocDest.SpecialLines.Add()
                         add = True
                         If strLines.AfterLineNumber = -1 Then
