@@ -1461,9 +1461,7 @@ zap1:
     ''' GetADOcnx.
     ''' </summary>
     Public Function ControlImport() As Boolean
-        Dim s As Boolean
-        s = ControlImport_v2(sboapp, sbocomp, GetADOcnx(), form, entry)
-        Return s
+        Return ControlImport_v2(sboapp, sbocomp, GetADOcnx(), form, entry)
     End Function
 
     ''' <summary>
