@@ -24,9 +24,7 @@ Public Class clsCorrespondance
 
 
     Public Function isDateLigneCorrespond(ByVal year As String, ByVal month As String, ByVal day As String, ByVal val As String) As Boolean
-        Dim returnValue As Boolean = False
-        returnValue = val.Replace("""", "").Equals(year + month + day)
-        Return returnValue
+        Return val.Replace("""", "").Equals(year + month + day)
     End Function
     Public Function dataFichier(ByVal pdate As String) As Date
         Return Convert.ToDateTime(DateComptable(pdate))
