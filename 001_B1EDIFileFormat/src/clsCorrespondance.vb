@@ -30,15 +30,15 @@ Public Class clsCorrespondance
         Return Convert.ToDateTime(DateComptable(pdate))
     End Function
     Public Function DateComptable(ByVal val As String) As String
-        Dim returnValue As String = String.Empty
+        Dim annee As String = String.Empty
         Dim jour As String
         Dim month As String = String.Empty
         jour = String.Empty
         val = val.Replace("""", " ").Trim
-        returnValue = val.Substring(0, 4)
+        annee = val.Substring(0, 4)
         month = val.Substring(4, 2)
         jour = val.Substring(6, 2)
-        Return jour + "/" + month + "/" + returnValue
+        Return jour + "/" + month + "/" + annee
     End Function
 
     Public Function PrixUnitaire(ByVal price As String) As Double
