@@ -10,9 +10,9 @@ Partial Public Class clsDocBaseEDI_Carton
     ''' </summary>
     Public Shared Function Load(ByVal pADOcn As ADODB.Connection, ByVal EntryB1EDI As Integer) As clsDocBaseEDI_Carton
 
-        Dim jRes As New clsDocBaseEDI_Carton
+        Dim Retour As New clsDocBaseEDI_Carton
 
-        Dim i As New IXVINOR_ClassLib.clsChrono
+        Dim oChrono As New IXVINOR_ClassLib.clsChrono
 
         Dim strQ As String = ""
         Dim DbName As String = clsFileFormatType.buildImportDBName(sbo.SBOcomp)
@@ -31,61 +31,61 @@ Partial Public Class clsDocBaseEDI_Carton
 
         ' Only set here. ToUpdateStrReq uses it in the WHERE clause of the header and of every
         ' line.
-        jRes._EntryB1EDI = EntryB1EDI
+        Retour._EntryB1EDI = EntryB1EDI
 
         With res_Entete.Rows(0)
 
             ' A NULL column leaves the property at its default. ToUpdateStrReq then omits it or
             ' writes the sentinel for most fields, so NULLs stay NULL on write-back.
-            If Not .IsNull("DocTypeB1EDI") Then jRes.DocTypeB1EDI = .Item("DocTypeB1EDI")
-            If Not .IsNull("StatusB1EDI") Then jRes.StatusB1EDI = .Item("StatusB1EDI")
-            If Not .IsNull("LogsB1EDI") Then jRes.LogsB1EDI = .Item("LogsB1EDI")
-            If Not .IsNull("AccuseB1EDI") Then jRes.AccuseB1EDI = .Item("AccuseB1EDI")
-            If Not .IsNull("InterchangeCode") Then jRes.InterchangeCode = .Item("InterchangeCode")
-            If Not .IsNull("InterchangeDate") Then jRes.InterchangeDate = .Item("InterchangeDate")
-            If Not .IsNull("EmetteurCode") Then jRes.EmetteurCode = .Item("EmetteurCode")
-            If Not .IsNull("DocClientNum") Then jRes.DocClientNum = .Item("DocClientNum")
-            If Not .IsNull("DocClientDate") Then jRes.DocClientDate = .Item("DocClientDate")
-            If Not .IsNull("DocClientDueDate") Then jRes.DocClientDueDate = .Item("DocClientDueDate")
-            If Not .IsNull("DocEntrySAP") Then jRes.DocEntrySAP = .Item("DocEntrySAP")
-            If Not .IsNull("TestCode") Then jRes.TestCode = .Item("TestCode")
-            If Not .IsNull("CommentaireCode") Then jRes.CommentaireCode = .Item("CommentaireCode")
-            If Not .IsNull("Commentaire") Then jRes.Commentaire = .Item("Commentaire")
-            If Not .IsNull("EANDocCardCode") Then jRes.EANDocCardCode = .Item("EANDocCardCode")
-            If Not .IsNull("DocCardCode") Then jRes.DocCardCode = .Item("DocCardCode")
-            If Not .IsNull("DocCardName") Then jRes.DocCardName = .Item("DocCardName")
-            If Not .IsNull("DocCardClientCode") Then jRes.DocCardClientCode = .Item("DocCardClientCode")
-            If Not .IsNull("DocCardClientName") Then jRes.DocCardClientName = .Item("DocCardClientName")
-            If Not .IsNull("EANCodeAddressB") Then jRes.EANCodeAddressB = .Item("EANCodeAddressB")
-            If Not .IsNull("CodeAddressB") Then jRes.CodeAddressB = .Item("CodeAddressB")
-            If Not .IsNull("AddressB") Then jRes.AddressB = .Item("AddressB")
-            If Not .IsNull("Address2B") Then jRes.Address2B = .Item("Address2B")
-            If Not .IsNull("ZipCodeB") Then jRes.ZipCodeB = .Item("ZipCodeB")
-            If Not .IsNull("CityB") Then jRes.CityB = .Item("CityB")
-            If Not .IsNull("CountryB") Then jRes.CountryB = .Item("CountryB")
-            If Not .IsNull("EANCodeAddressS") Then jRes.EANCodeAddressS = .Item("EANCodeAddressS")
-            If Not .IsNull("CodeAddressS") Then jRes.CodeAddressS = .Item("CodeAddressS")
-            If Not .IsNull("AddressS") Then jRes.AddressS = .Item("AddressS")
-            If Not .IsNull("Address2S") Then jRes.Address2S = .Item("Address2S")
-            If Not .IsNull("ZipCodeS") Then jRes.ZipCodeS = .Item("ZipCodeS")
-            If Not .IsNull("CityS") Then jRes.CityS = .Item("CityS")
-            If Not .IsNull("CountryS") Then jRes.CountryS = .Item("CountryS")
-            If Not .IsNull("CntctName") Then jRes.CntctName = .Item("CntctName")
-            If Not .IsNull("TrnspName") Then jRes.TrnspName = .Item("TrnspName")
-            If Not .IsNull("DocTotalHT") Then jRes.DocTotalHT = .Item("DocTotalHT")
-            If Not .IsNull("PickRmrk") Then jRes.PickRmrk = .Item("PickRmrk")
-            If Not .IsNull("SubtractTaxes") Then jRes.SubtractTaxes = .Item("SubtractTaxes")
-            If Not .IsNull("OwnerCode") Then jRes.OwnerCode = .Item("OwnerCode")
-            If Not .IsNull("SlpCode") Then jRes.SlpCode = .Item("SlpCode")
-            If Not .IsNull("DiscPrcnt") Then jRes.DiscPrcnt = .Item("DiscPrcnt")
-            If Not .IsNull("Series") Then jRes.Series = .Item("Series")
-            If Not .IsNull("ShippingCosts") Then jRes.ShippingCosts = .Item("ShippingCosts")
+            If Not .IsNull("DocTypeB1EDI") Then Retour.DocTypeB1EDI = .Item("DocTypeB1EDI")
+            If Not .IsNull("StatusB1EDI") Then Retour.StatusB1EDI = .Item("StatusB1EDI")
+            If Not .IsNull("LogsB1EDI") Then Retour.LogsB1EDI = .Item("LogsB1EDI")
+            If Not .IsNull("AccuseB1EDI") Then Retour.AccuseB1EDI = .Item("AccuseB1EDI")
+            If Not .IsNull("InterchangeCode") Then Retour.InterchangeCode = .Item("InterchangeCode")
+            If Not .IsNull("InterchangeDate") Then Retour.InterchangeDate = .Item("InterchangeDate")
+            If Not .IsNull("EmetteurCode") Then Retour.EmetteurCode = .Item("EmetteurCode")
+            If Not .IsNull("DocClientNum") Then Retour.DocClientNum = .Item("DocClientNum")
+            If Not .IsNull("DocClientDate") Then Retour.DocClientDate = .Item("DocClientDate")
+            If Not .IsNull("DocClientDueDate") Then Retour.DocClientDueDate = .Item("DocClientDueDate")
+            If Not .IsNull("DocEntrySAP") Then Retour.DocEntrySAP = .Item("DocEntrySAP")
+            If Not .IsNull("TestCode") Then Retour.TestCode = .Item("TestCode")
+            If Not .IsNull("CommentaireCode") Then Retour.CommentaireCode = .Item("CommentaireCode")
+            If Not .IsNull("Commentaire") Then Retour.Commentaire = .Item("Commentaire")
+            If Not .IsNull("EANDocCardCode") Then Retour.EANDocCardCode = .Item("EANDocCardCode")
+            If Not .IsNull("DocCardCode") Then Retour.DocCardCode = .Item("DocCardCode")
+            If Not .IsNull("DocCardName") Then Retour.DocCardName = .Item("DocCardName")
+            If Not .IsNull("DocCardClientCode") Then Retour.DocCardClientCode = .Item("DocCardClientCode")
+            If Not .IsNull("DocCardClientName") Then Retour.DocCardClientName = .Item("DocCardClientName")
+            If Not .IsNull("EANCodeAddressB") Then Retour.EANCodeAddressB = .Item("EANCodeAddressB")
+            If Not .IsNull("CodeAddressB") Then Retour.CodeAddressB = .Item("CodeAddressB")
+            If Not .IsNull("AddressB") Then Retour.AddressB = .Item("AddressB")
+            If Not .IsNull("Address2B") Then Retour.Address2B = .Item("Address2B")
+            If Not .IsNull("ZipCodeB") Then Retour.ZipCodeB = .Item("ZipCodeB")
+            If Not .IsNull("CityB") Then Retour.CityB = .Item("CityB")
+            If Not .IsNull("CountryB") Then Retour.CountryB = .Item("CountryB")
+            If Not .IsNull("EANCodeAddressS") Then Retour.EANCodeAddressS = .Item("EANCodeAddressS")
+            If Not .IsNull("CodeAddressS") Then Retour.CodeAddressS = .Item("CodeAddressS")
+            If Not .IsNull("AddressS") Then Retour.AddressS = .Item("AddressS")
+            If Not .IsNull("Address2S") Then Retour.Address2S = .Item("Address2S")
+            If Not .IsNull("ZipCodeS") Then Retour.ZipCodeS = .Item("ZipCodeS")
+            If Not .IsNull("CityS") Then Retour.CityS = .Item("CityS")
+            If Not .IsNull("CountryS") Then Retour.CountryS = .Item("CountryS")
+            If Not .IsNull("CntctName") Then Retour.CntctName = .Item("CntctName")
+            If Not .IsNull("TrnspName") Then Retour.TrnspName = .Item("TrnspName")
+            If Not .IsNull("DocTotalHT") Then Retour.DocTotalHT = .Item("DocTotalHT")
+            If Not .IsNull("PickRmrk") Then Retour.PickRmrk = .Item("PickRmrk")
+            If Not .IsNull("SubtractTaxes") Then Retour.SubtractTaxes = .Item("SubtractTaxes")
+            If Not .IsNull("OwnerCode") Then Retour.OwnerCode = .Item("OwnerCode")
+            If Not .IsNull("SlpCode") Then Retour.SlpCode = .Item("SlpCode")
+            If Not .IsNull("DiscPrcnt") Then Retour.DiscPrcnt = .Item("DiscPrcnt")
+            If Not .IsNull("Series") Then Retour.Series = .Item("Series")
+            If Not .IsNull("ShippingCosts") Then Retour.ShippingCosts = .Item("ShippingCosts")
 
             ' Every non-null column starting with "U_" is kept under its column name. It is
             ' written back with that same name as the column.
             For Each oCol As DataColumn In res_Entete.Columns
                 If oCol.ColumnName.StartsWith("U_") AndAlso Not .IsNull(oCol) Then
-                    jRes.UserFields.Add(oCol.ColumnName, .Item(oCol))
+                    Retour.UserFields.Add(oCol.ColumnName, .Item(oCol))
                 End If
             Next
 
@@ -105,10 +105,10 @@ Partial Public Class clsDocBaseEDI_Carton
         For Each oRow As DataRow In res_Entete.Rows
             ' The key is the position in LineNum order, not LineNum itself. For example, LineNums
             ' 0, 2 and 5 get keys 0, 1 and 2.
-            jRes._Lines.Add(jRes._Lines.Count, clsDocBaseEDI_Lines_Carton.Load(pADOcn, EntryB1EDI, oRow.Item(0)))
+            Retour._Lines.Add(Retour._Lines.Count, clsDocBaseEDI_Lines_Carton.Load(pADOcn, EntryB1EDI, oRow.Item(0)))
         Next
 
-        Return jRes
+        Return Retour
 
     End Function
 
