@@ -19,7 +19,7 @@ Partial Public Class Format_Fenbetor
         ' message and empties File.
         Dim oRs As SAPbobsCOM.Recordset = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         Dim oRsArt As SAPbobsCOM.Recordset = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-        Dim CardCode As String
+        Dim sql As String
         Try
             ' Lines left from the previous document are dropped. The header added by
             ' LoadNextLivNum then sits at index 0, and NoOrdre(0) is copied to every item line.
@@ -27,7 +27,7 @@ Partial Public Class Format_Fenbetor
             '################################################################################################################
             'Chargement de la commande 'Entete
             '################################################################################################################
-            CardCode = "Select T2.cardCode, T2.GroupCode, T0.NumAtCard, T0.DocDate, T0.DocDueDate, T0.U_IXVINOR_AXE_Liv , " _
+            sql = "Select T2.cardCode, T2.GroupCode, T0.NumAtCard, T0.DocDate, T0.DocDueDate, T0.U_IXVINOR_AXE_Liv , " _
                         & "T2.CardName, T0.ShipToCode, T0.U_IXVINOR_LivInstruc,isnull(T3.U_Code_Instr,'') as ColInstr, " & vbCrLf _
                         & "case when isnull(T1.StreetS,'') ='' then dbo.IXVINOR_fnGetStreet(T0.Address2) else  isnull(T1.StreetS,'') end As Street, " & vbCrLf _
                         & "case when isnull(T1.BlockS ,'') ='' then dbo.IXVINOR_fnGetBlock (T0.Address2) else  isnull(T1.BlockS ,'') end As Block, " & vbCrLf _
@@ -39,13 +39,13 @@ Partial Public Class Format_Fenbetor
                         & "T0.DocTotal " & vbCrLf
             Select Case DocType.TypeCourt
                 Case "CC"
-                    CardCode += "from ORDR T0 Inner join OCRD T2 on T0.CardCode=T2.CardCode Left Join [@IXVINOR_AXE_ICOL1] T3 on T3.Code=T0.U_IXVINOR_ColInstr1 " _
+                    sql += "from ORDR T0 Inner join OCRD T2 on T0.CardCode=T2.CardCode Left Join [@IXVINOR_AXE_ICOL1] T3 on T3.Code=T0.U_IXVINOR_ColInstr1 " _
                             & "Left Join RDR12 T1 on T1.DocEntry=T0.DocEntry where 1=1 "
                     ' The number counter is incremented here, before any line is checked. An
                     ' export that fails later still uses up its number.
                     LoadNextLivNum(oRs)
                 Case "FAP"
-                    CardCode += "from OINV T0 Inner join OCRD T2 on T0.CardCode=T2.CardCode Left Join [@IXVINOR_AXE_ICOL1] T3 on T3.Code=T0.U_IXVINOR_ColInstr1 " _
+                    sql += "from OINV T0 Inner join OCRD T2 on T0.CardCode=T2.CardCode Left Join [@IXVINOR_AXE_ICOL1] T3 on T3.Code=T0.U_IXVINOR_ColInstr1 " _
                             & "Left Join INV12 T1 on T1.DocEntry=T0.DocEntry Where isIns='Y' "
                     LoadNextLivNum(oRs)
                 Case Else
@@ -56,7 +56,7 @@ Partial Public Class Format_Fenbetor
 
             ' If no header row matches (for "FAP", an invoice with isIns other than 'Y'), the
             ' header fields stay unset and the line export still runs.
-            oRs.DoQuery(CardCode & " And T0.DocEntry='" & DocEntry.ToString & "'")
+            oRs.DoQuery(sql & " And T0.DocEntry='" & DocEntry.ToString & "'")
             If oRs.EoF = False Then
                 With oRs.Fields
                     Me.CardCode(0) = .Item("CardCode").Value.ToString
@@ -95,14 +95,14 @@ Partial Public Class Format_Fenbetor
             '#################################################################
             'Chargement des lignes Commande
             '#################################################################
-            CardCode = " Select LineNum , ItemCode, SubCatNum , Openqty, U_IXVINOR_Fenbetor_Qte , (LineTotal+VatSum)/Quantity as 'UnitPrice' "
+            sql = " Select LineNum , ItemCode, SubCatNum , Openqty, U_IXVINOR_Fenbetor_Qte , (LineTotal+VatSum)/Quantity as 'UnitPrice' "
             Select Case DocType.TypeCourt
                 Case "CC"
                     ' Order lines are exported only when a quantity to serve is entered; invoice
                     ' lines only while they are still open.
-                    CardCode += "from RDR1 T0 where 1=1 And T0.U_IXVINOR_Fenbetor_Qte>0 "
+                    sql += "from RDR1 T0 where 1=1 And T0.U_IXVINOR_Fenbetor_Qte>0 "
                 Case "FAP"
-                    CardCode += "from INV1 T0 Where DocEntry in(Select DocEntry from OINV where isIns='Y') And T0.OpenQty>0 "
+                    sql += "from INV1 T0 Where DocEntry in(Select DocEntry from OINV where isIns='Y') And T0.OpenQty>0 "
                 Case Else
                     LastErrorString = "L'export de documents n'est pas géré pour les documents autres que commandes et factures de pré-paiement"
                     File.Clear()
@@ -110,7 +110,7 @@ Partial Public Class Format_Fenbetor
             End Select
             ' The Quantity>0 filter also keeps the UnitPrice division off zero-quantity lines.
             ' Only stock items in warehouses flagged U_IXVINOR_AXE_SYNC are sent.
-            oRs.DoQuery(CardCode & " And T0.Quantity>0 And T0.DocEntry='" & DocEntry.ToString & "' And T0.ItemCode in (Select ItemCode from OITM where invntItem='Y') And T0.WhsCode in (Select whscode from OWHS where U_IXVINOR_AXE_SYNC ='Y')")
+            oRs.DoQuery(sql & " And T0.Quantity>0 And T0.DocEntry='" & DocEntry.ToString & "' And T0.ItemCode in (Select ItemCode from OITM where invntItem='Y') And T0.WhsCode in (Select whscode from OWHS where U_IXVINOR_AXE_SYNC ='Y')")
 
 
             ' A document with no matching line gives no file.
