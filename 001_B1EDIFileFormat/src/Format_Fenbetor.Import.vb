@@ -75,15 +75,11 @@ Partial Public Class Format_Fenbetor
                         ' lines get no prepared quantity or lot.
                         If QTE(LineNum) > 0 Then
 
-                            Dim SAPInvIntQte As Double
+                            Dim SAPInvNum As Integer
                             ' The file line number divided by 10 gives the document's
                             ' U_IXVINOR_Fenbetor_Line value, e.g. 30 -> 3. CType rounds instead of
                             ' truncating, so 15 -> 2.
-                            SAPInvIntQte = CType(((LineNoOrdre(LineNum) / 10)), Integer)
-                            Dim SAPInvIntQteS As String
-                            SAPInvIntQteS = SAPInvIntQte.ToString
-                            Dim SAPInvNum As Integer
-                            SAPInvNum = CType(SAPInvIntQteS, Integer)
+                            SAPInvNum = CType(((LineNoOrdre(LineNum) / 10)), Integer)
 
 
                             Dim Lots As Collection
