@@ -56,8 +56,7 @@ Partial Public Class Format_Pelvalia
                             ' Each file line number maps to a document line by dividing by ten.
                             ' The result is converted to Integer with banker's rounding, so 30
                             ' gives 3, 25 gives 2 and 35 gives 4.
-                            Dim ligne As Integer = LineNoOrdre(i) / 10
-                            Dim Cle As Integer = CType(ligne.ToString, Integer)
+                            Dim Cle As Integer = LineNoOrdre(i) / 10
                             Dim Lst As New Collection
                             Dim Prepare As Double = 0
                             ' Hashtable.Add throws on a duplicate key, so the running total and
@@ -257,12 +256,12 @@ Partial Public Class Format_Pelvalia
                     If LineType(i) = 1 Then
                         Dim Ln As String = ColLines(i)
                         Ln = Ln.Remove(1, 10)
-                        Ln = Ln.Insert(1, CType(value, String).PadRight(10))
+                        Ln = Ln.Insert(1, value.PadRight(10))
                         ColLines(i) = Ln
                     Else
                         Dim Ln As String = ColLines(i)
                         Ln = Ln.Remove(1, 8)
-                        Ln = Ln.Insert(1, CType(value, String).PadRight(8))
+                        Ln = Ln.Insert(1, value.PadRight(8))
                         ColLines(i) = Ln
                     End If
             End Select
