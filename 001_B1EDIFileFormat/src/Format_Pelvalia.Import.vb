@@ -47,7 +47,7 @@ Partial Public Class Format_Pelvalia
                     If oDocSource.Update <> 0 Then Throw New ExceptionSysteme("Erreur lors de la mise à jour du documents de base : " & ocomp.GetLastErrorDescription)
                     If TextMsg <> "" Then Throw New ExceptionSBO("Le compte rendu d'intégration de l'ordre de livraison n°" & NoOrdre(0) & " a remonté une erreur : " & TextMsg)
                 Case "ASC"
-                    Dim TB As New Hashtable
+                    Dim TbLots As New Hashtable
                     Dim TbPrepare As New Hashtable
 
                     For i As Integer = 0 To FileLineCount - 1
@@ -66,14 +66,14 @@ Partial Public Class Format_Pelvalia
                                 Prepare = TbPrepare(Cle)
                                 TbPrepare.Remove(Cle)
                             End If
-                            If TB.ContainsKey(Cle) Then
-                                Lst = TB(Cle)
-                                TB.Remove(Cle)
+                            If TbLots.ContainsKey(Cle) Then
+                                Lst = TbLots(Cle)
+                                TbLots.Remove(Cle)
                             End If
                             Prepare += QTE(i)
                             ' Format "####.##" gives 12.5 as "12.5" and 0.5 as ".5".
                             If Lot(i) <> "" Then Lst.Add(Lot(i) & " (Qte:" & Format(QTE(i), "####.##") & ")")
-                            TB.Add(Cle, Lst)
+                            TbLots.Add(Cle, Lst)
                             TbPrepare.Add(Cle, Prepare)
                         End If
                     Next
@@ -100,9 +100,9 @@ Partial Public Class Format_Pelvalia
                                 ElseIf oDocSource.DocObjectCode = SAPbobsCOM.BoObjectTypes.oOrders Then
                                     Rec.DoQuery("Update RDR1 set U_IXVINOR_Fenbetor_Prep='" & StrClean(CType(TbPrepare(line), String), False) & "' where DocEntry='" & oDocSource.DocEntry.ToString & "' and U_IXVINOR_Fenbetor_Line='" & line.ToString & "'")
                                 End If
-                                If TB.ContainsKey(line) AndAlso TB(line).count > 0 Then
+                                If TbLots.ContainsKey(line) AndAlso TbLots(line).count > 0 Then
                                     Dim txt As String = ""
-                                    For Each x As String In TB(line)
+                                    For Each x As String In TbLots(line)
                                         txt &= x & " ; "
                                     Next
                                     ' This drops the trailing " ; " together with the space before
@@ -220,11 +220,11 @@ Partial Public Class Format_Pelvalia
 
     Private ReadOnly Property FileLines() As String
         Get
-            Dim Bh As String = ""
+            Dim Lignes As String = ""
             For i As Integer = 0 To FileLineCount - 1
-                Bh &= FileLine(i) & vbCrLf
+                Lignes &= FileLine(i) & vbCrLf
             Next
-            Return Bh
+            Return Lignes
         End Get
     End Property
 
