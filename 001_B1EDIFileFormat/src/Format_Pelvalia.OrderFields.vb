@@ -97,15 +97,13 @@ Partial Public Class Format_Pelvalia
                 Dim dateStr As String = ColLines(i).Substring(55, 8).Trim
                 ' Expects yyyyMMdd digits. A blank or short field throws from Substring or CInt
                 ' instead of returning Date.MinValue.
-                Dim result As Date = New Date(CInt(dateStr.Substring(0, 4)), CInt(dateStr.Substring(4, 2)), CInt(dateStr.Substring(6, 2)))
-                Return result
+                Return New Date(CInt(dateStr.Substring(0, 4)), CInt(dateStr.Substring(4, 2)), CInt(dateStr.Substring(6, 2)))
             End If
             ' APS files carry the date at the start of the line with no line-type check. The
             ' setter only writes ASO, so this date is read-only.
             If Me(0).Substring(0, 3) = "APS" Then
                 Dim dateStr As String = ColLines(i).Substring(0, 8).Trim
-                Dim result As Date = New Date(CInt(dateStr.Substring(0, 4)), CInt(dateStr.Substring(4, 2)), CInt(dateStr.Substring(6, 2)))
-                Return result
+                Return New Date(CInt(dateStr.Substring(0, 4)), CInt(dateStr.Substring(4, 2)), CInt(dateStr.Substring(6, 2)))
             End If
             ' Date.MinValue stands for both a non-matching line and an absent date.
             Return Date.MinValue
@@ -126,16 +124,14 @@ Partial Public Class Format_Pelvalia
         Get
             If Me(0).Substring(0, 3) = "ASO" And LineType(i) = "1" Then
                 Dim dateStr As String = ColLines(i).Substring(63, 8).Trim
-                Dim result As Date = New Date(CInt(dateStr.Substring(0, 4)), CInt(dateStr.Substring(4, 2)), CInt(dateStr.Substring(6, 2)))
-                Return result
+                Return New Date(CInt(dateStr.Substring(0, 4)), CInt(dateStr.Substring(4, 2)), CInt(dateStr.Substring(6, 2)))
             End If
             ' ASC and ASX place the delivery date at offset 53 rather than 63, and the line type
             ' is not checked. Writing it back is only possible for ASO.
             If Me(0).Substring(0, 3) = "ASC" OrElse Me(0).Substring(0, 3) = "ASX" Then
                 Dim dateStr As String = ""
                 dateStr = ColLines(i).Substring(53, 8).Trim
-                Dim result As Date = New Date(CInt(dateStr.Substring(0, 4)), CInt(dateStr.Substring(4, 2)), CInt(dateStr.Substring(6, 2)))
-                Return result
+                Return New Date(CInt(dateStr.Substring(0, 4)), CInt(dateStr.Substring(4, 2)), CInt(dateStr.Substring(6, 2)))
             End If
             Return Date.MinValue
         End Get
