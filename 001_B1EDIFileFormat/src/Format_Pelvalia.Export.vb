@@ -54,7 +54,7 @@ T0.U_BtoC, T0.U_mail_logistique , T0.U_tel_Logistique
                     File.Clear()
                     Exit Sub
             End Select
-            oRs.DoQuery(sql & " And T0.DocEntry='" & DocEntry.ToString & "'")
+            oRs.DoQuery(sql & " And T0.DocEntry='" & DocEntry & "'")
             If Not oRs.EoF Then
                 With oRs.Fields
                     CardCode(0) = .Item("CardCode").Value.ToString
@@ -141,7 +141,7 @@ T0.U_BtoC, T0.U_mail_logistique , T0.U_tel_Logistique
                     Exit Sub
             End Select
             ' Only stock items in warehouses flagged U_IXVINOR_AXE_SYNC are sent.
-            oRs.DoQuery(sql & " And T0.Quantity>0 And T0.DocEntry='" & DocEntry.ToString & "' And T0.ItemCode in (Select ItemCode from OITM where invntItem='Y') And T0.WhsCode in (Select whscode from OWHS where U_IXVINOR_AXE_SYNC ='Y')")
+            oRs.DoQuery(sql & " And T0.Quantity>0 And T0.DocEntry='" & DocEntry & "' And T0.ItemCode in (Select ItemCode from OITM where invntItem='Y') And T0.WhsCode in (Select whscode from OWHS where U_IXVINOR_AXE_SYNC ='Y')")
 
             If oRs.RecordCount = 0 Then
                 LastErrorString = "Le document ne contient pas de ligne."
@@ -182,7 +182,7 @@ INNER JOIN OITL T1 ON T0.LogEntry = T1.LogEntry
 inner join OBTN T2 on T2.SysNumber=T0.SysNumber and T2.ItemCode=T0.ItemCode 
 where T1.[ApplyType] in ('15','17','13') 
 and Case When T1.[ApplyType] in ('15','13')  then T1.BaseType  else T1.[ApplyType] end ='17'  
-and Case When T1.[ApplyType] in ('15','13')  then T1.BaseEntry else T1.[ApplyEntry] end ='" & DocEntry.ToString & "' 
+and Case When T1.[ApplyType] in ('15','13')  then T1.BaseEntry else T1.[ApplyEntry] end ='" & DocEntry & "' 
 and Case When T1.[ApplyType] in ('15','13')  then T1.BaseLine else T1.ApplyLine end ='" & oRs.Fields.Item("LineNum").Value.ToString & "' 
 Group by case when isnull(T2.U_IXVINOR_AXE_LOT,'')='' then T2.[DistNumber] else T2.U_IXVINOR_AXE_LOT end , T2.[SysNumber]  
 having Sum(T0.[AllocQty])<>0")
@@ -193,7 +193,7 @@ FROM ITL1 T0
 INNER JOIN OITL T1 ON T0.LogEntry = T1.LogEntry  
 inner join  OBTN T2 on T2.SysNumber=T0.SysNumber and T2.ItemCode=T0.ItemCode 
 where T1.[ApplyType] = 13 
-and T1.[ApplyEntry] =" & DocEntry.ToString & " 
+and T1.[ApplyEntry] =" & DocEntry & " 
 and T1.ApplyLine =" & oRs.Fields.Item("LineNum").Value.ToString & " 
 Group by case when isnull(T2.U_IXVINOR_AXE_LOT,'')='' then T2.[DistNumber] else T2.U_IXVINOR_AXE_LOT end , T2.[SysNumber]  
 having Sum(T0.[AllocQty])<>0")
@@ -203,7 +203,7 @@ having Sum(T0.[AllocQty])<>0")
                 ' The per-line file numbers are only collected here and executed after the file is
                 ' written, so an aborted export writes nothing to the lines. TableName is the
                 ' stem: "O" & TableName is the header table, TableName & "1" the lines table.
-                sqlupdate = sqlupdate & "Update " & DocType.TableName & "1 Set U_IXVINOR_Fenbetor_Line='" & nLinFile.ToString & "' where LineNum=" & oRs.Fields.Item("LineNum").Value.ToString & " and  DocEntry=" & DocEntry.ToString & " ; " & vbCrLf
+                sqlupdate = sqlupdate & "Update " & DocType.TableName & "1 Set U_IXVINOR_Fenbetor_Line='" & nLinFile.ToString & "' where LineNum=" & oRs.Fields.Item("LineNum").Value.ToString & " and  DocEntry=" & DocEntry & " ; " & vbCrLf
 
                 ' No allocation rows is accepted only for items not managed by batch. oRsTemp is
                 ' reused for that check.
@@ -285,7 +285,7 @@ having Sum(T0.[AllocQty])<>0")
 
 
             ' These three header values are what RollbackExport resets.
-            oRs.DoQuery("update O" & DocType.TableName & " set U_IXVINOR_NoOrdre='" & StrClean(NoOrdre(0), False) & "', U_IXVINOR_AXE_SLINES = " & (nLin - 1).ToString & ", U_IXVINOR_AXE_QTOT = " & TotalQte.ToString & " where DocEntry =" & DocEntry.ToString & ";")
+            oRs.DoQuery("update O" & DocType.TableName & " set U_IXVINOR_NoOrdre='" & StrClean(NoOrdre(0), False) & "', U_IXVINOR_AXE_SLINES = " & (nLin - 1).ToString & ", U_IXVINOR_AXE_QTOT = " & TotalQte.ToString & " where DocEntry =" & DocEntry & ";")
 
             ' All collected line updates run as one batch of statements separated by ";".
             oRs.DoQuery(sqlupdate)
@@ -313,7 +313,7 @@ having Sum(T0.[AllocQty])<>0")
 
         DocEntry = CInt(DocEntry).ToString
         ' Only the header values written by GenereDoc are reset here.
-        Dim sql As String = "update O" & DocType.TableName & " set U_IXVINOR_NoOrdre='', U_IXVINOR_AXE_SLINES = 0, U_IXVINOR_AXE_QTOT =0 where DocEntry =" & DocEntry.ToString & ";"
+        Dim sql As String = "update O" & DocType.TableName & " set U_IXVINOR_NoOrdre='', U_IXVINOR_AXE_SLINES = 0, U_IXVINOR_AXE_QTOT =0 where DocEntry =" & DocEntry & ";"
         Dim oRs As SAPbobsCOM.Recordset = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         oRs.DoQuery(sql)
         modFileFormatTools.ReleaseComObject(oRs)
