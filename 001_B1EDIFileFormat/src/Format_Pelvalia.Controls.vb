@@ -234,7 +234,7 @@ Partial Public Class Format_Pelvalia
                         doc.Lines.SetCurrentLine(i)
                         Dim qte As Double = doc.Lines.RemainingOpenQuantity
                         If Objtype = SAPbobsCOM.BoObjectTypes.oOrders Then
-                            Dim qte2 As Double = 0
+                            Dim qteAffec As Double = 0
                             ' For orders, the quantity to serve is U_IXVINOR_Fenbetor_Qte, replacing
                             ' the open quantity. For invoices, the open quantity is used.
                             qte = doc.Lines.UserFields.Fields.Item("U_IXVINOR_Fenbetor_Qte").Value.ToString
@@ -243,12 +243,12 @@ Partial Public Class Format_Pelvalia
                                 Return (False)
                             End If
                             If hs.ContainsKey(doc.Lines.LineNum) Then
-                                qte2 = hs.Item(doc.Lines.LineNum)
+                                qteAffec = hs.Item(doc.Lines.LineNum)
                             End If
 
                             ' The quantity to serve may not drop below the batch quantity already
                             ' allocated to the line.
-                            If qte2 > qte Then
+                            If qteAffec > qte Then
                                 LastErrorString = "La quantité à servir doit être supérieure ou égale à la quantité de lot affectés (Ligne " & (doc.Lines.VisualOrder + 1).ToString & ")"
                                 Return (False)
                             End If
