@@ -11,7 +11,7 @@ Partial Public Class Format_Pelvalia
         Dim oRecordSet As SAPbobsCOM.Recordset = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         Dim oRecordSetW As SAPbobsCOM.Recordset = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
         Dim SQLString As String
-        Dim dStr As String
+        Dim ErrCode As String
         Try
             ColLines.Clear()
 
@@ -53,41 +53,41 @@ Partial Public Class Format_Pelvalia
             oRecordSet.DoQuery(SQLString)
             While Not oRecordSet.EoF
 
-                ' An empty dStr means the row is valid. Each failing check overwrites it, so
+                ' An empty ErrCode means the row is valid. Each failing check overwrites it, so
                 ' with several faults only the last failing check's message is kept.
-                dStr = ""
+                ErrCode = ""
                 With oRecordSet.Fields
                     If .Item("U_ID").Value.ToString.Length > 20 Then
-                        dStr = "Longueur de champs non valide : Code article"
+                        ErrCode = "Longueur de champs non valide : Code article"
                     End If
                     If .Item("U_FR_DESC").Value.ToString.Length > 50 Or .Item("U_FR_DESC").Value.ToString.Trim.Length = 0 Then
-                        dStr = "Longueur de champs non valide : Désignation française"
+                        ErrCode = "Longueur de champs non valide : Désignation française"
                     End If
                     If .Item("U_EN_DESC").Value.ToString.Length > 50 Or .Item("U_EN_DESC").Value.ToString.Trim.Length = 0 Then
-                        dStr = "Longueur de champs non valide : Désignation anglaise"
+                        ErrCode = "Longueur de champs non valide : Désignation anglaise"
                     End If
                     If .Item("U_EAN13").Value.ToString.Length <> 0 AndAlso .Item("U_EAN13").Value.ToString.Length <> 13 Then
-                        dStr = "Longueur de champs non valide : Code barre"
+                        ErrCode = "Longueur de champs non valide : Code barre"
                     End If
 
                     If .Item("U_GAMME").Value.ToString.Length > 10 Or .Item("U_GAMME").Value.ToString.Trim.Length = 0 Then
-                        dStr = "Longueur de champs non valide : Gamme article"
+                        ErrCode = "Longueur de champs non valide : Gamme article"
                     End If
 
                     If .Item("U_LIGNE").Value.ToString.Length > 20 Then
-                        dStr = "Longueur de champs non valide : Ligne article"
+                        ErrCode = "Longueur de champs non valide : Ligne article"
                     End If
 
                     If .Item("U_TYPE").Value.ToString.Length > 25 Or .Item("U_TYPE").Value.ToString.Trim.Length = 0 Then
-                        dStr = "Longueur de champs non valide : Type article"
+                        ErrCode = "Longueur de champs non valide : Type article"
                     End If
                     If .Item("U_FR_SHORTDESC").Value.ToString.Length > 20 Or .Item("U_FR_SHORTDESC").Value.ToString.Trim.Length = 0 Then
-                        dStr = "Longueur de champs non valide : Désignation courte"
+                        ErrCode = "Longueur de champs non valide : Désignation courte"
                     End If
                     ' Only valid rows reach the file and the stored copy. Rejected items keep
                     ' their old stored copy, so they are selected again on every run until
                     ' corrected.
-                    If dStr = "" Then
+                    If ErrCode = "" Then
                         ' The values below go on the line just added, at index FileLineCount -
                         ' 1.
                         AddFileLine(Nothing)
@@ -148,7 +148,7 @@ Partial Public Class Format_Pelvalia
                     Else
                         ' The validation message goes into the same status field, so the user
                         ' sees why the item was not sent.
-                        oRecordSetW.DoQuery("Update OITM Set U_IXVINOR_AXE_STATE=N'" & StrClean(dStr, False) & "' where ItemCode=N'" & StrClean(.Item("U_ID").Value.ToString, False) & "'")
+                        oRecordSetW.DoQuery("Update OITM Set U_IXVINOR_AXE_STATE=N'" & StrClean(ErrCode, False) & "' where ItemCode=N'" & StrClean(.Item("U_ID").Value.ToString, False) & "'")
                         cptErr += 1
                     End If
                 End With
