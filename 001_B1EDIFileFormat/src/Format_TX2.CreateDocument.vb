@@ -67,7 +67,7 @@ Partial Public Class Format_TX2
                         ' gives "", so an empty file fails with the missing-UNB message rather
                         ' than a null reference.
                         fileLine = fileReader.ReadLine()
-                        Dim clsDocBaseEDI_Lines As clsDocBaseEDI.clsDocBaseEDI_Lines
+                        Dim objLine As clsDocBaseEDI.clsDocBaseEDI_Lines
 
                         AddLog(AppName & "->" & FormatName & " : CreateDocument : Passage dans la partie UNB", en_MsgType.Debug)
 
@@ -460,17 +460,17 @@ Partial Public Class Format_TX2
 
                             Select Case Left(fileLine, 5)
                                 Case "LIN01"
-                                    clsDocBaseEDI_Lines = objDoc.AddLine
+                                    objLine = objDoc.AddLine
 
                                     PriceBase = fileLine.Substring(5, 6)
 
                                     Try
 
-                                        clsDocBaseEDI_Lines.LineNum = LineNum
+                                        objLine.LineNum = LineNum
 
                                         ' The item EAN is limited to 20 characters.
                                         strItemEAN = Trim(Left(fileLine.Substring(11, 35), 20))
-                                        clsDocBaseEDI_Lines.ItemEAN = strItemEAN
+                                        objLine.ItemEAN = strItemEAN
 
                                         ' Récupérer le numéro de l'article
                                         fileLine = fileReader.ReadLine()
@@ -482,10 +482,10 @@ Partial Public Class Format_TX2
                                             Select Case Trim(fileLine.Substring(43, 3))
                                                 Case "SA"
                                                     strItemCode = Trim(Left(fileLine.Substring(8, 35), 20))
-                                                    clsDocBaseEDI_Lines.ItemCode = strItemCode
+                                                    objLine.ItemCode = strItemCode
                                                 Case "IN"
                                                     strItemClientCode = Trim(Left(fileLine.Substring(8, 35), 20))
-                                                    clsDocBaseEDI_Lines.ItemClientCode = strItemClientCode
+                                                    objLine.ItemClientCode = strItemClientCode
                                                 Case "OEN", "MF"
                                                 Case Else
                                                     Throw New ExceptionPrestataire("La partie '" & Trim(fileLine.Substring(43, 3)) & "' de la partie '" & Left(fileLine, 5) & "' n'est pas géré!")
@@ -501,7 +501,7 @@ Partial Public Class Format_TX2
                                             ' the last one wins.
                                             If Trim(fileLine.Substring(5, 3)) = "F" And Trim(fileLine.Substring(8, 3)) = "DSC" Then
                                                 If lblnInserStatuB1 Then
-                                                    clsDocBaseEDI_Lines.ItemDescription = fileLine.Substring(31, 70)
+                                                    objLine.ItemDescription = fileLine.Substring(31, 70)
                                                 End If
                                             End If
                                             fileLine = fileReader.ReadLine()
@@ -515,7 +515,7 @@ Partial Public Class Format_TX2
                                                 ' ("  12.5" gives 12), and throws on non-numeric
                                                 ' text.
                                                 strItemQty = CInt(fileLine.Substring(8, 15))
-                                                clsDocBaseEDI_Lines.Quantity = strItemQty
+                                                objLine.Quantity = strItemQty
                                             End If
                                             fileLine = fileReader.ReadLine()
                                         End While
@@ -546,23 +546,23 @@ Partial Public Class Format_TX2
                                                     For intCpt = 0 To 2
                                                         intFretCode = EDI.GetFretCode(sEcoItemCode, intCpt + 1, objDoc.CountryS, objDoc.CountryB, EDI.CardCodeIsExclude(CardCode), CInt(objDoc.DocTypeB1EDI))
                                                         If intFretCode > 0 Then
-                                                            strItemPrice -= EDI.GetAmount(sEcoItemCode, intCpt + 1, objDoc.DocClientDate, objDoc.CountryS, objDoc.CountryB, EDI.CardCodeIsExclude(CardCode), clsDocBaseEDI_Lines.Quantity, CInt(objDoc.DocTypeB1EDI))
+                                                            strItemPrice -= EDI.GetAmount(sEcoItemCode, intCpt + 1, objDoc.DocClientDate, objDoc.CountryS, objDoc.CountryB, EDI.CardCodeIsExclude(CardCode), objLine.Quantity, CInt(objDoc.DocTypeB1EDI))
                                                         End If
                                                     Next
                                             End Select
                                         End If
 
                                         strRemise = Format_BaseEDI.GetDiscount(ocomp, CardCode, PriceDate, strItemEAN, strItemClientCode, strItemCode, strItemQty, -1)
-                                        clsDocBaseEDI_Lines.UnitPrice = strItemPrice
-                                        clsDocBaseEDI_Lines.PriceBase = 1
-                                        clsDocBaseEDI_Lines.DiscPrcnt = strRemise
+                                        objLine.UnitPrice = strItemPrice
+                                        objLine.PriceBase = 1
+                                        objLine.DiscPrcnt = strRemise
                                         ' For a price of 10, a discount of 15 and a quantity
                                         ' of 4, the total is (10 - 10 * 15 / 100) * 4 = 34.
-                                        clsDocBaseEDI_Lines.LineTotal = (strItemPrice - strItemPrice * strRemise / 100) * strItemQty
+                                        objLine.LineTotal = (strItemPrice - strItemPrice * strRemise / 100) * strItemQty
                                         ' The expected values equal the computed ones, since
                                         ' nothing in the file overrides them.
-                                        clsDocBaseEDI_Lines.Expected_UnitPrice = strItemPrice
-                                        clsDocBaseEDI_Lines.Expected_DiscPrcnt = strRemise
+                                        objLine.Expected_UnitPrice = strItemPrice
+                                        objLine.Expected_DiscPrcnt = strRemise
 
                                         If Left(fileLine, 5) = "PRI01" Then
                                             fileLine = fileReader.ReadLine()
@@ -603,16 +603,16 @@ Partial Public Class Format_TX2
                                             End If
                                         End If
 
-                                        clsDocBaseEDI_Lines.UserFields("U_RefCde") = sOrderID
+                                        objLine.UserFields("U_RefCde") = sOrderID
 
                                         AddLog(AppName & "->" & FormatName & " : CreateDocument : Récupération de la cause de remise '" & strItemEAN & "'/'" & strItemClientCode & "'/'" & strItemCode & "'", en_MsgType.Debug)
                                         ' A Nothing result is stored as the fixed label "Pas
                                         ' de prix GT-One".
                                         sCauseRemise = CStr(Format_BaseEDI.GetValueForPriceReq(ocomp, CardCode, PriceDate, strItemEAN, strItemClientCode, strItemCode, strItemQty, 2, -1))
-                                        clsDocBaseEDI_Lines.UserFields("U_IXVINOR_CauseRemise") = IIf(sCauseRemise Is Nothing, "Pas de prix GT-One", sCauseRemise)
-                                        clsDocBaseEDI_Lines.UserFields("U_PMX_AMBA") = "Y"
-                                        clsDocBaseEDI_Lines.UserFields("U_PMX_ISLC") = "N"
-                                        clsDocBaseEDI_Lines.UserFields("U_PMX_ISWA") = "N"
+                                        objLine.UserFields("U_IXVINOR_CauseRemise") = IIf(sCauseRemise Is Nothing, "Pas de prix GT-One", sCauseRemise)
+                                        objLine.UserFields("U_PMX_AMBA") = "Y"
+                                        objLine.UserFields("U_PMX_ISLC") = "N"
+                                        objLine.UserFields("U_PMX_ISWA") = "N"
 
                                         AddLog(AppName & "->" & FormatName & " : CreateDocument : Récupération du poids de l'article '" & strItemEAN & "'/'" & strItemClientCode & "'/'" & strItemCode & "'", en_MsgType.Debug)
                                         ' Weight is added from the ordered quantity before
@@ -655,32 +655,32 @@ Partial Public Class Format_TX2
                                                     ' only if free rows existed. For example, the first
                                                     ' promoted line and its two free lines all get 1,
                                                     ' and the next promoted line gets 2.
-                                                    clsDocBaseEDI_Lines.UserFields("U_IXVINOR_DVTC_IDGRT") = IDGrt
+                                                    objLine.UserFields("U_IXVINOR_DVTC_IDGRT") = IDGrt
                                                 End If
-                                                clsDocBaseEDI_Lines = objDoc.AddLine
+                                                objLine = objDoc.AddLine
                                                 LineNum = LineNum + 1
                                                 strItemCode = oRs.Fields.Item("U_ArtGratuit").Value.ToString
                                                 strItemQty = CDbl(oRs.Fields.Item("QteGrt").Value)
                                                 strItemPrice = Format_BaseEDI.GetPrice(ocomp, CardCode, PriceDate, "", "", strItemCode, strItemQty, -1)
-                                                clsDocBaseEDI_Lines.LineNum = LineNum
-                                                clsDocBaseEDI_Lines.ItemEAN = ""
-                                                clsDocBaseEDI_Lines.ItemClientCode = ""
-                                                clsDocBaseEDI_Lines.ItemCode = strItemCode
-                                                clsDocBaseEDI_Lines.ItemDescription = sboTools.GetSelect("SELECT ""ItemName"" FROM OITM WHERE ""ItemCode"" = '" & Objets.StrClean(strItemCode, False) & "'")
-                                                clsDocBaseEDI_Lines.Quantity = strItemQty
-                                                clsDocBaseEDI_Lines.UnitPrice = strItemPrice
-                                                clsDocBaseEDI_Lines.PriceBase = 1
+                                                objLine.LineNum = LineNum
+                                                objLine.ItemEAN = ""
+                                                objLine.ItemClientCode = ""
+                                                objLine.ItemCode = strItemCode
+                                                objLine.ItemDescription = sboTools.GetSelect("SELECT ""ItemName"" FROM OITM WHERE ""ItemCode"" = '" & Objets.StrClean(strItemCode, False) & "'")
+                                                objLine.Quantity = strItemQty
+                                                objLine.UnitPrice = strItemPrice
+                                                objLine.PriceBase = 1
                                                 ' A free line keeps its list price with a 100%
                                                 ' discount and a zero total, so its value stays
                                                 ' visible on the order.
-                                                clsDocBaseEDI_Lines.DiscPrcnt = 100
-                                                clsDocBaseEDI_Lines.LineTotal = 0
-                                                clsDocBaseEDI_Lines.UserFields("U_RefCde") = sOrderID
-                                                clsDocBaseEDI_Lines.UserFields("U_IXVINOR_CauseRemise") = "Article Gratuit"
-                                                clsDocBaseEDI_Lines.UserFields("U_PMX_AMBA") = "Y"
-                                                clsDocBaseEDI_Lines.UserFields("U_PMX_ISLC") = "N"
-                                                clsDocBaseEDI_Lines.UserFields("U_PMX_ISWA") = "N"
-                                                clsDocBaseEDI_Lines.UserFields("U_IXVINOR_DVTC_IDGRT") = IDGrt
+                                                objLine.DiscPrcnt = 100
+                                                objLine.LineTotal = 0
+                                                objLine.UserFields("U_RefCde") = sOrderID
+                                                objLine.UserFields("U_IXVINOR_CauseRemise") = "Article Gratuit"
+                                                objLine.UserFields("U_PMX_AMBA") = "Y"
+                                                objLine.UserFields("U_PMX_ISLC") = "N"
+                                                objLine.UserFields("U_PMX_ISWA") = "N"
+                                                objLine.UserFields("U_IXVINOR_DVTC_IDGRT") = IDGrt
                                                 oRs.MoveNext()
                                             End While
                                             If blnHasFreeItems Then
