@@ -42,7 +42,7 @@ Partial Public Class Format_EUROEDI
 
                         AddLog(AppName & "->" & FormatName & " : CreateDocument : Fichier = Commande", 5)
 
-                        DocEDI.StatusB1EDI = 0
+                        DocEDI.StatusB1EDI = clsDocBaseEDI.en_StatusB1EDI.Waiting
                         DocEDI.AccuseB1EDI = 0
                         DocEDI.DocTypeB1EDI = "CC"
 
