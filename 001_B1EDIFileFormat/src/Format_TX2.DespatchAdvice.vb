@@ -575,7 +575,7 @@ Partial Public Class Format_TX2
                         'construire la liste des colis sous forme de string pour la clause IN
                         For Each oLot As LotSSCC In oLotSSCCListUsedForPal
                             For Each sCol As String In oLot.Liste
-                                colListLotString += "'" & CStr(sCol) & "',"
+                                colListLotString += "'" & sCol & "',"
                             Next
                         Next
 
@@ -791,7 +791,7 @@ Partial Public Class Format_TX2
                         'construire la liste des colis sous forme de string pour la clause IN
                         For Each oLot As LotSSCC In oLotSSCCListUsedForPal
                             For Each sCol As String In oLot.Liste
-                                colListLotString += "'" & CStr(sCol) & "',"
+                                colListLotString += "'" & sCol & "',"
                             Next
                         Next
 
