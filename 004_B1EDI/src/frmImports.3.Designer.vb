@@ -1,4 +1,0 @@
-Partial Class frmImports
-    Inherits System.Windows.Forms.Form
-
-End Class
