@@ -622,20 +622,20 @@ Public Class frmImportBaseRefSolriTix
             MsgBox("Veuillez choisir la connexion.", MsgBoxStyle.Critical)
         End If
 
-        Dim o2 As clsImportBaseRefSolriTix.en_Types = [Enum].Parse(GetType(clsImportBaseRefSolriTix.en_Types), cbType.SelectedItem)
+        Dim SelectedType As clsImportBaseRefSolriTix.en_Types = [Enum].Parse(GetType(clsImportBaseRefSolriTix.en_Types), cbType.SelectedItem)
 
         Dim b As Boolean
         ' A sub-type exists only for SpecialPrices, a list of enum names, and UserTable, a list of
         ' table names.
-        Select Case o2
+        Select Case SelectedType
             Case clsImportBaseRefSolriTix.en_Types.SpecificPrices, clsImportBaseRefSolriTix.en_Types.UserTables : b = True
             Case Else : b = False
         End Select
         lSousType.Visible = b
         cbSousType.Visible = b
-        pParamsDedicatedItems.Visible = (o2 = clsImportBaseRefSolriTix.en_Types.Items)
-        pParamsDedicatedSPP.Visible = (o2 = clsImportBaseRefSolriTix.en_Types.SpecificPrices)
-        pParamsDedicatedUDT.Visible = (o2 = clsImportBaseRefSolriTix.en_Types.UserTables)
+        pParamsDedicatedItems.Visible = (SelectedType = clsImportBaseRefSolriTix.en_Types.Items)
+        pParamsDedicatedSPP.Visible = (SelectedType = clsImportBaseRefSolriTix.en_Types.SpecificPrices)
+        pParamsDedicatedUDT.Visible = (SelectedType = clsImportBaseRefSolriTix.en_Types.UserTables)
 
     End Sub
 
@@ -644,10 +644,10 @@ Public Class frmImportBaseRefSolriTix
             ' Built once on first use. Only SpecialPrices gets an entry, offering ItemGroups and
             ' Prices.
             If _dicSousTypeImbrication.Count = 0 Then
-                Dim en2 As New List(Of B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType)
-                en2.Add(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType.Remise_Qte_Periodes)
-                en2.Add(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType.Prix_Speciaux)
-                _dicSousTypeImbrication.Add(clsImportBaseRefSolriTix.en_Types.SpecificPrices, en2)
+                Dim SpecificPricesSousTypes As New List(Of B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType)
+                SpecificPricesSousTypes.Add(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType.Remise_Qte_Periodes)
+                SpecificPricesSousTypes.Add(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType.Prix_Speciaux)
+                _dicSousTypeImbrication.Add(clsImportBaseRefSolriTix.en_Types.SpecificPrices, SpecificPricesSousTypes)
             End If
             Return _dicSousTypeImbrication
         End Get
@@ -719,12 +719,12 @@ Public Class frmImportBaseRefSolriTix
 
         ' A connection and a type must be selected. Otherwise this line or the parse below throws.
         Dim Cnx As String = cbCnx.SelectedItem.ToString
-        Dim oi As clsImportBaseRefSolriTix.en_Types = [Enum].Parse(GetType(clsImportBaseRefSolriTix.en_Types), cbType.SelectedItem)
+        Dim SelectedType As clsImportBaseRefSolriTix.en_Types = [Enum].Parse(GetType(clsImportBaseRefSolriTix.en_Types), cbType.SelectedItem)
         ' Used as the object type when no enum sub-type applies, for UserTable or when no sub-type
         ' is chosen.
         Dim objectforbaseref As B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType = CType(0, B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType)
         ' Types with a sub-type need it chosen first, because the configurations depend on it.
-        If oi = clsImportBaseRefSolriTix.en_Types.SpecificPrices OrElse oi = clsImportBaseRefSolriTix.en_Types.UserTables Then
+        If SelectedType = clsImportBaseRefSolriTix.en_Types.SpecificPrices OrElse SelectedType = clsImportBaseRefSolriTix.en_Types.UserTables Then
             If cbSousType.SelectedItem Is Nothing Then
                 MsgBox("Veuillez renseigner le sous-type", MsgBoxStyle.Exclamation)
                 Exit Sub
@@ -732,11 +732,11 @@ Public Class frmImportBaseRefSolriTix
         End If
         ' For UserTable the sub-type is a table name, not an enum name, so it is passed as
         ' TableName instead.
-        If oi <> clsImportBaseRefSolriTix.en_Types.UserTables AndAlso Not cbSousType.SelectedItem Is Nothing Then
+        If SelectedType <> clsImportBaseRefSolriTix.en_Types.UserTables AndAlso Not cbSousType.SelectedItem Is Nothing Then
             objectforbaseref = [Enum].Parse(GetType(B1_SolriTix_BaseRefLib.clsObjectForBaseRef.enImportObjectType), cbSousType.SelectedItem)
         End If
         Dim TableName As String = ""
-        If oi = clsImportBaseRefSolriTix.en_Types.UserTables AndAlso Not cbSousType.SelectedItem Is Nothing Then TableName = cbSousType.SelectedItem.ToString
+        If SelectedType = clsImportBaseRefSolriTix.en_Types.UserTables AndAlso Not cbSousType.SelectedItem Is Nothing Then TableName = cbSousType.SelectedItem.ToString
 
         For Each s As String In clsImportBaseRefSolriTix.GetListOfConfigurationForObjectForBaseRef([Enum].Parse(GetType(clsImportBaseRefSolriTix.en_Types), cbType.SelectedItem), GetGSCnx(Cnx).CompanyDI, GetGSCnx(Cnx).ADOCnx, AddressOf clsImportBaseRefSolriTix.AddLog, objectforbaseref, TableName)
             cbConfiguration.Items.Add(s)
@@ -823,9 +823,9 @@ Public Class frmImportBaseRefSolriTix
         If cbCnx.SelectedItem Is Nothing Then Throw New Exception("Veuillez sélectionner la connexion")
         If cbType.SelectedItem Is Nothing Then Throw New Exception("Veuillez sélectionner le type")
 
-        Dim oi As clsImportBaseRefSolriTix.en_Types = [Enum].Parse(GetType(clsImportBaseRefSolriTix.en_Types), cbType.SelectedItem)
+        Dim SelectedType As clsImportBaseRefSolriTix.en_Types = [Enum].Parse(GetType(clsImportBaseRefSolriTix.en_Types), cbType.SelectedItem)
         ' The sub-type is required only for the types that offer one, SpecialPrices and UserTable.
-        If oi = clsImportBaseRefSolriTix.en_Types.SpecificPrices OrElse oi = clsImportBaseRefSolriTix.en_Types.UserTables Then
+        If SelectedType = clsImportBaseRefSolriTix.en_Types.SpecificPrices OrElse SelectedType = clsImportBaseRefSolriTix.en_Types.UserTables Then
             If cbSousType.SelectedItem Is Nothing Then Throw New Exception("Veuillez sélectionner le sous-type")
         End If
 
@@ -844,8 +844,8 @@ Public Class frmImportBaseRefSolriTix
 
         ' An import method is required for Items and UserTable. SpecialPrices uses only its two
         ' checkboxes.
-        If oi = clsImportBaseRefSolriTix.en_Types.Items AndAlso cbParamsDedicatedItems_ImportMethod.SelectedItem Is Nothing Then Throw New Exception("Veuillez sélectionner la méthode d'import")
-        If oi = clsImportBaseRefSolriTix.en_Types.UserTables AndAlso cbParamsDedicatedUDT_ImportMethod.SelectedItem Is Nothing Then Throw New Exception("Veuillez sélectionner la méthode d'import")
+        If SelectedType = clsImportBaseRefSolriTix.en_Types.Items AndAlso cbParamsDedicatedItems_ImportMethod.SelectedItem Is Nothing Then Throw New Exception("Veuillez sélectionner la méthode d'import")
+        If SelectedType = clsImportBaseRefSolriTix.en_Types.UserTables AndAlso cbParamsDedicatedUDT_ImportMethod.SelectedItem Is Nothing Then Throw New Exception("Veuillez sélectionner la méthode d'import")
 
     End Sub
 
