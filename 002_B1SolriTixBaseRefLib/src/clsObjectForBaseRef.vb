@@ -1074,7 +1074,7 @@ Partial Public MustInherit Class clsObjectForBaseRef
                     If Not Start Then
                         sb.Append(";")
                     End If
-                    sb.Append(CStr(fld.Name))
+                    sb.Append(fld.Name)
                     Start = False
                 End If
 
