@@ -20,43 +20,43 @@ Public Class Tools
         ' detection.
         _LogInit = ""
 
-        Dim isReturn As ICrystalDefinition = Nothing
+        Dim CrystalTools As ICrystalDefinition = Nothing
 
         Try
             ' Newest runtime first; a Nothing result is treated like an exception and falls
             ' through to the next version.
-            isReturn = IXVINOR_CrystalLib_13.CrystalLibTools.init(pAppName)
+            CrystalTools = IXVINOR_CrystalLib_13.CrystalLibTools.init(pAppName)
             AddLog("Init Runtime 13 : " & IXVINOR_CrystalLib_13.CrystalLibTools.LogInit)
         Catch ex As Exception
             AddLog("Init Runtime 13 : EXCEPTION : " & ex.Message & ex.StackTrace)
-            isReturn = Nothing
+            CrystalTools = Nothing
         End Try
 
-        If isReturn Is Nothing Then
+        If CrystalTools Is Nothing Then
             Try
-                isReturn = IXVINOR_CrystalLib_12.CrystalLibTools.init(pAppName)
+                CrystalTools = IXVINOR_CrystalLib_12.CrystalLibTools.init(pAppName)
                 AddLog("Init Runtime 12 : " & IXVINOR_CrystalLib_12.CrystalLibTools.LogInit)
             Catch ex As Exception
                 AddLog("Init Runtime 12 : EXCEPTION : " & ex.Message & ex.StackTrace)
-                isReturn = Nothing
+                CrystalTools = Nothing
             End Try
         End If
 
-        If isReturn Is Nothing Then
+        If CrystalTools Is Nothing Then
             Try
-                isReturn = IXVINOR_CrystalLib_10.CrystalLibTools.init(pAppName)
+                CrystalTools = IXVINOR_CrystalLib_10.CrystalLibTools.init(pAppName)
                 AddLog("Init Runtime 10 : " & IXVINOR_CrystalLib_10.CrystalLibTools.LogInit)
             Catch ex As Exception
                 AddLog("Init Runtime 10 : EXCEPTION : " & ex.Message & ex.StackTrace)
-                isReturn = Nothing
+                CrystalTools = Nothing
             End Try
         End If
 
         ' Reached only when all three runtimes failed or returned Nothing; LogInit then holds each
         ' attempt's reason.
-        If isReturn Is Nothing Then Throw New System.Exception("Aucun Runtime CrystalReport n'a été détecté sur le poste")
+        If CrystalTools Is Nothing Then Throw New System.Exception("Aucun Runtime CrystalReport n'a été détecté sur le poste")
 
-        Return isReturn
+        Return CrystalTools
     End Function
 
     Public Shared Function RuntimeCrystalReportVersion(pAppName As String) As String
