@@ -163,8 +163,8 @@ Partial Public Class frmImports
 
                 modB1EDI.LastStatus = ""
                 Dim impName As String = cImportList.Text
-                Dim listIMPx As ImportDefinition
-                listIMPx = ImportDefinition.FromXML(Objets.GlobalGetSetting("B1-EDI", "ConfigImp", impName, Nothing, Nothing))
+                Dim lImport As ImportDefinition
+                lImport = ImportDefinition.FromXML(Objets.GlobalGetSetting("B1-EDI", "ConfigImp", impName, Nothing, Nothing))
 
                 ' List All Sources in Import
                 Dim lKeys As String()
@@ -178,8 +178,8 @@ Partial Public Class frmImports
                             ' Source keys have the form Source<FT>_<ID>. Keys whose suffix starts
                             ' with "_" are skipped, and only sources of the selected import's file
                             ' type are reloaded.
-                            If sKey.StartsWith("Source" & listIMPx.Import_Input_EdiFileType & "_") Then ' Sources have the form: Source<FT>_<ID>
-                                Dim RefType As clsFileFormatType = clsFormatTypeDefinition.FileTypes(listIMPx.Import_Input_EdiFileType)
+                            If sKey.StartsWith("Source" & lImport.Import_Input_EdiFileType & "_") Then ' Sources have the form: Source<FT>_<ID>
+                                Dim RefType As clsFileFormatType = clsFormatTypeDefinition.FileTypes(lImport.Import_Input_EdiFileType)
                                 ' Replace removes every occurrence of FormatID, not just the
                                 ' prefix. For example, with FormatID "AB", key "SourceAB12" gives
                                 ' suffix "AB12" and id "12".
@@ -213,21 +213,21 @@ Partial Public Class frmImports
                 Next
                 If modB1EDI.LastStatus <> "" Then MsgBox(modB1EDI.LastStatus, MsgBoxStyle.Exclamation, Me.Text)
 
-                If listIMPx.Execute(True) Then
+                If lImport.Execute(True) Then
                     ' Both counts at zero means there was nothing to import. Otherwise the failed
                     ' count is shown out of the total. For example, 2 failed and 8 imported shows
                     ' "2/10".
-                    If listIMPx.Imported > 0 OrElse listIMPx.NotImported > 0 Then
-                        If listIMPx.NotImported > 0 Then
-                            MsgBox("Exécution de l'import terminé. " & listIMPx.NotImported.ToString & "/" & (listIMPx.Imported + listIMPx.NotImported).ToString & " document(s) en erreur.", MsgBoxStyle.Information, Me.Text)
+                    If lImport.Imported > 0 OrElse lImport.NotImported > 0 Then
+                        If lImport.NotImported > 0 Then
+                            MsgBox("Exécution de l'import terminé. " & lImport.NotImported.ToString & "/" & (lImport.Imported + lImport.NotImported).ToString & " document(s) en erreur.", MsgBoxStyle.Information, Me.Text)
                         Else
-                            MsgBox("Exécution de l'import terminé. " & listIMPx.Imported.ToString & " document(s) traité(s).", MsgBoxStyle.Information, Me.Text)
+                            MsgBox("Exécution de l'import terminé. " & lImport.Imported.ToString & " document(s) traité(s).", MsgBoxStyle.Information, Me.Text)
                         End If
                     Else
                         MsgBox("Aucun document à importer", MsgBoxStyle.Exclamation, Me.Text)
                     End If
                 Else
-                    MsgBox("Erreur lors de l'exécution de l'import : " & listIMPx.LastErrorDescription & " à " & listIMPx.LastErrorSource, MsgBoxStyle.Exclamation, Me.Text)
+                    MsgBox("Erreur lors de l'exécution de l'import : " & lImport.LastErrorDescription & " à " & lImport.LastErrorSource, MsgBoxStyle.Exclamation, Me.Text)
                 End If
 
             End If
@@ -246,16 +246,16 @@ Partial Public Class frmImports
             If Me.cImportList.SelectedIndex >= 0 Then
 
                 Dim impName As String = Me.cImportList.Text
-                Dim listIMPx As ImportDefinition
-                listIMPx = ImportDefinition.FromXML(Objets.GlobalGetSetting("B1-EDI", "ConfigImp", impName, Nothing, Nothing))
+                Dim lImport As ImportDefinition
+                lImport = ImportDefinition.FromXML(Objets.GlobalGetSetting("B1-EDI", "ConfigImp", impName, Nothing, Nothing))
                 ' Deleting only marks the definition inactive and saves it. The setting stays, and
                 ' LoadImports then leaves it out of the list because only active imports are
                 ' shown.
-                listIMPx.Import_Actif = False
-                Objets.GlobalSaveSetting("B1-EDI", "ConfigImp", listIMPx.Import_Name, listIMPx.ToXML, Nothing)
+                lImport.Import_Actif = False
+                Objets.GlobalSaveSetting("B1-EDI", "ConfigImp", lImport.Import_Name, lImport.ToXML, Nothing)
                 LoadImports()
                 ' UnInstall runs after the list has been reloaded.
-                listIMPx.UnInstall()
+                lImport.UnInstall()
 
             End If
         Catch ex As Exception
