@@ -312,7 +312,7 @@ Partial Public Class frmImports
 
         Try
 
-            Dim cExpor As ImportDefinition
+            Dim lImport As ImportDefinition
             Dim cFT As B1_EDI_FileFormat.clsFileFormatType
 
             clearImport()
@@ -330,12 +330,12 @@ Partial Public Class frmImports
             For i = 0 To nbImports
                 ' Each "Import<i>" value holds an import name, and that name is the key of the
                 ' definition XML.
-                cExpor = ImportDefinition.FromXML(Objets.GlobalGetSetting("B1-EDI", "ConfigImp", Objets.GlobalGetSetting("B1-EDI", "ConfigImp", "Import" & i.ToString, Nothing, Nothing), Nothing, Nothing))
+                lImport = ImportDefinition.FromXML(Objets.GlobalGetSetting("B1-EDI", "ConfigImp", Objets.GlobalGetSetting("B1-EDI", "ConfigImp", "Import" & i.ToString, Nothing, Nothing), Nothing, Nothing))
                 For Each cFT In B1_EDI_FileFormat.clsFormatTypeDefinition.FileTypes
                     If cFT.FormatName = cTypeFichier.Text Then
                         ' Only active imports whose input type matches the format selected in
                         ' cTypeFichier are listed.
-                        If cExpor.Import_Actif AndAlso cExpor.Import_Input_EdiFileType = cFT.FormatID Then
+                        If lImport.Import_Actif AndAlso lImport.Import_Input_EdiFileType = cFT.FormatID Then
                             ' A name referenced by several indexes is added only once.
                             If Not cImportList.Items.Contains(Objets.GlobalGetSetting("B1-EDI", "ConfigImp", "Import" & i.ToString, Nothing, Nothing)) Then
                                 cImportList.Items.Add(Objets.GlobalGetSetting("B1-EDI", "ConfigImp", "Import" & i.ToString, Nothing, Nothing))
