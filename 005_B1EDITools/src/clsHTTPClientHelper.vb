@@ -14,7 +14,7 @@ Public Class clsHTTPClientHelper
 #End Region
 
     Public Sub Download(Optional ByVal pDirectoryTo As String = "", Optional ByVal pNewFileName As String = "", Optional ByRef pPB As System.Windows.Forms.ProgressBar = Nothing)
-        If pDirectoryTo = "" Then pDirectoryTo = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal).ToString
+        If pDirectoryTo = "" Then pDirectoryTo = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Personal)
         If pNewFileName = "" Then pNewFileName = FileNameFromURL(URL)
         DownloadFileHTTP(URL, pDirectoryTo & "\" & pNewFileName, pPB)
     End Sub
