@@ -440,7 +440,7 @@ FinErreur:
             Fbd.SelectedPath = tRepLogImport.Text
         Else
             ' With no folder set, browsing starts at this computer's UNC root.
-            Fbd.SelectedPath = "\\" & My.Computer.Name.ToString
+            Fbd.SelectedPath = "\\" & My.Computer.Name
         End If
         If Fbd.ShowDialog() = DialogResult.OK Then
             tRepLogImport.Text = Fbd.SelectedPath
