@@ -149,7 +149,7 @@ Public Class Format_ASSRECEPTION
             newDoc.CardCode = rs.Fields.Item("CardCode").Value.ToString
             newDoc.DocDate = CDate(rs.Fields.Item("U_DocDate").Value)
 
-            If oComp.Version > CStr("902220") Then
+            If oComp.Version > "902220" Then
 
                 ' The branch comes from the purchase order of the first row. An empty result
                 ' leaves the document's branch unset.
