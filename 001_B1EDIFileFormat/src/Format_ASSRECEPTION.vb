@@ -136,7 +136,7 @@ Public Class Format_ASSRECEPTION
             Dim sr As StreamWriter = New StreamWriter(DirectoryName & "\" & pFileName, False, System.Text.Encoding.UTF8)
 
             Dim BPLId As String = ""
-            Dim DocLig As Integer
+            Dim QteLigne As Integer
 
             AddLog(AppName & "->" & FormatName & " : GenereDoc n°" & DocEntry & " : Exécution de la requête de contenu de document SAP", 5)
             AddLog(AppName & "->" & FormatName & " : GenereDoc n°" & DocEntry & " : Requête = " & sSql, 6)
@@ -160,21 +160,21 @@ Public Class Format_ASSRECEPTION
 
             With newDoc.Lines
 
-                DocLig = 0
+                QteLigne = 0
                 Do While Not rs.EoF
 
 
                     ' The quantity is converted to a whole number, so a fractional quantity is
                     ' rounded. Rows with a quantity of zero or less are logged and get no base
                     ' fields.
-                    DocLig = CInt(rs.Fields.Item("U_Quantity").Value)
+                    QteLigne = CInt(rs.Fields.Item("U_Quantity").Value)
 
-                    If DocLig > 0 Then
+                    If QteLigne > 0 Then
 
                         .BaseEntry = rs.Fields.Item("U_BaseEntry").Value.ToString
                         .BaseLine = CInt(rs.Fields.Item("U_BaseLine").Value)
                         .BaseType = SAPbobsCOM.BoObjectTypes.oPurchaseOrders
-                        .Quantity = DocLig
+                        .Quantity = QteLigne
 
                         ' The salesperson is copied from the matching purchase-order line; an
                         ' empty result leaves it unset.
