@@ -234,7 +234,7 @@ Public Class Format_AFP
                 Select Case GetDocType(0, ocomp)
 
                     Case "LC"
-                        oDocEDI.StatusB1EDI = 0
+                        oDocEDI.StatusB1EDI = clsDocBaseEDI.en_statusB1EDI.Waiting
                         oDocEDI.AccuseB1EDI = False
                         oDocEDI.DocTypeB1EDI = "LC"
                         ' withImportTaxes is True for this format, so the flag follows
