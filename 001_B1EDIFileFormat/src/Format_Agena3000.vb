@@ -1380,7 +1380,7 @@ Public Class Format_Agena3000
 
                         AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Fichier = Commande", en_LogType.DeepTrace)
 
-                        baseEDICartonDoc.StatusB1EDI = 0
+                        baseEDICartonDoc.StatusB1EDI = clsDocBaseEDI_Carton.en_statusB1EDI.Waiting
                         baseEDICartonDoc.AccuseB1EDI = False
                         baseEDICartonDoc.DocTypeB1EDI = "CC"
                         ' withImportTaxes returns True in this class, so SubtractTaxes follows
@@ -1945,7 +1945,7 @@ Public Class Format_Agena3000
 
                         AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Fichier = Commande", en_LogType.DeepTrace)
 
-                        baseEDICartonDoc.StatusB1EDI = 0
+                        baseEDICartonDoc.StatusB1EDI = clsDocBaseEDI_Carton.en_statusB1EDI.Waiting
                         baseEDICartonDoc.AccuseB1EDI = False
                         baseEDICartonDoc.DocTypeB1EDI = "CC"
                         baseEDICartonDoc.SubtractTaxes = (withImportTaxes AndAlso pSubtractTaxes)
