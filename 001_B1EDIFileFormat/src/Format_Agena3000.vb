@@ -616,7 +616,7 @@ Public Class Format_Agena3000
             ret.AppendLine(DblToStr(DiscPrcnt, 3, 10))
         End If
 
-        Dim ItemCodeBars As String = ""
+        Dim NumLine As String = ""
         Dim OrignumLine As String = ""
         Dim NewNumLine As String = ""
         Dim CodeEAN As String = ""
@@ -632,9 +632,9 @@ Public Class Format_Agena3000
             If row("VisOrder").ToString() <> "" Then
                 ' The printed line number is VisOrder + 1, zero-padded to 6 characters. A line
                 ' without VisOrder prints "000000".
-                ItemCodeBars = (CType(IXVINOR_ClassLib.Objets.GetStr(row("VisOrder"), False), Integer) + 1).ToString
+                NumLine = (CType(IXVINOR_ClassLib.Objets.GetStr(row("VisOrder"), False), Integer) + 1).ToString
             Else
-                ItemCodeBars = row("VisOrder").ToString()
+                NumLine = row("VisOrder").ToString()
             End If
             OrignumLine = row("LineNumEDI").ToString()
             NewNumLine = row("LineNumEDIInit").ToString()
@@ -649,7 +649,7 @@ Public Class Format_Agena3000
 
             AddLog("Format TX2 GenereORDRSP : LIN01", en_LogType.IntermediaryTrace)
             ret.Append("LIN01")                                         ' Segment tag
-            ret.Append(StrToXCar(ItemCodeBars, 6, "0", False))               ' Ligne Number 
+            ret.Append(StrToXCar(NumLine, 6, "0", False))                    ' Ligne Number 
             Dim LinEtatLig As String = ""
             ' Without code 4, every line gets 5. Otherwise a line without VisOrder or LineNumEDI
             ' gets 3, one without LineNumEDIInit gets 1, and the rest get 5. These are the same
@@ -657,7 +657,7 @@ Public Class Format_Agena3000
             If CodeTracabilite = "29" Then
                 LinEtatLig = "5"
             Else
-                If ItemCodeBars = "" OrElse OrignumLine = "" Then
+                If NumLine = "" OrElse OrignumLine = "" Then
                     LinEtatLig = "3"
                 Else
                     If NewNumLine = "" Then
