@@ -1466,7 +1466,7 @@ Public Class Format_Agena3000
                         Dim Srtcommande_cadre As String = ""
                         Dim bGenerationCommande As Boolean = True
                         Dim bGetDelFromNADBN As Boolean = False
-                        Dim StrUnite_commande As String = ""
+                        Dim StrPaysLivraison As String = ""
 
                         ' Party block. Each pass handles the line in strLin and, when
                         ' bGenerationCommande is still True at the bottom, reads the next one.
@@ -1570,9 +1570,9 @@ Public Class Format_Agena3000
                                                 baseEDICartonDoc.Address2S = Microsoft.VisualBasic.Trim(strLin.Substring(151, 35)) ' ZONE
                                                 baseEDICartonDoc.ZipCodeS = Microsoft.VisualBasic.Trim(strLin.Substring(230, 9))  ' CODE POSTAL
                                                 baseEDICartonDoc.CityS = Microsoft.VisualBasic.Trim(strLin.Substring(186, 35))  ' VILLE
-                                                StrUnite_commande = Microsoft.VisualBasic.Trim(strLin.Substring(239, 3))
-                                                If StrUnite_commande = "" Then StrUnite_commande = "FR" 'Valeur par défaut
-                                                baseEDICartonDoc.CountryS = StrUnite_commande
+                                                StrPaysLivraison = Microsoft.VisualBasic.Trim(strLin.Substring(239, 3))
+                                                If StrPaysLivraison = "" Then StrPaysLivraison = "FR" 'Valeur par défaut
+                                                baseEDICartonDoc.CountryS = StrPaysLivraison
                                             Else
                                                 oRecordSet.DoQuery("SELECT addr.""Street"", addr.""Block"", addr.""ZipCode"", addr.""City"", addr.""Country"" FROM OCRD par INNER JOIN CRD1 addr ON addr.""CardCode"" = par.""CardCode"" AND addr.""AdresType"" = 'S' AND addr.""Address"" = par.""ShipToDef"" AND par.""CardCode"" = '" & IXVINOR_ClassLib.Objets.StrClean(Strclient_edi, False) & "'")
                                                 baseEDICartonDoc.AddressS = oRecordSet.Fields.Item("Street").Value.ToString  ' RUE
@@ -1581,8 +1581,8 @@ Public Class Format_Agena3000
                                                 baseEDICartonDoc.CityS = oRecordSet.Fields.Item("City").Value.ToString   ' VILLE
                                                 ' CountryS set here decides later whether the
                                                 ' FR-only DEEE deduction applies to the line prices.
-                                                StrUnite_commande = oRecordSet.Fields.Item("Country").Value.ToString   ' PAYS
-                                                baseEDICartonDoc.CountryS = StrUnite_commande
+                                                StrPaysLivraison = oRecordSet.Fields.Item("Country").Value.ToString   ' PAYS
+                                                baseEDICartonDoc.CountryS = StrPaysLivraison
                                             End If
                                         Case "SU", "OY", "UC", "FG", "IC", "UD", "SF", "IV", "CN"
                                             '"SU"=>Fournisseur 
@@ -1631,8 +1631,8 @@ Public Class Format_Agena3000
                             baseEDICartonDoc.Address2S = oRecordSet.Fields.Item("Block").Value.ToString  ' ZONE
                             baseEDICartonDoc.ZipCodeS = oRecordSet.Fields.Item("ZipCode").Value.ToString  ' CODE POSTAL
                             baseEDICartonDoc.CityS = oRecordSet.Fields.Item("City").Value.ToString   ' VILLE
-                            StrUnite_commande = oRecordSet.Fields.Item("Country").Value.ToString   ' PAYS
-                            baseEDICartonDoc.CountryS = StrUnite_commande
+                            StrPaysLivraison = oRecordSet.Fields.Item("Country").Value.ToString   ' PAYS
+                            baseEDICartonDoc.CountryS = StrPaysLivraison
 
                         End If
 
