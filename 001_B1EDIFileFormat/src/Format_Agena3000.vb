@@ -1463,7 +1463,7 @@ Public Class Format_Agena3000
                             Strlign = Microsoft.VisualBasic.Left(strLin, 5)
                         Loop
 
-                        Dim Srtcommande_cadre As String = ""
+                        Dim StrQualifPartenaire As String = ""
                         Dim bGenerationCommande As Boolean = True
                         Dim bGetDelFromNADBN As Boolean = False
                         Dim StrPaysLivraison As String = ""
@@ -1480,10 +1480,10 @@ Public Class Format_Agena3000
 
                             Select Case Strlign
                                 Case "NAD01"
-                                    Srtcommande_cadre = strLin.Substring(5, 3)
-                                    Select Case Microsoft.VisualBasic.Trim(Srtcommande_cadre)
+                                    StrQualifPartenaire = strLin.Substring(5, 3)
+                                    Select Case Microsoft.VisualBasic.Trim(StrQualifPartenaire)
                                         Case "BY"
-                                            AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Passage dans la partie " & Strlign & "-" & Srtcommande_cadre, en_LogType.DeepTrace)
+                                            AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Passage dans la partie " & Strlign & "-" & StrQualifPartenaire, en_LogType.DeepTrace)
                                             ' The code sits at 8 (35 characters) and is trimmed
                                             ' and cut to 13 before the lookup on
                                             ' U_IXVINOR_EDI_EAN. When several partners share it,
@@ -1551,7 +1551,7 @@ Public Class Format_Agena3000
                                             ' present. Without it, the partner's default ship-to
                                             ' address is loaded after the loop.
                                             bGetDelFromNADBN = True
-                                            AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Passage dans la partie " & Strlign & "-" & Srtcommande_cadre, en_LogType.DeepTrace)
+                                            AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Passage dans la partie " & Strlign & "-" & StrQualifPartenaire, en_LogType.DeepTrace)
                                             'Cas du DP si nouvelle adresse
                                             Dim StrDocCardClientCode As String = Microsoft.VisualBasic.Trim(strLin.Substring(8, 35))
                                             If StrDocCardClientCode = "" Then
@@ -1593,7 +1593,7 @@ Public Class Format_Agena3000
                                             '"SF"=>Ship From
                                             '"IV"=>Facturé
                                             '"CN"=>Consignee
-                                            AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Passage dans la partie " & Strlign & "-" & Srtcommande_cadre & " : Pas d'écriture", en_LogType.IntermediaryTrace)
+                                            AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Passage dans la partie " & Strlign & "-" & StrQualifPartenaire & " : Pas d'écriture", en_LogType.IntermediaryTrace)
 
                                             'Les lignes RFF02 et CTA01 sont lues dans le NAD
                                             strLin = sr.ReadLine
@@ -1606,7 +1606,7 @@ Public Class Format_Agena3000
                                             End If
                                         Case Else
                                             ' Any party qualifier not listed aborts the import.
-                                            Throw New ExceptionSysteme("Le type de partenaire '" & Srtcommande_cadre & "' n'est pas géré par B1-EDI.")
+                                            Throw New ExceptionSysteme("Le type de partenaire '" & StrQualifPartenaire & "' n'est pas géré par B1-EDI.")
                                     End Select
                                 Case "RFF02"
                                     Throw New ExceptionSBO("La partie RFF02 doit être lu à partir de la partie NAD01 !")
