@@ -47,7 +47,7 @@ Public Class Format_ConnecteurTNT
         Try
 
             'Lecture des entetes du SQL d'origine
-            LeReader = New System.IO.StreamReader(CStr(My.Application.Info.DirectoryPath & "\Reqsql_ConnecteurTNT.sql"))
+            LeReader = New System.IO.StreamReader(My.Application.Info.DirectoryPath & "\Reqsql_ConnecteurTNT.sql")
             sSQL = LeReader.ReadToEnd()
             LeReader.Close()
             LeReader = Nothing
@@ -66,7 +66,7 @@ Public Class Format_ConnecteurTNT
             If oRs.EoF Then Throw New ExceptionSysteme("Aucune lignes générées")
 
             'Creation du fichier
-            LeWriter = New IO.StreamWriter(CStr(Me.DirectoryName & "\" & FileName), False, System.Text.Encoding.ASCII)
+            LeWriter = New IO.StreamWriter(Me.DirectoryName & "\" & FileName, False, System.Text.Encoding.ASCII)
 
             'On parcours l'ensemble 
             Do While Not oRs.EoF
@@ -79,7 +79,7 @@ Public Class Format_ConnecteurTNT
                     ' is left for the carrier.
                     LeWriter.Close()
                     LeWriter = Nothing
-                    System.IO.File.Delete(CStr(Me.DirectoryName & "\" & FileName))
+                    System.IO.File.Delete(Me.DirectoryName & "\" & FileName)
                     Throw New ExceptionSysteme("La traduction du document " & _
                                                oRs.Fields.Item("docmuent").Value.ToString _
                                                & " a renvoyé une valeur non valide")
@@ -99,7 +99,7 @@ Public Class Format_ConnecteurTNT
             'Detection du nom du fichier
             Me.Item(Format.FileTypes.Executable) = FileName
             ' The empty .TEM file is created only once the .TXT is complete and closed.
-            System.IO.File.Create(CStr(Me.DirectoryName & "\" & TemFileName)).Close()
+            System.IO.File.Create(Me.DirectoryName & "\" & TemFileName).Close()
             Me.Item(Format.FileTypes.SubFiles) = TemFileName
 
         Catch ex As System.Exception
@@ -112,7 +112,7 @@ Public Class Format_ConnecteurTNT
                 LeWriter = Nothing
             End If
             'valeur forcé car sinon on peut avoir une erreur quand le GENERE 
-            System.IO.File.Delete(CStr(Me.DirectoryName & "\" & FileName))
+            System.IO.File.Delete(Me.DirectoryName & "\" & FileName)
 
         End Try
 
@@ -184,7 +184,7 @@ Public Class Format_ConnecteurTNT
                     If System.IO.Path.Combine(Me.Dir, FileName).Replace("/", "\") = sTmp.Replace("/", "\") Then
                         'Rien à faire
                     Else
-                        oRead = New System.IO.StreamReader(CStr(sTmp))
+                        oRead = New System.IO.StreamReader(sTmp)
                         Try
                             oWrite.Write(oRead.ReadToEnd)
                         Finally
@@ -207,7 +207,7 @@ Public Class Format_ConnecteurTNT
         Me.Item(Me.File.Count) = FileName
 
 
-        System.IO.File.Create(CStr(Me.Dir & "\" & TemFileName)).Close()
+        System.IO.File.Create(Me.Dir & "\" & TemFileName).Close()
         Me.Item(Me.File.Count) = TemFileName
     End Sub
 
@@ -324,7 +324,7 @@ Public Class Format_ConnecteurTNT
         FileContent.Clear()
 
         ' Only the first file of the list is parsed, with the reader's default encoding.
-        ReadLine = New IO.StreamReader(CStr(Me.Dir & "\" & Me(0)))
+        ReadLine = New IO.StreamReader(Me.Dir & "\" & Me(0))
         FileLine = ReadLine.ReadLine
         LineNum = 1
 
@@ -392,9 +392,9 @@ Public Class Format_ConnecteurTNT
             Dim oRead As System.IO.StreamReader
 
             If pEncoding Is Nothing Then
-                oRead = New System.IO.StreamReader(CStr(Me.Dir & "\" & Me(0)))
+                oRead = New System.IO.StreamReader(Me.Dir & "\" & Me(0))
             Else
-                oRead = New System.IO.StreamReader(CStr(Me.Dir & "\" & Me(0)), pEncoding)
+                oRead = New System.IO.StreamReader(Me.Dir & "\" & Me(0), pEncoding)
             End If
 
             Dim LineNum As Integer = 1
@@ -413,7 +413,7 @@ Public Class Format_ConnecteurTNT
                         ' after the cleaned number with a -SAV suffix, written as UTF-16. The raw
                         ' line is written, so the original quoting is kept.
                         CurCde = FileContent(LineNum)(2).Trim
-                        If Not htFiles.ContainsKey(CurCde) Then htFiles.Add(CurCde, New System.IO.StreamWriter(CStr(Me.Dir & "\" & Objets.CleanNomChamp(CurCde) & "-SAV.csv"), False, System.Text.Encoding.Unicode))
+                        If Not htFiles.ContainsKey(CurCde) Then htFiles.Add(CurCde, New System.IO.StreamWriter(Me.Dir & "\" & Objets.CleanNomChamp(CurCde) & "-SAV.csv", False, System.Text.Encoding.Unicode))
 
                         CType(htFiles(CurCde), System.IO.StreamWriter).WriteLine(FileLine)
                     End If
@@ -438,7 +438,7 @@ Public Class Format_ConnecteurTNT
             If pEncoding Is Nothing Then
                 System.IO.File.Copy(DirDest & Me(0), sFileName)
             Else
-                Objets.FileWrite(sFileName, Objets.FileRead(CStr(DirDest & Me(0)), False, True, pEncoding, False), False, False, System.Text.Encoding.Unicode)
+                Objets.FileWrite(sFileName, Objets.FileRead(DirDest & Me(0), False, True, pEncoding, False), False, False, System.Text.Encoding.Unicode)
             End If
         End If
     End Sub
