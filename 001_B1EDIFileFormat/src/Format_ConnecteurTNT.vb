@@ -408,11 +408,11 @@ Public Class Format_ConnecteurTNT
                 ' LineNum follows the same 1-based numbering as OpenFile, so the parsed invoice
                 ' number matches the raw line being copied.
                 If FileContent.ContainsKey(LineNum) Then
-                    If FileContent(LineNum).ContainsKey(2) Then
+                    If FileContent(LineNum).ContainsKey(Col_NoFacture) Then
                         ' Column 2 is the invoice number. Each invoice gets its own CSV named
                         ' after the cleaned number with a -SAV suffix, written as UTF-16. The raw
                         ' line is written, so the original quoting is kept.
-                        CurCde = FileContent(LineNum)(2).Trim
+                        CurCde = FileContent(LineNum)(Col_NoFacture).Trim
                         If Not htFiles.ContainsKey(CurCde) Then htFiles.Add(CurCde, New System.IO.StreamWriter(Me.Dir & "\" & Objets.CleanNomChamp(CurCde) & "-SAV.csv", False, System.Text.Encoding.Unicode))
 
                         CType(htFiles(CurCde), System.IO.StreamWriter).WriteLine(FileLine)
