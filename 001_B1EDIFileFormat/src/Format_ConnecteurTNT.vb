@@ -400,7 +400,7 @@ Public Class Format_ConnecteurTNT
             Dim LineNum As Integer = 1
             Dim htFiles As New Hashtable
             Dim FileLine As String = oRead.ReadLine
-            Dim CurCde As String
+            Dim CurFacture As String
             Dim oNewFF As System.IO.StreamWriter
 
             While Not FileLine Is Nothing
@@ -412,10 +412,10 @@ Public Class Format_ConnecteurTNT
                         ' Column 2 is the invoice number. Each invoice gets its own CSV named
                         ' after the cleaned number with a -SAV suffix, written as UTF-16. The raw
                         ' line is written, so the original quoting is kept.
-                        CurCde = FileContent(LineNum)(Col_NoFacture).Trim
-                        If Not htFiles.ContainsKey(CurCde) Then htFiles.Add(CurCde, New System.IO.StreamWriter(Me.Dir & "\" & Objets.CleanNomChamp(CurCde) & "-SAV.csv", False, System.Text.Encoding.Unicode))
+                        CurFacture = FileContent(LineNum)(Col_NoFacture).Trim
+                        If Not htFiles.ContainsKey(CurFacture) Then htFiles.Add(CurFacture, New System.IO.StreamWriter(Me.Dir & "\" & Objets.CleanNomChamp(CurFacture) & "-SAV.csv", False, System.Text.Encoding.Unicode))
 
-                        CType(htFiles(CurCde), System.IO.StreamWriter).WriteLine(FileLine)
+                        CType(htFiles(CurFacture), System.IO.StreamWriter).WriteLine(FileLine)
                     End If
                 End If
                 LineNum += 1
