@@ -133,11 +133,11 @@ Public Class Format_EasyRestStock
     Private Sub SortieStockSOR_1_0(ByRef articles As Collection, ocomp As SAPbobsCOM.Company, ByRef oDoc As SAPbobsCOM.Documents)
         Try
             Dim NbLigne As Integer = 0
-            Dim oInvoice As SAPbobsCOM.Documents
+            Dim oSortieStock As SAPbobsCOM.Documents
 
-            oInvoice = ocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInventoryGenExit)
+            oSortieStock = ocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oInventoryGenExit)
             ' The issue is dated at import time, not from the file.
-            oInvoice.DocDate = Date.Now
+            oSortieStock.DocDate = Date.Now
 
             Dim article As EasyRestTools.Article
             For Each article In articles
@@ -158,14 +158,14 @@ Public Class Format_EasyRestStock
                         ' only from the second item on. Batch lines follow the same rule through
                         ' CptBatch.
                         If NbLigne > 1 Then
-                            oInvoice.Lines.Add()
+                            oSortieStock.Lines.Add()
                         End If
 
-                        oInvoice.Lines.ItemCode = article.codearticle
-                        oInvoice.Lines.WarehouseCode = boutiqueCourante.numSAP
+                        oSortieStock.Lines.ItemCode = article.codearticle
+                        oSortieStock.Lines.WarehouseCode = boutiqueCourante.numSAP
 
                         ' The line keeps the full file quantity whatever the batches cover.
-                        oInvoice.Lines.Quantity = article.quantite
+                        oSortieStock.Lines.Quantity = article.quantite
                         Dim CptBatch As Integer = 0
                         Dim qtlArticleRestant As Double = article.quantite
                         Dim qteDispoNum As Double
@@ -184,20 +184,20 @@ Public Class Format_EasyRestStock
                                     'assez pour satisfaire la commande
                                     CptBatch += 1
                                     If CptBatch > 1 Then
-                                        oInvoice.Lines.BatchNumbers.Add()
+                                        oSortieStock.Lines.BatchNumbers.Add()
                                     End If
-                                    oInvoice.Lines.BatchNumbers.BatchNumber = oRS2.Fields.Item(0).Value
-                                    oInvoice.Lines.BatchNumbers.Quantity = qtlArticleRestant
+                                    oSortieStock.Lines.BatchNumbers.BatchNumber = oRS2.Fields.Item(0).Value
+                                    oSortieStock.Lines.BatchNumbers.Quantity = qtlArticleRestant
                                     qtlArticleRestant = 0
                                 ElseIf qteDispoNum >= 1 Then
                                     'pas assez pour satisfaire la commande
                                     CptBatch += 1
 
                                     If CptBatch > 1 Then
-                                        oInvoice.Lines.BatchNumbers.Add()
+                                        oSortieStock.Lines.BatchNumbers.Add()
                                     End If
-                                    oInvoice.Lines.BatchNumbers.BatchNumber = oRS2.Fields.Item(0).Value
-                                    oInvoice.Lines.BatchNumbers.Quantity = qteDispoNum
+                                    oSortieStock.Lines.BatchNumbers.BatchNumber = oRS2.Fields.Item(0).Value
+                                    oSortieStock.Lines.BatchNumbers.Quantity = qteDispoNum
                                     qtlArticleRestant -= qteDispoNum
                                 End If
                             End If
@@ -208,12 +208,12 @@ Public Class Format_EasyRestStock
                         'Pas de traitement par n° de lot
                         NbLigne += 1
                         If NbLigne > 1 Then
-                            oInvoice.Lines.Add()
+                            oSortieStock.Lines.Add()
                         End If
 
-                        oInvoice.Lines.ItemCode = article.codearticle
-                        oInvoice.Lines.Quantity = article.quantite
-                        oInvoice.Lines.WarehouseCode = boutiqueCourante.numSAP
+                        oSortieStock.Lines.ItemCode = article.codearticle
+                        oSortieStock.Lines.Quantity = article.quantite
+                        oSortieStock.Lines.WarehouseCode = boutiqueCourante.numSAP
                     End If
                 Else
                     ' Items that fail VerificationGestionStockArticle are only logged and left off
@@ -224,7 +224,7 @@ Public Class Format_EasyRestStock
 
             ' One Add posts the whole file. A failure throws and rolls the transaction back, so no
             ' item of the file is issued.
-            If oInvoice.Add <> 0 Then
+            If oSortieStock.Add <> 0 Then
                 Throw New Exception("Echec du traitement de sortie de Stock")
             End If
 
