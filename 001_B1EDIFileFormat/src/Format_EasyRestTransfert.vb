@@ -70,9 +70,9 @@ Public Class Format_EasyRestTransfert
                             Dim EnteteEntrepot() As String = FileStringSplit(1).Split(vbPv)
                             boutiqueCourante = EasyRestTools.LoadDataBoutique(ocomp, EnteteEntrepot(1))
 
-                            Dim ComplementsLignes As Collection = ExtractSOR_1_0(FileStringSplit)
+                            Dim ComplementsLignes As Collection = ExtractTRF_1_0(FileStringSplit)
 
-                            SortieStockSOR_1_0(ComplementsLignes, ocomp, oDoc)
+                            TransfertStockTRF_1_0(ComplementsLignes, ocomp, oDoc)
                         Else
                             Throw New Exception("Version de format non gérée : " & EntetesCourantes(1).Trim)
                         End If
@@ -89,7 +89,7 @@ Public Class Format_EasyRestTransfert
         Return en_ResultType.Done
     End Function
 
-    Private Function ExtractSOR_1_0(ByRef FileStringSplit() As String) As Collection
+    Private Function ExtractTRF_1_0(ByRef FileStringSplit() As String) As Collection
         Dim ColArticles As New Collection
 
         ' Index 0 is the format header; other non-LIG rows are ignored.
@@ -112,7 +112,7 @@ Public Class Format_EasyRestTransfert
         Return ColArticles
     End Function
 
-    Private Sub SortieStockSOR_1_0(ByRef articles As Collection, ByVal ocomp As SAPbobsCOM.Company, ByRef oDoc As SAPbobsCOM.Documents)
+    Private Sub TransfertStockTRF_1_0(ByRef articles As Collection, ByVal ocomp As SAPbobsCOM.Company, ByRef oDoc As SAPbobsCOM.Documents)
         SBOTools.StartTransaction("")
 
         Dim oDoc_StockTransfert As SAPbobsCOM.StockTransfer = Nothing
