@@ -1070,31 +1070,31 @@ Public Class Format_EasyRestTicketCaisse
     ''' Missing items are listed before missing customers, each block followed by a blank line.
     ''' </summary>
     Private Function afficheErreur() As String
-        Dim i As String = ""
+        Dim message As String = ""
         If Me.ArticlesEnDefaut.Count > 0 Then
-            i = i & "Articles manquant :"
-            i = i & vbCrLf
+            message = message & "Articles manquant :"
+            message = message & vbCrLf
             Dim article As String
             For Each article In Me.ArticlesEnDefaut
-                i = i & article
-                i = i & vbCrLf
+                message = message & article
+                message = message & vbCrLf
             Next
-            i = i & vbCrLf
-            i = i & vbCrLf
+            message = message & vbCrLf
+            message = message & vbCrLf
         End If
         If Me.ClientsEnDefaut.Count > 0 Then
-            i = i & "Clients manquant :"
-            i = i & vbCrLf
+            message = message & "Clients manquant :"
+            message = message & vbCrLf
             Dim client As String
             For Each client In Me.ClientsEnDefaut
-                i = i & client
-                i = i & vbCrLf
+                message = message & client
+                message = message & vbCrLf
             Next
-            i = i & vbCrLf
-            i = i & vbCrLf
+            message = message & vbCrLf
+            message = message & vbCrLf
         End If
 
-        Return i
+        Return message
     End Function
 
     ''' <summary>
