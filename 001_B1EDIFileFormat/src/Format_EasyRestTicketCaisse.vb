@@ -625,7 +625,7 @@ Public Class Format_EasyRestTicketCaisse
             theDoc = New XMLHelper.clsDocument(SAPbobsCOM.BoObjectTypes.oInvoices)
             For Each theTicket In tpc.Tickets
                 nologLigTicket = theTicket.NumLigneSource
-                ' cpy also keeps counting in the payment loop at 707. For a group of 3 tickets, an
+                ' cpy also keeps counting in the payment loop below. For a group of 3 tickets, an
                 ' invoice failure reports #1 to #3 and a payment failure reports #4 to #6.
                 cpy += 1
 
