@@ -40,9 +40,7 @@ Public Class Format_ExportSQL
         LastErrorString = ""
         File.Clear()
 
-        Dim oRecSet As SAPbobsCOM.Recordset = oComp.GetBusinessObject(BoObjectTypes.BoRecordset)
-
-        Dim rs = oRecSet
+        Dim rs As SAPbobsCOM.Recordset = oComp.GetBusinessObject(BoObjectTypes.BoRecordset)
         ' The object type and document entry go to the procedure as two string literals; doubling
         ' any single quote keeps each value inside its literal.
         rs.DoQuery("Exec " & ProcName & " '" & Replace(DocType.ObjType, "'", "''") & "','" & Replace(DocEntry.ToString, "'", "''") & "'")
