@@ -481,12 +481,12 @@ Public Class Format_GenerateurTS
                         oProp = ProjectClassInterface.GetProperty(strprop)
                     Catch ex As Exception
                         addinfo("Récupération de la propriété " & strprop & " : Echec : " & ex.Message & ex.StackTrace)
-                        pRetour = 0
+                        pRetour = False
                         Continue For
                     End Try
                     If oProp Is Nothing Then
                         addinfo("Récupération de la propriété " & strprop & " : Echec : propriété introuvable")
-                        pRetour = 0
+                        pRetour = False
                         Continue For
                     End If
 
@@ -499,7 +499,7 @@ Public Class Format_GenerateurTS
                                                                             CStr(objValue.ToUpper.Trim))
                         Catch ex As Exception
                             addinfo("Impossible de traduire la valeur " & objValue.ToString & " en type " & oProp.PropertyType.ToString.Replace("SAPbobsCOM.", ""))
-                            pRetour = 0
+                            pRetour = False
                             Continue For
                         End Try
                     End If
@@ -522,7 +522,7 @@ Public Class Format_GenerateurTS
 
                         End Select
                     Catch ex As Exception
-                        pRetour = 0
+                        pRetour = False
                         addinfo("Inscription de la valeur " & objValue.ToString & " dans le champ " & oProp.Name & " : Echec : " & ex.Message & ex.StackTrace)
                     End Try
                 Else
@@ -534,14 +534,14 @@ Public Class Format_GenerateurTS
                         oUF = pObj.UserFields.Fields.Item(strprop)
                     Catch ex As Exception
                         addinfo("Récupération de la ZU " & strprop & " : Echec : " & ex.Message & ex.StackTrace)
-                        pRetour = 0
+                        pRetour = False
                         Continue For
                     End Try
                     Try
                         addinfo("Inscription de la valeur " & objValue.ToString & " dans le champ " & oUF.Name)
                         oUF.Value = objValue
                     Catch ex As Exception
-                        pRetour = 0
+                        pRetour = False
                         addinfo("Inscription de la valeur " & objValue.ToString & " dans le champ " & oUF.Name & " : Echec : " & ex.Message & ex.StackTrace)
                     End Try
                 End If
