@@ -45,7 +45,7 @@ Public Class Format_HLF
     ''' </summary>
     Private Function ListeDesBL(ByVal pImmatriculation As String, ByVal pDate As String) As String
 
-        Dim resultat = "  SELECT DISTINCT" &
+        Return "  SELECT DISTINCT" &
       "       T0.DocEntry, " &
       "       T0.DocNum," &
       "       T0.DocDueDate ," &
@@ -69,8 +69,6 @@ Public Class Format_HLF
       "  	 WHERE T0.CANCELED = 'N' " &
       " AND T2.FrgnName IS NOT NULL AND T2.FrgnName ='" & Replace(pImmatriculation, "'", "''") & "' " &
       " AND T0.DocDueDate = '" & pDate & "'"
-
-        Return resultat
     End Function
 
 
