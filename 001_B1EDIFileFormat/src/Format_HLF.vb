@@ -89,8 +89,8 @@ Public Class Format_HLF
                 ' document dates. The fields used are 1 date, 3 plate, 6 service, 8 driver, 14
                 ' product, 19 quantity and 20 unit price. A line with fewer than 21 fields throws,
                 ' and the whole import fails.
-                Dim linene As String = objReader.ReadLine()
-                Dim tmpArray() As String = linene.Split(";")
+                Dim ligneFichier As String = objReader.ReadLine()
+                Dim tmpArray() As String = ligneFichier.Split(";")
 
 
                 Dim Sep2 As clsCorrespondance
@@ -135,7 +135,7 @@ Public Class Format_HLF
                     ' query names the start of that day.
                     DateString = Format(oDoc.DocDueDate, "yyyy/MM/dd 00:00:00")
 
-                    While Not linene Is Nothing
+                    While Not ligneFichier Is Nothing
 
                         varImmat = Sep2.Immatriculation(tmpArray(3))
 
@@ -235,9 +235,9 @@ Public Class Format_HLF
 
                         End If
 
-                        linene = objReader.ReadLine()
-                        If Not linene Is Nothing Then
-                            tmpArray = linene.Split(";")
+                        ligneFichier = objReader.ReadLine()
+                        If Not ligneFichier Is Nothing Then
+                            tmpArray = ligneFichier.Split(";")
                         End If
                         Immat = String.Empty
                     End While
