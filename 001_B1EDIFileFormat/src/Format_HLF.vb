@@ -93,7 +93,7 @@ Public Class Format_HLF
                 Dim tmpArray() As String = ligneFichier.Split(";")
 
 
-                Dim Sep2 As clsCorrespondance
+                Dim oCorrespondance As clsCorrespondance
                 Dim varImmat As String
 
                 Dim Recordset01 As SAPbobsCOM.Recordset
@@ -109,7 +109,7 @@ Public Class Format_HLF
 
 
                 Dim DateString As String
-                Sep2 = New clsCorrespondance
+                oCorrespondance = New clsCorrespondance
 
                 varImmat = String.Empty
 
@@ -127,8 +127,8 @@ Public Class Format_HLF
                     Immat = String.Empty
 
                     ' Both dates come only from the first file line; later lines never change them.
-                    oDoc.DocDueDate = Sep2.dataFichier(tmpArray(1))
-                    oDoc.DocDate = Sep2.dataFichier(tmpArray(1))
+                    oDoc.DocDueDate = oCorrespondance.dataFichier(tmpArray(1))
+                    oDoc.DocDate = oCorrespondance.dataFichier(tmpArray(1))
                     oDoc.Comments = "Import EDI carburant journée du : " & oDoc.DocDueDate
 
                     ' A midnight time is appended so that the text compared with DocDueDate in the
@@ -137,15 +137,15 @@ Public Class Format_HLF
 
                     While Not ligneFichier Is Nothing
 
-                        varImmat = Sep2.Immatriculation(tmpArray(3))
+                        varImmat = oCorrespondance.Immatriculation(tmpArray(3))
 
                         Recordset01.DoQuery(Me.ListeDesBL(varImmat, DateString))
 
                         If (Not Recordset01 Is Nothing) AndAlso Recordset01.RecordCount > 0 Then
                             While Recordset01.EoF = False
 
-                                If Sep2.IsCorrectService(tmpArray(6)) Then
-                                    If Sep2.isQuantiteOk(tmpArray(19)) Then
+                                If oCorrespondance.IsCorrectService(tmpArray(6)) Then
+                                    If oCorrespondance.isQuantiteOk(tmpArray(19)) Then
 
                                         ' The due date is cut by position (day at 0-1, month at 3-4,
                                         ' year at 6-9), so this assumes its text form is dd/MM/yyyy.
@@ -156,7 +156,7 @@ Public Class Format_HLF
                                         JourDateLigne = Recordset01.Fields.Item("DocDueDate").Value.ToString().Substring(0, 2)
 
 
-                                        If True = Sep2.isDateLigneCorrespond(AnneeDateLigne, MoisDateLigne, JourDateLigne, tmpArray(1)) Then
+                                        If True = oCorrespondance.isDateLigneCorrespond(AnneeDateLigne, MoisDateLigne, JourDateLigne, tmpArray(1)) Then
                                             ' Every matched order line carries this same plate, and
                                             ' Immat is cleared after each file row. So one file row
                                             ' gives at most one document line, however many order
@@ -177,12 +177,12 @@ Public Class Format_HLF
                                                 oDoc.Lines.UserFields.Fields.Item("U_OPT1_B1E_HL_DocNumCmd").Value = Recordset01.Fields.Item("DocNum").Value.ToString()
                                                 oDoc.Lines.UserFields.Fields.Item("U_OPT1_B1E_HL_Immat").Value = varImmat
                                                 '##########################affection du chauffeur
-                                                oDoc.Lines.UserFields.Fields.Item("U_PL_NOM_CHAUFFEUR").Value = Sep2.Chauffeur(tmpArray(8))
+                                                oDoc.Lines.UserFields.Fields.Item("U_PL_NOM_CHAUFFEUR").Value = oCorrespondance.Chauffeur(tmpArray(8))
 
-                                                oDoc.Lines.ItemCode = Sep2.Prod(tmpArray(14))
-                                                oDoc.Lines.Quantity = Sep2.Quantité(tmpArray(19))
+                                                oDoc.Lines.ItemCode = oCorrespondance.Prod(tmpArray(14))
+                                                oDoc.Lines.Quantity = oCorrespondance.Quantité(tmpArray(19))
 
-                                                oDoc.Lines.UnitPrice = Sep2.PrixUnitaire(tmpArray(20))
+                                                oDoc.Lines.UnitPrice = oCorrespondance.PrixUnitaire(tmpArray(20))
 
                                                 oDoc.Lines.CostingCode = Recordset01.Fields.Item("P&L").Value.ToString()
                                                 oDoc.Lines.CostingCode2 = Recordset01.Fields.Item("Segment").Value.ToString()
@@ -200,7 +200,7 @@ Public Class Format_HLF
                             End While
                             Recordset01.MoveFirst()
 
-                        ElseIf Sep2.IsCorrectService(tmpArray(6)) AndAlso Sep2.isQuantiteOk(tmpArray(19)) Then
+                        ElseIf oCorrespondance.IsCorrectService(tmpArray(6)) AndAlso oCorrespondance.isQuantiteOk(tmpArray(19)) Then
                             If Immat <> varImmat Then
                                 If Not false_alert Then
                                     oDoc.Lines.Add()
@@ -211,11 +211,11 @@ Public Class Format_HLF
                                 oDoc.Lines.UserFields.Fields.Item("U_OPT1_B1E_HL_Immat").Value = varImmat
                                 '##########################affection du chauffeur
 
-                                oDoc.Lines.UserFields.Fields.Item("U_PL_NOM_CHAUFFEUR").Value = Sep2.Chauffeur(tmpArray(8))
+                                oDoc.Lines.UserFields.Fields.Item("U_PL_NOM_CHAUFFEUR").Value = oCorrespondance.Chauffeur(tmpArray(8))
 
-                                oDoc.Lines.ItemCode = Sep2.Prod(tmpArray(14))
-                                oDoc.Lines.Quantity = Sep2.Quantité(tmpArray(19))
-                                oDoc.Lines.UnitPrice = Sep2.PrixUnitaire(tmpArray(20))
+                                oDoc.Lines.ItemCode = oCorrespondance.Prod(tmpArray(14))
+                                oDoc.Lines.Quantity = oCorrespondance.Quantité(tmpArray(19))
+                                oDoc.Lines.UnitPrice = oCorrespondance.PrixUnitaire(tmpArray(20))
 
                                 'recup code Pl et segment quand EDI B
                                 sqlCode2 = "SELECT ""U_OcrCode"", ""U_OcrCode2"" FROM OITM WHERE FrgnName ='" & Replace(varImmat, "'", "''") & "' AND ""ItmsGrpCod"" = 113 "
