@@ -103,7 +103,7 @@ Public Class Format_HLF
                 Dim MoisDateLigne As String
                 Dim AnneeDateLigne As String
                 Dim isNewDoctoCreate As Boolean
-                Dim false_alert As Boolean
+                Dim isFirstLine As Boolean
                 Dim sqlCode2 As String
                 Dim Immat As String
 
@@ -117,7 +117,7 @@ Public Class Format_HLF
                 Recordset02 = ocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                 Try
 
-                    false_alert = True
+                    isFirstLine = True
                     isNewDoctoCreate = False
 
                     AnneeDateLigne = String.Empty
@@ -163,11 +163,11 @@ Public Class Format_HLF
                                             ' lines match.
                                             If Immat <> Recordset01.Fields.Item("Immatriculation").Value.ToString() Then
 
-                                                ' false_alert stays True until the first line is
+                                                ' isFirstLine stays True until the first line is
                                                 ' filled, so that line uses the document's initial
                                                 ' line. Lines.Add is only called before each later
                                                 ' line.
-                                                If Not false_alert Then
+                                                If Not isFirstLine Then
                                                     oDoc.Lines.Add()
                                                 End If
 
@@ -189,7 +189,7 @@ Public Class Format_HLF
 
                                                 oDoc.Lines.UserFields.Fields.Item("U_MG2S_Dossier").Value = Recordset01.Fields.Item("Code dossier").Value.ToString()
 
-                                                false_alert = False
+                                                isFirstLine = False
                                                 Immat = Recordset01.Fields.Item("Immatriculation").Value.ToString()
 
                                             End If
@@ -202,7 +202,7 @@ Public Class Format_HLF
 
                         ElseIf oCorrespondance.IsCorrectService(tmpArray(6)) AndAlso oCorrespondance.isQuantiteOk(tmpArray(19)) Then
                             If Immat <> varImmat Then
-                                If Not false_alert Then
+                                If Not isFirstLine Then
                                     oDoc.Lines.Add()
                                 End If
 
@@ -228,7 +228,7 @@ Public Class Format_HLF
 
                                 End If
 
-                                false_alert = False
+                                isFirstLine = False
                                 Immat = varImmat
 
                             End If
@@ -258,7 +258,7 @@ Public Class Format_HLF
                     retCode = oDoc.Add
 
                     oDoc.Comments = String.Empty
-                    false_alert = True
+                    isFirstLine = True
                     isNewDoctoCreate = False
 
                     If retCode <> 0 Then
