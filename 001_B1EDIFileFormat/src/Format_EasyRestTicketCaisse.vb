@@ -625,7 +625,7 @@ Public Class Format_EasyRestTicketCaisse
             theDoc = New XMLHelper.clsDocument(SAPbobsCOM.BoObjectTypes.oInvoices)
             For Each theTicket In tpc.Tickets
                 nologLigTicket = theTicket.NumLigneSource
-                ' cpy also keeps counting in the payment loop at 707. For a group of 3 tickets, an
+                ' cpy also keeps counting in the payment loop below. For a group of 3 tickets, an
                 ' invoice failure reports #1 to #3 and a payment failure reports #4 to #6.
                 cpy += 1
 
@@ -1070,31 +1070,31 @@ Public Class Format_EasyRestTicketCaisse
     ''' Missing items are listed before missing customers, each block followed by a blank line.
     ''' </summary>
     Private Function afficheErreur() As String
-        Dim i As String = ""
+        Dim message As String = ""
         If Me.ArticlesEnDefaut.Count > 0 Then
-            i = i & "Articles manquant :"
-            i = i & vbCrLf
+            message = message & "Articles manquant :"
+            message = message & vbCrLf
             Dim article As String
             For Each article In Me.ArticlesEnDefaut
-                i = i & article
-                i = i & vbCrLf
+                message = message & article
+                message = message & vbCrLf
             Next
-            i = i & vbCrLf
-            i = i & vbCrLf
+            message = message & vbCrLf
+            message = message & vbCrLf
         End If
         If Me.ClientsEnDefaut.Count > 0 Then
-            i = i & "Clients manquant :"
-            i = i & vbCrLf
+            message = message & "Clients manquant :"
+            message = message & vbCrLf
             Dim client As String
             For Each client In Me.ClientsEnDefaut
-                i = i & client
-                i = i & vbCrLf
+                message = message & client
+                message = message & vbCrLf
             Next
-            i = i & vbCrLf
-            i = i & vbCrLf
+            message = message & vbCrLf
+            message = message & vbCrLf
         End If
 
-        Return i
+        Return message
     End Function
 
     ''' <summary>
