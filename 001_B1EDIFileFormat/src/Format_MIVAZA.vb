@@ -589,7 +589,7 @@ Public Class Format_MIVAZA
 
                     ' Quantity must be strictly positive, for credit notes as well. This also
                     ' keeps the UnitPrice division below away from zero.
-                    If oLines.Quantity <> 0 And CDbl(oLines.Quantity) > 0 Then
+                    If oLines.Quantity <> 0 And oLines.Quantity > 0 Then
                         '<Quantity>
                         partyIDNode = partyNode.AppendChild(xmlDoc.CreateElement("Quantity"))
                         partyIDNode.InnerText = oLines.Quantity.ToString
@@ -612,7 +612,7 @@ Public Class Format_MIVAZA
                         ' Format uses the current culture, so a decimal comma is turned into a
                         ' dot. The pattern has no grouping, so 1234.5 becomes "1234,50" and then
                         ' "1234.50".
-                        partyIDNode.InnerText = CStr(Format(oLines.LineTotal, "###0.00").ToString).Replace(",", ".")
+                        partyIDNode.InnerText = Format(oLines.LineTotal, "###0.00").Replace(",", ".")
                     Else
                         Throw New ExceptionSysteme("Il n'y a pas le montant net de la ligne " & CStr(i + 1) & ".")
                     End If
@@ -622,10 +622,10 @@ Public Class Format_MIVAZA
                     ' Net unit price is derived as LineTotal / Quantity. Example: LineTotal 360
                     ' and Quantity 4 give "90.00", while GrossUnitPrice below takes UnitPrice as
                     ' is, e.g. "100.00".
-                    partyIDNode.InnerText = CStr(Format(oLines.LineTotal / oLines.Quantity, "###0.00").ToString).Replace(",", ".")
+                    partyIDNode.InnerText = Format(oLines.LineTotal / oLines.Quantity, "###0.00").Replace(",", ".")
                     If oLines.UnitPrice <> 0 Then
                         partyIDNode = partyNode.AppendChild(xmlDoc.CreateElement("GrossUnitPrice"))
-                        partyIDNode.InnerText = CStr(Format(oLines.UnitPrice, "###0.00").ToString).Replace(",", ".")
+                        partyIDNode.InnerText = Format(oLines.UnitPrice, "###0.00").Replace(",", ".")
                     Else
                         Throw New ExceptionSysteme("Il n'y a pas le prix unitaire but de l'article " & oLines.ItemCode & " dans la ligne " & CStr(i + 1) & ".")
                     End If
@@ -667,7 +667,7 @@ Public Class Format_MIVAZA
                     If oLines.TaxPercentagePerRow >= 0 Then
                         '<TaxPercent>
                         partyIDNode = partyNode.AppendChild(xmlDoc.CreateElement("TaxPercent"))
-                        partyIDNode.InnerText = CStr(Format(oLines.TaxPercentagePerRow, "###0.00").ToString).Replace(",", ".")
+                        partyIDNode.InnerText = Format(oLines.TaxPercentagePerRow, "###0.00").Replace(",", ".")
                     Else
                         Throw New ExceptionSysteme("Il n'y a pas le pourcentage de la TVA/Taxe pour l'article " & oLines.ItemCode & " dans la ligne " & CStr(i + 1) & ".")
                     End If
@@ -696,7 +696,7 @@ Public Class Format_MIVAZA
                 taxableAmountNode = taxSummaryNode.AppendChild(xmlDoc.CreateElement("TaxableAmount"))
                 ' Net amount is the document total minus its tax. Example: DocTotal 1200 and
                 ' VatSum 200 give "1000.00". NetValue below uses the same formula.
-                taxableAmountNode.InnerText = CStr(Format(doc.DocTotal - doc.VatSum, "###0.00").ToString).Replace(",", ".")
+                taxableAmountNode.InnerText = Format(doc.DocTotal - doc.VatSum, "###0.00").Replace(",", ".")
 
                 '<TaxPercent>
                 percentNode = taxSummaryNode.AppendChild(xmlDoc.CreateElement("TaxPercent"))
@@ -704,7 +704,7 @@ Public Class Format_MIVAZA
 
                 '<TaxAmount>
                 totalTaxNode = taxSummaryNode.AppendChild(xmlDoc.CreateElement("TaxAmount"))
-                totalTaxNode.InnerText = CStr(Format(doc.VatSum, "###0.00").ToString).Replace(",", ".")
+                totalTaxNode.InnerText = Format(doc.VatSum, "###0.00").Replace(",", ".")
 
                 '<TaxCategory>
                 taxCatNode = taxSummaryNode.AppendChild(xmlDoc.CreateElement("TaxCategory"))
@@ -716,15 +716,15 @@ Public Class Format_MIVAZA
 
                 '<NetValue>
                 netValueNode = summaryNode.AppendChild(xmlDoc.CreateElement("NetValue"))
-                netValueNode.InnerText = CStr(Format(doc.DocTotal - doc.VatSum, "###0.00").ToString).Replace(",", ".")
+                netValueNode.InnerText = Format(doc.DocTotal - doc.VatSum, "###0.00").Replace(",", ".")
 
                 '<TotalTaxAmount>
                 totalAmountNode = summaryNode.AppendChild(xmlDoc.CreateElement("TotalTaxAmount"))
-                totalAmountNode.InnerText = CStr(Format(doc.VatSum, "###0.00").ToString).Replace(",", ".")
+                totalAmountNode.InnerText = Format(doc.VatSum, "###0.00").Replace(",", ".")
 
                 '<GrossAmount>
                 grossAmountNode = summaryNode.AppendChild(xmlDoc.CreateElement("GrossAmount"))
-                grossAmountNode.InnerText = CStr(Format(doc.DocTotal, "###0.00").ToString).Replace(",", ".")
+                grossAmountNode.InnerText = Format(doc.DocTotal, "###0.00").Replace(",", ".")
 
                 ' save the generated file
                 Me(0) = "MIVAZA_" & DocType.TypeCourt & "_" & strNumDoc & ".xml"
