@@ -233,7 +233,7 @@ Public Class Format_XML_STD
 
                                 .SetCurrentLine(cpt)
                                 cptligne = .LineNum
-                                Liv = CStr(cptligne.ToString)
+                                Liv = cptligne.ToString
                                 'Trouver la ligne dans le fichier d'export
                                 Dim sknum As String = .ItemCode
                                 Dim skdesc As String = .ItemDescription
