@@ -1017,7 +1017,7 @@ ReCheck:
                         ' becomes 8 / 2 × 1 = 4. The scan stops at the first non-component line,
                         ' and Exit For ends the search for this LineNum.
                         If (Totalqty >= IngrQtyDelivered) Then
-                            oDocSource.Lines.Quantity = CDbl(IngrQtyDelivered)
+                            oDocSource.Lines.Quantity = IngrQtyDelivered
                             If oDocSource.Lines.TreeType <> SAPbobsCOM.BoItemTreeTypes.iSalesTree Then Exit For
 
                             For ITMCode = incr + 1 To oDocSource.Lines.Count - 1
@@ -1160,7 +1160,7 @@ ReCheck:
             If DoLoop = True Then
                 Do While lineCount <= oDocSource.Lines.Count - 1
                     oDocSource.Lines.SetCurrentLine(lineCount)
-                    If Not List2Process.Contains(DirectCast(oDocSource.Lines.ItemCode, String).ToUpper) Then Exit Do
+                    If Not List2Process.Contains(oDocSource.Lines.ItemCode.ToUpper) Then Exit Do
                     oDocSource.Lines.SetCurrentLine(lineCount)
                     If pos <> 0 Then oDocDest.Lines.Add()
                     xDict.Add(lineCount.ToString, pos.ToString)
@@ -1186,7 +1186,7 @@ ReCheck:
                 'Then, based on the line package, we'll see what part of the document we will copy from the source
 
                 'Once the basedoc has been found, i will take care of knowing if the source doc needs to handle open first parts or only closed part
-                If Not List2Process.Contains(DirectCast(oDocSource.Lines.ItemCode, String).ToUpper) Then
+                If Not List2Process.Contains(oDocSource.Lines.ItemCode.ToUpper) Then
                     Dim ForceIngLn As Boolean = False
                     ' For deliveries, if any component of a sales BOM parent has a non-zero
                     ' quantity, MaxChildLevel counts all of its components. Each of them is then
@@ -1352,12 +1352,12 @@ ReCheck:
 
                             'Restore the value of the father to the RemQty
                             oDocSource.Lines.SetCurrentLine(lineCount)
-                            tmpItmCode = DirectCast(oDocSource.Lines.ItemCode, String)
+                            tmpItmCode = oDocSource.Lines.ItemCode
                             ' Every target line with the parent's item code gets this quantity,
                             ' not only the line copied from this parent.
                             For incr2 = 0 To oDocDest.Lines.Count - 1
                                 oDocDest.Lines.SetCurrentLine(incr2)
-                                ItemCode = DirectCast(oDocDest.Lines.ItemCode, String)
+                                ItemCode = oDocDest.Lines.ItemCode
                                 If ItemCode = tmpItmCode Then
                                     If MinChildQty < FatherOpenQty Then oDocDest.Lines.Quantity = MinChildQty Else oDocDest.Lines.Quantity = FatherOpenQty
                                 End If
@@ -1377,8 +1377,8 @@ ReCheck:
             lineCount = 0
             Do While lineCount <= oDocDest.Lines.Count - 1
                 oDocDest.Lines.SetCurrentLine(lineCount)
-                If Not List2Process.Contains(DirectCast(oDocDest.Lines.ItemCode, String).ToUpper) Then Exit Do
-                If DirectCast(oDocDest.Lines.BaseType, Integer) > 0 Then
+                If Not List2Process.Contains(oDocDest.Lines.ItemCode.ToUpper) Then Exit Do
+                If oDocDest.Lines.BaseType > 0 Then
                     oDocDest.Lines.Quantity = 0
                 End If
                 lineCount = lineCount + 1
@@ -1390,7 +1390,7 @@ ReCheck:
         If pDoCopyAltTextLines OrElse pDoCopyAltSubTotalLines Then
 
             With oDocSource.SpecialLines
-                If Not (.Count = 1 And .AfterLineNumber = 0 And DirectCast(.LineText, String) = "" And .LineType = SAPbobsCOM.BoDocSpecialLineType.dslt_Text) Then
+                If Not (.Count = 1 And .AfterLineNumber = 0 And .LineText = "" And .LineType = SAPbobsCOM.BoDocSpecialLineType.dslt_Text) Then
                     For lineCount = 0 To .Count - 1
                         .SetCurrentLine(lineCount)
                         ' Lines anchored at -1 (top of the document) are always copied. Others are
