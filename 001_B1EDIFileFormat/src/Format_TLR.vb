@@ -265,7 +265,7 @@ Public Class Format_TLR
                 Throw New Exception("Ce type de documents n'est pas géré par ce format : " & DocType.TypeCourt)
             End If
 
-            Dim tmpSel, FirstLineNum, NewDocType, TestTube As String
+            Dim tmpSel, FirstLineNum, NewDocType, unsyncedItems As String
 
             'On s'assure que le document contient au moins un article TLR
             tmpSel = ""
@@ -318,13 +318,13 @@ Public Class Format_TLR
 
 
             RecSet.DoQuery(tmpSel)
-            TestTube = ""
+            unsyncedItems = ""
             Do Until RecSet.EoF
-                If TestTube <> "" Then TestTube &= ","
-                TestTube &= RecSet.Fields.Item(1).Value.ToString & " (Ligne " & (RecSet.Fields.Item(0).Value + 1).ToString & ")"
+                If unsyncedItems <> "" Then unsyncedItems &= ","
+                unsyncedItems &= RecSet.Fields.Item(1).Value.ToString & " (Ligne " & (RecSet.Fields.Item(0).Value + 1).ToString & ")"
                 RecSet.MoveNext()
             Loop
-            If TestTube <> "" Then Throw New Exception("Certains articles ne sont pas synchronisés vers TLR : " & TestTube)
+            If unsyncedItems <> "" Then Throw New Exception("Certains articles ne sont pas synchronisés vers TLR : " & unsyncedItems)
 
             'Si c'est une demande de transfert, on va, selon la zone personalisée de l'entrepôt de la ligne 1, déterminer si il s'agit d'une demande de retrait de stock ou une demande d'ajout de stock
             If DocType.TypeCourt = "DTS" Then
@@ -413,8 +413,8 @@ Public Class Format_TLR
             ' For example CDEN_SAP_1234_yyyyMMdd_HHmmss, at one-second precision.
             ReqFileName = pType & "_" & RSdatas.Fields.Item("ACT_CODE").Value.ToString & "_" & DocEntry & "_" & Format(Now, "yyyyMMdd_HHmmss")
             ' Save writes the file in the encoding named by this declaration.
-            Dim nounou As XmlDeclaration = MyXmlDoc.CreateXmlDeclaration("1.0", "ISO-8859-1", "yes")
-            MyXmlDoc.InsertBefore(nounou, MyXmlDoc.DocumentElement)
+            Dim xmlDecl As XmlDeclaration = MyXmlDoc.CreateXmlDeclaration("1.0", "ISO-8859-1", "yes")
+            MyXmlDoc.InsertBefore(xmlDecl, MyXmlDoc.DocumentElement)
             MissingFields = ""
             Dim Racine As XmlElement = MyXmlDoc.CreateElement(pType) : MyXmlDoc.AppendChild(Racine)
 
@@ -555,8 +555,8 @@ Public Class Format_TLR
                 ' The file name is ARTICLE_<ACT_CODE>_yyyyMMdd_HHmmss, so two runs in the same
                 ' second share a name.
                 FileName = "ARTICLE_" & RSAdo.Fields.Item("ACT_CODE").Value.ToString() & "_" & Format(Now, "yyyyMMdd_HHmmss")
-                Dim nounou As XmlDeclaration = MyXmlDoc.CreateXmlDeclaration("1.0", "ISO-8859-1", "yes")
-                MyXmlDoc.InsertBefore(nounou, MyXmlDoc.DocumentElement)
+                Dim xmlDecl As XmlDeclaration = MyXmlDoc.CreateXmlDeclaration("1.0", "ISO-8859-1", "yes")
+                MyXmlDoc.InsertBefore(xmlDecl, MyXmlDoc.DocumentElement)
                 Dim Racine As XmlElement = MyXmlDoc.CreateElement("ARTICLE") : MyXmlDoc.AppendChild(Racine)
                 Dim i As Integer
                 Dim ItemsList As Dictionary(Of Integer, String), CodeArticleCourant As String
@@ -674,28 +674,28 @@ Public Class Format_TLR
     ''' U_OPT1_TLR_MULDEP is not 'N'. A NULL there fails the = 'N' test, so such documents pass.
     ''' </summary>
     Public Function DocIsOnlyTLRWhs(ByVal pTableName As String, ByVal pDocEntry As String, ByVal pDocType As String) As Boolean
-        Dim TestTube As String = ""
+        Dim tmpSel As String = ""
 
         Select Case pDocType
             Case "DTS"
-                TestTube = "SELECT 1  " & vbCrLf _
+                tmpSel = "SELECT 1  " & vbCrLf _
                          & "FROM O" & pTableName & " T0   " & vbCrLf _
                          & "INNER JOIN " & pTableName & "1 T1 ON T0.""DocEntry"" = T1.""DocEntry""  " & vbCrLf _
                          & "WHERE T1.""DocEntry"" = " & pDocEntry & " AND T1.""TreeType"" <> 'I' AND "
 
                 ' For transfers leaving a TLR warehouse the line's FromWhsCod is checked,
                 ' otherwise its WhsCode.
-                TestTube &= "CASE WHEN T0.""Filler"" in (SELECT ""WhsCode"" FROM ""OWHS"" WHERE ""U_OPT1_TLR_WHS"" = 'Y') then T1.""FromWhsCod"" ELSE T1.""WhsCode"" END "
-                TestTube &= "IN (SELECT ""WhsCode"" FROM ""OWHS"" WHERE ""U_OPT1_TLR_WHS"" <> 'Y') " & " AND T0.""U_OPT1_TLR_MULDEP""='N'"
+                tmpSel &= "CASE WHEN T0.""Filler"" in (SELECT ""WhsCode"" FROM ""OWHS"" WHERE ""U_OPT1_TLR_WHS"" = 'Y') then T1.""FromWhsCod"" ELSE T1.""WhsCode"" END "
+                tmpSel &= "IN (SELECT ""WhsCode"" FROM ""OWHS"" WHERE ""U_OPT1_TLR_WHS"" <> 'Y') " & " AND T0.""U_OPT1_TLR_MULDEP""='N'"
             Case Else
-                TestTube = "SELECT 1  " & vbCrLf _
+                tmpSel = "SELECT 1  " & vbCrLf _
                          & "FROM O" & pTableName & " T0   " & vbCrLf _
                          & "INNER JOIN " & pTableName & "1 T1 ON T0.""DocEntry"" = T1.""DocEntry""  " & vbCrLf _
                          & "WHERE T1.""DocEntry"" = " & pDocEntry & " AND T1.""TreeType"" <> 'I' AND T1.""WhsCode"" IN (SELECT ""WhsCode"" FROM ""OWHS"" WHERE ""U_OPT1_TLR_WHS"" <> 'Y')  " & vbCrLf _
                          & "AND T0.""U_OPT1_TLR_MULDEP""='N'"
         End Select
 
-        Return SBOTools.GetSelect(TestTube) = ""
+        Return SBOTools.GetSelect(tmpSel) = ""
     End Function
     ''' <summary>
     ''' Reloads Me(0) from Dir on every call. Setting XmlResolver to Nothing stops DTDs and external
