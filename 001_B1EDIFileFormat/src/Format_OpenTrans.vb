@@ -286,23 +286,23 @@ Public Class Format_OpenTrans
         ' File values are strings or Nothing. xVal converts the numeric ones.
         Dim tmp As Hashtable = Me.FileContent("Lines")
         For Each key As Object In tmp.Keys
-            Dim xx As Hashtable = tmp.Item(key)
+            Dim lineFields As Hashtable = tmp.Item(key)
             Dim Ligne As clsDocBaseEDI.clsDocBaseEDI_Lines = oDocB1EDI.AddLine
-            Ligne.ItemClientCode = xx("SuppCatNum")
-            Ligne.LineNum = xx("LineNum")
-            Ligne.Quantity = xVal(xx("Quantity"))
-            Ligne.UnitPrice = xVal(xx("UnitPrice"))
-            Ligne.PriceBase = xVal(xx("QuantityPerUnitPrice"))
+            Ligne.ItemClientCode = lineFields("SuppCatNum")
+            Ligne.LineNum = lineFields("LineNum")
+            Ligne.Quantity = xVal(lineFields("Quantity"))
+            Ligne.UnitPrice = xVal(lineFields("UnitPrice"))
+            Ligne.PriceBase = xVal(lineFields("QuantityPerUnitPrice"))
             If Ligne.PriceBase = 0 Then Ligne.PriceBase = 1
             ' The file's price applies to PRICE_QUANTITY units, so it is brought down to one
             ' unit before the total. For example, 120.5 per 10 gives 12.05, and 1000 units
             ' then give a line total of 12050.
             ligne.UnitPrice = ligne.UnitPrice / ligne.PriceBase
             Ligne.LineTotal = Ligne.UnitPrice * Ligne.Quantity
-            Ligne.UserFields.Add("U_IXVINOR_EDI_REMARKS", xx("Remarques"))
+            Ligne.UserFields.Add("U_IXVINOR_EDI_REMARKS", lineFields("Remarques"))
 
-            If Not xx("ShipDate") Is Nothing Then
-                Dim ShipDate As String = xx("ShipDate").ToString
+            If Not lineFields("ShipDate") Is Nothing Then
+                Dim ShipDate As String = lineFields("ShipDate").ToString
                 ShipDate = ShipDate.Replace("-", "/")
                 ' Only the yyyy-MM-dd form (or yyyy/MM/dd) is accepted, with no time part. Any
                 ' other text throws FormatException and stops the import of the whole order.
@@ -313,7 +313,7 @@ Public Class Format_OpenTrans
                 End If
             End If
             oDocB1EDI.DocTotalHT += Ligne.LineTotal
-            Ligne.UserFields.Add("U_IXVINOR_EDI_LigNum", xx("LineNum"))
+            Ligne.UserFields.Add("U_IXVINOR_EDI_LigNum", lineFields("LineNum"))
 
             'Quand récupéré tu divises le prix par le multiple
             'Donc pas de 
@@ -444,18 +444,18 @@ Public Class Format_OpenTrans
         FileContent.Add("Commentaire", myHashTable("//ORDER/ORDER_HEADER/ORDER_INFO/REMARKS"))
 
         For i As Integer = 0 To elPARTY - 1
-            Dim major As String = myHashTable("//ORDER/ORDER_HEADER/ORDER_INFO/PARTIES/PARTY(" & i.ToString & ")/PARTY_ROLE")
+            Dim partyRole As String = myHashTable("//ORDER/ORDER_HEADER/ORDER_INFO/PARTIES/PARTY(" & i.ToString & ")/PARTY_ROLE")
             ' Roles are compared in upper case, so "buyer" and "BUYER" both match. A second
             ' party with the same role makes FileContent.Add throw on the duplicate key. If no
             ' party has the role, its keys are never added, and CreateDocument then fails with
             ' KeyNotFoundException when it reads them.
-            If Not major Is Nothing AndAlso major.ToUpper = "BUYER" Then
+            If Not partyRole Is Nothing AndAlso partyRole.ToUpper = "BUYER" Then
                 'Acheteur
                 FileContent.Add("FileCardName", myHashTable("//ORDER/ORDER_HEADER/ORDER_INFO/PARTIES/PARTY(" & i.ToString & ")/ADDRESS/NAME"))
                 FileContent.Add("FileCardCode", myHashTable("//ORDER/ORDER_HEADER/ORDER_INFO/PARTIES/PARTY(" & i.ToString & ")/PARTY_ID"))
                 FileContent.Add("Contact", myHashTable("//ORDER/ORDER_HEADER/ORDER_INFO/PARTIES/PARTY(" & i.ToString & ")/ADDRESS/CONTACT_DETAILS/CONTACT_NAME"))
             End If
-            If Not major Is Nothing AndAlso major.ToUpper = "INVOICE_RECIPIENT" Then
+            If Not partyRole Is Nothing AndAlso partyRole.ToUpper = "INVOICE_RECIPIENT" Then
                 'Adresse Facturation
                 FileContent.Add("BillToCode", myHashTable("//ORDER/ORDER_HEADER/ORDER_INFO/PARTIES/PARTY(" & i.ToString & ")/PARTY_ID"))
                 FileContent.Add("BillToAdr1", myHashTable("//ORDER/ORDER_HEADER/ORDER_INFO/PARTIES/PARTY(" & i.ToString & ")/ADDRESS/STREET"))
@@ -463,7 +463,7 @@ Public Class Format_OpenTrans
                 FileContent.Add("BillToCity", myHashTable("//ORDER/ORDER_HEADER/ORDER_INFO/PARTIES/PARTY(" & i.ToString & ")/ADDRESS/CITY"))
                 FileContent.Add("BillToCountry", myHashTable("//ORDER/ORDER_HEADER/ORDER_INFO/PARTIES/PARTY(" & i.ToString & ")/ADDRESS/COUNTRY"))
             End If
-            If Not major Is Nothing AndAlso major.ToUpper = "DELIVERY" Then
+            If Not partyRole Is Nothing AndAlso partyRole.ToUpper = "DELIVERY" Then
                 'Adresse Livraison
                 FileContent.Add("ShipToCode", myHashTable("//ORDER/ORDER_HEADER/ORDER_INFO/PARTIES/PARTY(" & i.ToString & ")/PARTY_ID"))
                 FileContent.Add("ShipToAdr1", myHashTable("//ORDER/ORDER_HEADER/ORDER_INFO/PARTIES/PARTY(" & i.ToString & ")/ADDRESS/STREET"))
