@@ -434,8 +434,8 @@ Public Class Format__GP_OO
             Dim pDPCardCode As String = ""
 
             Dim pIsCardFind As Boolean = False
-            Dim pY As Boolean = True
-            Dim pV As Boolean = True
+            Dim pUseFilePrice As Boolean = True
+            Dim pUseFileDescription As Boolean = True
             Dim pIsGratuit As Boolean = False
 
             Dim pEcotaxeMgm As clsEcotaxe.en_EcotaxeManagement = clsEcotaxe.GetEcotaxeManagementInCompany(pComp)
@@ -591,12 +591,12 @@ Public Class Format__GP_OO
 
 
             'Controle si l'on utilise les prix du fichier
-            pY = (SBOTools.GetSelect("SELECT 1 FROM OCRD WHERE ""CardCode"" = '" & StrClean(value_item, False) & "' AND ""U_IXVINOR_EDI_IgnTrf"" = 'Y'") <> "1") 'Using File Price?
-            ' These customer flags drive every line. pY is True unless U_IXVINOR_EDI_IgnTrf is
-            ' 'Y', and True means file prices. pV is True unless U_IXVINOR_EDI_IgnDsc is 'Y',
-            ' and True means descriptions come from the file rather than OITM. pIsGratuit
-            ' enables free goods.
-            pV = (SBOTools.GetSelect("SELECT 1 FROM OCRD WHERE ""CardCode"" = '" & StrClean(value_item, False) & "' AND ""U_IXVINOR_EDI_IgnDsc"" = 'Y'") <> "1")
+            pUseFilePrice = (SBOTools.GetSelect("SELECT 1 FROM OCRD WHERE ""CardCode"" = '" & StrClean(value_item, False) & "' AND ""U_IXVINOR_EDI_IgnTrf"" = 'Y'") <> "1") 'Using File Price?
+            ' These customer flags drive every line. pUseFilePrice is True unless
+            ' U_IXVINOR_EDI_IgnTrf is 'Y', and True means file prices. pUseFileDescription is
+            ' True unless U_IXVINOR_EDI_IgnDsc is 'Y', and True means descriptions come from the
+            ' file rather than OITM. pIsGratuit enables free goods.
+            pUseFileDescription = (SBOTools.GetSelect("SELECT 1 FROM OCRD WHERE ""CardCode"" = '" & StrClean(value_item, False) & "' AND ""U_IXVINOR_EDI_IgnDsc"" = 'Y'") <> "1")
             pIsGratuit = (SBOTools.GetSelect("SELECT 1 FROM OCRD WHERE ""CardCode"" = '" & StrClean(value_item, False) & "' AND ""U_SYMETIX_EDI_GrtDvt"" = 'Y'") = "1") 'Gestion de la gratuité
 
             ' The DP EAN becomes the ship-to address key only when U_GereShipTo is 'Y'.
@@ -687,11 +687,11 @@ Public Class Format__GP_OO
                     dDisc = -1.0
                     CodeUDM = ""
 
-                    AddLog(AppName & "->" & FormatName & " : CreateDocument : Passage dans la partie " & pDrLIG.Item("1") & "(" & pLineNum.ToString & ") : UseFilePrice = " & IIf(pY, "Oui", "Non"), 6)
+                    AddLog(AppName & "->" & FormatName & " : CreateDocument : Passage dans la partie " & pDrLIG.Item("1") & "(" & pLineNum.ToString & ") : UseFilePrice = " & IIf(pUseFilePrice, "Oui", "Non"), 6)
                     AddLog(AppName & "->" & FormatName & " : CreateDocument : Passage dans la partie " & pDrLIG.Item("1") & "(" & pLineNum.ToString & ") : Option " & pOptionFormat, 6)
                     ' In file-price mode, UnitPrice, discount and total come from the file.
                     ' The B1 price and discount are kept separately as Expected_ values.
-                    If pY Then 'Utilisation du prix du fichier
+                    If pUseFilePrice Then 'Utilisation du prix du fichier
 
                         pDocLineEDI.LineNum = pLineNum
                         pDocLineEDI.ItemEAN = EANCodeItem
@@ -724,7 +724,7 @@ Public Class Format__GP_OO
 
                             pDocLineEDI.ItemClientCode = CodeItemClient
                             pDocLineEDI.ItemCode = CodeArticle
-                            If pV Then
+                            If pUseFileDescription Then
                                 pDocLineEDI.ItemDescription = Left(pDrLIG.Item("9"), 100)
                             Else
                                 pDocLineEDI.ItemDescription = GetInfoFromOITM("ItemName", CodeArticle, EANCodeItem, value_item, CodeItemClient)
@@ -805,7 +805,7 @@ Public Class Format__GP_OO
                             dDisc = Format_BaseEDI.GetDiscount(pComp, value_item, pDocBaseEDI.DocClientDate, EANCodeItem, CodeItemClient, CodeArticle, value_quantite, pDocLineEDI.UoMEntry)
                             pDocLineEDI.ItemClientCode = CodeItemClient
                             pDocLineEDI.ItemCode = CodeArticle
-                            If pV Then
+                            If pUseFileDescription Then
                                 pDocLineEDI.ItemDescription = Left(pDrLIG.Item("10"), 100)
                             Else
                                 pDocLineEDI.ItemDescription = GetInfoFromOITM("ItemName", CodeArticle, EANCodeItem, value_item, CodeItemClient)
@@ -870,7 +870,7 @@ Public Class Format__GP_OO
                             dDisc = Format_BaseEDI.GetDiscount(pComp, value_item, pDocBaseEDI.DocClientDate, EANCodeItem, CodeItemClient, CodeArticle, value_quantite, pDocLineEDI.UoMEntry)
                             pDocLineEDI.ItemClientCode = CodeItemClient
                             pDocLineEDI.ItemCode = CodeArticle
-                            If pV Then
+                            If pUseFileDescription Then
                                 pDocLineEDI.ItemDescription = Left(pDrLIG.Item("9"), 100)
                             Else
                                 pDocLineEDI.ItemDescription = GetInfoFromOITM("ItemName", CodeArticle, EANCodeItem, value_item, CodeItemClient)
@@ -921,7 +921,7 @@ Public Class Format__GP_OO
                             dDisc = Format_BaseEDI.GetDiscount(pComp, value_item, pDocBaseEDI.DocClientDate, EANCodeItem, CodeItemClient, CodeArticle, value_quantite, pDocLineEDI.UoMEntry)
                             pDocLineEDI.ItemClientCode = CodeItemClient
                             pDocLineEDI.ItemCode = CodeArticle
-                            If pV Then
+                            If pUseFileDescription Then
                                 pDocLineEDI.ItemDescription = Left(pDrLIG.Item("10"), 100)
                             Else
                                 pDocLineEDI.ItemDescription = GetInfoFromOITM("ItemName", CodeArticle, EANCodeItem, value_item, CodeItemClient)
