@@ -265,7 +265,7 @@ Public Class Format_TLR
                 Throw New Exception("Ce type de documents n'est pas géré par ce format : " & DocType.TypeCourt)
             End If
 
-            Dim tmpSel, FirstLineNum, NewDocType, TestTube As String
+            Dim tmpSel, FirstLineNum, NewDocType, unsyncedItems As String
 
             'On s'assure que le document contient au moins un article TLR
             tmpSel = ""
@@ -318,13 +318,13 @@ Public Class Format_TLR
 
 
             RecSet.DoQuery(tmpSel)
-            TestTube = ""
+            unsyncedItems = ""
             Do Until RecSet.EoF
-                If TestTube <> "" Then TestTube &= ","
-                TestTube &= RecSet.Fields.Item(1).Value.ToString & " (Ligne " & (RecSet.Fields.Item(0).Value + 1).ToString & ")"
+                If unsyncedItems <> "" Then unsyncedItems &= ","
+                unsyncedItems &= RecSet.Fields.Item(1).Value.ToString & " (Ligne " & (RecSet.Fields.Item(0).Value + 1).ToString & ")"
                 RecSet.MoveNext()
             Loop
-            If TestTube <> "" Then Throw New Exception("Certains articles ne sont pas synchronisés vers TLR : " & TestTube)
+            If unsyncedItems <> "" Then Throw New Exception("Certains articles ne sont pas synchronisés vers TLR : " & unsyncedItems)
 
             'Si c'est une demande de transfert, on va, selon la zone personalisée de l'entrepôt de la ligne 1, déterminer si il s'agit d'une demande de retrait de stock ou une demande d'ajout de stock
             If DocType.TypeCourt = "DTS" Then
@@ -413,8 +413,8 @@ Public Class Format_TLR
             ' For example CDEN_SAP_1234_yyyyMMdd_HHmmss, at one-second precision.
             ReqFileName = pType & "_" & RSdatas.Fields.Item("ACT_CODE").Value.ToString & "_" & DocEntry & "_" & Format(Now, "yyyyMMdd_HHmmss")
             ' Save writes the file in the encoding named by this declaration.
-            Dim nounou As XmlDeclaration = MyXmlDoc.CreateXmlDeclaration("1.0", "ISO-8859-1", "yes")
-            MyXmlDoc.InsertBefore(nounou, MyXmlDoc.DocumentElement)
+            Dim xmlDecl As XmlDeclaration = MyXmlDoc.CreateXmlDeclaration("1.0", "ISO-8859-1", "yes")
+            MyXmlDoc.InsertBefore(xmlDecl, MyXmlDoc.DocumentElement)
             MissingFields = ""
             Dim Racine As XmlElement = MyXmlDoc.CreateElement(pType) : MyXmlDoc.AppendChild(Racine)
 
@@ -555,8 +555,8 @@ Public Class Format_TLR
                 ' The file name is ARTICLE_<ACT_CODE>_yyyyMMdd_HHmmss, so two runs in the same
                 ' second share a name.
                 FileName = "ARTICLE_" & RSAdo.Fields.Item("ACT_CODE").Value.ToString() & "_" & Format(Now, "yyyyMMdd_HHmmss")
-                Dim nounou As XmlDeclaration = MyXmlDoc.CreateXmlDeclaration("1.0", "ISO-8859-1", "yes")
-                MyXmlDoc.InsertBefore(nounou, MyXmlDoc.DocumentElement)
+                Dim xmlDecl As XmlDeclaration = MyXmlDoc.CreateXmlDeclaration("1.0", "ISO-8859-1", "yes")
+                MyXmlDoc.InsertBefore(xmlDecl, MyXmlDoc.DocumentElement)
                 Dim Racine As XmlElement = MyXmlDoc.CreateElement("ARTICLE") : MyXmlDoc.AppendChild(Racine)
                 Dim i As Integer
                 Dim ItemsList As Dictionary(Of Integer, String), CodeArticleCourant As String
@@ -674,28 +674,28 @@ Public Class Format_TLR
     ''' U_OPT1_TLR_MULDEP is not 'N'. A NULL there fails the = 'N' test, so such documents pass.
     ''' </summary>
     Public Function DocIsOnlyTLRWhs(ByVal pTableName As String, ByVal pDocEntry As String, ByVal pDocType As String) As Boolean
-        Dim TestTube As String = ""
+        Dim tmpSel As String = ""
 
         Select Case pDocType
             Case "DTS"
-                TestTube = "SELECT 1  " & vbCrLf _
+                tmpSel = "SELECT 1  " & vbCrLf _
                          & "FROM O" & pTableName & " T0   " & vbCrLf _
                          & "INNER JOIN " & pTableName & "1 T1 ON T0.""DocEntry"" = T1.""DocEntry""  " & vbCrLf _
                          & "WHERE T1.""DocEntry"" = " & pDocEntry & " AND T1.""TreeType"" <> 'I' AND "
 
                 ' For transfers leaving a TLR warehouse the line's FromWhsCod is checked,
                 ' otherwise its WhsCode.
-                TestTube &= "CASE WHEN T0.""Filler"" in (SELECT ""WhsCode"" FROM ""OWHS"" WHERE ""U_OPT1_TLR_WHS"" = 'Y') then T1.""FromWhsCod"" ELSE T1.""WhsCode"" END "
-                TestTube &= "IN (SELECT ""WhsCode"" FROM ""OWHS"" WHERE ""U_OPT1_TLR_WHS"" <> 'Y') " & " AND T0.""U_OPT1_TLR_MULDEP""='N'"
+                tmpSel &= "CASE WHEN T0.""Filler"" in (SELECT ""WhsCode"" FROM ""OWHS"" WHERE ""U_OPT1_TLR_WHS"" = 'Y') then T1.""FromWhsCod"" ELSE T1.""WhsCode"" END "
+                tmpSel &= "IN (SELECT ""WhsCode"" FROM ""OWHS"" WHERE ""U_OPT1_TLR_WHS"" <> 'Y') " & " AND T0.""U_OPT1_TLR_MULDEP""='N'"
             Case Else
-                TestTube = "SELECT 1  " & vbCrLf _
+                tmpSel = "SELECT 1  " & vbCrLf _
                          & "FROM O" & pTableName & " T0   " & vbCrLf _
                          & "INNER JOIN " & pTableName & "1 T1 ON T0.""DocEntry"" = T1.""DocEntry""  " & vbCrLf _
                          & "WHERE T1.""DocEntry"" = " & pDocEntry & " AND T1.""TreeType"" <> 'I' AND T1.""WhsCode"" IN (SELECT ""WhsCode"" FROM ""OWHS"" WHERE ""U_OPT1_TLR_WHS"" <> 'Y')  " & vbCrLf _
                          & "AND T0.""U_OPT1_TLR_MULDEP""='N'"
         End Select
 
-        Return SBOTools.GetSelect(TestTube) = ""
+        Return SBOTools.GetSelect(tmpSel) = ""
     End Function
     ''' <summary>
     ''' Reloads Me(0) from Dir on every call. Setting XmlResolver to Nothing stops DTDs and external
@@ -1017,7 +1017,7 @@ ReCheck:
                         ' becomes 8 / 2 × 1 = 4. The scan stops at the first non-component line,
                         ' and Exit For ends the search for this LineNum.
                         If (Totalqty >= IngrQtyDelivered) Then
-                            oDocSource.Lines.Quantity = CDbl(IngrQtyDelivered)
+                            oDocSource.Lines.Quantity = IngrQtyDelivered
                             If oDocSource.Lines.TreeType <> SAPbobsCOM.BoItemTreeTypes.iSalesTree Then Exit For
 
                             For ITMCode = incr + 1 To oDocSource.Lines.Count - 1
@@ -1160,7 +1160,7 @@ ReCheck:
             If DoLoop = True Then
                 Do While lineCount <= oDocSource.Lines.Count - 1
                     oDocSource.Lines.SetCurrentLine(lineCount)
-                    If Not List2Process.Contains(DirectCast(oDocSource.Lines.ItemCode, String).ToUpper) Then Exit Do
+                    If Not List2Process.Contains(oDocSource.Lines.ItemCode.ToUpper) Then Exit Do
                     oDocSource.Lines.SetCurrentLine(lineCount)
                     If pos <> 0 Then oDocDest.Lines.Add()
                     xDict.Add(lineCount.ToString, pos.ToString)
@@ -1186,7 +1186,7 @@ ReCheck:
                 'Then, based on the line package, we'll see what part of the document we will copy from the source
 
                 'Once the basedoc has been found, i will take care of knowing if the source doc needs to handle open first parts or only closed part
-                If Not List2Process.Contains(DirectCast(oDocSource.Lines.ItemCode, String).ToUpper) Then
+                If Not List2Process.Contains(oDocSource.Lines.ItemCode.ToUpper) Then
                     Dim ForceIngLn As Boolean = False
                     ' For deliveries, if any component of a sales BOM parent has a non-zero
                     ' quantity, MaxChildLevel counts all of its components. Each of them is then
@@ -1352,12 +1352,12 @@ ReCheck:
 
                             'Restore the value of the father to the RemQty
                             oDocSource.Lines.SetCurrentLine(lineCount)
-                            tmpItmCode = DirectCast(oDocSource.Lines.ItemCode, String)
+                            tmpItmCode = oDocSource.Lines.ItemCode
                             ' Every target line with the parent's item code gets this quantity,
                             ' not only the line copied from this parent.
                             For incr2 = 0 To oDocDest.Lines.Count - 1
                                 oDocDest.Lines.SetCurrentLine(incr2)
-                                ItemCode = DirectCast(oDocDest.Lines.ItemCode, String)
+                                ItemCode = oDocDest.Lines.ItemCode
                                 If ItemCode = tmpItmCode Then
                                     If MinChildQty < FatherOpenQty Then oDocDest.Lines.Quantity = MinChildQty Else oDocDest.Lines.Quantity = FatherOpenQty
                                 End If
@@ -1377,8 +1377,8 @@ ReCheck:
             lineCount = 0
             Do While lineCount <= oDocDest.Lines.Count - 1
                 oDocDest.Lines.SetCurrentLine(lineCount)
-                If Not List2Process.Contains(DirectCast(oDocDest.Lines.ItemCode, String).ToUpper) Then Exit Do
-                If DirectCast(oDocDest.Lines.BaseType, Integer) > 0 Then
+                If Not List2Process.Contains(oDocDest.Lines.ItemCode.ToUpper) Then Exit Do
+                If oDocDest.Lines.BaseType > 0 Then
                     oDocDest.Lines.Quantity = 0
                 End If
                 lineCount = lineCount + 1
@@ -1390,7 +1390,7 @@ ReCheck:
         If pDoCopyAltTextLines OrElse pDoCopyAltSubTotalLines Then
 
             With oDocSource.SpecialLines
-                If Not (.Count = 1 And .AfterLineNumber = 0 And DirectCast(.LineText, String) = "" And .LineType = SAPbobsCOM.BoDocSpecialLineType.dslt_Text) Then
+                If Not (.Count = 1 And .AfterLineNumber = 0 And .LineText = "" And .LineType = SAPbobsCOM.BoDocSpecialLineType.dslt_Text) Then
                     For lineCount = 0 To .Count - 1
                         .SetCurrentLine(lineCount)
                         ' Lines anchored at -1 (top of the document) are always copied. Others are
