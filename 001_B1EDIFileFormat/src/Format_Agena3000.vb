@@ -616,7 +616,7 @@ Public Class Format_Agena3000
             ret.AppendLine(DblToStr(DiscPrcnt, 3, 10))
         End If
 
-        Dim ItemCodeBars As String = ""
+        Dim NumLine As String = ""
         Dim OrignumLine As String = ""
         Dim NewNumLine As String = ""
         Dim CodeEAN As String = ""
@@ -632,9 +632,9 @@ Public Class Format_Agena3000
             If row("VisOrder").ToString() <> "" Then
                 ' The printed line number is VisOrder + 1, zero-padded to 6 characters. A line
                 ' without VisOrder prints "000000".
-                ItemCodeBars = (CType(IXVINOR_ClassLib.Objets.GetStr(row("VisOrder"), False), Integer) + 1).ToString
+                NumLine = (CType(IXVINOR_ClassLib.Objets.GetStr(row("VisOrder"), False), Integer) + 1).ToString
             Else
-                ItemCodeBars = row("VisOrder").ToString()
+                NumLine = row("VisOrder").ToString()
             End If
             OrignumLine = row("LineNumEDI").ToString()
             NewNumLine = row("LineNumEDIInit").ToString()
@@ -649,7 +649,7 @@ Public Class Format_Agena3000
 
             AddLog("Format TX2 GenereORDRSP : LIN01", en_LogType.IntermediaryTrace)
             ret.Append("LIN01")                                         ' Segment tag
-            ret.Append(StrToXCar(ItemCodeBars, 6, "0", False))               ' Ligne Number 
+            ret.Append(StrToXCar(NumLine, 6, "0", False))                    ' Ligne Number 
             Dim LinEtatLig As String = ""
             ' Without code 4, every line gets 5. Otherwise a line without VisOrder or LineNumEDI
             ' gets 3, one without LineNumEDIInit gets 1, and the rest get 5. These are the same
@@ -657,7 +657,7 @@ Public Class Format_Agena3000
             If CodeTracabilite = "29" Then
                 LinEtatLig = "5"
             Else
-                If ItemCodeBars = "" OrElse OrignumLine = "" Then
+                If NumLine = "" OrElse OrignumLine = "" Then
                     LinEtatLig = "3"
                 Else
                     If NewNumLine = "" Then
@@ -1380,7 +1380,7 @@ Public Class Format_Agena3000
 
                         AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Fichier = Commande", en_LogType.DeepTrace)
 
-                        baseEDICartonDoc.StatusB1EDI = 0
+                        baseEDICartonDoc.StatusB1EDI = clsDocBaseEDI_Carton.en_statusB1EDI.Waiting
                         baseEDICartonDoc.AccuseB1EDI = False
                         baseEDICartonDoc.DocTypeB1EDI = "CC"
                         ' withImportTaxes returns True in this class, so SubtractTaxes follows
@@ -1463,10 +1463,10 @@ Public Class Format_Agena3000
                             Strlign = Microsoft.VisualBasic.Left(strLin, 5)
                         Loop
 
-                        Dim Srtcommande_cadre As String = ""
+                        Dim StrQualifPartenaire As String = ""
                         Dim bGenerationCommande As Boolean = True
                         Dim bGetDelFromNADBN As Boolean = False
-                        Dim StrUnite_commande As String = ""
+                        Dim StrPaysLivraison As String = ""
 
                         ' Party block. Each pass handles the line in strLin and, when
                         ' bGenerationCommande is still True at the bottom, reads the next one.
@@ -1480,10 +1480,10 @@ Public Class Format_Agena3000
 
                             Select Case Strlign
                                 Case "NAD01"
-                                    Srtcommande_cadre = strLin.Substring(5, 3)
-                                    Select Case Microsoft.VisualBasic.Trim(Srtcommande_cadre)
+                                    StrQualifPartenaire = strLin.Substring(5, 3)
+                                    Select Case Microsoft.VisualBasic.Trim(StrQualifPartenaire)
                                         Case "BY"
-                                            AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Passage dans la partie " & Strlign & "-" & Srtcommande_cadre, en_LogType.DeepTrace)
+                                            AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Passage dans la partie " & Strlign & "-" & StrQualifPartenaire, en_LogType.DeepTrace)
                                             ' The code sits at 8 (35 characters) and is trimmed
                                             ' and cut to 13 before the lookup on
                                             ' U_IXVINOR_EDI_EAN. When several partners share it,
@@ -1551,7 +1551,7 @@ Public Class Format_Agena3000
                                             ' present. Without it, the partner's default ship-to
                                             ' address is loaded after the loop.
                                             bGetDelFromNADBN = True
-                                            AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Passage dans la partie " & Strlign & "-" & Srtcommande_cadre, en_LogType.DeepTrace)
+                                            AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Passage dans la partie " & Strlign & "-" & StrQualifPartenaire, en_LogType.DeepTrace)
                                             'Cas du DP si nouvelle adresse
                                             Dim StrDocCardClientCode As String = Microsoft.VisualBasic.Trim(strLin.Substring(8, 35))
                                             If StrDocCardClientCode = "" Then
@@ -1570,9 +1570,9 @@ Public Class Format_Agena3000
                                                 baseEDICartonDoc.Address2S = Microsoft.VisualBasic.Trim(strLin.Substring(151, 35)) ' ZONE
                                                 baseEDICartonDoc.ZipCodeS = Microsoft.VisualBasic.Trim(strLin.Substring(230, 9))  ' CODE POSTAL
                                                 baseEDICartonDoc.CityS = Microsoft.VisualBasic.Trim(strLin.Substring(186, 35))  ' VILLE
-                                                StrUnite_commande = Microsoft.VisualBasic.Trim(strLin.Substring(239, 3))
-                                                If StrUnite_commande = "" Then StrUnite_commande = "FR" 'Valeur par défaut
-                                                baseEDICartonDoc.CountryS = StrUnite_commande
+                                                StrPaysLivraison = Microsoft.VisualBasic.Trim(strLin.Substring(239, 3))
+                                                If StrPaysLivraison = "" Then StrPaysLivraison = "FR" 'Valeur par défaut
+                                                baseEDICartonDoc.CountryS = StrPaysLivraison
                                             Else
                                                 oRecordSet.DoQuery("SELECT addr.""Street"", addr.""Block"", addr.""ZipCode"", addr.""City"", addr.""Country"" FROM OCRD par INNER JOIN CRD1 addr ON addr.""CardCode"" = par.""CardCode"" AND addr.""AdresType"" = 'S' AND addr.""Address"" = par.""ShipToDef"" AND par.""CardCode"" = '" & IXVINOR_ClassLib.Objets.StrClean(Strclient_edi, False) & "'")
                                                 baseEDICartonDoc.AddressS = oRecordSet.Fields.Item("Street").Value.ToString  ' RUE
@@ -1581,8 +1581,8 @@ Public Class Format_Agena3000
                                                 baseEDICartonDoc.CityS = oRecordSet.Fields.Item("City").Value.ToString   ' VILLE
                                                 ' CountryS set here decides later whether the
                                                 ' FR-only DEEE deduction applies to the line prices.
-                                                StrUnite_commande = oRecordSet.Fields.Item("Country").Value.ToString   ' PAYS
-                                                baseEDICartonDoc.CountryS = StrUnite_commande
+                                                StrPaysLivraison = oRecordSet.Fields.Item("Country").Value.ToString   ' PAYS
+                                                baseEDICartonDoc.CountryS = StrPaysLivraison
                                             End If
                                         Case "SU", "OY", "UC", "FG", "IC", "UD", "SF", "IV", "CN"
                                             '"SU"=>Fournisseur 
@@ -1593,7 +1593,7 @@ Public Class Format_Agena3000
                                             '"SF"=>Ship From
                                             '"IV"=>Facturé
                                             '"CN"=>Consignee
-                                            AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Passage dans la partie " & Strlign & "-" & Srtcommande_cadre & " : Pas d'écriture", en_LogType.IntermediaryTrace)
+                                            AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Passage dans la partie " & Strlign & "-" & StrQualifPartenaire & " : Pas d'écriture", en_LogType.IntermediaryTrace)
 
                                             'Les lignes RFF02 et CTA01 sont lues dans le NAD
                                             strLin = sr.ReadLine
@@ -1606,7 +1606,7 @@ Public Class Format_Agena3000
                                             End If
                                         Case Else
                                             ' Any party qualifier not listed aborts the import.
-                                            Throw New ExceptionSysteme("Le type de partenaire '" & Srtcommande_cadre & "' n'est pas géré par B1-EDI.")
+                                            Throw New ExceptionSysteme("Le type de partenaire '" & StrQualifPartenaire & "' n'est pas géré par B1-EDI.")
                                     End Select
                                 Case "RFF02"
                                     Throw New ExceptionSBO("La partie RFF02 doit être lu à partir de la partie NAD01 !")
@@ -1631,8 +1631,8 @@ Public Class Format_Agena3000
                             baseEDICartonDoc.Address2S = oRecordSet.Fields.Item("Block").Value.ToString  ' ZONE
                             baseEDICartonDoc.ZipCodeS = oRecordSet.Fields.Item("ZipCode").Value.ToString  ' CODE POSTAL
                             baseEDICartonDoc.CityS = oRecordSet.Fields.Item("City").Value.ToString   ' VILLE
-                            StrUnite_commande = oRecordSet.Fields.Item("Country").Value.ToString   ' PAYS
-                            baseEDICartonDoc.CountryS = StrUnite_commande
+                            StrPaysLivraison = oRecordSet.Fields.Item("Country").Value.ToString   ' PAYS
+                            baseEDICartonDoc.CountryS = StrPaysLivraison
 
                         End If
 
@@ -1945,7 +1945,7 @@ Public Class Format_Agena3000
 
                         AddLog(AppName & "->" & Me.FormatName & " : CreateDocument : Fichier = Commande", en_LogType.DeepTrace)
 
-                        baseEDICartonDoc.StatusB1EDI = 0
+                        baseEDICartonDoc.StatusB1EDI = clsDocBaseEDI_Carton.en_statusB1EDI.Waiting
                         baseEDICartonDoc.AccuseB1EDI = False
                         baseEDICartonDoc.DocTypeB1EDI = "CC"
                         baseEDICartonDoc.SubtractTaxes = (withImportTaxes AndAlso pSubtractTaxes)

@@ -45,7 +45,7 @@ Public Class Format_HLF
     ''' </summary>
     Private Function ListeDesBL(ByVal pImmatriculation As String, ByVal pDate As String) As String
 
-        Dim resultat = "  SELECT DISTINCT" &
+        Return "  SELECT DISTINCT" &
       "       T0.DocEntry, " &
       "       T0.DocNum," &
       "       T0.DocDueDate ," &
@@ -69,8 +69,6 @@ Public Class Format_HLF
       "  	 WHERE T0.CANCELED = 'N' " &
       " AND T2.FrgnName IS NOT NULL AND T2.FrgnName ='" & Replace(pImmatriculation, "'", "''") & "' " &
       " AND T0.DocDueDate = '" & pDate & "'"
-
-        Return resultat
     End Function
 
 
@@ -91,11 +89,11 @@ Public Class Format_HLF
                 ' document dates. The fields used are 1 date, 3 plate, 6 service, 8 driver, 14
                 ' product, 19 quantity and 20 unit price. A line with fewer than 21 fields throws,
                 ' and the whole import fails.
-                Dim linene As String = objReader.ReadLine()
-                Dim tmpArray() As String = linene.Split(";")
+                Dim ligneFichier As String = objReader.ReadLine()
+                Dim tmpArray() As String = ligneFichier.Split(";")
 
 
-                Dim Sep2 As clsCorrespondance
+                Dim oCorrespondance As clsCorrespondance
                 Dim varImmat As String
 
                 Dim Recordset01 As SAPbobsCOM.Recordset
@@ -105,13 +103,13 @@ Public Class Format_HLF
                 Dim MoisDateLigne As String
                 Dim AnneeDateLigne As String
                 Dim isNewDoctoCreate As Boolean
-                Dim false_alert As Boolean
+                Dim isFirstLine As Boolean
                 Dim sqlCode2 As String
                 Dim Immat As String
 
 
                 Dim DateString As String
-                Sep2 = New clsCorrespondance
+                oCorrespondance = New clsCorrespondance
 
                 varImmat = String.Empty
 
@@ -119,7 +117,7 @@ Public Class Format_HLF
                 Recordset02 = ocomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                 Try
 
-                    false_alert = True
+                    isFirstLine = True
                     isNewDoctoCreate = False
 
                     AnneeDateLigne = String.Empty
@@ -129,25 +127,25 @@ Public Class Format_HLF
                     Immat = String.Empty
 
                     ' Both dates come only from the first file line; later lines never change them.
-                    oDoc.DocDueDate = Sep2.dataFichier(tmpArray(1))
-                    oDoc.DocDate = Sep2.dataFichier(tmpArray(1))
+                    oDoc.DocDueDate = oCorrespondance.dataFichier(tmpArray(1))
+                    oDoc.DocDate = oCorrespondance.dataFichier(tmpArray(1))
                     oDoc.Comments = "Import EDI carburant journée du : " & oDoc.DocDueDate
 
                     ' A midnight time is appended so that the text compared with DocDueDate in the
                     ' query names the start of that day.
                     DateString = Format(oDoc.DocDueDate, "yyyy/MM/dd 00:00:00")
 
-                    While Not linene Is Nothing
+                    While Not ligneFichier Is Nothing
 
-                        varImmat = Sep2.Immatriculation(tmpArray(3))
+                        varImmat = oCorrespondance.Immatriculation(tmpArray(3))
 
                         Recordset01.DoQuery(Me.ListeDesBL(varImmat, DateString))
 
                         If (Not Recordset01 Is Nothing) AndAlso Recordset01.RecordCount > 0 Then
                             While Recordset01.EoF = False
 
-                                If Sep2.IsCorrectService(tmpArray(6)) Then
-                                    If Sep2.isQuantiteOk(tmpArray(19)) Then
+                                If oCorrespondance.IsCorrectService(tmpArray(6)) Then
+                                    If oCorrespondance.isQuantiteOk(tmpArray(19)) Then
 
                                         ' The due date is cut by position (day at 0-1, month at 3-4,
                                         ' year at 6-9), so this assumes its text form is dd/MM/yyyy.
@@ -158,18 +156,18 @@ Public Class Format_HLF
                                         JourDateLigne = Recordset01.Fields.Item("DocDueDate").Value.ToString().Substring(0, 2)
 
 
-                                        If True = Sep2.isDateLigneCorrespond(AnneeDateLigne, MoisDateLigne, JourDateLigne, tmpArray(1)) Then
+                                        If True = oCorrespondance.isDateLigneCorrespond(AnneeDateLigne, MoisDateLigne, JourDateLigne, tmpArray(1)) Then
                                             ' Every matched order line carries this same plate, and
                                             ' Immat is cleared after each file row. So one file row
                                             ' gives at most one document line, however many order
                                             ' lines match.
                                             If Immat <> Recordset01.Fields.Item("Immatriculation").Value.ToString() Then
 
-                                                ' false_alert stays True until the first line is
+                                                ' isFirstLine stays True until the first line is
                                                 ' filled, so that line uses the document's initial
                                                 ' line. Lines.Add is only called before each later
                                                 ' line.
-                                                If Not false_alert Then
+                                                If Not isFirstLine Then
                                                     oDoc.Lines.Add()
                                                 End If
 
@@ -179,19 +177,19 @@ Public Class Format_HLF
                                                 oDoc.Lines.UserFields.Fields.Item("U_OPT1_B1E_HL_DocNumCmd").Value = Recordset01.Fields.Item("DocNum").Value.ToString()
                                                 oDoc.Lines.UserFields.Fields.Item("U_OPT1_B1E_HL_Immat").Value = varImmat
                                                 '##########################affection du chauffeur
-                                                oDoc.Lines.UserFields.Fields.Item("U_PL_NOM_CHAUFFEUR").Value = Sep2.Chauffeur(tmpArray(8))
+                                                oDoc.Lines.UserFields.Fields.Item("U_PL_NOM_CHAUFFEUR").Value = oCorrespondance.Chauffeur(tmpArray(8))
 
-                                                oDoc.Lines.ItemCode = Sep2.Prod(tmpArray(14))
-                                                oDoc.Lines.Quantity = Sep2.Quantité(tmpArray(19))
+                                                oDoc.Lines.ItemCode = oCorrespondance.Prod(tmpArray(14))
+                                                oDoc.Lines.Quantity = oCorrespondance.Quantité(tmpArray(19))
 
-                                                oDoc.Lines.UnitPrice = Sep2.PrixUnitaire(tmpArray(20))
+                                                oDoc.Lines.UnitPrice = oCorrespondance.PrixUnitaire(tmpArray(20))
 
                                                 oDoc.Lines.CostingCode = Recordset01.Fields.Item("P&L").Value.ToString()
                                                 oDoc.Lines.CostingCode2 = Recordset01.Fields.Item("Segment").Value.ToString()
 
                                                 oDoc.Lines.UserFields.Fields.Item("U_MG2S_Dossier").Value = Recordset01.Fields.Item("Code dossier").Value.ToString()
 
-                                                false_alert = False
+                                                isFirstLine = False
                                                 Immat = Recordset01.Fields.Item("Immatriculation").Value.ToString()
 
                                             End If
@@ -202,9 +200,9 @@ Public Class Format_HLF
                             End While
                             Recordset01.MoveFirst()
 
-                        ElseIf Sep2.IsCorrectService(tmpArray(6)) AndAlso Sep2.isQuantiteOk(tmpArray(19)) Then
+                        ElseIf oCorrespondance.IsCorrectService(tmpArray(6)) AndAlso oCorrespondance.isQuantiteOk(tmpArray(19)) Then
                             If Immat <> varImmat Then
-                                If Not false_alert Then
+                                If Not isFirstLine Then
                                     oDoc.Lines.Add()
                                 End If
 
@@ -213,11 +211,11 @@ Public Class Format_HLF
                                 oDoc.Lines.UserFields.Fields.Item("U_OPT1_B1E_HL_Immat").Value = varImmat
                                 '##########################affection du chauffeur
 
-                                oDoc.Lines.UserFields.Fields.Item("U_PL_NOM_CHAUFFEUR").Value = Sep2.Chauffeur(tmpArray(8))
+                                oDoc.Lines.UserFields.Fields.Item("U_PL_NOM_CHAUFFEUR").Value = oCorrespondance.Chauffeur(tmpArray(8))
 
-                                oDoc.Lines.ItemCode = Sep2.Prod(tmpArray(14))
-                                oDoc.Lines.Quantity = Sep2.Quantité(tmpArray(19))
-                                oDoc.Lines.UnitPrice = Sep2.PrixUnitaire(tmpArray(20))
+                                oDoc.Lines.ItemCode = oCorrespondance.Prod(tmpArray(14))
+                                oDoc.Lines.Quantity = oCorrespondance.Quantité(tmpArray(19))
+                                oDoc.Lines.UnitPrice = oCorrespondance.PrixUnitaire(tmpArray(20))
 
                                 'recup code Pl et segment quand EDI B
                                 sqlCode2 = "SELECT ""U_OcrCode"", ""U_OcrCode2"" FROM OITM WHERE FrgnName ='" & Replace(varImmat, "'", "''") & "' AND ""ItmsGrpCod"" = 113 "
@@ -230,16 +228,16 @@ Public Class Format_HLF
 
                                 End If
 
-                                false_alert = False
+                                isFirstLine = False
                                 Immat = varImmat
 
                             End If
 
                         End If
 
-                        linene = objReader.ReadLine()
-                        If Not linene Is Nothing Then
-                            tmpArray = linene.Split(";")
+                        ligneFichier = objReader.ReadLine()
+                        If Not ligneFichier Is Nothing Then
+                            tmpArray = ligneFichier.Split(";")
                         End If
                         Immat = String.Empty
                     End While
@@ -260,7 +258,7 @@ Public Class Format_HLF
                     retCode = oDoc.Add
 
                     oDoc.Comments = String.Empty
-                    false_alert = True
+                    isFirstLine = True
                     isNewDoctoCreate = False
 
                     If retCode <> 0 Then

@@ -28,7 +28,7 @@ Partial Public Class Format_BaseEDI_Carton
             With pForm.Items
                 Dim sEntry As String = .Item("sEntry").Specific.Caption.ToString
                 Dim CurrentDoc As clsDocBaseEDI_Carton = clsDocBaseEDI_Carton.Load(SBOTools.GetADOcnx, CInt(sEntry))
-                Dim Series As String = DirectCast(DirectCast(.Item("cbSeries").Specific, SAPbouiCOM.ComboBox).Selected, SAPbouiCOM.IValidValue).Value
+                Dim Series As String = DirectCast(.Item("cbSeries").Specific, SAPbouiCOM.ComboBox).Selected.Value
                 ' A non-numeric series selection keeps the series already on the document.
                 If IsNumeric(Series) Then CurrentDoc.Series = CInt(Series)
                 CurrentDoc.DocClientNum = .Item("tDocCliNum").Specific.Value.ToString
@@ -95,14 +95,14 @@ Partial Public Class Format_BaseEDI_Carton
                 CurrentDoc.DiscPrcnt = SBOTools.SBOVal(.Item("tDiscPrcnt").Specific.Value.ToString)
                 CurrentDoc.ShippingCosts = SBOTools.SBOVal(.Item("tPortFile").Specific.Value.ToString)
 
-                Dim zuHANARestriction As String = ""
+                Dim zuListSQL As String = ""
                 If IsB1HVersion Then
-                    zuHANARestriction = My.Resources.resBaseEDI_HANA.Req_MAJDoc_ZUList
+                    zuListSQL = My.Resources.resBaseEDI_HANA.Req_MAJDoc_ZUList
                 Else
-                    zuHANARestriction = My.Resources.resBaseEDI_MSSQL.Req_MAJDoc_ZUList
+                    zuListSQL = My.Resources.resBaseEDI_MSSQL.Req_MAJDoc_ZUList
                 End If
-                zuHANARestriction = zuHANARestriction.Replace("$[DBEDI]", buildImportDBName(sbocomp)).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI]", "Import_Entete")
-                oRecordSet.DoQuery(zuHANARestriction)
+                zuListSQL = zuListSQL.Replace("$[DBEDI]", buildImportDBName(sbocomp)).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI]", "Import_Entete")
+                oRecordSet.DoQuery(zuListSQL)
 
                 Dim zuName As String = ""
                 Dim zuFieldName As String = ""
@@ -123,7 +123,7 @@ Partial Public Class Format_BaseEDI_Carton
                         Case "nvarchar".ToUpper, "char".ToUpper
                             zuValue = .Item(zuFieldName).Specific.Value.ToString
                         Case "int".ToUpper, "numeric".ToUpper, "DOUBLE".ToUpper, "DECIMAL".ToUpper, "SMALLINT".ToUpper
-                            zuValue = SBOTools.SBOVal(CStr(.Item(zuFieldName).Specific.Value.ToString))
+                            zuValue = SBOTools.SBOVal(.Item(zuFieldName).Specific.Value.ToString)
                         Case "datetime".ToUpper, "TIMESTAMP".ToUpper
                             zuValue = SBOTools.DStr2Date(.Item(zuFieldName).Specific.Value.ToString)
                     End Select
@@ -140,16 +140,16 @@ Partial Public Class Format_BaseEDI_Carton
 
 
                 If IsB1HVersion Then
-                    zuHANARestriction = My.Resources.resBaseEDI_HANA.Req_MAJDoc_ZUList
+                    zuListSQL = My.Resources.resBaseEDI_HANA.Req_MAJDoc_ZUList
                 Else
-                    zuHANARestriction = My.Resources.resBaseEDI_MSSQL.Req_MAJDoc_ZUList
+                    zuListSQL = My.Resources.resBaseEDI_MSSQL.Req_MAJDoc_ZUList
                 End If
 
 
                 ' The same query template is reused for the line table, with ZUDOC replaced by
                 ' ZULDOC. This recordset stays open and is re-read for every grid row.
-                zuHANARestriction = zuHANARestriction.Replace("$[DBEDI]", buildImportDBName(sbocomp)).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI]", "Import_Ligne").Replace("ZUDOC", "ZULDOC")
-                oRecordSet.DoQuery(zuHANARestriction)
+                zuListSQL = zuListSQL.Replace("$[DBEDI]", buildImportDBName(sbocomp)).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI]", "Import_Ligne").Replace("ZUDOC", "ZULDOC")
+                oRecordSet.DoQuery(zuListSQL)
 
                 Dim grid As SAPbouiCOM.Grid = .Item("gLignes").Specific
 

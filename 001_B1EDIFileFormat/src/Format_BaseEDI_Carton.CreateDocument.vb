@@ -57,7 +57,7 @@ Partial Public Class Format_BaseEDI_Carton
             Dim oBaseEDI As clsDocBaseEDI_Carton = clsDocBaseEDI_Carton.Load(ocomp, CInt(idEDI))
             ' Status 5 means the record was already integrated; importing it again would
             ' create a duplicate order.
-            If oBaseEDI.StatusB1EDI = 5 Then
+            If oBaseEDI.StatusB1EDI = clsDocBaseEDI_Carton.en_statusB1EDI.InSAP Then
                 modFileFormatTools.ReleaseComObject(oRset)
                 CreateDocument = en_ResultType.Ignore
                 Exit Function
@@ -104,8 +104,7 @@ Partial Public Class Format_BaseEDI_Carton
                 Throw New ExceptionSysteme("Impossible d'accéder au document créé")
             End If
 
-            Dim _ret As Boolean = DoPostActions(oDoc, ocomp)
-            If _ret = False Then
+            If Not DoPostActions(oDoc, ocomp) Then
                 modFileFormatTools.AddLog(AppName & "->" & FormatName & " : CreateDocument n°" & idEDI & " : Vérification que le document récupéré soit le bon via les données (CardCode : " & Chr(&H22) & cardCode & "=" & oDoc.CardCode & Chr(&H22) & " & DocTotal : " & Chr(&H22) & docTotal & "=" & oDoc.DocTotal.ToString & Chr(&H22) & ")", 2)
                 Throw New Exception("ERREUR lors du DoPostAction : " + ocomp.GetLastErrorDescription)
             End If
@@ -136,20 +135,20 @@ Partial Public Class Format_BaseEDI_Carton
             Next
 
             'Cas de génération d'un BL
-            Dim bGenerateBL As String = Nothing
+            Dim TypeDepot As String = Nothing
             Try
                 ' A company without this user field throws here; the exception is swallowed,
                 ' so no delivery is created.
-                bGenerateBL = oXMLDoc.UserFields.GetField("U_IXVINOR_B1M_TYPEDEPOT")
+                TypeDepot = oXMLDoc.UserFields.GetField("U_IXVINOR_B1M_TYPEDEPOT")
             Catch ex As Exception
                 ' ex = Exception sur l'Userfield non trouvé 
             End Try
 
-            If Not bGenerateBL Is Nothing AndAlso bGenerateBL = "1" Then
-                ' The same document is added again as a delivery (object 15). It is inside the
+            If Not TypeDepot Is Nothing AndAlso TypeDepot = "1" Then
+                ' The same document is added again as a delivery note. It is inside the
                 ' same transaction, so the order and the delivery are committed or rolled back
                 ' together.
-                oXMLDoc.DocObjectCode = 15
+                oXMLDoc.DocObjectCode = SAPbobsCOM.BoObjectTypes.oDeliveryNotes
                 lRetCode = oXMLDoc.Add(False)
                 If lRetCode <> 0 Then
                     Throw New ExceptionSysteme("La création du BL lié à la commande a échoué : " + ocomp.GetLastErrorDescription)
