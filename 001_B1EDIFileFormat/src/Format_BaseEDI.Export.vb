@@ -11,6 +11,8 @@ Partial Public Class Format_BaseEDI
     Public Overrides Sub GenereDoc(ByRef oComp As SAPbobsCOM.Company, DocType As clsDocTypeDefinition, DocEntry As String)
         AddLog(AppName & "->" & Me.FormatName & " : Start GenereDoc(oComp is " + IIf(oComp.Connected, "", "not") + " connected, DocType = " + DocType.TypeCourt + ", DocEntry = " + DocEntry + ")", 4)
         Dim oRs As SAPbobsCOM.Recordset = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        Dim nomFichier As String = ""
+        Dim sw As IO.StreamWriter = Nothing
 
         Try
             AddLog(AppName & "->" & Me.FormatName & " : GenereDoc n°" & DocEntry & " : Initialisation", 5)
@@ -21,7 +23,6 @@ Partial Public Class Format_BaseEDI
             Dim BaseEDI As String = buildImportDBName(oComp)
             AddLog(AppName & "->" & Me.FormatName & " : GenereDoc n°" & DocEntry & " : Récupération du nom de la BaseEDI : " & BaseEDI, 5)
 
-            Dim nomFichier As String = ""
             Dim Requete As String = ""
 
             Select Case DocType.ObjType
@@ -92,7 +93,7 @@ Partial Public Class Format_BaseEDI
 
             AddLog(AppName & "->" & Me.FormatName & " : GenereDoc n°" & DocEntry & " : Création du fichier """ & Me.DirectoryName & "\" & nomFichier & "", 5)
             ' False means an existing file with the same name is overwritten.
-            Dim sw As New IO.StreamWriter(Me.DirectoryName & "\" & nomFichier, False, System.Text.Encoding.UTF8)
+            sw = New IO.StreamWriter(Me.DirectoryName & "\" & nomFichier, False, System.Text.Encoding.UTF8)
             Dim LigneVal As String = ""
 
             AddLog(AppName & "->" & Me.FormatName & " : GenereDoc n°" & DocEntry & " : Exécution de la requête de contenu de fichier", 5)
@@ -130,6 +131,12 @@ Partial Public Class Format_BaseEDI
             modFileFormatTools.ReleaseComObject(oRs)
         Catch ex As Exception
             modFileFormatTools.ReleaseComObject(oRs)
+            ' A writer still open here holds a partial file: it is closed and deleted, as for an
+            ' empty line.
+            If sw IsNot Nothing Then
+                sw.Close()
+                IO.File.Delete(Me.DirectoryName & "\" & nomFichier)
+            End If
             LastErrorString = ex.Message
             AddLog(AppName & "->" & Me.FormatName & " : GenereDoc n°" & DocEntry & " : ERREUR => " & LastErrorString, 1)
             ' On any failure the file list is emptied, so no file name is handed on.

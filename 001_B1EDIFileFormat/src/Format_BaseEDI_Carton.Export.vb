@@ -12,6 +12,8 @@ Partial Public Class Format_BaseEDI_Carton
         AddLog(AppName & "->" & FormatName & " : Start " & "GenereDoc(oComp is " & IIf(oComp.Connected, "", "not") & " connected, DocType = " & DocType.TypeCourt & ", DocEntry = " & DocEntry & ")", ec_Tracelevel.tlTimeStampSub)
 
         Dim oRS As SAPbobsCOM.Recordset = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        Dim NomDuFic As String = ""
+        Dim sw As StreamWriter = Nothing
 
         Try
             AddLog(AppName & "->" & FormatName & " : GenereDoc n°" & DocEntry & " : " & "Initialisation", ec_Tracelevel.tlTimeStampSubSub)
@@ -24,7 +26,6 @@ Partial Public Class Format_BaseEDI_Carton
 
             Dim Import_DBName As String = buildImportDBName(oComp)
             AddLog(AppName & "->" & FormatName & " : GenereDoc n°" & DocEntry & " : " & "Récupération du nom de la BaseEDI : " & Import_DBName, ec_Tracelevel.tlTimeStampSubSub)
-            Dim NomDuFic As String = ""
             Dim Requete As String = ""
 
             Select Case DocType.ObjType
@@ -113,7 +114,6 @@ Partial Public Class Format_BaseEDI_Carton
             If Not IsInsideFolder(DirectoryName, DirectoryName & "\" & NomDuFic) Then
                 Throw New ExceptionSysteme("Export BaseEDI : Nom de fichier invalide : " & NomDuFic)
             End If
-            Dim sw As StreamWriter
             ' Encoding.UTF8 makes the StreamWriter write a byte order mark at the start of the
             ' file. False overwrites any existing file of the same name.
             sw = New StreamWriter(DirectoryName & "\" & NomDuFic, False, System.Text.Encoding.UTF8)
@@ -153,6 +153,12 @@ Partial Public Class Format_BaseEDI_Carton
             modFileFormatTools.ReleaseComObject(oRS)
         Catch ex As Exception
             modFileFormatTools.ReleaseComObject(oRS)
+            ' A writer still open here holds a partial file: it is closed and deleted, as for an
+            ' empty line.
+            If sw IsNot Nothing Then
+                sw.Close()
+                System.IO.File.Delete(DirectoryName & "\" & NomDuFic)
+            End If
             LastErrorString = ex.Message()
             AddLog(AppName & "->" & FormatName & " : GenereDoc n°" & DocEntry & " : " & "ERREUR => " & LastErrorString, ec_Tracelevel.tlError)
             ' Emptying the list on failure leaves nothing to send for this document. The message
