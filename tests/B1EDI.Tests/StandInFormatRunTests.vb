@@ -38,6 +38,18 @@ Public Class StandInFormatRunTests
         Assert.Equal(6.0, f.GetWeight(Comp, "C100", "", "", "ART2", 12))
     End Sub
 
+    ' A Base EDI order export whose content query fails (the company has no EDI database) leaves no file behind.
+    <Theory>
+    <InlineData(GetType(Format_BaseEDI))>
+    <InlineData(GetType(Format_BaseEDI_Carton))>
+    Public Sub BaseEdiExportWhoseQueryFailsLeavesNoFile(ByVal pFormat As Type)
+        Dim f = CType(Activator.CreateInstance(pFormat), clsFileFormatType)
+        f.DirectoryName = Directory.CreateDirectory(Path.Combine(Company.ServerDir, "out")).FullName
+        f.GenereDoc(Comp, New clsDocTypeDefinition With {.ObjType = "17", .TypeCourt = "CC"}, "1")
+        Assert.NotEqual("", f.LastErrorString)
+        Assert.Empty(Directory.GetFiles(f.DirectoryName))
+    End Sub
+
     ' The tracking events of a COLIPOSTE file are added to @IXVINOR_EDI_SCSUIVI under the next numeric Code, once each.
     <Fact>
     Public Sub ColiposteImportAddsEachNewTrackingEventUnderTheNextCode()
