@@ -176,7 +176,7 @@ Partial Public Class Format_BaseEDI_Carton
             modFileFormatTools.ReleaseComObject(rs)
         End Try
         If ReqPort <> "" Then
-            If CheckFormatedSearch("MG2S_EDI", "Integration/Port", ReqPort, "MG2S_EDI_BC", "tPort", "-1", , True) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'Integration/Port' : " & vbCrLf & oCompany.GetLastErrorDescription)
+            If CheckFormatedSearch("MG2S_EDI", "Integration/Port", ReqPort, "MG2S_EDI_BC_Carton", "tPort", "-1", , True) <> 0 Then Throw New ExceptionSysteme("Impossible de créer ou modifier la requête 'Integration/Port' : " & vbCrLf & oCompany.GetLastErrorDescription)
         End If
 
 
