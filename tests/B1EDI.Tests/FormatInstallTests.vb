@@ -60,6 +60,21 @@ Public Class FormatInstallTests
         Dialogs.Answering(Sub() Assert.True(def.Install(), def.LastErrorDescription))
     End Sub
 
+    ' A Base EDI Carton export saved again once its parameter table holds a shipping-cost query: the search
+    ' "Integration/Port" is attached to the carton order form, as its price searches are.
+    <Fact>
+    Public Sub SavingABaseEdiCartonExportAttachesTheShippingCostSearchToItsOrderForm()
+        Dim def As New ExportDefinition With {.Export_Name = "Commandes Carton", .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
+                                              .Export_input_doctype = "CC", .Export_Output_fileType = "BASEEDICarton", .Export_Actif = True,
+                                              .Export_Ouput_SaveFile_Dir = Path.Combine(Company.ServerDir, "out")}
+        Dialogs.Answering(Sub() Assert.True(def.isvalid() AndAlso def.Install(), def.LastErrorDescription))
+        Company.Sql("INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_ReqPort) VALUES ('1', '1', 'SELECT 10 AS LineTotal');")
+
+        Dialogs.Answering(Sub() Assert.True(def.Install(), def.LastErrorDescription))
+
+        Assert.Equal("MG2S_EDI_BC_Carton", Company.Sql("SELECT FormID FROM CSHS WHERE ItemID = 'tPort'"))
+    End Sub
+
     ' A BaseEDI import saved on a fresh HANA company: the install makes the EDI database beside the company with
     ' its tables, its triggers and the procedures and functions the jobs call, and calls its check procedure.
     <Fact>
