@@ -265,11 +265,10 @@ Partial Public Class clsDocBaseEDI
                 AddLog("INSERT ImportEntete : " & sqlInsert & "'", 6)
                 recDB.DoQuery(sqlInsert)
 
-                ' The new header key is taken as the highest EntryB1EDI, read inside the same
-                ' transaction right after the header insert. The lines below are inserted under
-                ' that key.
-                sqlInsert = "SELECT MAX(""EntryB1EDI"") FROM """ & ImportDBName & """..""Import_Entete"""
-                If SBOTools.IsB1HVersion Then sqlInsert = sqlInsert.Replace("..", ".")
+                ' The new header key is the identity this session gave, read right after the
+                ' header insert. The lines below are inserted under that key.
+                sqlInsert = "SELECT @@IDENTITY"
+                If SBOTools.IsB1HVersion Then sqlInsert = "SELECT CURRENT_IDENTITY_VALUE() FROM DUMMY"
 
                 recDB.DoQuery(sqlInsert)
                 Me._EntryB1EDI = recDB.Fields.Item(0).Value

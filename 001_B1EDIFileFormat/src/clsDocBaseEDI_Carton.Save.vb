@@ -238,11 +238,11 @@ Partial Public Class clsDocBaseEDI_Carton
                 AddLog("INSERT ImportEntete : " & sSQL & "'", 6)
                 pRs.DoQuery(sSQL)
 
-                ' The highest EntryB1EDI is taken as the key of the header just inserted. It is
-                ' read inside the same transaction, before the lines that need it are inserted.
-                sSQL = "SELECT MAX(""EntryB1EDI"") FROM """ & importDBName & """..""Import_Entete"""
+                ' The identity this session gave is taken as the key of the header just inserted.
+                ' It is read before the lines that need it are inserted.
+                sSQL = "SELECT @@IDENTITY"
                 If SBOTools.IsB1HVersion Then
-                    sSQL = sSQL.Replace("..", ".")
+                    sSQL = "SELECT CURRENT_IDENTITY_VALUE() FROM DUMMY"
                 End If
                 pRs.DoQuery(sSQL)
                 Me._EntryB1EDI = CInt(pRs.Fields.Item(0).Value)

@@ -35,6 +35,7 @@
 '   "SYS"."TABLES" (HANA)             -> every attached table as SCHEMA_NAME, TABLE_NAME
 '   CREATE COLUMN|ROW TABLE (HANA)    -> CREATE TABLE
 '   CREATE DATABASE x                 -> kept: Execute creates <folder>/x.db and attaches it
+'   @@IDENTITY, CURRENT_IDENTITY_VALUE() -> last_insert_rowid() (the connection's last insert)
 ' Execute runs statements split on ';', GO lines and before each INSERT / UPDATE / DELETE of a batch of them written
 ' without ';'; there the open database named by its own name is SQLite's main, and:
 '   COALESCE(d, '19800101'), d = 'yyyy/MM/dd ...' of a date column d -> the literal as a date (the column read as Date)
@@ -162,6 +163,7 @@ Public NotInheritable Class SQLiteStore
         Const NowSql As String = "(datetime('now','localtime'))"
         s = Regex.Replace(s, "\bISNULL\s*\(", "IFNULL(", O)
         s = Regex.Replace(s, "\bLEN\s*\(", "LENGTH(", O)
+        s = Regex.Replace(s, "@@IDENTITY\b|\bCURRENT_IDENTITY_VALUE\s*\(\s*\)", "last_insert_rowid()", O)
         s = Regex.Replace(s, "\bCREATE\s+(COLUMN|ROW)\s+TABLE\b", "CREATE TABLE", O)
         s = Regex.Replace(s, "\b(GETDATE|NOW)\s*\(\s*\)|(?<![\w$""])CURRENT_TIMESTAMP(?![\w$""])", NowSql, O)
         s = Regex.Replace(s, "(?<![\w$""])CURRENT_DATE(?![\w$""])", "(date('now','localtime'))", O)
