@@ -174,8 +174,9 @@ Public Class clsControles
                         End If
 
                     End If
-                    ' The EAN field is hidden once one customer was resolved.
-                    If Not pForm Is Nothing Then
+                    ' The EAN field, on a form that maps one, is hidden once one customer was
+                    ' resolved.
+                    If Not pForm Is Nothing AndAlso fieldEntete.ContainsKey(CTRL_EANDocCardCode) Then
                         '2011-08-23:Ajout d'inactivation du champ
                         For Each elem In fieldEntete(CTRL_EANDocCardCode).Split(";")
                             pForm.Items.Item(elem).Visible = False
@@ -899,9 +900,9 @@ continue_Art:
                         End If
 
                     End If
-                    ' The EAN field is hidden only after one customer was resolved; when the
-                    ' customer is flagged it stays visible.
-                    If Not pForm Is Nothing Then
+                    ' The EAN field, on a form that maps one, is hidden only after one customer was
+                    ' resolved; when the customer is flagged it stays visible.
+                    If Not pForm Is Nothing AndAlso fieldEntete.ContainsKey(CTRL_EANDocCardCode) Then
                         '2011-08-23:Ajout d'inactivation du champ
                         For Each elem In fieldEntete(CTRL_EANDocCardCode).Split(";")
                             pForm.Items.Item(elem).Visible = False

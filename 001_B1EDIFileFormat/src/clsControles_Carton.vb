@@ -185,8 +185,9 @@ Public Class clsControles_Carton
                             SetErrorFieldEntete(pForm, CTRL_DocCardCode)
                         End If
                     End If
-                    ' Once a single customer is resolved, the EAN items are hidden on the form.
-                    If Not pForm Is Nothing Then
+                    ' Once a single customer is resolved, the EAN items are hidden on a form that
+                    ' maps them.
+                    If Not pForm Is Nothing AndAlso fieldEntete.ContainsKey(CTRL_EANDocCardCode) Then
                         For Each champ As String In fieldEntete(CTRL_EANDocCardCode).Split(";")
                             pForm.Items.Item(champ).Visible = False
                         Next
@@ -876,7 +877,7 @@ zap1:
                             SetErrorFieldEntete(pForm, CTRL_DocCardCode)
                         End If
                     End If
-                    If Not pForm Is Nothing Then
+                    If Not pForm Is Nothing AndAlso fieldEntete.ContainsKey(CTRL_EANDocCardCode) Then
                         For Each champ As String In fieldEntete(CTRL_EANDocCardCode).Split(";")
                             pForm.Items.Item(champ).Visible = False
                         Next
