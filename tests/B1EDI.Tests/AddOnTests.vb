@@ -117,6 +117,28 @@ Public Class AddOnTests
         OpenEdiListAndOrder(app, "IXVINOR_B_EDIERR", "MG2S_EDI_B_Carton", "MG2S_EDI_BC_Carton")
     End Sub
 
+    ' J38: the order's "Mise à jour" runs the checks on its screen. With its customer C100 in SAP, the
+    ' checks end without an error of their own in the status bar, on both BaseEDI screens.
+    <Theory>
+    <InlineData("BASEEDI", "Format_BaseEDI.o1umd", "MG2S_B_EDIERR", "IXVINOR_EDI_B", "IXVINOR_EDI_BC")>
+    <InlineData("BASEEDICarton", "Format_BaseEDI_Carton.o1umd", "IXVINOR_B_EDIERR", "MG2S_EDI_B_Carton", "MG2S_EDI_BC_Carton")>
+    Public Sub ClientOrderUpdateChecksTheOrderOfAKnownCustomer(ByVal pFormatID As String, ByVal pO1umd As String, ByVal pMenuUID As String, ByVal pListType As String, ByVal pOrderType As String)
+        Dim app As SAPbouiCOM.Application = StartWithEdiOrder(pFormatID, pO1umd)
+        Co.Sql("INSERT INTO ""OCRD"" (""CardCode"", ""CardName"", ""CardType"") VALUES ('C100', 'Client 100', 'C');" & vbLf &
+               "INSERT INTO ""NNM1"" (""Series"", ""SeriesName"", ""ObjectCode"") VALUES (1, 'Primaire', '17');")
+        Dim cnEdi As New ADODB.Connection
+        cnEdi.Open("Data Source=" & Co.ServerDir & ";Initial Catalog=" & clsFileFormatType.buildImportDBName(app.Company))
+        cnEdi.Execute("UPDATE Import_Entete SET DocCardName = 'Client 100', Series = 1")
+        cnEdi.Execute("UPDATE Import_Ligne SET LineNum = 1")
+        app.ActivateMenuItem(pMenuUID)
+        Dim list As SAPbouiCOM.Form = app.Forms.Cast(Of SAPbouiCOM.Form).Single(Function(f) f.TypeEx = pListType)
+        Assert.True(app.RaiseItemEvent(list.UniqueID, "gList", SAPbouiCOM.BoEventTypes.et_DOUBLE_CLICK, False, "", 0))
+        Dim order As SAPbouiCOM.Form = app.Forms.Cast(Of SAPbouiCOM.Form).Single(Function(f) f.TypeEx = pOrderType)
+        Assert.True(app.RaiseItemEvent(order.UniqueID, "bMAJ", SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED, False, "", 0))
+        Assert.DoesNotContain(app.StatusBarLog, Function(m) m.Contains("Controles"))
+        app.Company.Disconnect()
+    End Sub
+
     ''' <summary>
     ''' The add-on started on the company with the format installed (its user tables from pO1umd, its EDI
     ''' database and SQL code) and the EDI order CMD1 (one line) imported in error.
