@@ -1674,7 +1674,7 @@ continue_Art:
                 query = My.Resources.resBaseEDI_MSSQL.Req_LoadDoc_ZUList
             End If
 
-            query = query.Replace("$[DBEDI]", importDBName).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI", "Import_Ligne").Replace("ZUDOC", "ZULDOC")
+            query = query.Replace("$[DBEDI]", importDBName).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI]", "Import_Ligne").Replace("ZUDOC", "ZULDOC")
 
             RsOrig.DoQuery(query)
             While Not RsOrig.EoF
