@@ -139,6 +139,22 @@ Public Class AddOnTests
         app.Company.Disconnect()
     End Sub
 
+    ' The line user fields listed for the EDI lines (@IXVINOR_EDI_ZULDOC, column U_<Name> of Import_Ligne)
+    ' join the line fields of the checks, as the header ones join the header fields.
+    <Fact>
+    Public Sub ChecksMapTheLineUserFields()
+        Dim app As SAPbouiCOM.Application = StartWithEdiOrder("BASEEDI", "Format_BaseEDI.o1umd")
+        Dim edi As String = clsFileFormatType.buildImportDBName(app.Company)
+        Co.Sql("INSERT INTO ""@IXVINOR_EDI_ZULDOC"" (""Code"", ""Name"") VALUES ('1', 'Lot');")
+        Dim cnEdi As New ADODB.Connection
+        cnEdi.Open("Data Source=" & Co.ServerDir & ";Initial Catalog=" & edi)
+        cnEdi.Execute("ALTER TABLE Import_Ligne ADD U_Lot NVARCHAR(50)")
+        Dim controls As New clsControles With {.sbocomp = app.Company, .importDBName = edi}
+        controls.setPersoFields()
+        Assert.Equal("U_Lot", controls.fieldLigne("U_Lot"))
+        app.Company.Disconnect()
+    End Sub
+
     ''' <summary>
     ''' The add-on started on the company with the format installed (its user tables from pO1umd, its EDI
     ''' database and SQL code) and the EDI order CMD1 (one line) imported in error.
