@@ -1540,7 +1540,7 @@ zap1:
             Else
                 Req = My.Resources.resBaseEDI_MSSQL.Req_LoadDoc_ZUList
             End If
-            Req = Req.Replace("$[DBEDI]", importDBName).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI", "Import_Ligne").Replace("ZUDOC", "ZULDOC")
+            Req = Req.Replace("$[DBEDI]", importDBName).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI]", "Import_Ligne").Replace("ZUDOC", "ZULDOC")
             rs.DoQuery(Req)
             While Not rs.EoF
                 ' Each returned name becomes a line key mapped to a grid column of the same
