@@ -152,6 +152,9 @@ Public Class AddOnTests
         Dim controls As New clsControles With {.sbocomp = app.Company, .importDBName = edi}
         controls.setPersoFields()
         Assert.Equal("U_Lot", controls.fieldLigne("U_Lot"))
+        Dim cartonControls As New clsControles_Carton With {.sbocomp = app.Company, .importDBName = edi}
+        cartonControls.setPersoFields()
+        Assert.Equal("U_Lot", cartonControls.fieldLigne("U_Lot"))
         app.Company.Disconnect()
     End Sub
 
