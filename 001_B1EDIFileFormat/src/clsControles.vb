@@ -174,8 +174,9 @@ Public Class clsControles
                         End If
 
                     End If
-                    ' The EAN field is hidden once one customer was resolved.
-                    If Not pForm Is Nothing Then
+                    ' The EAN field, on a form that maps one, is hidden once one customer was
+                    ' resolved.
+                    If Not pForm Is Nothing AndAlso fieldEntete.ContainsKey(CTRL_EANDocCardCode) Then
                         '2011-08-23:Ajout d'inactivation du champ
                         For Each elem In fieldEntete(CTRL_EANDocCardCode).Split(";")
                             pForm.Items.Item(elem).Visible = False
@@ -899,9 +900,9 @@ continue_Art:
                         End If
 
                     End If
-                    ' The EAN field is hidden only after one customer was resolved; when the
-                    ' customer is flagged it stays visible.
-                    If Not pForm Is Nothing Then
+                    ' The EAN field, on a form that maps one, is hidden only after one customer was
+                    ' resolved; when the customer is flagged it stays visible.
+                    If Not pForm Is Nothing AndAlso fieldEntete.ContainsKey(CTRL_EANDocCardCode) Then
                         '2011-08-23:Ajout d'inactivation du champ
                         For Each elem In fieldEntete(CTRL_EANDocCardCode).Split(";")
                             pForm.Items.Item(elem).Visible = False
@@ -1673,7 +1674,7 @@ continue_Art:
                 query = My.Resources.resBaseEDI_MSSQL.Req_LoadDoc_ZUList
             End If
 
-            query = query.Replace("$[DBEDI]", importDBName).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI", "Import_Ligne").Replace("ZUDOC", "ZULDOC")
+            query = query.Replace("$[DBEDI]", importDBName).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI]", "Import_Ligne").Replace("ZUDOC", "ZULDOC")
 
             RsOrig.DoQuery(query)
             While Not RsOrig.EoF

@@ -185,8 +185,9 @@ Public Class clsControles_Carton
                             SetErrorFieldEntete(pForm, CTRL_DocCardCode)
                         End If
                     End If
-                    ' Once a single customer is resolved, the EAN items are hidden on the form.
-                    If Not pForm Is Nothing Then
+                    ' Once a single customer is resolved, the EAN items are hidden on a form that
+                    ' maps them.
+                    If Not pForm Is Nothing AndAlso fieldEntete.ContainsKey(CTRL_EANDocCardCode) Then
                         For Each champ As String In fieldEntete(CTRL_EANDocCardCode).Split(";")
                             pForm.Items.Item(champ).Visible = False
                         Next
@@ -876,7 +877,7 @@ zap1:
                             SetErrorFieldEntete(pForm, CTRL_DocCardCode)
                         End If
                     End If
-                    If Not pForm Is Nothing Then
+                    If Not pForm Is Nothing AndAlso fieldEntete.ContainsKey(CTRL_EANDocCardCode) Then
                         For Each champ As String In fieldEntete(CTRL_EANDocCardCode).Split(";")
                             pForm.Items.Item(champ).Visible = False
                         Next
@@ -1539,7 +1540,7 @@ zap1:
             Else
                 Req = My.Resources.resBaseEDI_MSSQL.Req_LoadDoc_ZUList
             End If
-            Req = Req.Replace("$[DBEDI]", importDBName).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI", "Import_Ligne").Replace("ZUDOC", "ZULDOC")
+            Req = Req.Replace("$[DBEDI]", importDBName).Replace("$[DBSBO]", sbocomp.CompanyDB).Replace("$[TABLEEDI]", "Import_Ligne").Replace("ZUDOC", "ZULDOC")
             rs.DoQuery(Req)
             While Not rs.EoF
                 ' Each returned name becomes a line key mapped to a grid column of the same

@@ -117,6 +117,47 @@ Public Class AddOnTests
         OpenEdiListAndOrder(app, "IXVINOR_B_EDIERR", "MG2S_EDI_B_Carton", "MG2S_EDI_BC_Carton")
     End Sub
 
+    ' J38: the order's "Mise à jour" runs the checks on its screen. With its customer C100 in SAP, the
+    ' checks end without an error of their own in the status bar, on both BaseEDI screens.
+    <Theory>
+    <InlineData("BASEEDI", "Format_BaseEDI.o1umd", "MG2S_B_EDIERR", "IXVINOR_EDI_B", "IXVINOR_EDI_BC")>
+    <InlineData("BASEEDICarton", "Format_BaseEDI_Carton.o1umd", "IXVINOR_B_EDIERR", "MG2S_EDI_B_Carton", "MG2S_EDI_BC_Carton")>
+    Public Sub ClientOrderUpdateChecksTheOrderOfAKnownCustomer(ByVal pFormatID As String, ByVal pO1umd As String, ByVal pMenuUID As String, ByVal pListType As String, ByVal pOrderType As String)
+        Dim app As SAPbouiCOM.Application = StartWithEdiOrder(pFormatID, pO1umd)
+        Co.Sql("INSERT INTO ""OCRD"" (""CardCode"", ""CardName"", ""CardType"") VALUES ('C100', 'Client 100', 'C');" & vbLf &
+               "INSERT INTO ""NNM1"" (""Series"", ""SeriesName"", ""ObjectCode"") VALUES (1, 'Primaire', '17');")
+        Dim cnEdi As New ADODB.Connection
+        cnEdi.Open("Data Source=" & Co.ServerDir & ";Initial Catalog=" & clsFileFormatType.buildImportDBName(app.Company))
+        cnEdi.Execute("UPDATE Import_Entete SET DocCardName = 'Client 100', Series = 1")
+        cnEdi.Execute("UPDATE Import_Ligne SET LineNum = 1")
+        app.ActivateMenuItem(pMenuUID)
+        Dim list As SAPbouiCOM.Form = app.Forms.Cast(Of SAPbouiCOM.Form).Single(Function(f) f.TypeEx = pListType)
+        Assert.True(app.RaiseItemEvent(list.UniqueID, "gList", SAPbouiCOM.BoEventTypes.et_DOUBLE_CLICK, False, "", 0))
+        Dim order As SAPbouiCOM.Form = app.Forms.Cast(Of SAPbouiCOM.Form).Single(Function(f) f.TypeEx = pOrderType)
+        Assert.True(app.RaiseItemEvent(order.UniqueID, "bMAJ", SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED, False, "", 0))
+        Assert.DoesNotContain(app.StatusBarLog, Function(m) m.Contains("Controles"))
+        app.Company.Disconnect()
+    End Sub
+
+    ' The line user fields listed for the EDI lines (@IXVINOR_EDI_ZULDOC, column U_<Name> of Import_Ligne)
+    ' join the line fields of the checks, as the header ones join the header fields.
+    <Fact>
+    Public Sub ChecksMapTheLineUserFields()
+        Dim app As SAPbouiCOM.Application = StartWithEdiOrder("BASEEDI", "Format_BaseEDI.o1umd")
+        Dim edi As String = clsFileFormatType.buildImportDBName(app.Company)
+        Co.Sql("INSERT INTO ""@IXVINOR_EDI_ZULDOC"" (""Code"", ""Name"") VALUES ('1', 'Lot');")
+        Dim cnEdi As New ADODB.Connection
+        cnEdi.Open("Data Source=" & Co.ServerDir & ";Initial Catalog=" & edi)
+        cnEdi.Execute("ALTER TABLE Import_Ligne ADD U_Lot NVARCHAR(50)")
+        Dim controls As New clsControles With {.sbocomp = app.Company, .importDBName = edi}
+        controls.setPersoFields()
+        Assert.Equal("U_Lot", controls.fieldLigne("U_Lot"))
+        Dim cartonControls As New clsControles_Carton With {.sbocomp = app.Company, .importDBName = edi}
+        cartonControls.setPersoFields()
+        Assert.Equal("U_Lot", cartonControls.fieldLigne("U_Lot"))
+        app.Company.Disconnect()
+    End Sub
+
     ''' <summary>
     ''' The add-on started on the company with the format installed (its user tables from pO1umd, its EDI
     ''' database and SQL code) and the EDI order CMD1 (one line) imported in error.
