@@ -544,9 +544,9 @@ Partial Public Class Format_TX2
                                                     ' Each slot's amount is deducted only when it has a
                                                     ' freight code above zero.
                                                     For intCpt = 0 To 2
-                                                        intFretCode = EDI.GetFretCode(sEcoItemCode, intCpt + 1, objDoc.CountryS, objDoc.CountryB, EDI.CardCodeIsExclude(CardCode), CInt(objDoc.DocTypeB1EDI))
+                                                        intFretCode = EDI.GetFretCode(sEcoItemCode, intCpt + 1, objDoc.CountryS, objDoc.CountryB, EDI.CardCodeIsExclude(CardCode), objDoc.DocTypeB1EDI)
                                                         If intFretCode > 0 Then
-                                                            strItemPrice -= EDI.GetAmount(sEcoItemCode, intCpt + 1, objDoc.DocClientDate, objDoc.CountryS, objDoc.CountryB, EDI.CardCodeIsExclude(CardCode), objLine.Quantity, CInt(objDoc.DocTypeB1EDI))
+                                                            strItemPrice -= EDI.GetAmount(sEcoItemCode, intCpt + 1, objDoc.DocClientDate, objDoc.CountryS, objDoc.CountryB, EDI.CardCodeIsExclude(CardCode), objLine.Quantity, objDoc.DocTypeB1EDI)
                                                         End If
                                                     Next
                                             End Select
