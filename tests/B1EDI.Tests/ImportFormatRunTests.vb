@@ -208,6 +208,26 @@ Public Class ImportFormatRunTests
         Assert.Equal("TX001|DEP1", Edi("SELECT DocClientNum || '|' || DocCardClientCode FROM Import_Entete"))
     End Sub
 
+    ' TX2 on a company whose eco-fees are the tables of eco-taxes (the install's answer "Non"), the import asked to
+    ' subtract the taxes: the order is stored, its line priced as SAP prices it less the item's eco-tax.
+    <Fact>
+    Public Sub Tx2OrderSubtractsTheEcoTaxOfItsLine()
+        Dim fmt = CType(clsFormatTypeDefinition.FileTypes("BASEEDICarton"), clsFileFormatType)
+        Dialogs.Answering(Sub() fmt.CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager")), DialogResult.No)
+        Dim imp = Save("TX2", "CC")
+        imp.Import_TaxesSubtract = True
+        Company.Sql("UPDATE OCRD SET U_IXVINOR_EDI_EAN = '3012345000011' WHERE CardCode = 'C100'; UPDATE OITM SET SWeight1 = 0;" &
+                    "INSERT INTO ""@PMX_PLTY"" (Code, Name) VALUES ('P1', 'P1'); UPDATE OCRD SET U_PMX_PLTY = 'P1', U_IXVINOR_Grpmt = 'G1';" &
+                    "INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_UseStdPriceDet) VALUES ('1', '1', 'Y');" &
+                    "INSERT INTO ITM1 (ItemCode, PriceList, Price) VALUES ('ART2', 1, 10);" &
+                    "INSERT INTO OEXD (ExpnsCode, ExpnsName) VALUES (5, 'Eco-participation');" &
+                    "INSERT INTO ""@OPT1_ECOTAXE"" (Code, Name, U_ExpnsCode, U_Amount) VALUES ('ECO1', 'Eco 1', 5, 0.5);" &
+                    "UPDATE OITM SET U_OPT1_Eco1 = 'ECO1' WHERE ItemCode = 'ART2';")
+
+        Assert.Equal("Imported: ORD1.txt; Error: ", Run(imp, "ORD1.txt", FixedOrder("TX001", "3012345000011", "ART2|3760000000028|1")))
+        Assert.Equal("ART2x1@9.5", Edi("SELECT ItemCode || 'x' || CAST(Quantity AS INT) || '@' || UnitPrice FROM Import_Ligne"))
+    End Sub
+
     ' OpenTrans: an order of a buyer known by its GLN (the first of its party ids) and by the EANs of its addresses
     ' is stored in the EDI database, a line without PRICE_QUANTITY at its price for one unit.
     <Fact>
