@@ -141,16 +141,17 @@ Partial Public Class Format_WELTARIX
                 ' numeric. For example, an order line with 10 open and one based receipt line
                 ' with 4 open, and no tagged receipt, gives SumOpenQty 14, RecepOpenQty 4,
                 ' NbRecep 1 and U_OPORDocNum -1.
-                strSQL &= "SELECT COALESCE(cl.""ItemCode"",'') AS ""OPORItemCode"", SUM(COALESCE(rl2.""OpenCreQty"",0)) + SUM(COALESCE(rl.""OpenCreQty"",0)) + COALESCE(cl.""OpenCreQty"",0) AS ""SumOpenQty"", "
+                strSQL &= "SELECT COALESCE(cl.""ItemCode"",'') AS ""OPORItemCode"", COALESCE(MAX(r2.""OpenCreQty""),0) + SUM(COALESCE(rl.""OpenCreQty"",0)) + COALESCE(cl.""OpenCreQty"",0) AS ""SumOpenQty"", "
                 ' A receipt that is both based on the line and tagged with the order number is
                 ' counted in both COUNTs. -1 means no receipt carries the order number.
-                strSQL &= "SUM(COALESCE(rl.""OpenCreQty"",0)) + SUM(COALESCE(rl2.""OpenCreQty"",0)) AS ""RecepOpenQty"", COUNT(DISTINCT r.""DocNum"") + COUNT(DISTINCT r2.""DocNum"") AS ""NbRecep"", COALESCE(r2.""U_OPORDocNum"",-1) AS ""U_OPORDocNum"" "
+                strSQL &= "SUM(COALESCE(rl.""OpenCreQty"",0)) + COALESCE(MAX(r2.""OpenCreQty""),0) AS ""RecepOpenQty"", COUNT(DISTINCT r.""DocNum"") + COALESCE(MAX(r2.""NbRecep""),0) AS ""NbRecep"", COALESCE(r2.""U_OPORDocNum"",-1) AS ""U_OPORDocNum"" "
                 strSQL &= "FROM OPOR c "
                 strSQL &= "LEFT JOIN POR1 cl ON c.""DocEntry"" = cl.""DocEntry"" "
                 strSQL &= "LEFT JOIN PDN1 rl ON rl.""BaseEntry"" = cl.""DocEntry"" AND rl.""BaseLine"" = cl.""LineNum"" AND rl.""BaseType"" = 22 "
                 strSQL &= "LEFT JOIN OPDN r ON r.""DocEntry"" = rl.""DocEntry"" "
-                strSQL &= "LEFT JOIN OPDN r2 ON r2.""U_OPORDocNum"" = :OPORDocNum "
-                strSQL &= "LEFT JOIN PDN1 rl2 ON r2.""DocEntry"" = rl2.""DocEntry"" AND rl2.""ItemCode"" = :ItemCode "
+                ' The tagged receipts are summed in one row of their own, so that they and the
+                ' based receipt lines do not repeat each other's rows in the sums.
+                strSQL &= "LEFT JOIN (SELECT r2.""U_OPORDocNum"", COUNT(DISTINCT r2.""DocNum"") AS ""NbRecep"", SUM(COALESCE(rl2.""OpenCreQty"",0)) AS ""OpenCreQty"" FROM OPDN r2 LEFT JOIN PDN1 rl2 ON r2.""DocEntry"" = rl2.""DocEntry"" AND rl2.""ItemCode"" = :ItemCode WHERE r2.""U_OPORDocNum"" = :OPORDocNum GROUP BY r2.""U_OPORDocNum"") r2 ON 1 = 1 "
                 strSQL &= "WHERE c.""DocNum"" = :OPORDocNum AND cl.""ItemCode"" = :ItemCode "
                 ' cl.OpenCreQty is grouped rather than summed, so the repeated join rows add
                 ' it only once per group.
@@ -159,14 +160,13 @@ Partial Public Class Format_WELTARIX
             Else
                 strSQL = "CREATE Function [dbo].[OPT1_EDI_OpenCreQty] (@OPORDocNum int , @ItemCode nvarchar(50)) "
                 strSQL &= "returns Table as Return "
-                strSQL &= "SELECT COALESCE(cl.""ItemCode"",'') AS ""OPORItemCode"", SUM(COALESCE(rl2.""OpenCreQty"",0)) + SUM(COALESCE(rl.""OpenCreQty"",0)) + COALESCE(cl.""OpenCreQty"",0) AS ""SumOpenQty"", "
-                strSQL &= "SUM(COALESCE(rl.""OpenCreQty"",0)) + SUM(COALESCE(rl2.""OpenCreQty"",0)) AS ""RecepOpenQty"", COUNT(DISTINCT r.""DocNum"") + COUNT(DISTINCT r2.""DocNum"") AS ""NbRecep"", COALESCE(r2.""U_OPORDocNum"",-1) AS ""U_OPORDocNum"" "
+                strSQL &= "SELECT COALESCE(cl.""ItemCode"",'') AS ""OPORItemCode"", COALESCE(MAX(r2.""OpenCreQty""),0) + SUM(COALESCE(rl.""OpenCreQty"",0)) + COALESCE(cl.""OpenCreQty"",0) AS ""SumOpenQty"", "
+                strSQL &= "SUM(COALESCE(rl.""OpenCreQty"",0)) + COALESCE(MAX(r2.""OpenCreQty""),0) AS ""RecepOpenQty"", COUNT(DISTINCT r.""DocNum"") + COALESCE(MAX(r2.""NbRecep""),0) AS ""NbRecep"", COALESCE(r2.""U_OPORDocNum"",-1) AS ""U_OPORDocNum"" "
                 strSQL &= "FROM OPOR c "
                 strSQL &= "LEFT JOIN POR1 cl ON c.""DocEntry"" = cl.""DocEntry"" "
                 strSQL &= "LEFT JOIN PDN1 rl ON rl.""BaseEntry"" = cl.""DocEntry"" AND rl.""BaseLine"" = cl.""LineNum"" AND rl.""BaseType"" = 22 "
                 strSQL &= "LEFT JOIN OPDN r ON r.""DocEntry"" = rl.""DocEntry"" "
-                strSQL &= "LEFT JOIN OPDN r2 ON r2.""U_OPORDocNum"" = @OPORDocNum "
-                strSQL &= "LEFT JOIN PDN1 rl2 ON r2.""DocEntry"" = rl2.""DocEntry"" AND rl2.""ItemCode"" = @ItemCode "
+                strSQL &= "LEFT JOIN (SELECT r2.""U_OPORDocNum"", COUNT(DISTINCT r2.""DocNum"") AS ""NbRecep"", SUM(COALESCE(rl2.""OpenCreQty"",0)) AS ""OpenCreQty"" FROM OPDN r2 LEFT JOIN PDN1 rl2 ON r2.""DocEntry"" = rl2.""DocEntry"" AND rl2.""ItemCode"" = @ItemCode WHERE r2.""U_OPORDocNum"" = @OPORDocNum GROUP BY r2.""U_OPORDocNum"") r2 ON 1 = 1 "
                 strSQL &= "WHERE c.""DocNum"" = @OPORDocNum AND cl.""ItemCode"" = @ItemCode "
                 strSQL &= "GROUP BY COALESCE(cl.""ItemCode"",''), COALESCE(cl.""OpenCreQty"",0), COALESCE(r2.""U_OPORDocNum"",-1) "
             End If
