@@ -239,6 +239,30 @@ Public Class ImportFormatRunTests
         Assert.Equal("EU001|C100|ART1x2@10", Edi("SELECT E.DocClientNum || '|' || E.DocCardCode || '|' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || CAST(L.UnitPrice AS INT) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI"))
     End Sub
 
+    ' WELTARIX: a supplier invoice of 5 ART1 on order 9001, whose line was received 2 by a receipt based on it and
+    ' 1 + 1 by two receipts tagged with the order's number: 4 are open to invoice, so the invoice is mailed back
+    ' as refused and makes no draft.
+    <Fact>
+    Public Sub WeltarixInvoiceBeyondTheOpenReceiptsOfItsOrderIsRefused()
+        Dim imp = Save("WELTARIX", "FF")
+        Company.Sql("INSERT INTO OCRD (CardCode, CardName, CardType, GlblLocNum) VALUES ('F100', 'Fournisseur Alpha', 'S', '4031636000462'); UPDATE OITM SET U_BLOQUE = 'N';" &
+                    "INSERT INTO OPOR (DocEntry, DocNum, ObjType, DocType, DocStatus, CANCELED, CardCode) VALUES (7, 9001, '22', 'I', 'O', 'N', 'F100');" &
+                    "INSERT INTO POR1 (DocEntry, LineNum, ObjType, ItemCode, Quantity, OpenQty, OpenCreQty, Price, LineStatus, BaseType) VALUES (7, 0, '22', 'ART1', 4, 0, 0, 10, 'C', -1);" &
+                    "INSERT INTO OPDN (DocEntry, DocNum, ObjType, DocType, DocStatus, CANCELED, CardCode, U_OPORDocNum) VALUES (11, 7001, '20', 'I', 'O', 'N', 'F100', NULL), (12, 7002, '20', 'I', 'O', 'N', 'F100', 9001), (13, 7003, '20', 'I', 'O', 'N', 'F100', 9001);" &
+                    "INSERT INTO PDN1 (DocEntry, LineNum, ObjType, ItemCode, Quantity, OpenQty, OpenCreQty, Price, LineStatus, BaseType, BaseEntry, BaseLine) VALUES (11, 0, '20', 'ART1', 2, 2, 2, 10, 'O', 22, 7, 0), (12, 0, '20', 'ART1', 1, 1, 1, 10, 'O', -1, NULL, NULL), (13, 0, '20', 'ART1', 1, 1, 1, 10, 'O', -1, NULL, NULL);")
+        Dim invoice As String = "UNA:+.? 'UNB+UNOC:3+4031636000462:14+3012345000004:14+261214:1030+INV001'UNH+1+INVOIC:D:96A:UN:EAN008'BGM+380:::Facture+INV001+9'DTM+137:20261214:102'RFF+ON:09001'" &
+            "LIN+1++3760000000011:EN'PIA+1+REF011:SA'QTY+47:5'PRI+AAB:10'PRI+AAA:10'UNS+S'CNT+2:1'UNT+20+1'UNZ+1+INV001'"
+
+        ' The format mails its refusal (no job error: an empty bracket) from and through its own library's settings.
+        Using mail As New SavedSettings(modFileFormatTools.AppName, "ConfigCon\DefaultExpMail", "ConfigCon\ServeurSMTP")
+            GlobalSaveSetting(modFileFormatTools.AppName, "ConfigCon", "DefaultExpMail", "edi@example.com", Nothing)
+            GlobalSaveSetting(modFileFormatTools.AppName, "ConfigCon", "ServeurSMTP", "127.0.0.1:" & Smtp.Port.ToString, Nothing)
+            Assert.Equal("Imported: ; Error:  []", Run(imp, "INV1.txt", invoice))
+        End Using
+        Assert.Contains("La quantité ouverte '4' dans la commande", String.Concat(Smtp.Mails.Select(Function(m) SmtpSink.Decode(m))))
+        Assert.Equal("0", Company.Sql("SELECT COUNT(*) FROM ODRF"))
+    End Sub
+
     ' CDE_CALLEVEL: an xCBL order (its input type DC, the sales quotation) of a customer known by its core name (the
     ' field its install made) becomes a quotation of a service line priced at the order line's amount.
     <Fact>
