@@ -234,10 +234,10 @@ Public Class Format_EasyRestClient
                         client.adresses.Add(adr)
 
                 End Select
+            End If
 
-                If i = FileStringSplit.Length - 1 Then
-                    clients.Add(client)
-                End If
+            If i = FileStringSplit.Length - 1 Then
+                clients.Add(client)
             End If
         Next
 
