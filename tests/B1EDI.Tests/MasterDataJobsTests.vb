@@ -111,6 +111,32 @@ Public Class MasterDataJobsTests
         End Using
     End Sub
 
+    ' J24 (import half): a client file whose only client is its third and last row (no line break after it)
+    ' still makes that customer.
+    <Fact>
+    Public Sub TheSynchronisationReadsAFileOfOneClientOnItsLastRow()
+        Using comp As New StandInCompany("SBO_MD" & Guid.NewGuid().ToString("N").Substring(0, 6)),
+              saved As New SavedSettings(App, "ConfigCon\SQLServer", "ConfigCon\TypeServeur", "ConfigCon\SQLAuthModeWindows", "ConfigCon\CurrentProcess", "ConfigCon\ActiveFrom")
+            PointSettingsAt(comp)
+            comp.Sql("CREATE TABLE ""@IXVINOR_EDI_MAGFSF"" (""Code"" NVARCHAR(50), ""Name"" NVARCHAR(100), ""U_NumBoutiqueSAP"" NVARCHAR(50), ""U_NumBoutiqueER"" NVARCHAR(50)," &
+                     " ""U_ClientComptoire"" NVARCHAR(50), ""U_CompteCheque"" NVARCHAR(50), ""U_CompteTR"" NVARCHAR(50), ""U_CompteCB"" NVARCHAR(50)," &
+                     " ""U_CompteEspece"" NVARCHAR(50), ""U_ItemsTP"" NVARCHAR(50), ""U_MagasinCedant"" NVARCHAR(50));" &
+                     "INSERT INTO ""@IXVINOR_EDI_MAGFSF"" (""Code"", ""Name"", ""U_NumBoutiqueSAP"", ""U_NumBoutiqueER"") VALUES ('1', '1', '01', 'B01');")
+            Dim inDir As String = Directory.CreateDirectory(Path.Combine(comp.ServerDir, "partner_in")).FullName
+            File.WriteAllText(Path.Combine(inDir, "clients.csv"), String.Join(vbCrLf, "FMT;CLI_1.0", "BTQ;B01", "ENT;C902;Client Seul"))
+            Dim md As New MasterDataDefinition With {
+                .Sap_DB = comp.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager", .MasterData_EDIFile_Type = "EasyRestClient",
+                .MasterData_Actif = True, .MasterData_UseFTP = False, .MasterData_ImportActif = True,
+                .MasterData_Exported_Save_Dir = Path.Combine(comp.ServerDir, "sent"), .MasterData_Export_Local_Dir = Path.Combine(comp.ServerDir, "partner_out"),
+                .MasterData_Import_Local_Dir = inDir, .MasterData_Imported_Save_Dir = Path.Combine(comp.ServerDir, "integrated")}
+
+            Assert.True(md.Execute(True), md.LastErrorDescription)
+
+            Assert.Equal(1, md.Imported)
+            Assert.Equal("C902|Client Seul|C", comp.Sql("SELECT CardCode || '|' || CardName || '|' || CardType FROM OCRD;"))
+        End Using
+    End Sub
+
     ' J24 (export half): Fenbetor's synchronisation writes the items to send into its items file (AARjjjHHmm.TXT),
     ' kept in the folder of sent files and copied to the partner's folder, and records what was sent. The
     ' format's SQL install can't run on SQLite (see README): its category view is made here as that install does.
