@@ -1893,7 +1893,8 @@ Public Class Format_OASIS
             If dvStruct.Count > 0 Then bIsStructured = True
             ' This branch runs only when the delivery-note document type sets bParam1 and at
             ' least one line is a structured parent. Otherwise every line is packed by its own
-            ' pallet or parcel SSCC in the branch below.
+            ' pallet or parcel SSCC in the branch below, and a line with neither is written under
+            ' package 1.
             If DESADVTX2BOM_Ignore_Ingredient AndAlso bIsStructured Then
                 '----- Début modif ignore -----
                 'Rattachement de chaque ingrédient à sa ligne structurée
@@ -2260,6 +2261,10 @@ Public Class Format_OASIS
                 '----- Fin modif ignore -----
             Else
                 '----- Début sans prendre en compte les structurés -----
+                'Articles ni sur palette ni en colis : sous le colis d'entête 1
+                For Each DTRowArt As System.Data.DataRow In dvArticles.ToTable.Rows
+                    DESADVCreateLIN(Ret, DTRowArt, iLigN)
+                Next
                 '''''''''''''''''''''''''''''''''''
                 ' Bloc PAL-PAC-LIN 
                 ''''''''''''''''''''''''
