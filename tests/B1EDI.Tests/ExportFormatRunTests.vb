@@ -215,6 +215,29 @@ Public Class ExportFormatRunTests
         Assert.Equal("O|O", Company.Sql("SELECT group_concat(U_IXVINOR_B1E_ISEXP, '|') FROM OINV;"))
     End Sub
 
+    ' OASIS's despatch advice of a delivery of an order whose lines are on no pallet and in no parcel (the customer's
+    ' SQL functions that list them, no install makes): each line is written, under package 1.
+    <Fact>
+    Public Sub OasisDespatchAdviceWritesTheLinesOnNoPalletNorParcel()
+        Dim def = Save("OASIS", "LC")
+        Documents("RDR", "17")
+        Documents("DLN", "15")
+        Company.Sql("ALTER TABLE DLN1 ADD COLUMN BaseRef NVARCHAR(254);" &
+                    "UPDATE DLN1 SET BaseType = 17, BaseEntry = DocEntry, BaseLine = LineNum, BaseRef = DocEntry + 100, BaseAtCard = 'REF' || DocEntry; UPDATE ODLN SET U_SYMETIX_EDI_EmtCode = '3000000000001';")
+        Dim cn = modB1EDI.GetADOConnection(Company.CompanyDB)
+        cn.Execute("CREATE FUNCTION SYMETIX_fn_EDI_TX2_ODLNPalettes (@DocEntry INT) RETURNS TABLE AS RETURN SELECT NULL AS SSCCPal WHERE 1 = 0")
+        cn.Execute("CREATE FUNCTION SYMETIX_fn_EDI_TX2_ODLNColis (@DocEntry INT) RETURNS TABLE AS RETURN SELECT NULL AS SSCCPal, NULL AS SSCCCol WHERE 1 = 0")
+        cn.Execute("CREATE FUNCTION SYMETIX_fn_EDI_TX2_DESADVDLN1 (@DocEntry INT) RETURNS TABLE AS RETURN " &
+                   "SELECT L.VisOrder, L.ItemCode, L.Quantity, L.BaseAtCard, L.TreeType, I.CodeBars, D.DocDate, NULL AS SSCCPal, NULL AS SSCCCol " &
+                   "FROM DLN1 L INNER JOIN ODLN D ON D.DocEntry = L.DocEntry INNER JOIN OITM I ON I.ItemCode = L.ItemCode WHERE L.DocEntry = @DocEntry")
+
+        Run(def, "1|2")
+
+        Dim lines As String() = File.ReadAllLines(Directory.GetFiles(Out, "LC1.txt", SearchOption.AllDirectories).Single())
+        Assert.Equal({"CPS01", "LIN01000001" & "3760000000011", "LIN01000002" & "3760000000028"},
+                     lines.Where(Function(l) l.StartsWith("CPS01") OrElse l.StartsWith("LIN01")).Select(Function(l) Left(l, If(l.StartsWith("CPS01"), 5, 24))).ToArray())
+    End Sub
+
     ' EUROEDI on invoices of settings without a penalty rate, their lines without a public price: each invoice is
     ' written, one record a line (the payment terms PMD on the line after the company's REG).
     <Fact>
