@@ -213,6 +213,8 @@ Public Class Format_TELLEFEN_Commandes
                 Throw New ExceptionSysteme(ex.Message & vbNewLine & " (" & ex.StackTrace & ")")
             End Try
 
+            ' RetCreat stays True when no order was stored (none read, or Save answered Ignore).
+            If RetCreat Then Return en_ResultType.Ignore
             Return en_ResultType.Done
 
         Catch ex As Exception
