@@ -398,6 +398,29 @@ Public Class ImportJobsTests
         Assert.True(File.Exists(Path.Combine(impDir, "Imported", "CF_1.txt")))
     End Sub
 
+    ' J20, the same TELLEFEN order run on a test company (its name holds TEST): Base EDI stores no live order
+    ' there, so the run counts no document imported; the file still moves to "Imported".
+    <Fact>
+    Public Sub TellefenOrderOnATestCompanyIsNotCountedImported()
+        Using testCompany As New StandInCompany("SBO_TEST_" & Guid.NewGuid().ToString("N").Substring(0, 8))
+            GlobalSaveSetting(App, "ConfigCon", "SQLServer", testCompany.ServerDir, Nothing)
+            Dim impDir As String = Path.Combine(Root, "imp")
+            Directory.CreateDirectory(impDir)
+            File.WriteAllText(Path.Combine(impDir, "CF_1.txt"), "E;REF1;;14/12/2026" & vbCrLf & "L;1;;;;Article 1;ART1;;;;2;;10" & vbCrLf)
+            Dim imp As New ImportDefinition With {
+                .Import_Name = "Cdes Tellefen", .Sap_DB = testCompany.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
+                .Import_Input_EdiFileType = "TELLEFEN_Commandes", .Import_Input_EdiDocType = "CF", .Import_Actif = True,
+                .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CF", .Import_Dir_Save_ImportFile = impDir}
+            Files.Ship("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd")
+            Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
+
+            Assert.True(imp.Execute(True), imp.LastErrorDescription)
+
+            Assert.Equal(0, imp.Imported)
+            Assert.True(File.Exists(Path.Combine(impDir, "Imported", "CF_1.txt")))
+        End Using
+    End Sub
+
 #Region "Outils"
 
     ''' <summary>Base EDI installed and its EDI database made, holding order 1 (CMD1 of C100) with the Import_Ligne rows
