@@ -191,9 +191,9 @@ Public Class Format_ASSRECEPTION
                     rs.MoveNext()
 
                     ' A new document already holds one line, so another is opened only when a
-                    ' further row follows and a base entry has been set; this leaves no empty line
-                    ' after the last row.
-                    If Not rs.EoF And Not .BaseEntry = Nothing Then .Add()
+                    ' further row with a quantity > 0 follows and a base entry has been set; this
+                    ' leaves no empty line after the last row.
+                    If Not rs.EoF AndAlso Not .BaseEntry = Nothing AndAlso CInt(rs.Fields.Item("U_Quantity").Value) > 0 Then .Add()
 
                 Loop
 
