@@ -62,7 +62,7 @@ Public Class Format_ASSRECEPTION
     End Sub
 
     Public Overrides Function getselect(DocDef As clsDocTypeDefinition, Export_AllowExportErrDocs As Boolean, complement As String, Optional ByRef oComp As SAPbobsCOM.Company = Nothing, Optional pListType As en_TypeListDoc = en_TypeListDoc.A_exporter) As String
-        AddLog(AppName & "->" & FormatName & " : Start getselect(DocDef = " & DocDef.TypeCourt & ", Export_AllowExportErrDocs = " & Export_AllowExportErrDocs.ToString & ", complement = " & complement & ", oComp is " & IIf(oComp.Connected, "", "not") & " connected)", 4)
+        AddLog(AppName & "->" & FormatName & " : Start getselect(DocDef = " & DocDef.TypeCourt & ", Export_AllowExportErrDocs = " & Export_AllowExportErrDocs.ToString & ", complement = " & complement & ", oComp is " & IIf(oComp IsNot Nothing AndAlso oComp.Connected, "", "not") & " connected)", 4)
 
         ' Si l'objet demandé n'est pas le bon
         If Not (pListType = en_TypeListDoc.A_exporter) Then Return Nothing
