@@ -310,6 +310,13 @@ Public Class ExportJobsTests
         Assert.StartsWith("La demande de génération de réception de marchandises n°2 a créée le document SAP (BL Fournisseurs) n°", text)
     End Sub
 
+    ' ASSRECEPTION's list of pending requests asked without the optional company: the query of its view.
+    <Fact>
+    Public Sub ReceptionRequestsAreListedWithoutACompany()
+        Dim lf = CType(clsDocTypeDefinition.DocList("LF"), clsDocTypeDefinition)
+        Assert.Equal("SELECT * FROM ""dbo"".""OPT1_EDI_vw_EDICRM_DemandesReceptionsAchatsList"" ""v"" ", New Format_ASSRECEPTION().getselect(lf, False, ""))
+    End Sub
+
     ' J13 then J14 for TX2: saving the export of order responses installs the EDI base and the function
     ' SYMETIX_EDI_fnDocsSAPEDIInitial; the run writes the response to an order imported by EDI, with one line
     ' item per order line (the first as received, the second added in SAP).
