@@ -298,9 +298,9 @@ Public Class frmEnvoisRequetes
 
                 lstPlanifs.Items.Clear()
 
-                ' Plannifs is addressed from 1 to Count. The first list column holds that
-                ' position, and the update and delete handlers use it as the key.
-                For i As Integer = 1 To .Plannifs.Count
+                ' Plannifs is keyed by the number AddPlannif gave, with gaps where schedules were
+                ' deleted. The first list column holds that key, and the update and delete handlers use it.
+                For Each i As Integer In .Plannifs.Keys.Cast(Of Integer)().OrderBy(Function(k) k)
                     Plannification = CType(.Plannifs.Item(i), ExecutionProperties)
 
                     ListViewElem = lstPlanifs.Items.Add(i.ToString())

@@ -350,10 +350,10 @@ Public Class frmFilesTransferts
                 cZIPDelFileAfterDecompress.Checked = .ZIPDelFileAfterDecompress
 
                 lstPlanifs.Items.Clear()
-                ' Schedules are numbered from 1. The first column holds that number, and the
-                ' update and delete handlers pass it back to Plannifs, so it must stay a plain
-                ' integer.
-                For i = 1 To .Plannifs.Count
+                ' Schedules are keyed by the number AddPlannif gave, with gaps where schedules were
+                ' deleted. The first column holds that key, and the update and delete handlers pass
+                ' it back to Plannifs, so it must stay a plain integer.
+                For Each i In .Plannifs.Keys.Cast(Of Integer)().OrderBy(Function(k) k)
                     lEP = .Plannifs.Item(i)
                     lListItem = lstPlanifs.Items.Add(i.ToString)
                     lListItem.SubItems.Add(lEP.ToString)

@@ -434,8 +434,9 @@ Public Class frmImportBaseRefSolriTix
 
                 lstPlanifs.Items.Clear()
                 Dim Exe As ExecutionProperties
-                ' Schedules are read by key from 1 to Count, and the row number is that key.
-                For i As Integer = 1 To .Plannifs.Count
+                ' Schedules are read by the key AddPlannif gave, with gaps where schedules were
+                ' deleted, and the row number is that key.
+                For Each i As Integer In .Plannifs.Keys.Cast(Of Integer)().OrderBy(Function(k) k)
                     Exe = .Plannifs(i)
                     Dim lvitem As ListViewItem = lstPlanifs.Items.Add(i.ToString)
                     lvitem.SubItems.Add(Exe.ToString)
