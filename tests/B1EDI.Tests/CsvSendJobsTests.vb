@@ -19,7 +19,7 @@ Public Class CsvSendJobsTests
     Private ReadOnly CnxName As String = "CSV_" & Guid.NewGuid().ToString("N").Substring(0, 8)
     Private ReadOnly Saved As New SavedSettings(App, "Cnx\XML", "ConfigCon\ServeurSMTP", "ConfigCon\LoginSMTP", "ConfigCon\passSMTP",
         "ConfigCon\MailSupport", "ConfigCon\DefaultExpMail", "ConfigCon\CurrentProcess", "ConfigCon\ActiveFrom",
-        "ConfigImp\NbImports", "EnvoisReq\Clients J27", "EnvoisReq\Clients J27 (bis)", "EnvoisReq\Clients J28", "EnvoisReq\Erreur J28")
+        "ConfigImp\NbImports", "EnvoisReq\Clients J27", "EnvoisReq\Clients J27 (bis)", "EnvoisReq\Clients J27 (planifs)", "EnvoisReq\Clients J28", "EnvoisReq\Erreur J28")
 
     Public Sub New()
         Company.Sql("INSERT INTO OCRD (CardCode, CardName, CardType) VALUES ('C001', 'Client 1', 'C');" &
@@ -112,6 +112,33 @@ Public Class CsvSendJobsTests
             Dim names = Ctl(Of ListBox)(f, "lbEnvois").Items.Cast(Of Object)().Select(Function(o) o.ToString()).ToList()
             Assert.Contains("Clients J27", names)
             Assert.DoesNotContain("Clients J27 (bis)", names)
+        End Using
+    End Sub
+
+    ' J27: the second of three schedules is deleted and the send saved; shown again, it lists the two
+    ' schedules it keeps under their own numbers.
+    <Fact>
+    Public Sub SendShownAgainAfterAScheduleInTheMiddleIsDeleted()
+        Using f As New frmEnvoisRequetes, d As New Dialogs With {.OnWindow = Sub(w) Press(w, "Valider")}
+            f.Show()
+            Handler(f, "bNew_Click")
+            Ctl(Of TextBox)(f, "tNom").Text = "Clients J27 (planifs)"
+            Handler(f, "tNom_Validated")
+            Handler(f, "cbCnx_DropDown")
+            Ctl(Of ComboBox)(f, "cbCnx").Text = CnxName
+            Ctl(Of TextBox)(f, "tReq").Text = "SELECT ""CardCode"" FROM ""OCRD"""
+            Ctl(Of TextBox)(f, "tFileName").Text = "clients.csv"
+            Ctl(Of CheckBox)(f, "cSaveDatetimeLastSend").Checked = False
+            Ctl(Of TabControl)(f, "TabControl1").SelectedIndex = 1
+            Dim lst = Ctl(Of ListView)(f, "lstPlanifs")
+            For i As Integer = 1 To 3
+                Handler(f, "bNewPlannif_Click")
+            Next
+            lst.Items(1).Selected = True
+            Handler(f, "bDeletePlannif_Click")
+            Handler(f, "bSave_Click")
+            Assert.Equal({"Paramètres sauvegardés"}, d.Texts.ToArray())
+            Assert.Equal({"1", "3"}, lst.Items.Cast(Of ListViewItem)().Select(Function(it) it.Text).ToArray())
         End Using
     End Sub
 

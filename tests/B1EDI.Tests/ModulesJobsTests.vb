@@ -374,6 +374,38 @@ Public Class ModulesJobsTests
         End Using
     End Sub
 
+    ' J34: the second of three schedules is deleted and the transfer saved; shown again, it lists the two
+    ' schedules it keeps under their own numbers.
+    <Fact>
+    Public Sub FileTransferShownAgainAfterAScheduleInTheMiddleIsDeleted()
+        Const Section As String = modB1EDI.RegEntryFilesTransferts
+        Dim name As String = "Planifs " & CnxName
+        DefNames.Add(Section & "|" & name)
+
+        Using answers As New Dialogs, frm As New B1_EDI.frmFilesTransferts
+            frm.Show()
+            Handler(frm, "bNew_Click")
+            Ctl(Of TextBox)(frm, "tbName").Text = name
+            Handler(frm, "tNom_Validated")
+            Handler(frm, "cbCnx_DropDown")
+            Ctl(Of ComboBox)(frm, "cbCnx").SelectedItem = CnxName
+            Ctl(Of RadioButton)(frm, "rbSrcNetwork").Checked = True
+            Ctl(Of TextBox)(frm, "tbFilesPathInSrc").Text = Path.Combine(Root, "src", "lot.zip")
+            Ctl(Of TextBox)(frm, "tbSrcWorkPath").Text = Path.Combine(Root, "work")
+            For i As Integer = 1 To 3
+                frm.LoadedFilesTransfert.AddPlannif(New ExecutionProperties With {.ExecutionType = ExecutionProperties.Exec_Type.Regulier, .FreqScan = i, .ExecIntervalType = ExecutionProperties.Interval_Type.heures})
+            Next
+            Handler(frm, "bSave_Click")
+            Ctl(Of TabControl)(frm, "TabControl1").SelectedIndex = 3
+            Dim lst = Ctl(Of ListView)(frm, "lstPlanifs")
+            lst.Items(1).Selected = True
+            Handler(frm, "bDeletePlannif_Click")
+            Handler(frm, "bSave_Click")
+            Assert.Empty(answers.Texts)
+            Assert.Equal({"1", "3"}, lst.Items.Cast(Of ListViewItem)().Select(Function(it) it.Text).ToArray())
+        End Using
+    End Sub
+
     ' J35: a file named literally, in a local folder: Execute brings it into the work folder, unzips the archive
     ' where asked (dropping the archive), deletes it at the source as asked, and shows the row's state.
     <Fact>
