@@ -307,7 +307,7 @@ Partial Public Class ExportDefinition
             Return PDFRep
         End Get
         Set(ByVal Value As String)
-            PDFRep = Value.Trim
+            PDFRep = Trim(Value)
         End Set
     End Property
 
