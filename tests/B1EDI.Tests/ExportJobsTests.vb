@@ -132,6 +132,16 @@ Public Class ExportJobsTests
         Assert.True(deleted.UnInstall())
     End Sub
 
+    ' J13: a definition with a Crystal model joined as PDF and no PDF sub-folder is read back with its model.
+    <Fact>
+    Public Sub ExportDefinitionWithACrystalModelAndNoPdfFolderIsReadBackWhole()
+        Dim def = New ExportDefinition With {.Export_Name = "Factures PDF", .Export_Crystal_Model = "Facture.rpt", .Export_Crystal_JoinPDF = True}
+        Dim back = ExportDefinition.FromXML(def.ToXML())
+        Assert.Equal("Facture.rpt", back.Export_Crystal_Model)
+        Assert.True(back.Export_Crystal_JoinPDF)
+        Assert.Equal("", back.Export_Crystal_PDFRep)
+    End Sub
+
     ' J14: "Exécuter" stops at the licence; behind it the saved XML_STD definition writes one XML file per
     ' picked invoice and marks it exported; the invoice without a pick list is marked in error with the
     ' format's message and counted in NotExported.
