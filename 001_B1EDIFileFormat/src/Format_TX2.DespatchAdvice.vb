@@ -387,8 +387,8 @@ Partial Public Class Format_TX2
             oTableSscc = New DataView(oTable2, "[SSCCPal] IS NULL", "", DataViewRowState.CurrentRows)
             pNumColSansPal = oTableSscc.Count
 
-            ' Lines packed neither on a pallet nor in a parcel. They only decide whether the
-            ' packing block is opened.
+            ' Lines packed neither on a pallet nor in a parcel. Outside the assembly path they are
+            ' written under the shipment-level CPS 1.
             oTableN1 = New DataView(oTable, "[SSCCPal] IS NULL AND [SSCCCol] IS NULL", "", DataViewRowState.CurrentRows)
             pNumArtSansPal = oTableN1.Count
 
@@ -894,6 +894,11 @@ Partial Public Class Format_TX2
                     End If
                     'fin csp sup niveau palette
                 Else
+                    'Articles ni sur palette ni en colis : sous le CPS 1
+                    For Each oCurrRow In oTableN1.ToTable.Rows
+                        DESADVCreateLIN(funcBuffer, oCurrRow, lineNum)
+                    Next
+
                     'Si palettes existent
 
                     For Each oCurrRowA0 As DataRow In oTable3.Rows

@@ -267,7 +267,8 @@ Partial Public Class Format_WELTARIX
         ' Parcels without a pallet. They are counted for the totals PAC and written last at 662.
         Dim oDV_Col As New DataView(oDT_Col, "[SSCCPal] IS NULL", "", DataViewRowState.CurrentRows)
         Dim NbColColisSansPal As Integer = oDV_Col.Count
-        ' Lines in no packaging at all. They only take part in the check at 244.
+        ' Lines in no packaging at all. Outside the BOM grouping they are written under the first
+        ' CPS.
         Dim oDV_Lines As New DataView(oDT_Lines, "[SSCCPal] IS NULL AND [SSCCCol] IS NULL", "", DataViewRowState.CurrentRows)
         Dim NbLignesSansPalNiColis As Integer = oDV_Lines.Count
 
@@ -680,6 +681,10 @@ Partial Public Class Format_WELTARIX
                     End If
                 End If
             Else
+                'Articles ni sur palette ni en colis : sous le CPS 1
+                For Each oRowL As DataRow In oDV_Lines.ToTable.Rows
+                    DESADVCreateLIN(lsContent, oRowL, LineNumber)
+                Next
                 'Palettes, avec leurs colis ou leurs articles
                 For Each oRowPal As DataRow In oDT_Pal.Rows
                     Dim PalSSCC As String = oRowPal("SSCCPal").ToString
