@@ -220,6 +220,33 @@ Public Class ExportFormatRunTests
     <Fact>
     Public Sub OasisDespatchAdviceWritesTheLinesOnNoPalletNorParcel()
         Dim def = Save("OASIS", "LC")
+        DeliveriesOnNoPalletNorParcel()
+
+        Run(def, "1|2")
+
+        Dim lines As String() = File.ReadAllLines(Directory.GetFiles(Out, "LC1.txt", SearchOption.AllDirectories).Single())
+        Assert.Equal({"CPS01", "LIN01000001" & "3760000000011", "LIN01000002" & "3760000000028"},
+                     lines.Where(Function(l) l.StartsWith("CPS01") OrElse l.StartsWith("LIN01")).Select(Function(l) Left(l, If(l.StartsWith("CPS01"), 5, 24))).ToArray())
+    End Sub
+
+    ' TX2's and WELTARIX's despatch advices of the same deliveries: each line is written, under package 1.
+    <Theory>
+    <InlineData("TX2")>
+    <InlineData("WELTARIX")>
+    Public Sub DespatchAdvicesWriteTheLinesOnNoPalletNorParcel(ByVal pFormat As String)
+        Dim def = Save(pFormat, "LC")
+        DeliveriesOnNoPalletNorParcel()
+
+        Run(def, "1|2")
+
+        Dim lines As String() = File.ReadAllLines(Directory.GetFiles(Out, "LC1.txt", SearchOption.AllDirectories).Single())
+        Assert.Equal({"CPS01", "LIN01000001" & "3760000000011", "LIN01000002" & "3760000000028"},
+                     lines.Where(Function(l) l.StartsWith("CPS01") OrElse l.StartsWith("LIN01")).Select(Function(l) Left(l, If(l.StartsWith("CPS01"), 5, 24))).ToArray())
+    End Sub
+
+    ''' <summary>Deliveries 1 and 2 of orders 1 and 2, their lines on no pallet and in no parcel (the customer's SQL
+    ''' functions that list them, no install makes).</summary>
+    Private Sub DeliveriesOnNoPalletNorParcel()
         Documents("RDR", "17")
         Documents("DLN", "15")
         Company.Sql("ALTER TABLE DLN1 ADD COLUMN BaseRef NVARCHAR(254);" &
@@ -230,12 +257,6 @@ Public Class ExportFormatRunTests
         cn.Execute("CREATE FUNCTION SYMETIX_fn_EDI_TX2_DESADVDLN1 (@DocEntry INT) RETURNS TABLE AS RETURN " &
                    "SELECT L.VisOrder, L.ItemCode, L.Quantity, L.BaseAtCard, L.TreeType, I.CodeBars, D.DocDate, NULL AS SSCCPal, NULL AS SSCCCol " &
                    "FROM DLN1 L INNER JOIN ODLN D ON D.DocEntry = L.DocEntry INNER JOIN OITM I ON I.ItemCode = L.ItemCode WHERE L.DocEntry = @DocEntry")
-
-        Run(def, "1|2")
-
-        Dim lines As String() = File.ReadAllLines(Directory.GetFiles(Out, "LC1.txt", SearchOption.AllDirectories).Single())
-        Assert.Equal({"CPS01", "LIN01000001" & "3760000000011", "LIN01000002" & "3760000000028"},
-                     lines.Where(Function(l) l.StartsWith("CPS01") OrElse l.StartsWith("LIN01")).Select(Function(l) Left(l, If(l.StartsWith("CPS01"), 5, 24))).ToArray())
     End Sub
 
     ' EUROEDI on invoices of settings without a penalty rate, their lines without a public price: each invoice is
