@@ -90,7 +90,8 @@ Public Class Format_ASSRECEPTION
         AddLog(AppName & "->" & FormatName & " : Start GenereDoc(oComp is " & IIf(oComp.Connected, "", "not") & " connected, DocType = " & DocType.TypeCourt & ", DocEntry = " & DocEntry & ")", 4)
 
         Dim rs As SAPbobsCOM.Recordset = oComp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-
+        Dim pFileName As String = ""
+        Dim sr As StreamWriter = Nothing
 
         Try
             AddLog(AppName & "->" & FormatName & " : GenereDoc n°" & DocEntry & " : Initialisation", 5)
@@ -101,8 +102,6 @@ Public Class Format_ASSRECEPTION
 
             ' The list holds at most the single file of the current request.
             File.Clear()
-
-            Dim pFileName As String = ""
 
             Dim sSql As String = ""
 
@@ -131,9 +130,9 @@ Public Class Format_ASSRECEPTION
             If newDoc Is Nothing Then Throw New System.Exception("Le type de document " & DocType.TypeLong & " n'est pas géré pour ce format")
 
             AddLog(AppName & "->" & FormatName & " : GenereDoc n°" & DocEntry & " : Création du fichier """ & DirectoryName & "\" & pFileName & """", 5)
-            ' The file is opened before the query runs, and on any error it is dropped from the
-            ' list by File.Clear.
-            Dim sr As StreamWriter = New StreamWriter(DirectoryName & "\" & pFileName, False, System.Text.Encoding.UTF8)
+            ' The file is opened before the query runs; on any error it is closed, deleted and
+            ' dropped from the list by File.Clear.
+            sr = New StreamWriter(DirectoryName & "\" & pFileName, False, System.Text.Encoding.UTF8)
 
             Dim BPLId As String = ""
             Dim QteLigne As Integer
@@ -238,6 +237,12 @@ Public Class Format_ASSRECEPTION
             If IXVINOR_SBOClass.SBOTools.InTransaction Then IXVINOR_SBOClass.SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack)
 
             modFileFormatTools.ReleaseComObject(rs)
+
+            ' A writer still open here holds a partial file: it is closed and deleted.
+            If sr IsNot Nothing Then
+                sr.Close()
+                IO.File.Delete(DirectoryName & "\" & pFileName)
+            End If
 
             LastErrorString = ex.Message
 
