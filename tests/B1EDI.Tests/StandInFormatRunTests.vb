@@ -38,14 +38,16 @@ Public Class StandInFormatRunTests
         Assert.Equal(6.0, f.GetWeight(Comp, "C100", "", "", "ART2", 12))
     End Sub
 
-    ' A Base EDI order export whose content query fails (the company has no EDI database) leaves no file behind.
+    ' A Base EDI order export whose content query fails (the company has no EDI database) leaves no file behind;
+    ' so does an ASSRECEPTION export of a request whose query fails (the company has no function of its install).
     <Theory>
-    <InlineData(GetType(Format_BaseEDI))>
-    <InlineData(GetType(Format_BaseEDI_Carton))>
-    Public Sub BaseEdiExportWhoseQueryFailsLeavesNoFile(ByVal pFormat As Type)
+    <InlineData(GetType(Format_BaseEDI), "17", "CC")>
+    <InlineData(GetType(Format_BaseEDI_Carton), "17", "CC")>
+    <InlineData(GetType(Format_ASSRECEPTION), "20", "LF")>
+    Public Sub BaseEdiExportWhoseQueryFailsLeavesNoFile(ByVal pFormat As Type, ByVal pObjType As String, ByVal pType As String)
         Dim f = CType(Activator.CreateInstance(pFormat), clsFileFormatType)
         f.DirectoryName = Directory.CreateDirectory(Path.Combine(Company.ServerDir, "out")).FullName
-        f.GenereDoc(Comp, New clsDocTypeDefinition With {.ObjType = "17", .TypeCourt = "CC"}, "1")
+        f.GenereDoc(Comp, New clsDocTypeDefinition With {.ObjType = pObjType, .TypeCourt = pType}, "1")
         Assert.NotEqual("", f.LastErrorString)
         Assert.Empty(Directory.GetFiles(f.DirectoryName))
     End Sub
