@@ -277,7 +277,7 @@ Public Class Format_CLIENTCALVAREX
         ' Only the to-export list is supported. Other list types get Nothing.
         If pListType <> en_TypeListDoc.A_exporter Then Return Nothing
 
-        AddLog(AppName + "->" + FormatName + " : Start getselect(DocDef = " + DocDef.TypeCourt + ", Export_AllowExportErrDocs = " + Export_AllowExportErrDocs.ToString + ", complement = " + complement + ", oComp is " + IIf(oComp.Connected, "", "not") + " connected)", 4)
+        AddLog(AppName + "->" + FormatName + " : Start getselect(DocDef = " + DocDef.TypeCourt + ", Export_AllowExportErrDocs = " + Export_AllowExportErrDocs.ToString + ", complement = " + complement + ", oComp is " + IIf(oComp IsNot Nothing AndAlso oComp.Connected, "", "not") + " connected)", 4)
         Dim s As String = ""
         Select Case DocDef.ObjType
             Case SAPbobsCOM.BoObjectTypes.oDeliveryNotes
