@@ -320,11 +320,14 @@ Public Class ExportJobsTests
         Assert.StartsWith("La demande de génération de réception de marchandises n°2 a créée le document SAP (BL Fournisseurs) n°", text)
     End Sub
 
-    ' ASSRECEPTION's list of pending requests asked without the optional company: the query of its view.
-    <Fact>
-    Public Sub ReceptionRequestsAreListedWithoutACompany()
-        Dim lf = CType(clsDocTypeDefinition.DocList("LF"), clsDocTypeDefinition)
-        Assert.Equal("SELECT * FROM ""dbo"".""OPT1_EDI_vw_EDICRM_DemandesReceptionsAchatsList"" ""v"" ", New Format_ASSRECEPTION().getselect(lf, False, ""))
+    ' ASSRECEPTION's list of pending requests, and CLIENTCALVAREX's of partners for the stock, asked without the
+    ' optional company: the query of its view or table.
+    <Theory>
+    <InlineData(GetType(Format_ASSRECEPTION), "LF", "SELECT * FROM ""dbo"".""OPT1_EDI_vw_EDICRM_DemandesReceptionsAchatsList"" ""v"" ")>
+    <InlineData(GetType(Format_CLIENTCALVAREX), "CP", "SELECT DISTINCT CardCode FROM OCRD WHERE U_MG2S_EDI_CPLExSt = 'Y'")>
+    Public Sub ReceptionRequestsAreListedWithoutACompany(ByVal pFormat As Type, ByVal pType As String, ByVal pQuery As String)
+        Dim def = CType(clsDocTypeDefinition.DocList(pType), clsDocTypeDefinition)
+        Assert.Equal(pQuery, CType(Activator.CreateInstance(pFormat), clsFileFormatType).getselect(def, False, ""))
     End Sub
 
     ' J13 then J14 for TX2: saving the export of order responses installs the EDI base and the function
