@@ -190,7 +190,7 @@ Partial Public Class Format_BaseEDI
                 _PK = CInt(RST.Fields.Item("Code").Value)
                 _CodeLine = "U_" & RST.Fields.Item("Name").Value.ToString
                 ' RS must have a column "U_" & Name for every listed field. A missing column
-                ' throws, and the Catch below ends the loop.
+                ' throws, and the Catch below passes the error to the caller.
                 _CodeLineValue = RS.Fields.Item(_CodeLine).Value.ToString
                 _TypeLine = RST.Fields.Item("TypeID").Value.ToString
 
@@ -211,8 +211,7 @@ Partial Public Class Format_BaseEDI
                         _CodeLineValue = Objets.ValClean(_CodeLineValue, False, True)
 
                     Case Else
-                        ' This throw is caught by the enclosing Try. An unknown type therefore
-                        ' stops the loop, and the text replaced up to that point is returned.
+                        ' The enclosing Try releases the list and passes this error to the caller.
                         Throw New Exception("getRFToReq : Gestion de la ZU n°" & _PK.ToString & " (" & _CodeLine & ") => Le type de ZU " & _TypeLine & " n'est pas pris en compte dans " & AppName & "")
 
                 End Select
@@ -234,6 +233,7 @@ Partial Public Class Format_BaseEDI
         Catch ex As Exception
 
             modFileFormatTools.ReleaseComObject(RST)
+            Throw
 
         End Try
 

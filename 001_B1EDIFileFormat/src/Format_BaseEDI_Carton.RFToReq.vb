@@ -154,6 +154,7 @@ Partial Public Class Format_BaseEDI_Carton
             modFileFormatTools.ReleaseComObject(BOZUList)
         Catch ex As Exception
             modFileFormatTools.ReleaseComObject(BOZUList)
+            Throw
         End Try
 
     End Function
