@@ -374,6 +374,24 @@ Public Class ImportJobsTests
         Assert.Equal("1|1", Company.Sql("SELECT ExpnsCode || '|' || CAST(LineTotal AS INTEGER) FROM RDR2"))
     End Sub
 
+    ' J20, Base EDI whose shipping-cost query reads the order's user field listed first in the document user fields
+    ' (@IXVINOR_EDI_ZUDOC) through $[$ZU_0.0.0]: the EDI order's value takes its place, and its freight is charged.
+    <Fact>
+    Public Sub BaseEdiImportChargesTheFreightOfAQueryReadingAUserField()
+        Dim cnEdi As ADODB.Connection = Nothing
+        Dim imp = BaseEdiOrder("(1, 0, 'ART1', 2, 10)", "N", cnEdi)
+        cnEdi.Execute("ALTER TABLE Import_Entete ADD U_SYMETIX_EDI_EmtCode NVARCHAR(50)")
+        cnEdi.Execute("UPDATE Import_Entete SET U_SYMETIX_EDI_EmtCode = 'EMT1'")
+        Company.Sql("INSERT INTO OEXD (ExpnsCode, ExpnsName) VALUES (1, 'Port');" &
+                    "INSERT INTO ""@IXVINOR_EDI_ZUDOC"" (Code, Name) VALUES ('1', 'SYMETIX_EDI_EmtCode');" &
+                    "UPDATE ""@IXVINOR_EDI_PARAMBASE"" SET U_ReqPort = 'SELECT 1, 7 WHERE $[$ZU_0.0.0] = ''EMT1''';")
+
+        Assert.True(imp.Execute(True), imp.LastErrorDescription)
+
+        Assert.Equal(1, imp.Imported)
+        Assert.Equal("1|7", Company.Sql("SELECT ExpnsCode || '|' || CAST(LineTotal AS INTEGER) FROM RDR3"))
+    End Sub
+
     ' J18 + J20, TELLEFEN orders into the EDI database that saving the import made (its install runs Base EDI's:
     ' tables, procedures): the run stores the file's order there; OPT1_B1EDI_spCheckData_BaseEDI's rows flag it
     ' (AccuseB1EDI: it has no customer), then the notification procedure the install made logs why it waits, and
