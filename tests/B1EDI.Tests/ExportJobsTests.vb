@@ -132,6 +132,16 @@ Public Class ExportJobsTests
         Assert.True(deleted.UnInstall())
     End Sub
 
+    ' J13: a definition with a Crystal model joined as PDF and no PDF sub-folder is read back with its model.
+    <Fact>
+    Public Sub ExportDefinitionWithACrystalModelAndNoPdfFolderIsReadBackWhole()
+        Dim def = New ExportDefinition With {.Export_Name = "Factures PDF", .Export_Crystal_Model = "Facture.rpt", .Export_Crystal_JoinPDF = True}
+        Dim back = ExportDefinition.FromXML(def.ToXML())
+        Assert.Equal("Facture.rpt", back.Export_Crystal_Model)
+        Assert.True(back.Export_Crystal_JoinPDF)
+        Assert.Equal("", back.Export_Crystal_PDFRep)
+    End Sub
+
     ' J14: "Exécuter" stops at the licence; behind it the saved XML_STD definition writes one XML file per
     ' picked invoice and marks it exported; the invoice without a pick list is marked in error with the
     ' format's message and counted in NotExported.
@@ -308,6 +318,16 @@ Public Class ExportJobsTests
         Assert.Equal("1|OK" & vbLf & "2|OK", Company.Sql("SELECT Code || '|' || U_StatutGeneration FROM ""@MG2S_DVTC_ASR_ENT"" ORDER BY Code;"))
         Dim text As String = File.ReadAllText(Directory.GetFiles(Path.Combine(Root, "out"), "LF_*_2.txt", SearchOption.AllDirectories).Single())
         Assert.StartsWith("La demande de génération de réception de marchandises n°2 a créée le document SAP (BL Fournisseurs) n°", text)
+    End Sub
+
+    ' ASSRECEPTION's list of pending requests, and CLIENTCALVAREX's of partners for the stock, asked without the
+    ' optional company: the query of its view or table.
+    <Theory>
+    <InlineData(GetType(Format_ASSRECEPTION), "LF", "SELECT * FROM ""dbo"".""OPT1_EDI_vw_EDICRM_DemandesReceptionsAchatsList"" ""v"" ")>
+    <InlineData(GetType(Format_CLIENTCALVAREX), "CP", "SELECT DISTINCT CardCode FROM OCRD WHERE U_MG2S_EDI_CPLExSt = 'Y'")>
+    Public Sub ReceptionRequestsAreListedWithoutACompany(ByVal pFormat As Type, ByVal pType As String, ByVal pQuery As String)
+        Dim def = CType(clsDocTypeDefinition.DocList(pType), clsDocTypeDefinition)
+        Assert.Equal(pQuery, CType(Activator.CreateInstance(pFormat), clsFileFormatType).getselect(def, False, ""))
     End Sub
 
     ' J13 then J14 for TX2: saving the export of order responses installs the EDI base and the function

@@ -208,6 +208,26 @@ Public Class ImportFormatRunTests
         Assert.Equal("TX001|DEP1", Edi("SELECT DocClientNum || '|' || DocCardClientCode FROM Import_Entete"))
     End Sub
 
+    ' TX2 on a company whose eco-fees are the tables of eco-taxes (the install's answer "Non"), the import asked to
+    ' subtract the taxes: the order is stored, its line priced as SAP prices it less the item's eco-tax.
+    <Fact>
+    Public Sub Tx2OrderSubtractsTheEcoTaxOfItsLine()
+        Dim fmt = CType(clsFormatTypeDefinition.FileTypes("BASEEDICarton"), clsFileFormatType)
+        Dialogs.Answering(Sub() fmt.CheckInstall(modB1EDI.GetConnection(Company.CompanyDB, "manager", "manager")), DialogResult.No)
+        Dim imp = Save("TX2", "CC")
+        imp.Import_TaxesSubtract = True
+        Company.Sql("UPDATE OCRD SET U_IXVINOR_EDI_EAN = '3012345000011' WHERE CardCode = 'C100'; UPDATE OITM SET SWeight1 = 0;" &
+                    "INSERT INTO ""@PMX_PLTY"" (Code, Name) VALUES ('P1', 'P1'); UPDATE OCRD SET U_PMX_PLTY = 'P1', U_IXVINOR_Grpmt = 'G1';" &
+                    "INSERT INTO ""@IXVINOR_EDI_PARAMBASE"" (Code, Name, U_UseStdPriceDet) VALUES ('1', '1', 'Y');" &
+                    "INSERT INTO ITM1 (ItemCode, PriceList, Price) VALUES ('ART2', 1, 10);" &
+                    "INSERT INTO OEXD (ExpnsCode, ExpnsName) VALUES (5, 'Eco-participation');" &
+                    "INSERT INTO ""@OPT1_ECOTAXE"" (Code, Name, U_ExpnsCode, U_Amount) VALUES ('ECO1', 'Eco 1', 5, 0.5);" &
+                    "UPDATE OITM SET U_OPT1_Eco1 = 'ECO1' WHERE ItemCode = 'ART2';")
+
+        Assert.Equal("Imported: ORD1.txt; Error: ", Run(imp, "ORD1.txt", FixedOrder("TX001", "3012345000011", "ART2|3760000000028|1")))
+        Assert.Equal("ART2x1@9.5", Edi("SELECT ItemCode || 'x' || CAST(Quantity AS INT) || '@' || UnitPrice FROM Import_Ligne"))
+    End Sub
+
     ' OpenTrans: an order of a buyer known by its GLN (the first of its party ids) and by the EANs of its addresses
     ' is stored in the EDI database, a line without PRICE_QUANTITY at its price for one unit.
     <Fact>
@@ -237,6 +257,30 @@ Public Class ImportFormatRunTests
 
         Assert.Equal("Imported: ORD1.txt; Error: ", Run(imp, "ORD1.txt", order))
         Assert.Equal("EU001|C100|ART1x2@10", Edi("SELECT E.DocClientNum || '|' || E.DocCardCode || '|' || L.ItemCode || 'x' || CAST(L.Quantity AS INT) || '@' || CAST(L.UnitPrice AS INT) FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI"))
+    End Sub
+
+    ' WELTARIX: a supplier invoice of 5 ART1 on order 9001, whose line was received 2 by a receipt based on it and
+    ' 1 + 1 by two receipts tagged with the order's number: 4 are open to invoice, so the invoice is mailed back
+    ' as refused and makes no draft.
+    <Fact>
+    Public Sub WeltarixInvoiceBeyondTheOpenReceiptsOfItsOrderIsRefused()
+        Dim imp = Save("WELTARIX", "FF")
+        Company.Sql("INSERT INTO OCRD (CardCode, CardName, CardType, GlblLocNum) VALUES ('F100', 'Fournisseur Alpha', 'S', '4031636000462'); UPDATE OITM SET U_BLOQUE = 'N';" &
+                    "INSERT INTO OPOR (DocEntry, DocNum, ObjType, DocType, DocStatus, CANCELED, CardCode) VALUES (7, 9001, '22', 'I', 'O', 'N', 'F100');" &
+                    "INSERT INTO POR1 (DocEntry, LineNum, ObjType, ItemCode, Quantity, OpenQty, OpenCreQty, Price, LineStatus, BaseType) VALUES (7, 0, '22', 'ART1', 4, 0, 0, 10, 'C', -1);" &
+                    "INSERT INTO OPDN (DocEntry, DocNum, ObjType, DocType, DocStatus, CANCELED, CardCode, U_OPORDocNum) VALUES (11, 7001, '20', 'I', 'O', 'N', 'F100', NULL), (12, 7002, '20', 'I', 'O', 'N', 'F100', 9001), (13, 7003, '20', 'I', 'O', 'N', 'F100', 9001);" &
+                    "INSERT INTO PDN1 (DocEntry, LineNum, ObjType, ItemCode, Quantity, OpenQty, OpenCreQty, Price, LineStatus, BaseType, BaseEntry, BaseLine) VALUES (11, 0, '20', 'ART1', 2, 2, 2, 10, 'O', 22, 7, 0), (12, 0, '20', 'ART1', 1, 1, 1, 10, 'O', -1, NULL, NULL), (13, 0, '20', 'ART1', 1, 1, 1, 10, 'O', -1, NULL, NULL);")
+        Dim invoice As String = "UNA:+.? 'UNB+UNOC:3+4031636000462:14+3012345000004:14+261214:1030+INV001'UNH+1+INVOIC:D:96A:UN:EAN008'BGM+380:::Facture+INV001+9'DTM+137:20261214:102'RFF+ON:09001'" &
+            "LIN+1++3760000000011:EN'PIA+1+REF011:SA'QTY+47:5'PRI+AAB:10'PRI+AAA:10'UNS+S'CNT+2:1'UNT+20+1'UNZ+1+INV001'"
+
+        ' The format mails its refusal (no job error: an empty bracket) from and through its own library's settings.
+        Using mail As New SavedSettings(modFileFormatTools.AppName, "ConfigCon\DefaultExpMail", "ConfigCon\ServeurSMTP")
+            GlobalSaveSetting(modFileFormatTools.AppName, "ConfigCon", "DefaultExpMail", "edi@example.com", Nothing)
+            GlobalSaveSetting(modFileFormatTools.AppName, "ConfigCon", "ServeurSMTP", "127.0.0.1:" & Smtp.Port.ToString, Nothing)
+            Assert.Equal("Imported: ; Error:  []", Run(imp, "INV1.txt", invoice))
+        End Using
+        Assert.Contains("La quantité ouverte '4' dans la commande", String.Concat(Smtp.Mails.Select(Function(m) SmtpSink.Decode(m))))
+        Assert.Equal("0", Company.Sql("SELECT COUNT(*) FROM ODRF"))
     End Sub
 
     ' CDE_CALLEVEL: an xCBL order (its input type DC, the sales quotation) of a customer known by its core name (the

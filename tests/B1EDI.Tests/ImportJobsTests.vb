@@ -374,6 +374,24 @@ Public Class ImportJobsTests
         Assert.Equal("1|1", Company.Sql("SELECT ExpnsCode || '|' || CAST(LineTotal AS INTEGER) FROM RDR2"))
     End Sub
 
+    ' J20, Base EDI whose shipping-cost query reads the order's user field listed first in the document user fields
+    ' (@IXVINOR_EDI_ZUDOC) through $[$ZU_0.0.0]: the EDI order's value takes its place, and its freight is charged.
+    <Fact>
+    Public Sub BaseEdiImportChargesTheFreightOfAQueryReadingAUserField()
+        Dim cnEdi As ADODB.Connection = Nothing
+        Dim imp = BaseEdiOrder("(1, 0, 'ART1', 2, 10)", "N", cnEdi)
+        cnEdi.Execute("ALTER TABLE Import_Entete ADD U_SYMETIX_EDI_EmtCode NVARCHAR(50)")
+        cnEdi.Execute("UPDATE Import_Entete SET U_SYMETIX_EDI_EmtCode = 'EMT1'")
+        Company.Sql("INSERT INTO OEXD (ExpnsCode, ExpnsName) VALUES (1, 'Port');" &
+                    "INSERT INTO ""@IXVINOR_EDI_ZUDOC"" (Code, Name) VALUES ('1', 'SYMETIX_EDI_EmtCode');" &
+                    "UPDATE ""@IXVINOR_EDI_PARAMBASE"" SET U_ReqPort = 'SELECT 1, 7 WHERE $[$ZU_0.0.0] = ''EMT1''';")
+
+        Assert.True(imp.Execute(True), imp.LastErrorDescription)
+
+        Assert.Equal(1, imp.Imported)
+        Assert.Equal("1|7", Company.Sql("SELECT ExpnsCode || '|' || CAST(LineTotal AS INTEGER) FROM RDR3"))
+    End Sub
+
     ' J18 + J20, TELLEFEN orders into the EDI database that saving the import made (its install runs Base EDI's:
     ' tables, procedures): the run stores the file's order there; OPT1_B1EDI_spCheckData_BaseEDI's rows flag it
     ' (AccuseB1EDI: it has no customer), then the notification procedure the install made logs why it waits, and
@@ -396,6 +414,29 @@ Public Class ImportJobsTests
         Assert.Equal("REF1|True|ART1|20", String.Join("|", {0, 1, 3, 4}.Select(Function(i) rs.Fields(i).Value.ToString())))
         Assert.Equal("Client inconnu :", rs.Fields(2).Value.ToString().TrimEnd())
         Assert.True(File.Exists(Path.Combine(impDir, "Imported", "CF_1.txt")))
+    End Sub
+
+    ' J20, the same TELLEFEN order run on a test company (its name holds TEST): Base EDI stores no live order
+    ' there, so the run counts no document imported; the file still moves to "Imported".
+    <Fact>
+    Public Sub TellefenOrderOnATestCompanyIsNotCountedImported()
+        Using testCompany As New StandInCompany("SBO_TEST_" & Guid.NewGuid().ToString("N").Substring(0, 8))
+            GlobalSaveSetting(App, "ConfigCon", "SQLServer", testCompany.ServerDir, Nothing)
+            Dim impDir As String = Path.Combine(Root, "imp")
+            Directory.CreateDirectory(impDir)
+            File.WriteAllText(Path.Combine(impDir, "CF_1.txt"), "E;REF1;;14/12/2026" & vbCrLf & "L;1;;;;Article 1;ART1;;;;2;;10" & vbCrLf)
+            Dim imp As New ImportDefinition With {
+                .Import_Name = "Cdes Tellefen", .Sap_DB = testCompany.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
+                .Import_Input_EdiFileType = "TELLEFEN_Commandes", .Import_Input_EdiDocType = "CF", .Import_Actif = True,
+                .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CF", .Import_Dir_Save_ImportFile = impDir}
+            Files.Ship("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd")
+            Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
+
+            Assert.True(imp.Execute(True), imp.LastErrorDescription)
+
+            Assert.Equal(0, imp.Imported)
+            Assert.True(File.Exists(Path.Combine(impDir, "Imported", "CF_1.txt")))
+        End Using
     End Sub
 
 #Region "Outils"
