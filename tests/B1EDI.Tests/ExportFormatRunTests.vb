@@ -215,22 +215,10 @@ Public Class ExportFormatRunTests
         Assert.Equal("O|O", Company.Sql("SELECT group_concat(U_IXVINOR_B1E_ISEXP, '|') FROM OINV;"))
     End Sub
 
-    ' OASIS's despatch advice of a delivery of an order whose lines are on no pallet and in no parcel (the customer's
-    ' SQL functions that list them, no install makes): each line is written, under package 1.
-    <Fact>
-    Public Sub OasisDespatchAdviceWritesTheLinesOnNoPalletNorParcel()
-        Dim def = Save("OASIS", "LC")
-        DeliveriesOnNoPalletNorParcel()
-
-        Run(def, "1|2")
-
-        Dim lines As String() = File.ReadAllLines(Directory.GetFiles(Out, "LC1.txt", SearchOption.AllDirectories).Single())
-        Assert.Equal({"CPS01", "LIN01000001" & "3760000000011", "LIN01000002" & "3760000000028"},
-                     lines.Where(Function(l) l.StartsWith("CPS01") OrElse l.StartsWith("LIN01")).Select(Function(l) Left(l, If(l.StartsWith("CPS01"), 5, 24))).ToArray())
-    End Sub
-
-    ' TX2's and WELTARIX's despatch advices of the same deliveries: each line is written, under package 1.
+    ' OASIS's, TX2's and WELTARIX's despatch advices of deliveries of orders whose lines are on no pallet and in no
+    ' parcel: each line is written, under package 1.
     <Theory>
+    <InlineData("OASIS")>
     <InlineData("TX2")>
     <InlineData("WELTARIX")>
     Public Sub DespatchAdvicesWriteTheLinesOnNoPalletNorParcel(ByVal pFormat As String)
