@@ -325,7 +325,7 @@ Public Class ExportJobsTests
     <Theory>
     <InlineData(GetType(Format_ASSRECEPTION), "LF", "SELECT * FROM ""dbo"".""OPT1_EDI_vw_EDICRM_DemandesReceptionsAchatsList"" ""v"" ")>
     <InlineData(GetType(Format_CLIENTCALVAREX), "CP", "SELECT DISTINCT CardCode FROM OCRD WHERE U_MG2S_EDI_CPLExSt = 'Y'")>
-    Public Sub ReceptionRequestsAreListedWithoutACompany(ByVal pFormat As Type, ByVal pType As String, ByVal pQuery As String)
+    Public Sub ExportListsAreQueriedWithoutACompany(ByVal pFormat As Type, ByVal pType As String, ByVal pQuery As String)
         Dim def = CType(clsDocTypeDefinition.DocList(pType), clsDocTypeDefinition)
         Assert.Equal(pQuery, CType(Activator.CreateInstance(pFormat), clsFileFormatType).getselect(def, False, ""))
     End Sub

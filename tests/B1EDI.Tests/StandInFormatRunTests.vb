@@ -44,7 +44,7 @@ Public Class StandInFormatRunTests
     <InlineData(GetType(Format_BaseEDI), "17", "CC")>
     <InlineData(GetType(Format_BaseEDI_Carton), "17", "CC")>
     <InlineData(GetType(Format_ASSRECEPTION), "20", "LF")>
-    Public Sub BaseEdiExportWhoseQueryFailsLeavesNoFile(ByVal pFormat As Type, ByVal pObjType As String, ByVal pType As String)
+    Public Sub ExportWhoseQueryFailsLeavesNoFile(ByVal pFormat As Type, ByVal pObjType As String, ByVal pType As String)
         Dim f = CType(Activator.CreateInstance(pFormat), clsFileFormatType)
         f.DirectoryName = Directory.CreateDirectory(Path.Combine(Company.ServerDir, "out")).FullName
         f.GenereDoc(Comp, New clsDocTypeDefinition With {.ObjType = pObjType, .TypeCourt = pType}, "1")
