@@ -1032,7 +1032,7 @@ Public Class Format_OASIS
             If dblDiscountLn <> 0 Then
                 AddLog("Format TX2 GenereINVOIC : ALC02", EDILogType.logDetailed)
                 Ret.Append("ALC02")
-                If dblDiscountLn < 0 Then
+                If dblDiscountLn > 0 Then
                     Ret.Append("A ")
                 Else
                     Ret.Append("C ")
@@ -1051,12 +1051,12 @@ Public Class Format_OASIS
                 Ret.AppendLine(StrToXCar("", 35, " ", True))
                 AddLog("Format TX2 GenereINVOIC : PCD03", EDILogType.logDetailed)
                 Ret.Append("PCD03")
-                If dblDiscountLn < 0 Then
+                If dblDiscountLn > 0 Then
                     Ret.Append("2  ")
                 Else
                     Ret.Append("1  ")
                 End If
-                Ret.AppendLine(DblToStr(dblDiscountLn, 3, 10))
+                Ret.AppendLine(DblToStr(Math.Abs(dblDiscountLn), 3, 10))
                 AddLog("Format TX2 GenereINVOIC : TAX04", EDILogType.logDetailed)
                 Ret.Append("TAX04")
                 Ret.Append("7  ")

@@ -1282,12 +1282,12 @@ Partial Public Class Format_TX2
             modFileFormatTools.AddLog("Format TX2 GenereINVOIC : Fin TAX03", 3)
 
             ' A per-line allowance/charge group is written only for a non-zero line discount, and
-            ' the sign picks the codes. Negative gives A, FI and PCD qualifier 2. Positive gives
-            ' C, TD and qualifier 1. dDiscount is passed to PCD03 unchanged.
+            ' the sign picks the codes. Positive (a discount) gives A, TD and PCD qualifier 2.
+            ' Negative (a surcharge) gives C, FI and qualifier 1. PCD03 gets dDiscount's magnitude.
             If dDiscount <> 0 Then
                 modFileFormatTools.AddLog("Format TX2 GenereINVOIC : ALC02", 3)
                 sbTX2.Append("ALC02")
-                If dDiscount < 0 Then
+                If dDiscount > 0 Then
                     sbTX2.Append("A ")
                 Else
                     sbTX2.Append("C ")
@@ -1310,12 +1310,12 @@ Partial Public Class Format_TX2
 
                 modFileFormatTools.AddLog("Format TX2 GenereINVOIC : PCD03", 3)
                 sbTX2.Append("PCD03")
-                If dDiscount < 0 Then
+                If dDiscount > 0 Then
                     sbTX2.Append("2  ")
                 Else
                     sbTX2.Append("1  ")
                 End If
-                sbTX2.AppendLine(DblToStr(dDiscount, 3, 10))
+                sbTX2.AppendLine(DblToStr(Math.Abs(dDiscount), 3, 10))
 
                 modFileFormatTools.AddLog("Format TX2 GenereINVOIC : TAX04", 3)
                 sbTX2.Append("TAX04")

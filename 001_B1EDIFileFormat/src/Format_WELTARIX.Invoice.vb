@@ -1198,8 +1198,8 @@ Partial Public Class Format_WELTARIX
             StrBuild.Append(StrToXCar("", 3, " ", True))    '3an : Qualifier, code qualification ligne de TVA (not used)
             StrBuild.AppendLine(StrToXCar("", 3, " ", True))    '3an : Exemption, code qualification exemption de la TVA (not used)
             modFileFormatTools.AddLog("Format TX2 GenereINVOIC : Fin TAX03", TraceLevel.Info)
-            ' A negative line DiscPrcnt writes A, FI and qualifier 2, and a positive one writes C,
-            ' TD and qualifier 1. The percentage is passed to DblToStr with its sign.
+            ' A positive line DiscPrcnt (a discount) writes A, TD and qualifier 2, and a negative one
+            ' (a surcharge) writes C, FI and qualifier 1. The percentage is written as its magnitude.
             If dDiscPrcnt <> 0 Then
                 '#################################################################
                 '### Discount/Charge (ALC02/PCD03)
@@ -1207,7 +1207,7 @@ Partial Public Class Format_WELTARIX
                 modFileFormatTools.AddLog("Format TX2 GenereINVOIC : ALC02", TraceLevel.Info)
 
                 StrBuild.Append("ALC02")
-                If dDiscPrcnt < 0 Then StrBuild.Append("A ") Else StrBuild.Append("C ") '1n : Indicateur suppression du service charge
+                If dDiscPrcnt > 0 Then StrBuild.Append("A ") Else StrBuild.Append("C ") '1n : Indicateur suppression du service charge
                 StrBuild.Append(StrToXCar("", 35, " ", True))   '35an : Numéro service charge (not used)
                 StrBuild.Append(StrToXCar("", 3, " ", True))    '3an : Code ID du pourcentage de service charge (not used)
                 StrBuild.Append(StrToXCar("2", 3, " ", True)) 'Code qualification niveaude gestion (2 = niveau des articles)
@@ -1220,8 +1220,8 @@ Partial Public Class Format_WELTARIX
                 modFileFormatTools.AddLog("Format TX2 GenereINVOIC : PCD03", TraceLevel.Info)
 
                 StrBuild.Append("PCD03")
-                If dDiscPrcnt < 0 Then StrBuild.Append("2  ") Else StrBuild.Append("1  ")  '2 = Pourcentage moins, 1 = Pourcentage plus
-                StrBuild.AppendLine(DblToStr(dDiscPrcnt, 3, 10))      'Pourcentage
+                If dDiscPrcnt > 0 Then StrBuild.Append("2  ") Else StrBuild.Append("1  ")  '2 = Pourcentage moins, 1 = Pourcentage plus
+                StrBuild.AppendLine(DblToStr(Math.Abs(dDiscPrcnt), 3, 10))      'Pourcentage
 
                 modFileFormatTools.AddLog("Format TX2 GenereINVOIC : TAX04", TraceLevel.Info)
 

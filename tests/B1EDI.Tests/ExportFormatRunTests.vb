@@ -195,8 +195,36 @@ Public Class ExportFormatRunTests
     <InlineData("XML_MIVAZA", "INSERT INTO ""@IXVINOR_PAR_EDI_MIVAZA"" (Code, Name, U_RCS, U_Statuts, U_Capital, U_Devise, U_IBAN, U_BIC, U_SettlementCond, U_PenalityCond, U_CardCodeMIVAZA) VALUES ('1', '1', 'RCS Paris', 'SAS', 10000, 'EUR', 'FR7600000000000000000000000', 'BNPAFRPP', '30 jours', '3 fois le taux legal', 'MIV01');")>
     <InlineData("EUROEDI", "INSERT INTO ""@IXVINOR_EDI_PARAMEURO"" (Code, Name, U_CardCodeClient, U_OptionFormat, U_Statut, U_Capital, U_Paiement, U_Penalite, U_Tx_Penalite) VALUES ('1', '1', 'EUR01', 'FSS01', 'SAS', '10000 EUR', 'Virement a 30 jours', '3 fois le taux legal', 12.5);")>
     <InlineData("WELTARIX", "")>
-    <InlineData("OASIS", "INSERT INTO ""@MG2S_EDI_PARAMTX2"" (Code, Name, U_CardCodeClient, U_OptionFormat, U_Statut, U_Capital) VALUES ('1', '1', 'C001', '', 'SAS', '10000');")>
+    <InlineData("OASIS", Tx2Settings)>
     Public Sub InvoiceFormatsWriteEachInvoice(ByVal pFormat As String, ByVal pSettings As String)
+        Dim def = Invoices(pFormat, pSettings)
+
+        Run(def, "1|2")
+
+        Assert.Equal(2, FilesOut().Length)
+        Assert.Equal("O|O", Company.Sql("SELECT group_concat(U_IXVINOR_B1E_ISEXP, '|') FROM OINV;"))
+    End Sub
+
+    ' OASIS's, TX2's and WELTARIX's invoices of a line discount and a line surcharge (INV1.DiscPrcnt 5 and -5; TX2's
+    ' with the customer's field U_RefClient2): ALC02 an allowance (A) then a charge (C), PCD03 a percentage off (2)
+    ' then on (1), its 10 characters the percentage's magnitude.
+    <Theory>
+    <InlineData("OASIS", Tx2Settings)>
+    <InlineData("TX2", Tx2Settings & "ALTER TABLE OINV ADD COLUMN U_RefClient2 NVARCHAR(100) DEFAULT 'IV1';")>
+    <InlineData("WELTARIX", "")>
+    Public Sub InvoiceLinesSendDiscountsAsAllowancesAndSurchargesAsCharges(ByVal pFormat As String, ByVal pSettings As String)
+        Dim def = Invoices(pFormat, pSettings & "UPDATE INV1 SET DiscPrcnt = 5 - 10 * LineNum;")
+
+        Run(def, "1|2")
+
+        Dim lines = File.ReadAllLines(Directory.GetFiles(Out, "FC1.txt", SearchOption.AllDirectories).Single())
+        Assert.Equal({"ALC02A ", "PCD032  000005.000", "ALC02C ", "PCD031  000005.000"},
+                     lines.Where(Function(l) l.StartsWith("ALC02") OrElse l.StartsWith("PCD03")).Select(Function(l) If(l.StartsWith("ALC02"), Left(l, 7), l)).ToArray())
+    End Sub
+
+    ''' <summary>An export of pFormat on invoices 1 and 2 of deliveries of orders: pSettings, the company's, the
+    ''' partners' and the addresses' identifiers.</summary>
+    Private Function Invoices(ByVal pFormat As String, ByVal pSettings As String) As ExportDefinition
         Dim def = Save(pFormat, "FC")
         Documents("RDR", "17")
         Documents("DLN", "15")
@@ -208,12 +236,8 @@ Public Class ExportFormatRunTests
                     "INSERT INTO CRD1 (CardCode, Address, AdresType, Street, City, ZipCode, Country, GlblLocNum) VALUES ('C001', 'Livraison', 'S', '1 rue Livraison', 'Paris', '75001', 'FR', '3020000000011'), ('C001', 'Facturation', 'B', '1 rue Facture', 'Paris', '75001', 'FR', '3020000000012')," &
                     "('C002', 'Livraison', 'S', '2 rue Livraison', 'Lyon', '69002', 'FR', '3020000000021'), ('C002', 'Facturation', 'B', '2 rue Facture', 'Lyon', '69002', 'FR', '3020000000022');" &
                     "UPDATE OCRD SET LicTradNum = 'FR1' || substr(CardCode, 4, 1) || '111111111', GlblLocNum = '301000000000' || substr(CardCode, 4, 1), AddID = 'SIREN' || CardCode;")
-
-        Run(def, "1|2")
-
-        Assert.Equal(2, FilesOut().Length)
-        Assert.Equal("O|O", Company.Sql("SELECT group_concat(U_IXVINOR_B1E_ISEXP, '|') FROM OINV;"))
-    End Sub
+        Return def
+    End Function
 
     ' OASIS's, TX2's and WELTARIX's despatch advices of deliveries of orders whose lines are on no pallet and in no
     ' parcel: each line is written, under package 1.
@@ -319,6 +343,9 @@ Public Class ExportFormatRunTests
     ''' partners' ship-to addresses.</summary>
     Private Const EuroEdiSettings As String = "INSERT INTO ""@IXVINOR_EDI_PARAMEURO"" (Code, Name, U_CardCodeClient, U_OptionFormat, U_Statut, U_Capital, U_Penalite) VALUES ('1', '1', 'EUR01', 'FSS01', 'SAS', '10000 EUR', '3 fois le taux legal');" &
         "INSERT INTO CRD1 (CardCode, Address, AdresType, Street, City, ZipCode, Country) VALUES ('C001', 'Livraison', 'S', '1 rue Livraison', 'Paris', '75001', 'FR'), ('C002', 'Livraison', 'S', '2 rue Livraison', 'Lyon', '69002', 'FR');"
+
+    ''' <summary>TX2's settings row (OASIS reads it too) as its install makes it and the user fills it.</summary>
+    Private Const Tx2Settings As String = "INSERT INTO ""@MG2S_EDI_PARAMTX2"" (Code, Name, U_CardCodeClient, U_OptionFormat, U_Statut, U_Capital) VALUES ('1', '1', 'C001', '', 'SAS', '10000');"
 
     ''' <summary>An export of pFormat on pDocType to Root/out, saved as frmExports' save does (isvalid, Install).</summary>
     Private Function Save(ByVal pFormat As String, ByVal pDocType As String) As ExportDefinition
