@@ -329,13 +329,14 @@ Partial Public Class Format_WELTARIX
                 Next
 
                 If oDT_Pal.Rows.Count > 0 Then
-                    ' The list is filled across all rows and never cleared. While it holds exactly
-                    ' one distinct pallet, every row reached from then on receives that pallet.
-                    ' Once a second pallet is collected, the assignment stops for the rest of the
-                    ' rows.
+                    ' The list holds the pallets of the current parent only: it is cleared at every
+                    ' row that is not an ingredient ('S' or plain), and the 'I' rows after a parent
+                    ' keep its list. When it holds exactly one pallet, the parent and its
+                    ' ingredients receive that pallet. Other rows keep their own.
                     Dim ListeColImbriquesSSCCPalMulti As List(Of String) = New List(Of String)
                     Dim oDV_LinesICol As New DataView(oDT_Lines, "[TreeType] = 'I' AND [SSCCPal] IS NOT NULL AND [SSCCCol] IS NULL", "", DataViewRowState.CurrentRows)
                     For Each oRow As DataRow In oDT_Lines.Rows
+                        If oRow("TreeType") <> "I" Then ListeColImbriquesSSCCPalMulti.Clear()
                         If oRow("TreeType") = "S" Then
                             For Each oRowI As DataRow In oDV_LinesICol.ToTable.Rows
                                 If oRow("ItemCode") = oRowI("Father") AndAlso oRow("VisOrder") = oRowI("VisOrderFather") Then
@@ -525,6 +526,7 @@ Partial Public Class Format_WELTARIX
                     Dim ListeColImbriquesSSCCColMulti As List(Of String) = New List(Of String)
                     Dim oDV_LinesICol As New DataView(oDT_Lines, "[TreeType] = 'I' AND [SSCCCol] IS NOT NULL AND [SSCCPal] IS NULL", "", DataViewRowState.CurrentRows)
                     For Each oRow As DataRow In oDT_Lines.Rows
+                        If oRow("TreeType") <> "I" Then ListeColImbriquesSSCCColMulti.Clear()
                         If oRow("TreeType") = "S" Then
                             For Each oRowI As DataRow In oDV_LinesICol.ToTable.Rows
                                 If oRow("ItemCode") = oRowI("Father") AndAlso oRow("VisOrder") = oRowI("VisOrderFather") Then
@@ -534,8 +536,8 @@ Partial Public Class Format_WELTARIX
                                 End If
                             Next
                         End If
-                        ' This has the same shared-list behaviour as at 298, applied to the parcel
-                        ' code.
+                        ' The same per-parent list as in the pallet branch above, applied to the
+                        ' parcel code.
                         If ListeColImbriquesSSCCColMulti.Count = 1 Then
                             oRow("SSCCCol") = ListeColImbriquesSSCCColMulti(0).ToString
                             Dim ItemCode As String = oRow("ItemCode")

@@ -232,6 +232,35 @@ Public Class ExportFormatRunTests
                      lines.Where(Function(l) l.StartsWith("CPS01") OrElse l.StartsWith("LIN01")).Select(Function(l) Left(l, If(l.StartsWith("CPS01"), 5, 24))).ToArray())
     End Sub
 
+    ' TX2's and WELTARIX's despatch advices with their setting to ignore the ingredients (bParam1 of the export's
+    ' document type) on deliveries of an assembly A1 ('S') whose component A2 ('I') is on pallet (or in parcel) P1,
+    ' then a plain line A1 on P2 (the customer's functions: a line that is no component has Father '', VisOrderFather
+    ' -1): the plain line is written under its own P2, not under the assembly's P1.
+    <Theory>
+    <InlineData("TX2", "SSCCPal", "P1 A1 A2 P2 A1")>
+    <InlineData("TX2", "SSCCCol", "P1 A1 P2 A1")>
+    <InlineData("WELTARIX", "SSCCPal", "P1 A1 A2 P2 A1")>
+    <InlineData("WELTARIX", "SSCCCol", "P1 A1 P2 A1")>
+    Public Sub DespatchAdvicesOfAnAssemblyWriteALaterLineUnderItsOwnPackage(ByVal pFormat As String, ByVal pPackage As String, ByVal pWritten As String)
+        Dim def = Save(pFormat, "LC")
+        def.Export_bParam1 = True
+        DeliveriesOnNoPalletNorParcel()
+        Company.Sql("UPDATE DLN1 SET TreeType = CASE LineNum WHEN 0 THEN 'S' ELSE 'I' END;" &
+                    "INSERT INTO DLN1 (DocEntry, LineNum, VisOrder, ItemCode, Quantity, BaseAtCard, TreeType) SELECT DocEntry, 2, 2, 'A1', 5, BaseAtCard, 'N' FROM DLN1 WHERE LineNum = 0;")
+        Dim cn = modB1EDI.GetADOConnection(Company.CompanyDB)
+        cn.Execute("CREATE OR ALTER FUNCTION SYMETIX_fn_EDI_TX2_DESADVDLN1 (@DocEntry INT) RETURNS TABLE AS RETURN " &
+                   "SELECT L.VisOrder, L.ItemCode, L.Quantity, L.BaseAtCard, L.TreeType, I.CodeBars, D.DocDate, NULL AS " & If(pPackage = "SSCCPal", "SSCCCol", "SSCCPal") & ", " &
+                   "CASE L.VisOrder WHEN 1 THEN 'P1' WHEN 2 THEN 'P2' END AS " & pPackage & ", CASE L.TreeType WHEN 'S' THEN 1 ELSE 0 END AS NbIngredient, '' AS Father, -1 AS VisOrderFather, 'N' AS MultiSSCC " &
+                   "FROM DLN1 L INNER JOIN ODLN D ON D.DocEntry = L.DocEntry INNER JOIN OITM I ON I.ItemCode = L.ItemCode WHERE L.DocEntry = @DocEntry")
+        cn.Execute("CREATE OR ALTER FUNCTION SYMETIX_fn_EDI_TX2_ODLNPalettes (@DocEntry INT) RETURNS TABLE AS RETURN SELECT DISTINCT SSCCPal FROM SYMETIX_fn_EDI_TX2_DESADVDLN1(@DocEntry) WHERE SSCCPal IS NOT NULL")
+        cn.Execute("CREATE OR ALTER FUNCTION SYMETIX_fn_EDI_TX2_ODLNColis (@DocEntry INT) RETURNS TABLE AS RETURN SELECT DISTINCT SSCCPal, SSCCCol FROM SYMETIX_fn_EDI_TX2_DESADVDLN1(@DocEntry) WHERE SSCCCol IS NOT NULL")
+
+        Run(def, "1|2")
+
+        Dim lines As String() = File.ReadAllLines(Directory.GetFiles(Out, "LC1.txt", SearchOption.AllDirectories).Single())
+        Assert.Equal(pWritten, String.Join(" ", lines.Where(Function(l) l.StartsWith("GIN01") OrElse l.StartsWith("PIA01")).Select(Function(l) Mid(l, 9, 35).Trim())))
+    End Sub
+
     ''' <summary>Deliveries 1 and 2 of orders 1 and 2, their lines on no pallet and in no parcel (the customer's SQL
     ''' functions that list them, no install makes).</summary>
     Private Sub DeliveriesOnNoPalletNorParcel()
