@@ -464,7 +464,7 @@ Partial Public Class Format_TX2
                         ''determine Liste des palettes utilise pour les palettes
                         oTableDLN1FatherWithoutCol = New DataView(oTable, "[TreeType] = 'I' AND [SSCCPal] IS NOT NULL AND [SSCCCol] IS NULL", "", DataViewRowState.CurrentRows)
                         For Each oCurrRow In oTable.Rows
-                            If oCurrRow("TreeType") <> "I" Then oPalListUsedAsPal.Clear()
+                            oPalListUsedAsPal.Clear()
                             If oCurrRow("TreeType") = "S" Then
                                 For Each oCurrRowB As DataRow In oTableDLN1FatherWithoutCol.ToTable.Rows
                                     If oCurrRow("ItemCode") = oCurrRowB("Father") AndAlso oCurrRow("VisOrder") = oCurrRowB("VisOrderFather") Then
@@ -475,11 +475,10 @@ Partial Public Class Format_TX2
                                 Next
                             End If
 
-                            ' oPalListUsedAsPal holds the pallets of the current assembly only: it
-                            ' starts afresh at every row that is not a component ('S' or plain), and
-                            ' the 'I' rows after an 'S' row keep its list. When the unparcelled
-                            ' components of an assembly lie on exactly one pallet, the assembly and
-                            ' its components take that pallet. Other rows keep their own.
+                            ' oPalListUsedAsPal is emptied at every row and filled at an assembly
+                            ' ('S') row only: when the unparcelled components of that assembly lie
+                            ' on exactly one pallet, the assembly takes it. Other rows keep their
+                            ' own.
                             If oPalListUsedAsPal.Count = 1 Then
                                 oCurrRow("SSCCPal") = oPalListUsedAsPal(0).ToString
                                 artCode = CStr(oCurrRow("ItemCode"))
@@ -699,7 +698,7 @@ Partial Public Class Format_TX2
                         'determine Liste des colis utilises pour les colis
                         oTableDLN1FatherWithoutPal = New DataView(oTable, "[TreeType] = 'I' AND [SSCCCol] IS NOT NULL AND [SSCCPal] IS NULL", "", DataViewRowState.CurrentRows)
                         For Each oCurrRow In oTable.Rows
-                            If oCurrRow("TreeType") <> "I" Then oColListAlreadyUsedColl.Clear()
+                            oColListAlreadyUsedColl.Clear()
                             If oCurrRow("TreeType") = "S" Then
                                 For Each oCurrRowB As DataRow In oTableDLN1FatherWithoutPal.ToTable.Rows
                                     If oCurrRow("ItemCode") = oCurrRowB("Father") AndAlso oCurrRow("VisOrder") = oCurrRowB("VisOrderFather") Then
@@ -710,9 +709,8 @@ Partial Public Class Format_TX2
                                 Next
                             End If
 
-                            ' As in the pallet branch, the list holds the parcels of the current
-                            ' assembly only, and the assembly and its components take the parcel
-                            ' when there is exactly one.
+                            ' As in the pallet branch, an assembly takes the parcel of its
+                            ' components when they lie in exactly one.
                             If oColListAlreadyUsedColl.Count = 1 Then
                                 oCurrRow("SSCCCol") = oColListAlreadyUsedColl(0).ToString
                                 artCode = CStr(oCurrRow("ItemCode"))

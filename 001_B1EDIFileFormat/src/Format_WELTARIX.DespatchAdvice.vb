@@ -329,14 +329,13 @@ Partial Public Class Format_WELTARIX
                 Next
 
                 If oDT_Pal.Rows.Count > 0 Then
-                    ' The list holds the pallets of the current parent only: it is cleared at every
-                    ' row that is not an ingredient ('S' or plain), and the 'I' rows after a parent
-                    ' keep its list. When it holds exactly one pallet, the parent and its
-                    ' ingredients receive that pallet. Other rows keep their own.
+                    ' The list is cleared at every row and filled at a parent ('S') row only: when
+                    ' its unparcelled ingredients lie on exactly one pallet, the parent receives
+                    ' that pallet. Other rows keep their own.
                     Dim ListeColImbriquesSSCCPalMulti As List(Of String) = New List(Of String)
                     Dim oDV_LinesICol As New DataView(oDT_Lines, "[TreeType] = 'I' AND [SSCCPal] IS NOT NULL AND [SSCCCol] IS NULL", "", DataViewRowState.CurrentRows)
                     For Each oRow As DataRow In oDT_Lines.Rows
-                        If oRow("TreeType") <> "I" Then ListeColImbriquesSSCCPalMulti.Clear()
+                        ListeColImbriquesSSCCPalMulti.Clear()
                         If oRow("TreeType") = "S" Then
                             For Each oRowI As DataRow In oDV_LinesICol.ToTable.Rows
                                 If oRow("ItemCode") = oRowI("Father") AndAlso oRow("VisOrder") = oRowI("VisOrderFather") Then
@@ -526,7 +525,7 @@ Partial Public Class Format_WELTARIX
                     Dim ListeColImbriquesSSCCColMulti As List(Of String) = New List(Of String)
                     Dim oDV_LinesICol As New DataView(oDT_Lines, "[TreeType] = 'I' AND [SSCCCol] IS NOT NULL AND [SSCCPal] IS NULL", "", DataViewRowState.CurrentRows)
                     For Each oRow As DataRow In oDT_Lines.Rows
-                        If oRow("TreeType") <> "I" Then ListeColImbriquesSSCCColMulti.Clear()
+                        ListeColImbriquesSSCCColMulti.Clear()
                         If oRow("TreeType") = "S" Then
                             For Each oRowI As DataRow In oDV_LinesICol.ToTable.Rows
                                 If oRow("ItemCode") = oRowI("Father") AndAlso oRow("VisOrder") = oRowI("VisOrderFather") Then
