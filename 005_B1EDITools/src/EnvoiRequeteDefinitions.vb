@@ -120,16 +120,22 @@ Partial Public Class EnvoisRequeteDefinition
             Name = info.GetString("NAME")
             Cnx = info.GetString("CNX")
             Request = info.GetString("REQUEST")
-            IncludeHeader = IIf(String.IsNullOrEmpty(info.GetString("INCLUDEHEADER")), True, info.GetBoolean("INCLUDEHEADER"))
-            StringContainer = IIf(String.IsNullOrEmpty(info.GetString("STRINGCONTAINER")), True, info.GetBoolean("STRINGCONTAINER"))
+            Try
+                IncludeHeader = IIf(String.IsNullOrEmpty(info.GetString("INCLUDEHEADER")), True, info.GetBoolean("INCLUDEHEADER"))
+                StringContainer = IIf(String.IsNullOrEmpty(info.GetString("STRINGCONTAINER")), True, info.GetBoolean("STRINGCONTAINER"))
+            Catch ex As Exception
+            End Try
             WorkDirectory = info.GetString("WORKDIR")
             FileName = info.GetString("FILENAME")
 
             Update = info.GetString("UPDATE")
             ReqSelection = info.GetString("REQSELECTION")
 
-            SaveDatetimeLastSend = IIf(String.IsNullOrEmpty(info.GetString("SAVEDATETIMELASTSEND")), False, info.GetBoolean("SAVEDATETIMELASTSEND"))
-            DatetimeSaveName = info.GetString("DATETIMESAVENAME")
+            Try
+                SaveDatetimeLastSend = IIf(String.IsNullOrEmpty(info.GetString("SAVEDATETIMELASTSEND")), False, info.GetBoolean("SAVEDATETIMELASTSEND"))
+                DatetimeSaveName = info.GetString("DATETIMESAVENAME")
+            Catch ex As Exception
+            End Try
 
             Plannifs = CType(info.GetValue("PLANNIFS", GetType(Hashtable)), Hashtable)
 

@@ -142,6 +142,21 @@ Public Class CsvSendJobsTests
         End Using
     End Sub
 
+    ' J27: a send saved before its header, quote and last-send options existed is read back with its
+    ' schedule and FTP settings, and those options at their defaults.
+    <Fact>
+    Public Sub SendSavedBeforeItsLaterOptionsIsReadBackWhole()
+        Dim send As New EnvoisRequeteDefinition With {.Name = "Ancien", .FTPServer = "127.0.0.1:21", .IncludeHeader = False}
+        send.AddPlannif(New ExecutionProperties)
+        Dim xml As String = Text.RegularExpressions.Regex.Replace(send.ToXML(),
+            "<(INCLUDEHEADER|STRINGCONTAINER|SAVEDATETIMELASTSEND|DATETIMESAVENAME)\b[^>]*(/>|>[^<]*</\1>)", "")
+        Assert.DoesNotContain("INCLUDEHEADER", xml)
+        Dim loaded = EnvoisRequeteDefinition.FromXML(xml)
+        Assert.Equal(1, loaded.Plannifs.Count)
+        Assert.Equal("127.0.0.1:21", loaded.FTPServer)
+        Assert.True(loaded.IncludeHeader)
+    End Sub
+
     ' J28: "Exécuter" stops at the licence; behind it the saved send writes the customers' CSV, sends it by
     ' FTP and by mail, copies it to the network folder and marks the sent rows (post-action); it runs again.
     <Fact>
