@@ -1019,11 +1019,12 @@ StockTransferOK:
         Dim s As String
         Dim fCollect As New Collection
         Dim dtstring As String
+        Dim lTicks As Long
         For Each s In f
             If s.EndsWith(".tmp") Then
                 dtstring = s.Substring(s.LastIndexOf("_") + 1)
                 dtstring = dtstring.Substring(0, dtstring.LastIndexOf("."))
-                If Now > New Date(Long.Parse(dtstring)).AddHours(1) Then
+                If Long.TryParse(dtstring, lTicks) AndAlso Now > New Date(lTicks).AddHours(1) Then
                     Try
                         Dim sTmpFileName As String = s.Substring(0, s.LastIndexOf("_"))
                         System.IO.File.Move(Import_Dir_Save_ImportFile & "\" & s, Import_Dir_Save_ImportFile & "\" & sTmpFileName)
