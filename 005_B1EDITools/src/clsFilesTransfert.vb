@@ -368,6 +368,7 @@ Imports System.Runtime.Serialization
         Me.FrmDGV.MultiSelect = False
         If pCurrentrecord > 0 Then Me.FrmDGV.Rows(pCurrentrecord - 1).Cells(0).Selected = True
         Me.FrmDGV.Refresh()
+        If pCurrentrecord = 0 Then Exit Sub
         Dim Hours As Integer, Minutes As Integer
 
         Dim RemainRecords As Integer = pTotalRecord - pCurrentrecord
