@@ -171,6 +171,7 @@ Public Class ImportJobsTests
     ' J20: "Exécuter" stops at the licence check; behind it the local source brings the delivery file of
     ' the XML_STD format (the partner's answer to order 501, two lines) into the import's folder, and the
     ' import turns it into a delivery of those two lines based on the order; the file moves to "Imported".
+    ' A partner's own .tmp file in the import's folder, with no tick count in its name, is passed over.
     <Fact>
     Public Sub RunOneImportBringsTheSourceFileAndMakesTheDeliveryOfItsLines()
         Dim imp = SaveXmlImport()
@@ -194,11 +195,13 @@ Public Class ImportJobsTests
         Assert.True(src.LoadImportsFromSource(True), src.LastErrorDescription)
         Assert.Equal(1, src.Loaded)
         Assert.Equal({"autre.txt"}, Directory.GetFiles(Path.Combine(Root, "in")).Select(Function(p) Path.GetFileName(p)).ToArray())
+        File.WriteAllText(Path.Combine(Root, "imp", "envoi_partenaire.tmp"), "")
         Dim run = ImportDefinition.FromXML(GlobalGetSetting(App, "ConfigImp", imp, "", Nothing))
         Assert.True(run.Execute(True), run.LastErrorDescription)
 
         Assert.Equal(1, run.Imported)
         Assert.Equal(0, run.NotImported)
+        Assert.True(File.Exists(Path.Combine(Root, "imp", "envoi_partenaire.tmp")))
         Assert.Equal("C100", Company.Sql("SELECT CardCode FROM ODLN"))
         Assert.Equal("ART1|2|17|0" & vbLf & "ART2|3|17|1", Company.Sql("SELECT ItemCode || '|' || CAST(Quantity AS INTEGER) || '|' || BaseType || '|' || BaseLine FROM DLN1 ORDER BY LineNum"))
         Assert.True(File.Exists(Path.Combine(Root, "imp", "Imported", "LC_501.xml")))
