@@ -464,6 +464,7 @@ Partial Public Class Format_TX2
                         ''determine Liste des palettes utilise pour les palettes
                         oTableDLN1FatherWithoutCol = New DataView(oTable, "[TreeType] = 'I' AND [SSCCPal] IS NOT NULL AND [SSCCCol] IS NULL", "", DataViewRowState.CurrentRows)
                         For Each oCurrRow In oTable.Rows
+                            oPalListUsedAsPal.Clear()
                             If oCurrRow("TreeType") = "S" Then
                                 For Each oCurrRowB As DataRow In oTableDLN1FatherWithoutCol.ToTable.Rows
                                     If oCurrRow("ItemCode") = oCurrRowB("Father") AndAlso oCurrRow("VisOrder") = oCurrRowB("VisOrderFather") Then
@@ -474,10 +475,10 @@ Partial Public Class Format_TX2
                                 Next
                             End If
 
-                            ' oPalListUsedAsPal is never reset inside this loop. Rows are
-                            ' rewritten only while exactly one distinct pallet has been found for
-                            ' assembly components so far, and then the current row, of any
-                            ' TreeType, takes that pallet.
+                            ' oPalListUsedAsPal is emptied at every row and filled at an assembly
+                            ' ('S') row only: when the unparcelled components of that assembly lie
+                            ' on exactly one pallet, the assembly takes it. Other rows keep their
+                            ' own.
                             If oPalListUsedAsPal.Count = 1 Then
                                 oCurrRow("SSCCPal") = oPalListUsedAsPal(0).ToString
                                 artCode = CStr(oCurrRow("ItemCode"))
@@ -697,6 +698,7 @@ Partial Public Class Format_TX2
                         'determine Liste des colis utilises pour les colis
                         oTableDLN1FatherWithoutPal = New DataView(oTable, "[TreeType] = 'I' AND [SSCCCol] IS NOT NULL AND [SSCCPal] IS NULL", "", DataViewRowState.CurrentRows)
                         For Each oCurrRow In oTable.Rows
+                            oColListAlreadyUsedColl.Clear()
                             If oCurrRow("TreeType") = "S" Then
                                 For Each oCurrRowB As DataRow In oTableDLN1FatherWithoutPal.ToTable.Rows
                                     If oCurrRow("ItemCode") = oCurrRowB("Father") AndAlso oCurrRow("VisOrder") = oCurrRowB("VisOrderFather") Then
@@ -707,8 +709,8 @@ Partial Public Class Format_TX2
                                 Next
                             End If
 
-                            ' As in the pallet branch, rows take the parcel only while exactly one
-                            ' distinct parcel has been collected so far.
+                            ' As in the pallet branch, an assembly takes the parcel of its
+                            ' components when they lie in exactly one.
                             If oColListAlreadyUsedColl.Count = 1 Then
                                 oCurrRow("SSCCCol") = oColListAlreadyUsedColl(0).ToString
                                 artCode = CStr(oCurrRow("ItemCode"))
