@@ -67,14 +67,7 @@ Public Class CsvSendJobsTests
     <Fact>
     Public Sub SendIsCreatedWithAScheduleDuplicatedAndTheCopyDeleted()
         Using f As New frmEnvoisRequetes, d As New Dialogs With {.OnWindow = Sub(w) Press(w, "Valider")}
-            f.Show()
-            Handler(f, "bNew_Click")
-            Ctl(Of TextBox)(f, "tNom").Text = "Clients J27"
-            Handler(f, "tNom_Validated")
-            Handler(f, "cbCnx_DropDown")
-            Ctl(Of ComboBox)(f, "cbCnx").Text = CnxName
-            Ctl(Of TextBox)(f, "tReq").Text = "SELECT ""CardCode"" FROM ""OCRD"""
-            Ctl(Of TextBox)(f, "tFileName").Text = "clients.csv"
+            FillNewSend(f, "Clients J27")
             Ctl(Of CheckBox)(f, "cSaveDatetimeLastSend").Checked = True
             Handler(f, "bSave_Click")
             Assert.Equal("Veuiller renseigner le champ 'Nom de la sauvegarde' !", d.Texts.Last())
@@ -120,14 +113,7 @@ Public Class CsvSendJobsTests
     <Fact>
     Public Sub SendShownAgainAfterAScheduleInTheMiddleIsDeleted()
         Using f As New frmEnvoisRequetes, d As New Dialogs With {.OnWindow = Sub(w) Press(w, "Valider")}
-            f.Show()
-            Handler(f, "bNew_Click")
-            Ctl(Of TextBox)(f, "tNom").Text = "Clients J27 (planifs)"
-            Handler(f, "tNom_Validated")
-            Handler(f, "cbCnx_DropDown")
-            Ctl(Of ComboBox)(f, "cbCnx").Text = CnxName
-            Ctl(Of TextBox)(f, "tReq").Text = "SELECT ""CardCode"" FROM ""OCRD"""
-            Ctl(Of TextBox)(f, "tFileName").Text = "clients.csv"
+            FillNewSend(f, "Clients J27 (planifs)")
             Ctl(Of CheckBox)(f, "cSaveDatetimeLastSend").Checked = False
             Ctl(Of TabControl)(f, "TabControl1").SelectedIndex = 1
             Dim lst = Ctl(Of ListView)(f, "lstPlanifs")
@@ -155,6 +141,19 @@ Public Class CsvSendJobsTests
         Assert.Equal(1, loaded.Plannifs.Count)
         Assert.Equal("127.0.0.1:21", loaded.FTPServer)
         Assert.True(loaded.IncludeHeader)
+    End Sub
+
+    ''' <summary>f shown and "Nouveau" clicked, then the send pName filled: the connection, the customers' query,
+    ''' the file clients.csv.</summary>
+    Private Sub FillNewSend(ByVal f As frmEnvoisRequetes, ByVal pName As String)
+        f.Show()
+        Handler(f, "bNew_Click")
+        Ctl(Of TextBox)(f, "tNom").Text = pName
+        Handler(f, "tNom_Validated")
+        Handler(f, "cbCnx_DropDown")
+        Ctl(Of ComboBox)(f, "cbCnx").Text = CnxName
+        Ctl(Of TextBox)(f, "tReq").Text = "SELECT ""CardCode"" FROM ""OCRD"""
+        Ctl(Of TextBox)(f, "tFileName").Text = "clients.csv"
     End Sub
 
     ' J28: "Exécuter" stops at the licence; behind it the saved send writes the customers' CSV, sends it by

@@ -401,22 +401,14 @@ Public Class ImportJobsTests
     ' the file moves to "Imported".
     <Fact>
     Public Sub TellefenOrderIsStoredInTheEdiDatabaseAndCheckedByItsProcedure()
-        Dim impDir As String = Path.Combine(Root, "imp")
-        Directory.CreateDirectory(impDir)
-        File.WriteAllText(Path.Combine(impDir, "CF_1.txt"), "E;REF1;;14/12/2026" & vbCrLf & "L;1;;;;Article 1;ART1;;;;2;;10" & vbCrLf)
-        Dim imp As New ImportDefinition With {
-            .Import_Name = "Cdes Tellefen", .Sap_DB = Company.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
-            .Import_Input_EdiFileType = "TELLEFEN_Commandes", .Import_Input_EdiDocType = "CF", .Import_Actif = True,
-            .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CF", .Import_Dir_Save_ImportFile = impDir}
-        Files.Ship("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd")
-        Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
+        Dim imp = TellefenOrder(Company.CompanyDB)
 
         imp.Execute(True)
 
         Dim rs = modB1EDI.GetADOConnection(Company.CompanyDB & "_B1EDIImport").Execute("SELECT E.DocClientNum, E.AccuseB1EDI, E.LogsB1EDI, L.ItemCode, L.LineTotal FROM Import_Entete E JOIN Import_Ligne L ON L.EntryB1EDI = E.EntryB1EDI")
         Assert.Equal("REF1|True|ART1|20", String.Join("|", {0, 1, 3, 4}.Select(Function(i) rs.Fields(i).Value.ToString())))
         Assert.Equal("Client inconnu :", rs.Fields(2).Value.ToString().TrimEnd())
-        Assert.True(File.Exists(Path.Combine(impDir, "Imported", "CF_1.txt")))
+        Assert.True(File.Exists(Path.Combine(Root, "imp", "Imported", "CF_1.txt")))
     End Sub
 
     ' J20, the same TELLEFEN order run on a test company (its name holds TEST): Base EDI stores no live order
@@ -425,24 +417,31 @@ Public Class ImportJobsTests
     Public Sub TellefenOrderOnATestCompanyIsNotCountedImported()
         Using testCompany As New StandInCompany("SBO_TEST_" & Guid.NewGuid().ToString("N").Substring(0, 8))
             GlobalSaveSetting(App, "ConfigCon", "SQLServer", testCompany.ServerDir, Nothing)
-            Dim impDir As String = Path.Combine(Root, "imp")
-            Directory.CreateDirectory(impDir)
-            File.WriteAllText(Path.Combine(impDir, "CF_1.txt"), "E;REF1;;14/12/2026" & vbCrLf & "L;1;;;;Article 1;ART1;;;;2;;10" & vbCrLf)
-            Dim imp As New ImportDefinition With {
-                .Import_Name = "Cdes Tellefen", .Sap_DB = testCompany.CompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
-                .Import_Input_EdiFileType = "TELLEFEN_Commandes", .Import_Input_EdiDocType = "CF", .Import_Actif = True,
-                .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CF", .Import_Dir_Save_ImportFile = impDir}
-            Files.Ship("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd")
-            Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
+            Dim imp = TellefenOrder(testCompany.CompanyDB)
 
             Assert.True(imp.Execute(True), imp.LastErrorDescription)
 
             Assert.Equal(0, imp.Imported)
-            Assert.True(File.Exists(Path.Combine(impDir, "Imported", "CF_1.txt")))
+            Assert.True(File.Exists(Path.Combine(Root, "imp", "Imported", "CF_1.txt")))
         End Using
     End Sub
 
 #Region "Outils"
+
+    ''' <summary>The TELLEFEN order file CF_1.txt (REF1, two ART1 at 10) in Root/imp, and the import of pCompanyDB that
+    ''' takes it, saved with its install (Base EDI's).</summary>
+    Private Function TellefenOrder(ByVal pCompanyDB As String) As ImportDefinition
+        Dim impDir As String = Path.Combine(Root, "imp")
+        Directory.CreateDirectory(impDir)
+        File.WriteAllText(Path.Combine(impDir, "CF_1.txt"), "E;REF1;;14/12/2026" & vbCrLf & "L;1;;;;Article 1;ART1;;;;2;;10" & vbCrLf)
+        Dim imp As New ImportDefinition With {
+            .Import_Name = "Cdes Tellefen", .Sap_DB = pCompanyDB, .Sap_Log = "manager", .Sap_Pass = "manager",
+            .Import_Input_EdiFileType = "TELLEFEN_Commandes", .Import_Input_EdiDocType = "CF", .Import_Actif = True,
+            .Import_Action = ImportDefinition.enTypeAction.NewDoc, .Import_SapGenere_DocType = "CF", .Import_Dir_Save_ImportFile = impDir}
+        Files.Ship("001_B1EDIFileFormat", "src", "Format_BaseEDI.o1umd")
+        Dialogs.Answering(Sub() Assert.True(imp.Install(), imp.LastErrorDescription), DialogResult.Cancel)
+        Return imp
+    End Function
 
     ''' <summary>Base EDI installed and its EDI database made, holding order 1 (CMD1 of C100) with the Import_Ligne rows
     ''' pLines (EntryB1EDI, LineNum, ItemCode, Quantity, UnitPrice); its settings take SAP's standard prices when

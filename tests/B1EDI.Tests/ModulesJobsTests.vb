@@ -305,6 +305,20 @@ Public Class ModulesJobsTests
         Return New clsFilesTransfert With {.Name = pName, .Cnx = CnxName, .SrcType = pSrcType, .FilesPath = pFilesPath, .WorkDirectory = pWork}
     End Function
 
+    ''' <summary>pFrm shown and "Nouveau" clicked, then the transfer pName filled: the connection, the local source
+    ''' Root/src/lot.zip, the work folder Root/work.</summary>
+    Private Sub FillNewTransfer(ByVal pFrm As B1_EDI.frmFilesTransferts, ByVal pName As String)
+        pFrm.Show()
+        Handler(pFrm, "bNew_Click")
+        Ctl(Of TextBox)(pFrm, "tbName").Text = pName
+        Handler(pFrm, "tNom_Validated")
+        Handler(pFrm, "cbCnx_DropDown")
+        Ctl(Of ComboBox)(pFrm, "cbCnx").SelectedItem = CnxName
+        Ctl(Of RadioButton)(pFrm, "rbSrcNetwork").Checked = True
+        Ctl(Of TextBox)(pFrm, "tbFilesPathInSrc").Text = Path.Combine(Root, "src", "lot.zip")
+        Ctl(Of TextBox)(pFrm, "tbSrcWorkPath").Text = Path.Combine(Root, "work")
+    End Sub
+
     Private Shared Function Statuses(ByVal pGrid As DataGridView) As String()
         Return CType(pGrid.DataSource, DataTable).Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString & " => " & r("Statut").ToString).ToArray()
     End Function
@@ -322,15 +336,7 @@ Public Class ModulesJobsTests
         DefNames.Add(Section & "|" & name & " (bis)")
 
         Using answers As New Dialogs, frm As New B1_EDI.frmFilesTransferts
-            frm.Show()
-            Handler(frm, "bNew_Click")
-            Ctl(Of TextBox)(frm, "tbName").Text = name
-            Handler(frm, "tNom_Validated")
-            Handler(frm, "cbCnx_DropDown")
-            Ctl(Of ComboBox)(frm, "cbCnx").SelectedItem = CnxName
-            Ctl(Of RadioButton)(frm, "rbSrcNetwork").Checked = True
-            Ctl(Of TextBox)(frm, "tbFilesPathInSrc").Text = Path.Combine(Root, "src", "lot.zip")
-            Ctl(Of TextBox)(frm, "tbSrcWorkPath").Text = Path.Combine(Root, "work")
+            FillNewTransfer(frm, name)
             Ctl(Of CheckBox)(frm, "cSrcDelFileAfterget").Checked = True
             Ctl(Of CheckBox)(frm, "cZIP").Checked = True
 
@@ -383,15 +389,7 @@ Public Class ModulesJobsTests
         DefNames.Add(Section & "|" & name)
 
         Using answers As New Dialogs, frm As New B1_EDI.frmFilesTransferts
-            frm.Show()
-            Handler(frm, "bNew_Click")
-            Ctl(Of TextBox)(frm, "tbName").Text = name
-            Handler(frm, "tNom_Validated")
-            Handler(frm, "cbCnx_DropDown")
-            Ctl(Of ComboBox)(frm, "cbCnx").SelectedItem = CnxName
-            Ctl(Of RadioButton)(frm, "rbSrcNetwork").Checked = True
-            Ctl(Of TextBox)(frm, "tbFilesPathInSrc").Text = Path.Combine(Root, "src", "lot.zip")
-            Ctl(Of TextBox)(frm, "tbSrcWorkPath").Text = Path.Combine(Root, "work")
+            FillNewTransfer(frm, name)
             For i As Integer = 1 To 3
                 frm.LoadedFilesTransfert.AddPlannif(New ExecutionProperties With {.ExecutionType = ExecutionProperties.Exec_Type.Regulier, .FreqScan = i, .ExecIntervalType = ExecutionProperties.Interval_Type.heures})
             Next
